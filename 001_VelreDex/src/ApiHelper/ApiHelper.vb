@@ -12,7 +12,7 @@ Partial Public Class ApiHelper
     Implements IApiHelper
 
     ' ========== 私有变量 ==========
-    Private _client As Global.VelreDex.VelreDex.WebApiClient
+    Private _client As Global.VelreDex.WebApiClient
     Private _mac As String
     Private _app As String
     Private _user As String

@@ -1,4 +1,4 @@
-Namespace VelreDex
+Namespace Global.VelreDex
     ''' <summary>
     ''' A late-bound call to a member this build lacks fails only at run time. Scripts can check
     ''' IsAtLeast or HasFeature before calling newer members.

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Reflection
 Imports System.Runtime.InteropServices
 
-Namespace VelreDex
+Namespace Global.VelreDex
 ''' <summary>
 ''' 版本管理 COM 类
 ''' ProgID: VelreDex.VersionManager

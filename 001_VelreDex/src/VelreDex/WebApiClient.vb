@@ -5,7 +5,7 @@ Imports System.Runtime.InteropServices
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
-Namespace VelreDex
+Namespace Global.VelreDex
 
     ''' <summary>
     ''' 统一的 Web API 客户端，用于访问云端数据库
