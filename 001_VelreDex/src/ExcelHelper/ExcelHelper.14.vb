@@ -265,7 +265,7 @@ Partial Public Class ExcelHelper
                             Optional startRow As Object = 1,
                             Optional includeHeader As Boolean = False,
                             Optional anchorRange As Object = "excel",
-                            Optional preserveOrder As Boolean = True) As RangeCOM.RangeCOM
+                            Optional preserveOrder As Boolean = True) As RangeCOM.RangeCOM Implements IExcelHelper.RngData
         ' This public entry point only reorders the arguments. With anchorRange left as "excel",
         ' the active sheet is used.
         Return GetRngDataRange(wb, sht, anchorRange, columns, startRow, includeHeader, preserveOrder)

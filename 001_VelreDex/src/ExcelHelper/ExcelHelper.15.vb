@@ -9,7 +9,7 @@ Namespace ExcelHelper
                                           Optional columns As Object = Nothing,
                                           Optional startRow As Object = 1,
                                           Optional includeHeader As Boolean = False,
-                                          Optional anchorRange As Object = "excel") As Object
+                                          Optional anchorRange As Object = "excel") As Object Implements IExcelHelper.RngDataArray
             Try
                 Dim sheet = ResolveTargetSheet(wb, sht, anchorRange)
                 If sheet Is Nothing Then
@@ -351,7 +351,7 @@ Namespace ExcelHelper
         ''' <summary>首行：返回自动探测的数据区首行。返回 COM Range 需要调用者自行释放。</summary>
         Public Function RngFirstRow(Optional wb As String = "",
                                          Optional sht As String = "",
-                                         Optional anchorRange As Object = "excel") As Global.VelreDex.RangeCOM.RangeCOM
+                                         Optional anchorRange As Object = "excel") As Global.VelreDex.RangeCOM.RangeCOM Implements IExcelHelper.RngFirstRow
             Try
                 Dim sheet = ResolveTargetSheet(wb, sht, anchorRange)
                 ' A failure returns a wrapper around Nothing, never Nothing itself, so callers
@@ -373,7 +373,7 @@ Namespace ExcelHelper
         ''' <summary>末行：返回自动探测的数据区末行。返回 COM Range 需要调用者自行释放。</summary>
         Public Function RngLastRow(Optional wb As String = "",
                                         Optional sht As String = "",
-                                        Optional anchorRange As Object = "excel") As Global.VelreDex.RangeCOM.RangeCOM
+                                        Optional anchorRange As Object = "excel") As Global.VelreDex.RangeCOM.RangeCOM Implements IExcelHelper.RngLastRow
             Try
                 Dim sheet = ResolveTargetSheet(wb, sht, anchorRange)
                 If sheet Is Nothing Then Return New Global.VelreDex.RangeCOM.RangeCOM(Nothing)

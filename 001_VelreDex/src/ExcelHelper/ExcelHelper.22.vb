@@ -25,7 +25,7 @@ Partial Public Class ExcelHelper
     '''  合并_删除行数、合并_标色行数、被删编号、被删编号串、降级编号、差异票明细、CS修正行数、CS清空行数、
     '''  剪贴板写入、警告、总览（多行字串）、info、耗时ms
     ''' </summary>
-    Public Function DeduplicateDeclarationSheets(Optional keepDup As String = "first", Optional verifyContent As Boolean = False, Optional forceDel As Boolean = False, Optional ignoreCols As Object = Nothing, Optional wb As String = "报关自动化助手", Optional shtHeader As String = "表头数据", Optional shtBody As String = "表体数据", Optional shtMerged As String = "合并导出数据", Optional anchorRange As Object = "excel", Optional extraColor As Object = Nothing, Optional toClipboard As Boolean = False) As DictionaryCOM.DictionaryCOM
+    Public Function DeduplicateDeclarationSheets(Optional keepDup As String = "first", Optional verifyContent As Boolean = False, Optional forceDel As Boolean = False, Optional ignoreCols As Object = Nothing, Optional wb As String = "报关自动化助手", Optional shtHeader As String = "表头数据", Optional shtBody As String = "表体数据", Optional shtMerged As String = "合并导出数据", Optional anchorRange As Object = "excel", Optional extraColor As Object = Nothing, Optional toClipboard As Boolean = False) As DictionaryCOM.DictionaryCOM Implements IExcelHelper.DeduplicateDeclarationSheets
         Dim result As New DictionaryCOM.DictionaryCOM()
         Dim sw As Stopwatch = Stopwatch.StartNew()
         Dim warnList As New List(Of String)

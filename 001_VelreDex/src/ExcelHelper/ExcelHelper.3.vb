@@ -8,7 +8,7 @@ Partial Public Class ExcelHelper
     '  GetColumnRange / GetCell / GetCellByAddress
     ' [Advanced] ExcelHelper.GetColumnRange / GetCell / GetCellByAddress
     ' ============================================================
-    Public Function GetColumnRange(Optional anchorRange As Object = "excel", Optional columnRef As Object = 1, Optional 返回整列 As Boolean = False, Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
+    Public Function GetColumnRange(Optional anchorRange As Object = "excel", Optional columnRef As Object = 1, Optional 返回整列 As Boolean = False, Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM Implements IExcelHelper.GetColumnRange
         Try
             Dim ws As Object = Nothing
 
@@ -97,7 +97,7 @@ Partial Public Class ExcelHelper
         End Try
     End Function
 
-    Public Function GetCell(Optional anchorRange As Object = "excel", Optional row As Integer = 1, Optional columnRef As Object = "A", Optional 返回单元格 As String = "", Optional wb As String = "", Optional sh As String = "") As RangeCOM.RangeCOM
+    Public Function GetCell(Optional anchorRange As Object = "excel", Optional row As Integer = 1, Optional columnRef As Object = "A", Optional 返回单元格 As String = "", Optional wb As String = "", Optional sh As String = "") As RangeCOM.RangeCOM Implements IExcelHelper.GetCell
         Try
             Dim ws As Object = Nothing
 
@@ -135,7 +135,7 @@ Partial Public Class ExcelHelper
         End Try
     End Function
 
-    Public Function GetCellByAddress(Optional anchorRange As Object = "excel", Optional address As String = "", Optional wb As String = "", Optional sh As String = "") As RangeCOM.RangeCOM
+    Public Function GetCellByAddress(Optional anchorRange As Object = "excel", Optional address As String = "", Optional wb As String = "", Optional sh As String = "") As RangeCOM.RangeCOM Implements IExcelHelper.GetCellByAddress
         Try
             ' An empty address is rejected before any sheet lookup or COM work.
             If String.IsNullOrEmpty(address) Then Return New RangeCOM.RangeCOM(Nothing)

@@ -21,7 +21,7 @@ Namespace ExcelHelper
         ''' <para>通过锚点所在工作表的 Application，我们可以在非VBA环境中（如VBScript、WPS或其他执行环境）实现类似功能。</para>
         ''' </remarks>
         Public Overloads Function GetSelection(
-                            Optional ByVal anchorRange As Object = "excel") As RangeCOM.RangeCOM
+                            Optional ByVal anchorRange As Object = "excel") As RangeCOM.RangeCOM Implements IExcelHelper.GetSelection
             '优先选择当前工作表的锚点
             Dim result As RangeCOM.RangeCOM
             ' Every failure path returns a RangeCOM wrapping Nothing, not Nothing itself, so
@@ -106,7 +106,7 @@ Namespace ExcelHelper
         ''' <remarks></remarks>
         Public Overloads Function GetSelection2DArray(
                                          Optional ByVal anchorRange As Object = "excel",
-                                         Optional ByVal columns As Object = Nothing) As Object
+                                         Optional ByVal columns As Object = Nothing) As Object Implements IExcelHelper.GetSelection2DArray
             Try
                 Dim selectionRange As RangeCOM.RangeCOM = GetSelection(anchorRange)
                 If selectionRange Is Nothing OrElse selectionRange.IsEmptyRange Then Return Nothing
@@ -161,7 +161,7 @@ Namespace ExcelHelper
         ''' </summary>
         ''' <returns></returns>
         ''' <remarks>若连接无效或无选择，返回空列表。返回他引用</remarks>
-        Public Overloads Function GetSelectionListCOM(Optional ByVal anchorRange As Object = "excel") As ListCOM.ListCOM
+        Public Overloads Function GetSelectionListCOM(Optional ByVal anchorRange As Object = "excel") As ListCOM.ListCOM Implements IExcelHelper.GetSelectionListCOM
             ' Unlike GetSelection2DArray, a failure or an empty selection returns this empty
             ' ListCOM, never Nothing.
             Dim combined As New ListCOM.ListCOM
@@ -204,7 +204,7 @@ Namespace ExcelHelper
         ''' </summary>
         ''' <returns>若连接无效、无选择或不含 Areas，返回 0。</returns>
         ''' <remarks>若连接有效并含多区域选择, 则返回区域数, 否则返回1。</remarks>
-        Public Overloads Function GetSelectionAreaCount(Optional ByVal anchorRange As Object = "excel") As Integer
+        Public Overloads Function GetSelectionAreaCount(Optional ByVal anchorRange As Object = "excel") As Integer Implements IExcelHelper.GetSelectionAreaCount
             Try
                 Dim selectionRange As RangeCOM.RangeCOM = GetSelection(anchorRange)
                 If selectionRange Is Nothing OrElse selectionRange.IsEmptyRange Then Return 0
@@ -219,7 +219,7 @@ Namespace ExcelHelper
         ''' </summary>
         ''' <returns>区域列表。若连接无效、无选择或不含 Areas，返回空列表。</returns>
         ''' <remarks>返回为引用而非属性, 如果要真实值需要自行展具，如a.To2DArray(0)。</remarks>
-        Public Overloads Function GetSelectionAreas(Optional ByVal anchorRange As Object = "excel") As ListCOM.ListCOM
+        Public Overloads Function GetSelectionAreas(Optional ByVal anchorRange As Object = "excel") As ListCOM.ListCOM Implements IExcelHelper.GetSelectionAreas
             Dim areas As New ListCOM.ListCOM
             Try
                 Dim selectionRange As RangeCOM.RangeCOM = GetSelection(anchorRange)
@@ -305,7 +305,7 @@ Namespace ExcelHelper
                                 Optional ByVal rowIndex As Object = 1,
                                 Optional ByVal 返回整行 As Boolean = False,
                                 Optional ByVal wb As String = "",
-                                Optional ByVal sht As String = "") As RangeCOM.RangeCOM
+                                Optional ByVal sht As String = "") As RangeCOM.RangeCOM Implements IExcelHelper.GetRowRange
             ' Parsing sits outside the Try, so any exception it throws reaches the caller. An
             ' empty list, from Nothing, zero, negative or unparsable input, gives an empty range.
             Dim rowNumbers As List(Of Integer) = ParseRowReference(rowIndex)
@@ -390,7 +390,7 @@ Namespace ExcelHelper
         ''' </param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Public Function SpecialCells(Optional ByVal anchorRange As Object = "excel", Optional ByVal type As Integer = 2, Optional ByVal value As Integer = Nothing, Optional ByVal wb As String = "", Optional ByVal sht As String = "") As RangeCOM.RangeCOM
+        Public Function SpecialCells(Optional ByVal anchorRange As Object = "excel", Optional ByVal type As Integer = 2, Optional ByVal value As Integer = Nothing, Optional ByVal wb As String = "", Optional ByVal sht As String = "") As RangeCOM.RangeCOM Implements IExcelHelper.SpecialCells
             Try
                 Dim targetRange As Object = Nothing
 

@@ -63,7 +63,7 @@ Namespace ExcelHelper
     End Function
 
     Public Function GetApplication(
-    <[Optional](), DefaultParameterValue("excel")> ByVal anchorRange As Object) As Object Implements IExcelHelper.GetApplication
+    Optional ByVal anchorRange As Object = "excel") As Object Implements IExcelHelper.GetApplication
         Try
             ' 复用 GetAppFromAnchor（类型验证 + 缓存 + 持久化锚点）
             Dim fromAnchor = GetAppFromAnchor(anchorRange)
@@ -109,7 +109,7 @@ Namespace ExcelHelper
     End Function
 
     Public Function GetWorkbooks(
-        <[Optional](), DefaultParameterValue("excel")> ByVal anchorRange As Object,
+        Optional ByVal anchorRange As Object = "excel",
         Optional wb As String = "") As Object Implements IExcelHelper.GetWorkbooks
         Dim app As Object = Nothing
         Dim applicationsCollection As Object = Nothing
@@ -169,7 +169,7 @@ Namespace ExcelHelper
 
 
     Public Function GetWorksheets(
-        <[Optional](), DefaultParameterValue("excel")> ByVal anchorRange As Object,
+        Optional ByVal anchorRange As Object = "excel",
         Optional wb As String = "",
         Optional sh As String = ""
     ) As Object Implements IExcelHelper.GetWorksheets
@@ -284,7 +284,7 @@ Namespace ExcelHelper
     End Function
 
     Public Function GetWorkbookNames(
-        <[Optional](), DefaultParameterValue("excel")> ByVal anchorRange As Object,
+        Optional ByVal anchorRange As Object = "excel",
         Optional wb As String = ""
     ) As ListCOM.ListCOM Implements IExcelHelper.GetWorkbookNames
         Dim wbsListCOM As New ListCOM.ListCOM

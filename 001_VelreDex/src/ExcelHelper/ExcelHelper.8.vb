@@ -79,7 +79,7 @@ Partial Public Class ExcelHelper
     ''' 将Excel列标题字符串转换为列索引
     ''' E -> 5, O -> 15, AA -> 27
     ''' </summary>
-    Public Function ColumnLetterToIndex(letter As String) As Integer
+    Public Function ColumnLetterToIndex(letter As String) As Integer Implements IExcelHelper.ColumnLetterToIndex
         If String.IsNullOrEmpty(letter) Then Return 0
         letter = letter.ToUpper().Trim()
 
@@ -103,7 +103,7 @@ Partial Public Class ExcelHelper
     ''' 将列索引转换为Excel列标题字符串
     ''' 5 -> E, 15 -> O, 27 -> AA
     ''' </summary>
-    Public Function ColumnIndexToLetter(colIndex As Integer) As String
+    Public Function ColumnIndexToLetter(colIndex As Integer) As String Implements IExcelHelper.ColumnIndexToLetter
         ' Both 0 and 1 map to "A", so the result cannot tell them apart.
         If colIndex < 1 Then Return "A"
         If colIndex > 16384 Then colIndex = 16384 ' Excel最大列数

@@ -11,7 +11,7 @@ Namespace ExcelHelper
                        Optional ByVal rowIndex As Integer = 1,
                        Optional ByVal [该行最后非空单元格] As String = "",
                        Optional ByVal wb As String = "",
-                       Optional ByVal sht As String = "") As RangeCOM.RangeCOM
+                       Optional ByVal sht As String = "") As RangeCOM.RangeCOM Implements IExcelHelper.GetLastColCell
             ' Rows are 1-based, so zero or a negative index returns an empty range before any COM
             ' call.
             If rowIndex < 1 Then
@@ -105,7 +105,7 @@ Namespace ExcelHelper
                    Optional columnRef As Object = "A",
                    Optional ByVal [该列最后有效单元格下空单元格] As String = "",
                    Optional ByVal wb As String = "",
-                   Optional ByVal sht As String = "") As RangeCOM.RangeCOM
+                   Optional ByVal sht As String = "") As RangeCOM.RangeCOM Implements IExcelHelper.GetLastRowCell_Down
 
             ' With no names given, anchorRange is passed on unchanged.
             Dim currentSheet As Object = anchorRange
@@ -140,7 +140,7 @@ Namespace ExcelHelper
                     Optional rowIndex As Integer = 1,
                     Optional [该行最后有效单元格右空单元格] As String = "",
                     Optional ByVal wb As String = "",
-                    Optional ByVal sht As String = "") As RangeCOM.RangeCOM
+                    Optional ByVal sht As String = "") As RangeCOM.RangeCOM Implements IExcelHelper.GetLastColCell_Right
 
             Dim currentSheet As Object = anchorRange
 
@@ -173,7 +173,7 @@ Namespace ExcelHelper
         Public Function GetUsedRange(Optional anchorRange As Object = "excel",
                                Optional ByVal [已使用区域] As String = "",
                                Optional ByVal wb As String = "",
-                               Optional ByVal sht As String = "") As RangeCOM.RangeCOM
+                               Optional ByVal sht As String = "") As RangeCOM.RangeCOM Implements IExcelHelper.GetUsedRange
 
             Try
                 Dim currentSheet As Object = Nothing

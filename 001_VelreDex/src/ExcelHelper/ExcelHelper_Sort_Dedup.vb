@@ -65,7 +65,7 @@ Namespace ExcelHelper
                                     Optional readCount As Integer = 100, _
                                     Optional startRow As Integer = 2, _
                                     Optional columns As Object = Nothing, _
-                                    Optional returnArray As Boolean = False) As DictionaryCOM.DictionaryCOM
+                                    Optional returnArray As Boolean = False) As DictionaryCOM.DictionaryCOM Implements IExcelHelper.ReadRowsBenchmark
 
             Dim out As New DictionaryCOM.DictionaryCOM
             Dim sw As New Stopwatch()

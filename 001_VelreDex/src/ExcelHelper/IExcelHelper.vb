@@ -16,84 +16,84 @@ Namespace ExcelHelper
         ''' When a caller omits anchorRange, it passes the string "excel" rather than an Excel
         ''' object, so members receive either a real range or that literal string.
         ''' </summary>
-        Function GetUsedRange(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional 已使用区域 As String = "", Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
+        Function GetUsedRange(Optional anchorRange As Object = "excel", Optional 已使用区域 As String = "", Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
 
-        Function GetLastCell(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional 最后一个单元格 As String = "", Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
+        Function GetLastCell(Optional anchorRange As Object = "excel", Optional 最后一个单元格 As String = "", Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
 
         ''' <summary>
         ''' columnRef is Object with default "A", so a letter or any other variant can be passed.
         ''' GetLastColCell takes rowIndex as Integer defaulting to 1 instead.
         ''' </summary>
-        Function GetLastRowCell(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, <[Optional], DefaultParameterValue("A")> columnRef As Object, Optional 该列最后非空单元格 As String = "", Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
+        Function GetLastRowCell(Optional anchorRange As Object = "excel", Optional columnRef As Object = "A", Optional 该列最后非空单元格 As String = "", Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
 
-        Function GetLastColCell(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional rowIndex As Integer = 1, Optional 该行最后非空单元格 As String = "", Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
+        Function GetLastColCell(Optional anchorRange As Object = "excel", Optional rowIndex As Integer = 1, Optional 该行最后非空单元格 As String = "", Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
 
-        Function GetLastRowCell_Down(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, <[Optional], DefaultParameterValue("A")> columnRef As Object, Optional 该列最后有效单元格下空单元格 As String = "", Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
+        Function GetLastRowCell_Down(Optional anchorRange As Object = "excel", Optional columnRef As Object = "A", Optional 该列最后有效单元格下空单元格 As String = "", Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
 
-        Function GetLastColCell_Right(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional rowIndex As Integer = 1, Optional 该行最后有效单元格右空单元格 As String = "", Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
+        Function GetLastColCell_Right(Optional anchorRange As Object = "excel", Optional rowIndex As Integer = 1, Optional 该行最后有效单元格右空单元格 As String = "", Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
 
         ''' <summary>
         ''' Here the extra string parameter comes last, after wb and sht. In GetUsedRange and the
         ''' GetLast* members it comes before them, so positional callers must follow each signature
         ''' separately. startRow is Integer here but Object in RngData, RngDataArray and RngCol.
         ''' </summary>
-        Function GetDataRange(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, <[Optional], DefaultParameterValue(1)> startRow As Integer, <[Optional], DefaultParameterValue(1)> startCol As Object, Optional wb As String = "", Optional sht As String = "", Optional 实际数据区域 As String = "") As RangeCOM.RangeCOM
+        Function GetDataRange(Optional anchorRange As Object = "excel", Optional startRow As Integer = 1, Optional startCol As Object = 1, Optional wb As String = "", Optional sht As String = "", Optional 实际数据区域 As String = "") As RangeCOM.RangeCOM
 
-        Function GetData(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, <[Optional], DefaultParameterValue(1)> startRow As Integer, <[Optional], DefaultParameterValue(1)> startCol As Object, Optional wb As String = "", Optional sht As String = "", Optional 实际数据区域 As String = "", Optional columns As Object = Nothing) As Object
+        Function GetData(Optional anchorRange As Object = "excel", Optional startRow As Integer = 1, Optional startCol As Object = 1, Optional wb As String = "", Optional sht As String = "", Optional 实际数据区域 As String = "", Optional columns As Object = Nothing) As Object
 
-        Function GetColumnRange(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, <[Optional], DefaultParameterValue(1)> columnRef As Object, Optional 返回整列 As Boolean = False, Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
+        Function GetColumnRange(Optional anchorRange As Object = "excel", Optional columnRef As Object = 1, Optional 返回整列 As Boolean = False, Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
 
-        Function GetRowRange(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, <[Optional], DefaultParameterValue(1)> rowIndex As Object, Optional 返回整行 As Boolean = False, Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
+        Function GetRowRange(Optional anchorRange As Object = "excel", Optional rowIndex As Object = 1, Optional 返回整行 As Boolean = False, Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
 
-        Function SpecialCells(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional type As Integer = 2, Optional value As Integer = 0, Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
+        Function SpecialCells(Optional anchorRange As Object = "excel", Optional type As Integer = 2, Optional value As Integer = 0, Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
 
-        Function GetApplication(<[Optional], DefaultParameterValue("excel")> anchorRange As Object) As Object
+        Function GetApplication(Optional anchorRange As Object = "excel") As Object
 
-        Function GetWorkbooks(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional wb As String = "") As Object
+        Function GetWorkbooks(Optional anchorRange As Object = "excel", Optional wb As String = "") As Object
 
         ''' <summary>
         ''' This member, GetWorksheetNames, GetCell and GetCellByAddress name the sheet parameter
         ''' sh, not sht. Named-argument callers must use the spelling each signature declares.
         ''' </summary>
-        Function GetWorksheets(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional wb As String = "", Optional sh As String = "") As Object
+        Function GetWorksheets(Optional anchorRange As Object = "excel", Optional wb As String = "", Optional sh As String = "") As Object
 
-        Function GetWorkbookNames(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional wb As String = "") As ListCOM.ListCOM
+        Function GetWorkbookNames(Optional anchorRange As Object = "excel", Optional wb As String = "") As ListCOM.ListCOM
 
-        Function GetWorksheetNames(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional wb As String = "", Optional sh As String = "") As ListCOM.ListCOM
+        Function GetWorksheetNames(Optional anchorRange As Object = "excel", Optional wb As String = "", Optional sh As String = "") As ListCOM.ListCOM
 
-        Function GetWorkSheet(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional wb As String = "", Optional sht As String = "", Optional cellRule As String = "") As Object
+        Function GetWorkSheet(Optional anchorRange As Object = "excel", Optional wb As String = "", Optional sht As String = "", Optional cellRule As String = "") As Object
 
-        Function GetWorkSheetName(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional wb As String = "", Optional sht As String = "", Optional cellRule As String = "") As String
+        Function GetWorkSheetName(Optional anchorRange As Object = "excel", Optional wb As String = "", Optional sht As String = "", Optional cellRule As String = "") As String
 
-        Function GetWorkbook(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional wb As String = "", Optional sht As String = "", Optional cellRule As String = "") As Object
+        Function GetWorkbook(Optional anchorRange As Object = "excel", Optional wb As String = "", Optional sht As String = "", Optional cellRule As String = "") As Object
 
-        Function GetWorkbookName(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional wb As String = "", Optional sht As String = "", Optional cellRule As String = "") As String
+        Function GetWorkbookName(Optional anchorRange As Object = "excel", Optional wb As String = "", Optional sht As String = "", Optional cellRule As String = "") As String
 
-        Function EntireColumn(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional 有效数据区域 As Boolean = True, Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
+        Function EntireColumn(Optional anchorRange As Object = "excel", Optional 有效数据区域 As Boolean = True, Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
 
-        Function EntireRow(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional 有效数据区域 As Boolean = True, Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
+        Function EntireRow(Optional anchorRange As Object = "excel", Optional 有效数据区域 As Boolean = True, Optional wb As String = "", Optional sht As String = "") As RangeCOM.RangeCOM
 
         ''' <summary>
         ''' The sheet parameter is sh here. Defaults are row 1 and column "A".
         ''' </summary>
-        Function GetCell(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, <[Optional], DefaultParameterValue(1)> row As Integer, <[Optional], DefaultParameterValue("A")> columnRef As Object, Optional 返回单元格 As String = "", Optional wb As String = "", Optional sh As String = "") As RangeCOM.RangeCOM
+        Function GetCell(Optional anchorRange As Object = "excel", Optional row As Integer = 1, Optional columnRef As Object = "A", Optional 返回单元格 As String = "", Optional wb As String = "", Optional sh As String = "") As RangeCOM.RangeCOM
 
-        Function GetCellByAddress(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional address As String = "", Optional wb As String = "", Optional sh As String = "") As RangeCOM.RangeCOM
+        Function GetCellByAddress(Optional anchorRange As Object = "excel", Optional address As String = "", Optional wb As String = "", Optional sh As String = "") As RangeCOM.RangeCOM
 
-        Function GetSelection(<[Optional], DefaultParameterValue("excel")> anchorRange As Object) As RangeCOM.RangeCOM
+        Function GetSelection(Optional anchorRange As Object = "excel") As RangeCOM.RangeCOM
 
-        Function GetSelection2DArray(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional columns As Object = Nothing) As Object
+        Function GetSelection2DArray(Optional anchorRange As Object = "excel", Optional columns As Object = Nothing) As Object
 
-        Function GetSelectionListCOM(<[Optional], DefaultParameterValue("excel")> anchorRange As Object) As ListCOM.ListCOM
+        Function GetSelectionListCOM(Optional anchorRange As Object = "excel") As ListCOM.ListCOM
 
-        Function GetSelectionAreaCount(<[Optional], DefaultParameterValue("excel")> anchorRange As Object) As Integer
-        Function GetSelectionAreas(<[Optional], DefaultParameterValue("excel")> anchorRange As Object) As ListCOM.ListCOM
+        Function GetSelectionAreaCount(Optional anchorRange As Object = "excel") As Integer
+        Function GetSelectionAreas(Optional anchorRange As Object = "excel") As ListCOM.ListCOM
 
-        Function Offset(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional rowOffset As Integer = 0, Optional columnOffset As Integer = 0) As RangeCOM.RangeCOM
+        Function Offset(Optional anchorRange As Object = "excel", Optional rowOffset As Integer = 0, Optional columnOffset As Integer = 0) As RangeCOM.RangeCOM
 
-        Function Resize(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional rowSize As Integer = 0, Optional columnSize As Integer = 0) As RangeCOM.RangeCOM
+        Function Resize(Optional anchorRange As Object = "excel", Optional rowSize As Integer = 0, Optional columnSize As Integer = 0) As RangeCOM.RangeCOM
 
-        Function GetBoundsInfo(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional 表格综合信息及对象 As String = "", Optional wb As String = "", Optional sht As String = "") As DictionaryCOM.DictionaryCOM
+        Function GetBoundsInfo(Optional anchorRange As Object = "excel", Optional 表格综合信息及对象 As String = "", Optional wb As String = "", Optional sht As String = "") As DictionaryCOM.DictionaryCOM
 
         Function ColumnLetterToIndex(letter As String) As Integer
 
@@ -105,9 +105,9 @@ Namespace ExcelHelper
         ''' </summary>
         Function GetValue(anchorRange As Object, Optional columns As Object = Nothing) As Object
 
-        Function GetAddress(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional rowAbsolute As Boolean = True, Optional columnAbsolute As Boolean = True, Optional wb As String = "", Optional sht As String = "") As String
+        Function GetAddress(Optional anchorRange As Object = "excel", Optional rowAbsolute As Boolean = True, Optional columnAbsolute As Boolean = True, Optional wb As String = "", Optional sht As String = "") As String
 
-        Function CreateWorkbook(<[Optional], DefaultParameterValue("excel")> anchorRange As Object) As Object
+        Function CreateWorkbook(Optional anchorRange As Object = "excel") As Object
 
         Function SaveWorkbook(workbook As Object, Optional filePath As String = "", Optional fileFormat As Object = Nothing) As Boolean
 
@@ -117,92 +117,92 @@ Namespace ExcelHelper
         ''' filePath is required and comes before anchorRange, the reverse of most members, so
         ''' positional callers put the path first.
         ''' </summary>
-        Function OpenWorkbook(filePath As String, <[Optional], DefaultParameterValue("excel")> anchorRange As Object) As Object
+        Function OpenWorkbook(filePath As String, Optional anchorRange As Object = "excel") As Object
 
-        Function OpenWorkbookByName(keyword As String, <[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional searchDir As String = "") As Object
+        Function OpenWorkbookByName(keyword As String, Optional anchorRange As Object = "excel", Optional searchDir As String = "") As Object
 
         Function WrapRange(rangeObj As Object) As RangeCOM.RangeCOM
 
         ''' <summary>
         ''' macroName is required. args defaults to Nothing, and anchorRange comes last.
         ''' </summary>
-        Function RunVBA(macroName As String, <[Optional], DefaultParameterValue(Nothing)> args As Object, <[Optional], DefaultParameterValue("excel")> anchorRange As Object) As Object
+        Function RunVBA(macroName As String, Optional args As Object = Nothing, Optional anchorRange As Object = "excel") As Object
 
         Function SetValue(anchorRange As Object, value As Object) As Boolean
 
-        Function GetFormula(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional wb As String = "", Optional sht As String = "") As String
+        Function GetFormula(Optional anchorRange As Object = "excel", Optional wb As String = "", Optional sht As String = "") As String
 
-        Function ClearContents(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional wb As String = "", Optional sht As String = "") As Boolean
+        Function ClearContents(Optional anchorRange As Object = "excel", Optional wb As String = "", Optional sht As String = "") As Boolean
 
-        Function ClearFormats(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional wb As String = "", Optional sht As String = "") As Boolean
+        Function ClearFormats(Optional anchorRange As Object = "excel", Optional wb As String = "", Optional sht As String = "") As Boolean
 
-        Function ClearAll(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional wb As String = "", Optional sht As String = "") As Boolean
+        Function ClearAll(Optional anchorRange As Object = "excel", Optional wb As String = "", Optional sht As String = "") As Boolean
 
         Function CloseWorkbook(workbook As Object, Optional saveChanges As Boolean = False) As Boolean
 
-        Function GetRowCount(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional wb As String = "", Optional sht As String = "") As Integer
+        Function GetRowCount(Optional anchorRange As Object = "excel", Optional wb As String = "", Optional sht As String = "") As Integer
 
-        Function GetColCount(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional wb As String = "", Optional sht As String = "") As Integer
+        Function GetColCount(Optional anchorRange As Object = "excel", Optional wb As String = "", Optional sht As String = "") As Integer
 
-        Function GetRangeAreaCount(<[Optional], DefaultParameterValue("excel")> anchorRange As Object) As Integer
-        Function GetRangeAreas(<[Optional], DefaultParameterValue("excel")> anchorRange As Object) As ListCOM.ListCOM
+        Function GetRangeAreaCount(Optional anchorRange As Object = "excel") As Integer
+        Function GetRangeAreas(Optional anchorRange As Object = "excel") As ListCOM.ListCOM
 
-        Function GetRangePath(<[Optional], DefaultParameterValue("excel")> anchorRange As Object) As String
+        Function GetRangePath(Optional anchorRange As Object = "excel") As String
 
-        Function MergeCells(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional wb As String = "", Optional sht As String = "") As Boolean
+        Function MergeCells(Optional anchorRange As Object = "excel", Optional wb As String = "", Optional sht As String = "") As Boolean
 
-        Function UnmergeCells(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional wb As String = "", Optional sht As String = "") As Boolean
+        Function UnmergeCells(Optional anchorRange As Object = "excel", Optional wb As String = "", Optional sht As String = "") As Boolean
 
-        Function IsMerged(<[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional wb As String = "", Optional sht As String = "") As Boolean
+        Function IsMerged(Optional anchorRange As Object = "excel", Optional wb As String = "", Optional sht As String = "") As Boolean
 
         ''' <summary>
         ''' mode is required and first. anchorRange follows the optional format arguments, so
         ''' positional callers must fill those before reaching it.
         ''' </summary>
-        Function SetRangeFormat(mode As String, <[Optional], DefaultParameterValue(False)> refill As Boolean, <[Optional], DefaultParameterValue("")> text As String, <[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional wb As String = "", Optional sht As String = "") As Boolean
+        Function SetRangeFormat(mode As String, Optional refill As Boolean = False, Optional text As String = "", Optional anchorRange As Object = "excel", Optional wb As String = "", Optional sht As String = "") As Boolean
 
-        Function ConvertRangeFormat(mode As String, <[Optional], DefaultParameterValue("date")> dateMode As String, <[Optional], DefaultParameterValue("num_to_cn_upper")> customMode As String, <[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional wb As String = "", Optional sht As String = "") As Boolean
+        Function ConvertRangeFormat(mode As String, Optional dateMode As String = "date", Optional customMode As String = "num_to_cn_upper", Optional anchorRange As Object = "excel", Optional wb As String = "", Optional sht As String = "") As Boolean
 
-        Function SetRefreshMode(mode As String, <[Optional], DefaultParameterValue("excel")> anchorRange As Object) As Boolean
+        Function SetRefreshMode(mode As String, Optional anchorRange As Object = "excel") As Boolean
 
         ''' <summary>
         ''' In the Rng* members, wb and sht come first and default to "", with anchorRange after
         ''' them. preserveOrder (default True) exists only on RngData, not on RngDataArray.
         ''' </summary>
-        Function RngData(<[Optional], DefaultParameterValue("")> wb As String, <[Optional], DefaultParameterValue("")> sht As String, <[Optional], DefaultParameterValue(Nothing)> columns As Object, <[Optional], DefaultParameterValue(1)> startRow As Object, <[Optional], DefaultParameterValue(False)> includeHeader As Boolean, <[Optional], DefaultParameterValue("excel")> anchorRange As Object, Optional preserveOrder As Boolean = True) As RangeCOM.RangeCOM
+        Function RngData(Optional wb As String = "", Optional sht As String = "", Optional columns As Object = Nothing, Optional startRow As Object = 1, Optional includeHeader As Boolean = False, Optional anchorRange As Object = "excel", Optional preserveOrder As Boolean = True) As RangeCOM.RangeCOM
 
-        Function RngDataArray(<[Optional], DefaultParameterValue("")> wb As String, <[Optional], DefaultParameterValue("")> sht As String, <[Optional], DefaultParameterValue(Nothing)> columns As Object, <[Optional], DefaultParameterValue(1)> startRow As Object, <[Optional], DefaultParameterValue(False)> includeHeader As Boolean, <[Optional], DefaultParameterValue("excel")> anchorRange As Object) As Object
+        Function RngDataArray(Optional wb As String = "", Optional sht As String = "", Optional columns As Object = Nothing, Optional startRow As Object = 1, Optional includeHeader As Boolean = False, Optional anchorRange As Object = "excel") As Object
 
-        Function RngFirstRow(<[Optional], DefaultParameterValue("")> wb As String, <[Optional], DefaultParameterValue("")> sht As String, <[Optional], DefaultParameterValue("excel")> anchorRange As Object) As RangeCOM.RangeCOM
+        Function RngFirstRow(Optional wb As String = "", Optional sht As String = "", Optional anchorRange As Object = "excel") As RangeCOM.RangeCOM
 
-        Function RngLastRow(<[Optional], DefaultParameterValue("")> wb As String, <[Optional], DefaultParameterValue("")> sht As String, <[Optional], DefaultParameterValue("excel")> anchorRange As Object) As RangeCOM.RangeCOM
+        Function RngLastRow(Optional wb As String = "", Optional sht As String = "", Optional anchorRange As Object = "excel") As RangeCOM.RangeCOM
 
-        Function RngFirstCol(<[Optional], DefaultParameterValue("")> wb As String, <[Optional], DefaultParameterValue("")> sht As String, <[Optional], DefaultParameterValue("excel")> anchorRange As Object) As RangeCOM.RangeCOM
+        Function RngFirstCol(Optional wb As String = "", Optional sht As String = "", Optional anchorRange As Object = "excel") As RangeCOM.RangeCOM
 
-        Function RngLastCol(<[Optional], DefaultParameterValue("")> wb As String, <[Optional], DefaultParameterValue("")> sht As String, <[Optional], DefaultParameterValue("excel")> anchorRange As Object) As RangeCOM.RangeCOM
+        Function RngLastCol(Optional wb As String = "", Optional sht As String = "", Optional anchorRange As Object = "excel") As RangeCOM.RangeCOM
 
         ''' <summary>
         ''' rowSpec is required and typed Object; RngCell also requires colSpec.
         ''' </summary>
-        Function RngRow(rowSpec As Object, <[Optional], DefaultParameterValue("")> wb As String, <[Optional], DefaultParameterValue("")> sht As String, <[Optional], DefaultParameterValue("excel")> anchorRange As Object) As RangeCOM.RangeCOM
+        Function RngRow(rowSpec As Object, Optional wb As String = "", Optional sht As String = "", Optional anchorRange As Object = "excel") As RangeCOM.RangeCOM
 
         ''' <summary>
         ''' Unlike the other Rng* members, omitting wb and sht here passes "自动化助手" and "合并导出数据"
         ''' instead of "". The call therefore targets those names rather than the empty default.
         ''' </summary>
-        Function RngCol(<[Optional], DefaultParameterValue(Nothing)> colSpec As Object, <[Optional], DefaultParameterValue(1)> startRow As Object, <[Optional], DefaultParameterValue(False)> includeHeader As Boolean, <[Optional], DefaultParameterValue("自动化助手")> wb As String, <[Optional], DefaultParameterValue("合并导出数据")> sht As String, <[Optional], DefaultParameterValue("excel")> anchorRange As Object) As RangeCOM.RangeCOM
+        Function RngCol(Optional colSpec As Object = Nothing, Optional startRow As Object = 1, Optional includeHeader As Boolean = False, Optional wb As String = "自动化助手", Optional sht As String = "合并导出数据", Optional anchorRange As Object = "excel") As RangeCOM.RangeCOM
 
-        Function RngCell(rowSpec As Object, colSpec As Object, <[Optional], DefaultParameterValue("")> wb As String, <[Optional], DefaultParameterValue("")> sht As String, <[Optional], DefaultParameterValue("excel")> anchorRange As Object) As RangeCOM.RangeCOM
+        Function RngCell(rowSpec As Object, colSpec As Object, Optional wb As String = "", Optional sht As String = "", Optional anchorRange As Object = "excel") As RangeCOM.RangeCOM
 
         ''' <summary>
         ''' vbaFunc defaults to the member's own name, "GetUserForm"; GetUserControl likewise
         ''' defaults to "GetUserControl".
         ''' </summary>
-        Function GetUserForm(formName As String, <[Optional], DefaultParameterValue("GetUserForm")> vbaFunc As String, <[Optional], DefaultParameterValue("")> wb As String, <[Optional], DefaultParameterValue("excel")> anchorRange As Object) As Object
+        Function GetUserForm(formName As String, Optional vbaFunc As String = "GetUserForm", Optional wb As String = "", Optional anchorRange As Object = "excel") As Object
 
-        Function GetUserControl(formName As String, controlName As String, <[Optional], DefaultParameterValue("GetUserControl")> vbaFunc As String, <[Optional], DefaultParameterValue("")> wb As String, <[Optional], DefaultParameterValue("excel")> anchorRange As Object) As Object
+        Function GetUserControl(formName As String, controlName As String, Optional vbaFunc As String = "GetUserControl", Optional wb As String = "", Optional anchorRange As Object = "excel") As Object
 
-        Function CleanWorkbook(<[Optional], DefaultParameterValue("")> workbookRef As String, <[Optional], DefaultParameterValue(True)> cleanShapes As Boolean, <[Optional], DefaultParameterValue(True)> cleanStyles As Boolean, <[Optional], DefaultParameterValue("excel")> anchorRange As Object) As Boolean
+        Function CleanWorkbook(Optional workbookRef As String = "", Optional cleanShapes As Boolean = True, Optional cleanStyles As Boolean = True, Optional anchorRange As Object = "excel") As Boolean
 
         ''' <summary>
         ''' startRow defaults to 2, not 1 as in the other row parameters. The other defaults are
@@ -230,12 +230,12 @@ Namespace ExcelHelper
         ''' toClipboard and mergeDup default to False.
         ''' </summary>
         Function SortDeclarationSheets(
-            <[Optional], DefaultParameterValue(Nothing)> idList As Object,
-            <[Optional], DefaultParameterValue("报关自动化助手")> wb As String,
-            <[Optional], DefaultParameterValue("表头数据")> shtHeader As String,
-            <[Optional], DefaultParameterValue("表体数据")> shtBody As String,
-            <[Optional], DefaultParameterValue("合并导出数据")> shtMerged As String,
-            <[Optional], DefaultParameterValue("excel")> anchorRange As Object,
+            Optional idList As Object = Nothing,
+            Optional wb As String = "报关自动化助手",
+            Optional shtHeader As String = "表头数据",
+            Optional shtBody As String = "表体数据",
+            Optional shtMerged As String = "合并导出数据",
+            Optional anchorRange As Object = "excel",
             Optional keepAuxCol As Boolean = True,
             Optional extraColor As Object = Nothing,
             Optional toClipboard As Boolean = False,
@@ -248,15 +248,15 @@ Namespace ExcelHelper
         ''' SortDeclarationSheets, and anchorRange again follows all four names.
         ''' </summary>
         Function DeduplicateDeclarationSheets(
-            <[Optional], DefaultParameterValue("first")> keepDup As String,
-            <[Optional], DefaultParameterValue(False)> verifyContent As Boolean,
-            <[Optional], DefaultParameterValue(False)> forceDel As Boolean,
-            <[Optional], DefaultParameterValue(Nothing)> ignoreCols As Object,
-            <[Optional], DefaultParameterValue("报关自动化助手")> wb As String,
-            <[Optional], DefaultParameterValue("表头数据")> shtHeader As String,
-            <[Optional], DefaultParameterValue("表体数据")> shtBody As String,
-            <[Optional], DefaultParameterValue("合并导出数据")> shtMerged As String,
-            <[Optional], DefaultParameterValue("excel")> anchorRange As Object,
+            Optional keepDup As String = "first",
+            Optional verifyContent As Boolean = False,
+            Optional forceDel As Boolean = False,
+            Optional ignoreCols As Object = Nothing,
+            Optional wb As String = "报关自动化助手",
+            Optional shtHeader As String = "表头数据",
+            Optional shtBody As String = "表体数据",
+            Optional shtMerged As String = "合并导出数据",
+            Optional anchorRange As Object = "excel",
             Optional extraColor As Object = Nothing,
             Optional toClipboard As Boolean = False
         ) As DictionaryCOM.DictionaryCOM
@@ -265,7 +265,7 @@ Namespace ExcelHelper
         ''' mode defaults to "报关单" and onlyFindOpened to False.
         ''' </summary>
         Function EnsureDeclarationWorkbook(
-            <[Optional], DefaultParameterValue("excel")> anchorRange As Object,
+            Optional anchorRange As Object = "excel",
             Optional mode As String = "报关单",
             Optional onlyFindOpened As Boolean = False
         ) As Object

@@ -248,4 +248,11 @@ Namespace RangeCOM
 
     End Interface
 
+    ''' <summary>Excel enumeration values used as the interface's defaults (the same numbers the class writes).</summary>
+    Friend Module XlConstants
+        Public Const xlShiftUp As Integer = -4162, xlShiftDown As Integer = -4121, xlPart As Integer = 2, xlByRows As Integer = 1
+        Public Const xlPasteAll As Integer = -4104, xlPasteSpecialOperationNone As Integer = -4142, xlThin As Integer = 2, xlA1 As Integer = 1
+        Public Const xlValues As Integer = -4163, xlNext As Integer = 1, xlCellTypeConstants As Integer = 2
+    End Module
+
 End Namespace

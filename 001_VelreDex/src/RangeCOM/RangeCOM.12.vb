@@ -38,7 +38,7 @@ Partial Public Class RangeCOM
                          Optional ByVal expandJudge As Object = Nothing,
                          Optional ByVal expandMode As String = "same",
                          Optional ByVal returnMode As String = "",
-                         Optional ByVal refresh As Object = Nothing) As Object
+                         Optional ByVal refresh As Object = Nothing) As Object Implements IRangeCOM.Pick
 
         Dim resolvedRefresh = ResolveRefreshIntent(refresh)
 

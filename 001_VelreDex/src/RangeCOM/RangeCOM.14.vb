@@ -191,7 +191,7 @@ Namespace RangeCOM
 #Region "IRangeCOM 接口补充：Workbook/Worksheet 查找（检索命令原始值）"
 
         ''' <summary>获取当前 Range 所在的 Worksheet COM 对象</summary>
-        Public Function GetWorksheet() As Object
+        Public Function GetWorksheet() As Object Implements IRangeCOM.GetWorksheet
             If Not EnsureRange() Then Return Nothing
             Try
                 ' Parent of a Range is its worksheet; the caller receives this reference and the
@@ -202,7 +202,7 @@ Namespace RangeCOM
             End Try
         End Function
 
-        Public Function GetWorkbook() As Object
+        Public Function GetWorkbook() As Object Implements IRangeCOM.GetWorkbook
             If Not EnsureRange() Then Return Nothing
             Try
                 Dim ws As Object = GetWorksheet()
@@ -217,7 +217,7 @@ Namespace RangeCOM
             End Try
         End Function
 
-        Public Function GetWorksheetName() As String
+        Public Function GetWorksheetName() As String Implements IRangeCOM.GetWorksheetName
             If Not EnsureRange() Then Return ""
             Try
                 Dim ws As Object = GetWorksheet()
@@ -230,7 +230,7 @@ Namespace RangeCOM
             End Try
         End Function
 
-        Public Function GetWorkbookName() As String
+        Public Function GetWorkbookName() As String Implements IRangeCOM.GetWorkbookName
             If Not EnsureRange() Then Return ""
             Try
                 Dim ws As Object = GetWorksheet()
@@ -250,7 +250,7 @@ Namespace RangeCOM
 
         Public Function FindWorkbook(name As String,
                                      Optional exactMatch As Boolean = True,
-                                     Optional anchorRange As Object = "excel") As Object
+                                     Optional anchorRange As Object = "excel") As Object Implements IRangeCOM.FindWorkbook
             ' A blank name returns Nothing before any application is resolved.
             If String.IsNullOrWhiteSpace(name) Then Return Nothing
             Dim app As Object = Nothing
@@ -311,7 +311,7 @@ Namespace RangeCOM
         Public Function FindWorksheet(name As String,
                                       Optional exactMatch As Boolean = True,
                                       Optional wbName As String = "",
-                                      Optional anchorRange As Object = "excel") As Object
+                                      Optional anchorRange As Object = "excel") As Object Implements IRangeCOM.FindWorksheet
             If String.IsNullOrWhiteSpace(name) Then Return Nothing
             Dim app As Object = Nothing
             Dim appOwned As Boolean = False

@@ -49,7 +49,7 @@ Partial Public Class RangeCOM
     ''' <para>原始(COM)获取当前活动单元格提取到此模块，以后便于维护和兼容处理</para>
     ''' </summary>
     ''' <returns>创建好的 RangeCOM，失败返回 Nothing </returns>
-    Public Function GetActiveCell(Optional ByVal anchorRange As Object = "excel") As RangeCOM
+    Public Function GetActiveCell(Optional ByVal anchorRange As Object = "excel") As RangeCOM Implements IRangeCOM.GetActiveCell
         ' Even on failure this returns a RangeCOM wrapping Nothing, never Nothing itself, so
         ' callers must check the wrapped range rather than the result.
         Dim activeCellRaw As Object = GetActiveCellCOM(anchorRange)
@@ -146,7 +146,7 @@ Partial Public Class RangeCOM
 
 #End Region
 
-    Public Function ClearContents() As RangeCOM
+    Public Function ClearContents() As RangeCOM Implements IRangeCOM.ClearContents
         ' Structural edits always go through EnsureUsableRange, even when a range is already held,
         ' unlike the formatting setters below.
         If Not EnsureUsableRange() Then Return Me
@@ -158,7 +158,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function Clear() As RangeCOM
+    Public Function Clear() As RangeCOM Implements IRangeCOM.Clear
         If Not EnsureUsableRange() Then Return Me
         Try
             _range.Clear()
@@ -172,7 +172,7 @@ Partial Public Class RangeCOM
     ''' The shift value is passed unchanged as the Delete shift argument, and the default -4162 is
     ''' used as is.
     ''' </summary>
-    Public Function Delete(Optional ByVal shift As Integer = -4162) As RangeCOM
+    Public Function Delete(Optional ByVal shift As Integer = -4162) As RangeCOM Implements IRangeCOM.Delete
         If Not EnsureUsableRange() Then Return Me
         Try
             _range.Delete(shift)
@@ -182,7 +182,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function Merge() As RangeCOM
+    Public Function Merge() As RangeCOM Implements IRangeCOM.Merge
         If Not EnsureUsableRange() Then Return Me
         Try
             _range.Merge()
@@ -192,7 +192,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function UnMerge() As RangeCOM
+    Public Function UnMerge() As RangeCOM Implements IRangeCOM.UnMerge
         If Not EnsureUsableRange() Then Return Me
         Try
             _range.UnMerge()
@@ -202,7 +202,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function Copy() As RangeCOM
+    Public Function Copy() As RangeCOM Implements IRangeCOM.Copy
         If Not EnsureUsableRange() Then Return Me
         Try
             _range.Copy()
@@ -216,7 +216,7 @@ Partial Public Class RangeCOM
     ''' Arguments are passed positionally in the order Paste, Operation, SkipBlanks, Transpose, so
     ''' this parameter order must be kept.
     ''' </summary>
-    Public Function PasteSpecial(Optional ByVal paste As Integer = -4104, Optional ByVal operation As Integer = -4142, Optional ByVal skipBlanks As Boolean = False, Optional ByVal transpose As Boolean = False) As RangeCOM
+    Public Function PasteSpecial(Optional ByVal paste As Integer = -4104, Optional ByVal operation As Integer = -4142, Optional ByVal skipBlanks As Boolean = False, Optional ByVal transpose As Boolean = False) As RangeCOM Implements IRangeCOM.PasteSpecial
         If Not EnsureUsableRange() Then Return Me
         Try
             _range.PasteSpecial(paste, operation, skipBlanks, transpose)
@@ -226,7 +226,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function Insert(Optional ByVal shift As Integer = -4121) As RangeCOM
+    Public Function Insert(Optional ByVal shift As Integer = -4121) As RangeCOM Implements IRangeCOM.Insert
         If Not EnsureUsableRange() Then Return Me
         Try
             _range.Insert(shift)
@@ -236,7 +236,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetRowHidden(ByVal hidden As Boolean) As RangeCOM
+    Public Function SetRowHidden(ByVal hidden As Boolean) As RangeCOM Implements IRangeCOM.SetRowHidden
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             ' EntireRow hides every row the range spans, not only its own cells. The row object is
@@ -252,7 +252,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetColumnHidden(ByVal hidden As Boolean) As RangeCOM
+    Public Function SetColumnHidden(ByVal hidden As Boolean) As RangeCOM Implements IRangeCOM.SetColumnHidden
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             Dim entireColumn As Object = _range.EntireColumn
@@ -266,7 +266,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetNumberFormat(ByVal format As String) As RangeCOM
+    Public Function SetNumberFormat(ByVal format As String) As RangeCOM Implements IRangeCOM.SetNumberFormat
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             _range.NumberFormat = format
@@ -276,7 +276,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function GetNumberFormat() As String
+    Public Function GetNumberFormat() As String Implements IRangeCOM.GetNumberFormat
         ' An empty string is returned both when there is no range and when the read or CStr
         ' conversion fails. Callers cannot tell these apart from an empty format.
         If _range Is Nothing AndAlso Not EnsureRange() Then Return ""
@@ -287,7 +287,7 @@ Partial Public Class RangeCOM
         End Try
     End Function
 
-    Public Function SetFontName(ByVal name As String) As RangeCOM
+    Public Function SetFontName(ByVal name As String) As RangeCOM Implements IRangeCOM.SetFontName
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             ' The Font object is released right after the single property write. The other Font
@@ -303,7 +303,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetFontSize(ByVal size As Double) As RangeCOM
+    Public Function SetFontSize(ByVal size As Double) As RangeCOM Implements IRangeCOM.SetFontSize
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             Dim font As Object = _range.Font
@@ -317,7 +317,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetFontBold(ByVal bold As Boolean) As RangeCOM
+    Public Function SetFontBold(ByVal bold As Boolean) As RangeCOM Implements IRangeCOM.SetFontBold
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             Dim font As Object = _range.Font
@@ -331,7 +331,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetFontColor(ByVal rgb As Integer) As RangeCOM
+    Public Function SetFontColor(ByVal rgb As Integer) As RangeCOM Implements IRangeCOM.SetFontColor
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             Dim font As Object = _range.Font
@@ -347,7 +347,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetInteriorColor(ByVal rgb As Integer) As RangeCOM
+    Public Function SetInteriorColor(ByVal rgb As Integer) As RangeCOM Implements IRangeCOM.SetInteriorColor
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             Dim interior As Object = _range.Interior
@@ -361,7 +361,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetHorizontalAlignment(ByVal align As Integer) As RangeCOM
+    Public Function SetHorizontalAlignment(ByVal align As Integer) As RangeCOM Implements IRangeCOM.SetHorizontalAlignment
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             _range.HorizontalAlignment = align
@@ -371,7 +371,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetVerticalAlignment(ByVal align As Integer) As RangeCOM
+    Public Function SetVerticalAlignment(ByVal align As Integer) As RangeCOM Implements IRangeCOM.SetVerticalAlignment
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             _range.VerticalAlignment = align
@@ -381,7 +381,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetColumnWidth(ByVal width As Double) As RangeCOM
+    Public Function SetColumnWidth(ByVal width As Double) As RangeCOM Implements IRangeCOM.SetColumnWidth
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             _range.ColumnWidth = width
@@ -391,7 +391,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetRowHeight(ByVal height As Double) As RangeCOM
+    Public Function SetRowHeight(ByVal height As Double) As RangeCOM Implements IRangeCOM.SetRowHeight
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             _range.RowHeight = height
@@ -401,7 +401,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function AutoFitColumns() As RangeCOM
+    Public Function AutoFitColumns() As RangeCOM Implements IRangeCOM.AutoFitColumns
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             ' AutoFit is applied to all columns of the range at once through its Columns
@@ -417,7 +417,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function AutoFitRows() As RangeCOM
+    Public Function AutoFitRows() As RangeCOM Implements IRangeCOM.AutoFitRows
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             Dim rows As Object = _range.Rows
@@ -431,7 +431,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetWrapText(ByVal wrap As Boolean) As RangeCOM
+    Public Function SetWrapText(ByVal wrap As Boolean) As RangeCOM Implements IRangeCOM.SetWrapText
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             _range.WrapText = wrap
@@ -445,7 +445,7 @@ Partial Public Class RangeCOM
     ''' LineStyle and Weight are applied to the whole Borders collection, so every edge gets the
     ''' same style.
     ''' </summary>
-    Public Function SetBorders(ByVal lineStyle As Integer, Optional ByVal weight As Integer = 2, Optional ByVal color As Integer = 0) As RangeCOM
+    Public Function SetBorders(ByVal lineStyle As Integer, Optional ByVal weight As Integer = 2, Optional ByVal color As Integer = 0) As RangeCOM Implements IRangeCOM.SetBorders
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             Dim borders As Object = _range.Borders

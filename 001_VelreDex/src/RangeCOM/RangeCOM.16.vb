@@ -13,7 +13,7 @@ Partial Public Class RangeCOM
     ''' <summary>
     ''' 设置边框（按索引）
     ''' </summary>
-    Public Function SetBorder(borderIndex As Integer, lineStyle As Integer, Optional weight As Integer = 2, Optional color As Integer = 0) As RangeCOM
+    Public Function SetBorder(borderIndex As Integer, lineStyle As Integer, Optional weight As Integer = 2, Optional color As Integer = 0) As RangeCOM Implements IRangeCOM.SetBorder
         ' Returns Me unchanged when no range is available, so chained calls keep going without
         ' throwing.
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
@@ -40,7 +40,7 @@ Partial Public Class RangeCOM
 #End Region
 #Region "公共函数 - OpenFormat"
 
-    Public Function SetRangeFormat(mode As String, Optional refill As Boolean = False, Optional text As String = "") As RangeCOM
+    Public Function SetRangeFormat(mode As String, Optional refill As Boolean = False, Optional text As String = "") As RangeCOM Implements IRangeCOM.SetRangeFormat
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
 
         Dim fmt As String = ResolveFormatMode(mode)
@@ -129,7 +129,7 @@ Partial Public Class RangeCOM
     ''' 转换单元格格式（064 旧指令 convert_range_format 的 COM 移植）
     ''' 对齐旧实现: 先设置 NumberFormatLocal，再逐 Area 转换值
     ''' </summary>
-    Public Function ConvertRangeFormat(mode As String, Optional dateMode As String = "date", Optional customMode As String = "num_to_cn_upper") As RangeCOM
+    Public Function ConvertRangeFormat(mode As String, Optional dateMode As String = "date", Optional customMode As String = "num_to_cn_upper") As RangeCOM Implements IRangeCOM.ConvertRangeFormat
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
 
         Dim fmt As String = ResolveFormatMode(mode)
@@ -199,7 +199,7 @@ Partial Public Class RangeCOM
     ''' on: 恢复
     ''' 与旧逻辑一致：工作簿名含“转关数据录入”且宿主为 Excel 时跳过开启
     ''' </summary>
-    Public Function SetRefreshMode(mode As String) As RangeCOM
+    Public Function SetRefreshMode(mode As String) As RangeCOM Implements IRangeCOM.SetRefreshMode
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
 
         Try

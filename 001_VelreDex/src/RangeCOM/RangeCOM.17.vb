@@ -300,7 +300,7 @@ Namespace RangeCOM
             Return Me
         End Function
 
-        Public Function GetColumnWidth() As Double
+        Public Function GetColumnWidth() As Double Implements IRangeCOM.GetColumnWidth
             If _range Is Nothing AndAlso Not EnsureRange() Then Return 0
             Try
                 ' A range with differing widths does not give a number, so 0 means either failure
@@ -311,7 +311,7 @@ Namespace RangeCOM
             End Try
         End Function
 
-        Public Function GetRowHeight() As Double
+        Public Function GetRowHeight() As Double Implements IRangeCOM.GetRowHeight
             If _range Is Nothing AndAlso Not EnsureRange() Then Return 0
             Try
                 Return Convert.ToDouble(_range.RowHeight)
@@ -320,7 +320,7 @@ Namespace RangeCOM
             End Try
         End Function
 
-        Public Function GetRowHidden() As Boolean
+        Public Function GetRowHidden() As Boolean Implements IRangeCOM.GetRowHidden
             If _range Is Nothing AndAlso Not EnsureRange() Then Return False
             Try
                 Dim entireRow = _range.EntireRow
@@ -335,7 +335,7 @@ Namespace RangeCOM
             End Try
         End Function
 
-        Public Function GetColumnHidden() As Boolean
+        Public Function GetColumnHidden() As Boolean Implements IRangeCOM.GetColumnHidden
             If _range Is Nothing AndAlso Not EnsureRange() Then Return False
             Try
                 Dim entireColumn = _range.EntireColumn
@@ -354,7 +354,7 @@ Namespace RangeCOM
         ''' <summary>
         ''' 返回内部 Range COM 对象（COM 可见方法）
         ''' </summary>
-        Public Function ToRange() As Object
+        Public Function ToRange() As Object Implements IRangeCOM.ToRange
             Return _range
         End Function
 
@@ -365,7 +365,7 @@ Namespace RangeCOM
             Return ResolveColumnsPublic(columns, False)
         End Function
 
-        Public Function ResolveColumnsPublic(ByVal columns As Object, ByVal keepPlaceholder As Boolean) As Object Implements IRangeCOM.ResolveColumnsPublic
+        Public Function ResolveColumnsPublic(ByVal columns As Object, ByVal keepPlaceholder As Boolean) As Object
             Dim colIndices As List(Of Integer) = ResolveColumns(columns, keepPlaceholder)
             ' Both an empty and an unresolved column list return Nothing, not an empty ListCOM.
             If colIndices Is Nothing OrElse colIndices.Count = 0 Then Return Nothing

@@ -566,7 +566,7 @@ Namespace RangeCOM
                                    Optional criteria1 As Object = Nothing,
                                    Optional operator2 As Integer = 0,
                                    Optional criteria2 As Object = Nothing,
-                                   Optional visibleDropDown As Boolean = True) As RangeCOM
+                                   Optional visibleDropDown As Boolean = True) As RangeCOM Implements IRangeCOM.AutoFilter
             If Not EnsureRange() Then Return Me
 
             Try
@@ -609,7 +609,7 @@ Namespace RangeCOM
         ''' 顯示所有行（關閉自動篩選）
         ''' </summary>
         ''' <returns>返回 Range 對象以支持鏈式調用</returns>
-        Public Function AutoFilterOff() As RangeCOM
+        Public Function AutoFilterOff() As RangeCOM Implements IRangeCOM.AutoFilterOff
             If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
 
             Try

@@ -18,7 +18,7 @@ Namespace RangeCOM
         Public Function Sort(Optional key1 As Object = Nothing, Optional order1 As Integer = 1, _
                              Optional key2 As Object = Nothing, Optional order2 As Integer = 1, _
                              Optional key3 As Object = Nothing, Optional order3 As Integer = 1, _
-                             Optional header As Integer = 2) As RangeCOM
+                             Optional header As Integer = 2) As RangeCOM Implements IRangeCOM.Sort
             ' Without a range, nothing is sorted and the instance is returned unchanged.
             If Not EnsureRange() Then Return Me
             Try
@@ -65,7 +65,7 @@ Namespace RangeCOM
                                Optional value As Object = Nothing, _
                                Optional takeNot As Boolean = False, _
                                Optional includeHeader As Boolean = False, _
-                               Optional addRowIndex As Boolean = False) As Object
+                               Optional addRowIndex As Boolean = False) As Object Implements IRangeCOM.Filter
             If Not EnsureRange() Then Return Nothing
             Try
                 ' The returned indices are row subscripts of the array read here, so both reads
@@ -438,7 +438,7 @@ Namespace RangeCOM
                                    Optional op As String = "=", _
                                    Optional value As Object = Nothing, _
                                    Optional takeNot As Boolean = False, _
-                                   Optional ignoreCase As Boolean = True) As Boolean
+                                   Optional ignoreCase As Boolean = True) As Boolean Implements IRangeCOM.MatchValue
             Try
                 Dim nop As String = DataFrameCOM.DataFrameCOM.NormalizeOp(op)
                 Dim normOp As String = nop.Trim().ToLower()
@@ -466,7 +466,7 @@ Namespace RangeCOM
 
         ''' <summary>获取当前 Range 对象的名称</summary>
         ''' <returns>如 "sheet2"</returns>
-        Public Function GetName() As String
+        Public Function GetName() As String Implements IRangeCOM.GetName
             ' 如果 _range 是 Nothing，尝试重新初始化
             If _range Is Nothing Then
                 If Not EnsureRange() Then

@@ -18,7 +18,7 @@ Partial Public Class RangeCOM
     ''' Gives the range a name in the Names collection, replacing any entry of the same name.
     ''' Failures are logged to the console and Me is still returned so calls can be chained.
     ''' </summary>
-    Public Function SetName(name As String) As RangeCOM
+    Public Function SetName(name As String) As RangeCOM Implements IRangeCOM.SetName
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         If String.IsNullOrEmpty(name) Then Return Me
 
@@ -66,7 +66,7 @@ Partial Public Class RangeCOM
     ''' <summary>
     ''' Any failure reading Comment counts as having no comment.
     ''' </summary>
-    Public Function HasComment() As Boolean
+    Public Function HasComment() As Boolean Implements IRangeCOM.HasComment
         If _range Is Nothing AndAlso Not EnsureRange() Then Return False
 
         Try
@@ -81,7 +81,7 @@ Partial Public Class RangeCOM
         End Try
     End Function
 
-    Public Function GetCommentText() As String
+    Public Function GetCommentText() As String Implements IRangeCOM.GetCommentText
         If _range Is Nothing AndAlso Not EnsureRange() Then Return ""
 
         Try
@@ -104,7 +104,7 @@ Partial Public Class RangeCOM
     ''' Any existing comment is deleted first because Range.AddComment fails on a cell that already
     ''' has one.
     ''' </summary>
-    Public Function AddComment(text As String) As RangeCOM
+    Public Function AddComment(text As String) As RangeCOM Implements IRangeCOM.AddComment
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
 
         Try
@@ -120,7 +120,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function ClearComments() As RangeCOM
+    Public Function ClearComments() As RangeCOM Implements IRangeCOM.ClearComments
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
 
         Try
@@ -134,7 +134,7 @@ Partial Public Class RangeCOM
     ''' <summary>
     ''' Returns 0 when there is no range or on any failure.
     ''' </summary>
-    Public Function GetAreaCount() As Integer
+    Public Function GetAreaCount() As Integer Implements IRangeCOM.GetAreaCount
         If _range Is Nothing AndAlso Not EnsureRange() Then Return 0
 
         Try
@@ -155,7 +155,7 @@ Partial Public Class RangeCOM
     ''' The index is 1-based, as Areas.Item is. Bad input gives an empty wrapper rather than
     ''' Nothing, so callers can chain without null checks.
     ''' </summary>
-    Public Function GetArea(index As Integer) As RangeCOM
+    Public Function GetArea(index As Integer) As RangeCOM Implements IRangeCOM.GetArea
         If _range Is Nothing AndAlso Not EnsureRange() Then Return New RangeCOM(Nothing)
         If index < 1 Then Return New RangeCOM(Nothing)
 

@@ -5,7 +5,7 @@ Namespace RangeCOM
 
     Partial Public Class RangeCOM
 
-        Public Function FindCells(what As String, Optional searchCols As Object = Nothing, Optional searchRows As Object = Nothing, Optional matchMode As String = "contains", Optional ignoreCase As Boolean = True, Optional absoluteCoords As Boolean = False, Optional maxCount As Integer = 0, Optional returnMode As String = "first") As Object
+        Public Function FindCells(what As String, Optional searchCols As Object = Nothing, Optional searchRows As Object = Nothing, Optional matchMode As String = "contains", Optional ignoreCase As Boolean = True, Optional absoluteCoords As Boolean = False, Optional maxCount As Integer = 0, Optional returnMode As String = "first") As Object Implements IRangeCOM.FindCells
             Dim rm As String = returnMode.Trim().ToLower()
             ' A blank mode means "first". Modes are compared after trimming and lowercasing, so "
             ' Last " works.
@@ -143,7 +143,7 @@ Namespace RangeCOM
         '   colSpec:    列限定（字符串列号或RangeCOM列范围）
         Public Function FindCell(what As String, Optional anchorCell As Object = Nothing, Optional colSpec As Object = Nothing,
                                  Optional matchMode As String = "contains", Optional ignoreCase As Boolean = True,
-                                 Optional returnMode As String = "first") As Object
+                                 Optional returnMode As String = "first") As Object Implements IRangeCOM.FindCell
             Try
                 Dim anchorRc As RangeCOM = Nothing
                 Dim resolvedColSpec As Object = colSpec

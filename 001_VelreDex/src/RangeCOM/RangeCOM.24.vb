@@ -213,7 +213,7 @@ Namespace RangeCOM
         End Function
 
         ' Cast：将 Pick 取出的数据交给 ArrayCOM.Cast 转换
-        Public Function Cast(Optional to_ As String = "1d", Optional spec_ As String = "", Optional arg As Object = Nothing, Optional base_ As Integer = 0, Optional wb As String = "", Optional sht As String = "", Optional includeHeader As Boolean = False, Optional addRowIndex As Boolean = False) As Object
+        Public Function Cast(Optional to_ As String = "1d", Optional spec_ As String = "", Optional arg As Object = Nothing, Optional base_ As Integer = 0, Optional wb As String = "", Optional sht As String = "", Optional includeHeader As Boolean = False, Optional addRowIndex As Boolean = False) As Object Implements IRangeCOM.Cast
             Try
                 Dim result = Pick(spec_, arg, wb, sht, includeHeader, addRowIndex, False, Nothing, "same", "", Nothing)
                 ' An empty selection returns an empty array rather than Nothing or DBNull.
@@ -339,7 +339,7 @@ Namespace RangeCOM
             End Try
         End Sub
 
-        Public Sub Dispose()
+        Public Sub Dispose() Implements IRangeCOM.Dispose
             If _range IsNot Nothing Then
                 Try
                     System.Runtime.InteropServices.Marshal.ReleaseComObject(_range)

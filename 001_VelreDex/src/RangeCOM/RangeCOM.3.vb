@@ -290,7 +290,7 @@ Namespace RangeCOM
         ' ==================== 获取值 ====================
 
         Public Function GetValue(Optional columns As Object = Nothing,
-                                 Optional addRowIndex As Boolean = False) As Object
+                                 Optional addRowIndex As Boolean = False) As Object Implements IRangeCOM.GetValue
 
             ' ── 延迟行路径 ──
             If _deferredRows IsNot Nothing AndAlso _deferredRows.Count > 0 Then

@@ -9,7 +9,7 @@ Partial Public Class RangeCOM
     ' 延迟附加的单元格行索引（基于1的行索引），在 SetValue 中使用
 
     ' 获取行号
-    Public Function GetRow() As Integer
+    Public Function GetRow() As Integer Implements IRangeCOM.GetRow
         ' 如果底层范围未初始化，尝试通过 EnsureRange() 初始化
         If _range Is Nothing Then
             If Not EnsureRange() Then
@@ -27,7 +27,7 @@ Partial Public Class RangeCOM
     End Function
 
     ' 获取列号
-    Public Function GetColumn() As Integer
+    Public Function GetColumn() As Integer Implements IRangeCOM.GetColumn
         ' 如果底层范围未初始化，尝试通过 EnsureRange() 初始化
         If _range Is Nothing Then
             If Not EnsureRange() Then
@@ -44,7 +44,7 @@ Partial Public Class RangeCOM
     End Function
 
     ' 获取行数
-    Public Function GetRowCount() As Integer
+    Public Function GetRowCount() As Integer Implements IRangeCOM.GetRowCount
         ' 优先使用延迟附加的单元格行索引
         If _deferredRows IsNot Nothing AndAlso _deferredRows.Count > 0 Then
             ' Deferred rows take precedence even when no range is attached yet, so the count can
@@ -152,7 +152,7 @@ Partial Public Class RangeCOM
     End Function
 
     ' 获取列数
-    Public Function GetColumnCount() As Integer
+    Public Function GetColumnCount() As Integer Implements IRangeCOM.GetColumnCount
         ' 如果底层范围未初始化，尝试通过 EnsureRange() 初始化
         If _range Is Nothing Then
             If Not EnsureRange() Then
@@ -248,7 +248,7 @@ Partial Public Class RangeCOM
     End Function
 
     ' 获取单元格数量
-    Public Function GetCellCount() As Integer
+    Public Function GetCellCount() As Integer Implements IRangeCOM.GetCellCount
         ' 如果底层范围未初始化，尝试通过 EnsureRange() 初始化
         If _range Is Nothing Then
             If Not EnsureRange() Then
@@ -293,7 +293,7 @@ Partial Public Class RangeCOM
     End Function
 
     ' 获取行号列表
-    Public Function GetRowList() As ListCOM.ListCOM
+    Public Function GetRowList() As ListCOM.ListCOM Implements IRangeCOM.GetRowList
         Dim list As New ListCOM.ListCOM()
 
         ' 如果底层范围未初始化，尝试通过 EnsureRange() 初始化
@@ -349,7 +349,7 @@ Partial Public Class RangeCOM
     End Function
 
     ' 获取列号列表
-    Public Function GetColumnList() As ListCOM.ListCOM
+    Public Function GetColumnList() As ListCOM.ListCOM Implements IRangeCOM.GetColumnList
         Dim list As New ListCOM.ListCOM()
 
         ' 如果底层范围未初始化，尝试通过 EnsureRange() 初始化
@@ -399,7 +399,7 @@ Partial Public Class RangeCOM
     End Function
 
     ' 基于偏移量定位单元格
-    Public Function Offset(Optional rowOffset As Integer = 0, Optional columnOffset As Integer = 0) As RangeCOM
+    Public Function Offset(Optional rowOffset As Integer = 0, Optional columnOffset As Integer = 0) As RangeCOM Implements IRangeCOM.Offset
         ' 如果底层范围未初始化，尝试通过 EnsureRange() 初始化
         If _range Is Nothing Then
             If Not EnsureRange() Then
@@ -419,7 +419,7 @@ Partial Public Class RangeCOM
     End Function
 
     ' 调整区域大小
-    Public Function Resize(Optional rowSize As Integer = 0, Optional columnSize As Integer = 0) As RangeCOM
+    Public Function Resize(Optional rowSize As Integer = 0, Optional columnSize As Integer = 0) As RangeCOM Implements IRangeCOM.Resize
         ' 如果底层范围未初始化，尝试通过 EnsureRange() 初始化
         If _range Is Nothing Then
             If Not EnsureRange() Then

@@ -17,7 +17,7 @@ Partial Public Class RangeCOM
     ''' <param name="wb">Workbook名称，不传=使用调用者所在工作簿</param>
     ''' <param name="sht">Worksheet名称，不传=使用调用者所在工作表</param>
     ''' <returns>RangeCOM（所选列的数据区域行范围，逗号分隔多列的union）</returns>
-    Public Function GetColumns(Optional ByVal columnRef As Object = "A", Optional ByVal wb As String = "", Optional ByVal sht As String = "") As RangeCOM
+    Public Function GetColumns(Optional ByVal columnRef As Object = "A", Optional ByVal wb As String = "", Optional ByVal sht As String = "") As RangeCOM Implements IRangeCOM.GetColumns
         ' If no range can be obtained, this instance is returned as is rather than a new empty
         ' one.
         If Not EnsureRange(wb, sht) Then Return Me
@@ -472,7 +472,7 @@ Partial Public Class RangeCOM
     ''' <summary>
     ''' 通用取区域入口：支持 "锚点@方向" 端点定位、查系模式、扩展判断与表头包含
     ''' </summary>
-    Public Function PickRange(Optional ByVal spec As Object = Nothing, Optional ByVal arg As Object = Nothing, Optional ByVal wb As String = "", Optional ByVal sht As String = "", Optional ByVal includeHeader As Boolean = False, Optional ByVal returnFirst As Boolean = False, Optional ByVal expandJudge As Object = Nothing, Optional ByVal expandMode As String = "same", Optional ByVal returnMode As String = "", Optional ByVal refresh As Object = Nothing) As RangeCOM
+    Public Function PickRange(Optional ByVal spec As Object = Nothing, Optional ByVal arg As Object = Nothing, Optional ByVal wb As String = "", Optional ByVal sht As String = "", Optional ByVal includeHeader As Boolean = False, Optional ByVal returnFirst As Boolean = False, Optional ByVal expandJudge As Object = Nothing, Optional ByVal expandMode As String = "same", Optional ByVal returnMode As String = "", Optional ByVal refresh As Object = Nothing) As RangeCOM Implements IRangeCOM.PickRange
         Dim doRefresh As Boolean = ResolveRefreshIntent(refresh)
         Dim specText As String = If(TypeOf spec Is String, CStr(spec).Trim(), "")
 
