@@ -79,7 +79,7 @@ Namespace ExcelHelper
                                                     New String() {"Excel.Application", "ET.Application", "Ket.Application", "KWPS.Application"})
                     For Each progId As String In candidates
                         Try
-                            app = Marshal.GetActiveObject(progId)
+                            app = GetActiveObject(progId)
                             If app IsNot Nothing Then
                                 appFromMarshal = True
                                 Exit For
@@ -119,7 +119,7 @@ Namespace ExcelHelper
                 For Each progId As String In appCandidates
                     Dim liveApp As Object = Nothing
                     Try
-                        liveApp = Marshal.GetActiveObject(progId)
+                        liveApp = GetActiveObject(progId)
                         hit = ScanWorkbooksInAppWithRule(liveApp, wb, sht, cellAddr, expected, notMatch)
                         If hit IsNot Nothing Then Return hit
                     Catch
@@ -241,7 +241,7 @@ Namespace ExcelHelper
                         seen.Add(progId)
 
                         Try
-                            app = Marshal.GetActiveObject(progId)
+                            app = GetActiveObject(progId)
                             If app IsNot Nothing Then Exit For
                         Catch ex As Exception
                         End Try

@@ -39,7 +39,7 @@ Partial Public Class ExcelHelper
                     If Not isSameWb Then
                         If parentWb IsNot Nothing Then parentWb.Activate()
                     End If
-                    If activeWb IsNot Nothing Then Marshal.ReleaseComObject(activeWb)
+                    If activeWb IsNot Nothing Then ReleaseComObject(activeWb)
 
                     Dim activeSheetName As String = If(activeSheet IsNot Nothing, CStr(InvokeGetProperty(activeSheet, "Name", Nothing)), "")
                     Dim targetSheetName = CStr(InvokeGetProperty(sheet, "Name", Nothing))
@@ -50,20 +50,20 @@ Partial Public Class ExcelHelper
                     If String.Equals(activeSheetName, targetSheetName, StringComparison.OrdinalIgnoreCase) = False Then
                         sheet.Select()
                     End If
-                    If activeSheet IsNot Nothing Then Marshal.ReleaseComObject(activeSheet)
-                    If parentWb IsNot Nothing Then Marshal.ReleaseComObject(parentWb)
+                    If activeSheet IsNot Nothing Then ReleaseComObject(activeSheet)
+                    If parentWb IsNot Nothing Then ReleaseComObject(parentWb)
                 Catch ex As Exception : End Try
                 ' Selection belongs to the active sheet, so it must be read after the activation
                 ' step above.
                 Dim selection = app.Selection  ' 获取当前选定区域
-                Marshal.ReleaseComObject(app)  ' 释放Application对象的COM引用，避免内存泄漏
+                ReleaseComObject(app)  ' 释放Application对象的COM引用，避免内存泄漏
                 If selection Is Nothing Then Return False
                 Dim selRow As Integer = CInt(selection.Row)  ' 获取选定区域的起始行号
                 Dim selRows = selection.Rows
                 ' The selection is treated as one contiguous block of rows starting at selRow.
                 Dim selRowCount As Integer = CInt(selRows.Count)  ' 获取选定区域的行数（可能包含合并等特殊情况）
-                Marshal.ReleaseComObject(selRows)
-                Marshal.ReleaseComObject(selection)  ' 释放Selection对象的COM引用，避免内存泄漏
+                ReleaseComObject(selRows)
+                ReleaseComObject(selection)  ' 释放Selection对象的COM引用，避免内存泄漏
                 ' E.g. selRow 5 with 3 rows gives 7.
                 Dim selLastRow As Integer = selRow + selRowCount - 1  ' 计算选定区域的末行号
                 ' Clamp to the data rows. With data rows 2..100 and selection 1..7, the result is
@@ -121,7 +121,7 @@ Partial Public Class ExcelHelper
                 If Not isSameWb Then
                     If parentWb IsNot Nothing Then parentWb.Activate()
                 End If
-                If activeWb IsNot Nothing Then Marshal.ReleaseComObject(activeWb)
+                If activeWb IsNot Nothing Then ReleaseComObject(activeWb)
 
                 Dim activeSheetName As String = If(activeSheet IsNot Nothing, CStr(InvokeGetProperty(activeSheet, "Name", Nothing)), "")
                 Dim targetSheetName = CStr(InvokeGetProperty(sheet, "Name", Nothing))
@@ -129,11 +129,11 @@ Partial Public Class ExcelHelper
                 If Not String.Equals(activeSheetName, targetSheetName, StringComparison.OrdinalIgnoreCase) Then
                     sheet.Select()
                 End If
-                If activeSheet IsNot Nothing Then Marshal.ReleaseComObject(activeSheet)
-                If parentWb IsNot Nothing Then Marshal.ReleaseComObject(parentWb)
+                If activeSheet IsNot Nothing Then ReleaseComObject(activeSheet)
+                If parentWb IsNot Nothing Then ReleaseComObject(parentWb)
             Catch ex As Exception : End Try
             Dim selection = app.Selection
-            Marshal.ReleaseComObject(app)
+            ReleaseComObject(app)
             If selection Is Nothing Then Return ""
             Dim areas = selection.Areas
             Dim areaCount As Integer = CInt(areas.Count)
@@ -144,15 +144,15 @@ Partial Public Class ExcelHelper
                 Dim selColIdx As Integer = CInt(area.Column)
                 Dim areaCols = area.Columns
                 Dim selColCount As Integer = CInt(areaCols.Count)
-                Marshal.ReleaseComObject(areaCols)
-                Marshal.ReleaseComObject(area)
+                ReleaseComObject(areaCols)
+                ReleaseComObject(area)
                 Dim sc1 As Integer = Math.Max(selColIdx, firstCol)
                 Dim sc2 As Integer = Math.Min(selColIdx + selColCount - 1, lastCol)
                 ' Areas wholly outside firstCol..lastCol are dropped.
                 If sc1 <= sc2 Then areaRanges.Add(New Integer() {sc1, sc2})
             Next
-            Marshal.ReleaseComObject(areas)
-            Marshal.ReleaseComObject(selection)
+            ReleaseComObject(areas)
+            ReleaseComObject(selection)
             ' An empty result means no selected column falls in the range.
             If areaRanges.Count = 0 Then Return ""
             Dim merged As New List(Of Integer())

@@ -214,7 +214,7 @@ Namespace ExcelHelper
             Dim progIds As String() = {"Excel.Application", "ET.Application", "Ket.Application", "KWPS.Application"}
             For Each nm As String In progIds
                 Try
-                    Dim app As Object = Marshal.GetActiveObject(nm)
+                    Dim app As Object = GetActiveObject(nm)
                     If app IsNot Nothing Then
                         Try : app.Visible = True : Catch : End Try
                         SD_Log("SD_StartNewApp 挂现役实例 " & nm & "（单进程律）")

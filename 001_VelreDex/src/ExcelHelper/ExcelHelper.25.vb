@@ -39,7 +39,7 @@ Namespace ExcelHelper
             For Each pid As String In excelProgIds
                 Dim app1 As Object = Nothing
                 Try
-                    app1 = Marshal.GetActiveObject(pid)
+                    app1 = GetActiveObject(pid)
                 Catch
                     Continue For ' 此实例没开，换下个
                 End Try

@@ -105,13 +105,13 @@ Partial Public Class ExcelHelper
                 Dim app = GetAppFromAnchor(anchorRange)
                 If app IsNot Nothing Then
                     ws = FindSheetInApp(app, wb, sh)
-                    Marshal.ReleaseComObject(app)
+                    ReleaseComObject(app)
                 End If
             Else
                 Dim realRange = ResolveAnchorRange(ExtractRange(anchorRange))
                 If realRange IsNot Nothing Then
                     ws = GetParentSheet(realRange)
-                    Marshal.ReleaseComObject(realRange)
+                    ReleaseComObject(realRange)
                 End If
             End If
 
@@ -121,14 +121,14 @@ Partial Public Class ExcelHelper
             ' Row and column are 1-based. A column reference that parses below 1 is treated as
             ' invalid.
             If colNum < 1 OrElse row < 1 Then
-                Marshal.ReleaseComObject(ws)
+                ReleaseComObject(ws)
                 Return New RangeCOM.RangeCOM(Nothing)
             End If
 
             Dim cell As Object = ws.Cells(row, colNum)
             ' The sheet can be released once Cells has returned, and the cell reference stays
             ' usable.
-            Marshal.ReleaseComObject(ws)
+            ReleaseComObject(ws)
             Return New RangeCOM.RangeCOM(cell)
         Catch ex As Exception
             Return New RangeCOM.RangeCOM(Nothing)
@@ -145,20 +145,20 @@ Partial Public Class ExcelHelper
                 Dim app = GetAppFromAnchor(anchorRange)
                 If app IsNot Nothing Then
                     ws = FindSheetInApp(app, wb, sh)
-                    Marshal.ReleaseComObject(app)
+                    ReleaseComObject(app)
                 End If
             Else
                 Dim realRange = ResolveAnchorRange(ExtractRange(anchorRange))
                 If realRange IsNot Nothing Then
                     ws = GetParentSheet(realRange)
-                    Marshal.ReleaseComObject(realRange)
+                    ReleaseComObject(realRange)
                 End If
             End If
 
             If ws Is Nothing Then Return New RangeCOM.RangeCOM(Nothing)
 
             Dim result As Object = ws.Range(address)
-            Marshal.ReleaseComObject(ws)
+            ReleaseComObject(ws)
             Return New RangeCOM.RangeCOM(result)
         Catch ex As Exception
             Return New RangeCOM.RangeCOM(Nothing)
@@ -235,10 +235,10 @@ Partial Public Class ExcelHelper
                     If LCase(b.Name) Like LCase(wbName) Then targetWb = b : Exit For
                     ' Non-matching items are released here. The matched one is kept and released
                     ' after its sheet is found.
-                    Marshal.ReleaseComObject(b)
+                    ReleaseComObject(b)
                 Next
             End If
-            Marshal.ReleaseComObject(books)
+            ReleaseComObject(books)
             If targetWb Is Nothing Then Return Nothing
             Dim sheets = targetWb.Worksheets
             Dim sheetCount As Integer = CInt(sheets.Count)
@@ -249,15 +249,15 @@ Partial Public Class ExcelHelper
                 For i As Integer = 1 To sheetCount
                     Dim s = sheets.Item(i)
                     If LCase(s.Name) Like LCase(shName) Then targetWs = s : Exit For
-                    Marshal.ReleaseComObject(s)
+                    ReleaseComObject(s)
                 Next
             End If
-            Marshal.ReleaseComObject(sheets)
+            ReleaseComObject(sheets)
             ' Only the sheet goes back to the caller, who then owns its release.
-            Marshal.ReleaseComObject(targetWb)
+            ReleaseComObject(targetWb)
             Return targetWs
         Catch ex As Exception
-            If targetWb IsNot Nothing Then Marshal.ReleaseComObject(targetWb)
+            If targetWb IsNot Nothing Then ReleaseComObject(targetWb)
             Return Nothing
         End Try
     End Function

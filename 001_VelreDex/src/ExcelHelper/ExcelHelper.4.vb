@@ -241,7 +241,7 @@ Namespace ExcelHelper
             Try
                 ' GetActiveObject throws when no instance with this ProgID is running; the outer
                 ' Catch turns that into Nothing.
-                appObj = Marshal.GetActiveObject(progId)
+                appObj = GetActiveObject(progId)
                 If appObj Is Nothing Then Return Nothing
                 ' Excel: Application.Selection
                 Try
@@ -249,7 +249,7 @@ Namespace ExcelHelper
                     If sel IsNot Nothing Then
                         ' The application is released only after a result has been taken, and each
                         ' exit path releases it once.
-                        Marshal.ReleaseComObject(appObj)
+                        ReleaseComObject(appObj)
                         Return sel
                     End If
                 Catch
@@ -262,9 +262,9 @@ Namespace ExcelHelper
                     Dim sheet = appObj.ActiveSheet
                     If sheet IsNot Nothing Then
                         Dim used = sheet.UsedRange
-                        Marshal.ReleaseComObject(sheet)
+                        ReleaseComObject(sheet)
                         If used IsNot Nothing Then
-                            Marshal.ReleaseComObject(appObj)
+                            ReleaseComObject(appObj)
                             Return used
                         End If
                     End If
@@ -275,19 +275,19 @@ Namespace ExcelHelper
                     Dim sheet = appObj.ActiveSheet
                     If sheet IsNot Nothing Then
                         Dim a1 = sheet.Range("A1")
-                        Marshal.ReleaseComObject(sheet)
+                        ReleaseComObject(sheet)
                         If a1 IsNot Nothing Then
-                            Marshal.ReleaseComObject(appObj)
+                            ReleaseComObject(appObj)
                             Return a1
                         End If
                     End If
                 Catch
                 End Try
-                Try : Marshal.ReleaseComObject(appObj) : Catch : End Try
+                Try : ReleaseComObject(appObj) : Catch : End Try
                 Return Nothing
             Catch
                 If appObj IsNot Nothing Then
-                    Try : Marshal.ReleaseComObject(appObj) : Catch : End Try
+                    Try : ReleaseComObject(appObj) : Catch : End Try
                 End If
                 Return Nothing
             End Try

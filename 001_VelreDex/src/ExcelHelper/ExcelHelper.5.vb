@@ -96,7 +96,7 @@ Namespace ExcelHelper
                 Try
                     ' GetActiveObject throws when no instance is registered under this ProgID. The
                     ' exception is swallowed so the next name is tried.
-                    Dim candApp = Marshal.GetActiveObject(appName)
+                    Dim candApp = GetActiveObject(appName)
                     If candApp IsNot Nothing Then Return candApp
                 Catch ex As Exception
                 End Try
@@ -145,10 +145,10 @@ Namespace ExcelHelper
                     Else
                         ' Workbooks that don't match are released here. Matched ones are owned by
                         ' the returned list.
-                        Marshal.ReleaseComObject(wbApp)
+                        ReleaseComObject(wbApp)
                     End If
                 Catch ex As Exception
-                    If wbApp IsNot Nothing Then Marshal.ReleaseComObject(wbApp)
+                    If wbApp IsNot Nothing Then ReleaseComObject(wbApp)
                 End Try
             Next
 
@@ -158,11 +158,11 @@ Namespace ExcelHelper
             Return Nothing
         Finally
             If applicationsCollection IsNot Nothing AndAlso Marshal.IsComObject(applicationsCollection) Then
-                Marshal.ReleaseComObject(applicationsCollection)
+                ReleaseComObject(applicationsCollection)
             End If
 
             If app IsNot Nothing AndAlso Marshal.IsComObject(app) Then
-                Marshal.ReleaseComObject(app)
+                ReleaseComObject(app)
             End If
         End Try
     End Function
@@ -183,12 +183,12 @@ Namespace ExcelHelper
                 Dim anchorSheet = GetParentSheet(anchorCell)
                 ' The cell is no longer needed once its sheet is known, so it is released before
                 ' the sheet is checked.
-                Marshal.ReleaseComObject(anchorCell)
+                ReleaseComObject(anchorCell)
                 If anchorSheet Is Nothing Then Return Nothing
 
                 Dim wbApp = anchorSheet.Parent
 
-                Marshal.ReleaseComObject(anchorSheet)
+                ReleaseComObject(anchorSheet)
                 If wbApp Is Nothing Then Return Nothing
 
                 Dim sheetCollection = wbApp.Worksheets
@@ -197,7 +197,7 @@ Namespace ExcelHelper
                     ' With no sheet pattern, the live Worksheets collection is returned unreleased
                     ' for the caller to use.
                     sheetCollection = Nothing
-                    Marshal.ReleaseComObject(wbApp)
+                    ReleaseComObject(wbApp)
                     wbApp = Nothing
                     Return retVal
                 End If
@@ -212,15 +212,15 @@ Namespace ExcelHelper
                         If LCase(shName) Like LCase(sh) Then
                             filteredSheets.Add(wsSheet)
                         Else
-                            Marshal.ReleaseComObject(wsSheet)
+                            ReleaseComObject(wsSheet)
                         End If
                     Catch ex As Exception
-                        If wsSheet IsNot Nothing Then Marshal.ReleaseComObject(wsSheet)
+                        If wsSheet IsNot Nothing Then ReleaseComObject(wsSheet)
                     End Try
                 Next
 
-                Marshal.ReleaseComObject(sheetCollection)
-                Marshal.ReleaseComObject(wbApp)
+                ReleaseComObject(sheetCollection)
+                ReleaseComObject(wbApp)
                 Return filteredSheets
             Else
                 Dim app = GetApplication(anchorRange)
@@ -255,26 +255,26 @@ Namespace ExcelHelper
                                         If LCase(shName) Like LCase(sh) Then
                                             filteredWorkbooks.Add(wsSheet)
                                         Else
-                                            Marshal.ReleaseComObject(wsSheet)
+                                            ReleaseComObject(wsSheet)
                                         End If
                                     Catch ex As Exception
-                                        If wsSheet IsNot Nothing Then Marshal.ReleaseComObject(wsSheet)
+                                        If wsSheet IsNot Nothing Then ReleaseComObject(wsSheet)
                                     End Try
                                 Next
 
                             End If
 
-                            Marshal.ReleaseComObject(wsSheets)
+                            ReleaseComObject(wsSheets)
                         End If
                     Catch ex As Exception
                     End Try
                     ' The workbook object is released whether or not matching succeeded. Any
                     ' sheets already added stay in the list.
-                    Marshal.ReleaseComObject(wbFile)
+                    ReleaseComObject(wbFile)
                 Next
 
-                Marshal.ReleaseComObject(workbookCollection)
-                Marshal.ReleaseComObject(app)
+                ReleaseComObject(workbookCollection)
+                ReleaseComObject(app)
                 Return filteredWorkbooks
             End If
 
@@ -307,7 +307,7 @@ Namespace ExcelHelper
                 Finally
                     ' Each item is released even when reading its name fails. That workbook is
                     ' then left out of the result.
-                    Marshal.ReleaseComObject(item)
+                    ReleaseComObject(item)
                 End Try
             Next
 
@@ -320,7 +320,7 @@ Namespace ExcelHelper
             If workbooks IsNot Nothing AndAlso Marshal.IsComObject(workbooks) Then
                 ' Workbooks may be a COM collection or a .NET list. ReleaseComObject throws on a
                 ' non-COM object, so the IsComObject check is required.
-                Marshal.ReleaseComObject(workbooks)
+                ReleaseComObject(workbooks)
             End If
         End Try
     End Function

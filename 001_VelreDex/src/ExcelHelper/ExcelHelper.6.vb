@@ -312,7 +312,7 @@ Namespace ExcelHelper
                             ' Each worksheet is released once its name has been read, even when
                             ' reading the name fails, so a bad sheet is simply left out of the
                             ' list.
-                            Marshal.ReleaseComObject(worksheet)
+                            ReleaseComObject(worksheet)
                         End Try
                     End If
                 Next
@@ -323,7 +323,7 @@ Namespace ExcelHelper
                 ' Runs on every exit, including the early returns, so the collection from
                 ' GetWorksheets is always released. Any failure yields an empty or partial list.
                 If excelWorksheets IsNot Nothing AndAlso Marshal.IsComObject(excelWorksheets) Then
-                    Marshal.ReleaseComObject(excelWorksheets)
+                    ReleaseComObject(excelWorksheets)
                 End If
             End Try
         End Function

@@ -352,7 +352,7 @@ Partial Public Class ExcelHelper
             Try
                 ' Only instances registered as running are found; a ProgID with no running
                 ' instance throws and is skipped.
-                app = Marshal.GetActiveObject(pid)
+                app = GetActiveObject(pid)
             Catch
                 Continue For
             End Try
@@ -362,13 +362,13 @@ Partial Public Class ExcelHelper
             Try
                 Dim result = TryGetRangeFromApp(app, wbName, shtName, cellAddr)
                 If result IsNot Nothing Then
-                    Marshal.ReleaseComObject(app)
+                    ReleaseComObject(app)
                     Return result
                 End If
             Catch
             End Try
 
-            Marshal.ReleaseComObject(app)
+            ReleaseComObject(app)
         Next
         Return Nothing
     End Function

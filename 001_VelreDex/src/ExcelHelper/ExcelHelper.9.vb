@@ -51,7 +51,7 @@ Partial Public Class ExcelHelper
                    New String() {"Excel.Application", "ET.Application", "Ket.Application", "KWPS.Application"})
             For Each appName In vAppNames
                 Try
-                    app = System.Runtime.InteropServices.Marshal.GetActiveObject(appName)
+                    app = GetActiveObject(appName)
                     If app IsNot Nothing Then
                         resolveApp = "轮询:" & appName
                         ' Only an instance obtained here is marked as owned, so Finally releases
@@ -133,7 +133,7 @@ Partial Public Class ExcelHelper
                 For Each cName In vCrossNames
                     Dim vCrossApp As Object = Nothing
                     Try
-                        vCrossApp = System.Runtime.InteropServices.Marshal.GetActiveObject(cName)
+                        vCrossApp = GetActiveObject(cName)
                         Dim vWorkbooks As Object = vCrossApp.Workbooks
                         Dim vCn As Integer = vWorkbooks.Count
                         For vi As Integer = 1 To vCn

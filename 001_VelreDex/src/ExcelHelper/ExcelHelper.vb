@@ -96,6 +96,63 @@ Namespace ExcelHelper
             End Try
         End Function
         ''' <summary>
+        ''' 获取当前Sheet页中指定列内最后一个非空单元格
+        ''' 说明：如果该列没有非空单元格，则返回空的RangeCOM
+        ''' 参数：columnRef - 列引用（列号或列字母）
+        ''' </summary>
+        Public Function GetLastRowCell(
+                       Optional ByVal anchorRange As Object = "excel",
+                       Optional ByVal columnRef As Object = "A",
+                       Optional ByVal [该列最后非空单元格] As String = "",
+                       Optional ByVal wb As String = "",
+                       Optional ByVal sht As String = "") As RangeCOM.RangeCOM Implements IExcelHelper.GetLastRowCell
+            Dim sheet As Object = Nothing
+            Dim colRange As Object = Nothing
+            Dim firstCell As Object = Nothing
+            Dim lastCell As Object = Nothing
+
+            Try
+                If Not String.IsNullOrEmpty(wb) OrElse Not String.IsNullOrEmpty(sht) Then
+                    sheet = ResolveSheetByName(anchorRange, wb, sht)
+                Else
+                    Dim anchorCell As Object = ResolveAnchorRange(ExtractRange(anchorRange))
+                    If anchorCell IsNot Nothing Then
+                        sheet = GetParentSheet(anchorCell)
+                        ReleaseComObject(anchorCell)
+                    End If
+                End If
+                If sheet Is Nothing Then Return New RangeCOM.RangeCOM(Nothing)
+
+                colRange = sheet.Columns(columnRef)
+                Dim after As Object = Reflection.Missing.Value
+                ' xlValues then xlFormulas, each with xlPart, xlByRows and xlPrevious, so the search
+                ' wraps to the lowest match in the column; the lower of the two wins.
+                firstCell = colRange.Find("*", after, -4163, 2, 1, 2, False, False, False)
+                lastCell = colRange.Find("*", after, -4123, 2, 1, 2, False, False, False)
+
+                Dim result As Object = Nothing
+                If firstCell IsNot Nothing AndAlso lastCell IsNot Nothing Then
+                    If lastCell.Row > firstCell.Row Then
+                        result = lastCell : lastCell = Nothing
+                    Else
+                        result = firstCell : firstCell = Nothing
+                    End If
+                ElseIf firstCell IsNot Nothing Then
+                    result = firstCell : firstCell = Nothing
+                ElseIf lastCell IsNot Nothing Then
+                    result = lastCell : lastCell = Nothing
+                End If
+                Return New RangeCOM.RangeCOM(result)
+            Catch ex As Exception
+                Return New RangeCOM.RangeCOM(Nothing)
+            Finally
+                ReleaseComObject(firstCell)
+                ReleaseComObject(lastCell)
+                ReleaseComObject(colRange)
+                ReleaseComObject(sheet)
+            End Try
+        End Function
+        ''' <summary>
         ''' 获取当前Sheet页中指定列内最后一个非空单元格下空单元格
         ''' 说明：如果该列没有非空单元格，则返回该列第1行的单元格
         ''' 参数：columnRef - 列引用（列号或列字母）

@@ -36,7 +36,7 @@ Namespace RangeCOM
                 If Not _range Is Nothing Then app = _range.Application
                 If app Is Nothing Then Return result
                 Dim unionObj As Object = app.Union(headerRange._range, result._range)
-                Marshal.ReleaseComObject(app)
+                ReleaseComObjectInternal(app)
                 If Not unionObj Is Nothing Then
                     Return New RangeCOM(unionObj)
                 End If
@@ -223,7 +223,7 @@ Namespace RangeCOM
                 If app Is Nothing Then Return New RangeCOM(Nothing)
                 Dim sel As Object = app.Selection
                 If sel Is Nothing Then
-                    Marshal.ReleaseComObject(app)
+                    ReleaseComObjectInternal(app)
                     Return New RangeCOM(Nothing)
                 End If
                 Dim areas As Object = sel.Areas
@@ -236,12 +236,12 @@ Namespace RangeCOM
                         intxRange = app.Intersect(_range, area)
                     Catch
                     End Try
-                    Marshal.ReleaseComObject(area)
+                    ReleaseComObjectInternal(area)
                     If Not intxRange Is Nothing Then validAreas.Add(intxRange)
                 Next
-                Marshal.ReleaseComObject(areas)
-                Marshal.ReleaseComObject(sel)
-                Marshal.ReleaseComObject(app)
+                ReleaseComObjectInternal(areas)
+                ReleaseComObjectInternal(sel)
+                ReleaseComObjectInternal(app)
                 If validAreas.Count = 0 Then Return New RangeCOM(Nothing)
                 If validAreas.Count = 1 Then Return New RangeCOM(validAreas(0))
                 ' Areas are joined one by one. An area whose Union fails is released and left out,
@@ -252,14 +252,14 @@ Namespace RangeCOM
                     Try
                         Dim ap As Object = _range.Application
                         union = ap.Union(accumulated, validAreas(di))
-                        Marshal.ReleaseComObject(ap)
+                        ReleaseComObjectInternal(ap)
                     Catch
                     End Try
                     If Not union Is Nothing Then
-                        Marshal.ReleaseComObject(accumulated)
+                        ReleaseComObjectInternal(accumulated)
                         accumulated = union
                     Else
-                        Marshal.ReleaseComObject(validAreas(di))
+                        ReleaseComObjectInternal(validAreas(di))
                     End If
                 Next
                 Return New RangeCOM(accumulated)
@@ -279,7 +279,7 @@ Namespace RangeCOM
                 Dim app As Object = _range.Application
                 If app Is Nothing Then Return New RangeCOM(Nothing)
                 Dim sel As Object = app.Selection
-                Marshal.ReleaseComObject(app)
+                ReleaseComObjectInternal(app)
                 If sel Is Nothing Then Return New RangeCOM(Nothing)
                 Dim curStartRow As Integer = GetRow()
                 Dim curEndRow As Integer = curStartRow + GetRowCount() - 1
@@ -291,8 +291,8 @@ Namespace RangeCOM
                     Dim aRow As Integer = area.Row
                     Dim aRows As Object = area.Rows
                     Dim aCount As Integer = aRows.Count
-                    Marshal.ReleaseComObject(aRows)
-                    Marshal.ReleaseComObject(area)
+                    ReleaseComObjectInternal(aRows)
+                    ReleaseComObjectInternal(area)
                     Dim aEndRow As Integer = aRow + aCount - 1
                     Dim intersectStart As Integer = Math.Max(aRow, curStartRow)
                     Dim intersectEnd As Integer = Math.Min(aEndRow, curEndRow)
@@ -303,8 +303,8 @@ Namespace RangeCOM
                         nums.Add(row - curStartRow + 1)
                     Next
                 Next
-                Marshal.ReleaseComObject(areas)
-                Marshal.ReleaseComObject(sel)
+                ReleaseComObjectInternal(areas)
+                ReleaseComObjectInternal(sel)
                 If nums.Count = 0 Then Return New RangeCOM(Nothing)
 
                 ' More than 30 rows returns a deferred object with empty workbook and sheet names

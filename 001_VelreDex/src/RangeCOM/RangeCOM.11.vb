@@ -26,7 +26,7 @@ Partial Public Class RangeCOM
             Dim sel As Object = app.Selection
             ' Application is released once Selection is read; the selection is still used after
             ' this.
-            Marshal.ReleaseComObject(app)
+            ReleaseComObjectInternal(app)
             If sel Is Nothing Then Return New RangeCOM(Nothing)
 
             Dim targetStart As Integer = GetColumn()
@@ -43,8 +43,8 @@ Partial Public Class RangeCOM
                 Dim areaColCount As Integer = areaCols.Count
                 ' Only the start and count are needed, so the area objects are released inside the
                 ' loop.
-                Marshal.ReleaseComObject(areaCols)
-                Marshal.ReleaseComObject(area)
+                ReleaseComObjectInternal(areaCols)
+                ReleaseComObjectInternal(area)
                 Dim areaEnd As Integer = areaStart + areaColCount - 1
                 Dim intersectStart As Integer = Math.Max(areaStart, targetStart)
                 Dim intersectEnd As Integer = Math.Min(areaEnd, targetEnd)
@@ -52,8 +52,8 @@ Partial Public Class RangeCOM
                 ' outside it gives start greater than end and is dropped.
                 If intersectStart <= intersectEnd Then kept.Add(New Integer() {intersectStart, intersectEnd})
             Next
-            Marshal.ReleaseComObject(areas)
-            Marshal.ReleaseComObject(sel)
+            ReleaseComObjectInternal(areas)
+            ReleaseComObjectInternal(sel)
             ' A selection that misses the wrapped range yields an empty RangeCOM, the same as a
             ' failure.
             If kept.Count = 0 Then Return New RangeCOM(Nothing)
@@ -108,7 +108,7 @@ Partial Public Class RangeCOM
             Dim app As Object = _range.Application
             If app Is Nothing Then Return Nothing
             Dim sel As Object = app.Selection
-            Marshal.ReleaseComObject(app)
+            ReleaseComObjectInternal(app)
             If sel Is Nothing Then Return Nothing
             Dim targetStart As Integer = GetRow()
             Dim targetEnd As Integer = targetStart + GetRowCount() - 1
@@ -120,8 +120,8 @@ Partial Public Class RangeCOM
                 Dim areaStart As Integer = area.Row
                 Dim areaRows As Object = area.Rows
                 Dim areaRowCount As Integer = areaRows.Count
-                Marshal.ReleaseComObject(areaRows)
-                Marshal.ReleaseComObject(area)
+                ReleaseComObjectInternal(areaRows)
+                ReleaseComObjectInternal(area)
                 Dim areaEnd As Integer = areaStart + areaRowCount - 1
                 Dim intersectStart As Integer = Math.Max(areaStart, targetStart)
                 Dim intersectEnd As Integer = Math.Min(areaEnd, targetEnd)
@@ -131,8 +131,8 @@ Partial Public Class RangeCOM
                     rows.Add(rowIndex - targetStart + 1)
                 Next
             Next
-            Marshal.ReleaseComObject(areas)
-            Marshal.ReleaseComObject(sel)
+            ReleaseComObjectInternal(areas)
+            ReleaseComObjectInternal(sel)
             ' An empty list means nothing selected falls inside the range; Nothing means failure.
             Return rows
         Catch ex As Exception
@@ -153,7 +153,7 @@ Partial Public Class RangeCOM
             Dim app As Object = _range.Application
             If app Is Nothing Then Return Nothing
             Dim sel As Object = app.Selection
-            Marshal.ReleaseComObject(app)
+            ReleaseComObjectInternal(app)
             If sel Is Nothing Then Return Nothing
             Dim targetStart As Integer = GetColumn()
             Dim targetEnd As Integer = targetStart + GetColumnCount() - 1
@@ -165,8 +165,8 @@ Partial Public Class RangeCOM
                 Dim areaStart As Integer = area.Column
                 Dim areaCols As Object = area.Columns
                 Dim areaColCount As Integer = areaCols.Count
-                Marshal.ReleaseComObject(areaCols)
-                Marshal.ReleaseComObject(area)
+                ReleaseComObjectInternal(areaCols)
+                ReleaseComObjectInternal(area)
                 Dim areaEnd As Integer = areaStart + areaColCount - 1
                 Dim intersectStart As Integer = Math.Max(areaStart, targetStart)
                 Dim intersectEnd As Integer = Math.Min(areaEnd, targetEnd)
@@ -175,8 +175,8 @@ Partial Public Class RangeCOM
                 ' pairs.
                 colRanges.Add(New Integer() {intersectStart - targetStart + 1, intersectEnd - targetStart + 1})
             Next
-            Marshal.ReleaseComObject(areas)
-            Marshal.ReleaseComObject(sel)
+            ReleaseComObjectInternal(areas)
+            ReleaseComObjectInternal(sel)
             Return colRanges
         Catch ex As Exception
             Console.WriteLine("[Pick.选择列] 异常: " & ex.Message)

@@ -210,7 +210,7 @@ Namespace RangeCOM
                 Dim wb As Object = ws.Parent
                 ' The worksheet is released once its Parent is taken; the workbook returned is the
                 ' caller's to release.
-                Marshal.ReleaseComObject(ws)
+                ReleaseComObjectInternal(ws)
                 Return wb
             Catch ex As Exception
                 Return Nothing
@@ -223,7 +223,7 @@ Namespace RangeCOM
                 Dim ws As Object = GetWorksheet()
                 If ws Is Nothing Then Return ""
                 Dim name As String = CStr(ws.Name)
-                Marshal.ReleaseComObject(ws)
+                ReleaseComObjectInternal(ws)
                 Return name
             Catch ex As Exception
                 Return ""
@@ -238,10 +238,10 @@ Namespace RangeCOM
                 Dim wb As Object = ws.Parent
                 ' The sheet is released as soon as its workbook is obtained, before the name is
                 ' read.
-                Marshal.ReleaseComObject(ws)
+                ReleaseComObjectInternal(ws)
                 If wb Is Nothing Then Return ""
                 Dim name As String = CStr(wb.Name)
-                Marshal.ReleaseComObject(wb)
+                ReleaseComObjectInternal(wb)
                 Return name
             Catch ex As Exception
                 Return ""
@@ -291,19 +291,19 @@ Namespace RangeCOM
                             End If
                         Finally
                             If Not found AndAlso wb IsNot Nothing Then
-                                Marshal.ReleaseComObject(wb)
+                                ReleaseComObjectInternal(wb)
                             End If
                         End Try
                     Next
                 Finally
                     ' The collection is released on every path, including the early Return of a
                     ' match.
-                    If wbs IsNot Nothing Then Marshal.ReleaseComObject(wbs)
+                    If wbs IsNot Nothing Then ReleaseComObjectInternal(wbs)
                 End Try
                 Return Nothing
             Finally
                 If appOwned AndAlso app IsNot Nothing Then
-                    Marshal.ReleaseComObject(app)
+                    ReleaseComObjectInternal(app)
                 End If
             End Try
         End Function
@@ -372,26 +372,26 @@ Namespace RangeCOM
                                         End If
                                     Finally
                                         If Not found AndAlso ws IsNot Nothing Then
-                                            Marshal.ReleaseComObject(ws)
+                                            ReleaseComObjectInternal(ws)
                                         End If
                                     End Try
                                 Next
                             Finally
-                                If wsses IsNot Nothing Then Marshal.ReleaseComObject(wsses)
+                                If wsses IsNot Nothing Then ReleaseComObjectInternal(wsses)
                             End Try
                         Finally
                             ' wb is released on every path, including when a sheet from it is
                             ' being returned.
-                            If wb IsNot Nothing Then Marshal.ReleaseComObject(wb)
+                            If wb IsNot Nothing Then ReleaseComObjectInternal(wb)
                         End Try
                     Next
                 Finally
-                    If wbs IsNot Nothing Then Marshal.ReleaseComObject(wbs)
+                    If wbs IsNot Nothing Then ReleaseComObjectInternal(wbs)
                 End Try
                 Return Nothing
             Finally
                 If appOwned AndAlso app IsNot Nothing Then
-                    Marshal.ReleaseComObject(app)
+                    ReleaseComObjectInternal(app)
                 End If
             End Try
         End Function
@@ -419,15 +419,15 @@ Namespace RangeCOM
                                 result.Add(wbName)
                             End If
                         Finally
-                            If wb IsNot Nothing Then Marshal.ReleaseComObject(wb)
+                            If wb IsNot Nothing Then ReleaseComObjectInternal(wb)
                         End Try
                     Next
                 Finally
-                    If wbs IsNot Nothing Then Marshal.ReleaseComObject(wbs)
+                    If wbs IsNot Nothing Then ReleaseComObjectInternal(wbs)
                 End Try
             Finally
                 If appOwned AndAlso app IsNot Nothing Then
-                    Marshal.ReleaseComObject(app)
+                    ReleaseComObjectInternal(app)
                 End If
             End Try
             Return result
@@ -479,22 +479,22 @@ Namespace RangeCOM
                                             result.Add(fullName)
                                         End If
                                     Finally
-                                        If ws IsNot Nothing Then Marshal.ReleaseComObject(ws)
+                                        If ws IsNot Nothing Then ReleaseComObjectInternal(ws)
                                     End Try
                                 Next
                             Finally
-                                If wsses IsNot Nothing Then Marshal.ReleaseComObject(wsses)
+                                If wsses IsNot Nothing Then ReleaseComObjectInternal(wsses)
                             End Try
                         Finally
-                            If wb IsNot Nothing Then Marshal.ReleaseComObject(wb)
+                            If wb IsNot Nothing Then ReleaseComObjectInternal(wb)
                         End Try
                     Next
                 Finally
-                    If wbs IsNot Nothing Then Marshal.ReleaseComObject(wbs)
+                    If wbs IsNot Nothing Then ReleaseComObjectInternal(wbs)
                 End Try
             Finally
                 If appOwned AndAlso app IsNot Nothing Then
-                    Marshal.ReleaseComObject(app)
+                    ReleaseComObjectInternal(app)
                 End If
             End Try
             Return result
@@ -524,7 +524,7 @@ Namespace RangeCOM
                             app = parentObj.Application
                             ' Only the intermediate parent is released; app is kept for the
                             ' caller.
-                            Marshal.ReleaseComObject(parentObj)
+                            ReleaseComObjectInternal(parentObj)
                         End If
                     Catch ex As Exception
                     End Try
@@ -549,7 +549,7 @@ Namespace RangeCOM
                     Try
                         ' GetActiveObject only attaches to a running instance and throws when none
                         ' is registered; the exception is swallowed so the next ProgID is tried.
-                        app = Marshal.GetActiveObject(progId)
+                        app = ExcelHelper.ExcelHelper.GetActiveObject(progId)
                         If app IsNot Nothing Then
                             ' The caller must release an instance obtained this way.
                             appOwned = True

@@ -73,14 +73,14 @@ Partial Public Class RangeCOM
                     If parent IsNot Nothing Then
                         app = parent.Application
                         ' Parent is only needed to reach Application, so it is released at once.
-                        Marshal.ReleaseComObject(parent)
+                        ReleaseComObjectInternal(parent)
                     End If
                 End If
                 If app IsNot Nothing Then
                     Dim cell As Object = app.ActiveCell
                     ' Only the application reference is released. The returned cell stays alive
                     ' and belongs to the caller.
-                    Marshal.ReleaseComObject(app)
+                    ReleaseComObjectInternal(app)
                     If cell IsNot Nothing Then Return cell
                 End If
             Catch
@@ -130,10 +130,10 @@ Partial Public Class RangeCOM
                 ' GetActiveObject throws when no instance with that ProgID is running. The throw
                 ' is swallowed and the next ProgID is tried. The first application reporting a
                 ' non-null ActiveCell wins.
-                Dim app3 As Object = Marshal.GetActiveObject(progId)
+                Dim app3 As Object = ExcelHelper.ExcelHelper.GetActiveObject(progId)
                 If app3 IsNot Nothing Then
                     Dim cell = app3.ActiveCell
-                    Marshal.ReleaseComObject(app3)
+                    ReleaseComObjectInternal(app3)
                     If cell IsNot Nothing Then Return cell
                 End If
             Catch
@@ -244,7 +244,7 @@ Partial Public Class RangeCOM
             Dim entireRow As Object = _range.EntireRow
             If entireRow IsNot Nothing Then
                 entireRow.Hidden = hidden
-                Marshal.ReleaseComObject(entireRow)
+                ReleaseComObjectInternal(entireRow)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetRowHidden] 异常: " & ex.Message)
@@ -258,7 +258,7 @@ Partial Public Class RangeCOM
             Dim entireColumn As Object = _range.EntireColumn
             If entireColumn IsNot Nothing Then
                 entireColumn.Hidden = hidden
-                Marshal.ReleaseComObject(entireColumn)
+                ReleaseComObjectInternal(entireColumn)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetColumnHidden] 异常: " & ex.Message)
@@ -295,7 +295,7 @@ Partial Public Class RangeCOM
             Dim font As Object = _range.Font
             If font IsNot Nothing Then
                 font.Name = name
-                Marshal.ReleaseComObject(font)
+                ReleaseComObjectInternal(font)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetFontName] 异常: " & ex.Message)
@@ -309,7 +309,7 @@ Partial Public Class RangeCOM
             Dim font As Object = _range.Font
             If font IsNot Nothing Then
                 font.Size = size
-                Marshal.ReleaseComObject(font)
+                ReleaseComObjectInternal(font)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetFontSize] 异常: " & ex.Message)
@@ -323,7 +323,7 @@ Partial Public Class RangeCOM
             Dim font As Object = _range.Font
             If font IsNot Nothing Then
                 font.Bold = bold
-                Marshal.ReleaseComObject(font)
+                ReleaseComObjectInternal(font)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetFontBold] 异常: " & ex.Message)
@@ -339,7 +339,7 @@ Partial Public Class RangeCOM
                 ' The integer is handed to Color unchanged. Excel packs it as red + green*256 +
                 ' blue*65536, so pure red is 255 and pure blue is 16711680.
                 font.Color = rgb
-                Marshal.ReleaseComObject(font)
+                ReleaseComObjectInternal(font)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetFontColor] 异常: " & ex.Message)
@@ -353,7 +353,7 @@ Partial Public Class RangeCOM
             Dim interior As Object = _range.Interior
             If interior IsNot Nothing Then
                 interior.Color = rgb
-                Marshal.ReleaseComObject(interior)
+                ReleaseComObjectInternal(interior)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetInteriorColor] 异常: " & ex.Message)
@@ -409,7 +409,7 @@ Partial Public Class RangeCOM
             Dim columns As Object = _range.Columns
             If columns IsNot Nothing Then
                 columns.AutoFit()
-                Marshal.ReleaseComObject(columns)
+                ReleaseComObjectInternal(columns)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.AutoFitColumns] 异常: " & ex.Message)
@@ -423,7 +423,7 @@ Partial Public Class RangeCOM
             Dim rows As Object = _range.Rows
             If rows IsNot Nothing Then
                 rows.AutoFit()
-                Marshal.ReleaseComObject(rows)
+                ReleaseComObjectInternal(rows)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.AutoFitRows] 异常: " & ex.Message)
@@ -455,7 +455,7 @@ Partial Public Class RangeCOM
                 ' A colour of 0 means "leave the current border colour", so black (0) can't be set
                 ' explicitly through this method.
                 If color <> 0 Then borders.Color = color
-                Marshal.ReleaseComObject(borders)
+                ReleaseComObjectInternal(borders)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetBorders] 异常: " & ex.Message)

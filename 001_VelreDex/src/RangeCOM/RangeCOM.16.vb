@@ -26,9 +26,9 @@ Partial Public Class RangeCOM
                     border.LineStyle = lineStyle
                     border.Weight = weight
                     border.Color = color
-                    Marshal.ReleaseComObject(border)
+                    ReleaseComObjectInternal(border)
                 End If
-                Marshal.ReleaseComObject(borders)
+                ReleaseComObjectInternal(borders)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetBorder] 异常: " & ex.Message)
@@ -59,13 +59,13 @@ Partial Public Class RangeCOM
                     ' -4142 is Excel's xlNone constant, which clears every edge of the range at
                     ' once.
                     borders.LineStyle = -4142
-                    Marshal.ReleaseComObject(borders)
+                    ReleaseComObjectInternal(borders)
                 End If
             ElseIf fmt = "no_fill" Then
                 Dim interior = _range.Interior
                 If interior IsNot Nothing Then
                     interior.ColorIndex = -4142
-                    Marshal.ReleaseComObject(interior)
+                    ReleaseComObjectInternal(interior)
                 End If
             ElseIf fmt = "font_size" Then
                 If Not String.IsNullOrEmpty(text) Then
@@ -76,7 +76,7 @@ Partial Public Class RangeCOM
                         Dim font = _range.Font
                         If font IsNot Nothing Then
                             font.Size = fontSize
-                            Marshal.ReleaseComObject(font)
+                            ReleaseComObjectInternal(font)
                         End If
                     End If
                 End If
@@ -107,11 +107,11 @@ Partial Public Class RangeCOM
                                     comArea.Value = arr
                                 End If
                             Finally
-                                Marshal.ReleaseComObject(comArea)
+                                ReleaseComObjectInternal(comArea)
                             End Try
                         Next
                     Finally
-                        Marshal.ReleaseComObject(areas)
+                        ReleaseComObjectInternal(areas)
                     End Try
                 End If
             End If
@@ -177,11 +177,11 @@ Partial Public Class RangeCOM
 
                         comArea.Value = arr
                     Finally
-                        Marshal.ReleaseComObject(comArea)
+                        ReleaseComObjectInternal(comArea)
                     End Try
                 Next
             Finally
-                Marshal.ReleaseComObject(areas)
+                ReleaseComObjectInternal(areas)
             End Try
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.ConvertRangeFormat] 异常: " & ex.Message)
@@ -221,7 +221,7 @@ Partial Public Class RangeCOM
                         Dim activeWb As Object = app.ActiveWorkbook
                         If activeWb IsNot Nothing Then
                             wbName = CStr(activeWb.Name)
-                            Marshal.ReleaseComObject(activeWb)
+                            ReleaseComObjectInternal(activeWb)
                         End If
                     Catch
                     End Try
@@ -251,7 +251,7 @@ Partial Public Class RangeCOM
             Finally
                 ' Released in Finally so the Application reference is freed even when a property
                 ' set throws.
-                Marshal.ReleaseComObject(app)
+                ReleaseComObjectInternal(app)
             End Try
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetRefreshMode] 异常: " & ex.Message)

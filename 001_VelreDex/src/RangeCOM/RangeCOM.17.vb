@@ -328,7 +328,7 @@ Namespace RangeCOM
                 ' Hidden is read before the EntireRow object is released, because the value cannot
                 ' be fetched afterwards.
                 Dim hidden = entireRow.Hidden
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(entireRow)
+                ReleaseComObjectInternal(entireRow)
                 Return If(hidden Is Nothing, False, CBool(hidden))
             Catch
                 Return False
@@ -342,7 +342,7 @@ Namespace RangeCOM
                 If entireColumn Is Nothing Then Return False
                 ' A mixed hidden state across columns fails in CBool and reports False.
                 Dim hidden = entireColumn.Hidden
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(entireColumn)
+                ReleaseComObjectInternal(entireColumn)
                 Return If(hidden Is Nothing, False, CBool(hidden))
             Catch
                 Return False

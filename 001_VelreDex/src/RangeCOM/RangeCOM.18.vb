@@ -361,7 +361,7 @@ Namespace RangeCOM
                 If font Is Nothing Then Return ""
 
                 Dim name = font.Name
-                Marshal.ReleaseComObject(font)
+                ReleaseComObjectInternal(font)
                 Return If(name IsNot Nothing, CStr(name), "")
             Catch
                 Return ""
@@ -379,7 +379,7 @@ Namespace RangeCOM
                 If font Is Nothing Then Return 0
 
                 Dim size = font.Size
-                Marshal.ReleaseComObject(font)
+                ReleaseComObjectInternal(font)
                 ' A missing size gives 0. A value that cannot be converted ends in the catch,
                 ' which also returns 0.
                 Return If(size IsNot Nothing, Convert.ToDouble(size), 0)
@@ -399,7 +399,7 @@ Namespace RangeCOM
                 If font Is Nothing Then Return False
 
                 Dim bold = font.Bold
-                Marshal.ReleaseComObject(font)
+                ReleaseComObjectInternal(font)
                 Return If(bold IsNot Nothing, CBool(bold), False)
             Catch
                 Return False
@@ -417,7 +417,7 @@ Namespace RangeCOM
                 If font Is Nothing Then Return 0
 
                 Dim color = font.Color
-                Marshal.ReleaseComObject(font)
+                ReleaseComObjectInternal(font)
                 ' Only the low 24 bits are kept. For example, &H1FF0000 And &HFFFFFF gives
                 ' &HFF0000. Excel stores red in the low byte, so this is BGR-ordered, not #RRGGBB.
                 Return If(color IsNot Nothing, Convert.ToInt32(color) And &HFFFFFF, 0)
@@ -438,7 +438,7 @@ Namespace RangeCOM
 
                 Dim color = interior.Color
                 ' Interior is released only after Color has been read from it.
-                Marshal.ReleaseComObject(interior)
+                ReleaseComObjectInternal(interior)
                 Return If(color IsNot Nothing, Convert.ToInt32(color) And &HFFFFFF, 0)
             Catch
                 Return 0

@@ -36,7 +36,7 @@ Namespace RangeCOM
                     Dim cols = _range.Columns
                     If cols IsNot Nothing Then
                         oKey1 = cols.Item(1)
-                        Marshal.ReleaseComObject(cols)
+                        ReleaseComObjectInternal(cols)
                     End If
                 End If
                 ' Arguments are positional, and the fixed 2 sits between key2 and order2. This
@@ -116,9 +116,9 @@ Namespace RangeCOM
                             Dim areaCount As Integer = areas.Count
                             For areaIndex As Integer = 1 To areaCount
                                 Dim area = areas.Item(areaIndex)
-                                Marshal.ReleaseComObject(area)
+                                ReleaseComObjectInternal(area)
                             Next
-                            Marshal.ReleaseComObject(areas)
+                            ReleaseComObjectInternal(areas)
                         Catch
                         End Try
                     End If
@@ -485,7 +485,7 @@ Namespace RangeCOM
                 End If
                 ' 取 COM 对象的 Name 属性
                 Dim nameStr As Object = rangeName.Name
-                Marshal.ReleaseComObject(rangeName)
+                ReleaseComObjectInternal(rangeName)
                 If nameStr Is Nothing Then
                     Return ""
                 End If

@@ -84,7 +84,7 @@ Partial Public Class RangeCOM
 
             Dim actualStartRow As Integer = ResolveRowNumber(startRow, sheetRowCount)
             If actualStartRow < 1 Then
-                Marshal.ReleaseComObject(targetSheet)
+                ReleaseComObjectInternal(targetSheet)
                 Return New RangeCOM(Nothing)
             End If
 
@@ -115,7 +115,7 @@ Partial Public Class RangeCOM
                 Dim colParts As String() = colStr.Split(":"c)
                 ' Forms such as "A:B:C" are rejected rather than partly used.
                 If colParts.Length <> 2 Then
-                    Marshal.ReleaseComObject(targetSheet)
+                    ReleaseComObjectInternal(targetSheet)
                     Return New RangeCOM(Nothing)
                 End If
                 actualStartCol = ParseColumnReference(colParts(0).Trim())
@@ -133,7 +133,7 @@ Partial Public Class RangeCOM
             End If
 
             If actualStartCol < 1 OrElse actualEndCol < 1 Then
-                Marshal.ReleaseComObject(targetSheet)
+                ReleaseComObjectInternal(targetSheet)
                 Return New RangeCOM(Nothing)
             End If
 
@@ -159,9 +159,9 @@ Partial Public Class RangeCOM
 
             ' The corner cells and the sheet are only needed to build the range. resultRange is
             ' handed to the wrapper and is not released here.
-            Marshal.ReleaseComObject(startCell)
-            Marshal.ReleaseComObject(endCell)
-            Marshal.ReleaseComObject(targetSheet)
+            ReleaseComObjectInternal(startCell)
+            ReleaseComObjectInternal(endCell)
+            ReleaseComObjectInternal(targetSheet)
 
             Return New RangeCOM(resultRange)
 
@@ -206,7 +206,7 @@ Partial Public Class RangeCOM
             Dim resizedRange As Object = offsetRange.Resize(newRowSize, newColumnSize)
             ' The offset range is only an intermediate step. The resized range is what the wrapper
             ' keeps.
-            Marshal.ReleaseComObject(offsetRange)
+            ReleaseComObjectInternal(offsetRange)
 
             Return New RangeCOM(resizedRange)
 
@@ -247,7 +247,7 @@ Partial Public Class RangeCOM
                         Dim parent As Object = anchor.Parent
                         If parent IsNot Nothing Then
                             appObj = parent.Application
-                            Marshal.ReleaseComObject(parent)
+                            ReleaseComObjectInternal(parent)
                         End If
                     Catch
                     End Try
@@ -257,7 +257,7 @@ Partial Public Class RangeCOM
                     Dim selectionRange As Object = appObj.Selection
                     ' Selection is held separately, so the Application reference can be dropped
                     ' here.
-                    Marshal.ReleaseComObject(appObj)
+                    ReleaseComObjectInternal(appObj)
                     If selectionRange IsNot Nothing Then
                         Return New RangeCOM(selectionRange)
                     End If
@@ -301,10 +301,10 @@ Partial Public Class RangeCOM
                 Try
                     ' GetActiveObject throws when no instance of that ProgID is running. The catch
                     ' moves on, and the first app with a non-null Selection wins.
-                    Dim app As Object = Marshal.GetActiveObject(progId)
+                    Dim app As Object = ExcelHelper.ExcelHelper.GetActiveObject(progId)
                     If app IsNot Nothing Then
                         Dim selectionRange As Object = app.Selection
-                        Marshal.ReleaseComObject(app)
+                        ReleaseComObjectInternal(app)
                         If selectionRange IsNot Nothing Then
                             Return New RangeCOM(selectionRange)
                         End If
@@ -396,7 +396,7 @@ Partial Public Class RangeCOM
             ' No data bounds on the sheet means no range, so the call fails before any user
             ' argument is looked at.
             If Not GetDataBoundsInternal(targetSheet, dataStartRow, dataStartCol, dataEndRow, dataEndCol) Then
-                Marshal.ReleaseComObject(targetSheet)
+                ReleaseComObjectInternal(targetSheet)
                 Return New RangeCOM(Nothing)
             End If
 
@@ -475,7 +475,7 @@ Partial Public Class RangeCOM
             Dim dataRange As Object = targetSheet.Range(rangeAddress)
 
             ' Only the sheet is released. dataRange now belongs to the wrapper.
-            Marshal.ReleaseComObject(targetSheet)
+            ReleaseComObjectInternal(targetSheet)
 
             ' 返回RangeCOM包装
             Return New RangeCOM(dataRange)
@@ -561,7 +561,7 @@ Partial Public Class RangeCOM
             ' 从目标工作表获取Range
             Dim targetRange As Object = targetSheet.Range(cleanAddress)
 
-            Marshal.ReleaseComObject(targetSheet)
+            ReleaseComObjectInternal(targetSheet)
 
             ' 返回RangeCOM包装
             Return New RangeCOM(targetRange)

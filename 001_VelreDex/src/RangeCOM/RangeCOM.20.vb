@@ -28,12 +28,12 @@ Partial Public Class RangeCOM
                 Return Me
             End If
             Dim app = workbook.Parent
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(workbook)
+            ReleaseComObjectInternal(workbook)
             If app Is Nothing Then
                 Return Me
             End If
             Dim names = app.Names
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(app)
+            ReleaseComObjectInternal(app)
             If names Is Nothing Then
                 Return Me
             End If
@@ -48,14 +48,14 @@ Partial Public Class RangeCOM
                 Dim old = names.Item(name)
                 If old IsNot Nothing Then
                     old.Delete()
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(old)
+                    ReleaseComObjectInternal(old)
                 End If
             Catch
                 ' ignore
             End Try
 
             names.Add(name, refersTo)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(names)
+            ReleaseComObjectInternal(names)
 
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetName] 异常: " & ex.Message)
@@ -74,7 +74,7 @@ Partial Public Class RangeCOM
             If comment Is Nothing Then
                 Return False
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(comment)
+            ReleaseComObjectInternal(comment)
             Return True
         Catch
             Return False
@@ -90,7 +90,7 @@ Partial Public Class RangeCOM
                 Return ""
             End If
             Dim text = comment.Text()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(comment)
+            ReleaseComObjectInternal(comment)
             If text Is Nothing Then
                 Return ""
             End If
@@ -111,7 +111,7 @@ Partial Public Class RangeCOM
             Dim old = _range.Comment
             If old IsNot Nothing Then
                 old.Delete()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(old)
+                ReleaseComObjectInternal(old)
             End If
             _range.AddComment(text)
         Catch ex As Exception
@@ -144,7 +144,7 @@ Partial Public Class RangeCOM
             End If
 
             Dim count = Convert.ToInt32(areas.Count)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(areas)
+            ReleaseComObjectInternal(areas)
             Return count
         Catch
             Return 0
@@ -168,7 +168,7 @@ Partial Public Class RangeCOM
             Dim areaObj = areas.Item(index)
             ' Only the collection is released here. The area object goes on to be held by the new
             ' wrapper.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(areas)
+            ReleaseComObjectInternal(areas)
             Return New RangeCOM(areaObj)
         Catch
             Return New RangeCOM(Nothing)

@@ -38,7 +38,7 @@ Namespace RangeCOM
                             app = p.Application
                             ' Parent is only needed to reach Application, so it is released at
                             ' once.
-                            Marshal.ReleaseComObject(p)
+                            ReleaseComObjectInternal(p)
                         End If
                     Catch
                     End Try
@@ -60,7 +60,7 @@ Namespace RangeCOM
                 End If
                 For Each progId In progIds
                     Try
-                        app = Marshal.GetActiveObject(progId)
+                        app = ExcelHelper.ExcelHelper.GetActiveObject(progId)
                         If app IsNot Nothing Then
                             isApp = True
                             Exit For
@@ -91,7 +91,7 @@ Namespace RangeCOM
                                 If String.Equals(wName, wb, StringComparison.OrdinalIgnoreCase) Then
                                     targetWb = w : Exit For
                                 Else
-                                    Marshal.ReleaseComObject(w)
+                                    ReleaseComObjectInternal(w)
                                 End If
                             End If
                         Next
@@ -105,7 +105,7 @@ Namespace RangeCOM
                                     If wName Like wb Then
                                         targetWb = w : Exit For
                                     Else
-                                        Marshal.ReleaseComObject(w)
+                                        ReleaseComObjectInternal(w)
                                     End If
                                 End If
                             Next
@@ -121,12 +121,12 @@ Namespace RangeCOM
                                     If wName.IndexOf(wb, StringComparison.OrdinalIgnoreCase) >= 0 Then
                                         targetWb = w : Exit For
                                     Else
-                                        Marshal.ReleaseComObject(w)
+                                        ReleaseComObjectInternal(w)
                                     End If
                                 End If
                             Next
                         End If
-                        Marshal.ReleaseComObject(wbs)
+                        ReleaseComObjectInternal(wbs)
                     End If
                 End If
 
@@ -136,7 +136,7 @@ Namespace RangeCOM
                     For Each appId In appCandidates
                         Dim anotherApp As Object = Nothing
                         Try
-                            anotherApp = Marshal.GetActiveObject(appId)
+                            anotherApp = ExcelHelper.ExcelHelper.GetActiveObject(appId)
                             Dim otherWbs = anotherApp.Workbooks
                             Dim otherCount As Integer = otherWbs.Count
                             For i2 As Integer = 1 To otherCount
@@ -150,16 +150,16 @@ Namespace RangeCOM
                                     targetWb = w2
                                     Exit For
                                 Else
-                                    Marshal.ReleaseComObject(w2)
+                                    ReleaseComObjectInternal(w2)
                                 End If
                             Next
-                            Marshal.ReleaseComObject(otherWbs)
+                            ReleaseComObjectInternal(otherWbs)
                             If targetWb IsNot Nothing Then Exit For
                         Catch
                         Finally
                             ' The instance is released even when targetWb came from it; the
                             ' workbook keeps its own reference.
-                            If anotherApp IsNot Nothing Then Marshal.ReleaseComObject(anotherApp)
+                            If anotherApp IsNot Nothing Then ReleaseComObjectInternal(anotherApp)
                         End Try
                     Next
                 End If
@@ -186,7 +186,7 @@ Namespace RangeCOM
                         If idx <= shtCount Then
                             targetSht = shts.Item(idx)
                         End If
-                        Marshal.ReleaseComObject(shts)
+                        ReleaseComObjectInternal(shts)
                     End If
                 ElseIf sht <> "" Then
                     ' 按名定位：三轮匹配
@@ -201,7 +201,7 @@ Namespace RangeCOM
                                 If String.Equals(sName, sht, StringComparison.OrdinalIgnoreCase) Then
                                     targetSht = s : Exit For
                                 Else
-                                    Marshal.ReleaseComObject(s)
+                                    ReleaseComObjectInternal(s)
                                 End If
                             End If
                         Next
@@ -214,7 +214,7 @@ Namespace RangeCOM
                                     If sName Like sht Then
                                         targetSht = s : Exit For
                                     Else
-                                        Marshal.ReleaseComObject(s)
+                                        ReleaseComObjectInternal(s)
                                     End If
                                 End If
                             Next
@@ -228,12 +228,12 @@ Namespace RangeCOM
                                     If sName.IndexOf(sht, StringComparison.OrdinalIgnoreCase) >= 0 Then
                                         targetSht = s : Exit For
                                     Else
-                                        Marshal.ReleaseComObject(s)
+                                        ReleaseComObjectInternal(s)
                                     End If
                                 End If
                             Next
                         End If
-                        Marshal.ReleaseComObject(shts)
+                        ReleaseComObjectInternal(shts)
                     End If
                 End If
 
@@ -249,12 +249,12 @@ Namespace RangeCOM
 
                 ' The workbook reference is dropped once ActiveSheet has been read; the returned
                 ' sheet is the caller's to release.
-                Marshal.ReleaseComObject(targetWb)
+                ReleaseComObjectInternal(targetWb)
                 Return targetSht
             Finally
                 ' Only an instance got through GetActiveObject here is released. An Application
                 ' reached from anchorRange or from the helper is left alone.
-                If isApp Then Marshal.ReleaseComObject(app)
+                If isApp Then ReleaseComObjectInternal(app)
             End Try
         End Function
 

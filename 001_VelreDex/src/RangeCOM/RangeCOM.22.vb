@@ -57,11 +57,11 @@ Namespace RangeCOM
                             If found IsNot Nothing AndAlso Not found.IsEmptyRange() Then
                                 ' The Areas collection is released on both the early-return path
                                 ' and the no-hit path.
-                                Try : Marshal.ReleaseComObject(areasColl) : Catch : End Try
+                                Try : ReleaseComObjectInternal(areasColl) : Catch : End Try
                                 Return found
                             End If
                         Next
-                        Try : Marshal.ReleaseComObject(areasColl) : Catch : End Try
+                        Try : ReleaseComObjectInternal(areasColl) : Catch : End Try
                         Return New RangeCOM(Nothing)
                     End If
 
@@ -80,11 +80,11 @@ Namespace RangeCOM
                             Dim found As RangeCOM = FindLastCell(subRc, what, searchCols, searchRows, matchMode, ignoreCase, absoluteCoords)
                             subRc.Dispose()
                             If found IsNot Nothing AndAlso Not found.IsEmptyRange() Then
-                                Try : Marshal.ReleaseComObject(areasColl) : Catch : End Try
+                                Try : ReleaseComObjectInternal(areasColl) : Catch : End Try
                                 Return found
                             End If
                         Next
-                        Try : Marshal.ReleaseComObject(areasColl) : Catch : End Try
+                        Try : ReleaseComObjectInternal(areasColl) : Catch : End Try
                         Return New RangeCOM(Nothing)
                     End If
 
@@ -107,7 +107,7 @@ Namespace RangeCOM
                             ' stops before the next area. A value of 0 means no limit.
                             If maxCount > 0 AndAlso allPositions.Count >= maxCount Then Exit For
                         Next
-                        Try : Marshal.ReleaseComObject(areasColl) : Catch : End Try
+                        Try : ReleaseComObjectInternal(areasColl) : Catch : End Try
                     Else
                         CollectMatchPositions(Me, what, searchCols, searchRows, matchMode, ignoreCase, absoluteCoords, maxCount, allPositions)
                     End If
@@ -250,7 +250,7 @@ Namespace RangeCOM
                         End If
                     Finally
                         If rsCrossGuard IsNot Nothing Then
-                            Try : Marshal.ReleaseComObject(rsCrossGuard) : Catch : End Try
+                            Try : ReleaseComObjectInternal(rsCrossGuard) : Catch : End Try
                         End If
                     End Try
                 End If
@@ -313,7 +313,7 @@ Namespace RangeCOM
                                 Console.WriteLine($"[TryCrossSheetFlexPick] A1直解表名不匹配(三级): 请求'{shName}' 实得'{a1ShName}'，重试")
                                 ' rsA1 is cleared after release so the Finally block does not
                                 ' release it a second time.
-                                Marshal.ReleaseComObject(rsA1)
+                                ReleaseComObjectInternal(rsA1)
                                 rsA1 = Nothing
                                 System.Threading.Thread.Sleep(300)
                                 rsA1 = ResolveSheet("excel", wbStr, shName)
@@ -321,7 +321,7 @@ Namespace RangeCOM
                                 If rsA1 Is Nothing OrElse Not SheetNameMatches(shName, a1ShName) Then
                                     Console.WriteLine($"[TryCrossSheetFlexPick] A1直解失败: 目标表 '{shName}' 不可达（实得: {a1ShName}）")
                                     If rsA1 IsNot Nothing Then
-                                        Try : Marshal.ReleaseComObject(rsA1) : Catch : End Try
+                                        Try : ReleaseComObjectInternal(rsA1) : Catch : End Try
                                     End If
                                     Return Nothing
                                 End If
@@ -343,7 +343,7 @@ Namespace RangeCOM
                         Return Nothing
                     Finally
                         If rsA1 IsNot Nothing Then
-                            Try : Marshal.ReleaseComObject(rsA1) : Catch : End Try
+                            Try : ReleaseComObjectInternal(rsA1) : Catch : End Try
                         End If
                     End Try
                 End If

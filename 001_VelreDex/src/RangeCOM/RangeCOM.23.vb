@@ -333,7 +333,7 @@ Namespace RangeCOM
                 Dim cellRange As Object = parentWs.Cells(absRow, absCol)
                 ' Only the worksheet reference is released here. The cell range is owned by the
                 ' new RangeCOM.
-                Marshal.ReleaseComObject(parentWs)
+                ReleaseComObjectInternal(parentWs)
 
                 Return New RangeCOM(cellRange)
             Catch ex As Exception
@@ -375,7 +375,7 @@ Namespace RangeCOM
                     ' the array used for matching.
                     Dim rng As Object = baseRange.Worksheet.Cells(pos(0), pos(1))
                     cellVal = rng.Value
-                    Marshal.ReleaseComObject(rng)
+                    ReleaseComObjectInternal(rng)
                 Catch
                 End Try
                 ' Empty, DBNull or unreadable cells are reported as an empty string.
@@ -412,7 +412,7 @@ Namespace RangeCOM
 
             Try
                 ' The worksheet is released only after every cell has been taken from it.
-                Marshal.ReleaseComObject(refWorksheet)
+                ReleaseComObjectInternal(refWorksheet)
             Catch
             End Try
 

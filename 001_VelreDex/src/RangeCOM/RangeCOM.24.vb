@@ -47,19 +47,19 @@ Namespace RangeCOM
                         unionRange = xlApp.Union(unionRange, cell)
                         ' Union returns a new Range that covers the cell, so this cell reference
                         ' can be released.
-                        Marshal.ReleaseComObject(cell)
+                        ReleaseComObjectInternal(cell)
                     Else
                         ' 无法获取 app 时，释放所有已分配资源后降级为 range 模式
-                        Marshal.ReleaseComObject(cell)
-                        Try : Marshal.ReleaseComObject(unionRange) : Catch : End Try
-                        Try : Marshal.ReleaseComObject(ws) : Catch : End Try
+                        ReleaseComObjectInternal(cell)
+                        Try : ReleaseComObjectInternal(unionRange) : Catch : End Try
+                        Try : ReleaseComObjectInternal(ws) : Catch : End Try
                         Console.WriteLine("[RangeCOM.FindCells] union 模式无法获取 Application，降级为 range 模式")
                         Return BuildRangeListResult(matchPositions, baseRange)
                     End If
                 Next
-                Try : Marshal.ReleaseComObject(ws) : Catch : End Try
+                Try : ReleaseComObjectInternal(ws) : Catch : End Try
                 If xlApp IsNot Nothing Then
-                    Try : Marshal.ReleaseComObject(xlApp) : Catch : End Try
+                    Try : ReleaseComObjectInternal(xlApp) : Catch : End Try
                 End If
                 Return New RangeCOM(unionRange)
             Catch ex As Exception
@@ -342,7 +342,7 @@ Namespace RangeCOM
         Public Sub Dispose() Implements IRangeCOM.Dispose
             If _range IsNot Nothing Then
                 Try
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(_range)
+                    ReleaseComObjectInternal(_range)
                 Catch ex As Exception
                     Console.WriteLine($"[RangeCOM.Dispose] ReleaseComObject 异常: {ex.Message}")
                 End Try

@@ -102,9 +102,9 @@ Namespace RangeCOM
                     End Try
                     ' Each probe range is released inside the loop so that wide sheets do not pile
                     ' up live COM references.
-                    Marshal.ReleaseComObject(rng)
+                    ReleaseComObjectInternal(rng)
                     If found IsNot Nothing Then
-                        Marshal.ReleaseComObject(found)
+                        ReleaseComObjectInternal(found)
                         Exit Do
                     End If
                     lastCol -= 1
@@ -125,9 +125,9 @@ Namespace RangeCOM
                         End If
                     Catch
                     End Try
-                    Marshal.ReleaseComObject(rng)
+                    ReleaseComObjectInternal(rng)
                     If found IsNot Nothing Then
-                        Marshal.ReleaseComObject(found)
+                        ReleaseComObjectInternal(found)
                         Exit Do
                     End If
                     lastRow -= 1
@@ -139,14 +139,14 @@ Namespace RangeCOM
                 Return False
             Finally
                 ' 释放 COM 对象
-                If firstValueCell IsNot Nothing Then Marshal.ReleaseComObject(firstValueCell)
-                If lastRowValueCell IsNot Nothing Then Marshal.ReleaseComObject(lastRowValueCell)
-                If lastColValueCell IsNot Nothing Then Marshal.ReleaseComObject(lastColValueCell)
-                If firstFormulaCell IsNot Nothing Then Marshal.ReleaseComObject(firstFormulaCell)
-                If lastRowFormulaCell IsNot Nothing Then Marshal.ReleaseComObject(lastRowFormulaCell)
-                If lastColFormulaCell IsNot Nothing Then Marshal.ReleaseComObject(lastColFormulaCell)
-                If searchCell IsNot Nothing Then Marshal.ReleaseComObject(searchCell)
-                If cellsColl IsNot Nothing Then Marshal.ReleaseComObject(cellsColl)
+                If firstValueCell IsNot Nothing Then ReleaseComObjectInternal(firstValueCell)
+                If lastRowValueCell IsNot Nothing Then ReleaseComObjectInternal(lastRowValueCell)
+                If lastColValueCell IsNot Nothing Then ReleaseComObjectInternal(lastColValueCell)
+                If firstFormulaCell IsNot Nothing Then ReleaseComObjectInternal(firstFormulaCell)
+                If lastRowFormulaCell IsNot Nothing Then ReleaseComObjectInternal(lastRowFormulaCell)
+                If lastColFormulaCell IsNot Nothing Then ReleaseComObjectInternal(lastColFormulaCell)
+                If searchCell IsNot Nothing Then ReleaseComObjectInternal(searchCell)
+                If cellsColl IsNot Nothing Then ReleaseComObjectInternal(cellsColl)
             End Try
         End Function
 

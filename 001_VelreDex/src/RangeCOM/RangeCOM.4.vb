@@ -200,12 +200,12 @@ Partial Public Class RangeCOM
                     Dim rows = area.[Rows]
                     rowCounts.Add(rows.[Count])
                     Try
-                        Marshal.ReleaseComObject(rows)
+                        ReleaseComObjectInternal(rows)
                     Catch
                     End Try
-                    Marshal.ReleaseComObject(area)
+                    ReleaseComObjectInternal(area)
                 Next
-                Marshal.ReleaseComObject(areas)
+                ReleaseComObjectInternal(areas)
             Catch
             End Try
         End If
@@ -287,12 +287,12 @@ Partial Public Class RangeCOM
                     Dim rows = area.[Rows]
                     rowCounts.Add(rows.[Count])
                     Try
-                        Marshal.ReleaseComObject(rows)
+                        ReleaseComObjectInternal(rows)
                     Catch
                     End Try
-                    Marshal.ReleaseComObject(area)
+                    ReleaseComObjectInternal(area)
                 Next
-                Marshal.ReleaseComObject(areas)
+                ReleaseComObjectInternal(areas)
             Catch
             End Try
         End If

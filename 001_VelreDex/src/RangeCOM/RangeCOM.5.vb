@@ -57,11 +57,11 @@ Partial Public Class RangeCOM
                 rowCount = CInt(rowsObj.Count)
                 colCount = CInt(colsObj.Count)
                 Try
-                    Marshal.ReleaseComObject(colsObj)
+                    ReleaseComObjectInternal(colsObj)
                 Catch
                 End Try
                 Try
-                    Marshal.ReleaseComObject(rowsObj)
+                    ReleaseComObjectInternal(rowsObj)
                 Catch
                 End Try
             Catch ' COM对象获取行列数失败，rowCount/colCount 保持0
@@ -123,7 +123,7 @@ Partial Public Class RangeCOM
                 Dim currentStartRow As Integer = currentRange.Row
                 Dim currentColumns As Object = currentRange.Columns
                 Dim currentColumnCount As Integer = currentColumns.Count
-                Marshal.ReleaseComObject(currentColumns)
+                ReleaseComObjectInternal(currentColumns)
                 ' Positions are recorded for every area, even one whose value read returns Nothing
                 ' and is therefore not added to areaData. The count check below treats such a
                 ' mismatch as non-simple.
@@ -134,7 +134,7 @@ Partial Public Class RangeCOM
                 Else
                     areaArray = currentRange.Value
                 End If
-                Marshal.ReleaseComObject(currentRange)
+                ReleaseComObjectInternal(currentRange)
 
                 If areaArray IsNot Nothing Then
                     If Not TypeOf areaArray Is Array Then
@@ -294,7 +294,7 @@ Partial Public Class RangeCOM
             Return formattedArray
         Finally
             ' Areas is released even when the method returns Nothing early.
-            Marshal.ReleaseComObject(areas)
+            ReleaseComObjectInternal(areas)
         End Try
 
     End Function
@@ -324,7 +324,7 @@ Partial Public Class RangeCOM
                 Else
                     av = areaRange.Value
                 End If
-                Marshal.ReleaseComObject(areaRange)
+                ReleaseComObjectInternal(areaRange)
                 If av Is Nothing Then Continue For
                 If Not TypeOf av Is Array Then
                     Dim sa As Array = Array.CreateInstance(GetType(Object), {1, 1}, {1, 1})
@@ -334,7 +334,7 @@ Partial Public Class RangeCOM
                     areaData.Add(CType(av, Array)) : areaRows.Add(areaStartRow)
                 End If
             Next
-            Marshal.ReleaseComObject(areas)
+            ReleaseComObjectInternal(areas)
             If areaData.Count = 0 Then Return Nothing
             Dim shapeMap As New Dictionary(Of String, List(Of Array))
             Dim shapeKeys As New List(Of String)

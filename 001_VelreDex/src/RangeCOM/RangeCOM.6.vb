@@ -69,7 +69,7 @@ Partial Public Class RangeCOM
                 ' after ReleaseComObject.
                 Dim singleRows As Object = _range.Rows
                 Dim singleRowCount As Integer = Convert.ToInt32(singleRows.Count)
-                Marshal.ReleaseComObject(singleRows)
+                ReleaseComObjectInternal(singleRows)
                 Return singleRowCount
             End If
 
@@ -89,11 +89,11 @@ Partial Public Class RangeCOM
                 Dim colCount As Integer = cols.Count
                 ' Each intermediate COM object is released as soon as its value is read, so that
                 ' no references to the host remain.
-                Marshal.ReleaseComObject(cols)
+                ReleaseComObjectInternal(cols)
                 Dim rows As Object = area.Rows
                 Dim rowCount As Integer = rows.Count
-                Marshal.ReleaseComObject(rows)
-                Marshal.ReleaseComObject(area)
+                ReleaseComObjectInternal(rows)
+                ReleaseComObjectInternal(area)
 
                 areaColStart.Add(colStart)
                 ' Last column = first + width - 1. A column of 3 with width 2 ends at 4.
@@ -102,7 +102,7 @@ Partial Public Class RangeCOM
                 areaRowStart.Add(rowStart)
 
             Next
-            Marshal.ReleaseComObject(areas)
+            ReleaseComObjectInternal(areas)
 
             ' 检查是否所有区域列范围相同
             Dim allSameColRange As Boolean = True
@@ -168,7 +168,7 @@ Partial Public Class RangeCOM
             If areaCount <= 1 Then
                 Dim singleCols As Object = _range.Columns
                 Dim singleColCount As Integer = Convert.ToInt32(singleCols.Count)
-                Marshal.ReleaseComObject(singleCols)
+                ReleaseComObjectInternal(singleCols)
                 Return singleColCount
             End If
 
@@ -187,11 +187,11 @@ Partial Public Class RangeCOM
                 Dim rowStart As Integer = area.Row
                 Dim cols As Object = area.Columns
                 Dim colCount As Integer = cols.Count
-                Marshal.ReleaseComObject(cols)
+                ReleaseComObjectInternal(cols)
                 Dim rows As Object = area.Rows
                 Dim rowCount As Integer = rows.Count
-                Marshal.ReleaseComObject(rows)
-                Marshal.ReleaseComObject(area)
+                ReleaseComObjectInternal(rows)
+                ReleaseComObjectInternal(area)
 
                 areaColStart.Add(colStart)
                 areaColEnd.Add(colStart + colCount - 1)
@@ -199,7 +199,7 @@ Partial Public Class RangeCOM
                 areaCols.Add(colCount)
                 areaRowStart.Add(rowStart)
             Next
-            Marshal.ReleaseComObject(areas)
+            ReleaseComObjectInternal(areas)
 
             ' 检查是否所有区域列范围相同
             Dim allSameColRange As Boolean = True
@@ -263,10 +263,10 @@ Partial Public Class RangeCOM
                 ' 单区域时，直接返回行数*列数
                 Dim rows As Object = _range.Rows
                 Dim rowCount As Integer = Convert.ToInt32(rows.Count)
-                Marshal.ReleaseComObject(rows)
+                ReleaseComObjectInternal(rows)
                 Dim cols As Object = _range.Columns
                 Dim colCount As Integer = Convert.ToInt32(cols.Count)
-                Marshal.ReleaseComObject(cols)
+                ReleaseComObjectInternal(cols)
                 Return rowCount * colCount
             End If
 
@@ -280,11 +280,11 @@ Partial Public Class RangeCOM
                 ' Each area is counted in full, so a cell covered by two overlapping areas counts
                 ' twice.
                 totalCells += Convert.ToInt32(rows.Count) * Convert.ToInt32(cols.Count)
-                Marshal.ReleaseComObject(cols)
-                Marshal.ReleaseComObject(rows)
-                Marshal.ReleaseComObject(area)
+                ReleaseComObjectInternal(cols)
+                ReleaseComObjectInternal(rows)
+                ReleaseComObjectInternal(area)
             Next
-            Marshal.ReleaseComObject(areas)
+            ReleaseComObjectInternal(areas)
             Return totalCells
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.GetCellCount] 异常: " & ex.Message)
@@ -329,15 +329,15 @@ Partial Public Class RangeCOM
                     Dim rows As Object = area.Rows
                     Dim startRow As Integer = area.Row
                     Dim rowCount As Integer = rows.Count
-                    Marshal.ReleaseComObject(rows)
+                    ReleaseComObjectInternal(rows)
                     For j As Integer = startRow To startRow + rowCount - 1
                         If existingRows.Add(j) Then
                             list.Add(j)
                         End If
                     Next
-                    Marshal.ReleaseComObject(area)
+                    ReleaseComObjectInternal(area)
                 Next
-                Marshal.ReleaseComObject(areas)
+                ReleaseComObjectInternal(areas)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.GetRowList] 异常: " & ex.Message)
@@ -381,15 +381,15 @@ Partial Public Class RangeCOM
                     Dim cols As Object = area.Columns
                     Dim startCol As Integer = area.Column
                     Dim colCount As Integer = cols.Count
-                    Marshal.ReleaseComObject(cols)
+                    ReleaseComObjectInternal(cols)
                     For j As Integer = startCol To startCol + colCount - 1
                         If existingCols.Add(j) Then
                             list.Add(j)
                         End If
                     Next
-                    Marshal.ReleaseComObject(area)
+                    ReleaseComObjectInternal(area)
                 Next
-                Marshal.ReleaseComObject(areas)
+                ReleaseComObjectInternal(areas)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.GetColumnList] 异常: " & ex.Message)

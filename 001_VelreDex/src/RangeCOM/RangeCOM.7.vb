@@ -19,14 +19,14 @@ Namespace RangeCOM
                 ' formula that shows "" can be missed by the values search but found by the
                 ' formulas search.
                 Dim last = wsCells.Find("*", Type.Missing, -4123, Type.Missing, 1, 2, False, False, Type.Missing)
-                Marshal.ReleaseComObject(wsCells)
-                Marshal.ReleaseComObject(wsRef)
+                ReleaseComObjectInternal(wsCells)
+                ReleaseComObjectInternal(wsRef)
                 Dim result As Integer = 1
                 If first IsNot Nothing Then result = first.Row
                 ' Takes the larger row of the two searches. The result stays 1 on an empty sheet.
                 If last IsNot Nothing Then result = Math.Max(result, last.Row)
-                If first IsNot Nothing Then Marshal.ReleaseComObject(first)
-                If last IsNot Nothing Then Marshal.ReleaseComObject(last)
+                If first IsNot Nothing Then ReleaseComObjectInternal(first)
+                If last IsNot Nothing Then ReleaseComObjectInternal(last)
                 Return result
             Catch
                 ' Any COM failure also gives 1, so callers cannot tell an error from an empty
@@ -48,13 +48,13 @@ Namespace RangeCOM
                 ' Same as the row search, but walks by columns, so the match found is in the
                 ' rightmost used column.
                 Dim last = wsCells.Find("*", Type.Missing, -4123, Type.Missing, 2, 2, False, False, Type.Missing)
-                Marshal.ReleaseComObject(wsCells)
-                Marshal.ReleaseComObject(wsRef)
+                ReleaseComObjectInternal(wsCells)
+                ReleaseComObjectInternal(wsRef)
                 Dim result As Integer = 1
                 If first IsNot Nothing Then result = first.Column
                 If last IsNot Nothing Then result = Math.Max(result, last.Column)
-                If first IsNot Nothing Then Marshal.ReleaseComObject(first)
-                If last IsNot Nothing Then Marshal.ReleaseComObject(last)
+                If first IsNot Nothing Then ReleaseComObjectInternal(first)
+                If last IsNot Nothing Then ReleaseComObjectInternal(last)
                 Return result
             Catch
                 Return 1
@@ -154,7 +154,7 @@ Namespace RangeCOM
                 ' No data bounds means an empty wrapper. The worksheet reference is released
                 ' before returning.
                 If Not GetDataBoundsInternal(wsRef, minRow, minCol, maxRow, maxCol) Then
-                    Marshal.ReleaseComObject(wsRef)
+                    ReleaseComObjectInternal(wsRef)
                     Return New RangeCOM(Nothing)
                 End If
 
@@ -189,7 +189,7 @@ Namespace RangeCOM
 
                 ' Returns a single cell, not the span between the current cell and the target.
                 Dim comCell = wsRef.Cells(targetRow, targetCol)
-                Marshal.ReleaseComObject(wsRef)
+                ReleaseComObjectInternal(wsRef)
                 Return New RangeCOM(comCell)
             Catch ex As Exception
                 Console.WriteLine("[RangeCOM.EndDataDirection] 异常: " & ex.Message)
@@ -238,7 +238,7 @@ Namespace RangeCOM
                 If offsetX = 0 AndAlso offsetY = 0 Then Return New RangeCOM(comCell)
                 ' Offset takes rows first, so offsetY moves rows and offsetX moves columns.
                 Dim offsetCell = comCell.Offset(offsetY, offsetX)
-                Marshal.ReleaseComObject(comCell)
+                ReleaseComObjectInternal(comCell)
                 Return New RangeCOM(offsetCell)
             Catch
 
@@ -282,7 +282,7 @@ Namespace RangeCOM
                 ' gives Offset(1,1), which is D6.
                 If row > 1 OrElse colIdx > 1 Then
                     Dim target = baseCell.Offset(row - 1, colIdx - 1)
-                    Marshal.ReleaseComObject(baseCell)
+                    ReleaseComObjectInternal(baseCell)
                     baseCell = target
                 End If
 
@@ -522,16 +522,16 @@ Namespace RangeCOM
                             ' segment are released once they are merged. The first segment becomes
                             ' the accumulator without being released.
                             unioned = application.Union(unioned, segComObj)
-                            Marshal.ReleaseComObject(segComObj)
-                            Marshal.ReleaseComObject(oldUnioned)
+                            ReleaseComObjectInternal(segComObj)
+                            ReleaseComObjectInternal(oldUnioned)
                         End If
                     Next
-                    Marshal.ReleaseComObject(ws)
+                    ReleaseComObjectInternal(ws)
                     Return New RangeCOM(unioned)
                 End If
 
                 Dim comRange = ws.Range(addr)
-                Marshal.ReleaseComObject(ws)
+                ReleaseComObjectInternal(ws)
                 Return New RangeCOM(comRange)
             Catch ex As Exception
                 Console.WriteLine("[RangeCOM.GetRows] 异常: " & ex.Message)

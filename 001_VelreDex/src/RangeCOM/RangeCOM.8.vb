@@ -78,19 +78,19 @@ Partial Public Class RangeCOM
                         ' the accumulated range stays referenced, and the returned RangeCOM owns
                         ' it.
                         Dim newRange As Object = excelApp.Union(finalRange, currentCell)
-                        Marshal.ReleaseComObject(currentCell)
-                        Marshal.ReleaseComObject(finalRange)
+                        ReleaseComObjectInternal(currentCell)
+                        ReleaseComObjectInternal(finalRange)
                         finalRange = newRange
                     End If
                 Next
                 ' The worksheet reference is released. The returned Range remains usable on its
                 ' own.
-                Marshal.ReleaseComObject(targetWorksheet)
+                ReleaseComObjectInternal(targetWorksheet)
                 Return New RangeCOM(finalRange)
             Else
                 ' 正常情况：一次批量Range()
                 Dim resultRange As Object = targetWorksheet.Range(rngString)
-                Marshal.ReleaseComObject(targetWorksheet)
+                ReleaseComObjectInternal(targetWorksheet)
                 Return New RangeCOM(resultRange)
             End If
 
@@ -188,15 +188,15 @@ Partial Public Class RangeCOM
                         unionRange = currentCell
                     Else
                         Dim newRange As Object = excelApp.Union(unionRange, currentCell)
-                        Marshal.ReleaseComObject(currentCell)
-                        Marshal.ReleaseComObject(unionRange)
+                        ReleaseComObjectInternal(currentCell)
+                        ReleaseComObjectInternal(unionRange)
                         unionRange = newRange
                     End If
                 Next
             Else
                 unionRange = targetWorksheet.Range(rngString)
             End If
-            Marshal.ReleaseComObject(targetWorksheet)
+            ReleaseComObjectInternal(targetWorksheet)
             If unionRange Is Nothing Then Return False
             ' Once the union succeeds, the deferred rows and cache are dropped, so later calls
             ' reuse _range directly.

@@ -368,12 +368,12 @@ Partial Public Class RangeCOM
                     Dim area As Object = areas.Item(i)
                     Dim cols As Object = area.Columns
                     Dim colCount As Integer = Convert.ToInt32(cols.Count)
-                    ReleaseComObject(cols)
+                    ReleaseComObjectInternal(cols)
                     LoadHeaderFromArea(area, dict, colOffset)
                     colOffset += colCount
-                    ReleaseComObject(area)
+                    ReleaseComObjectInternal(area)
                 Next
-                ReleaseComObject(areas)
+                ReleaseComObjectInternal(areas)
             End If
         Catch ex As Exception
         End Try
@@ -386,10 +386,10 @@ Partial Public Class RangeCOM
             Dim rows As Object = areaObj.Rows
             If rows Is Nothing Then Return
             Dim firstRow As Object = rows.Item(1)
-            ReleaseComObject(rows)
+            ReleaseComObjectInternal(rows)
             If firstRow Is Nothing Then Return
             Dim values As Object = firstRow.Value
-            ReleaseComObject(firstRow)
+            ReleaseComObjectInternal(firstRow)
             If values Is Nothing Then Return
 
             Dim arr As Array
@@ -474,7 +474,7 @@ Partial Public Class RangeCOM
             If sheet IsNot Nothing Then Return sheet
             Dim sheets As Object = anchor.Worksheets
             If sheets IsNot Nothing Then
-                ReleaseComObject(sheets)
+                ReleaseComObjectInternal(sheets)
                 Return Nothing
             End If
             Return anchor
@@ -506,12 +506,12 @@ Partial Public Class RangeCOM
 
         For Each progId As String In progIds
             Try
-                Dim app As Object = GetActiveObject(progId)
+                Dim app As Object = ExcelHelper.ExcelHelper.GetActiveObject(progId)
                 If app IsNot Nothing Then
                     Dim activeSheet As Object = app.ActiveSheet
                     ' The application reference is released once its active sheet has been read,
                     ' and the sheet is returned to the caller.
-                    ReleaseComObject(app)
+                    ReleaseComObjectInternal(app)
                     If activeSheet IsNot Nothing Then Return activeSheet
                 End If
             Catch ex As Exception
@@ -531,7 +531,7 @@ Partial Public Class RangeCOM
             Dim rowCount As Integer = CInt(sheet.Rows.Count)
             Dim rowNum As Integer = ResolveRowNumber(row, rowCount)
             If rowNum < 1 Then
-                ReleaseComObject(sheet)
+                ReleaseComObjectInternal(sheet)
                 Return New RangeCOM(Nothing)
             End If
 
@@ -539,13 +539,13 @@ Partial Public Class RangeCOM
             ' are not accepted.
             Dim colNum As Integer = ParseColumnReference(column)
             If colNum < 1 Then
-                ReleaseComObject(sheet)
+                ReleaseComObjectInternal(sheet)
                 Return New RangeCOM(Nothing)
             End If
 
             Dim cell As Object = sheet.Cells(rowNum, colNum)
             ' The sheet is released here. The cell reference passes to the returned RangeCOM.
-            ReleaseComObject(sheet)
+            ReleaseComObjectInternal(sheet)
             Return New RangeCOM(cell)
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.FromCell] 异常: " & ex.Message)
