@@ -395,8 +395,8 @@ Partial Public Class ExcelHelper
                 For Each s As String In CStr(ignoreCols).Split(","c, "，"c)
                     If s.Trim() <> "" Then result.Add(s.Trim())
                 Next
-            ElseIf TypeOf ignoreCols Is ListCOM Then
-                For Each o As Object In ConvertListComToArray(CType(ignoreCols, ListCOM))
+            ElseIf TypeOf ignoreCols Is ListCOM.ListCOM Then
+                For Each o As Object In ConvertListComToArray(CType(ignoreCols, ListCOM.ListCOM))
                     If o IsNot Nothing AndAlso CStr(o).Trim() <> "" Then result.Add(CStr(o).Trim())
                 Next
             ElseIf TypeOf ignoreCols Is Array Then

@@ -381,7 +381,7 @@ Namespace RangeCOM
                 ' Empty, DBNull or unreadable cells are reported as an empty string.
                 item.Add("Value", If(cellVal IsNot Nothing AndAlso Not IsDBNull(cellVal), cellVal, ""), False)
                 ' The address always uses absolute coordinates, whatever absoluteCoords says.
-                item.Add("Address", ColumnNumberToLetter(pos(1)) & pos(0).ToString(), False)
+                item.Add("Address", ColumnIndexToLetter(pos(1)) & pos(0).ToString(), False)
                 resultList.Add(item)
             Next
 

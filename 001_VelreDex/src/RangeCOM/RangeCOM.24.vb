@@ -245,8 +245,8 @@ Namespace RangeCOM
             If wsRef Is Nothing Then Return Nothing
             Dim rangeRef As Object = Nothing
             Try
-                Dim cFirst As String = ColumnNumberToLetter(colFirst)
-                Dim cLast As String = ColumnNumberToLetter(colLast)
+                Dim cFirst As String = ColumnIndexToLetter(colFirst)
+                Dim cLast As String = ColumnIndexToLetter(colLast)
                 ' 读第一段，用它的列数作为结果数组的列数
                 Dim firstSeg = rowSegments(0)
                 rangeRef = wsRef.Range(cFirst & firstSeg(0) & ":" & cLast & firstSeg(1))

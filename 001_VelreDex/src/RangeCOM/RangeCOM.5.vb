@@ -396,6 +396,67 @@ Partial Public Class RangeCOM
         End Try
     End Function
 
+    ''' <summary>
+    ''' Single-area form of GetMergedValueByColumns: colList holds 1-based column positions inside the
+    ''' range; the result is a 0-based (rows, colList.Count) array. A position beyond the range's width
+    ''' leaves that column Nothing.
+    ''' </summary>
+    Private Function GetMergedValueByColumnsSingle(useValue2 As Boolean, colList As List(Of Integer)) As Object
+        Dim va As Object = GetMergedValue(useValue2)
+        If va Is Nothing Then Return Nothing
+        If Not TypeOf va Is Array Then
+            Dim one As Array = Array.CreateInstance(GetType(Object), {1, 1}, {1, 1})
+            one.SetValue(If(va Is DBNull.Value, Nothing, va), 1, 1)
+            va = one
+        End If
+        Dim arr As Array = CType(va, Array)
+        Dim rowCnt As Integer = arr.GetLength(0), colCnt As Integer = arr.GetLength(1)
+        Dim lbr As Integer = arr.GetLowerBound(0), lbc As Integer = arr.GetLowerBound(1)
+        Dim result(rowCnt - 1, colList.Count - 1) As Object
+        For ci As Integer = 0 To colList.Count - 1
+            Dim tc As Integer = colList(ci)
+            If tc < 1 OrElse tc > colCnt Then Continue For
+            For ri As Integer = 0 To rowCnt - 1
+                Dim v = arr.GetValue(lbr + ri, lbc + tc - 1)
+                result(ri, ci) = If(v Is DBNull.Value, Nothing, v)
+            Next
+        Next
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' Column-by-column read for ranges too large for one Value read: returns a 1-based (rowCount, colCount)
+    ''' array like GetMergedValue, DBNull turned into Nothing. Nothing if a column cannot be read.
+    ''' </summary>
+    Private Function ReadRangeByColumns(rng As Object, useValue2 As Boolean, rowCount As Integer, colCount As Integer) As Object
+        Dim result As Array = Array.CreateInstance(GetType(Object), {rowCount, colCount}, {1, 1})
+        Dim cols As Object = Nothing
+        Try
+            cols = rng.Columns
+            For c As Integer = 1 To colCount
+                Dim col As Object = cols.Item(c)
+                Dim cv As Object = If(useValue2, col.Value2, col.Value)
+                ReleaseComObjectInternal(col)
+                If TypeOf cv Is Array Then
+                    Dim ca As Array = CType(cv, Array)
+                    Dim lbr As Integer = ca.GetLowerBound(0), lbc As Integer = ca.GetLowerBound(1)
+                    For r As Integer = 1 To Math.Min(rowCount, ca.GetLength(0))
+                        Dim v = ca.GetValue(lbr + r - 1, lbc)
+                        result.SetValue(If(v Is DBNull.Value, Nothing, v), r, c)
+                    Next
+                ElseIf cv IsNot Nothing AndAlso cv IsNot DBNull.Value Then
+                    result.SetValue(cv, 1, c)
+                End If
+            Next
+            Return result
+        Catch ex As Exception
+            Console.WriteLine($"[ReadRangeByColumns] 异常: {ex.Message}")
+            Return Nothing
+        Finally
+            ReleaseComObjectInternal(cols)
+        End Try
+    End Function
+
 #End Region
 
 End Class
