@@ -197,7 +197,7 @@ Partial Public Class JsonCOM
     ''' <param name="recursive">是否递归排序所有层级，默认false</param>
     ''' <returns>排序后的JSON字符串</returns>
     Public Function SortPropertyNames(ByVal json As String, Optional ByVal ascending As Boolean = True,
-                                   Optional ByVal stringComparison As Integer = 0, Optional ByVal recursive As Boolean = False) As String
+                                   Optional ByVal stringComparison As Integer = 0, Optional ByVal recursive As Boolean = False) As String Implements IJsonCOM.SortPropertyNames
         Try
             Dim token As JToken = JToken.Parse(json)
 
@@ -272,7 +272,7 @@ Partial Public Class JsonCOM
     ''' <param name="nameOrder">属性名顺序数组</param>
     Public Function SortPropertyNamesByOrder(ByVal json As String, ByVal nameOrder As Object,
                                            Optional ByVal unmatchedPlacement As Integer = 0,
-                                           Optional ByVal recursive As Boolean = False) As String
+                                           Optional ByVal recursive As Boolean = False) As String Implements IJsonCOM.SortPropertyNamesByOrder
         Try
             ' This also rejects Nothing. The ArgumentException raised here is caught below and
             ' rethrown with the prefixed message.
@@ -377,7 +377,7 @@ Partial Public Class JsonCOM
     ''' <param name="stringComparison">字符串比较方式: 0=Ordinal(默认), 1=OrdinalIgnoreCase, 2=CurrentCulture, 3=CurrentCultureIgnoreCase</param>
     Public Function SortPropertyNamesByPrefix(ByVal json As String, ByVal prefixOrder As Object,
                                             Optional ByVal ascending As Boolean = True,
-                                            Optional ByVal stringComparison As Integer = 0) As String
+                                            Optional ByVal stringComparison As Integer = 0) As String Implements IJsonCOM.SortPropertyNamesByPrefix
         Try
             If Not TypeOf prefixOrder Is Array Then Throw New ArgumentException("prefixOrder 参数必须是数组")
             Dim arr As Array = DirectCast(prefixOrder, Array)
@@ -462,7 +462,7 @@ Partial Public Class JsonCOM
     ''' <param name="sortMode">排序模式: 0=常用字段优先(默认), 1=时间字段优先, 2=状态字段优先, 3=系统字段优先</param>
     ''' <param name="ascending">True=其余字段按升序排列</param>
     Public Function SmartSortPropertyNames(ByVal json As String, Optional ByVal sortMode As Integer = 0,
-                                         Optional ByVal ascending As Boolean = True) As String
+                                         Optional ByVal ascending As Boolean = True) As String Implements IJsonCOM.SmartSortPropertyNames
         Try
             Dim token As JToken = JToken.Parse(json)
             Dim orderList As List(Of String) = GetSmartOrder(sortMode)

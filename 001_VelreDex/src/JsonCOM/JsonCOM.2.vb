@@ -253,7 +253,7 @@ Namespace JsonCOM
 
         Public Function ParseJson(json As String, Optional fieldList As String = "",
                Optional No As Integer = 0, Optional bl As Boolean = False, Optional 行内分隔符 As String = vbTab, Optional 行间分隔符 As String = vbCrLf,
-           Optional No_0对象_1返一维11keys一维_2返二维21keys二维_3返一维嵌套列一维_4返COM对象_5返JsonObject_6返JsonArray As String = "") As Object
+           Optional No_0对象_1返一维11keys一维_2返二维21keys二维_3返一维嵌套列一维_4返COM对象_5返JsonObject_6返JsonArray As String = "") As Object Implements IJsonCOM.ParseJson
             Try
                 ' 1. 解析 JSON 为 JToken（支持对象和数组）
                 Dim baseToken As JToken = JToken.Parse(json)

@@ -28,10 +28,10 @@ Partial Public Class JsonCOM
     ''' - data.tags：["customer", "vip"]
     ''' - profile：{"level": 5, "vip": true}
     ''' </remarks>
-    Public Function Set_(json As String, path As String, value As String, Optional createIfMissing As Boolean = True, Optional forceString As Boolean = True, Optional modifyMode As Integer = 0) As String
+    Public Function Set_(json As String, path As String, value As String, Optional createIfMissing As Boolean = True, Optional forceString As Boolean = True, Optional modifyMode As Integer = 0) As String Implements IJsonCOM.Set_
         Return SetJsonValue(json, path, value, createIfMissing, forceString, modifyMode:=0)
     End Function
-    Public Function GetJsonValueTyped(json As String, path As String, typeName As String) As Object
+    Public Function GetJsonValueTyped(json As String, path As String, typeName As String) As Object Implements IJsonCOM.GetJsonValueTyped
         Dim strValue As String = GetJsonValue(json, path) ' 原有方法
 
         ' An empty string value also returns Nothing, never "".
@@ -106,7 +106,7 @@ Partial Public Class JsonCOM
     ''' </remarks>
     Public Function SetJsonValue(json As String, path As String, value As String,
                              Optional createIfMissing As Boolean = True,
-                             Optional forceString As Boolean = True, Optional modifyMode As Integer = 0) As String
+                             Optional forceString As Boolean = True, Optional modifyMode As Integer = 0) As String Implements IJsonCOM.SetJsonValue
         Try
             Dim jsonObject As JToken
             Dim jsonPath As String = path
@@ -176,7 +176,7 @@ Partial Public Class JsonCOM
     ''' </remarks>
     Public Function SetJsonValues(json As String, paths As String, values As Object,
                         Optional createIfMissing As Boolean = True,
-                        Optional forceString As Boolean = True, Optional modifyMode As Integer = 0) As String
+                        Optional forceString As Boolean = True, Optional modifyMode As Integer = 0) As String Implements IJsonCOM.SetJsonValues
         Try
             ' 解析路径列表
             Dim pathArray As String() = ParseFieldList(paths)
@@ -336,7 +336,7 @@ Partial Public Class JsonCOM
     ''' strictMatch=false(需要严格匹配的时候，才加上这个，否则不要加这个参数) 并且值赶超了路径下已存在的节点的时候，超出的部分将按顺序，添加成为新节点,同时也是加到路径下的
     ''' 所以不需要考虑节点的添加，而是节点的添加是框架自动处理的，我们不需要写代码 只需要添加值就行
     ''' </remarks>
-    Public Function SetJsonValuesToMatches(json As String, pathPattern As String, values As Object, Optional strictMatch As Boolean = False, Optional modifyMode As Integer = 0) As String
+    Public Function SetJsonValuesToMatches(json As String, pathPattern As String, values As Object, Optional strictMatch As Boolean = False, Optional modifyMode As Integer = 0) As String Implements IJsonCOM.SetJsonValuesToMatches
         Try
             ' 解析JSON
             Dim jsonObject As JToken = JToken.Parse(json)
@@ -411,7 +411,7 @@ Partial Public Class JsonCOM
                                       Optional startValue As Integer = 1,
                                       Optional step2 As Integer = 1,
                                       Optional overwrite As Boolean = False,
-                                      Optional forceString As Boolean = True) As String
+                                      Optional forceString As Boolean = True) As String Implements IJsonCOM.AddSequenceFieldToArray
         Try
             Dim jsonObject As JToken = JToken.Parse(json)
             Dim targetPath As String
@@ -601,7 +601,7 @@ Partial Public Class JsonCOM
     ''' <param name="json">JSON字符串</param>
     ''' <param name="pathPattern">路径模式</param>
     ''' <returns>清空后的JSON</returns>
-    Public Function ClearJsonValues(json As String, Optional pathPattern As String = "$") As String
+    Public Function ClearJsonValues(json As String, Optional pathPattern As String = "$") As String Implements IJsonCOM.ClearJsonValues
         Try
             Dim jsonObject As JToken = JToken.Parse(json)
 
@@ -660,7 +660,7 @@ Partial Public Class JsonCOM
     ''' 3. 删除整个数组：users → 完全删除users字段
     ''' 4. 删除对象属性：config.enabled → 删除enabled字段
     ''' </remarks>
-    Public Function DeleteJsonValue(json As String, paths As String) As String
+    Public Function DeleteJsonValue(json As String, paths As String) As String Implements IJsonCOM.DeleteJsonValue
         Try
             ' ① 解析JSON
             Dim jsonObject As JToken = JToken.Parse(json)
@@ -743,7 +743,7 @@ Partial Public Class JsonCOM
     ''' <param name="json">JSON字符串</param>
     ''' <param name="path">路径</param>
     ''' <returns>路径是否存在</returns>
-    Public Function ExistsPath(json As String, path As String) As Boolean
+    Public Function ExistsPath(json As String, path As String) As Boolean Implements IJsonCOM.ExistsPath
         Try
             Dim jsonObject As JToken = JToken.Parse(json)
             Dim jsonPath As String = path

@@ -128,7 +128,7 @@ Partial Public Class JsonCOM
     '''   - 空字符串''或""表示占位，表示跳过该位置
     '''   - 多个连续的分隔符如｜｜或;;;;表示多个占位
     ''' </summary>
-    Public Function PlaceHolderFields(fieldList As String, Optional PlaceHolder As Boolean = True) As String()
+    Public Function PlaceHolderFields(fieldList As String, Optional PlaceHolder As Boolean = True) As String() Implements IJsonCOM.PlaceHolderFields
         If String.IsNullOrWhiteSpace(fieldList) Then
             Return New String() {}
         End If

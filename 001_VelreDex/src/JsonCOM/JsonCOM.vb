@@ -29,7 +29,7 @@ Namespace JsonCOM
         Private Shared _cacheC_Json As Object = ""
         Private Shared _cacheC_Tag As String = ""
 
-        Public Function Version() As String
+        Public Function Version() As String Implements IJsonCOM.Version
             Return "2026-08-02-02"
         End Function
 
@@ -37,7 +37,7 @@ Namespace JsonCOM
         'to_ 参数一处能选所有类型
         '避免函数过多、命名歧义
 #Region "universal_json_to"
-        Public Function JsonTo(ByVal json As String, Optional ByVal to_ As String = "dict", Optional ByVal fieldList As String = "") As Object
+        Public Function JsonTo(ByVal json As String, Optional ByVal to_ As String = "dict", Optional ByVal fieldList As String = "") As Object Implements IJsonCOM.JsonTo
             Try
                 ' Null or empty input returns Nothing instead of throwing. Text made only of
                 ' whitespace still goes on to the converter.
@@ -89,7 +89,7 @@ Namespace JsonCOM
         '具体功能如下：
 
         '核心功能：将任意支持的 VBA/COM 数据结构序列化为 JSON 字符串。
-        Public Function JsonFrom(ByVal data As Object, Optional ByVal from_ As String = "") As String
+        Public Function JsonFrom(ByVal data As Object, Optional ByVal from_ As String = "") As String Implements IJsonCOM.JsonFrom
             Try
                 ' DBNull serializes the same as Nothing.
                 If data Is Nothing OrElse IsDBNull(data) Then Return "null"

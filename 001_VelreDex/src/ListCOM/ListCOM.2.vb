@@ -6,25 +6,25 @@ Namespace ListCOM
     Partial Public Class ListCOM
         Implements IListCOM, IEnumerable
 
-        Public Function IndexOf(item As Object) As Integer
+        Public Function IndexOf(item As Object) As Integer Implements IListCOM.IndexOf
             SyncLock _sync
                 Return _list.IndexOf(item)
             End SyncLock
         End Function
 
-        Public Function LastIndexOf(item As Object) As Integer
+        Public Function LastIndexOf(item As Object) As Integer Implements IListCOM.LastIndexOf
             SyncLock _sync
                 Return _list.LastIndexOf(item)
             End SyncLock
         End Function
 
-        Public Function Contains(item As Object) As Boolean
+        Public Function Contains(item As Object) As Boolean Implements IListCOM.Contains
             ' Goes through IndexOf, so the check holds the lock and uses the same default
             ' equality.
             Return IndexOf(item) >= 0
         End Function
 
-        Public Function Values(Optional lowerBound As Integer = 0) As Object
+        Public Function Values(Optional lowerBound As Integer = 0) As Object Implements IListCOM.Values
 
             SyncLock _sync
                 ' lowerBound 0 returns a zero-based copy of the items.
@@ -185,7 +185,7 @@ Namespace ListCOM
         ''' 將列表轉成dataframe (將列表內的每行資料視為一個值 該值是個list)
         ''' </summary>
         ''' <returns></returns>
-        Public Function ToDataframeFromDictCOM() As DataFrameCOM.IDataFrameCOM
+        Public Function ToDataframeFromDictCOM() As DataFrameCOM.IDataFrameCOM Implements IListCOM.ToDataframeFromDictCOM
             If Me.Count = 0 Then Return New DataFrameCOM.DataFrameCOM()
 
             Dim validObjects As New List(Of Object)() ' 儲存符合條件的物件
@@ -484,7 +484,7 @@ Namespace ListCOM
         ''' </summary>
         ''' <param name="baseIndex">起始索引</param>
         ''' <returns>合併所有數據的2D array</returns>
-        Public Function ToMerged2DArray(Optional baseIndex As Integer = 1) As Object(,)
+        Public Function ToMerged2DArray(Optional baseIndex As Integer = 1) As Object(,) Implements IListCOM.ToMerged2DArray
             If _list Is Nothing OrElse _list.Count = 0 Then
                 Return CType(Array.CreateInstance(GetType(Object), New Integer() {0, 0}, New Integer() {baseIndex, baseIndex}), Object(,))
             End If
@@ -615,7 +615,7 @@ Namespace ListCOM
         ''' <param name="hasHeader">第一行是否作為列頭</param>
         ''' <param name="baseIndex">起始索引</param>
         ''' <returns>DataFrame 對象</returns>
-        Public Function ToMergedDataFrameCOM(Optional hasHeader As Boolean = False, Optional baseIndex As Integer = 1) As DataFrameCOM.IDataFrameCOM
+        Public Function ToMergedDataFrameCOM(Optional hasHeader As Boolean = False, Optional baseIndex As Integer = 1) As DataFrameCOM.IDataFrameCOM Implements IListCOM.ToMergedDataFrameCOM
             If _list Is Nothing OrElse _list.Count = 0 Then
                 Return New DataFrameCOM.DataFrameCOM()
             End If
@@ -801,7 +801,7 @@ Namespace ListCOM
         ''' </summary>
         ''' <param name="vbaArray">VBA的二維數組 (Object(,))</param>
         ''' <returns>嵌套結構的ListCOM</returns>
-        Public Function From2DArray(vbaArray As Object) As ListCOM
+        Public Function From2DArray(vbaArray As Object) As ListCOM Implements IListCOM.From2DArray
             ' Builds one ListCOM per array row from the argument only, not from this instance's
             ' items. Rows and columns are walked from their real lower bounds, so 1-based VBA
             ' ranges keep their order.
@@ -861,7 +861,7 @@ Namespace ListCOM
         ''' 將 ListCOM 轉換為 Microsoft.VisualBasic.Collection
         ''' </summary>
         ''' <returns>轉換後的 Collection 物件</returns>
-        Public Function ToCollection() As Object
+        Public Function ToCollection() As Object Implements IListCOM.ToCollection
             ' Any exception during the copy returns Nothing instead of reaching the caller. The
             ' Collection is 1-based, so _list(0) becomes item 1.
             Try
@@ -880,7 +880,7 @@ Namespace ListCOM
             End Try
         End Function
 
-        Public Function ToArrayOfStrings(Optional nullPlaceholder As String = "") As String()
+        Public Function ToArrayOfStrings(Optional nullPlaceholder As String = "") As String() Implements IListCOM.ToArrayOfStrings
             SyncLock _sync
                 Dim itemCount = _list.Count
                 ' An empty list returns a zero-length array, never Nothing.
@@ -902,7 +902,7 @@ Namespace ListCOM
             End SyncLock
         End Function
 
-        Public Function Reverse() As ListCOM
+        Public Function Reverse() As ListCOM Implements IListCOM.Reverse
             SyncLock _sync
                 _list.Reverse()
             End SyncLock
@@ -910,7 +910,7 @@ Namespace ListCOM
             Return Me 'for COM call
         End Function
 
-        Public Function Reverse(index As Integer, count As Integer) As ListCOM
+        Public Function Reverse(index As Integer, count As Integer) As ListCOM Implements IListCOM.Reverse
             SyncLock _sync
                 ' List.Reverse throws ArgumentOutOfRangeException for a negative index or count,
                 ' and ArgumentException when index + count passes the end.
@@ -919,7 +919,7 @@ Namespace ListCOM
             Return Me
         End Function
 
-        Public Function Sort() As ListCOM
+        Public Function Sort() As ListCOM Implements IListCOM.Sort
             SyncLock _sync
                 Try
                     ' The default comparer makes Sort throw InvalidOperationException when two

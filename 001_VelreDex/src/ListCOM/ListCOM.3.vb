@@ -18,7 +18,7 @@ Namespace ListCOM
         End Function
 
 
-        Public Function Sort(ByVal comparer As Object, ByVal descending As Object) As ListCOM Implements IListCOM.Sort2
+        Public Function Sort(ByVal comparer As Object, ByVal descending As Object) As ListCOM Implements IListCOM.Sort
 
             ' Nothing, Missing or a value that does not convert gives ascending order.
             Dim isReverse As Boolean = ConvertToBool(descending, False)
@@ -41,7 +41,7 @@ Namespace ListCOM
             Return Me.Sort(Nothing, True)
         End Function
 
-        Public Function SortDescending(ByVal comparer As Object) As ListCOM Implements IListCOM.SortDescending2
+        Public Function SortDescending(ByVal comparer As Object) As ListCOM Implements IListCOM.SortDescending
             Return Me.Sort(comparer, True)
         End Function
 
@@ -49,7 +49,7 @@ Namespace ListCOM
             Return SortOn(keySelector, False)
         End Function
 
-        Public Function SortOn(ByVal keySelector As Object, ByVal descending As Object) As ListCOM Implements IListCOM.SortOn2
+        Public Function SortOn(ByVal keySelector As Object, ByVal descending As Object) As ListCOM Implements IListCOM.SortOn
 
             ' isReverse reaches only PropertyComparer. Without a property name, the default sort
             ' is always ascending.
@@ -81,7 +81,7 @@ Namespace ListCOM
             Return SortBy(Nothing, textFunc, textFuncParam, False)
         End Function
 
-        Public Function SortBy(ByVal keySelector As Object, ByVal textFunc As String, ByVal textFuncParam As Object, ByVal descending As Object) As ListCOM Implements IListCOM.SortBy2
+        Public Function SortBy(ByVal keySelector As Object, ByVal textFunc As String, ByVal textFuncParam As Object, ByVal descending As Object) As ListCOM Implements IListCOM.SortBy
 
             Dim isReverse As Boolean = ConvertToBool(descending, False)
             Dim propName As String = ConvertToString(keySelector, Nothing)
@@ -143,7 +143,7 @@ Namespace ListCOM
         End Function
 
         '调用前必须排序,不然返回的不是正确值,需要自己排序
-        Public Function BinarySearch(ByVal index As Integer, ByVal count As Integer, ByVal item As Object, ByVal comparer As Object) As Integer Implements IListCOM.BinarySearch2
+        Public Function BinarySearch(ByVal index As Integer, ByVal count As Integer, ByVal item As Object, ByVal comparer As Object) As Integer Implements IListCOM.BinarySearch
 
             SyncLock _sync
                 ' index and count must lie inside the list, and the list must be sorted with the
@@ -161,7 +161,7 @@ Namespace ListCOM
         ''' <summary>
         ''' 支持一维二维数组,ListCOM,逗号分隔的字符串,单值
         ''' </summary>
-        Public Function AddRange(ByVal items As Object, Optional ByVal trimItems As Boolean = False, Optional ByVal removeEmpty As Boolean = False, Optional ByVal Distinct As Boolean = False, Optional ByVal colIndex As Integer = 0, Optional 支持一维二维数组_ListCOM_逗号分隔字符串_单值 As String = "") As ListCOM
+        Public Function AddRange(ByVal items As Object, Optional ByVal trimItems As Boolean = False, Optional ByVal removeEmpty As Boolean = False, Optional ByVal Distinct As Boolean = False, Optional ByVal colIndex As Integer = 0, Optional 支持一维二维数组_ListCOM_逗号分隔字符串_单值 As String = "") As ListCOM Implements IListCOM.AddRange
 
             Dim src As Object() = Nothing
 
@@ -647,7 +647,7 @@ Namespace ListCOM
 
 #End Region
 
-        Public Function ExportArrayToExcel(ByVal arrayData As Object, ByVal startCell As Object, Optional ByVal clearRange As Boolean = False, Optional ByVal transpose As Boolean = False) As Boolean
+        Public Function ExportArrayToExcel(ByVal arrayData As Object, ByVal startCell As Object, Optional ByVal clearRange As Boolean = False, Optional ByVal transpose As Boolean = False) As Boolean Implements IListCOM.ExportArrayToExcel
             Dim exporter As New ArrayCOM.ArrayCOM()
             Return exporter.ExportArrayToExcel(arrayData, startCell, clearRange, transpose)
         End Function

@@ -19,7 +19,7 @@ Partial Public Class ListCOM
                                   Optional byRow As Boolean = True,
                                   Optional trimItems As Boolean = False,
                                   Optional removeEmpty As Boolean = False,
-                                  Optional Distinct As Boolean = False) As ListCOM
+                                  Optional Distinct As Boolean = False) As ListCOM Implements IListCOM.AddRange2DAsDicts
         If array2D Is Nothing Then Return Me
 
         ' 验证二维数组
@@ -320,7 +320,7 @@ Partial Public Class ListCOM
     ''' <summary>
     ''' Unlike AddString, blank input throws instead of returning Me.
     ''' </summary>
-    Public Function AddJSON(jsonString As String, Optional trimItems As Boolean = False, Optional removeEmpty As Boolean = False, Optional Distinct As Boolean = False) As ListCOM
+    Public Function AddJSON(jsonString As String, Optional trimItems As Boolean = False, Optional removeEmpty As Boolean = False, Optional Distinct As Boolean = False) As ListCOM Implements IListCOM.AddJSON
         If String.IsNullOrWhiteSpace(jsonString) Then
             Throw New ArgumentNullException(NameOf(jsonString))
         End If
@@ -374,7 +374,7 @@ Partial Public Class ListCOM
                          Optional delimiter As String = ",",
                          Optional trimItems As Boolean = True,
                          Optional removeEmpty As Boolean = True,
-                         Optional Distinct As Boolean = False) As ListCOM
+                         Optional Distinct As Boolean = False) As ListCOM Implements IListCOM.AddString
         If String.IsNullOrEmpty(str) Then Return Me
 
         If String.IsNullOrEmpty(delimiter) Then
@@ -469,7 +469,7 @@ Partial Public Class ListCOM
 
 #Region "数组/容器/操作数组重构"
 
-    Public Sub CopyTo(array As Object, index As Integer)
+    Public Sub CopyTo(array As Object, index As Integer) Implements IListCOM.CopyTo
         SyncLock _sync
             ' array must be an Object(), the shape of a COM Variant array; any other array type
             ' fails the cast. index is the 0-based start position in it.
@@ -477,7 +477,7 @@ Partial Public Class ListCOM
         End SyncLock
     End Sub
 
-    Public Function Clone() As ListCOM
+    Public Function Clone() As ListCOM Implements IListCOM.Clone
         Dim result As New ListCOM()
         SyncLock _sync
             If _list IsNot Nothing Then
@@ -490,7 +490,7 @@ Partial Public Class ListCOM
         Return result
     End Function
 
-    Public Function Merge(otherList As ListCOM, Optional skipDuplicates As Boolean = False) As ListCOM
+    Public Function Merge(otherList As ListCOM, Optional skipDuplicates As Boolean = False) As ListCOM Implements IListCOM.Merge
         If otherList Is Nothing Then Return Me
         SyncLock _sync
             ' Count is read once, so merging a list into itself doubles it instead of looping
@@ -514,7 +514,7 @@ Partial Public Class ListCOM
         End SyncLock
     End Function
 
-    Public Function Flatten(Optional recursive As Boolean = False) As ListCOM
+    Public Function Flatten(Optional recursive As Boolean = False) As ListCOM Implements IListCOM.Flatten
         Dim result As New ListCOM()
         SyncLock _sync
             ' Without recursive only one level is opened: {1, {2, {3}}} gives {1, 2, {3}}. With
@@ -561,7 +561,7 @@ Partial Public Class ListCOM
 #End Region
 
 #Region "数组/容器/操作数组/拆分"
-    Public Function GetRange(index As Integer, count As Integer, Optional takeNot As Boolean = False) As ListCOM
+    Public Function GetRange(index As Integer, count As Integer, Optional takeNot As Boolean = False) As ListCOM Implements IListCOM.GetRange
         SyncLock _sync
             If takeNot Then
                 Dim res As New ListCOM
@@ -584,7 +584,7 @@ Partial Public Class ListCOM
         End SyncLock
     End Function
 
-    Public Function RemoveRange(index As Integer, count As Integer) As ListCOM
+    Public Function RemoveRange(index As Integer, count As Integer) As ListCOM Implements IListCOM.RemoveRange
         SyncLock _sync
             ' The index is 0-based here, unlike the 1-based column methods.
             _list.RemoveRange(index, count)
@@ -592,7 +592,7 @@ Partial Public Class ListCOM
         End SyncLock
     End Function
 
-    Public Function ExtractColumn(source As Object, columnIndex As Integer) As ListCOM
+    Public Function ExtractColumn(source As Object, columnIndex As Integer) As ListCOM Implements IListCOM.ExtractColumn
         Dim result As New ListCOM()
 
         If source Is Nothing OrElse source Is System.Reflection.Missing.Value OrElse columnIndex < 1 Then
@@ -648,7 +648,7 @@ Partial Public Class ListCOM
     ''' Returns a new ListCOM of new row lists holding the same values; this list is left unchanged.
     ''' Only the first row is checked, and other non-ListCOM rows become padded empty rows.
     ''' </summary>
-    Public Function SetColumn(colIndex As Integer, columnData As Object) As ListCOM
+    Public Function SetColumn(colIndex As Integer, columnData As Object) As ListCOM Implements IListCOM.SetColumn
         Try
             If Me.Count = 0 Then
                 Throw New ArgumentException("当前 ListCOM 不能为空")
@@ -728,7 +728,7 @@ Partial Public Class ListCOM
     ''' <param name="count">插入列数。</param>
     ''' <param name="fillValue">插入列的默认值（默认为 Nothing）。</param>
     ''' <returns>插入后的 ListCOM</returns>
-    Public Function InsertColumns(colIndex As Integer, count As Integer, Optional fillValue As Object = Nothing) As ListCOM
+    Public Function InsertColumns(colIndex As Integer, count As Integer, Optional fillValue As Object = Nothing) As ListCOM Implements IListCOM.InsertColumns
         Try
             If Me.Count = 0 Then
                 Throw New ArgumentException("当前 ListCOM 不能为空")
@@ -829,7 +829,7 @@ Partial Public Class ListCOM
 #End Region
 
 #Region "数组/容器/操作数组/ListBox列表集合.items"
-    Public Function UnpackListBoxLists(lists As ListCOM) As ListCOM
+    Public Function UnpackListBoxLists(lists As ListCOM) As ListCOM Implements IListCOM.UnpackListBoxLists
         Dim result As New ListCOM()
         If lists Is Nothing OrElse lists.Count = 0 Then Return result
 
@@ -852,7 +852,7 @@ Partial Public Class ListCOM
         Return result
     End Function
 
-    Public Function PackToListBoxLists(lists As ListCOM) As ListCOM
+    Public Function PackToListBoxLists(lists As ListCOM) As ListCOM Implements IListCOM.PackToListBoxLists
         Dim result As New ListCOM()
         If lists Is Nothing OrElse lists.Count = 0 Then Return result
 

@@ -16,7 +16,7 @@ Namespace ListCOM
         ''' ¤param masterIndex Long ComListCOM中作为排序主列的索引，从0开始，默认为0(第一列)指定主索引可调整排序的优先级例如排序后列1的索引仍为0
         ''' ¤param descending Boolean ComTrue降序假为升序
         ''' ¤return ListCOM ComListCOM排序后的ListCOM
-        Public Function SyncSortListBoxLists(ByVal lists As ListCOM, Optional ByVal masterIndex As Integer = 0, Optional ByVal descending As Boolean = False) As ListCOM
+        Public Function SyncSortListBoxLists(ByVal lists As ListCOM, Optional ByVal masterIndex As Integer = 0, Optional ByVal descending As Boolean = False) As ListCOM Implements IListCOM.SyncSortListBoxLists
 
             ' 检查参数㊚选满足条件时，才允许排序
             If lists Is Nothing OrElse lists.Count = 0 Then
@@ -98,7 +98,7 @@ Namespace ListCOM
         ''' ¤param searchText String Com主列中要搜索的文本包含即可确定
         ''' ¤param excludeMode Boolean ComTrue表示排除包含searchText的行假表示只保留包含searchText的行
         ''' ¤return ListCOM ComListCOM筛选后的ListCOM如果输入无效，返回空的ListCOM
-        Public Function SyncFilterListBoxLists(ByVal lists As ListCOM, Optional ByVal masterIndex As Integer = 0, Optional ByVal searchText As String = "", Optional ByVal excludeMode As Boolean = True) As ListCOM
+        Public Function SyncFilterListBoxLists(ByVal lists As ListCOM, Optional ByVal masterIndex As Integer = 0, Optional ByVal searchText As String = "", Optional ByVal excludeMode As Boolean = True) As ListCOM Implements IListCOM.SyncFilterListBoxLists
 
             ' Invalid input gives a new empty ListCOM, as in SyncSortListBoxLists.
             If lists Is Nothing OrElse lists.Count = 0 Then Return New ListCOM()
@@ -155,7 +155,7 @@ Namespace ListCOM
 
 #Region "_变体扩展方法"
 
-        Public Function _ForEach(ByVal action As Object) As ListCOM
+        Public Function _ForEach(ByVal action As Object) As ListCOM Implements IListCOM._ForEach
             SyncLock _sync
                 ' The callback runs while _sync is held and _list is being enumerated. If it adds
                 ' or removes items of this list, the List enumerator throws. Any object with a
@@ -170,7 +170,7 @@ Namespace ListCOM
             End SyncLock
         End Function
 
-        Public Function _TrueForAll(ByVal match As Object) As Boolean
+        Public Function _TrueForAll(ByVal match As Object) As Boolean Implements IListCOM._TrueForAll
             SyncLock _sync
                 For Each item2 As Object In _list
                     ' The callback result goes through CBool, so it must return something
@@ -186,18 +186,18 @@ Namespace ListCOM
             End SyncLock
         End Function
 
-        Public Function _Exists(ByVal match As Object) As Boolean
+        Public Function _Exists(ByVal match As Object) As Boolean Implements IListCOM._Exists
             ' _FindIndex scans the whole list, from 0 to Count - 1.
             Return _FindIndex(match) >= 0
         End Function
 
-        Public Function _Find(ByVal match As Object) As Object
+        Public Function _Find(ByVal match As Object) As Object Implements IListCOM._Find
             Dim idx As Integer = _FindIndex(match)
             ' Nothing is returned both when no item matches and when the matching item is Nothing.
             Return If(idx >= 0, Me(idx), Nothing)
         End Function
 
-        Public Function _FindAll(ByVal match As Object) As ListCOM
+        Public Function _FindAll(ByVal match As Object) As ListCOM Implements IListCOM._FindAll
             Dim result As New ListCOM()
 
             SyncLock _sync
@@ -214,7 +214,7 @@ Namespace ListCOM
             Return result
         End Function
 
-        Public Function _FindIndex(ByVal match As Object) As Integer
+        Public Function _FindIndex(ByVal match As Object) As Integer Implements IListCOM._FindIndex
             Return _FindIndex(0, Count, match)
         End Function
 
@@ -237,12 +237,12 @@ Namespace ListCOM
             End SyncLock
         End Function
 
-        Public Function _FindLast(ByVal match As Object) As Object
+        Public Function _FindLast(ByVal match As Object) As Object Implements IListCOM._FindLast
             Dim idx As Integer = _FindLastIndex(match)
             Return If(idx >= 0, Me(idx), Nothing)
         End Function
 
-        Public Function _FindLastIndex(ByVal match As Object) As Integer
+        Public Function _FindLastIndex(ByVal match As Object) As Integer Implements IListCOM._FindLastIndex
             ' On an empty list this is (-1, 0), so the loop does not run and -1 is returned.
             Return _FindLastIndex(Count - 1, Count, match)
         End Function
@@ -265,7 +265,7 @@ Namespace ListCOM
             End SyncLock
         End Function
 
-        Public Function _RemoveAll(ByVal match As Object) As Integer
+        Public Function _RemoveAll(ByVal match As Object) As Integer Implements IListCOM._RemoveAll
             Dim removedCount As Integer = 0
 
             SyncLock _sync
@@ -286,7 +286,7 @@ Namespace ListCOM
             Return removedCount
         End Function
 
-        Public Function AsEnumerable() As Object
+        Public Function AsEnumerable() As Object Implements IListCOM.AsEnumerable
             ' LINQ AsEnumerable hands back _list itself, so later changes show through, and
             ' reading it does not take _sync.
             Return _list.AsEnumerable()
@@ -338,7 +338,7 @@ Namespace ListCOM
 
 #Region "ToJson 方法"
 
-        Public Function ToJson(Optional ByVal formatted As Boolean = False) As String
+        Public Function ToJson(Optional ByVal formatted As Boolean = False) As String Implements IListCOM.ToJson
             SyncLock _sync
                 Dim arr As New Newtonsoft.Json.Linq.JArray()
 
@@ -419,7 +419,7 @@ Namespace ListCOM
         ''' <summary>
         ''' 提供 IEnumerable 接口的 GetEnumerator 方法用于 VBA 的 For Each 循环
         ''' </summary>
-        Public Function GetEnumerator() As Object
+        Public Function GetEnumerator() As Object Implements IListCOM.GetEnumerator
             ' The enumerator is created over _list without taking _sync.
             Return New ListEnum(_list)
         End Function
@@ -442,7 +442,7 @@ Namespace ListCOM
         ''' ¤param trimItems ComTrue表示去除每个元素首尾的空白
         ''' ¤param removeEmpty ComTrue表示移除空元素
         ''' ¤return ListCOM ComListCOM包含两个集合的所有不重复元素
-        Public Function Union(ByVal other As ListCOM, Optional ByVal ignoreCase As Boolean = False, Optional ByVal trimItems As Boolean = False, Optional ByVal removeEmpty As Boolean = False) As ListCOM
+        Public Function Union(ByVal other As ListCOM, Optional ByVal ignoreCase As Boolean = False, Optional ByVal trimItems As Boolean = False, Optional ByVal removeEmpty As Boolean = False) As ListCOM Implements IListCOM.Union
             If other Is Nothing Then Throw New ArgumentNullException("other")
 
             Dim result2 As New ListCOM()
@@ -487,7 +487,7 @@ Namespace ListCOM
         ''' ¤param trimItems ComTrue表示去除每个元素首尾的空白
         ''' ¤param removeEmpty ComTrue表示移除空元素
         ''' ¤return ListCOM ComListCOM包含两个集合都存在的所有元素
-        Public Function Intersect(ByVal other As ListCOM, Optional ByVal ignoreCase As Boolean = False, Optional ByVal trimItems As Boolean = False, Optional ByVal removeEmpty As Boolean = False) As ListCOM
+        Public Function Intersect(ByVal other As ListCOM, Optional ByVal ignoreCase As Boolean = False, Optional ByVal trimItems As Boolean = False, Optional ByVal removeEmpty As Boolean = False) As ListCOM Implements IListCOM.Intersect
             If other Is Nothing Then Throw New ArgumentNullException("other")
 
             Dim result2 As New ListCOM()
@@ -572,7 +572,7 @@ Namespace ListCOM
         ''' ¤param trimItems ComTrue表示去除每个元素首尾的空白
         ''' ¤param removeEmpty ComTrue表示移除空元素
         ''' ¤return ListCOM ComListCOM包含在当前集合中但不在目标集合中的元素
-        Public Function Except(ByVal other As ListCOM, Optional ByVal ignoreCase As Boolean = False, Optional ByVal trimItems As Boolean = False, Optional ByVal removeEmpty As Boolean = False) As ListCOM
+        Public Function Except(ByVal other As ListCOM, Optional ByVal ignoreCase As Boolean = False, Optional ByVal trimItems As Boolean = False, Optional ByVal removeEmpty As Boolean = False) As ListCOM Implements IListCOM.Except
             If other Is Nothing Then Throw New ArgumentNullException("other")
 
             Dim result2 As New ListCOM()
@@ -641,7 +641,7 @@ Namespace ListCOM
         ''' ¤param trimItems ComTrue表示去除每个元素首尾的空白
         ''' ¤param removeEmpty ComTrue表示移除空元素
         ''' ¤return ListCOM ComListCOM包含只在一个集合中出现的所有元素
-        Public Function SymmetricExcept(ByVal other As ListCOM, Optional ByVal ignoreCase As Boolean = False, Optional ByVal trimItems As Boolean = False, Optional ByVal removeEmpty As Boolean = False) As ListCOM
+        Public Function SymmetricExcept(ByVal other As ListCOM, Optional ByVal ignoreCase As Boolean = False, Optional ByVal trimItems As Boolean = False, Optional ByVal removeEmpty As Boolean = False) As ListCOM Implements IListCOM.SymmetricExcept
             If other Is Nothing Then Throw New ArgumentNullException("other")
 
             ' 对称差等于两者差集的并集
@@ -660,7 +660,7 @@ Namespace ListCOM
         ''' ¤param other ComListCOM要检查的目标集合
         ''' ¤param ignoreCase ComTrue表示忽略大小写（仅对字符串有效）
         ''' ¤return Boolean ComTrue表示当前集合的所有元素都在目标集合中否则返回False
-        Public Function IsSubsetOf(ByVal other As ListCOM, Optional ByVal ignoreCase As Boolean = False) As Boolean
+        Public Function IsSubsetOf(ByVal other As ListCOM, Optional ByVal ignoreCase As Boolean = False) As Boolean Implements IListCOM.IsSubsetOf
             If other Is Nothing Then Throw New ArgumentNullException("other")
 
             ' Returning here also means an empty list is a subset even of an empty other.
@@ -684,7 +684,7 @@ Namespace ListCOM
         ''' ¤param other ComListCOM要检查的目标集合
         ''' ¤param ignoreCase ComTrue表示忽略大小写（仅对字符串有效）
         ''' ¤return Boolean ComTrue表示目标集合的所有元素都在当前集合中否则返回False
-        Public Function IsSupersetOf(ByVal other As ListCOM, Optional ByVal ignoreCase As Boolean = False) As Boolean
+        Public Function IsSupersetOf(ByVal other As ListCOM, Optional ByVal ignoreCase As Boolean = False) As Boolean Implements IListCOM.IsSupersetOf
             If other Is Nothing Then Throw New ArgumentNullException("other")
 
             Return other.IsSubsetOf(Me, ignoreCase)
@@ -696,7 +696,7 @@ Namespace ListCOM
         ''' ¤param other ComListCOM要检查的目标集合
         ''' ¤param ignoreCase ComTrue表示忽略大小写（仅对字符串有效）
         ''' ¤return Boolean ComTrue表示两个集合至少有一个共同元素否则返回False
-        Public Function Overlaps(ByVal other As ListCOM, Optional ByVal ignoreCase As Boolean = False) As Boolean
+        Public Function Overlaps(ByVal other As ListCOM, Optional ByVal ignoreCase As Boolean = False) As Boolean Implements IListCOM.Overlaps
             If other Is Nothing Then Throw New ArgumentNullException("other")
 
             SyncLock _sync
@@ -718,7 +718,7 @@ Namespace ListCOM
         ''' ¤param other ComListCOM要比较的目标集合
         ''' ¤param ignoreCase ComTrue表示忽略大小写（仅对字符串有效）
         ''' ¤return Boolean ComTrue表示两个集合包含完全相同的元素内容否则返回False
-        Public Function SetEquals(ByVal other As ListCOM, Optional ByVal ignoreCase As Boolean = False) As Boolean
+        Public Function SetEquals(ByVal other As ListCOM, Optional ByVal ignoreCase As Boolean = False) As Boolean Implements IListCOM.SetEquals
             If other Is Nothing Then Return False
 
             ' Duplicates and order are ignored, so [a, a, b] equals [b, a]. Two empty lists are

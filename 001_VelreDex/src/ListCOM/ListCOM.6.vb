@@ -9,7 +9,7 @@ Partial Public Class ListCOM
     ''' 判断一个对象是否为"标量"(或自 ListCOM/Array/Dictionary 等以外的非集合对象)
     ''' null 视为非标量
     ''' </summary>
-    Public Function IsScalarValue(ByVal obj As Object) As Boolean
+    Public Function IsScalarValue(ByVal obj As Object) As Boolean Implements IListCOM.IsScalarValue
 
         ' null/Nothing 被认为是非标量
         If obj Is Nothing Then Return False
@@ -39,7 +39,7 @@ Partial Public Class ListCOM
     ''' example, 5 with "A-" becomes "A-5". Nothing items stay Nothing. An empty prefix returns
     ''' before ValidateAllScalar runs.
     ''' </summary>
-    Public Function TextPadLeft(prefix As String) As ListCOM
+    Public Function TextPadLeft(prefix As String) As ListCOM Implements IListCOM.TextPadLeft
         If String.IsNullOrEmpty(prefix) Then Return Me
         ValidateAllScalar()
         Dim cnt As Integer = _list.Count - 1
@@ -56,7 +56,7 @@ Partial Public Class ListCOM
     ''' Mirrors TextPadLeft. Non-Nothing items become strings with the suffix appended, and an empty
     ''' suffix returns before validation.
     ''' </summary>
-    Public Function TextPadRight(suffix As String) As ListCOM
+    Public Function TextPadRight(suffix As String) As ListCOM Implements IListCOM.TextPadRight
         If String.IsNullOrEmpty(suffix) Then Return Me
         ValidateAllScalar()
         Dim cnt As Integer = _list.Count - 1
@@ -71,7 +71,7 @@ Partial Public Class ListCOM
     ''' Removes at most one leading occurrence. For example, "aab" with target "a" becomes "ab". The
     ''' comparison is ordinal, so no culture rules apply.
     ''' </summary>
-    Public Function TextRemoveLeft(target As String, Optional ignoreCase As Boolean = False) As ListCOM
+    Public Function TextRemoveLeft(target As String, Optional ignoreCase As Boolean = False) As ListCOM Implements IListCOM.TextRemoveLeft
         If String.IsNullOrEmpty(target) Then Return Me
         ValidateAllScalar()
         Dim comp As StringComparison = If(ignoreCase, StringComparison.OrdinalIgnoreCase, StringComparison.Ordinal)
@@ -93,7 +93,7 @@ Partial Public Class ListCOM
     ''' Removes at most one trailing occurrence. For example, "file.txt.txt" with ".txt" becomes
     ''' "file.txt".
     ''' </summary>
-    Public Function TextRemoveRight(target As String, Optional ignoreCase As Boolean = False) As ListCOM
+    Public Function TextRemoveRight(target As String, Optional ignoreCase As Boolean = False) As ListCOM Implements IListCOM.TextRemoveRight
         If String.IsNullOrEmpty(target) Then Return Me
         ValidateAllScalar()
         Dim comp As StringComparison = If(ignoreCase, StringComparison.OrdinalIgnoreCase, StringComparison.Ordinal)
@@ -114,7 +114,7 @@ Partial Public Class ListCOM
     ''' "abab" with "ab" becomes "ab" and then "". A bare "ab" becomes "", and the suffix test then
     ''' fails because the length is 0.
     ''' </summary>
-    Public Function TextRemoveTrim(target As String, Optional ignoreCase As Boolean = False) As ListCOM
+    Public Function TextRemoveTrim(target As String, Optional ignoreCase As Boolean = False) As ListCOM Implements IListCOM.TextRemoveTrim
         If String.IsNullOrEmpty(target) Then Return Me
         ValidateAllScalar()
         Dim comp As StringComparison = If(ignoreCase, StringComparison.OrdinalIgnoreCase, StringComparison.Ordinal)
@@ -139,7 +139,7 @@ Partial Public Class ListCOM
     ''' Cuts count characters from the start, or from the end when fromStart is False. "abcdef" with
     ''' count 2 gives "cdef" or "abcd". A count of zero or less leaves the list alone.
     ''' </summary>
-    Public Function TextTrimLength(count As Integer, Optional fromStart As Boolean = True) As ListCOM
+    Public Function TextTrimLength(count As Integer, Optional fromStart As Boolean = True) As ListCOM Implements IListCOM.TextTrimLength
         If count <= 0 Then Return Me
         ValidateAllScalar()
         Dim cnt As Integer = _list.Count - 1
@@ -166,7 +166,7 @@ Partial Public Class ListCOM
     ''' <param name="op">运算符，支持两种写法：Int(运算类型标志) ,string(+-*/%)</param>
     ''' <param name="operand">参与运算的数值，字符串操作符时去除开头的char，再解析数字，支持科学计数法</param>
     ''' <returns>本列并返回</returns>
-    Public Function Calc(op As Object, Optional operand As Double = 0, Optional decimals As Integer = -1) As ListCOM
+    Public Function Calc(op As Object, Optional operand As Double = 0, Optional decimals As Integer = -1) As ListCOM Implements IListCOM.Calc
         ' An empty list returns before op is examined, so an unusable op is not noticed then.
         If Me._list.Count = 0 Then Return Me
 
@@ -275,7 +275,7 @@ Partial Public Class ListCOM
     ''' <summary>
     ''' 按文本内容查找第一个匹配项
     ''' </summary>
-    Public Function FindByText(ByVal searchText As String, Optional ByVal ignoreCase As Boolean = True, Optional ByVal exactMatch As Boolean = False) As Object
+    Public Function FindByText(ByVal searchText As String, Optional ByVal ignoreCase As Boolean = True, Optional ByVal exactMatch As Boolean = False) As Object Implements IListCOM.FindByText
         If String.IsNullOrEmpty(searchText) Then Return Nothing
 
         Dim comparison As StringComparison = If(ignoreCase, StringComparison.OrdinalIgnoreCase, StringComparison.Ordinal)
@@ -298,7 +298,7 @@ Partial Public Class ListCOM
     ''' <summary>
     ''' 按文本内容查找第一个匹配项的索引
     ''' </summary>
-    Public Function FindIndexByText(ByVal searchText As String, Optional ByVal ignoreCase As Boolean = True, Optional ByVal exactMatch As Boolean = False) As Integer
+    Public Function FindIndexByText(ByVal searchText As String, Optional ByVal ignoreCase As Boolean = True, Optional ByVal exactMatch As Boolean = False) As Integer Implements IListCOM.FindIndexByText
         If String.IsNullOrEmpty(searchText) Then Return -1
 
         Dim comparison As StringComparison = If(ignoreCase, StringComparison.OrdinalIgnoreCase, StringComparison.Ordinal)
@@ -321,7 +321,7 @@ Partial Public Class ListCOM
     ''' <summary>
     ''' 按正则表达式查找第一个匹配项
     ''' </summary>
-    Public Function FindByPattern(ByVal pattern As String, Optional ByVal options As Object = Nothing) As Object
+    Public Function FindByPattern(ByVal pattern As String, Optional ByVal options As Object = Nothing) As Object Implements IListCOM.FindByPattern
         If String.IsNullOrEmpty(pattern) Then Return Nothing
 
         ' 处理正则选项，通过Object类型传递，避免COM零长枚举限制
@@ -355,7 +355,7 @@ Partial Public Class ListCOM
     ''' ' 混合示例：'苹果;水果,香蕉' 筛选 (C包含苹果C并且包含水果) 或者(C包含香蕉) 的条目
     ''' Dim resFilter&#61; f.FilterByText("苹果;水果,香蕉")
     ''' </example>
-    Public Function FilterByText(searchCriteria As String, Optional ignoreCase As Boolean = True, Optional andDelimiter As String = ";", Optional orDelimiter As String = ",") As ListCOM
+    Public Function FilterByText(searchCriteria As String, Optional ignoreCase As Boolean = True, Optional andDelimiter As String = ";", Optional orDelimiter As String = ",") As ListCOM Implements IListCOM.FilterByText
         Dim resultList As New ListCOM()
         If String.IsNullOrEmpty(searchCriteria) Then Return resultList
 
@@ -399,7 +399,7 @@ Partial Public Class ListCOM
     ''' ' 排除混合示例：'苹果;水果,香蕉' 排除 (C包含苹果C并且包含水果) 或者(C包含香蕉) 的条目
     ''' Dim resFilter2&#61; f.FilterNotByText("不要的内容")
     ''' </example>
-    Public Function FilterNotByText(searchCriteria As String, Optional ignoreCase As Boolean = True, Optional andDelimiter As String = ";", Optional orDelimiter As String = ",") As ListCOM
+    Public Function FilterNotByText(searchCriteria As String, Optional ignoreCase As Boolean = True, Optional andDelimiter As String = ";", Optional orDelimiter As String = ",") As ListCOM Implements IListCOM.FilterNotByText
         Dim resultList As New ListCOM()
 
         If String.IsNullOrEmpty(searchCriteria) Then
@@ -449,7 +449,7 @@ Partial Public Class ListCOM
     ''' ' 保留逗号分割的任一正则表达式组符合的条目，且区分大小写
     ''' Dim filterPat&#61; f.FilterByPattern("^\d&#123;2&#125;,[a-zA-Z]", True, RegexOptions.None)
     ''' </example>
-    Public Function FilterByPattern(patternCriteria As String, Optional keepMatch As Boolean = True, Optional options As Object = Nothing, Optional andDelimiter As String = ";", Optional orDelimiter As String = ",") As ListCOM
+    Public Function FilterByPattern(patternCriteria As String, Optional keepMatch As Boolean = True, Optional options As Object = Nothing, Optional andDelimiter As String = ";", Optional orDelimiter As String = ",") As ListCOM Implements IListCOM.FilterByPattern
         Dim resultList As New ListCOM()
         If String.IsNullOrEmpty(patternCriteria) Then
             If keepMatch Then
@@ -672,7 +672,7 @@ Partial Public Class ListCOM
     ''' Removes items in place and returns this list. Only Nothing and empty or white-space strings
     ''' count as empty. 0, False and DBNull stay.
     ''' </summary>
-    Public Function FilterNotEmpty(Optional whitespaceAsEmpty As Boolean = True) As ListCOM
+    Public Function FilterNotEmpty(Optional whitespaceAsEmpty As Boolean = True) As ListCOM Implements IListCOM.FilterNotEmpty
         SyncLock _sync
             ' Walking backwards lets RemoveAt shift only items that were already visited.
             For i As Integer = _list.Count - 1 To 0 Step -1
@@ -701,7 +701,7 @@ Partial Public Class ListCOM
     ' 按单列过滤，traditional语法糖，返回新ListCOM
     Public Function FilterByColumnList(data As Object, filterValues As Object,
                                        columnInd As Integer,
-                                       Optional excludeMode As Boolean = False) As ListCOM
+                                       Optional excludeMode As Boolean = False) As ListCOM Implements IListCOM.FilterByColumnList
         ' 规范化filterValues为ListCOM(支持ListCOM/一维数组)
         Dim filterValuesList As ListCOM = NormalizeToListCOM(filterValues)
 
@@ -720,7 +720,7 @@ Partial Public Class ListCOM
     ' 按单列模糊过滤语法糖，返回新ListCOM
     Public Function FilterByColumnFuzzy(data As Object, filterValues As Object, columnInd As Integer,
                                  Optional matchMode As MatchMode = MatchMode.Contains,
-                                 Optional excludeMode As Boolean = False) As ListCOM
+                                 Optional excludeMode As Boolean = False) As ListCOM Implements IListCOM.FilterByColumnFuzzy
         Dim filterValuesList As ListCOM = NormalizeToListCOM(filterValues)
         Dim data_ As Object = data
         Dim filterMatrix As New ListCOM()
@@ -735,7 +735,7 @@ Partial Public Class ListCOM
                                         columnInds As Object,
                                         Optional logic As ColumnLogic = ColumnLogic.MatchAll,
                                         Optional matchMode As MatchMode = MatchMode.Exact,
-                                        Optional excludeMode As Boolean = False) As ListCOM
+                                        Optional excludeMode As Boolean = False) As ListCOM Implements IListCOM.FilterByColumns
         ' 规范化filterValuesList为ListCOM
         Dim filterMatrix As ListCOM = NormalizeFilterValuesList(filterValuesList)
 

@@ -18,7 +18,7 @@ Partial Public Class ListCOM
     '如果需要返回这个列表在第一个元素添加一个字段或者字段/值的列表，请先执行
     'dicTopForm.AddLine("Findings")  
     'dicTopForm.ToJson() 返回的json更有利于查看int这个字典的结构。
-    Public Function subDic_Keys(Optional as2DRow As Boolean = False) As ListCOM
+    Public Function subDic_Keys(Optional as2DRow As Boolean = False) As ListCOM Implements IListCOM.subDic_Keys
         ' The lock is held for the whole pass, so another caller locking _sync cannot resize or
         ' replace _list while elements are read by index.
         SyncLock _sync
@@ -76,7 +76,7 @@ Partial Public Class ListCOM
     ' dicTopForm.subDic_Values() 返回的是一个列表，这个列表的每个元素是一个对应的控件名 和该控件的属性值 组成的列表。
     '如果需要返回这个列表在第一个元素添加一个字段或者字段/值的列表，请先执行
     'dicTopForm.AddLine("Findings")
-    Public Function subDic_Values(Optional as2DRow As Boolean = False, Optional fieldList As String = "", Optional includeTitle As Boolean = False) As ListCOM
+    Public Function subDic_Values(Optional as2DRow As Boolean = False, Optional fieldList As String = "", Optional includeTitle As Boolean = False) As ListCOM Implements IListCOM.subDic_Values
         SyncLock _sync
             Dim result As New ListCOM()
 
@@ -136,7 +136,7 @@ Partial Public Class ListCOM
     ''元素本身可以是任意类型（String, DictionaryCOM,CommandObject等）
     '' 对于每个子列表中的每一个DictionaryCOM，返回Keys字符串
     ''</summary>
-    Public Function subDic_KeysStr(Optional separator As String = ",") As ListCOM
+    Public Function subDic_KeysStr(Optional separator As String = ",") As ListCOM Implements IListCOM.subDic_KeysStr
         SyncLock _sync
             Dim result As New ListCOM()
 
@@ -184,7 +184,7 @@ Partial Public Class ListCOM
     ''元素本身可以是任意类型（String, DictionaryCO,CommandObject等）
     '' 对于每个子列表中的每一个DictionaryCOM，返回Values字符串，并用指定的分隔符分隔。
     ''</summary>
-    Public Function subDic_ValuesStr(Optional separator As String = ",") As ListCOM
+    Public Function subDic_ValuesStr(Optional separator As String = ",") As ListCOM Implements IListCOM.subDic_ValuesStr
         SyncLock _sync
             Dim result As New ListCOM()
 
@@ -232,7 +232,7 @@ Partial Public Class ListCOM
     ''元素本身可以是任意类型（String, DictionaryCO,CommandObject等）
     '' 对于每个子列表中的每一个DictionaryCOM,根据Key选择匹配模式返回把选中子Dic添加到结果列表中。
     ''</summary>
-    Public Function subDic_FilterByKey(pattern As String, Optional matchMode As String = "Contains") As ListCOM
+    Public Function subDic_FilterByKey(pattern As String, Optional matchMode As String = "Contains") As ListCOM Implements IListCOM.subDic_FilterByKey
         SyncLock _sync
             Dim result As New ListCOM()
 
@@ -284,7 +284,7 @@ Partial Public Class ListCOM
     ''元素本身可以是任意类型（String, DictionaryCO,CommandObject等）
     '' 对于每个子列表中的每一个DictionaryCOM,根据Value 选择匹配模式返回把选中子Dic添加到结果列表中。
     ''</summary>
-    Public Function subDic_FilterByValue(pattern As String, Optional matchMode As String = "Contains") As ListCOM
+    Public Function subDic_FilterByValue(pattern As String, Optional matchMode As String = "Contains") As ListCOM Implements IListCOM.subDic_FilterByValue
         SyncLock _sync
             Dim result As New ListCOM()
 
@@ -330,7 +330,7 @@ Partial Public Class ListCOM
     ''元素本身可以是任意类型（String, DictionaryCO,CommandObject等）
     '' 对于每个子列表中的每一个DictionaryCOM,返回值子列表添加到结果列表中。
     ''</summary>
-    Public Function subDic_ToArray(Optional fieldList As String = "", Optional transpose As Boolean = False) As ListCOM
+    Public Function subDic_ToArray(Optional fieldList As String = "", Optional transpose As Boolean = False) As ListCOM Implements IListCOM.subDic_ToArray
         SyncLock _sync
             Dim result As New ListCOM()
 
@@ -376,7 +376,7 @@ Partial Public Class ListCOM
     ''元素本身可以是任意类型（String, DictionaryCO,CommandObject等）
     '' 对于每个子列表中的每一个DictionaryCOM,根据fieldList选择匹配模式 把DicCOM的Json字符串添加到结果列表中。
     ''</summary>
-    Public Function subDic_ToJson(Optional fieldList As String = "") As ListCOM
+    Public Function subDic_ToJson(Optional fieldList As String = "") As ListCOM Implements IListCOM.subDic_ToJson
         SyncLock _sync
             Dim result As New ListCOM()
 
@@ -417,7 +417,7 @@ Partial Public Class ListCOM
             Return result
         End SyncLock
     End Function
-    Public Function subDic_ReplaceKeys(pattern As String, replacement As String) As ListCOM
+    Public Function subDic_ReplaceKeys(pattern As String, replacement As String) As ListCOM Implements IListCOM.subDic_ReplaceKeys
         SyncLock _sync
             Dim result As New ListCOM()
 
@@ -463,7 +463,7 @@ Partial Public Class ListCOM
     End Function
 
 
-    Public Function subDic_ReplaceValues(pattern As String, replacement As String) As ListCOM
+    Public Function subDic_ReplaceValues(pattern As String, replacement As String) As ListCOM Implements IListCOM.subDic_ReplaceValues
         SyncLock _sync
             Dim result As New ListCOM()
 
@@ -511,7 +511,7 @@ Partial Public Class ListCOM
     ' ==========================================
     ' 将List中的每个字符串按分隔符拆分，取指定段，生成新List
     ' ==========================================
-    Public Function Split(delimiter As String, fieldIndex As Integer) As ListCOM
+    Public Function Split(delimiter As String, fieldIndex As Integer) As ListCOM Implements IListCOM.Split
         ' An empty list or an empty delimiter both give an empty ListCOM, not a copy of the lines.
         If _list.Count = 0 Then Return New ListCOM()
         If String.IsNullOrEmpty(delimiter) Then Return New ListCOM()
@@ -564,7 +564,7 @@ Partial Public Class ListCOM
     ' ==========================================
     ' 原地拆分：直接修改当前对象，不返回新对象
     ' ==========================================
-    Public Function SplitInPlace(delimiter As String, fieldIndex As Integer) As ListCOM
+    Public Function SplitInPlace(delimiter As String, fieldIndex As Integer) As ListCOM Implements IListCOM.SplitInPlace
         ' The new list is built first and only then swapped in. An empty delimiter or an empty
         ' list therefore leaves this object with an empty list, and every remaining element
         ' becomes a String. The method returns Me so calls can be chained.

@@ -1,7 +1,7 @@
 Namespace ListCOM
     Partial Public Class ListCOM
 
-        Public Function Map(funcName As String, Optional arg1 As Object = Nothing, Optional arg2 As Object = Nothing, Optional arg3 As Object = Nothing) As ListCOM
+        Public Function Map(funcName As String, Optional arg1 As Object = Nothing, Optional arg2 As Object = Nothing, Optional arg3 As Object = Nothing) As ListCOM Implements IListCOM.Map
             ' An empty list returns this same instance, while any other list yields a new ListCOM
             ' and leaves this one untouched.
             If _list.Count = 0 Then Return Me
@@ -209,7 +209,7 @@ Namespace ListCOM
         End Function
 
         ' 供 COM 后期绑定访问
-        Default Property Items(index As Integer) As Object
+        Property Items(index As Integer) As Object
             Get
                 ' Indexing is 0-based as in List, not 1-based as in VBA collections; an
                 ' out-of-range index raises ArgumentOutOfRangeException.
@@ -225,7 +225,7 @@ Namespace ListCOM
                                 Optional separator As String = "-",
                                 Optional nullAsEmpty As Boolean = True,
                                 Optional prefix As String = "",
-                                Optional suffix As String = "") As ListCOM
+                                Optional suffix As String = "") As ListCOM Implements IListCOM.ZipJoin
             Try
                 Dim arr1 As Object() = NormalizeToObjArray(list1)
                 Dim arr2 As Object() = NormalizeToObjArray(list2)
@@ -327,7 +327,7 @@ Namespace ListCOM
         ''' Unlike Map, this appends to the current list and returns the same instance, so calls can
         ''' be chained; a count of 0 or less adds nothing.
         ''' </summary>
-        Public Function CreateDictionaries(count As Integer) As ListCOM
+        Public Function CreateDictionaries(count As Integer) As ListCOM Implements IListCOM.CreateDictionaries
             If count <= 0 Then
                 Return Me
             End If

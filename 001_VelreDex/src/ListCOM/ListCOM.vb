@@ -11,12 +11,12 @@ Partial Public Class ListCOM
     Private mStr As New StringCOM.StringCOM()
     Friend mApi As New ApiHelper.ApiHelper()
     Private _items As List(Of Object) = New List(Of Object)() ' 可以存储任意类型（Object 类型）
-    Public Function Version() As String
+    Public Function Version() As String Implements IListCOM.Version
         Version = "2026-08-02-02"
         Exit Function
     End Function
 
-    Public Function LCTo(Optional ByVal to_ As String = "1d", Optional ByVal base_ As Integer = 0, Optional ByVal hasHeader As Boolean = False) As Object
+    Public Function LCTo(Optional ByVal to_ As String = "1d", Optional ByVal base_ As Integer = 0, Optional ByVal hasHeader As Boolean = False) As Object Implements IListCOM.LCTo
         Try
             Dim target As String = ArrayCOM.ArrayCOM.NormalizeKeyword(If(to_, "1d"))
             ' A Nothing or blank target falls back to a 1D array.
@@ -46,7 +46,7 @@ Partial Public Class ListCOM
         End Try
     End Function
 
-    Public Function LCFrom(ByVal data As Object, Optional ByVal from_ As String = "") As ListCOM
+    Public Function LCFrom(ByVal data As Object, Optional ByVal from_ As String = "") As ListCOM Implements IListCOM.LCFrom
         Try
             ' Nothing, DBNull and Missing leave the list untouched. This lets VBA pass an omitted
             ' Variant without raising an error.
@@ -194,7 +194,7 @@ Partial Public Class ListCOM
 
     ' 容量确保
     ' 仅在容量不足时扩容，不缩小；非线程安全版本需在同步块内调用
-    Public Sub EnsureCapacity(ByVal capacity As Integer)
+    Public Sub EnsureCapacity(ByVal capacity As Integer) Implements IListCOM.EnsureCapacity
         If capacity <= _list.Capacity Then
             Return
         End If
@@ -207,7 +207,7 @@ Partial Public Class ListCOM
     ' 暴露的公共属性（COM 可见）
     ' =============================================
 
-    Public ReadOnly Property Count As Integer
+    Public ReadOnly Property Count As Integer Implements IListCOM.Count
         Get
             SyncLock _sync
                 Return _list.Count
@@ -218,20 +218,20 @@ Partial Public Class ListCOM
     ''' <summary>
     ''' This returns Count plus num and does not change the list. A negative num subtracts.
     ''' </summary>
-    Public Function CountAdd(Optional ByVal num As Integer = 1, Optional ByVal 总条数加num As String = "") As Integer
+    Public Function CountAdd(Optional ByVal num As Integer = 1, Optional ByVal 总条数加num As String = "") As Integer Implements IListCOM.CountAdd
         SyncLock _sync
             Return _list.Count + num
         End SyncLock
     End Function
 
 
-    Public ReadOnly Property IsEmpty As Boolean
+    Public ReadOnly Property IsEmpty As Boolean Implements IListCOM.IsEmpty
         Get
             Return Count = 0
         End Get
     End Property
 
-    Public ReadOnly Property SyncRoot As Object
+    Public ReadOnly Property SyncRoot As Object Implements IListCOM.SyncRoot
         Get
             ' This is the same object every member locks on. Callers can lock it around several
             ' calls to make them atomic, and the inner calls re-enter it on the same thread.
@@ -244,7 +244,7 @@ Partial Public Class ListCOM
     ' =============================================
 
     ' 添加单个元素到末尾
-    Public Function Add(ByVal item As Object) As ListCOM
+    Public Function Add(ByVal item As Object) As ListCOM Implements IListCOM.Add
         SyncLock _sync
             _list.Add(item)
         End SyncLock
@@ -255,7 +255,7 @@ Partial Public Class ListCOM
 
 
     ' 在指定位置插入元素
-    Public Function Insert(ByVal index As Integer, ByVal item As Object) As ListCOM
+    Public Function Insert(ByVal index As Integer, ByVal item As Object) As ListCOM Implements IListCOM.Insert
         SyncLock _sync
             ' Index equal to Count is allowed and appends. Any other out-of-range index throws,
             ' unlike RemoveAt, which ignores it.
@@ -270,7 +270,7 @@ Partial Public Class ListCOM
 
 
     ' 移除第一个匹配项
-    Public Function Remove(ByVal item As Object) As ListCOM
+    Public Function Remove(ByVal item As Object) As ListCOM Implements IListCOM.Remove
         Dim idx As Integer
         SyncLock _sync
             idx = _list.IndexOf(item)
@@ -286,7 +286,7 @@ Partial Public Class ListCOM
     End Function
 
     ' 按索引移除
-    Public Function RemoveAt(ByVal index As Integer) As ListCOM
+    Public Function RemoveAt(ByVal index As Integer) As ListCOM Implements IListCOM.RemoveAt
         Dim removedItem As Object
         SyncLock _sync
             ' An out-of-range index is ignored and raises no event.
@@ -303,7 +303,7 @@ Partial Public Class ListCOM
 
     ' 移除所有重复元素（保留第一个出现的项）
     ' 注意: O(n^2) 实现，大集合建议使用 DistinctOptimized
-    Public Function Distinct() As ListCOM
+    Public Function Distinct() As ListCOM Implements IListCOM.Distinct
         SyncLock _sync
             ' Lists of 0 or 1 items cannot contain duplicates and are returned as they are.
             If _list.Count < 2 Then Return Me
@@ -323,7 +323,7 @@ Partial Public Class ListCOM
     ' 优化去重：使用 HashSet 实现 O(n) 复杂度
     ' 字符串类型使用 OrdinalIgnoreCase 比较，Nothing 与空字符串视为相同
     ' 对于非字符串类型，按 ToString() 结果以 Ordinal 比较去重
-    Public Function DistinctOptimized() As ListCOM
+    Public Function DistinctOptimized() As ListCOM Implements IListCOM.DistinctOptimized
         SyncLock _sync
             If _list.Count < 2 Then Return Me
             Dim newList As New List(Of Object)(_list.Count)
@@ -362,7 +362,7 @@ Partial Public Class ListCOM
 
 
     ' 清空集合
-    Public Function Clear() As ListCOM
+    Public Function Clear() As ListCOM Implements IListCOM.Clear
         SyncLock _sync
             _list.Clear()
         End SyncLock
@@ -393,7 +393,7 @@ Partial Public Class ListCOM
     '   - 行为一维数组或 ListCOM：取每行的第 columnIndex 个元素
     '   - 普通元素：仅在 columnIndex = 1 时取元素本身
     ' 超出范围的行用 Nothing 填充
-    Public Function GetColumn(ByVal columnIndex As Integer) As ListCOM
+    Public Function GetColumn(ByVal columnIndex As Integer) As ListCOM Implements IListCOM.GetColumn
         Try
             If columnIndex < 1 Then
                 Throw New ArgumentOutOfRangeException("columnIndex", "列索引必须从 1 开始")
@@ -451,7 +451,7 @@ Partial Public Class ListCOM
 
 
     ' 获取指定索引的值
-    Public Function GetValue(ByVal index As Integer) As Object
+    Public Function GetValue(ByVal index As Integer) As Object Implements IListCOM.GetValue
         SyncLock _sync
             Dim result As Object = Nothing
             TryGetValue(index, result)
@@ -483,21 +483,21 @@ Partial Public Class ListCOM
 
     ' 获取最后一个元素（不移除），空集合返回 Nothing
     <System.Runtime.InteropServices.ComVisible(True)>
-    Public Function Last() As Object
+    Public Function Last() As Object Implements IListCOM.Last
         If _list.Count = 0 Then Return Nothing
         Return _list(_list.Count - 1)
     End Function
 
     ' 获取最后一个元素，带默认值（COM 可见）
     <System.Runtime.InteropServices.ComVisible(True)>
-    Public Function LastOrDefault(Optional ByVal defaultValue As Object = Nothing) As Object
+    Public Function LastOrDefault(Optional ByVal defaultValue As Object = Nothing) As Object Implements IListCOM.LastOrDefault
         ' Pass a defaultValue to tell an empty list apart from a trailing Nothing.
         If _list.Count = 0 Then Return defaultValue
         Return _list(_list.Count - 1)
     End Function
 
     ' 设置指定索引的值
-    Public Function SetValue(ByVal index As Integer, ByVal value As Object) As ListCOM
+    Public Function SetValue(ByVal index As Integer, ByVal value As Object) As ListCOM Implements IListCOM.SetValue
         SyncLock _sync
             If index >= 0 AndAlso index < _list.Count Then
                 _list(index) = value
