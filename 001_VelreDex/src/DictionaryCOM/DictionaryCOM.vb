@@ -133,7 +133,7 @@ Namespace DictionaryCOM
         ''' <remarks>
         ''' 保证返回 Object 类型，以兼容所有 COM 客户端（如 VBA、Python 等）。
         ''' </remarks>
-        Default Public Property Item(Key As Object) As Object
+        Default Public Property Item(Key As Object) As Object Implements IDictionaryCOM.Item
             Get
                 Dim IsKeyidstr As String = NormalizeKey(Key)
                 ' Keys are trimmed before lookup, so Item(" a ") reads "a". A key that normalizes

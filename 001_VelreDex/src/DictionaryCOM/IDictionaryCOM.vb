@@ -94,6 +94,7 @@ Public Interface IDictionaryCOM
 
     ' 新增：兼容VBA字典的方法
     Function AddFromVbaDict(vbaDict As Object, Optional overwrite As Boolean = False) As DictionaryCOM
+    Default Property Item(Key As Object) As Object
 
 End Interface
 

@@ -129,7 +129,7 @@ Partial Public Class JsonCOM
         ' 如果是数组
         If indexObj.GetType().IsArray Then
             Dim arr As Array = CType(indexObj, Array)
-            For Each val In arr
+            For Each val As Object In arr
                 result.Add(CInt(val))
             Next
             Return result

@@ -1003,7 +1003,7 @@ Namespace JsonCOM
             If jarr Is Nothing OrElse jarr.Count = 0 Then Return New ListCOM.ListCOM()
 
             Dim resultList As New ListCOM.ListCOM()
-            For Each item In jarr
+            For Each item As JToken In jarr
                 If item.Type = JTokenType.Object Then
                     ' 对象行：内部按顺序拼接数组，保留重复字段值
                     Dim rowArray = ConvertJObjectTo1DArrayInternal(CType(item, JObject), fieldList)
@@ -1324,7 +1324,7 @@ Namespace JsonCOM
             End If
             ' ==================== ② 标准数组（Array） ====================
             If values.GetType().IsArray Then
-                For Each item In CType(values, Array)
+                For Each item As Object In CType(values, Array)
                     result.Add(If(item?.ToString(), ""))
                 Next
                 Return result
@@ -1339,7 +1339,7 @@ Namespace JsonCOM
                         ' A JSON array string is split into its items as text, so "[1,\"a\"]"
                         ' gives "1" and "a". Invalid JSON falls through to the separators below.
                         Dim arr = JArray.Parse(val)
-                        For Each item In arr
+                        For Each item As JToken In arr
                             result.Add(If(item?.ToString(), ""))
                         Next
                         Return result
@@ -1363,7 +1363,7 @@ Namespace JsonCOM
             End If
             ' ==================== ④ 标准集合类型（List / IEnumerable） ====================
             If TypeOf values Is IEnumerable(Of Object) Then
-                For Each item In CType(values, IEnumerable(Of Object))
+                For Each item As Object In CType(values, IEnumerable(Of Object))
                     result.Add(If(item?.ToString(), ""))
                 Next
                 Return result

@@ -434,7 +434,7 @@ Namespace ListCOM
             ' ========== 添加数据 ==========
             If candidates.Count > 0 Then
                 SyncLock _sync
-                    For Each item In candidates
+                    For Each item As Object In candidates
                         _list.Add(item)
                     Next
                 End SyncLock
@@ -546,7 +546,7 @@ Namespace ListCOM
             ' trimItems/removeEmpty 属于“事前过滤”，只在这里生效
             If trimItems OrElse removeEmpty Then
                 Dim filtered As New List(Of Object)(allItems.Count)
-                For Each item In allItems
+                For Each item As Object In allItems
                     Dim val = item
                     If trimItems AndAlso TypeOf val Is String Then
                         val = DirectCast(val, String).Trim()
@@ -568,7 +568,7 @@ Namespace ListCOM
                 ' Distinct here compares items by their text and ignores case, so "Abc" and "abc"
                 ' count as one, and Nothing and "" share the key "". The first occurrence is kept.
                 Dim seenKeys As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-                For Each item In allItems
+                For Each item As Object In allItems
                     Dim key As String = If(item, "").ToString()
                     If seenKeys.Add(key) Then distinctItems.Add(item)
                 Next

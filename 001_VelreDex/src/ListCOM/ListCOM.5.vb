@@ -86,6 +86,14 @@ Namespace ListCOM
             Return PackToListBoxLists(result_inner)
         End Function
 
+        ''' <summary>
+        ''' Compares two master items in the order Sort uses (no comparer given); descending flips it.
+        ''' </summary>
+        Private Shared Function CompareObjects(x As Object, y As Object, descending As Boolean) As Integer
+            Dim cmp As Integer = New VbaComparerAdapter(Nothing).Compare(x, y)
+            Return If(descending, -cmp, cmp)
+        End Function
+
 #End Region
 
 #Region "同步筛选"
@@ -133,7 +141,7 @@ Namespace ListCOM
             ' 根据索引重建所有列
             Dim result As New ListCOM()
 
-            For Each item In unpacked
+            For Each item As Object In unpacked
 
                 Dim col As ListCOM = CType(item, ListCOM)
                 Dim newList2 As New ListCOM()
