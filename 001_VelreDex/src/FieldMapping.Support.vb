@@ -29,6 +29,10 @@ Partial Public Class FieldMapping
         ''' ResolveSection accepts 1–6 and 11–17 by number; a new value needs that range check and
         ''' the keyword table extended.
         ''' </summary>
+        All = 0          ' 不限区域：无映射表，标题原样作键（枚举零值，可选参数省略时即此值）
+        Domestic = 0     ' 同 All
+        HeaderAuto = 0   ' 同 All
+        SingleRecord = 0 ' 同 All
         Head = 1        ' 表头
         Goods = 2       ' 表体
         Container = 3   ' 集装箱

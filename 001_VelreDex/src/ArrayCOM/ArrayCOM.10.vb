@@ -97,7 +97,7 @@ Namespace ArrayCOM
         ''' in its original order even though it is passed ByRef. Empty and one-element arrays come
         ''' back as unchanged copies.
         ''' </summary>
-        Public Function Shuffle1D(ByRef arr As Object) As Object
+        Public Function Shuffle1D(ByRef arr As Object) As Object Implements IArrayCOM.Shuffle1D
 
             Try
                 Dim inputArr As Array = TryCast(arr, Array)
@@ -138,7 +138,7 @@ Namespace ArrayCOM
         ''' Returns a new array with the rows in random order and every row kept intact. The output
         ''' is 1-based in both dimensions, whatever the input bounds were.
         ''' </summary>
-        Public Function Shuffle2DRows(ByRef arr As Object) As Object
+        Public Function Shuffle2DRows(ByRef arr As Object) As Object Implements IArrayCOM.Shuffle2DRows
 
             Try
                 Dim inputArr As Array = TryCast(arr, Array)
@@ -202,7 +202,7 @@ Namespace ArrayCOM
         ''' With allowDuplicate the sample is drawn with replacement and may be larger than the
         ''' input. Without it, each position is used at most once.
         ''' </summary>
-        Public Function Sample1D(ByRef arr As Object, sampleSize As Integer, Optional allowDuplicate As Boolean = False) As Object
+        Public Function Sample1D(ByRef arr As Object, sampleSize As Integer, Optional allowDuplicate As Boolean = False) As Object Implements IArrayCOM.Sample1D
             Try
                 Dim inputArr As Array = TryCast(arr, Array)
                 If inputArr Is Nothing OrElse inputArr.Rank <> 1 Then
@@ -286,7 +286,7 @@ Namespace ArrayCOM
         ''' Sums the numeric elements. Nothing, DBNull, error values and non-numeric values are
         ''' skipped, so an empty or all-text array sums to 0.
         ''' </summary>
-        Public Function Sum1D(ByRef arr As Object) As Double
+        Public Function Sum1D(ByRef arr As Object) As Double Implements IArrayCOM.Sum1D
             Try
                 Dim inputArr As Array = TryCast(arr, Array)
                 If inputArr Is Nothing OrElse inputArr.Rank <> 1 Then
@@ -321,7 +321,7 @@ Namespace ArrayCOM
         ''' Only the elements that pass the numeric test count toward the divisor. For {2, "x", 4}
         ''' the result is (2 + 4) / 2 = 3.
         ''' </summary>
-        Public Function Average1D(ByRef arr As Object) As Double
+        Public Function Average1D(ByRef arr As Object) As Double Implements IArrayCOM.Average1D
             Try
                 Dim inputArr As Array = TryCast(arr, Array)
                 If inputArr Is Nothing OrElse inputArr.Rank <> 1 Then
@@ -357,7 +357,7 @@ Namespace ArrayCOM
         ''' Returns the largest numeric element as its original value, so numeric text comes back as
         ''' a string. Returns Nothing when no element is numeric.
         ''' </summary>
-        Public Function Max1D(ByRef arr As Object) As Object
+        Public Function Max1D(ByRef arr As Object) As Object Implements IArrayCOM.Max1D
 
             Try
                 Dim inputArr As Array = TryCast(arr, Array)
@@ -396,7 +396,7 @@ Namespace ArrayCOM
         ''' Mirror of Max1D. Returns the smallest numeric element in its original form, or Nothing
         ''' when there is none. The strict &lt; keeps the first of several equal minima.
         ''' </summary>
-        Public Function Min1D(ByRef arr As Object) As Object
+        Public Function Min1D(ByRef arr As Object) As Object Implements IArrayCOM.Min1D
 
             Try
                 Dim inputArr As Array = TryCast(arr, Array)
@@ -435,7 +435,7 @@ Namespace ArrayCOM
         ''' With lower bound 1 and a match at index 3, the result is 2. Returns -1 when nothing
         ''' matches.
         ''' </summary>
-        Public Function FindIndex(ByRef arr As Object, predicate As String, Optional startIndex As Integer = 0) As Integer
+        Public Function FindIndex(ByRef arr As Object, predicate As String, Optional startIndex As Integer = 0) As Integer Implements IArrayCOM.FindIndex
 
             Try
                 Dim inputArr As Array = TryCast(arr, Array)
@@ -479,7 +479,7 @@ Namespace ArrayCOM
         ''' Returns the 0-based offsets of every element that matches the Like pattern, in ascending
         ''' order. Returns an empty Integer array when nothing matches.
         ''' </summary>
-        Public Function FindAllIndices(ByRef arr As Object, predicate As String) As Object
+        Public Function FindAllIndices(ByRef arr As Object, predicate As String) As Object Implements IArrayCOM.FindAllIndices
 
             Try
                 Dim inputArr As Array = TryCast(arr, Array)
@@ -510,7 +510,7 @@ Namespace ArrayCOM
             End Try
         End Function
 
-        Public Function BinarySearch1D(ByRef arr As Object, value As Object) As Integer
+        Public Function BinarySearch1D(ByRef arr As Object, value As Object) As Integer Implements IArrayCOM.BinarySearch1D
 
             Try
                 Dim inputArr As Array = TryCast(arr, Array)
@@ -548,7 +548,7 @@ Namespace ArrayCOM
         ''' are. Arrays of rank 3 or more come back as an untouched copy instead of raising an
         ''' error.
         ''' </summary>
-        Public Function TrimAll(ByRef arr As Object) As Object
+        Public Function TrimAll(ByRef arr As Object) As Object Implements IArrayCOM.TrimAll
 
             Try
                 Dim inputArr As Array = TryCast(arr, Array)
@@ -597,7 +597,7 @@ Namespace ArrayCOM
         ''' lower bound was. Whitespace-only strings are removed only when removeEmptyString is
         ''' True.
         ''' </summary>
-        Public Function RemoveEmpty(ByRef arr As Object, Optional removeEmptyString As Boolean = True) As Object
+        Public Function RemoveEmpty(ByRef arr As Object, Optional removeEmptyString As Boolean = True) As Object Implements IArrayCOM.RemoveEmpty
             Try
                 Dim inputArr As Array = TryCast(arr, Array)
                 If inputArr Is Nothing OrElse inputArr.Rank <> 1 Then
@@ -633,7 +633,7 @@ Namespace ArrayCOM
         ''' comparison includes the type, so Integer 1 does not match Double 1.0, and strings match
         ''' only when they are exactly equal. Rank 3 or more returns an unchanged copy.
         ''' </summary>
-        Public Function ReplaceInArray(ByRef arr As Object, oldValue As Object, newValue As Object, Optional all As Boolean = True) As Object
+        Public Function ReplaceInArray(ByRef arr As Object, oldValue As Object, newValue As Object, Optional all As Boolean = True) As Object Implements IArrayCOM.ReplaceInArray
 
             Try
                 Dim inputArr As Array = TryCast(arr, Array)
@@ -690,7 +690,7 @@ Namespace ArrayCOM
         ''' that is 1-based in both dimensions gives {2, 3, 4, 1, 1, 3, 4}. A non-array gives {"Not
         ''' an array", 0, 0, 0}, so a string in the first slot signals that case.
         ''' </summary>
-        Public Function GetArrayInfo(ByRef arr As Object) As Object
+        Public Function GetArrayInfo(ByRef arr As Object) As Object Implements IArrayCOM.GetArrayInfo
 
             Try
                 Dim inputArr As Array = TryCast(arr, Array)
@@ -737,7 +737,7 @@ Namespace ArrayCOM
         Public Function SetArrayColumn(dataRange As Object,
                   Optional Column_可负一 As Integer = 1,
                   Optional text As String = "",
-                  Optional mode As Integer = 1) As Object ' 1:赋值, 2:递增, 3:插入行, 4:追加列, 5:删除列
+                  Optional mode As Integer = 1) As Object Implements IArrayCOM.SetArrayColumn ' 1:赋值, 2:递增, 3:插入行, 4:追加列, 5:删除列
             If dataRange Is Nothing Then Return Nothing
 
             ' --- 1. 类型判定 ---

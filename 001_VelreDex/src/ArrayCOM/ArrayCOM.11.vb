@@ -111,7 +111,7 @@ Partial Public Class ArrayCOM
     Optional mode As Integer = 1,
     Optional 二维_列数负1表示尾列后插入 As String = "",
     Optional mode_1直接赋值二维11直接赋值一维_2数值累加21一维数值累加22一维二维求和_3插入列直接赋值_4插入列数值累加_5删除列_7字符串前缀71一维前缀_8字符串后缀81一维后缀 As String = ""
-) As Object
+) As Object Implements IArrayCOM.ArrayColumnOperation
 
         ' ---------- 1. 判断输入类型并提取维度 ----------
         Dim is2D As Boolean = False
@@ -542,7 +542,7 @@ Partial Public Class ArrayCOM
     '                 若不提供，则返回提取的子数组 [1..n, 1..m]
     ' 返回: 提取的子数组 (1-based) 或写入结果
     '================================================================================
-    Public Function Range2D(ByRef dataArr As Object, address As String, Optional sourceArray As Object = Nothing) As Object
+    Public Function Range2D(ByRef dataArr As Object, address As String, Optional sourceArray As Object = Nothing) As Object Implements IArrayCOM.Range2D
         ' Reads return a new 1-based array. A part the address leaves out (rows in "B:B", columns
         ' in "2:5") selects the whole extent. Every failure, argument errors included, is rethrown
         ' as a plain Exception whose message begins with "Range2D error:", so the original

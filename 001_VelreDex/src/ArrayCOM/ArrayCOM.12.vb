@@ -100,7 +100,7 @@ Namespace ArrayCOM
         ''' extend=True 且使用主映射表时，同时输出扩展列（名称 / 英文）。
         ''' 参数校验失败或出错时返回空数组 "[]"（本方法不抛异常给调用方）。
         ''' </summary>
-        Public Function Convert2DToJson(data As Object, Optional section As FieldMapping.DataSection = FieldMapping.DataSection.Domestic, Optional titles As Object = Nothing, Optional keyMapping As Object = Nothing, Optional isImport As Boolean = True, Optional extend As Boolean = True) As String
+        Public Function Convert2DToJson(data As Object, Optional section As FieldMapping.DataSection = FieldMapping.DataSection.Domestic, Optional titles As Object = Nothing, Optional keyMapping As Object = Nothing, Optional isImport As Boolean = True, Optional extend As Boolean = True) As String Implements IArrayCOM.Convert2DToJson
             ' Any exception from here down returns "[]", so callers never see an error, only an
             ' empty result.
             Try
@@ -297,7 +297,7 @@ Namespace ArrayCOM
         ''' <summary>
         ''' 把交错数组转为二维数组（byRows=True 按行 / False 按列），再走 Convert2DToJson。
         ''' </summary>
-        Public Function ConvertJaggedArrayToJson(arrayOfArrays As Object, Optional byRows As Boolean = True, Optional section As FieldMapping.DataSection = FieldMapping.DataSection.Domestic, Optional titles As Object = Nothing, Optional keyMapping As Object = Nothing, Optional isImport As Boolean = True, Optional extend As Boolean = True) As String
+        Public Function ConvertJaggedArrayToJson(arrayOfArrays As Object, Optional byRows As Boolean = True, Optional section As FieldMapping.DataSection = FieldMapping.DataSection.Domestic, Optional titles As Object = Nothing, Optional keyMapping As Object = Nothing, Optional isImport As Boolean = True, Optional extend As Boolean = True) As String Implements IArrayCOM.ConvertJaggedArrayToJson
             Try
                 ' 先把交错数组转回二维数组，再执行转换逻辑
                 Dim normalized As Object = ConvertJaggedArrayTo2D(arrayOfArrays, byRows)
@@ -411,7 +411,7 @@ Namespace ArrayCOM
         ''' layout："right" 表示左标签右值（每行两列一组），"bottom" 表示上标签下值（两行一组）。
         ''' 标签为空的单元格跳过。
         ''' </summary>
-        Public Function ToDictFromAdjacent(arr As Object, Optional layout As String = "right") As DictionaryCOM.DictionaryCOM
+        Public Function ToDictFromAdjacent(arr As Object, Optional layout As String = "right") As DictionaryCOM.DictionaryCOM Implements IArrayCOM.ToDictFromAdjacent
             Dim d As New DictionaryCOM.DictionaryCOM()
             Try
                 If arr Is Nothing Then Return d
@@ -482,7 +482,7 @@ Namespace ArrayCOM
         '''   - 其他类型: 尝试 Convert.ToInt32
         ''' 失败返回 0。
         ''' </summary>
-        Public Function ResolveColumnRef(arr As Object, colRef As Object) As Integer
+        Public Function ResolveColumnRef(arr As Object, colRef As Object) As Integer Implements IArrayCOM.ResolveColumnRef
             If colRef Is Nothing Then Return 0
             Try
                 ' 整型：直接返回（调用方已约定好基数）

@@ -545,7 +545,7 @@ Namespace ArrayCOM
         Public Function Merge(data As Object,
                               Optional with_ As Object = Nothing,
                               Optional dir_ As String = "v",
-                              Optional base_ As Int32 = 0) As Object
+                              Optional base_ As Int32 = 0) As Object Implements IArrayCOM.Merge
             Try
                 ' --- 默认参数处理 ---
                 If data Is Nothing OrElse

@@ -15,7 +15,7 @@ Namespace ArrayCOM
         Public Function FilterArray(ByVal data As Object, ByVal colSpec As Object, ByVal args As Object,
                                     Optional ByVal noS As Object = 2,
                                     Optional ByVal invert As Boolean = False,
-                                    Optional ByVal returnIndex As Boolean = False) As Object
+                                    Optional ByVal returnIndex As Boolean = False) As Object Implements IArrayCOM.FilterArray
             Try
                 If data Is Nothing OrElse TypeOf data Is System.Reflection.Missing Then
                     Return "数据为空"
@@ -352,7 +352,7 @@ Namespace ArrayCOM
         Public Function ExtractText(ByVal data As Object, ByVal mark As String,
                                     Optional ByVal mode_ As Object = "1",
                                     Optional ByVal charCount As Object = "1",
-                                    Optional ByVal emptyReturnOriginal As Boolean = False) As Object
+                                    Optional ByVal emptyReturnOriginal As Boolean = False) As Object Implements IArrayCOM.ExtractText
             Try
                 If data Is Nothing OrElse TypeOf data Is System.Reflection.Missing Then
                     Return ""

@@ -75,7 +75,7 @@ Namespace ArrayCOM
         ''' <summary>
         ''' 获取DLL的版本信息
         ''' </summary>
-        Public Function Version() As String
+        Public Function Version() As String Implements IArrayCOM.Version
             Return "2026-08-30-01"
         End Function
         '1. 辅助函数：安全地获取数组值（处理跳步/边界）

@@ -7,7 +7,7 @@ Partial Public Class ArrayCOM
 
 
     <ComVisible(True)>
-    Public Function VbaArrayToObjectArray(comArray As Object) As Object()
+    Public Function VbaArrayToObjectArray(comArray As Object) As Object() Implements IArrayCOM.VbaArrayToObjectArray
         ' A null argument gives an empty array rather than Nothing, unlike ToVBA2DArray and
         ' ArrayVbaToNet, which return Nothing.
         If comArray Is Nothing Then
@@ -50,7 +50,7 @@ Partial Public Class ArrayCOM
     ' 将 .NET 对象数组转换为 VBA 数组
     ' 在 .NET 中，我们只需返回对象数组，COM 封送器会自动将其转换为 VBA 的 Variant 数组
     ' 使用 COM 方法的 ByRef 参数模式时
-    Public Function NetArrayToObjectArray(netArray() As Object) As Object()
+    Public Function NetArrayToObjectArray(netArray() As Object) As Object() Implements IArrayCOM.NetArrayToObjectArray
         ' A null argument gives an empty array; otherwise the same array instance is returned, not
         ' a copy.
         If netArray Is Nothing Then
@@ -68,7 +68,7 @@ Partial Public Class ArrayCOM
     ''' </summary>
     ''' <param name="source">支持：object[,]、object[][]</param>
     ''' <returns>object[,] (1-based)</returns>
-    Public Function ToVBA2DArray(source As Object) As Object(,)
+    Public Function ToVBA2DArray(source As Object) As Object(,) Implements IArrayCOM.ToVBA2DArray
 
         If source Is Nothing Then Return Nothing
 
@@ -145,7 +145,7 @@ Partial Public Class ArrayCOM
 
     End Function
 
-    Public Function ArrayVbaToNet(vbaArray As Object) As Object(,)
+    Public Function ArrayVbaToNet(vbaArray As Object) As Object(,) Implements IArrayCOM.ArrayVbaToNet
 
         If vbaArray Is Nothing Then Return Nothing
 
@@ -175,7 +175,7 @@ Partial Public Class ArrayCOM
 
     End Function
 
-    Public Function ArrayNetToVba(netArray As Object(,)) As System.Array
+    Public Function ArrayNetToVba(netArray As Object(,)) As System.Array Implements IArrayCOM.ArrayNetToVba
 
         If netArray Is Nothing Then Return Nothing
 
@@ -198,7 +198,7 @@ Partial Public Class ArrayCOM
 
     End Function
 
-    Public Function Join2DArray(array As Object, Optional columnSeparator As String = ",", Optional rowSeparator As String = vbCrLf) As String
+    Public Function Join2DArray(array As Object, Optional columnSeparator As String = ",", Optional rowSeparator As String = vbCrLf) As String Implements IArrayCOM.Join2DArray
         Try
             ' A null argument gives an empty string rather than an error.
             If array Is Nothing Then Return ""
@@ -237,7 +237,7 @@ Partial Public Class ArrayCOM
         End Try
     End Function
 
-    Public Function Join1DArray(array As Object, Optional separator As String = ",") As String
+    Public Function Join1DArray(array As Object, Optional separator As String = ",") As String Implements IArrayCOM.Join1DArray
         Try
             If array Is Nothing Then Return ""
 
@@ -267,7 +267,7 @@ Partial Public Class ArrayCOM
     ' ==================== 二维数组高级操作 ====================
 
     ' 转置二维数组（将行和列互换）
-    Public Function Transpose2D(ByRef arr As Object) As Object
+    Public Function Transpose2D(ByRef arr As Object) As Object Implements IArrayCOM.Transpose2D
         Try
             ' 确定行列范围
             Dim tyArray As System.Array = TryCast(arr, System.Array)
@@ -310,7 +310,7 @@ Partial Public Class ArrayCOM
     ' 转置一维数组为行向量（1行n列）或列向量（n行1列）
     ' 参数：asRow - 如果为True，转换为1行n列；False转换为n行1列
     '       baseIndex - 新数组的起始索引（默认1）
-    Public Function Transpose1D(ByRef arr As Object, Optional asRow As Boolean = True, Optional baseIndex As Integer = 1) As Object
+    Public Function Transpose1D(ByRef arr As Object, Optional asRow As Boolean = True, Optional baseIndex As Integer = 1) As Object Implements IArrayCOM.Transpose1D
         Try
             ' 获取原数组属性
             Dim tyArray As System.Array = TryCast(arr, System.Array)
@@ -368,7 +368,7 @@ Partial Public Class ArrayCOM
 
 
     ' 一维数组转为列向量（方便JSON封送，1列n行）
-    Public Function Array1DToColumn(ByRef arr As Object, Optional baseIndex As Integer = 0) As Object
+    Public Function Array1DToColumn(ByRef arr As Object, Optional baseIndex As Integer = 0) As Object Implements IArrayCOM.Array1DToColumn
         Try
             ' The column default base is 0, while Array1DToRow defaults to 1.
             Return Transpose1D(arr, asRow:=False, baseIndex:=baseIndex)
@@ -377,7 +377,7 @@ Partial Public Class ArrayCOM
         End Try
     End Function
 
-    Public Function Array1DToRow(ByRef arr As Object, Optional baseIndex As Integer = 1) As Object
+    Public Function Array1DToRow(ByRef arr As Object, Optional baseIndex As Integer = 1) As Object Implements IArrayCOM.Array1DToRow
         Try
             Return Transpose1D(arr, asRow:=True, baseIndex:=baseIndex)
         Catch ex As Exception
@@ -385,7 +385,7 @@ Partial Public Class ArrayCOM
         End Try
     End Function
 
-    Public Function ResetArrayBounds(ByRef arr As Object, Optional newBase As Integer = 0) As Object
+    Public Function ResetArrayBounds(ByRef arr As Object, Optional newBase As Integer = 0) As Object Implements IArrayCOM.ResetArrayBounds
         Try
             Dim tyArray As System.Array = TryCast(arr, System.Array)
             If tyArray Is Nothing Then
@@ -556,7 +556,7 @@ Partial Public Class ArrayCOM
     End Function
 
 
-    Public Function Slice1DByIndices(ByRef arr As Object, indices As String) As Object
+    Public Function Slice1DByIndices(ByRef arr As Object, indices As String) As Object Implements IArrayCOM.Slice1DByIndices
         Try
             ' 参数校验
             Dim tyArray As System.Array = TryCast(arr, System.Array)
@@ -610,7 +610,7 @@ Partial Public Class ArrayCOM
     ' 返回: 一个新的1-based二维数组，只包含指定的行列
     Public Function Slice2DByIndices(ByRef arr As Object,
                                     Optional rowIndices As String = "",
-                                    Optional colIndices As Object = "") As Object
+                                    Optional colIndices As Object = "") As Object Implements IArrayCOM.Slice2DByIndices
         Try
             Dim lySourceArray As System.Array = TryCast(arr, System.Array)
             If lySourceArray Is Nothing OrElse lySourceArray.Rank <> 2 Then
@@ -724,7 +724,7 @@ Partial Public Class ArrayCOM
         End Try
     End Function
 
-    Public Function Head(data As Object, Optional n As Integer = 5) As Object
+    Public Function Head(data As Object, Optional n As Integer = 5) As Object Implements IArrayCOM.Head
         If data Is Nothing Then Return Nothing
 
         Dim arr = TryCast(data, Array)
@@ -765,7 +765,7 @@ Partial Public Class ArrayCOM
         End If
     End Function
 
-    Public Function Tail(data As Object, Optional n As Integer = 5) As Object
+    Public Function Tail(data As Object, Optional n As Integer = 5) As Object Implements IArrayCOM.Tail
         If data Is Nothing Then Return Nothing
 
         Dim arr = TryCast(data, Array)
@@ -806,7 +806,7 @@ Partial Public Class ArrayCOM
         End If
     End Function
 
-    Public Function FillArray(length As Integer, fillValue As Object, Optional startValue As Object = Nothing) As Object
+    Public Function FillArray(length As Integer, fillValue As Object, Optional startValue As Object = Nothing) As Object Implements IArrayCOM.FillArray
         Try
             ' Zero or a negative length returns an empty zero-based array, not Nothing, and every
             ' result here is zero-based.
@@ -844,7 +844,7 @@ Partial Public Class ArrayCOM
     '   cols - 列数
     '   fillValue - 填充值
     ' 返回: 一个新的1-based二维数组
-    Public Function FillArray2D(rows As Integer, cols As Integer, fillValue As Object) As Object
+    Public Function FillArray2D(rows As Integer, cols As Integer, fillValue As Object) As Object Implements IArrayCOM.FillArray2D
         Try
             If rows <= 0 OrElse cols <= 0 Then
                 Return Create1Based2DArray(0, 0, False)
@@ -869,7 +869,7 @@ Partial Public Class ArrayCOM
 
     ' 批量创建指定数量的 DictionaryCOM 实例
     ' 返回值：包含 count 个 DictionaryCOM 对象的数组
-    Public Function CreateDictionaries(count As Integer) As Object
+    Public Function CreateDictionaries(count As Integer) As Object Implements IArrayCOM.CreateDictionaries
         ' Zero or a negative count gives an empty array rather than Nothing.
         If count <= 0 Then Return New Object() {}
 

@@ -506,7 +506,7 @@ NextStartRow:
                                Optional ByVal includeHeader As Boolean = False,
                                Optional ByVal addRowIndex As Boolean = False,
                                Optional ByVal returnFirst As Boolean = False,
-                               Optional ByVal returnMode As String = "") As Object
+                               Optional ByVal returnMode As String = "") As Object Implements IArrayCOM.ExpandRow
         If data Is Nothing Then Return Nothing
         Dim arr = TryCast(data, Array)
         If arr Is Nothing OrElse arr.Rank <> 2 Then Return Nothing

@@ -31,7 +31,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
             Return "2026-04-10-01"
         End Function
 
-        Public Function PrintVba(data, Optional data2 = Nothing, Optional data3 = Nothing,
+        Public Function PrintVba(data As Object, Optional data2 As Object = Nothing, Optional data3 As Object = Nothing,
                                  Optional innerSep As String = DEFAULT_INNER_SEP,
                                  Optional secondarySep As String = DEFAULT_SECONDARY_SEP,
                                  Optional lineSep As String = DEFAULT_LINE_SEP,
@@ -41,7 +41,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
             Return FormatCore(data, data2, data3, innerSep, secondarySep, lineSep, arraySep, False)
         End Function
 
-        Public Function PrintNet(data, Optional data2 = Nothing, Optional data3 = Nothing,
+        Public Function PrintNet(data As Object, Optional data2 As Object = Nothing, Optional data3 As Object = Nothing,
                                      Optional innerSep As String = DEFAULT_INNER_SEP,
                                      Optional secondarySep As String = DEFAULT_SECONDARY_SEP,
                                      Optional arraySep As String = DEFAULT_ARRAY_SEP,
@@ -68,7 +68,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
 
         ' ==================== 核心格式化逻辑 ====================
 
-        Private Function FormatCore(d1, d2, d3, s1$, s2$, line$, asep$, Optional horizontal As Boolean = False) As String
+        Private Function FormatCore(d1 As Object, d2 As Object, d3 As Object, s1$, s2$, line$, asep$, Optional horizontal As Boolean = False) As String
             ' The word "tab" in any case (Option Compare Text) becomes a tab character. A bare CR
             ' or the text "chr(13)" becomes CRLF.
             If s1 = "tab" Then s1 = vbTab
@@ -103,7 +103,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
         ''' Level 3 (m2 / secondarySep): separator for items inside 2D row / 1D nested element / List item
         ''' Level > 3: falls back to simple ToString
         ''' </summary>
-        Private Function Serialize(data, m1$, m2$, line$, Optional horizontal As Boolean = False) As String
+        Private Function Serialize(data As Object, m1$, m2$, line$, Optional horizontal As Boolean = False) As String
             If data Is Nothing Then Return ""
             If IsMissingParam(data) Then Return ""
 
@@ -526,7 +526,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
             Return False
         End Function
 
-        Private Function ItemStr(x, m2$) As String
+        Private Function ItemStr(x As Object, m2$) As String
             If IsMissingParam(x) OrElse x Is Nothing Then Return ""
             ' For Each walks a multi-dimensional array in row order, so a 2D array prints as one
             ' m2-separated run without row breaks.
@@ -2732,7 +2732,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
         ''' 4 = RGB字符串
         ''' 5 = DictionaryCOM字典 (包含所有格式 + R,G,B)</param>
         ''' <returns>颜色值(根据returnFormat不同而不同),取消时返回 -1。</returns>
-        Public Function ShowColorPicker(Optional defaultColor = -1, Optional returnFormat As Int16 = 1) As Object Implements IMethodCOM.ShowColorPicker
+        Public Function ShowColorPicker(Optional defaultColor As Object = -1, Optional returnFormat As Int16 = 1) As Object Implements IMethodCOM.ShowColorPicker
             Try
                 ' 默认颜色
                 Dim initialColor As System.Drawing.Color = System.Drawing.Color.Black
@@ -2828,7 +2828,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
         '''  </remarks>
         Public Function ShowFontPicker(Optional defaultFont As String = "",
                                        Optional defaultSize As Single = 0,
-                                       Optional defaultColor = -1,
+                                       Optional defaultColor As Object = -1,
                                        Optional showColor As Boolean = True) As Object Implements IMethodCOM.ShowFontPicker
             Try
                 ' === 构建默认字体 ===
