@@ -310,6 +310,101 @@ Namespace ArrayCOM
             End If
         End Function
         ''' <summary>
+        ''' Copies one 1-based column (number, letter or header title) of a two-dimensional array:
+        ''' a one-dimensional array when to1DArray is True, else an n×1 array, starting at newBase.
+        ''' </summary>
+        Public Function GetColumn(ByRef arr As Object, Optional colIndex As Object = 1, Optional to1DArray As Boolean = True, Optional newBase As Integer = 0) As Object Implements IArrayCOM.GetColumn
+            Try
+                Dim col As Integer = ResolveColumnRef(arr, colIndex)
+                Dim part As Array = CType(GetColumns(arr, col, col, newBase), Array)
+                If Not to1DArray Then Return part
+                Dim result As Array = Array.CreateInstance(GetType(Object), {part.GetLength(0)}, {newBase})
+                For r As Integer = 0 To part.GetLength(0) - 1
+                    result.SetValue(part.GetValue(newBase + r, newBase), newBase + r)
+                Next
+                Return result
+            Catch ex As Exception
+                Throw New Exception($"GetColumn error: {ex.Message}")
+            End Try
+        End Function
+        ''' <summary>
+        ''' Copies one 1-based row of a two-dimensional array: a one-dimensional array when
+        ''' to1DArray is True, else a 1×n array, starting at newBase.
+        ''' </summary>
+        Public Function GetRow(ByRef arr As Object, Optional rowIndex As Integer = 1, Optional to1DArray As Boolean = True, Optional newBase As Integer = 0) As Object Implements IArrayCOM.GetRow
+            Try
+                Dim part As Array = CType(GetRows(arr, rowIndex, rowIndex, newBase), Array)
+                If Not to1DArray Then Return part
+                Dim result As Array = Array.CreateInstance(GetType(Object), {part.GetLength(1)}, {newBase})
+                For c As Integer = 0 To part.GetLength(1) - 1
+                    result.SetValue(part.GetValue(newBase, newBase + c), newBase + c)
+                Next
+                Return result
+            Catch ex As Exception
+                Throw New Exception($"GetRow error: {ex.Message}")
+            End Try
+        End Function
+        ''' <summary>
+        ''' Copies rows startRow to endRow (1-based; endRow -1 takes startRow alone) of a
+        ''' two-dimensional array into a new array starting at newBase.
+        ''' </summary>
+        Public Function GetRows(ByRef arr As Object, startRow As Integer, Optional endRow As Integer = -1, Optional newBase As Integer = 0) As Object Implements IArrayCOM.GetRows
+            Try
+                Dim srcArr As Array = TryCast(arr, Array)
+                If srcArr Is Nothing OrElse srcArr.Rank <> 2 Then
+                    Throw New ArgumentException("输入必须是二维数组")
+                End If
+                Dim rowCount As Integer = srcArr.GetLength(0)
+                Dim colCount As Integer = srcArr.GetLength(1)
+                If endRow = -1 Then endRow = startRow
+                If startRow < 1 OrElse endRow < startRow OrElse endRow > rowCount Then
+                    Throw New ArgumentOutOfRangeException($"行索引必须在1到{rowCount}之间")
+                End If
+                Dim lowR As Integer = srcArr.GetLowerBound(0) + startRow - 1
+                Dim lowC As Integer = srcArr.GetLowerBound(1)
+                Dim result As Array = Array.CreateInstance(GetType(Object), {endRow - startRow + 1, colCount}, {newBase, newBase})
+                For r As Integer = 0 To endRow - startRow
+                    For c As Integer = 0 To colCount - 1
+                        result.SetValue(srcArr.GetValue(lowR + r, lowC + c), newBase + r, newBase + c)
+                    Next
+                Next
+                Return result
+            Catch ex As Exception
+                Throw New Exception($"GetRows error: {ex.Message}")
+            End Try
+        End Function
+        ''' <summary>
+        ''' Copies columns startCol to endCol (number, letter or header title, 1-based; endCol -1
+        ''' takes startCol alone) of a two-dimensional array into a new array starting at newBase.
+        ''' </summary>
+        Public Function GetColumns(ByRef arr As Object, startCol As Object, Optional endCol As Object = -1, Optional newBase As Integer = 0) As Object Implements IArrayCOM.GetColumns
+            Try
+                Dim srcArr As Array = TryCast(arr, Array)
+                If srcArr Is Nothing OrElse srcArr.Rank <> 2 Then
+                    Throw New ArgumentException("输入必须是二维数组")
+                End If
+                Dim rowCount As Integer = srcArr.GetLength(0)
+                Dim colCount As Integer = srcArr.GetLength(1)
+                Dim c1 As Integer = ResolveColumnRef(arr, startCol)
+                Dim c2 As Integer = ResolveColumnRef(arr, endCol)
+                If c2 = -1 Then c2 = c1
+                If c1 < 1 OrElse c2 < c1 OrElse c2 > colCount Then
+                    Throw New ArgumentOutOfRangeException($"列索引必须在1到{colCount}之间")
+                End If
+                Dim lowR As Integer = srcArr.GetLowerBound(0)
+                Dim lowC As Integer = srcArr.GetLowerBound(1) + c1 - 1
+                Dim result As Array = Array.CreateInstance(GetType(Object), {rowCount, c2 - c1 + 1}, {newBase, newBase})
+                For r As Integer = 0 To rowCount - 1
+                    For c As Integer = 0 To c2 - c1
+                        result.SetValue(srcArr.GetValue(lowR + r, lowC + c), newBase + r, newBase + c)
+                    Next
+                Next
+                Return result
+            Catch ex As Exception
+                Throw New Exception($"GetColumns error: {ex.Message}")
+            End Try
+        End Function
+        ''' <summary>
         ''' Overwrites one 1-based column of a copy of a two-dimensional array. The column data must
         ''' be a one-dimensional array of any lower bound, or a ListCOM.
         ''' </summary>

@@ -788,6 +788,13 @@ Partial Public Class ArrayCOM
     End Function
 
     ''' <summary>
+    ''' 把二维数组拆成一维数组组：byRows=True 每行一个 Object()，False 每列一个（ConvertJaggedArrayTo2D 的逆操作）
+    ''' </summary>
+    Public Function Flatten2DToArrayOfArrays(ByRef arr2D As Object, byRows As Boolean) As Object Implements IArrayCOM.Flatten2DToArrayOfArrays
+        Return Convert2DToJaggedArray(arr2D, Not byRows)
+    End Function
+
+    ''' <summary>
     ''' 将一维数组的二维数组转换为新的二维数组（支持按行/按列解析，类型保留）
     ''' </summary>
     ''' <param name="arrayOfArrays">需要转换的一维数组的二维数组（第一维=行数/列数，第二维=元素数组）</param>
