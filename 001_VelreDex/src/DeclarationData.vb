@@ -245,7 +245,7 @@ Public Class DeclarationData
     Public Function GetErrors() As ListCOM.ListCOM Implements IDeclarationData.GetErrors
         ' A new list is built on each call, so adding to it does not change the stored errors.
         Dim list As New ListCOM.ListCOM()
-        For Each err In _errorsInternal
+        For Each err As String In _errorsInternal
             list.Add(err)
         Next
         Return list
