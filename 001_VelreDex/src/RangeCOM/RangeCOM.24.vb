@@ -47,19 +47,19 @@ Namespace RangeCOM
                         unionRange = xlApp.Union(unionRange, cell)
                         ' Union returns a new Range that covers the cell, so this cell reference
                         ' can be released.
-                        Marshal.ReleaseComObject(cell)
+                        ReleaseComObjectInternal(cell)
                     Else
                         ' 无法获取 app 时，释放所有已分配资源后降级为 range 模式
-                        Marshal.ReleaseComObject(cell)
-                        Try : Marshal.ReleaseComObject(unionRange) : Catch : End Try
-                        Try : Marshal.ReleaseComObject(ws) : Catch : End Try
+                        ReleaseComObjectInternal(cell)
+                        Try : ReleaseComObjectInternal(unionRange) : Catch : End Try
+                        Try : ReleaseComObjectInternal(ws) : Catch : End Try
                         Console.WriteLine("[RangeCOM.FindCells] union 模式无法获取 Application，降级为 range 模式")
                         Return BuildRangeListResult(matchPositions, baseRange)
                     End If
                 Next
-                Try : Marshal.ReleaseComObject(ws) : Catch : End Try
+                Try : ReleaseComObjectInternal(ws) : Catch : End Try
                 If xlApp IsNot Nothing Then
-                    Try : Marshal.ReleaseComObject(xlApp) : Catch : End Try
+                    Try : ReleaseComObjectInternal(xlApp) : Catch : End Try
                 End If
                 Return New RangeCOM(unionRange)
             Catch ex As Exception
@@ -213,7 +213,7 @@ Namespace RangeCOM
         End Function
 
         ' Cast：将 Pick 取出的数据交给 ArrayCOM.Cast 转换
-        Public Function Cast(Optional to_ As String = "1d", Optional spec_ As String = "", Optional arg As Object = Nothing, Optional base_ As Integer = 0, Optional wb As String = "", Optional sht As String = "", Optional includeHeader As Boolean = False, Optional addRowIndex As Boolean = False) As Object
+        Public Function Cast(Optional to_ As String = "1d", Optional spec_ As String = "", Optional arg As Object = Nothing, Optional base_ As Integer = 0, Optional wb As String = "", Optional sht As String = "", Optional includeHeader As Boolean = False, Optional addRowIndex As Boolean = False) As Object Implements IRangeCOM.Cast
             Try
                 Dim result = Pick(spec_, arg, wb, sht, includeHeader, addRowIndex, False, Nothing, "same", "", Nothing)
                 ' An empty selection returns an empty array rather than Nothing or DBNull.
@@ -245,8 +245,8 @@ Namespace RangeCOM
             If wsRef Is Nothing Then Return Nothing
             Dim rangeRef As Object = Nothing
             Try
-                Dim cFirst As String = ColumnNumberToLetter(colFirst)
-                Dim cLast As String = ColumnNumberToLetter(colLast)
+                Dim cFirst As String = ColumnIndexToLetter(colFirst)
+                Dim cLast As String = ColumnIndexToLetter(colLast)
                 ' 读第一段，用它的列数作为结果数组的列数
                 Dim firstSeg = rowSegments(0)
                 rangeRef = wsRef.Range(cFirst & firstSeg(0) & ":" & cLast & firstSeg(1))
@@ -339,10 +339,10 @@ Namespace RangeCOM
             End Try
         End Sub
 
-        Public Sub Dispose()
+        Public Sub Dispose() Implements IRangeCOM.Dispose
             If _range IsNot Nothing Then
                 Try
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(_range)
+                    ReleaseComObjectInternal(_range)
                 Catch ex As Exception
                     Console.WriteLine($"[RangeCOM.Dispose] ReleaseComObject 异常: {ex.Message}")
                 End Try

@@ -9,7 +9,7 @@ Partial Public Class RangeCOM
     ' 延迟附加的单元格行索引（基于1的行索引），在 SetValue 中使用
 
     ' 获取行号
-    Public Function GetRow() As Integer
+    Public Function GetRow() As Integer Implements IRangeCOM.GetRow
         ' 如果底层范围未初始化，尝试通过 EnsureRange() 初始化
         If _range Is Nothing Then
             If Not EnsureRange() Then
@@ -27,7 +27,7 @@ Partial Public Class RangeCOM
     End Function
 
     ' 获取列号
-    Public Function GetColumn() As Integer
+    Public Function GetColumn() As Integer Implements IRangeCOM.GetColumn
         ' 如果底层范围未初始化，尝试通过 EnsureRange() 初始化
         If _range Is Nothing Then
             If Not EnsureRange() Then
@@ -44,7 +44,7 @@ Partial Public Class RangeCOM
     End Function
 
     ' 获取行数
-    Public Function GetRowCount() As Integer
+    Public Function GetRowCount() As Integer Implements IRangeCOM.GetRowCount
         ' 优先使用延迟附加的单元格行索引
         If _deferredRows IsNot Nothing AndAlso _deferredRows.Count > 0 Then
             ' Deferred rows take precedence even when no range is attached yet, so the count can
@@ -69,7 +69,7 @@ Partial Public Class RangeCOM
                 ' after ReleaseComObject.
                 Dim singleRows As Object = _range.Rows
                 Dim singleRowCount As Integer = Convert.ToInt32(singleRows.Count)
-                Marshal.ReleaseComObject(singleRows)
+                ReleaseComObjectInternal(singleRows)
                 Return singleRowCount
             End If
 
@@ -89,11 +89,11 @@ Partial Public Class RangeCOM
                 Dim colCount As Integer = cols.Count
                 ' Each intermediate COM object is released as soon as its value is read, so that
                 ' no references to the host remain.
-                Marshal.ReleaseComObject(cols)
+                ReleaseComObjectInternal(cols)
                 Dim rows As Object = area.Rows
                 Dim rowCount As Integer = rows.Count
-                Marshal.ReleaseComObject(rows)
-                Marshal.ReleaseComObject(area)
+                ReleaseComObjectInternal(rows)
+                ReleaseComObjectInternal(area)
 
                 areaColStart.Add(colStart)
                 ' Last column = first + width - 1. A column of 3 with width 2 ends at 4.
@@ -102,7 +102,7 @@ Partial Public Class RangeCOM
                 areaRowStart.Add(rowStart)
 
             Next
-            Marshal.ReleaseComObject(areas)
+            ReleaseComObjectInternal(areas)
 
             ' 检查是否所有区域列范围相同
             Dim allSameColRange As Boolean = True
@@ -152,7 +152,7 @@ Partial Public Class RangeCOM
     End Function
 
     ' 获取列数
-    Public Function GetColumnCount() As Integer
+    Public Function GetColumnCount() As Integer Implements IRangeCOM.GetColumnCount
         ' 如果底层范围未初始化，尝试通过 EnsureRange() 初始化
         If _range Is Nothing Then
             If Not EnsureRange() Then
@@ -168,7 +168,7 @@ Partial Public Class RangeCOM
             If areaCount <= 1 Then
                 Dim singleCols As Object = _range.Columns
                 Dim singleColCount As Integer = Convert.ToInt32(singleCols.Count)
-                Marshal.ReleaseComObject(singleCols)
+                ReleaseComObjectInternal(singleCols)
                 Return singleColCount
             End If
 
@@ -187,11 +187,11 @@ Partial Public Class RangeCOM
                 Dim rowStart As Integer = area.Row
                 Dim cols As Object = area.Columns
                 Dim colCount As Integer = cols.Count
-                Marshal.ReleaseComObject(cols)
+                ReleaseComObjectInternal(cols)
                 Dim rows As Object = area.Rows
                 Dim rowCount As Integer = rows.Count
-                Marshal.ReleaseComObject(rows)
-                Marshal.ReleaseComObject(area)
+                ReleaseComObjectInternal(rows)
+                ReleaseComObjectInternal(area)
 
                 areaColStart.Add(colStart)
                 areaColEnd.Add(colStart + colCount - 1)
@@ -199,7 +199,7 @@ Partial Public Class RangeCOM
                 areaCols.Add(colCount)
                 areaRowStart.Add(rowStart)
             Next
-            Marshal.ReleaseComObject(areas)
+            ReleaseComObjectInternal(areas)
 
             ' 检查是否所有区域列范围相同
             Dim allSameColRange As Boolean = True
@@ -248,7 +248,7 @@ Partial Public Class RangeCOM
     End Function
 
     ' 获取单元格数量
-    Public Function GetCellCount() As Integer
+    Public Function GetCellCount() As Integer Implements IRangeCOM.GetCellCount
         ' 如果底层范围未初始化，尝试通过 EnsureRange() 初始化
         If _range Is Nothing Then
             If Not EnsureRange() Then
@@ -263,10 +263,10 @@ Partial Public Class RangeCOM
                 ' 单区域时，直接返回行数*列数
                 Dim rows As Object = _range.Rows
                 Dim rowCount As Integer = Convert.ToInt32(rows.Count)
-                Marshal.ReleaseComObject(rows)
+                ReleaseComObjectInternal(rows)
                 Dim cols As Object = _range.Columns
                 Dim colCount As Integer = Convert.ToInt32(cols.Count)
-                Marshal.ReleaseComObject(cols)
+                ReleaseComObjectInternal(cols)
                 Return rowCount * colCount
             End If
 
@@ -280,11 +280,11 @@ Partial Public Class RangeCOM
                 ' Each area is counted in full, so a cell covered by two overlapping areas counts
                 ' twice.
                 totalCells += Convert.ToInt32(rows.Count) * Convert.ToInt32(cols.Count)
-                Marshal.ReleaseComObject(cols)
-                Marshal.ReleaseComObject(rows)
-                Marshal.ReleaseComObject(area)
+                ReleaseComObjectInternal(cols)
+                ReleaseComObjectInternal(rows)
+                ReleaseComObjectInternal(area)
             Next
-            Marshal.ReleaseComObject(areas)
+            ReleaseComObjectInternal(areas)
             Return totalCells
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.GetCellCount] 异常: " & ex.Message)
@@ -293,7 +293,7 @@ Partial Public Class RangeCOM
     End Function
 
     ' 获取行号列表
-    Public Function GetRowList() As ListCOM.ListCOM
+    Public Function GetRowList() As ListCOM.ListCOM Implements IRangeCOM.GetRowList
         Dim list As New ListCOM.ListCOM()
 
         ' 如果底层范围未初始化，尝试通过 EnsureRange() 初始化
@@ -329,15 +329,15 @@ Partial Public Class RangeCOM
                     Dim rows As Object = area.Rows
                     Dim startRow As Integer = area.Row
                     Dim rowCount As Integer = rows.Count
-                    Marshal.ReleaseComObject(rows)
+                    ReleaseComObjectInternal(rows)
                     For j As Integer = startRow To startRow + rowCount - 1
                         If existingRows.Add(j) Then
                             list.Add(j)
                         End If
                     Next
-                    Marshal.ReleaseComObject(area)
+                    ReleaseComObjectInternal(area)
                 Next
-                Marshal.ReleaseComObject(areas)
+                ReleaseComObjectInternal(areas)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.GetRowList] 异常: " & ex.Message)
@@ -349,7 +349,7 @@ Partial Public Class RangeCOM
     End Function
 
     ' 获取列号列表
-    Public Function GetColumnList() As ListCOM.ListCOM
+    Public Function GetColumnList() As ListCOM.ListCOM Implements IRangeCOM.GetColumnList
         Dim list As New ListCOM.ListCOM()
 
         ' 如果底层范围未初始化，尝试通过 EnsureRange() 初始化
@@ -381,15 +381,15 @@ Partial Public Class RangeCOM
                     Dim cols As Object = area.Columns
                     Dim startCol As Integer = area.Column
                     Dim colCount As Integer = cols.Count
-                    Marshal.ReleaseComObject(cols)
+                    ReleaseComObjectInternal(cols)
                     For j As Integer = startCol To startCol + colCount - 1
                         If existingCols.Add(j) Then
                             list.Add(j)
                         End If
                     Next
-                    Marshal.ReleaseComObject(area)
+                    ReleaseComObjectInternal(area)
                 Next
-                Marshal.ReleaseComObject(areas)
+                ReleaseComObjectInternal(areas)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.GetColumnList] 异常: " & ex.Message)
@@ -399,7 +399,7 @@ Partial Public Class RangeCOM
     End Function
 
     ' 基于偏移量定位单元格
-    Public Function Offset(Optional rowOffset As Integer = 0, Optional columnOffset As Integer = 0) As RangeCOM
+    Public Function Offset(Optional rowOffset As Integer = 0, Optional columnOffset As Integer = 0) As RangeCOM Implements IRangeCOM.Offset
         ' 如果底层范围未初始化，尝试通过 EnsureRange() 初始化
         If _range Is Nothing Then
             If Not EnsureRange() Then
@@ -419,7 +419,7 @@ Partial Public Class RangeCOM
     End Function
 
     ' 调整区域大小
-    Public Function Resize(Optional rowSize As Integer = 0, Optional columnSize As Integer = 0) As RangeCOM
+    Public Function Resize(Optional rowSize As Integer = 0, Optional columnSize As Integer = 0) As RangeCOM Implements IRangeCOM.Resize
         ' 如果底层范围未初始化，尝试通过 EnsureRange() 初始化
         If _range Is Nothing Then
             If Not EnsureRange() Then
