@@ -849,7 +849,7 @@ Namespace FileSystemCOM
         ''' </summary>
         Public Function SplitFile(Optional path As String = "D:\Microsoft Visual Studio\VS Project\VelreDex",
                       Optional fileName As String = "CDPWebSocket,ArrayCOM,RangeCOM,excelhelper,jsoncom,listcom,FormControlCache",
-                      Optional outputFolder As String = "C:\Users\devuser\Desktop\代码文件",
+                      Optional outputFolder As String = "C:\Users\DemoUser\Desktop\代码文件",
                       Optional overlapLines As Integer = 100,
                       Optional totalLines As Integer = 7000) As ListCOM.ListCOM _
             Implements IFileSystemCOM.SplitFile

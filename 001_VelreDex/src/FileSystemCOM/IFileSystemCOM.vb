@@ -128,7 +128,7 @@ Namespace FileSystemCOM
         ''' <summary>
         ''' pattern and pattern2 share the default ".vb$". value is Object with default ".txt".
         ''' </summary>
-        Function RenameFiles(path As String, <[Optional], DefaultParameterValue(".vb$")> pattern As String, <[Optional], DefaultParameterValue(".vb$")> pattern2 As String, <[Optional], DefaultParameterValue(".txt")> value As Object) As ListCOM.ListCOM
+        Function RenameFiles(path As String, Optional pattern As String = ".vb$", Optional pattern2 As String = ".vb$", Optional value As Object = ".txt") As ListCOM.ListCOM
 
         Function GetSpecialFolder(folderType As String) As String
 

@@ -31,8 +31,8 @@ Module TestMenuCom
         Console.WriteLine("--- 第一部分：ListBox 选中类 ---")
 
         Dim mc As New MenuCOM.MenuCOM
-        Dim lb As New ListBox()
-        lb.SelectionMode = SelectionMode.MultiExtended
+        Dim lb As New System.Windows.Forms.ListBox()
+        lb.SelectionMode = System.Windows.Forms.SelectionMode.MultiExtended
 
         ' Index 1 and index 3 both hold a1, and index 4 is an empty string. The selection and move
         ' checks below depend on these exact positions.
@@ -61,9 +61,9 @@ Module TestMenuCom
 
         ' 切换多选模式
         Dim rToggle As String = mc.LbMenu(lb, "op", "切换多选模式", -1, -1)
-        PassIf(lb.SelectionMode = SelectionMode.One, passCount, failCount, "切换为单选")
+        PassIf(lb.SelectionMode = System.Windows.Forms.SelectionMode.One, passCount, failCount, "切换为单选")
         mc.LbMenu(lb, "op", "切换多选模式", -1, -1)
-        PassIf(lb.SelectionMode = SelectionMode.MultiExtended, passCount, failCount, "切换回多选")
+        PassIf(lb.SelectionMode = System.Windows.Forms.SelectionMode.MultiExtended, passCount, failCount, "切换回多选")
 
         ' 至首行: 当前项抵达索引 0，行序本就按显示序不变（跳转非重排）
         lb.ClearSelected()
@@ -117,8 +117,8 @@ Module TestMenuCom
         PassIf(lb.SelectedIndices.Count = 2, passCount, failCount, "相同值选择 2 个 a1")
 
         ' 选中项集中: 用新 lb
-        Dim lb2 As New ListBox()
-        lb2.SelectionMode = SelectionMode.MultiExtended
+        Dim lb2 As New System.Windows.Forms.ListBox()
+        lb2.SelectionMode = System.Windows.Forms.SelectionMode.MultiExtended
         For Each it2 In {"a", "b", "c", "d", "e"}
             lb2.Items.Add(it2)
         Next
@@ -133,8 +133,8 @@ Module TestMenuCom
         ' ==================== 第二部分：排序/去重/删除 ====================
         Console.WriteLine("--- 第二部分：排序/去重/删除 ---")
 
-        Dim lb3 As New ListBox()
-        lb3.SelectionMode = SelectionMode.MultiExtended
+        Dim lb3 As New System.Windows.Forms.ListBox()
+        lb3.SelectionMode = System.Windows.Forms.SelectionMode.MultiExtended
         ' Numeric sort gives 1, 2, 10, then the non-numeric abc. Text sort puts "1" first, and
         ' reversing the text order puts abc first.
         For Each it3 In {"10", "2", "abc", "1"}
@@ -154,8 +154,8 @@ Module TestMenuCom
         PassIf(CStr(lb3.Items(0)) = "abc", passCount, failCount, "反转后首项 abc")
 
         ' 去重（保留首次出现）
-        Dim lb4 As New ListBox()
-        lb4.SelectionMode = SelectionMode.MultiExtended
+        Dim lb4 As New System.Windows.Forms.ListBox()
+        lb4.SelectionMode = System.Windows.Forms.SelectionMode.MultiExtended
         For Each it4 In {"a", "b", "a", "c"}
             lb4.Items.Add(it4)
         Next
@@ -192,7 +192,7 @@ Module TestMenuCom
         ' ==================== 第三部分：CheckedListBox ====================
         Console.WriteLine("--- 第三部分：CheckedListBox ---")
 
-        Dim clb As New CheckedListBox()
+        Dim clb As New System.Windows.Forms.CheckedListBox()
         For Each cit In {"x", "y", "x", "z"}
             clb.Items.Add(cit)
         Next
@@ -283,8 +283,8 @@ Module TestMenuCom
 
         ' 实证换行语义（vbCrLf 段区分 + 去缩进 + 空行归一化 + vbCr 换行归一化 + 空剪贴板拦截）
         ' 独立 ListBox: r1 / r2 / r3
-        Dim lrC1 As New ListBox()
-        lrC1.SelectionMode = SelectionMode.MultiExtended
+        Dim lrC1 As New System.Windows.Forms.ListBox()
+        lrC1.SelectionMode = System.Windows.Forms.SelectionMode.MultiExtended
         For Each it5 In {"r1", "r2", "r3"}
             lrC1.Items.Add(it5)
         Next
@@ -398,8 +398,8 @@ section5End:
 
         ' This ListView is never placed on a shown form, so it has no window handle. The jump and
         ' invert checks further down rely on that to reach their guard text.
-        Dim lvTest As New ListView()
-        lvTest.View = View.Details
+        Dim lvTest As New System.Windows.Forms.ListView()
+        lvTest.View = System.Windows.Forms.View.Details
         lvTest.VirtualMode = True
         lvTest.VirtualListSize = 0
         lvTest.MultiSelect = True
@@ -543,7 +543,7 @@ section5End:
 
         ' 类型防御
         PassIf(mcV.LvBind(lvTest, "不是列表") = False, passCount, failCount, "LvBind 类型防御 False")
-        Dim rWrong As String = mcV.LvMenu(New TextBox(), "menu", "", -1, -1)
+        Dim rWrong As String = mcV.LvMenu(New System.Windows.Forms.TextBox(), "menu", "", -1, -1)
         PassIf(rWrong.Contains("ListView"), passCount, failCount, "目标类型防御文案")
 
         Catch exFail As Exception
@@ -560,8 +560,8 @@ section5End:
 
         ' ① 反转：实证行序头尾倒置（小行 4 行）
         Dim mcV7 As New MenuCOM.MenuCOM()
-        Dim lvV7 As New ListView()
-        lvV7.View = View.Details
+        Dim lvV7 As New System.Windows.Forms.ListView()
+        lvV7.View = System.Windows.Forms.View.Details
         lvV7.VirtualMode = True
         lvV7.VirtualListSize = 0
         lvV7.MultiSelect = True
@@ -579,8 +579,8 @@ section5End:
         Dim rRev2 As String = mcV7.LvMenu(lvV7, "op", "反转", -1, -1)
         PassIf(rRev2.Length > 0 AndAlso CStr(d7a(0)(0)) = "甲", passCount, failCount, "二次反转复原")
         ' 空列表防御
-        Dim lvV7e As New ListView()
-        lvV7e.View = View.Details
+        Dim lvV7e As New System.Windows.Forms.ListView()
+        lvV7e.View = System.Windows.Forms.View.Details
         lvV7e.VirtualMode = True
         lvV7e.VirtualListSize = 0
         ' Binding an empty list is allowed, and reversing it must return the empty-list text.
@@ -598,8 +598,8 @@ section5End:
         PassIf(Not mcV7.AddBizGroup("", "甲|乙", "a|b", "|"), passCount, failCount, "空组标题拒绝")
         PassIf(Not mcV7.AddBizGroup("组", "", "a", "|"), passCount, failCount, "空子项拒绝")
         ' 数量不等取小：3 标题 2 子项，第3标题与后续缺失（用空 ListView 完整预览）
-        Dim lvV7Lb As New ListView()
-        lvV7Lb.View = View.Details
+        Dim lvV7Lb As New System.Windows.Forms.ListView()
+        lvV7Lb.View = System.Windows.Forms.View.Details
         lvV7Lb.VirtualMode = True
         lvV7Lb.VirtualListSize = 0
         mcV7.LvBind(lvV7Lb, New List(Of String())())
@@ -632,8 +632,8 @@ section5End:
 
         Try
         Dim mcV8 As New MenuCOM.MenuCOM()
-        Dim lvV8 As New ListView()
-        lvV8.View = View.Details
+        Dim lvV8 As New System.Windows.Forms.ListView()
+        lvV8.View = System.Windows.Forms.View.Details
         lvV8.VirtualMode = True
         lvV8.VirtualListSize = 0
         lvV8.MultiSelect = True
@@ -686,8 +686,8 @@ section5End:
 
         Try
         Dim mcV9 As New MenuCOM.MenuCOM()
-        Dim lvV9 As New ListView()
-        lvV9.View = View.Details
+        Dim lvV9 As New System.Windows.Forms.ListView()
+        lvV9.View = System.Windows.Forms.View.Details
         lvV9.VirtualMode = True
         lvV9.VirtualListSize = 0
         lvV9.MultiSelect = True
@@ -744,8 +744,8 @@ section5End:
         Try
         ' ① 多列排序全角：列段全角冒号/逗号，跨组异向
         Dim mcV10a As New MenuCOM.MenuCOM()
-        Dim lvV10a As New ListView()
-        lvV10a.View = View.Details
+        Dim lvV10a As New System.Windows.Forms.ListView()
+        lvV10a.View = System.Windows.Forms.View.Details
         lvV10a.VirtualMode = True
         lvV10a.VirtualListSize = 0
         lvV10a.MultiSelect = True
@@ -766,8 +766,8 @@ section5End:
 
         ' ② 分类汇总全角：列名全角逗号
         Dim mcV10b As New MenuCOM.MenuCOM()
-        Dim lvV10b As New ListView()
-        lvV10b.View = View.Details
+        Dim lvV10b As New System.Windows.Forms.ListView()
+        lvV10b.View = System.Windows.Forms.View.Details
         lvV10b.VirtualMode = True
         lvV10b.VirtualListSize = 0
         lvV10b.MultiSelect = True
@@ -797,8 +797,8 @@ section5End:
 
         Try
         Dim mcV11 As New MenuCOM.MenuCOM()
-        Dim lvV11 As New ListView()
-        lvV11.View = View.Details
+        Dim lvV11 As New System.Windows.Forms.ListView()
+        lvV11.View = System.Windows.Forms.View.Details
         lvV11.VirtualMode = True
         lvV11.VirtualListSize = 0
         lvV11.MultiSelect = True
@@ -834,8 +834,8 @@ section5End:
 
         Try
         Dim mcV12 As New MenuCOM.MenuCOM()
-        Dim lvV12 As New ListView()
-        lvV12.View = View.Details
+        Dim lvV12 As New System.Windows.Forms.ListView()
+        lvV12.View = System.Windows.Forms.View.Details
         lvV12.VirtualMode = True
         lvV12.VirtualListSize = 0
         lvV12.MultiSelect = True
@@ -892,7 +892,7 @@ section5End:
     End Function
 
     ' 列表框项快照，用于失败现场诊断（截取前 8 项，空行保留 / 分隔）
-    Private Function ListDump(ByVal lb As ListBox) As String
+    Private Function ListDump(ByVal lb As System.Windows.Forms.ListBox) As String
         ' Shows at most the first 8 items joined by " / ". An empty item appears as nothing
         ' between two separators.
         Dim sb As New System.Text.StringBuilder()
@@ -915,9 +915,9 @@ section5End:
                 ' Clipboard.SetText throws for a null or empty string, so an empty value is
                 ' written by clearing the clipboard instead.
                 If String.IsNullOrEmpty(text) Then
-                    Clipboard.Clear()
+                    System.Windows.Forms.Clipboard.Clear()
                 Else
-                    Clipboard.SetText(text)
+                    System.Windows.Forms.Clipboard.SetText(text)
                 End If
                 Return True
             Catch ex As Exception
@@ -932,7 +932,7 @@ section5End:
         ' from an empty one.
         For i As Integer = 0 To 9
             Try
-                Return Clipboard.GetText()
+                Return System.Windows.Forms.Clipboard.GetText()
             Catch ex As Exception
                 Threading.Thread.Sleep(30)
             End Try

@@ -14,8 +14,6 @@ Partial Public Class ThemeManager
     ''' <summary>
     ''' Declared with Integer parameters, so wParam and lParam pass as 32-bit values.
     ''' </summary>
-    Private Declare Function SendMessage Lib "user32.dll" Alias "SendMessage" (ByVal hWnd As IntPtr, ByVal Msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
-    Private Const WM_SETREDRAW As Integer = &HB
     ''' <summary>
     ''' Splits a list of control-type abbreviations and expands the short ones. "//", ";",
     ''' full-width ";" and "、" all count as commas. Blank entries are dropped. Entries of 6 or more
@@ -110,8 +108,8 @@ Partial Public Class ThemeManager
     Private Sub HoverProcessTagKeywords(ctrl As Object)
         Try
             Dim strTag As String = HoverSafeGetStr(ctrl, "Tag")
-            Dim strLeft As String = "“"
-            Dim strRight As String = "”"
+            Dim strLeft As String = ChrW(&H201C)
+            Dim strRight As String = ChrW(&H201D)
             Dim strQuote As String = """"
             If strTag.Contains("[筛选模式提示语]") Then
                 Dim strVarTip As String = "筛选数据操作时的文本匹配模式，在所选模式尾部用半角逗号连接数字序号，实现多模式重复处理，与筛选参数框换行录入(或用\n分隔)的文本一一对应。" & strLeft & "正则匹配" & strRight & "模式，支持中文关键字编写；，" & strLeft & "函数表达式" & strRight & "模式用工作表函数写判断式，" & strLeft & "{0}" & strRight & " 表示引用被筛选项的完整字符串；，" & strLeft & "报关自动化助手" & strRight & "程序窗体的" & strLeft & "填制规范" & strRight & "分页可查看简易语法说明。"

@@ -5,7 +5,6 @@ Namespace ThemeManager
 Partial Public Class ThemeManager
     Implements IThemeManager
 
-    Private Const WM_SETREDRAW As Integer = &HB
 
 #Region "MSForms 控件颜色设置 — 供 VBA 调用"
 

@@ -3,9 +3,6 @@ Namespace ThemeManager
 Partial Public Class ThemeManager
     Implements IThemeManager
 
-    ''' <summary>关闭重绘</summary>
-    Private Const WM_SETREDRAW = &HB
-
     ''' <summary>
     ''' Returns a copy of the flags. Editing the result does not change _state.
     ''' </summary>
