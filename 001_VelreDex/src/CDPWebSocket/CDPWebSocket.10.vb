@@ -93,7 +93,7 @@ Partial Public Class CDPWebSocket
                                   Optional tableSelector As String = "table[id][style]", _
                                   Optional timeoutSeconds As Single = 20, _
                                   Optional idleTimeMS As Integer = 600, _
-                                  Optional requireChangeFrom As String = "") As Boolean
+                                  Optional requireChangeFrom As String = "") As Boolean Implements ICDPWebSocket.WaitListReady
         Try
             ' Zero or negative timeouts fall back to 20 s instead of failing at once.
             If timeoutSeconds <= 0 Then timeoutSeconds = 20
@@ -188,7 +188,7 @@ Partial Public Class CDPWebSocket
     ''' Updated only when WaitListReady reaches the 'ok' phase; failed waits keep the previous
     ''' value.
     ''' </summary>
-    Public ReadOnly Property LastListFingerprint As String
+    Public ReadOnly Property LastListFingerprint As String Implements ICDPWebSocket.LastListFingerprint
         Get
             Return _lastListFingerprint
         End Get
@@ -300,7 +300,7 @@ Partial Public Class CDPWebSocket
     ''' <param name="No">1:当前页面   2:新开页面</param>
     ''' <param name="No仅完整网址_当前页面1新开页面2"></param>
     ''' <returns>加载完成返回 True，超时或异常返回 False</returns>
-    Public Function Navigate(url As String, Optional timeoutSeconds As Single = 30, Optional No As Integer = 1, Optional No仅完整网址_当前页面1新开页面2 As String = "") As Boolean
+    Public Function Navigate(url As String, Optional timeoutSeconds As Single = 30, Optional No As Integer = 1, Optional No仅完整网址_当前页面1新开页面2 As String = "") As Boolean Implements ICDPWebSocket.Navigate
         Try
             ' Reconnects on _port, whereas WaitListReady uses _currentPort or 9222.
             If Not IsConnectedTrue("") Then
@@ -335,7 +335,7 @@ Partial Public Class CDPWebSocket
     ''' <param name="url">目标 URL</param>
     ''' <param name="模拟selenium的Get2加载网址"></param>
     ''' <returns>页面加载完成返回 True，失败返回 False</returns>
-    Public Function Get2(url As String, Optional 模拟selenium的Get2加载网址 As String = "") As Boolean
+    Public Function Get2(url As String, Optional 模拟selenium的Get2加载网址 As String = "") As Boolean Implements ICDPWebSocket.Get2
         SwitchToDocument()
         Return Navigate(url)
     End Function
@@ -344,7 +344,7 @@ Partial Public Class CDPWebSocket
     ''' 一句话：获取当前页面 URL；执行 window.location.href 并返回 URL 解码后的地址，中文等字符正常显示
     ''' </summary>
     ''' <returns>URL 解码后的当前页面地址，供 Navigate 使用时保留中文字符</returns>
-    Public Function Url() As String
+    Public Function Url() As String Implements ICDPWebSocket.Url
         Dim result = ExecuteScript("window.location.href", Nothing, 15000, False)
         ' WebUtility.UrlDecode also turns "+" into a space.
         If (Not String.IsNullOrEmpty(result)) Then Return WebUtility.UrlDecode(result)
@@ -355,7 +355,7 @@ Partial Public Class CDPWebSocket
     ''' 一句话流程解释：获取所有匹配的 URL 列表
     ''' </summary>
     ''' <returns>URL 列表</returns>
-    Public Function Urls() As Object
+    Public Function Urls() As Object Implements ICDPWebSocket.Urls
         ' 获取所有匹配的 URL 列表
         Urls = GetList(4, Nothing, "page", False, 9222, 0, Nothing)
     End Function
@@ -364,7 +364,7 @@ Partial Public Class CDPWebSocket
     ''' 一句话流程解释：获取当前页面标题，请求 document.title
     ''' </summary>
     ''' <returns>页面标题</returns>
-    Public Function Title() As String
+    Public Function Title() As String Implements ICDPWebSocket.Title
         Return ExecuteScript("document.title", Nothing, 15000, False)
     End Function
 
@@ -372,7 +372,7 @@ Partial Public Class CDPWebSocket
     ''' 一句话流程解释：获取所有匹配的标题列表
     ''' </summary>
     ''' <returns>标题列表</returns>
-    Public Function Titles() As Object
+    Public Function Titles() As Object Implements ICDPWebSocket.Titles
         ' 获取所有匹配的标题列表
         Titles = GetList(5, Nothing, "page", False, 9222, 0, Nothing)
     End Function
@@ -382,7 +382,7 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     ''' <param name="ignoreCache">是否忽略缓存强制重载，默认 False</param>
     ''' <returns>重载并等待 DOM 就绪完成返回 True，校验超时或异常返回 False</returns>
-    Public Function Reload(Optional ignoreCache As Boolean = False) As Boolean
+    Public Function Reload(Optional ignoreCache As Boolean = False) As Boolean Implements ICDPWebSocket.Reload
         Try
             Dim reloadScript As String
             If ignoreCache Then
@@ -407,7 +407,7 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     ''' <param name="wait">是否等待页面后退导航完成，默认 False</param>
     ''' <returns>后退操作执行成功返回 True，失败返回 False</returns>
-    Public Function GoBack(Optional wait As Boolean = False) As Boolean
+    Public Function GoBack(Optional wait As Boolean = False) As Boolean Implements ICDPWebSocket.GoBack
         Dim result = ExecuteScript("window.history.back(); true", Nothing, 15000, False)
         ' The wait result is not part of the return value.
         If wait Then WaitForNetworkIdle(30, 300, 100)
@@ -420,7 +420,7 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     ''' <param name="wait">是否等待页面前进导航完成，默认 False</param>
     ''' <returns>前进操作执行成功返回 True，失败返回 False</returns>
-    Public Function GoForward(Optional wait As Boolean = False) As Boolean
+    Public Function GoForward(Optional wait As Boolean = False) As Boolean Implements ICDPWebSocket.GoForward
         Dim result = ExecuteScript("window.history.forward(); true", Nothing, 15000, False)
         If wait Then WaitForNetworkIdle(30, 300, 100)
         Return result = "true"
@@ -432,7 +432,7 @@ Partial Public Class CDPWebSocket
     ''' <param name="selector">元素选择器</param>
     ''' <param name="wait">是否等待页面响应完成，默认 False</param>
     ''' <returns>点击成功返回找到的 IWebElement，失败或未找到元素返回 Nothing</returns>
-    Public Function ClickElement(selector As String, Optional wait As Boolean = False) As IWebElement
+    Public Function ClickElement(selector As String, Optional wait As Boolean = False) As IWebElement Implements ICDPWebSocket.ClickElement
         Try
             Dim jsSelector = JsonConvert.ToString(selector)
             ' click() runs before focus(), so focus handlers fire after the click handlers.
@@ -452,7 +452,7 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     ''' <param name="title">要点击的标题文本（完全匹配），默认为"报关数据查询"</param>
     ''' <returns>成功返回点击后的元素对象，失败或未找到元素返回 Nothing</returns>
-    Public Function ClickTitleSidebar(Optional title As String = "报关数据查询") As IWebElement
+    Public Function ClickTitleSidebar(Optional title As String = "报关数据查询") As IWebElement Implements ICDPWebSocket.ClickTitleSidebar
         Try
             Dim header = FindElementByCss("31", title, 0, 1, 2, "", 0, 0, "and或or", "", "")
             ' A Nothing header throws here, and the catch returns Nothing.
@@ -467,7 +467,7 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     ''' <param name="title">要点击的标题文本（完全匹配），默认为"报关数据查询"</param>
     ''' <returns>成功返回点击后的元素对象，失败或未找到元素返回 Nothing</returns>
-    Public Function ClickTitleTopbar(Optional title As String = "报关数据查询") As IWebElement
+    Public Function ClickTitleTopbar(Optional title As String = "报关数据查询") As IWebElement Implements ICDPWebSocket.ClickTitleTopbar
         Try
             Dim header = FindElementByCss("32", title, 0, 1, 2, "", 0, 0, "and或or", "", "")
             Return header.Click(True)
@@ -484,7 +484,7 @@ Partial Public Class CDPWebSocket
     ''' <param name="value">要设置的值</param>
     ''' <param name="IsSendkeys">是否使用逐字输入;默认FALSE直接输入</param>
     ''' <returns>返回找到的元素对象，异常返回 Nothing</returns>
-    Public Function SetElementValue(selector As String, value As String, Optional IsSendkeys As Boolean = False) As IWebElement
+    Public Function SetElementValue(selector As String, value As String, Optional IsSendkeys As Boolean = False) As IWebElement Implements ICDPWebSocket.SetElementValue
         Dim result As String
         Try
             If IsSendkeys = False Then
@@ -513,7 +513,7 @@ Partial Public Class CDPWebSocket
     ''' <param name="delayMs">每个字符之间的延迟毫秒数，默认为5</param>
     ''' <param name="wait">是否等待页面响应完成，默认 False</param>
     ''' <returns>返回找到的元素对象，失败返回 Nothing</returns>
-    Public Function SendKeys(text As String, Optional delayMs As Integer = 5, Optional wait As Boolean = False) As IWebElement
+    Public Function SendKeys(text As String, Optional delayMs As Integer = 5, Optional wait As Boolean = False) As IWebElement Implements ICDPWebSocket.SendKeys
         Return SendKeys(Nothing, text, delayMs, wait)
     End Function
 
@@ -525,7 +525,7 @@ Partial Public Class CDPWebSocket
     ''' <param name="delayMs">每个字符之间的延迟毫秒数，默认为5</param>
     ''' <param name="wait">是否等待页面响应完成，默认 False</param>
     ''' <returns>返回找到的元素对象，失败返回 Nothing</returns>
-    Public Function SendKeys(Optional selector As String = "当前", Optional text As String = "", Optional delayMs As Integer = 5, Optional wait As Boolean = False) As IWebElement
+    Public Function SendKeys(Optional selector As String = "当前", Optional text As String = "", Optional delayMs As Integer = 5, Optional wait As Boolean = False) As IWebElement Implements ICDPWebSocket.SendKeys
         Try
             Dim defaultSelector = NormalizeSelector(selector, "")
             _pubInfo = defaultSelector
@@ -546,7 +546,7 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     ''' <param name="wait">是否等待页面响应完成，默认 False</param>
     ''' <returns>返回找到的元素对象，失败返回 Nothing</returns>
-    Public Function SendKeysClear(Optional selector As String = "当前", Optional wait As Boolean = False) As IWebElement
+    Public Function SendKeysClear(Optional selector As String = "当前", Optional wait As Boolean = False) As IWebElement Implements ICDPWebSocket.SendKeysClear
         Try
             Dim defaultSelector = NormalizeSelector(selector, "")
             _pubInfo = defaultSelector
@@ -558,7 +558,7 @@ Partial Public Class CDPWebSocket
             Return Nothing
         End Try
     End Function
-    Public Function GetSelectedText(Optional 基本只能获取焦点元素的选择文本 As String = "") As String
+    Public Function GetSelectedText(Optional 基本只能获取焦点元素的选择文本 As String = "") As String Implements ICDPWebSocket.GetSelectedText
         Try
             If Not IsConnected("") Then
                 ConnectCurrent(False)
@@ -599,7 +599,7 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     ''' <param name="selector">元素选择器</param>
     ''' <returns>文本内容，失败返回空字符串</returns>
-    Public Function GetElementText(selector As String) As String
+    Public Function GetElementText(selector As String) As String Implements ICDPWebSocket.GetElementText
         Dim jsSelector = JsonConvert.ToString(selector)
         Dim script = $"(function(){{ var el = document.querySelector({jsSelector}); return el ? (el.textContent || el.innerText || '').trim() : ''; }})()"
         Return ExecuteScript(script, Nothing, 15000, False)
@@ -609,7 +609,7 @@ Partial Public Class CDPWebSocket
                        Optional R As Integer = 1, Optional C As Integer = 2, Optional base2 As String = "", Optional waitS As Single = 0, 'R及C是为行列11型服务
                        Optional mode As Integer = 0, Optional multi As String = "and或or",
                        Optional mode_当前列表1基础table10指定行列11指定行名称列110指定行列链接12列表抬头名称13报关查询列表14报关单表体列表15当前列表整表16税费单列表17_当前表单2基础form20文本input21报关查询表单元素24税费表单元素25报关详情表头文本框27商品信息文本框28_侧边栏31顶标签栏32顶标签栏关闭33当前顶标签34侧边栏主模块名35当前顶标签关闭36_layer41layer抬头42内容43按钮44_统一编号51海关编号52提运单号53商品名称54商品编码55规格型号56_公司名称61介质有效期62当前框架63 As String = "",
-                       Optional index限制基础选择器 As String = "") As String
+                       Optional index限制基础选择器 As String = "") As String Implements ICDPWebSocket.Text
         Try
             DebugLog($"查找单个元素: {baseSelector}")
 
@@ -632,7 +632,7 @@ Partial Public Class CDPWebSocket
 
     Public Function CleanText(text As String,
                               Optional options As Integer = 7,
-        Optional options_1Trim2去换行4去问号8去所有空白_7为124_15为1248_31为全部 As String = "") As String
+        Optional options_1Trim2去换行4去问号8去所有空白_7为124_15为1248_31为全部 As String = "") As String Implements ICDPWebSocket.CleanText
         Try
             Return CleanTextCore(text, options)
         Catch ex As Exception
@@ -711,12 +711,12 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     ''' <param name="selector">元素选择器</param>
     ''' <returns>HTML 内容，失败返回空字符串</returns>
-    Public Function GetElementHtml(selector As String) As String
+    Public Function GetElementHtml(selector As String) As String Implements ICDPWebSocket.GetElementHtml
         Dim jsSelector = JsonConvert.ToString(selector)
         Dim script = $"(function(){{ var el = document.querySelector({jsSelector}); return el ? el.innerHTML || '' : ''; }})()"
         Return ExecuteScript(script, Nothing, 15000, False)
     End Function
-    Public Function GetElementAttribute(selector As String, attributeName As String) As String
+    Public Function GetElementAttribute(selector As String, attributeName As String) As String Implements ICDPWebSocket.GetElementAttribute
         Try
             If String.IsNullOrEmpty(selector) OrElse String.IsNullOrEmpty(attributeName) Then
                 DebugLog("[WARN:GetElementAttribute] 执行失败，返回空字符串")
@@ -759,7 +759,7 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     ''' <param name="selector">CSS选择器，定位目标元素</param>
     ''' <returns>JSON格式的位置上下文信息字符串，选择器为空或无返回时返回 "{}"</returns>
-    Public Function GetElementIndexInfo(selector As String) As String
+    Public Function GetElementIndexInfo(selector As String) As String Implements ICDPWebSocket.GetElementIndexInfo
         Try
             If String.IsNullOrEmpty(selector) Then
                 Return "{}"
@@ -836,7 +836,7 @@ Partial Public Class CDPWebSocket
     ''' <remarks>
     ''' 返回的索引值适用于 nth-child 等伪类选择器，例如：nth-child(索引值)。
     ''' </remarks>
-    Public Function GetElementIndex(selector As String) As Integer
+    Public Function GetElementIndex(selector As String) As Integer Implements ICDPWebSocket.GetElementIndex
         Try
             If String.IsNullOrEmpty(selector) Then
                 Return 0

@@ -618,7 +618,7 @@ Namespace CDPWebSocket
         ''' Finds the first match and wraps it as a WebElement held in LastFoundElement. The jQuery
         ''' branch takes $el[0].
         ''' </summary>
-        Public Function ElementExistsForEle(ByVal selector As String, Optional ByVal 元素同步赋给变量LastFoundElement As String = "") As Boolean
+        Public Function ElementExistsForEle(ByVal selector As String, Optional ByVal 元素同步赋给变量LastFoundElement As String = "") As Boolean Implements ICDPWebSocket.ElementExistsForEle
             Try
                 ' Every failure path clears LastFoundElement, so a stale element from an earlier
                 ' search is never left behind after a miss.
@@ -674,7 +674,7 @@ Namespace CDPWebSocket
             End Try
         End Function
 
-        Public Function QuerySelectorAll(selector As String) As String()
+        Public Function QuerySelectorAll(selector As String) As String() Implements ICDPWebSocket.QuerySelectorAll
             Try
                 ' At most 1000 elements are returned, and each HTML string is cut to 1000
                 ' characters plus "...". Items are joined with "|||" for a single string round

@@ -26,7 +26,7 @@ Partial Public Class CDPWebSocket
     ''' <param name="unique">是否过滤掉文本相同（忽略大小写）的元素（默认 True）</param>
     ''' <returns>可见文本元素的 WebElement 集合</returns>
     <ComVisible(True)>
-    Public Function GetVisibleTextElements(Optional containerSelector As String = "body", Optional unique As Boolean = True) As IWebElementCollection
+    Public Function GetVisibleTextElements(Optional containerSelector As String = "body", Optional unique As Boolean = True) As IWebElementCollection Implements ICDPWebSocket.GetVisibleTextElements
         ' Any failure yields an empty collection, never Nothing.
         Try
             Dim items As List(Of VisibleItem) = CollectVisibleTextsAndElements(containerSelector)
@@ -195,7 +195,7 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     ''' <param name="linkText">链接文本（完全匹配）</param>
     ''' <returns>DOM元素</returns>
-    Public Function FindElementByLinkText(linkText As String) As IWebElement  '.NET暂时保留
+    Public Function FindElementByLinkText(linkText As String) As IWebElement Implements ICDPWebSocket.FindElementByLinkText '.NET暂时保留
         ' 转义 linkText 用于 JS 字符串
         Dim escapedText As String = JsonConvert.ToString(linkText)
         Dim js As String = BuildLinkTextScript(escapedText, True, True)
@@ -223,7 +223,7 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     ''' <param name="partialLinkText">包含的文本</param>
     ''' <returns>DOM元素</returns>
-    Public Function FindElementByPartialLinkText(partialLinkText As String) As IWebElement   '.NET暂时保留
+    Public Function FindElementByPartialLinkText(partialLinkText As String) As IWebElement Implements ICDPWebSocket.FindElementByPartialLinkText '.NET暂时保留
         Dim escapedText As String = JsonConvert.ToString(partialLinkText)
         Dim js As String = BuildLinkTextScript(escapedText, False, True)
 
@@ -243,7 +243,7 @@ Partial Public Class CDPWebSocket
         Return Nothing
     End Function
 
-    Public Function FindElementsByLinkText(linkText As String) As IWebElementCollection
+    Public Function FindElementsByLinkText(linkText As String) As IWebElementCollection Implements ICDPWebSocket.FindElementsByLinkText
         Dim escapedText As String = JsonConvert.ToString(linkText)
         Dim js As String = BuildLinkTextScript(escapedText, True, False)
 
@@ -269,7 +269,7 @@ Partial Public Class CDPWebSocket
         Return New WebElementCollection(New IWebElement() {}, "")
     End Function
 
-    Public Function FindElementsByPartialLinkText(partialLinkText As String) As IWebElementCollection
+    Public Function FindElementsByPartialLinkText(partialLinkText As String) As IWebElementCollection Implements ICDPWebSocket.FindElementsByPartialLinkText
         Dim escapedText As String = JsonConvert.ToString(partialLinkText)
         Dim js As String = BuildLinkTextScript(escapedText, False, False)
 
@@ -330,7 +330,7 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     ''' <param name="baseSelector">XPath 查询字符串</param>
     ''' <returns>DOM元素</returns>
-    Public Function FindElementByXpath(baseSelector As String, Optional searchText As String = "") As IWebElement
+    Public Function FindElementByXpath(baseSelector As String, Optional searchText As String = "") As IWebElement Implements ICDPWebSocket.FindElementByXpath
         Try
             DebugLog($"通过XPath查找单个元素: {baseSelector}")
             ' Connects on demand. An exception from connecting is caught below and gives Nothing.
@@ -421,7 +421,7 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     ''' <param name="baseSelector">XPath 查询字符串</param>
     ''' <returns>DOM元素集合</returns>
-    Public Function FindElementsByXpath(baseSelector As String, Optional searchText As String = "") As IWebElementCollection
+    Public Function FindElementsByXpath(baseSelector As String, Optional searchText As String = "") As IWebElementCollection Implements ICDPWebSocket.FindElementsByXpath
         Try
             ' 如果没有提供搜索文本，直接使用 XPath 迭代逻辑
             If String.IsNullOrWhiteSpace(searchText) Then
@@ -738,7 +738,7 @@ Partial Public Class CDPWebSocket
     ''' <returns>数组(6): [0]=总记录数, [1]=当前页码, [2]=每页条数, [3]=总页数, [4]=最大每页条数, [5]=当前实际条数；失败保底 0/1/10/1/0/0</returns>
     Public Function SubPageInfo(Optional containerSelector As String = ".fixed-table-pagination",
                              Optional 返数组_0总记录数1当前页码2每页条数3总页数4最大每页条数5当前实际条数 As String = "",
-                             Optional tableSelector As String = "table[id][style]") As Integer()
+                             Optional tableSelector As String = "table[id][style]") As Integer() Implements ICDPWebSocket.SubPageInfo
         Return ReadPageInfo(containerSelector, tableSelector)
     End Function
 

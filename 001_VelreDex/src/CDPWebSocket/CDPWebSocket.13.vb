@@ -39,7 +39,7 @@ Namespace CDPWebSocket
         ''' an unresolved tab or an exception this returns total 0, page 1, size 10, 1 page and then
         ''' zeros, so callers see a single page rather than an error.
         ''' </summary>
-        Public Function SubPageInfoTax(Optional tabKey As String = "当前", Optional 返数组_0总记录数1当前页码2每页条数3总页数4最大每页条数5当前实际条数 As String = "") As Integer()
+        Public Function SubPageInfoTax(Optional tabKey As String = "当前", Optional 返数组_0总记录数1当前页码2每页条数3总页数4最大每页条数5当前实际条数 As String = "") As Integer() Implements ICDPWebSocket.SubPageInfoTax
             Try
                 ' A null tabKey is treated as empty, and the key is trimmed and lowercased before
                 ' lookup.
@@ -88,7 +88,7 @@ Namespace CDPWebSocket
             End Try
         End Function
 
-        Public Function SubPageTaxAction(Optional action As String = "first", Optional tabKey As String = "当前", Optional pageNum As Integer = 1, Optional wait As Boolean = True) As Boolean
+        Public Function SubPageTaxAction(Optional action As String = "first", Optional tabKey As String = "当前", Optional pageNum As Integer = 1, Optional wait As Boolean = True) As Boolean Implements ICDPWebSocket.SubPageTaxAction
             Try
                 action = If(action, "").Trim().ToLower()
                 Dim tabId As String = ResolveTaxPayTabId(If(tabKey, "").Trim().ToLower())
@@ -353,7 +353,7 @@ Namespace CDPWebSocket
         ''' container, the options or the click fail, or when wait is on and the size or list does
         ''' not update.
         ''' </summary>
-        Public Function SubPageSetSize(targetSize As Integer, Optional selectionMode As Integer = 0, Optional minSize As Integer = 0, Optional maxSize As Integer = 0, Optional containerSelector As String = ".fixed-table-pagination", Optional wait As Boolean = True) As Boolean
+        Public Function SubPageSetSize(targetSize As Integer, Optional selectionMode As Integer = 0, Optional minSize As Integer = 0, Optional maxSize As Integer = 0, Optional containerSelector As String = ".fixed-table-pagination", Optional wait As Boolean = True) As Boolean Implements ICDPWebSocket.SubPageSetSize
             Try
                 If Not ElementExists(containerSelector) Then
                     DebugLog(String.Format("SubPageSetSize: 分页容器未找到: {0}", containerSelector))
@@ -451,7 +451,7 @@ Namespace CDPWebSocket
             End Try
         End Function
 
-        Public Function SubPageSetSizeByIndex(optionIndex As Integer, Optional containerSelector As String = ".fixed-table-pagination", Optional autoAdjust As Boolean = True, Optional wait As Boolean = True) As Boolean
+        Public Function SubPageSetSizeByIndex(optionIndex As Integer, Optional containerSelector As String = ".fixed-table-pagination", Optional autoAdjust As Boolean = True, Optional wait As Boolean = True) As Boolean Implements ICDPWebSocket.SubPageSetSizeByIndex
             Try
                 If Not ElementExists(containerSelector) Then
                     DebugLog(String.Format("SubPageSetSizeByIndex: 分页容器未找到: {0}", containerSelector))

@@ -67,7 +67,7 @@ Partial Public Class CDPWebSocket
     Function SubPageGoTo(ByVal pageNum As Integer,
                             Optional ByVal containerSelector As String = ".fixed-table-pagination",
                             Optional ByVal wait As Boolean = True,
-                            Optional ByVal tableSelector As String = "table[id][style]") As Boolean
+                            Optional ByVal tableSelector As String = "table[id][style]") As Boolean Implements ICDPWebSocket.SubPageGoTo
         Try
             ' info is [recordsTotalCount, currentPage, recordsPerPageCount, numberOfPages]; a page
             ' count of 0 means it was not read, so no upper clamp is applied then.
@@ -158,7 +158,7 @@ Partial Public Class CDPWebSocket
     ''' <returns>是否成功</returns>
     Function SubPageNext(Optional ByVal containerSelector As String = ".fixed-table-pagination",
                             Optional ByVal wait As Boolean = True,
-                            Optional ByVal tableSelector As String = "table[id][style]") As Boolean
+                            Optional ByVal tableSelector As String = "table[id][style]") As Boolean Implements ICDPWebSocket.SubPageNext
         Try
             Dim info() As Integer = SubPageInfo(containerSelector, "", tableSelector) ' [recordsTotalCount, currentPage, recordsPerPageCount, numberOfPages]
             Dim currentPage As Integer = info(1)
@@ -198,7 +198,7 @@ Partial Public Class CDPWebSocket
     ''' <returns>是否成功</returns>
     Function SubPagePrev(Optional ByVal containerSelector As String = ".fixed-table-pagination",
                             Optional ByVal wait As Boolean = True,
-                            Optional ByVal tableSelector As String = "table[id][style]") As Boolean
+                            Optional ByVal tableSelector As String = "table[id][style]") As Boolean Implements ICDPWebSocket.SubPagePrev
         Try
             Dim info() As Integer = SubPageInfo(containerSelector, "", tableSelector) ' [recordsTotalCount, currentPage, recordsPerPageCount, numberOfPages]
             Dim currentPage As Integer = info(1)
@@ -234,7 +234,7 @@ Partial Public Class CDPWebSocket
     ''' <returns>是否成功</returns>
     Function SubPageFirst(Optional ByVal containerSelector As String = ".fixed-table-pagination",
                              Optional ByVal wait As Boolean = True,
-                            Optional ByVal tableSelector As String = "table[id][style]") As Boolean
+                            Optional ByVal tableSelector As String = "table[id][style]") As Boolean Implements ICDPWebSocket.SubPageFirst
         Try
             ' Already on page 1 returns True without waiting for the list.
             If SubPageInfo(containerSelector, "", tableSelector)(1) = 1 Then Return True ' [recordsTotalCount, currentPage, recordsPerPageCount, numberOfPages]
@@ -263,7 +263,7 @@ Partial Public Class CDPWebSocket
     ''' <returns>是否成功</returns>
     Function SubPageLast(Optional ByVal containerSelector As String = ".fixed-table-pagination",
                             Optional ByVal wait As Boolean = True,
-                            Optional ByVal tableSelector As String = "table[id][style]") As Boolean
+                            Optional ByVal tableSelector As String = "table[id][style]") As Boolean Implements ICDPWebSocket.SubPageLast
         Try
             Dim info() As Integer = SubPageInfo(containerSelector, "", tableSelector) ' [recordsTotalCount, currentPage, recordsPerPageCount, numberOfPages]
             Dim totalPages As Integer = info(3)
@@ -307,7 +307,7 @@ Partial Public Class CDPWebSocket
                                      Optional fieldList As String = "",
                                      Optional setMaxSize As Boolean = True,
                                      Optional No_遍历分页_提取列表json1二维数组2 As String = ""
-                                     ) As Object
+                                     ) As Object Implements ICDPWebSocket.SubPageIterateAllPages
         Dim walked As Integer = 0
         Dim __json As String = ""
 
@@ -668,7 +668,7 @@ Partial Public Class CDPWebSocket
     ''' 清除所有 Cookie
     ''' </summary>
     ''' <returns>是否成功</returns>
-    Public Function ClearCookies() As Boolean
+    Public Function ClearCookies() As Boolean Implements ICDPWebSocket.ClearCookies
         Try
             ' Only cookies visible to the page and stored at path "/" on the current host are
             ' expired; cookies with another path or domain remain.
@@ -771,7 +771,7 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     ''' <param name="promptText">输入文本（用于prompt对话框）</param>
     ''' <returns>是否成功</returns>
-    Public Function AcceptAlert(Optional ByVal promptText As String = "") As Boolean
+    Public Function AcceptAlert(Optional ByVal promptText As String = "") As Boolean Implements ICDPWebSocket.AcceptAlert
         Try
             Dim js As String
             If String.IsNullOrEmpty(promptText) Then
@@ -794,7 +794,7 @@ Partial Public Class CDPWebSocket
     ''' 取消警告框
     ''' </summary>
     ''' <returns>是否成功</returns>
-    Public Function DismissAlert() As Boolean
+    Public Function DismissAlert() As Boolean Implements ICDPWebSocket.DismissAlert
         Try
             Dim js As String = "window._alertDismissed = true; if (window._alertCallback) window._alertCallback(false); true"
             Return ExecuteScript(js, Nothing, 15000, False) = "true"

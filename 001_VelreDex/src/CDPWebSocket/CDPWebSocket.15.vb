@@ -625,7 +625,7 @@ Namespace CDPWebSocket
         ''' </summary>
         ''' <param name="searchAllFrames">是否跨frame搜索，默认True</param>
         ''' <param name="layerIndex">指定弹窗序号，-1表示任意</param>
-        Public Function IsLayerExists(Optional searchAllFrames As Boolean = True, Optional layerIndex As Integer = -1) As Boolean
+        Public Function IsLayerExists(Optional searchAllFrames As Boolean = True, Optional layerIndex As Integer = -1) As Boolean Implements ICDPWebSocket.IsLayerExists
             Try
                 If Not searchAllFrames Then
                     ' With searchAllFrames False only the top document is checked. It tries the id
@@ -652,7 +652,7 @@ Namespace CDPWebSocket
         ''' <summary>
         ''' 等待弹窗出现（跨frame）
         ''' </summary>
-        Public Function WaitLayerDialog(Optional timeoutSeconds As Single = 10, Optional expectedTitle As String = "", Optional preSleepMs As Integer = 100) As Boolean
+        Public Function WaitLayerDialog(Optional timeoutSeconds As Single = 10, Optional expectedTitle As String = "", Optional preSleepMs As Integer = 100) As Boolean Implements ICDPWebSocket.WaitLayerDialog
             ' The stopwatch starts before preSleepMs, so the initial sleep is part of the timeout.
             Dim sw = Stopwatch.StartNew()
             Thread.Sleep(preSleepMs)
@@ -684,7 +684,7 @@ Namespace CDPWebSocket
         ''' <summary>
         ''' 等待弹窗出现（返回详细信息，跨frame）
         ''' </summary>
-        Public Function WaitLayerDialogInfo(Optional timeoutSeconds As Single = 10, Optional expectedTitle As String = "") As String
+        Public Function WaitLayerDialogInfo(Optional timeoutSeconds As Single = 10, Optional expectedTitle As String = "") As String Implements ICDPWebSocket.WaitLayerDialogInfo
             Dim sw = Stopwatch.StartNew()
             Dim title_json As String = JsonConvert.ToString(expectedTitle)
             Try
@@ -732,7 +732,7 @@ Namespace CDPWebSocket
         ''' </summary>
         ''' <param name="context">指定弹窗所在frame上下文（如"top"或"top/frame[0]"），空字符串表示任意</param>
         ''' <param name="layerIndex">弹窗序号，不指定时返回第一个</param>
-        Public Function GetLayerTitle(Optional context As String = "", Optional layerIndex As Integer = -1) As String
+        Public Function GetLayerTitle(Optional context As String = "", Optional layerIndex As Integer = -1) As String Implements ICDPWebSocket.GetLayerTitle
             Try
                 Dim item = FindLayerInContext(context, layerIndex)
                 If item IsNot Nothing Then Return item("title").ToString()

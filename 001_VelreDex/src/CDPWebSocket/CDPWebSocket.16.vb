@@ -2,7 +2,6 @@ Imports System.Net.WebSockets
 Imports System.Runtime.InteropServices
 Imports System.Text
 Imports System.Xml.Schema
-Imports VelreDex.CDPWebSocket.ICDPWebSocket
 Imports Microsoft.Web.WebView2.Core
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq

@@ -14,7 +14,7 @@ Partial Public Class CDPWebSocket
                             Optional baseSelector As String = "form[id]:eq(0)",
                             Optional matchStrategy As Integer = 0,
                             Optional triggerFields As String = "",
-                            Optional applyAgentSpecial As Boolean = False) As Object
+                            Optional applyAgentSpecial As Boolean = False) As Object Implements ICDPWebSocket.ImportToForm
 
         ' matchStrategy 0 tries only the selector list, 1 tries only labels whose trimmed text
         ' equals the field name, and 2 tries selectors then labels. Any other value matches
@@ -472,7 +472,7 @@ Partial Public Class CDPWebSocket
                         Optional keyMapping As Object = Nothing,
                         Optional isImport As Boolean = True,
                         Optional extend As Boolean = True,
-                        Optional triggerFields As String = "") As Object
+                        Optional triggerFields As String = "") As Object Implements ICDPWebSocket.ImportToForm2DArray
         Try
             ' formSelector 数字传入 "4" → 自动 form[id]:eq(4)
             If IsNumeric(formSelector) Then

@@ -31,13 +31,13 @@ Partial Public Class CDPWebSocket
     ''' <returns>操作成功的行数</returns>
     Public Function ImportToTable2DArray(ByVal data As Object,
                             Optional ByVal tableSelector As String = "table[id][style]:eq(0)",
-                            Optional ByVal section As DataSection = DataSection.JSON_ALL_DATA_1D,
+                            Optional ByVal section As FieldMapping.DataSection = FieldMapping.DataSection.JSON_ALL_DATA_1D,
                             Optional ByVal titles As Object = Nothing,
                             Optional ByVal keyMapping As Object = Nothing,
                             Optional ByVal isImport As Boolean = True,
                             Optional ByVal extend As Boolean = True,
                             Optional ByVal append As Boolean = True,
-                            Optional ByVal insertIndex As Object = Nothing) As Integer
+                            Optional ByVal insertIndex As Object = Nothing) As Integer Implements ICDPWebSocket.ImportToTable2DArray
         Try
             '----------------【如果参数以数字开头，则加上格式】----------------
             If IsNumeric(tableSelector) Then
@@ -104,7 +104,7 @@ Partial Public Class CDPWebSocket
                                    Optional ByVal filterMode As Integer = 1,
                                    Optional ByVal filterValue As String = "",
                                    Optional ByVal firstOnly As Boolean = True,
-                                   Optional ByVal directUpdate As Boolean = True) As JsonCOM.JsonArray
+                                   Optional ByVal directUpdate As Boolean = True) As JsonCOM.JsonArray Implements ICDPWebSocket.UpdateToTable
         ' There are two paths: a direct DOM update first, then a full reread and re-import only
         ' when the direct path returns Nothing.
         Try
@@ -230,7 +230,7 @@ Partial Public Class CDPWebSocket
                                     Optional ByVal startIndex As Integer = 1,
                                     Optional ByVal keyMapping As Object = Nothing,
                                     Optional ByVal applyToAll As Boolean = False,
-                                    Optional ByVal rowIndices As Object = Nothing) As Integer
+                                    Optional ByVal rowIndices As Object = Nothing) As Integer Implements ICDPWebSocket.UpdateTableRow
         ' The page does all row targeting and writing. This side only converts the arguments into
         ' script text and reads back the count.
         Try
@@ -730,14 +730,14 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     Public Function UpdateTableRow2DArray(ByVal data As Object,
                                     Optional ByVal tableSelector As String = "table[id][style]:eq(0)",
-                                    Optional ByVal section As DataSection = DataSection.JSON_ALL_DATA_1D,
+                                    Optional ByVal section As FieldMapping.DataSection = FieldMapping.DataSection.JSON_ALL_DATA_1D,
                                     Optional ByVal titles As Object = Nothing,
                                     Optional ByVal keyMapping As Object = Nothing,
                                     Optional ByVal isImport As Boolean = True,
                                     Optional ByVal extend As Boolean = True,
                                     Optional ByVal startIndex As Integer = 1,
                                     Optional ByVal applyToAll As Boolean = False,
-                                    Optional ByVal rowIndices As Object = Nothing) As Integer
+                                    Optional ByVal rowIndices As Object = Nothing) As Integer Implements ICDPWebSocket.UpdateTableRow2DArray
         Try
             ' Same numeric shorthand as ImportToTable2DArray.
             If IsNumeric(tableSelector) Then

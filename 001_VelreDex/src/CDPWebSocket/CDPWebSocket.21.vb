@@ -43,7 +43,7 @@ Partial Public Class CDPWebSocket
     ''' </remarks>
     Function DeleteTableRow(Optional tableSelector As String = "table[id][style]",
                            Optional startIndex As Integer = 1,
-                           Optional endIndex As Integer = -999999) As Integer
+                           Optional endIndex As Integer = -999999) As Integer Implements ICDPWebSocket.DeleteTableRow
         Try
             ' Connects to the current target first if there is no live connection.
             If Not IsConnected("") Then ConnectCurrent(False)

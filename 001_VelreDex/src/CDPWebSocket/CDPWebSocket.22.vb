@@ -224,7 +224,7 @@ Partial Public Class CDPWebSocket
     ''' A name without a selector prefix is taken as an id: "user" becomes "#user", and a tag name
     ''' such as "div" becomes "#div" too.
     ''' </summary>
-    Public Function NormalizeSelector(Optional selector As String = "当前", Optional 标准化id选择器 As String = "") As String
+    Public Function NormalizeSelector(Optional selector As String = "当前", Optional 标准化id选择器 As String = "") As String Implements ICDPWebSocket.NormalizeSelector
         Try
             '处理空选择器或"当前"的情况
             If String.IsNullOrEmpty(selector) OrElse selector = "当前" Then
@@ -258,7 +258,7 @@ Partial Public Class CDPWebSocket
     ''' then WMIC. The first existing file wins. The result is never Nothing; String.Empty means not
     ''' found.
     ''' </summary>
-    Public Function FindChromePathRobust() As String
+    Public Function FindChromePathRobust() As String Implements ICDPWebSocket.FindChromePathRobust
         Try
             ' === 第一优先级：从运行进程获取（调试模式下最可靠）===
             Dim runningPath = GetChromePathFromRunningProcess()
@@ -448,7 +448,7 @@ Partial Public Class CDPWebSocket
     ''' <summary>
     ''' 确保调试模式的 Chrome 已运行（桌面快捷方式拉起，页面为 0 时清理僵尸进程后重试）
     ''' </summary>
-    Public Function EnsureChromeRunning(Optional debugPort As Integer = 9222, Optional userDataDir As String = "C:\Temp\chrome_debug") As Boolean
+    Public Function EnsureChromeRunning(Optional debugPort As Integer = 9222, Optional userDataDir As String = "C:\Temp\chrome_debug") As Boolean Implements ICDPWebSocket.EnsureChromeRunning
         Dim shortcutPath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Desktop), "Chrome调试模式.lnk")
         Dim shortcutOk As Boolean = False
 

@@ -28,7 +28,7 @@ Namespace CDPWebSocket
         ''' </summary>
         ''' <param name="cusCiqNo">报关单统一编号（长度 20）</param>
         ''' <param name="encryptString">加密字符串</param>
-        Public Function QueryDeclarationDetail(cusCiqNo As String, encryptString As String) As String
+        Public Function QueryDeclarationDetail(cusCiqNo As String, encryptString As String) As String Implements ICDPWebSocket.QueryDeclarationDetail
             Try
                 ' An empty or Nothing number fails here and comes out as the wrapped exception
                 ' below. This method throws, unlike the "__ERROR__" strings the other queries
@@ -52,7 +52,7 @@ Namespace CDPWebSocket
         ''' </summary>
         ''' <param name="cusCiqNo">报关单统一编号（长度 20）</param>
         ''' <returns>原始 JSON 响应</returns>
-        Public Function QueryCusDecRetByXHR(cusCiqNo As String) As String
+        Public Function QueryCusDecRetByXHR(cusCiqNo As String) As String Implements ICDPWebSocket.QueryCusDecRetByXHR
             Try
                 ' Needs at least two characters; the first character is matched
                 ' case-insensitively.
@@ -85,7 +85,7 @@ Namespace CDPWebSocket
         ''' <summary>
         ''' There is no Try here, so exceptions from FetchByXHR reach the caller.
         ''' </summary>
-        Public Function QueryDecAcdAgrByXHR(decNo As String, Optional backJson As Boolean = False) As String
+        Public Function QueryDecAcdAgrByXHR(decNo As String, Optional backJson As Boolean = False) As String Implements ICDPWebSocket.QueryDecAcdAgrByXHR
 
             Dim url As String = "https://swapp.singlewindow.cn/decserver/sw/dec/merge/queryDecAcdAgr"
 
@@ -112,7 +112,7 @@ Namespace CDPWebSocket
         ''' <summary>
         ''' 查询报关单号：根据输入编号找到对应的报关单号，mode_0互换1返统一编号2返海关编号3返完整json
         ''' </summary>
-        Public Function QueryDecNoByXHR(no As String, Optional mode_0互换1返统一编号2返海关编号3返完整json As Integer = 0) As String
+        Public Function QueryDecNoByXHR(no As String, Optional mode_0互换1返统一编号2返海关编号3返完整json As Integer = 0) As String Implements ICDPWebSocket.QueryDecNoByXHR
             Try
                 ' Nothing is treated like an empty string and returns "".
                 Dim tmpStr As String = If(no, "").Trim()
@@ -260,7 +260,7 @@ Namespace CDPWebSocket
     Optional ie As String = "",
     Optional dateStart As String = "",
     Optional dateEnd As String = ""
-) As DictionaryCOM.DictionaryCOM
+) As DictionaryCOM.DictionaryCOM Implements ICDPWebSocket.QueryDecListByXHR
             Dim D As New DictionaryCOM.DictionaryCOM
             Dim queryStatus As String = "ok"
             D("status") = queryStatus
@@ -486,7 +486,7 @@ Namespace CDPWebSocket
         ''' <returns>空字符串=成功，否则返回失败原因</returns>
         Public Function FastDownload(url As String, localPath As String,
                                      Optional timeoutS As Integer = 60,
-                                     Optional autoCreateDir As Boolean = True) As String
+                                     Optional autoCreateDir As Boolean = True) As String Implements ICDPWebSocket.FastDownload
             ' This line is outside the Try, so a Nothing url throws to the caller instead of
             ' returning a message.
             Dim targetUrl = url.Trim()
@@ -576,7 +576,7 @@ Namespace CDPWebSocket
         Public Function FastDownloadBatch(urls As Object, localPaths As Object,
                                 Optional maxConcurrency As Integer = 3,
                                  Optional timeoutS As Integer = 60) _
-                                 As DictionaryCOM.DictionaryCOM
+                                 As DictionaryCOM.DictionaryCOM Implements ICDPWebSocket.FastDownloadBatch
 
             Dim D As New DictionaryCOM.DictionaryCOM
             Dim l1, l2 As New List(Of String)

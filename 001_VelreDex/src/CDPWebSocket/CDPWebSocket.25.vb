@@ -6,8 +6,6 @@ Imports System.Net.Http
 Namespace CDPWebSocket
     Partial Public Class CDPWebSocket
         ' 主程序共用变量
-        Friend mApi As ApiHelper.ApiHelper
-        Friend mStr As StringCOM.StringCOM
 
 #Region "x9_导出数据"
 
@@ -18,7 +16,7 @@ Namespace CDPWebSocket
         ''' <param name="TransIE">是否按需转换表头字段名（经 SwNeedIETransform 判断）</param>
         ''' <returns>DictionaryCOM，含表头、表头clean、status、价格说明、业务事项、特殊业务、集装箱、随附单据、随附单证、检验检疫、其他包装</returns>
         ''' <remarks>缓存于 _dicHeaders。用法：Set dic = mCDP.swGetHeader("sw")</remarks>
-        Public Function swGetHeader(Optional ByVal appName As String = "", Optional ByVal fieldList As String = "", Optional ByVal cache As Boolean = False, Optional ByVal TransIE As Boolean = False, Optional ByVal targetIE As String = "") As DictionaryCOM.DictionaryCOM
+        Public Function swGetHeader(Optional ByVal appName As String = "", Optional ByVal fieldList As String = "", Optional ByVal cache As Boolean = False, Optional ByVal TransIE As Boolean = False, Optional ByVal targetIE As String = "") As DictionaryCOM.DictionaryCOM Implements ICDPWebSocket.swGetHeader
             ' The licence check runs before the cache test, so a cached result is never returned
             ' to a caller that fails the check.
             If mApi.CheckLicenseFast(appName, 0, 0, False, True) = False Then
@@ -156,7 +154,7 @@ Namespace CDPWebSocket
         ''' </summary>
         ''' <param name="appName">应用名，用于授权校验</param>
         ''' <returns>包含表头各项数据的JSON字符串，授权失败时返回error json</returns>
-        Public Function swGetHeaderJson(Optional ByVal appName As String = "", Optional ByVal fieldList As String = "", Optional ByVal TransIE As Boolean = False, Optional ByVal targetIE As String = "") As String
+        Public Function swGetHeaderJson(Optional ByVal appName As String = "", Optional ByVal fieldList As String = "", Optional ByVal TransIE As Boolean = False, Optional ByVal targetIE As String = "") As String Implements ICDPWebSocket.swGetHeaderJson
             ' 授权校验
             If mApi.CheckLicenseFast(appName, 0, 0, False, True) = False Then
                 Return "{""status"":""error:授权验证未通过（本功能需授权使用，请联系软件提供方获取授权后重试）""}"
@@ -303,7 +301,7 @@ Namespace CDPWebSocket
         ''' <summary>
         ''' 将已有的表头json转换为平面json范围，包含增加的字段   //2026-1联动新增：特殊业务标记，随附单证合档单编号（仅输出档号不为空的行）   【向后拼接追加】
         ''' </summary>
-        Public Function swFlattenHeaderJson(ByVal jsonHeaderS As String) As String
+        Public Function swFlattenHeaderJson(ByVal jsonHeaderS As String) As String Implements ICDPWebSocket.swFlattenHeaderJson
             Dim str_表头 As String = ""
             Dim value As String = ""
             Dim fn_1 As Func(Of String, String)
@@ -458,7 +456,7 @@ Namespace CDPWebSocket
 
         ''' <summary>一次性获取整单表体数据并结构化缓存 [统筹函数] 缓存于 _dicBody，返回 DictionaryCOM。</summary>
         ''' <param name="appName">应用名，用于授权校验</param>
-        Public Function swGetBody(Optional ByVal appName As String = "", Optional ByVal fieldList As String = "", Optional ByVal cache As Boolean = False, Optional ByVal TransIE As Boolean = False, Optional ByVal No2 As Integer = 1, Optional ByVal No2_所有行1选中行2 As String = "", Optional ByVal targetIE As String = "") As DictionaryCOM.DictionaryCOM
+        Public Function swGetBody(Optional ByVal appName As String = "", Optional ByVal fieldList As String = "", Optional ByVal cache As Boolean = False, Optional ByVal TransIE As Boolean = False, Optional ByVal No2 As Integer = 1, Optional ByVal No2_所有行1选中行2 As String = "", Optional ByVal targetIE As String = "") As DictionaryCOM.DictionaryCOM Implements ICDPWebSocket.swGetBody
             If mApi.CheckLicenseFast(appName, 0, 0, False, True) = False Then
                 Dim dicErr As New DictionaryCOM.DictionaryCOM
                 dicErr.Add("status", "error:授权验证未通过（本功能需授权使用，请联系软件提供方获取授权后重试）", False)
@@ -525,7 +523,7 @@ Namespace CDPWebSocket
         ''' <summary>
         ''' 获取表体所有信息，组织成json字符串返回
         ''' </summary>
-        Public Function swGetBodyJson(Optional ByVal appName As String = "", Optional ByVal fieldList As String = "", Optional ByVal TransIE As Boolean = False, Optional ByVal No2 As Integer = 1, Optional ByVal No2_所有行1选中行2 As String = "", Optional ByVal targetIE As String = "") As String
+        Public Function swGetBodyJson(Optional ByVal appName As String = "", Optional ByVal fieldList As String = "", Optional ByVal TransIE As Boolean = False, Optional ByVal No2 As Integer = 1, Optional ByVal No2_所有行1选中行2 As String = "", Optional ByVal targetIE As String = "") As String Implements ICDPWebSocket.swGetBodyJson
             ' 授权校验
             If mApi.CheckLicenseFast(appName, 0, 0, False, True) = False Then
                 Return "{""status"":""error:授权验证未通过（本功能需授权使用，请联系软件提供方获取授权后重试）""}"

@@ -233,7 +233,7 @@ Partial Public Class CDPWebSocket
     ''' <summary>swGet族: 根据mode自动设置URL/method/payload模板，执行XHR获取，可按jsonPath抽取JSON值</summary>
     Public Function swFetchByXHR(Optional mode As Integer = 0, Optional payload As String = "", Optional jsonPath As String = "", Optional url As String = "", Optional method As String = "POST",
                            Optional headers As Object = Nothing, Optional contentType As String = "application/json;charset=UTF-8", Optional timeoutMs As Integer = 15000,
-                           Optional mode_电子委托1_报关回执2_监管类别名称3_税则信息4_申报要素5 As String = "") As String
+                           Optional mode_电子委托1_报关回执2_监管类别名称3_税则信息4_申报要素5 As String = "") As String Implements ICDPWebSocket.swFetchByXHR
         Select Case mode
             Case 1 '电子委托
                 url = "https://swapp.singlewindow.cn/decserver/sw/dec/merge/queryDecAcdAgr"
@@ -415,7 +415,7 @@ Partial Public Class CDPWebSocket
     ''' <summary>将报关单数据中的进口字段名替换为出口字段名，或反向替换</summary>
     ''' <param name="direction">转换方向：I2E（进口->出口），E2I（出口->进口），传"AUTO"或空时自动识别</param>
     ''' <returns>按照指定方向转换后的报关单JSON；失败时返回原JSON</returns>
-    Public Function TransformDeclarationJson(jsonString As String, Optional direction As String = "I2E") As String
+    Public Function TransformDeclarationJson(jsonString As String, Optional direction As String = "I2E") As String Implements ICDPWebSocket.TransformDeclarationJson
         If String.IsNullOrWhiteSpace(jsonString) Then Return jsonString
         Try
             ' 进出口字段一对一映射表

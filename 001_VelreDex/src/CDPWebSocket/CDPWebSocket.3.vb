@@ -10,7 +10,7 @@ Partial Public Class CDPWebSocket : Implements ICDPWebSocket
     ''' <summary>
     ''' 预建连接状态：connecting=正在预建；done=已连接；idle=空闲。
     ''' </summary>
-    Public Function PreConnectStatus() As String
+    Public Function PreConnectStatus() As String Implements ICDPWebSocket.PreConnectStatus
         ' Only the flag read is locked. IsConnected runs outside the lock, so the status can
         ' change between the two checks.
         SyncLock _preConnectLock

@@ -187,19 +187,10 @@ Partial Public Class CDPWebSocket
     End Function
 
 
-    Private _lastFailNos As String
-    Private _lastFailPath As String
-    Private _lastFailRename As String, _lastFailIe As String, _lastFailMerge As Boolean
-    Private _lastFailWatermark As String
-    Private _lastFailPerMs As Integer
-    Private _lastFailRetryTimes As Integer
 
     ' 模拟失败注入集（独立测试线）：SwSimFailSet登记，SwDownloadDocs相应分支读取，用后清空，不碰真实下载轮次
-    Private _simFailTypes As List(Of String)
 
     ' 最近一轮下载的编号/类型/重命名序列——缓存失败轮次详情用
-    Private _lastRoundTypes As List(Of String)
-    Private _lastRoundRenames As List(Of String)
 
     ''' <summary>
     ''' 模拟失败注入登记（独立测试线，仿逗号多票·一一对应）——SwDownloadDocs的mode=2注入分支读取，跑一轮后自动清空。

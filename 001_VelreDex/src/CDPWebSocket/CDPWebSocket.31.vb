@@ -30,7 +30,7 @@ Partial Public Class CDPWebSocket
                                    Optional retryTimes As Integer = 2,
                                    Optional password As String = "88888888",
                                    Optional appName As String = "",
-                                   Optional retryFailed As Boolean = False) As Global.VelreDex.DictionaryCOM.DictionaryCOM
+                                   Optional retryFailed As Boolean = False) As Global.VelreDex.DictionaryCOM.DictionaryCOM Implements ICDPWebSocket.SwDownloadDocs
 
         Dim startTime As DateTime = DateTime.Now
         ' Every key is set in advance so that early returns still give the caller a complete

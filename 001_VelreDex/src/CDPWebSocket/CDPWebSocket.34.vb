@@ -30,7 +30,7 @@ Partial Public Class CDPWebSocket
     ' 参数：url=文件URL，savePath=保存路径，watermarkPdfPath=水印PDF路径（可选），
     '        useCookie=是否使用Cookie，timeoutMs=超时毫秒
     ' 返回：taskId字符串，失败时返回空字符串
-    Public Function DownloadFileByHttpAsync(url As String, savePath As String, Optional watermarkPdfPath As String = "", Optional useCookie As Object = True, Optional timeoutMs As Object = Nothing) As String
+    Public Function DownloadFileByHttpAsync(url As String, savePath As String, Optional watermarkPdfPath As String = "", Optional useCookie As Object = True, Optional timeoutMs As Object = Nothing) As String Implements ICDPWebSocket.DownloadFileByHttpAsync
         ' An empty string is the failure signal. Callers must check for it before polling.
         If String.IsNullOrEmpty(url) OrElse String.IsNullOrEmpty(savePath) Then
             DebugLog("[WARN:DownloadFileByHttpAsync] 执行失败，返回空字符串")
@@ -94,7 +94,7 @@ Partial Public Class CDPWebSocket
     '        useCookie=是否使用Cookie(Boolean，默认True)，
     '        timeoutMs=超时毫秒(Integer/Object，默认60000)
     ' 返回：taskId字符串，失败时返回空字符串
-    Public Function DownloadAndMergePdfsAsync(urls As Object, savePath As String, Optional watermarkPdfPath As String = "", Optional useCookie As Boolean = True, Optional timeoutMs As Object = Nothing) As String
+    Public Function DownloadAndMergePdfsAsync(urls As Object, savePath As String, Optional watermarkPdfPath As String = "", Optional useCookie As Boolean = True, Optional timeoutMs As Object = Nothing) As String Implements ICDPWebSocket.DownloadAndMergePdfsAsync
         If urls Is Nothing OrElse String.IsNullOrEmpty(savePath) Then
             DebugLog("[WARN:DownloadAndMergePdfsAsync] 执行失败，返回空字符串")
             Return ""
@@ -341,7 +341,7 @@ Partial Public Class CDPWebSocket
     ' Workflow调用：第二步轮询调用，传入第一步返回的taskId，返回状态用于判断是否完成
     ' 参数：taskId=异步下载任务ID
     ' 返回：状态字符串："pending"/"downloading"/"completed"/"failed"/"cancelled"/"not_found"
-    Public Function GetDownloadStatus(taskId As String) As String
+    Public Function GetDownloadStatus(taskId As String) As String Implements ICDPWebSocket.GetDownloadStatus
         ' "not_found" covers an empty id, an unknown id, and a task already removed by
         ' ClearDownloadTask.
         If String.IsNullOrEmpty(taskId) Then
@@ -362,7 +362,7 @@ Partial Public Class CDPWebSocket
     ' Workflow调用：第三步获取结果调用，传入taskId，返回下载后的文件路径或错误信息
     ' 参数：taskId=异步下载任务ID
     ' 返回：成功时为文件路径，失败时为错误描述，未找到时返回空字符串
-    Public Function GetDownloadResult(taskId As String) As String
+    Public Function GetDownloadResult(taskId As String) As String Implements ICDPWebSocket.GetDownloadResult
         If String.IsNullOrEmpty(taskId) Then
             Return ""
         End If
@@ -381,7 +381,7 @@ Partial Public Class CDPWebSocket
     ' Workflow调用：用户想提前终止下载时调用，传入taskId
     ' 参数：taskId=异步下载任务ID
     ' 返回：True=取消成功；False=任务不存在或状态不支持取消
-    Public Function CancelDownload(taskId As String) As Boolean
+    Public Function CancelDownload(taskId As String) As Boolean Implements ICDPWebSocket.CancelDownload
         If String.IsNullOrEmpty(taskId) Then
             Return False
         End If
@@ -406,7 +406,7 @@ Partial Public Class CDPWebSocket
     '        从_asyncDownloads字典中删除
     ' Workflow调用：下载完成后调用清理内存，传入taskId或留空清理所有已完成任务
     ' 参数：taskId=要清除的任务ID（可选），默认空字符串=清除所有已完成任务
-    Public Sub ClearDownloadTask(Optional taskId As String = "")
+    Public Sub ClearDownloadTask(Optional taskId As String = "") Implements ICDPWebSocket.ClearDownloadTask
         If String.IsNullOrEmpty(taskId) Then
             ' The matching keys are copied into a list before any removal, so removing entries
             ' does not disturb the query. Pending and downloading tasks are kept.

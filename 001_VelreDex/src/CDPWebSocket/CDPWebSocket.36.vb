@@ -44,7 +44,7 @@ Partial Public Class CDPWebSocket
                                        Optional dateStart As String = "",
                                        Optional dateEnd As String = "",
                                        Optional appName As String = "",
-                                       Optional keepUnset As Boolean = False) As String
+                                       Optional keepUnset As Boolean = False) As String Implements ICDPWebSocket.swDecQueryExecute
         Try
             If Not GetSwValidateFast(appName) Then
                 Return "error:授权验证未通过（appName=" & appName & "；本功能需授权使用，请联系软件提供方获取授权）"
@@ -228,7 +228,7 @@ Partial Public Class CDPWebSocket
                                       Optional dateEnd As String = "",
                                       Optional entType As String = "",
                                       Optional dateMode As Integer = 2,
-                                      Optional appName As String = "") As String
+                                      Optional appName As String = "") As String Implements ICDPWebSocket.swInvtQueryExecute
         Try
             If Not GetSwValidateFast(appName) Then
                 Return "error:授权验证未通过（appName=" & appName & "；本功能需授权使用，请联系软件提供方获取授权）"

@@ -104,7 +104,7 @@ Partial Public Class CDPWebSocket
 
     ''' <summary>读取核注清单实操/单证查询页面起止日期控件的当前值（dateMode=1 取 #inputDateStart / #inputDateEnd，否则取 #dclDateStart / #dclDateEnd）。</summary>
     ''' <returns>成功："ok|yyyyMMdd|yyyyMMdd"（起|止）；失败："error:..."</returns>
-    Public Function swInvtQueryReadPageDates(Optional dateMode As Integer = 1) As String
+    Public Function swInvtQueryReadPageDates(Optional dateMode As Integer = 1) As String Implements ICDPWebSocket.swInvtQueryReadPageDates
         Try
             Dim startId As String = If(dateMode = 1, "inputDateStart", "dclDateStart")
             Dim endId As String = If(dateMode = 1, "inputDateEnd", "dclDateEnd")
@@ -265,7 +265,7 @@ Partial Public Class CDPWebSocket
     ''' <summary>
     ''' 读取表单字段信息（字段名、类型、当前值、可见、可用）；未指定字段时返回整个表单的序列化结果。
     ''' </summary>
-    Public Function swFormInfo(Optional field As String = "", Optional formSel As String = "") As DictionaryCOM.DictionaryCOM
+    Public Function swFormInfo(Optional field As String = "", Optional formSel As String = "") As DictionaryCOM.DictionaryCOM Implements ICDPWebSocket.swFormInfo
         Dim dic As New DictionaryCOM.DictionaryCOM()
 
         Try
@@ -330,7 +330,7 @@ Partial Public Class CDPWebSocket
     End Function
 
     ''' <summary>返回表单字段名列表（ListCOM 对象）。</summary>
-    Public Function swFormFields(Optional formSel As String = "") As ListCOM.ListCOM
+    Public Function swFormFields(Optional formSel As String = "") As ListCOM.ListCOM Implements ICDPWebSocket.swFormFields
         ' Failure always yields an empty list, never Nothing.
         Try
             If Not SwFormEnsureFrame() Then Return New ListCOM.ListCOM()
@@ -347,7 +347,7 @@ Partial Public Class CDPWebSocket
     ''' <summary>把数据（JSON 字符串或字典）填入表单，传入的键自动解析为真实字段名。</summary>
     Public Function swFormFill(data As Object, Optional formSel As String = "",
                                Optional triggerFields As String = "",
-                               Optional data_字典或json As String = "") As Object
+                               Optional data_字典或json As String = "") As Object Implements ICDPWebSocket.swFormFill
         Try
             ' Nothing is returned for null data, a missing frame or form, or an exception.
             If data Is Nothing Then Return Nothing

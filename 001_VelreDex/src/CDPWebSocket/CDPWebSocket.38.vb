@@ -225,7 +225,7 @@ Partial Public Class CDPWebSocket
     ''' Public entry point; cusCiqNo defaults to "", ie to 0 and appName to "", and the call passes
     ''' them through unchanged.
     ''' </summary>
-    Public Function swExportSingleDeclarationFromRaw(rawHeaderJson As String, rawBodyJson As String, Optional cusCiqNo As String = "", Optional ie As Integer = 0, Optional appName As String = "") As DictionaryCOM.DictionaryCOM
+    Public Function swExportSingleDeclarationFromRaw(rawHeaderJson As String, rawBodyJson As String, Optional cusCiqNo As String = "", Optional ie As Integer = 0, Optional appName As String = "") As DictionaryCOM.DictionaryCOM Implements ICDPWebSocket.swExportSingleDeclarationFromRaw
         Return SwAssembleDecFromRaw(rawHeaderJson, rawBodyJson, cusCiqNo, ie, appName)
     End Function
 

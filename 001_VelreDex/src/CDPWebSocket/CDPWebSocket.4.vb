@@ -212,7 +212,7 @@ Partial Public Class CDPWebSocket
         End Try
     End Function
 
-    Public Function IsSingleValue(args As Object, Optional treatDelimitedAsMulti As Boolean = False) As Boolean
+    Public Function IsSingleValue(args As Object, Optional treatDelimitedAsMulti As Boolean = False) As Boolean Implements ICDPWebSocket.IsSingleValue
         If args Is Nothing Then
             Return False
         ElseIf TypeOf args Is String Then
@@ -234,7 +234,7 @@ Partial Public Class CDPWebSocket
         End If
     End Function
 
-    Public Function IsSingleWindowURL(Optional url_ As Object = Nothing) As Boolean
+    Public Function IsSingleWindowURL(Optional url_ As Object = Nothing) As Boolean Implements ICDPWebSocket.IsSingleWindowURL
         Dim inputUrl As String = ""
         ' Missing arrives when a COM caller omits the optional argument. With no input, the
         ' current document URL is checked instead.
@@ -267,7 +267,7 @@ Partial Public Class CDPWebSocket
         End If
     End Function
 
-    Public Function SwIsAutoSwitchable() As Boolean
+    Public Function SwIsAutoSwitchable() As Boolean Implements ICDPWebSocket.SwIsAutoSwitchable
         SwitchToDocument()
         Dim host As String = SwHostOf(Url())
         If host <> "" AndAlso Array.IndexOf(SwStandardHosts, host) >= 0 Then
@@ -483,11 +483,11 @@ Partial Public Class CDPWebSocket
         End Try
     End Sub
 
-    Public Function Start(Optional 强制连接9222_平替selenium功能 As String = "") As Boolean
+    Public Function Start(Optional 强制连接9222_平替selenium功能 As String = "") As Boolean Implements ICDPWebSocket.Start
         Return Connect(True, 0, 0)
     End Function
 
-    Public Function GetList(Optional No As Integer = 7, Optional arg As String = Nothing, Optional type_ As String = "page", Optional qh As Boolean = False, Optional port As Integer = 9222, Optional No_返json字符串1返对象2_返id数组3url数组4title数组5四项二维数组6_返当前标签id7_url8_title9_无筛选url返当前id10返当前网址11 As Integer = 0, Optional arg筛选二维数组中url_全局对象http1处理 As Object = Nothing) As Object
+    Public Function GetList(Optional No As Integer = 7, Optional arg As String = Nothing, Optional type_ As String = "page", Optional qh As Boolean = False, Optional port As Integer = 9222, Optional No_返json字符串1返对象2_返id数组3url数组4title数组5四项二维数组6_返当前标签id7_url8_title9_无筛选url返当前id10返当前网址11 As Integer = 0, Optional arg筛选二维数组中url_全局对象http1处理 As Object = Nothing) As Object Implements ICDPWebSocket.GetList
         Dim listJson As String = String.Empty
         Dim tabs As JArray
         Dim tabCount As Integer

@@ -7,7 +7,6 @@ Namespace CDPWebSocket
     Partial Public Class CDPWebSocket
         Implements ICDPWebSocket
 
-        Friend mMd As Global.VelreDex.MethodCOM.MethodCOM
 
         '==================================================================
         ' LOGIC各判断片段

@@ -36,17 +36,17 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     ''' <returns>汇总结果：状态、成功/失败计数与清单、每票结果、合计值等。</returns>
     Public Function swTraverseBatch( _
-    Optional ByVal queryDataList = Nothing, _
+    Optional ByVal queryDataList As Object = Nothing, _
     Optional ByVal detailAction As String = "list", _
     Optional ByVal appName As String = "", _
-    Optional ByVal clickCol = Nothing, _
+    Optional ByVal clickCol As Object = Nothing, _
     Optional ByVal waitSel As String = Nothing, _
     Optional ByVal detailWaitSeconds As Integer = 40, Optional ByVal cleanupEveryN As Integer = 3, _
     Optional ByVal intervalMs As Integer = 0, Optional ByVal healthCheckEveryN As Integer = 10, _
-    Optional ByVal condSets = Nothing, _
+    Optional ByVal condSets As Object = Nothing, _
     Optional ByVal fillSheet As String = "", _
     Optional ByVal autoSaveEveryN As Integer = 0, _
-    Optional ByVal jsonDir As String = "") As DictionaryCOM.DictionaryCOM
+    Optional ByVal jsonDir As String = "") As DictionaryCOM.DictionaryCOM Implements ICDPWebSocket.swTraverseBatch
         Dim returnData As New DictionaryCOM.DictionaryCOM
         Dim ticketResults As New ListCOM.ListCOM()
         Dim listResults As New ListCOM.ListCOM()

@@ -443,7 +443,7 @@ Partial Public Class CDPWebSocket
         Return result
     End Function
 
-    Public Function InvtCalcSummary(ByVal bodyJson As String) As DictionaryCOM.DictionaryCOM
+    Public Function InvtCalcSummary(ByVal bodyJson As String) As DictionaryCOM.DictionaryCOM Implements ICDPWebSocket.InvtCalcSummary
         Dim rowsList As List(Of Dictionary(Of String, String)) = InvtParseTableRows(bodyJson)
         Return InvtCalcSummaryRows(rowsList)
     End Function

@@ -61,7 +61,7 @@ Partial Public Class CDPWebSocket
     ''' <param name="bodyStartSeq">调试用：指定表体起始序号，0 或省略=从 1 开始</param>
     ''' <returns>DictionaryCOM，表头和表体数据</returns>
     Function swExportSingleInvt(Optional appName As String = "", Optional ticketSeq As Integer = 1,
-        Optional bodyStartSeq As Integer = 0) As DictionaryCOM.DictionaryCOM
+        Optional bodyStartSeq As Integer = 0) As DictionaryCOM.DictionaryCOM Implements ICDPWebSocket.swExportSingleInvt
         Dim dic As New DictionaryCOM.DictionaryCOM()
 
         If Not InvtCheckLicense(appName) Then
@@ -208,7 +208,7 @@ Partial Public Class CDPWebSocket
     ''' <param name="idValue">清单 ID（必填）</param>
     ''' <param name="waitSeconds">等待超时秒数（默认 40，最少 15）</param>
     ''' <returns>True=遍历成功；False=失败</returns>
-    Function swExportEnterInvtDetail(idValue As String, Optional waitSeconds As Integer = 40) As Boolean
+    Function swExportEnterInvtDetail(idValue As String, Optional waitSeconds As Integer = 40) As Boolean Implements ICDPWebSocket.swExportEnterInvtDetail
         If String.IsNullOrWhiteSpace(idValue) Then
             DebugLog("[swExportEnterInvtDetail] idValue 为空")
             Return False
@@ -263,7 +263,7 @@ Partial Public Class CDPWebSocket
     ''' <param name="clyMark">处理标记（可选）</param>
     ''' <param name="ieFlag">进出口标记（I=进口 / E=出口，可选）</param>
     ''' <returns>DictionaryCOM，status="ok" 附带 json 字段为字段映射 JSON；失败时 status="error:..."</returns>
-    Function swBuildInvtBodyData(data As Object, Optional appName As String = "", Optional mtnoPrefix As String = "", Optional mtnoStart As Object = Nothing, Optional entryGdsSeqnoOn As Object = Nothing, Optional clyMark As String = "", Optional ieFlag As String = "") As Object
+    Function swBuildInvtBodyData(data As Object, Optional appName As String = "", Optional mtnoPrefix As String = "", Optional mtnoStart As Object = Nothing, Optional entryGdsSeqnoOn As Object = Nothing, Optional clyMark As String = "", Optional ieFlag As String = "") As Object Implements ICDPWebSocket.swBuildInvtBodyData
         ' The license is checked before any data is built, and failure returns only a status
         ' entry.
         If Not InvtCheckLicense(appName) Then
@@ -287,7 +287,7 @@ Partial Public Class CDPWebSocket
     ''' <param name="clyMark">处理标记（可选）</param>
     ''' <param name="ieFlag">进出口标记（I=进口 / E=出口，可选）</param>
     ''' <returns>DictionaryCOM，status="ok" 表示成功；"error:..." 表示失败</returns>
-    Function swImportInvtBody(data As Object, Optional append As Boolean = True, Optional appName As String = "", Optional mtnoPrefix As String = "", Optional mtnoStart As Object = Nothing, Optional entryGdsSeqnoOn As Object = Nothing, Optional clyMark As String = "", Optional ieFlag As String = "") As Object
+    Function swImportInvtBody(data As Object, Optional append As Boolean = True, Optional appName As String = "", Optional mtnoPrefix As String = "", Optional mtnoStart As Object = Nothing, Optional entryGdsSeqnoOn As Object = Nothing, Optional clyMark As String = "", Optional ieFlag As String = "") As Object Implements ICDPWebSocket.swImportInvtBody
         Dim dic As New DictionaryCOM.DictionaryCOM()
         Try
             If Not InvtCheckLicense(appName) Then

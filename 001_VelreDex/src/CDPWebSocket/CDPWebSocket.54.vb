@@ -16,7 +16,7 @@ Partial Public Class CDPWebSocket
     ''' Returns a DictionaryCOM holding status, the header slots, four 1-based row arrays, the
     ''' warning list and bill counts. Row 1 of data must be the header row.
     ''' </summary>
-    Public Function SwTransitBuildTemplate(data As Object, Optional regionMode As String = "重庆关区", Optional transitMode As String = "", Optional arriveDate As String = "", Optional specialModel As String = "", Optional boxMode As Integer = 1, Optional allGoods As Boolean = False, Optional withQty As Boolean = False, Optional namePlus As Boolean = True, Optional viaTransName As String = "", Optional shipNo As String = "", Optional trainNo As String = "", Optional engName As String = "", Optional engVoy As String = "", Optional lockNo As String = "", Optional carrierName As String = "", Optional remark As String = "") As Object
+    Public Function SwTransitBuildTemplate(data As Object, Optional regionMode As String = "重庆关区", Optional transitMode As String = "", Optional arriveDate As String = "", Optional specialModel As String = "", Optional boxMode As Integer = 1, Optional allGoods As Boolean = False, Optional withQty As Boolean = False, Optional namePlus As Boolean = True, Optional viaTransName As String = "", Optional shipNo As String = "", Optional trainNo As String = "", Optional engName As String = "", Optional engVoy As String = "", Optional lockNo As String = "", Optional carrierName As String = "", Optional remark As String = "") As Object Implements ICDPWebSocket.SwTransitBuildTemplate
         Dim totalResult As New DictionaryCOM.DictionaryCOM()
         Dim warnings As New ListCOM.ListCOM()
 

@@ -111,7 +111,7 @@ Partial Public Class CDPWebSocket
         Return _swModuleUrls
     End Function
 
-    Public Sub AddSwModuleUrl(moduleName As String, url As String)
+    Public Sub AddSwModuleUrl(moduleName As String, url As String) Implements ICDPWebSocket.AddSwModuleUrl
         If String.IsNullOrWhiteSpace(moduleName) OrElse String.IsNullOrWhiteSpace(url) Then Return
         ' An existing key is overwritten, including the built-in aliases.
         SwModuleUrlDict()(moduleName.Trim()) = url.Trim()
@@ -155,7 +155,7 @@ Partial Public Class CDPWebSocket
     End Sub
 
     '  动态扩展数字序号映射
-    Public Sub AddSwModuleIndex(No_url As Integer, url As String, Optional sidebarTitle As String = "")
+    Public Sub AddSwModuleIndex(No_url As Integer, url As String, Optional sidebarTitle As String = "") Implements ICDPWebSocket.AddSwModuleIndex
         ' Non-positive indices and blank URLs are ignored, and an existing index is overwritten. A
         ' Nothing title is stored as "".
         If No_url <= 0 OrElse String.IsNullOrWhiteSpace(url) Then Return
@@ -311,7 +311,7 @@ Partial Public Class CDPWebSocket
         Return True
     End Function
 
-    Public Function CloseCurrentTab() As Boolean
+    Public Function CloseCurrentTab() As Boolean Implements ICDPWebSocket.CloseCurrentTab
         ' targetId is read once, so the CDP path and the HTTP fallback act on the same tab.
         Dim targetId = _targetId
         ' The port priority is _currentPort, then _port, then 9222.
@@ -373,7 +373,7 @@ Partial Public Class CDPWebSocket
         Return False
     End Function
 
-    Public Function ClearBrowserCookies() As Boolean
+    Public Function ClearBrowserCookies() As Boolean Implements ICDPWebSocket.ClearBrowserCookies
         Try
             ' Without a session this returns False instead of throwing, so the re-login flow
             ' continues.

@@ -9,7 +9,7 @@ Partial Public Class CDPWebSocket
     ''' Returns True only when the final check finds a healthy page on the target URL, or when
     ''' local-version mode reports success. Any exception returns False.
     ''' </summary>
-    Public Function EnsurePageHealth(Optional bizUrl As String = "1", Optional stopOnTabClosed As Boolean = False, Optional sidebarTitle As String = "", Optional verbose As Boolean = False, Optional No_url As Integer = 1, Optional password As String = "88888888", Optional forceRelogin As Boolean = False) As Boolean
+    Public Function EnsurePageHealth(Optional bizUrl As String = "1", Optional stopOnTabClosed As Boolean = False, Optional sidebarTitle As String = "", Optional verbose As Boolean = False, Optional No_url As Integer = 1, Optional password As String = "88888888", Optional forceRelogin As Boolean = False) As Boolean Implements ICDPWebSocket.EnsurePageHealth
         Try
             Try
                 Dim currentUrl As String = ""
@@ -347,7 +347,7 @@ Partial Public Class CDPWebSocket
         End If
     End Function
 
-    Public Function SwLogin(Optional url As String = "1", Optional clickSidebar As Boolean = True, Optional moduleName As String = "", Optional password As String = "88888888", Optional sidebarTitle As String = "", Optional newTab As Integer = 2, Optional keepCurrent As Boolean = False, Optional No_url As Integer = 1, Optional port As Integer = 0) As Boolean
+    Public Function SwLogin(Optional url As String = "1", Optional clickSidebar As Boolean = True, Optional moduleName As String = "", Optional password As String = "88888888", Optional sidebarTitle As String = "", Optional newTab As Integer = 2, Optional keepCurrent As Boolean = False, Optional No_url As Integer = 1, Optional port As Integer = 0) As Boolean Implements ICDPWebSocket.SwLogin
         Try
             Dim targetUrl As String = ""
             Dim title As String = If(sidebarTitle, "").Trim()

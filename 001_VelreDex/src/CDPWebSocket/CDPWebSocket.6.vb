@@ -23,7 +23,6 @@ Namespace CDPWebSocket
 Partial Public Class CDPWebSocket
     Implements ICDPWebSocket
 
-    Friend mJson As Global.VelreDex.JsonCOM.JsonCOM
     
 #Region "============= 脚本执行 ============="
 
@@ -59,7 +58,7 @@ Partial Public Class CDPWebSocket
             Return WrapSimpleExpression(script)
         End If
     End Function
-    Public Function Exec(script As String, Optional args As Object = Nothing, Optional timeoutMs As Integer = 15000, Optional wait As Boolean = False) As String
+    Public Function Exec(script As String, Optional args As Object = Nothing, Optional timeoutMs As Integer = 15000, Optional wait As Boolean = False) As String Implements ICDPWebSocket.Exec
         Return ExecuteScript(script, args, timeoutMs, wait)
     End Function
     ''' <summary>
@@ -468,7 +467,7 @@ Partial Public Class CDPWebSocket
     ''' 执行脚本并返回 JObject（用于元素查询等需要原始结果的场景）
     ''' 不自动解包，返回完整的 CDP 响应
     ''' </summary>
-    Public Function ExecuteScriptWithResult(script As String) As JObject
+    Public Function ExecuteScriptWithResult(script As String) As JObject Implements ICDPWebSocket.ExecuteScriptWithResult
         ' Unlike ExecuteScript, this does not call EnsureConnected, takes no arguments and does
         ' not rewrite arguments[.
         If Not IsConnected("") Then Return Nothing
@@ -501,13 +500,13 @@ Partial Public Class CDPWebSocket
         Return SendCommandSync("Runtime.evaluate", parameters, 10000)
     End Function
 
-    Public Function ExecuteScriptAsync(script As String) As Task(Of String)
+    Public Function ExecuteScriptAsync(script As String) As Task(Of String) Implements ICDPWebSocket.ExecuteScriptAsync
         ' Runs on a thread-pool thread with default args, timeout and wait. It shares this
         ' instance's connection and frame selector with other callers.
         Return Task.Run(Function() ExecuteScript(script))
     End Function
 
-    Public Function ExecuteScriptToDicColl(script As String, Optional args As Object = Nothing, Optional wait As Boolean = False, Optional 可返回vba的数组字典对象 As String = "") As Object
+    Public Function ExecuteScriptToDicColl(script As String, Optional args As Object = Nothing, Optional wait As Boolean = False, Optional 可返回vba的数组字典对象 As String = "") As Object Implements ICDPWebSocket.ExecuteScriptToDicColl
         Try
             Dim result As String
             If args Is Nothing Then
@@ -521,10 +520,10 @@ Partial Public Class CDPWebSocket
             Return Nothing
         End Try
     End Function
-    Public Function ExecToObject(script As String, Optional args As Object = Nothing, Optional wait As Boolean = False, Optional 返回COM字典数组及简单值 As String = "") As Object
+    Public Function ExecToObject(script As String, Optional args As Object = Nothing, Optional wait As Boolean = False, Optional 返回COM字典数组及简单值 As String = "") As Object Implements ICDPWebSocket.ExecToObject
         Return ExecuteScriptToDicListCOM(script, args, wait, "")
     End Function
-    Public Function ExecuteScriptToDicListCOM(script As String, Optional args As Object = Nothing, Optional wait As Boolean = False, Optional 返回COM字典数组及简单值 As String = "") As Object
+    Public Function ExecuteScriptToDicListCOM(script As String, Optional args As Object = Nothing, Optional wait As Boolean = False, Optional 返回COM字典数组及简单值 As String = "") As Object Implements ICDPWebSocket.ExecuteScriptToDicListCOM
         Try
             ' A string result comes back unquoted, so text such as abc fails JToken.Parse and the
             ' Catch returns Nothing. Only text that is itself JSON parses. For example, "42" gives
@@ -623,7 +622,7 @@ Partial Public Class CDPWebSocket
     ''' - "error:xxx": 执行错误，xxx是错误信息
     ''' </returns>
     ''' <param name="只能轻量判断">哪怕有人把参数塞进来，也只能造成死的事态，比如参数结构和投参数内容都是未知的；不能获取视图信息、不能处理带有inner_text的参数、无论什么脚本都只能轻量判断，conn_chrome + 只能轻量判断企图越权提升判断能力的都不来根本解决问题，只会造成更多问题；世界上没有任何办法推断出外部脚本什么时候会‘失灵’，只能表面看起来像；判断一个需要js执行的脚本必须使用js的解决方案，不是外部的任何办法。</param>
-    Public Function GetScriptType(script As String, Optional args As Object = Nothing, Optional 只能轻量判断 As String = "") As String
+    Public Function GetScriptType(script As String, Optional args As Object = Nothing, Optional 只能轻量判断 As String = "") As String Implements ICDPWebSocket.GetScriptType
         Try
             If Not IsConnected("") Then
                 ConnectCurrent(False)
@@ -799,7 +798,7 @@ Partial Public Class CDPWebSocket
                 Optional mode As Integer = 0,
                 Optional multi As String = "and或or",
                 Optional mode_当前列表1基础table10指定行列11指定行名称列110指定行列链接12列表抬头名称13报关查询列表14报关单表体列表15当前列表整表16税费单列表17_当前表单2基础form20文本input21报关查询表单元素24税费表单元素25报关详情表头文本框27商品信息文本框28_侧边栏31顶标签栏32顶标签栏关闭33当前顶标签34侧边栏主模块名35当前顶标签关闭36_layer41layer抬头42内容43按钮44_统一编号51海关编号52提运单号53商品名称54商品编码55规格型号56_公司名称61介质有效期62当前框架63 As String = "",
-                Optional index限制基础选择器 As String = "") As IWebElement
+                Optional index限制基础选择器 As String = "") As IWebElement Implements ICDPWebSocket.FindElementByCss
         Try
             DebugLog($"查找单个元素: {baseSelector}")
 

@@ -2,10 +2,6 @@ Imports Newtonsoft.Json.Linq
 
 Namespace CDPWebSocket
 Partial Public Class CDPWebSocket
-    ''' <summary>
-    ''' 最后一次查找到的元素潜在属性
-    ''' </summary>
-    Friend Property LastFoundElements As IWebElementCollection
 
     ''' <summary>预等待指定元素：超时时间=0或未指定，则不等待，直接返回</summary>
     Private Sub PreWaitElement(selector As String, Optional waitS As Single = 0)
@@ -43,7 +39,7 @@ Partial Public Class CDPWebSocket
                 Optional multi As String = "and或or", '逻辑符号，and、或or
                 Optional mode_当前列表1基础table10指定行列11指定行名称列110指定行列链接12列表抬头名称13报关查询列表14报关单表体列表15当前列表整表16税费单列表17_当前表单2基础form20文本input21报关查询表单元素24税费表单元素25报关详情表头文本框27商品信息文本框28_侧边栏31顶标签栏32顶标签栏关闭33当前顶标签34侧边栏主模块名35当前顶标签关闭36_layer41layer抬头42内容43按钮44_统一编号51海关编号52提运单号53商品名称54商品编码55规格型号56_公司名称61介质有效期62当前框架63 As String = "",
                 Optional index限制基础选择器 As String = ""
-    ) As IWebElementCollection
+    ) As IWebElementCollection Implements ICDPWebSocket.FEs
         ' Frame switching comes from PreWaitElement when waitS is above 0 and the wait fails, and
         ' from the mode switch in GetDefaultSelector.
         Return FindElementsByCss(baseSelector, searchText, index, R, C, base2, waitS, mode, multi, "", "")
@@ -64,7 +60,7 @@ Partial Public Class CDPWebSocket
                 Optional multi As String = "and或or", '逻辑符号，and、或or
                 Optional mode_当前列表1基础table10指定行列11指定行名称列110指定行列链接12列表抬头名称13报关查询列表14报关单表体列表15当前列表整表16税费单列表17_当前表单2基础form20文本input21报关查询表单元素24税费表单元素25报关详情表头文本框27商品信息文本框28_侧边栏31顶标签栏32顶标签栏关闭33当前顶标签34侧边栏主模块名35当前顶标签关闭36_layer41layer抬头42内容43按钮44_统一编号51海关编号52提运单号53商品名称54商品编码55规格型号56_公司名称61介质有效期62当前框架63 As String = "",
                 Optional index限制基础选择器 As String = ""
-    ) As IWebElementCollection
+    ) As IWebElementCollection Implements ICDPWebSocket.FindElementsByCss
 
         Try
 
@@ -258,7 +254,7 @@ Partial Public Class CDPWebSocket
         Optional mode As Integer = 0,
         Optional multi As String = "and或or", 'and或or 逻辑符号
         Optional mode_当前列表1基础table10指定行列11指定行名称列110指定行列链接12列表抬头名称13报关查询列表14报关单表体列表15当前列表整表16税费单列表17_当前表单2基础form20文本input21报关查询表单元素24税费表单元素25报关详情表头文本框27商品信息文本框28_侧边栏31顶标签栏32顶标签栏关闭33当前顶标签34侧边栏主模块名35当前顶标签关闭36_layer41layer抬头42内容43按钮44_统一编号51海关编号52提运单号53商品名称54商品编码55规格型号56_公司名称61介质有效期62当前框架63 As String = ""
-    ) As String
+    ) As String Implements ICDPWebSocket.GetSel
 
         Return GetDefaultSelector(baseSelector, searchText, index, R, C, base2, mode, multi, "")
     End Function
@@ -287,7 +283,7 @@ Partial Public Class CDPWebSocket
         Optional mode As Integer = 0,
         Optional multi As String = "and或or", '逻辑符号，and、或or
         Optional mode_当前列表1基础table10指定行列11指定行名称列110指定行列链接12列表抬头名称13报关查询列表14报关单表体列表15当前列表整表16税费单列表17_当前表单2基础form20文本input21报关查询表单元素24税费表单元素25报关详情表头文本框27商品信息文本框28_侧边栏31顶标签栏32顶标签栏关闭33当前顶标签34侧边栏主模块名35当前顶标签关闭36_layer41layer抬头42内容43按钮44_统一编号51海关编号52提运单号53商品名称54商品编码55规格型号56_公司名称61介质有效期62当前框架63 As String = ""
-    ) As String
+    ) As String Implements ICDPWebSocket.GetDefaultSelector
         Try
             ' 允许调用方写 GetDefaultSelector("16") 代替 GetDefaultSelector("", "", -1, 1, 2, "", 16)
             If IsNumeric(baseSelector) Then
@@ -476,7 +472,7 @@ BaseCacheDone:
     ''' </summary>
     ''' <param name="tableSelector">表格选择器，如 "table[id][style]"</param>
     ''' <param name="headerText">目标列的标题文本（只需包含即可）</param>
-    Public Function GetColumnIndex(Optional tableSelector As String = "table[id][style]", Optional headerText As String = "") As Integer
+    Public Function GetColumnIndex(Optional tableSelector As String = "table[id][style]", Optional headerText As String = "") As Integer Implements ICDPWebSocket.GetColumnIndex
         Try
             If String.IsNullOrEmpty(tableSelector) OrElse String.IsNullOrEmpty(headerText) Then
                 Return 0
@@ -578,7 +574,7 @@ BaseCacheDone:
     ''' <summary>
     ''' 重置所有缓存（BaseResolveCache 与 jQuery 探测）
     ''' </summary>
-    Public Sub ClearAllCaches()
+    Public Sub ClearAllCaches() Implements ICDPWebSocket.ClearAllCaches
         ' Both caches are Shared, so clearing affects every instance.
         BaseResolveCache.Clear()
         _jqueryOkKey = Nothing

@@ -499,7 +499,7 @@ Namespace CDPWebSocket
         ''' </summary>
         ''' <param name="selector">选择器字符串</param>
         ''' <returns>True如果是jQuery选择器，False如果是CSS选择器</returns>
-        Function IsJQuerySelector(selector As String) As Boolean
+        Function IsJQuerySelector(selector As String) As Boolean Implements ICDPWebSocket.IsJQuerySelector
             ' Nothing or an empty string is treated as CSS.
             If String.IsNullOrEmpty(selector) Then Return False
 

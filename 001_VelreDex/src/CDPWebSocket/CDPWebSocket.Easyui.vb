@@ -109,7 +109,7 @@ Partial Public Class CDPWebSocket
     '   total/page/size/pages
     '   empty    : "True"/"False"
     ' -------------------------------------------------------------------------
-    Public Function swEasyuiGridData(Optional ByVal bodySel As String = "div.datagrid-view2 div.datagrid-body > table", Optional ByVal headSel As String = EASYUI_HEAD_SEL, Optional ByVal fieldList As String = "", Optional ByVal useTitleKey As Boolean = False) As DictionaryCOM.DictionaryCOM
+    Public Function swEasyuiGridData(Optional ByVal bodySel As String = "div.datagrid-view2 div.datagrid-body > table", Optional ByVal headSel As String = EASYUI_HEAD_SEL, Optional ByVal fieldList As String = "", Optional ByVal useTitleKey As Boolean = False) As DictionaryCOM.DictionaryCOM Implements ICDPWebSocket.swEasyuiGridData
         ' @CO:BO ["sw_easyui_api", {"name": "swEasyuiGridData", "label": "获取Grid数据+分页状态+字段图", "arg": [{"name": "bodySel", "label": "Grid数据体选择器", "row": 0, "val": "div.datagrid-view2 div.datagrid-body > table"}, {"name": "headSel", "label": "Grid列头选择器", "type": 0, "multi": 0, "row": 0, "val": "div.datagrid-view2 div.datagrid-header table"}, {"name": "fieldList", "label": "字段列表+输出顺序", "row": 0, "val": ""}, {"name": "useTitleKey", "label": "用中文列名|Page作字典键", "type": 0, "multi": 0, "row": 0, "val": "False"}], "return": 4], @CO:EO
         Dim rtn As New DictionaryCOM.DictionaryCOM
         Try
@@ -249,7 +249,7 @@ Partial Public Class CDPWebSocket
     ' -------------------------------------------------------------------------
     '  便捷接口: 只取行
     ' -------------------------------------------------------------------------
-    Public Function swEasyuiGridRows(Optional ByVal bodySel As String = "div.datagrid-view2 div.datagrid-body > table", Optional ByVal fieldList As String = "", Optional ByVal useTitleKey As Boolean = False) As ListCOM.ListCOM
+    Public Function swEasyuiGridRows(Optional ByVal bodySel As String = "div.datagrid-view2 div.datagrid-body > table", Optional ByVal fieldList As String = "", Optional ByVal useTitleKey As Boolean = False) As ListCOM.ListCOM Implements ICDPWebSocket.swEasyuiGridRows
         ' @CO:BO ["sw_easyui_api", {"name": "swEasyuiGridRows", "label": "取Grid数据(仅行)", "arg": [{"name": "bodySel", "label": "Grid数据体选择器", "row": 0, "val": "div.datagrid-view2 div.datagrid-body > table"}, {"name": "fieldList", "label": "字段列表+输出顺序", "row": 0, "val": ""}, {"name": "useTitleKey", "label": "用中文列名|Page作字典键", "type": 0, "multi": 0, "row": 0, "val": "False"}], "defret": 4], @CO:EO
         Dim result As DictionaryCOM.DictionaryCOM = swEasyuiGridData(bodySel, EASYUI_HEAD_SEL, fieldList, useTitleKey)
         Try
@@ -265,7 +265,7 @@ Partial Public Class CDPWebSocket
 
     '  swEasyuiGridPage: 取分页信息
     '  Return 数组: [0]=total [1]=page [2]=size [3]=pages [4]=0 [5]=rowcount
-    Public Function swEasyuiGridPage(Optional ByVal bodySel As String = "div.datagrid-view2 div.datagrid-body > table") As Integer()
+    Public Function swEasyuiGridPage(Optional ByVal bodySel As String = "div.datagrid-view2 div.datagrid-body > table") As Integer() Implements ICDPWebSocket.swEasyuiGridPage
         ' @CO:BO ["sw_easyui_api", {"name": "swEasyuiGridPage", "label": "取Grid分页信息", "arg": [{"name": "bodySel", "label": "Grid数据体选择器", "row": 0, "val": "div.datagrid-view2 div.datagrid-body > table"}], "return": 6], @CO:EO
         ' 0=total, 1=page, 2=size, 3=pages, 4=0, 5=rowcount
         Dim rtn As Integer() = {0, 1, 10, 1, 0, 0}
@@ -313,7 +313,7 @@ Partial Public Class CDPWebSocket
     '    - EasyUI 翻页/setSize/查询 后会重新渲染, 先等 WaitForNetworkIdle 再判断行数.
     '    - 空结果仍要 返真, 由调用侧自行判 rowcount<=0.
     '    - minRows≤0 时, 只要 body 含任何 <tr> 即视为 ready (含空表情况).
-    Public Function swEasyuiGridWaitReady(Optional ByVal timeoutSeconds As Single = 15, Optional ByVal minRows As Integer = 0, Optional ByVal bodySel As String = "div.datagrid-view2 div.datagrid-body > table") As Boolean
+    Public Function swEasyuiGridWaitReady(Optional ByVal timeoutSeconds As Single = 15, Optional ByVal minRows As Integer = 0, Optional ByVal bodySel As String = "div.datagrid-view2 div.datagrid-body > table") As Boolean Implements ICDPWebSocket.swEasyuiGridWaitReady
         ' @CO:BO ["sw_easyui_api", {"name": "swEasyuiGridWaitReady", "label": "等Grid数据加载完成", "arg": [{"name": "timeoutSeconds", "label": "timeoutSeconds", "row": 0, "val": "15"}, {"name": "minRows", "label": "minRows", "type": 1, "multi": 0, "row": 0, "val": "0"}, {"name": "bodySel", "label": "Grid数据体选择器", "row": 0, "val": "div.datagrid-view2 div.datagrid-body > table"}], "defret": 3], @CO:EO
         Try
             ' 先等 AJAX 网络稳定
@@ -372,7 +372,7 @@ Partial Public Class CDPWebSocket
     ' 注意: wait=False 时只发指令, 不等结果渲染.
 
     '  swEasyuiGridGotoPage: datagrid.gotoPage / pagination.select.
-    Public Function swEasyuiGridGotoPage(ByVal pageNum As Integer, Optional ByVal wait As Boolean = True, Optional ByVal bodySel As String = "div.datagrid-view2 div.datagrid-body > table") As Boolean
+    Public Function swEasyuiGridGotoPage(ByVal pageNum As Integer, Optional ByVal wait As Boolean = True, Optional ByVal bodySel As String = "div.datagrid-view2 div.datagrid-body > table") As Boolean Implements ICDPWebSocket.swEasyuiGridGotoPage
         ' @CO:BO ["sw_easyui_api", {"name": "swEasyuiGridGotoPage", "label": "EasyUI Grid翻页", "arg": [{"name": "pageNum", "label": "目标页码(从1开始)", "type": 1, "multi": 0, "example": "1", "row": 0, "val": "1"}, {"name": "wait", "label": "翻页后等待数据就绪", "type": 0, "multi": 0, "row": 0, "val": "True"}, {"name": "bodySel", "label": "Grid数据体选择器", "row": 0, "val": "div.datagrid-view2 div.datagrid-body > table"}], "defret": 3], @CO:EO
         Try
             ' Page numbers start at 1; lower values are raised to 1.
@@ -422,7 +422,7 @@ Partial Public Class CDPWebSocket
     End Function
 
     '  swEasyuiGridSetSize: datagrid.options.pageSize=N + pagination.refresh + reload.
-    Public Function swEasyuiGridSetSize(ByVal targetSize As Integer, Optional ByVal wait As Boolean = True, Optional ByVal bodySel As String = "div.datagrid-view2 div.datagrid-body > table") As Boolean
+    Public Function swEasyuiGridSetSize(ByVal targetSize As Integer, Optional ByVal wait As Boolean = True, Optional ByVal bodySel As String = "div.datagrid-view2 div.datagrid-body > table") As Boolean Implements ICDPWebSocket.swEasyuiGridSetSize
         ' @CO:BO ["sw_easyui_api", {"name": "swEasyuiGridSetSize", "label": "设Grid每页行数并刷新", "arg": [{"name": "targetSize", "label": "每页行数", "type": 1, "multi": 0, "example": "10,20,30,40,50", "row": 0, "val": "50"}, {"name": "wait", "label": "刷新后等待数据就绪", "type": 0, "multi": 0, "row": 0, "val": "True"}, {"name": "bodySel", "label": "Grid数据体选择器", "row": 0, "val": "div.datagrid-view2 div.datagrid-body > table"}], "defret": 3], @CO:EO
         Try
             ' Values below 1 are rejected without touching the page.

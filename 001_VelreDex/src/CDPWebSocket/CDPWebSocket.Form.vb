@@ -6,7 +6,6 @@ Namespace CDPWebSocket
     Partial Public Class CDPWebSocket
         Implements ICDPWebSocket
 
-        Friend mDic As Global.VelreDex.DictionaryCOM.DictionaryCOM
 
 #Region "===== 表单 ====="
         ' ==================== 私有辅助方法 ====================
@@ -84,7 +83,7 @@ Namespace CDPWebSocket
         Public Function GetFormEmptyJson(Optional ByVal baseSelector As String = "form[id]",
                                          Optional ByVal fieldList As String = "",
                                          Optional ByVal includeHidden As Boolean = True,
-                                         Optional ByVal includeDisabled As Boolean = True) As String
+                                         Optional ByVal includeDisabled As Boolean = True) As String Implements ICDPWebSocket.GetFormEmptyJson
             Try
                 ' An existing connection is reused; the current page is attached only when none
                 ' exists.
@@ -177,7 +176,7 @@ Namespace CDPWebSocket
         ''' </remarks>
         Public Function GetTableEmptyJson(Optional ByVal baseSelector As String = "table[id][style]",
                                           Optional ByVal fieldList As String = "",
-                                          Optional ByVal useDisplayTitle As Boolean = False) As String
+                                          Optional ByVal useDisplayTitle As Boolean = False) As String Implements ICDPWebSocket.GetTableEmptyJson
             Try
                 If Not IsConnected("") Then ConnectCurrent(False)
 
@@ -281,7 +280,7 @@ Namespace CDPWebSocket
                            Optional ByVal includeHidden As Boolean = True,
                            Optional ByVal includeDisabled As Boolean = True,
                            Optional ByVal waitS As Single = 0,
-                           Optional ByVal baseSelector_当前表单1税费当前表单2 As String = "") As String
+                           Optional ByVal baseSelector_当前表单1税费当前表单2 As String = "") As String Implements ICDPWebSocket.SF
             Return SerializeForm(baseSelector, searchText, fieldList, includeHidden, includeDisabled, waitS, "")
         End Function
 
@@ -300,7 +299,7 @@ Namespace CDPWebSocket
                                       Optional ByVal includeHidden As Boolean = True,
                                       Optional ByVal includeDisabled As Boolean = True,
                                       Optional ByVal waitS As Single = 0,
-                                      Optional ByVal baseSelector_当前表单1税费当前表单2 As String = "") As String
+                                      Optional ByVal baseSelector_当前表单1税费当前表单2 As String = "") As String Implements ICDPWebSocket.SerializeForm
             DebugLog($"VBA调用SerializeForm: selector={baseSelector}, 框架={_currentFrameSelector}")
             ' The main script returns an error object when $ is undefined, so jQuery is ensured
             ' before it runs.
@@ -356,7 +355,7 @@ Namespace CDPWebSocket
         ''' <summary>
         ''' 获取当前使用帐户；传入非空值时直接设置
         ''' </summary>
-        Public Function GetUsername(Optional ByVal username As String = "") As String
+        Public Function GetUsername(Optional ByVal username As String = "") As String Implements ICDPWebSocket.GetUsername
             ' A non-empty argument only overrides the cached account; the page is not read.
             If Not String.IsNullOrEmpty(username) Then
                 _username = username
@@ -516,7 +515,7 @@ Namespace CDPWebSocket
                                            Optional ByVal No As Integer = 2,
                                            Optional ByVal waitS As Single = 0,
                                            Optional ByVal baseSelector_当前表单1税费当前表单2 As String = "",
-                                           Optional ByVal No_对象0_一维数组1键一维数组11_二维数组2键值二维数组21_列嵌套数组3 As String = "") As Object
+                                           Optional ByVal No_对象0_一维数组1键一维数组11_二维数组2键值二维数组21_列嵌套数组3 As String = "") As Object Implements ICDPWebSocket.SerializeFormToObj
             Dim jsonText As String = SerializeForm(baseSelector, searchText, fieldList, includeHidden, includeDisabled, waitS, "")
             Return mJson.ParseJson(jsonText, fieldList, No, False, vbTab, vbCrLf, "")
         End Function
@@ -532,7 +531,7 @@ Namespace CDPWebSocket
                                            Optional ByVal No As Integer = 2,
                                            Optional ByVal waitS As Single = 0,
                                            Optional ByVal baseSelector_当前表单1税费当前表单2 As String = "",
-                                           Optional ByVal No_对象0_一维数组1键一维数组11_二维数组2键值二维数组21_列嵌套数组3 As String = "") As Global.VelreDex.DictionaryCOM.DictionaryCOM
+                                           Optional ByVal No_对象0_一维数组1键一维数组11_二维数组2键值二维数组21_列嵌套数组3 As String = "") As Global.VelreDex.DictionaryCOM.DictionaryCOM Implements ICDPWebSocket.SerializeFormToDic
             Dim jsonText As String = SerializeForm(baseSelector, searchText, fieldList, includeHidden, includeDisabled, waitS, "")
             Return mDic.AddJSON(jsonText)
         End Function
@@ -546,7 +545,7 @@ Namespace CDPWebSocket
                                                   Optional ByVal includeHidden As Boolean = True,
                                                   Optional ByVal includeDisabled As Boolean = True,
                                                   Optional ByVal waitS As Single = 0,
-                                                  Optional ByVal baseSelector_当前表单1税费当前表单2 As String = "") As Global.VelreDex.JsonCOM.IJsonObject
+                                                  Optional ByVal baseSelector_当前表单1税费当前表单2 As String = "") As Global.VelreDex.JsonCOM.IJsonObject Implements ICDPWebSocket.SerializeFormToJsonObject
             Try
                 Dim jsonText As String = SerializeForm(baseSelector, searchText, fieldList, includeHidden, includeDisabled, waitS, baseSelector_当前表单1税费当前表单2)
                 ' Empty text and "{}" give a new empty JsonObject without parsing. Exceptions end
@@ -739,7 +738,7 @@ Namespace CDPWebSocket
                                       Optional ByVal baseSelector_当前列表1税费单列表2 As String = "",
                                      Optional ByVal No2_所有行1选中行2 As String = "",           ' "1"=所有行, "2"=选中行
                                      Optional ByVal mode_visible0_alldom1_alldata2 As String = "",
-                                     Optional ByVal part_header_body_all As String = "") As String
+                                     Optional ByVal part_header_body_all As String = "") As String Implements ICDPWebSocket.ST
             Return SerializeTable(baseSelector, searchText, part, fieldList, useDisplayTitle, mode, No2, waitS, "", "", "", "")
         End Function
 #End Region

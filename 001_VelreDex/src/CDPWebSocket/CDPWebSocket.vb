@@ -151,7 +151,7 @@ Partial Public Class CDPWebSocket
         End If
     End Function
 
-    Public ReadOnly Property LastJson As String
+    Public ReadOnly Property LastJson As String Implements ICDPWebSocket.LastJson
         Get
             Return _lastJson
         End Get
@@ -210,11 +210,11 @@ Partial Public Class CDPWebSocket
         JsonCOM.JsonCOM.SetSharedCdp(Me)
     End Sub
 
-    Public Function Version() As String
+    Public Function Version() As String Implements ICDPWebSocket.Version
         Return "2026-09-02-03"
     End Function
 
-    Public Function PubInfo() As String
+    Public Function PubInfo() As String Implements ICDPWebSocket.PubInfo
         ' VB Trim returns "" for Nothing, so this never returns Nothing even before _pubInfo is
         ' set.
         Return Trim(_pubInfo)
@@ -356,7 +356,6 @@ Partial Public Class CDPWebSocket
     Private Const SW_NO_RANGE_MAX As Integer = 5000
     Private Shared _logDirPathS As String
     Private Const SW_DIAG_FILE_LOG As Boolean = True
-    Private Const SW_FILL_UNPROTECT_PWD As String = "YOUR_SHEET_PASSWORD"
     Private Shared ReadOnly _swFillUnprotCache As HashSet(Of String)                ' 已确认无保护的工作簿
     Private Shared ReadOnly _swFillWbKindCache As ConcurrentDictionary(Of String, String)   ' 工作簿类型缓存
     ' === 统一导入映射 ===

@@ -10,7 +10,6 @@ Partial Public Class CDPWebSocket
     Inherits Object
     Implements ICDPWebSocket
     
-    Friend mList As VelreDex.ListCOM.ListCOM
     
     Public Function SerializeTable(Optional ByVal baseSelector As String = SW_TRV_TABLE_SEL, Optional ByVal searchText As String = "", Optional ByVal part As String = "body", Optional ByVal fieldList As String = "", Optional ByVal useDisplayTitle As Boolean = False, Optional ByVal mode As Object = "alldata", Optional ByVal No2 As Integer = 1, Optional ByVal waitS As Single = 0.0!, Optional ByVal baseSelector_当前列表1税费单列表2 As String = "", Optional ByVal No2_所有行1选中行2 As String = "", Optional ByVal mode_visible0_alldom1_alldata2 As String = "", Optional ByVal part_header_body_all As String = "") As String Implements ICDPWebSocket.SerializeTable
         ' A value that is a single double-quote character is treated as an empty field list.

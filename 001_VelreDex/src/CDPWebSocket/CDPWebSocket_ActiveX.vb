@@ -244,7 +244,7 @@ Namespace CDPWebSocket
         End Function
 
         ''' <summary>返回当前业务页上下文：menuId/bizKey/frameUrl/formId/formMode/fieldCount（中英文键各一份）。</summary>
-        Public Function swFormContext(Optional ByVal formSel As String = "") As Global.VelreDex.DictionaryCOM.DictionaryCOM
+        Public Function swFormContext(Optional ByVal formSel As String = "") As Global.VelreDex.DictionaryCOM.DictionaryCOM Implements ICDPWebSocket.swFormContext
             ' The dictionary is always returned, never Nothing. It is empty when not connected and
             ' may be partial if an exception interrupts it.
             Dim result As New Global.VelreDex.DictionaryCOM.DictionaryCOM()
@@ -299,7 +299,7 @@ Namespace CDPWebSocket
         End Function
 
         ''' <summary>切换基本查询/高级查询界面，等待 #decQuery 的 queryPage 变为目标值。</summary>
-        Public Function swFormUse(ByVal mode As String, Optional ByVal timeoutSeconds As Single = 15.0F, Optional ByVal mode_基本查询_高级查询 As String = "") As Boolean
+        Public Function swFormUse(ByVal mode As String, Optional ByVal timeoutSeconds As Single = 15.0F, Optional ByVal mode_基本查询_高级查询 As String = "") As Boolean Implements ICDPWebSocket.swFormUse
             Try
                 If Not SwFormEnsureFrame() Then Return False
                 Dim modeText As String = If(mode, "").Trim()
@@ -356,7 +356,7 @@ Namespace CDPWebSocket
         End Function
 
         ''' <summary>取（缓存）当前 form 的 IFormQuery；formSel 为空取第一个可见 form。</summary>
-        Public Function swForm(Optional ByVal formSel As String = "", Optional ByVal formSel_空取第一个可见form As String = "") As IFormQuery
+        Public Function swForm(Optional ByVal formSel As String = "", Optional ByVal formSel_空取第一个可见form As String = "") As IFormQuery Implements ICDPWebSocket.swForm
             Try
                 If Not SwFormEnsureFrame() Then Return Nothing
                 Return SwFormGetFq(formSel)
@@ -367,7 +367,7 @@ Namespace CDPWebSocket
         End Function
 
         ''' <summary>填写字段：autocompleter / hidden 走专用路径，其余交 FormQuery.SetField。</summary>
-        Public Function swFormField(ByVal [field] As String, ByVal value As String, Optional ByVal isSendKeys As Boolean = False, Optional ByVal formSel As String = "") As Boolean
+        Public Function swFormField(ByVal [field] As String, ByVal value As String, Optional ByVal isSendKeys As Boolean = False, Optional ByVal formSel As String = "") As Boolean Implements ICDPWebSocket.swFormField
             Try
                 If String.IsNullOrWhiteSpace([field]) Then Return False
                 If Not SwFormEnsureFrame() Then Return False
@@ -396,7 +396,7 @@ Namespace CDPWebSocket
         End Function
 
         ''' <summary>选择选项：autocompleter / radio 走专用路径，其余交 FormQuery.PickOption。</summary>
-        Public Function swFormPick(ByVal [field] As String, ByVal optionText As String, Optional ByVal formSel As String = "") As Boolean
+        Public Function swFormPick(ByVal [field] As String, ByVal optionText As String, Optional ByVal formSel As String = "") As Boolean Implements ICDPWebSocket.swFormPick
             Try
                 ' Both the field and the option text must be non-blank, or the call returns False.
                 If String.IsNullOrWhiteSpace([field]) OrElse String.IsNullOrWhiteSpace(optionText) Then Return False
@@ -420,7 +420,7 @@ Namespace CDPWebSocket
         End Function
 
         ''' <summary>取字段值。</summary>
-        Public Function swFormValue(ByVal [field] As String, Optional ByVal formSel As String = "") As String
+        Public Function swFormValue(ByVal [field] As String, Optional ByVal formSel As String = "") As String Implements ICDPWebSocket.swFormValue
             Try
                 If String.IsNullOrWhiteSpace([field]) Then Return ""
                 If Not SwFormEnsureFrame() Then Return ""
@@ -435,7 +435,7 @@ Namespace CDPWebSocket
         End Function
 
         ''' <summary>清空字段。</summary>
-        Public Function swFormClear(ByVal [field] As String, Optional ByVal formSel As String = "") As Boolean
+        Public Function swFormClear(ByVal [field] As String, Optional ByVal formSel As String = "") As Boolean Implements ICDPWebSocket.swFormClear
             Try
                 If String.IsNullOrWhiteSpace([field]) Then Return False
                 If Not SwFormEnsureFrame() Then Return False
