@@ -31,7 +31,7 @@ Partial Public Class CDPWebSocket
     ''' <returns>操作成功的行数</returns>
     Public Function ImportToTable2DArray(ByVal data As Object,
                             Optional ByVal tableSelector As String = "table[id][style]:eq(0)",
-                            Optional ByVal section As FieldMapping.DataSection = FieldMapping.DataSection.JSON_ALL_DATA_1D,
+                            Optional ByVal section As FieldMapping.DataSection = FieldMapping.DataSection.All,
                             Optional ByVal titles As Object = Nothing,
                             Optional ByVal keyMapping As Object = Nothing,
                             Optional ByVal isImport As Boolean = True,
@@ -730,7 +730,7 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     Public Function UpdateTableRow2DArray(ByVal data As Object,
                                     Optional ByVal tableSelector As String = "table[id][style]:eq(0)",
-                                    Optional ByVal section As FieldMapping.DataSection = FieldMapping.DataSection.JSON_ALL_DATA_1D,
+                                    Optional ByVal section As FieldMapping.DataSection = FieldMapping.DataSection.All,
                                     Optional ByVal titles As Object = Nothing,
                                     Optional ByVal keyMapping As Object = Nothing,
                                     Optional ByVal isImport As Boolean = True,
