@@ -347,6 +347,7 @@ Partial Public Class CDPWebSocket
             ' 便携版安装（不依赖注册表）
             commonPaths.Add("C:\Program Files\Google\Chrome\Application\chrome.exe")
             commonPaths.Add("C:\Program Files (x86)\Google\Chrome\Application\chrome.exe")
+            commonPaths.Add("/usr/bin/chromium") ' Linux：Debian chromium
 
             ' 用户配置文件AppData
             commonPaths.Add(Path.Combine(
@@ -505,6 +506,10 @@ Partial Public Class CDPWebSocket
             Try
                 Dim psi As New ProcessStartInfo(shortcutPath)
                 psi.UseShellExecute = True
+                If Environment.OSVersion.Platform = PlatformID.Unix Then ' Linux 无 .lnk 外壳：直接以快捷方式的目标与参数启动
+                    Dim lnk As IWshRuntimeLibrary.IWshShortcut = CType(New IWshRuntimeLibrary.WshShell().CreateShortcut(shortcutPath), IWshRuntimeLibrary.IWshShortcut)
+                    psi = New ProcessStartInfo(lnk.TargetPath, lnk.Arguments) With {.UseShellExecute = False}
+                End If
                 Process.Start(psi)
             Catch ex As Exception
                 DebugLog($"[EnsureChromeRunning] 启动快捷方式异常: {ex.Message}")
