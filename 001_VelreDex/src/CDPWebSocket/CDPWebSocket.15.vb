@@ -177,7 +177,7 @@ Namespace CDPWebSocket
             Dim foundTargetId As String = Nothing
 
             ' 第一轮：精确匹配（URL规范化后比较是否相等）
-            For Each tab In tabs
+            For Each tab As JToken In tabs
                 Dim id = tab("id").ToString()
                 Dim tabUrl = tab("url").ToString()
                 Dim tabTitle = If(tab("title"), "").ToString()
@@ -215,7 +215,7 @@ Namespace CDPWebSocket
             ' ========== 第二轮：模糊匹配回退（仅完整URL，规范化精确匹配失败时） ==========
             If foundTargetId Is Nothing AndAlso isFullUrl Then
                 DebugLog("精确匹配失败，尝试模糊匹配...")
-                For Each tab In tabs
+                For Each tab As JToken In tabs
                     Dim id = tab("id").ToString()
                     Dim tabUrl = tab("url").ToString()
                     Dim tabTitle = If(tab("title"), "").ToString()
@@ -313,7 +313,7 @@ Namespace CDPWebSocket
                             Dim existingIds As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
                             Try
                                 Dim preListJson = _httpClient.GetStringAsync($"http://127.0.0.1:{_currentPort}/json/list").Result
-                                For Each tab In JArray.Parse(FilterTabSearch(preListJson))
+                                For Each tab As JToken In JArray.Parse(FilterTabSearch(preListJson))
                                     If tab("id") IsNot Nothing Then existingIds.Add(tab("id").ToString())
                                 Next
                             Catch
@@ -332,7 +332,7 @@ Namespace CDPWebSocket
                             Do While DateTime.Now < pollDeadline
                                 Try
                                     Dim postListJson = _httpClient.GetStringAsync($"http://127.0.0.1:{_currentPort}/json/list").Result
-                                    For Each tab In JArray.Parse(FilterTabSearch(postListJson))
+                                    For Each tab As JToken In JArray.Parse(FilterTabSearch(postListJson))
                                         Dim tType = If(tab("type") IsNot Nothing, tab("type").ToString(), "")
                                         Dim tId = If(tab("id") IsNot Nothing, tab("id").ToString(), "")
                                         If tType = "page" AndAlso tId <> "" AndAlso Not existingIds.Contains(tId) Then

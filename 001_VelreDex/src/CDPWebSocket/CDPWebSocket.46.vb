@@ -176,7 +176,7 @@ Partial Public Class CDPWebSocket
             If pageHasClick Then
                 Try
                     Dim curTab = swTopbarTabCurrent(0, "")
-                    If curTab IsNot Nothing Then listTabLabel = Convert.ToString(curTab)
+                    If curTab IsNot Nothing Then listTabLabel = System.Convert.ToString(curTab)
                 Catch
                 End Try
             End If
@@ -191,7 +191,7 @@ Partial Public Class CDPWebSocket
             If healthCheckEveryN > 0 Then
                 Try
                     Dim hcEntry As DictionaryCOM.DictionaryCOM = TryCast(swBannerInfo(0, ""), DictionaryCOM.DictionaryCOM)
-                    If hcEntry IsNot Nothing Then hcExpectedMenu = Convert.ToString(hcEntry("menuName"))
+                    If hcEntry IsNot Nothing Then hcExpectedMenu = System.Convert.ToString(hcEntry("menuName"))
                 Catch
                 End Try
             End If
@@ -303,7 +303,7 @@ Partial Public Class CDPWebSocket
                                         Else
                                             Dim ljson As Object = SubPageIterateAllPages(1, 1.0F, 100, SW_TRV_CONT_SEL, SW_TRV_TABLE_SEL, "", True, "")
                                             If ljson IsNot Nothing Then
-                                                curAllJson = Convert.ToString(ljson)
+                                                curAllJson = System.Convert.ToString(ljson)
                                                 ' An empty list counts as a miss only when more than
                                                 ' one condition set is supplied, so the next set
                                                 ' gets a turn. With zero or one set, an empty list
@@ -381,7 +381,7 @@ Partial Public Class CDPWebSocket
                                             Else
                                                 curDec = SwTraverseExtractInvt(appName, accumSeq_sw + 1, nextSeq_sw)
                                             End If
-                                            Dim sw_dst As String = Convert.ToString(curDec("status"))
+                                            Dim sw_dst As String = System.Convert.ToString(curDec("status"))
                                             If Not sw_dst.StartsWith("ok") Then itemErr = "提取失败: " & sw_dst
                                             ' A consignee-verification status aborts the whole
                                             ' batch at once. Only status, the counts and failList
@@ -499,7 +499,7 @@ Partial Public Class CDPWebSocket
                                 End If
                             End If
                         End If
-                        If curOk AndAlso curDec IsNot Nothing AndAlso Convert.ToString(curDec("status")).StartsWith("ok") AndAlso info.AccumulateSummary Then
+                        If curOk AndAlso curDec IsNot Nothing AndAlso System.Convert.ToString(curDec("status")).StartsWith("ok") AndAlso info.AccumulateSummary Then
                             Dim oSm_sw As DictionaryCOM.DictionaryCOM = Nothing
                             Try
                                 oSm_sw = CType(curDec("summary"), DictionaryCOM.DictionaryCOM)

@@ -140,12 +140,12 @@ Partial Public Class CDPWebSocket
                 If ks IsNot Nothing Then
                     For Each k In ks
                         Dim v As Object = dc(CStr(k))
-                        m(CStr(k)) = If(v Is Nothing, "", Convert.ToString(v))
+                        m(CStr(k)) = If(v Is Nothing, "", System.Convert.ToString(v))
                     Next
                 End If
             ElseIf TypeOf fieldMapping Is Dictionary(Of String, Object) Then
                 For Each kv In DirectCast(fieldMapping, Dictionary(Of String, Object))
-                    m(kv.Key) = If(kv.Value Is Nothing, "", Convert.ToString(kv.Value))
+                    m(kv.Key) = If(kv.Value Is Nothing, "", System.Convert.ToString(kv.Value))
                 Next
             ElseIf TypeOf fieldMapping Is Dictionary(Of String, String) Then
                 For Each kv In DirectCast(fieldMapping, Dictionary(Of String, String))
@@ -407,7 +407,7 @@ Partial Public Class CDPWebSocket
         Try
             SwitchToFrame(False, "iframe[name]:not([style*=""display: none;""])", Nothing)
             If clickCol Is Nothing Then DebugLog("[SwTraverseClickDetail] clickCol 为 Nothing，无法定位点击列") : Return False
-            Dim colStr As String = Convert.ToString(clickCol)
+            Dim colStr As String = System.Convert.ToString(clickCol)
             If String.IsNullOrWhiteSpace(colStr) Then DebugLog("[SwTraverseClickDetail] clickCol 为空串，无法定位点击列") : Return False
             Dim qt As ITableQuery = QueryTable(tableSel, containerSel)
             Dim cell As IWebElement = qt.GetCell(1, clickCol, False)

@@ -174,13 +174,13 @@ Partial Public Class CDPWebSocket
                         If desc IsNot Nothing Then
                             errorMsg = desc.ToString()
                         Else
-                            errorMsg = exceptionObj.ToString(Formatting.None)
+                            errorMsg = exceptionObj.ToString(Newtonsoft.Json.Formatting.None)
                         End If
                     Else
-                        errorMsg = rsp("result")("exceptionDetails").ToString(Formatting.None)
+                        errorMsg = rsp("result")("exceptionDetails").ToString(Newtonsoft.Json.Formatting.None)
                     End If
                 Catch
-                    errorMsg = rsp("result")("exceptionDetails").ToString(Formatting.None)
+                    errorMsg = rsp("result")("exceptionDetails").ToString(Newtonsoft.Json.Formatting.None)
                 End Try
                 DebugLog($"[ExecuteScript] JS异常: {errorMsg}")
                 ' Errors thrown at top level arrive here. Errors caught inside the wrappers come

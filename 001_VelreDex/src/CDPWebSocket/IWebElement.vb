@@ -122,6 +122,9 @@ Namespace CDPWebSocket
         Function WaitForAttributeEquals(attributeName As String, expectedValue As String, Optional timeoutSeconds As Single = 10, Optional pollIntervalMs As Integer = 200, Optional caseSensitive As Boolean = False) As Boolean
         Function WaitForAttributeNotEquals(attributeName As String, unexpectedValue As String, Optional timeoutSeconds As Single = 10, Optional pollIntervalMs As Integer = 200, Optional caseSensitive As Boolean = False) As Boolean
         Function WaitForCondition(jsCondition As String, Optional timeoutSeconds As Single = 10, Optional pollIntervalMs As Integer = 200) As Boolean
+        Property Text(Optional pureText As Boolean = False) As String
+        ' element(pureText) reads Text
+        Default ReadOnly Property Item(pureText As Boolean) As String
     End Interface
 
     '可在选择后面的具数量多个元素的
@@ -190,5 +193,6 @@ Namespace CDPWebSocket
         Function WaitForCountGE(expectedCount As Integer, Optional timeoutSeconds As Single = 10, Optional pollIntervalMs As Integer = 200, Optional 大于等于 As String = "") As Boolean
         Function WaitForCountEQ(expectedCount As Integer, Optional timeoutSeconds As Single = 10, Optional pollIntervalMs As Integer = 200, Optional 等于 As String = "") As Boolean
         Function WaitForCountLT(expectedCount As Integer, Optional timeoutSeconds As Single = 10, Optional pollIntervalMs As Integer = 200, Optional 小于 As String = "") As Boolean
+        Default ReadOnly Property Item(index As Integer, Optional 支持负索引_可省略item名称 As String = "") As IWebElement
     End Interface
 End Namespace

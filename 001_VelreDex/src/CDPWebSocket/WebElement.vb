@@ -1383,7 +1383,7 @@ Namespace CDPWebSocket
         ''' 获取元素的文本内容（支持更多元素类型）
         ''' </summary>
         ''' <param name="pureText">是否返回纯文本（去除空白等）</param>
-        Public Property Text(Optional pureText As Boolean = False) As String
+        Public Property Text(Optional pureText As Boolean = False) As String Implements IWebElement.Text
             Get
                 Try
                     ' TagName is cached, so the branch is chosen from the tag as first read.
@@ -1474,6 +1474,13 @@ Namespace CDPWebSocket
                     Debug.WriteLine($"设置元素 Text 属性失败: {ex.Message}")
                 End Try
             End Set
+        End Property
+
+        ''' <summary>默认属性：element(pureText) 即 Text(pureText)</summary>
+        Default Public ReadOnly Property Item(pureText As Boolean) As String Implements IWebElement.Item
+            Get
+                Return Text(pureText)
+            End Get
         End Property
 
         ''' <summary>

@@ -232,7 +232,7 @@ Namespace CDPWebSocket
         ''' </summary>
         ''' <param name="index">索引，支持负数（-1表示倒数第一个）</param>
         ''' <returns>元素，超出范围返回null</returns>
-        Public ReadOnly Property Item(index As Integer, Optional 支持负索引_可省略item名称 As String = "") As IWebElement
+        Default Public ReadOnly Property Item(index As Integer, Optional 支持负索引_可省略item名称 As String = "") As IWebElement Implements IWebElementCollection.Item
             Get
                 Dim idx = index
                 ' -1 is the last element. Any index still out of range after adjustment gives
