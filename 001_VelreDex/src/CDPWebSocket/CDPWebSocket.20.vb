@@ -263,8 +263,8 @@ Partial Public Class CDPWebSocket
             End If
 
             ' 3. Base64 编码（避免转义问题）
-            Dim dataJsonB64 As String = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(dataJson))
-            Dim mappingB64 As String = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(keyMapJson))
+            Dim dataJsonB64 As String = System.Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(dataJson))
+            Dim mappingB64 As String = System.Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(keyMapJson))
 
             ' 4. 解析 rowIndices → 逗号分隔的索引字符串
             ' 支持格式："1,3,5:7"（1,3为单行列号，5:7为范围，5:1为逆序）

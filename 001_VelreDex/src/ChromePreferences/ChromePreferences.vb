@@ -18,7 +18,7 @@ Namespace ChromePreferences
 
         Protected Sub Log(msg As String)
             Try
-                If LogAction IsNot Nothing Then LogAction(msg)
+                If LogAction IsNot Nothing Then LogAction.Invoke(msg)
             Catch
             End Try
         End Sub

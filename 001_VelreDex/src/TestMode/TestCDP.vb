@@ -2310,7 +2310,7 @@ Public Module TestCDP
                 "NetIdleMs", "NetInFlightCount", "NetTrackTypes", "NetTrackingEnabled", "Port",
                 "TraverseProgressCallback", "Window", "Windows", "wv2IsOpen", "wv2Title", "wv2Url"}
             Dim propLack As String = ""
-            For Each fv In fullWhiteProp
+            For Each fv As String In fullWhiteProp
                 If Not fullProp.Contains(fv) Then propLack &= fv & " "
             Next
             Dim propHasExtra As String = ""
