@@ -15,13 +15,13 @@ Namespace SWWebView2
         ''' Callers that omit an argument get the default declared here. The implementing class's
         ''' own defaults don't apply to calls made through this interface.
         ''' </summary>
-        Function Initialize(Optional url As String = "https://swapp.singlewindow.cn/deskserver/sw/deskIndex?menu_id=dec001", Optional userDataSuffix As String = "Default", Optional ShowBts As Boolean = True, Optional title As String = "内嵌浏览器（calvonia）", Optional showWindow As Boolean = True) As Boolean
+        Function Initialize(Optional url As String = "https://swapp.singlewindow.cn/deskserver/sw/deskIndex?menu_id=dec001", Optional userDataSuffix As String = "Default", Optional ShowBts As Boolean = True, Optional title As String = "内嵌浏览器（昕熙软件）", Optional showWindow As Boolean = True) As Boolean
         ''' <summary>
         ''' ShowBts, title and showWindow have the same defaults as in Initialize but sit in later
         ''' positions. Positional callers must count from this signature. Unlike most timeouts here,
         ''' timeoutMs is in milliseconds: 20000 is 20 seconds.
         ''' </summary>
-        Function InitializeAndWait(Optional url As String = "https://swapp.singlewindow.cn/deskserver/sw/deskIndex?menu_id=dec001", Optional userDataSuffix As String = "Default", Optional contentSelector As String = "body", Optional waitForNetworkIdle As Boolean = True, Optional timeoutMs As Integer = 20000, Optional ShowBts As Boolean = True, Optional title As String = "内嵌浏览器（calvonia）", Optional showWindow As Boolean = True) As Boolean
+        Function InitializeAndWait(Optional url As String = "https://swapp.singlewindow.cn/deskserver/sw/deskIndex?menu_id=dec001", Optional userDataSuffix As String = "Default", Optional contentSelector As String = "body", Optional waitForNetworkIdle As Boolean = True, Optional timeoutMs As Integer = 20000, Optional ShowBts As Boolean = True, Optional title As String = "内嵌浏览器（昕熙软件）", Optional showWindow As Boolean = True) As Boolean
         Function IsReady() As Boolean
         Function GetStatus() As String
         Function GetLastResult() As String
@@ -36,6 +36,8 @@ Namespace SWWebView2
         Sub ShowWindow()
         Sub HideWindow()
         Sub BringToFront()
+        Sub ShowWindowNoActivate()
+        Function IsForegroundWindow() As Boolean
         ''' <summary>
         ''' COM callers see only this interface's members, so teardown has to be reachable here.
         ''' </summary>

@@ -23,7 +23,7 @@ Namespace SWWebView2
 		' GetSelectValue, GetSelectText, SetSelectByValue, SetSelectByText,
 		' SetSelectByIndex, GetSelectedOption, BatchSetValues
 
-		Public Function FindElementByCss(Optional ByVal baseSelector As String = "11", Optional ByVal searchText As String = "", Optional ByVal index As Integer = 0, Optional ByVal R As Integer = 1, Optional ByVal C As Integer = 2, Optional base2 As String = "", Optional ByVal waitS As Single = 0, Optional ByVal mode As Integer = 0, Optional ByVal multi As String = "and或or", Optional ByVal mode_当前列表1基础table10指定行列11指定行名称列110指定行列链接12列表抬头名称13报关查询列表14报关单表体列表15当前列表整表16税费单列表17_当前表单2基础form20文本input21报关查询表单元素24税费表单元素25报关详情表头文本框27商品信息文本框28_侧边栏31顶标签栏32顶标签栏关闭33当前顶标签34侧边栏主模块名35当前顶标签关闭36_layer41layer抬头42内容43按钮44_统一编号51海关编号52提运单号53商品名称54商品编码55规格型号56_公司名称61介质有效期62当前框架63 As String = "") As IJSWebElement
+		Public Function FindElementByCss(Optional ByVal baseSelector As String = "11", Optional ByVal searchText As String = "", Optional ByVal index As Integer = 0, Optional ByVal R As Integer = 1, Optional ByVal C As Integer = 2, Optional base2 As String = "", Optional ByVal waitS As Single = 0, Optional ByVal mode As Integer = 0, Optional ByVal multi As String = "and或or", Optional ByVal mode_当前列表1基础table10指定行列11指定行名称列110指定行列链接12列表抬头名称13报关查询列表14报关单表体列表15当前列表整表16税费单列表17_当前表单2基础form20文本input21报关查询表单元素24税费表单元素25报关详情表头文本框27商品信息文本框28_侧边栏31顶标签栏32顶标签栏关闭33当前顶标签34侧边栏主模块名35当前顶标签关闭36_layer41layer抬头42内容43按钮44_统一编号51海关编号52提运单号53商品名称54商品编码55规格型号56_公司名称61介质有效期62当前框架63 As String = "") As IJSWebElement Implements ISWWebView2Controller.FindElementByCss
 			' 始终返回同一个元素包装器，延迟查询
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As SWWebElementJSWrapper
 													' Only a wrapper is built here and the page is not
@@ -35,7 +35,7 @@ Namespace SWWebView2
 		End Function
 
 
-		Public Function FEs(Optional ByVal baseSelector As String = "11", Optional ByVal searchText As String = "", Optional ByVal index As Integer = -1, Optional ByVal R As Integer = 1, Optional ByVal C As Integer = 2, Optional base2 As String = "", Optional ByVal waitS As Single = 0, Optional ByVal mode As Integer = 0, Optional ByVal multi As String = "and或or", Optional ByVal mode_当前列表1基础table10指定行列11指定行名称列110指定行列链接12列表抬头名称13报关查询列表14报关单表体列表15当前列表整表16税费单列表17_当前表单2基础form20文本input21报关查询表单元素24税费表单元素25报关详情表头文本框27商品信息文本框28_侧边栏31顶标签栏32顶标签栏关闭33当前顶标签34侧边栏主模块名35当前顶标签关闭36_layer41layer抬头42内容43按钮44_统一编号51海关编号52提运单号53商品名称54商品编码55规格型号56_公司名称61介质有效期62当前框架63 As String = "") As IJSWebElementCollection
+		Public Function FEs(Optional ByVal baseSelector As String = "11", Optional ByVal searchText As String = "", Optional ByVal index As Integer = -1, Optional ByVal R As Integer = 1, Optional ByVal C As Integer = 2, Optional base2 As String = "", Optional ByVal waitS As Single = 0, Optional ByVal mode As Integer = 0, Optional ByVal multi As String = "and或or", Optional ByVal mode_当前列表1基础table10指定行列11指定行名称列110指定行列链接12列表抬头名称13报关查询列表14报关单表体列表15当前列表整表16税费单列表17_当前表单2基础form20文本input21报关查询表单元素24税费表单元素25报关详情表头文本框27商品信息文本框28_侧边栏31顶标签栏32顶标签栏关闭33当前顶标签34侧边栏主模块名35当前顶标签关闭36_layer41layer抬头42内容43按钮44_统一编号51海关编号52提运单号53商品名称54商品编码55规格型号56_公司名称61介质有效期62当前框架63 As String = "") As IJSWebElementCollection Implements ISWWebView2Controller.FEs
 			' This short alias forwards every argument except the last, which is passed as an
 			' empty string. The index defaults to -1 here, while FindElementByCss defaults it to
 			' 0.
@@ -46,13 +46,13 @@ Namespace SWWebView2
 		''' Like FindElementByCss, this only builds a wrapper. Matching happens later, inside the
 		''' collection wrapper.
 		''' </summary>
-		Public Function FindElementsByCss(Optional ByVal baseSelector As String = "11", Optional ByVal searchText As String = "", Optional ByVal index As Integer = -1, Optional ByVal R As Integer = 1, Optional ByVal C As Integer = 2, Optional base2 As String = "", Optional ByVal waitS As Single = 0, Optional ByVal mode As Integer = 0, Optional ByVal multi As String = "and或or", Optional ByVal mode_当前列表1基础table10指定行列11指定行名称列110指定行列链接12列表抬头名称13报关查询列表14报关单表体列表15当前列表整表16税费单列表17_当前表单2基础form20文本input21报关查询表单元素24税费表单元素25报关详情表头文本框27商品信息文本框28_侧边栏31顶标签栏32顶标签栏关闭33当前顶标签34侧边栏主模块名35当前顶标签关闭36_layer41layer抬头42内容43按钮44_统一编号51海关编号52提运单号53商品名称54商品编码55规格型号56_公司名称61介质有效期62当前框架63 As String = "") As IJSWebElementCollection
+		Public Function FindElementsByCss(Optional ByVal baseSelector As String = "11", Optional ByVal searchText As String = "", Optional ByVal index As Integer = -1, Optional ByVal R As Integer = 1, Optional ByVal C As Integer = 2, Optional base2 As String = "", Optional ByVal waitS As Single = 0, Optional ByVal mode As Integer = 0, Optional ByVal multi As String = "and或or", Optional ByVal mode_当前列表1基础table10指定行列11指定行名称列110指定行列链接12列表抬头名称13报关查询列表14报关单表体列表15当前列表整表16税费单列表17_当前表单2基础form20文本input21报关查询表单元素24税费表单元素25报关详情表头文本框27商品信息文本框28_侧边栏31顶标签栏32顶标签栏关闭33当前顶标签34侧边栏主模块名35当前顶标签关闭36_layer41layer抬头42内容43按钮44_统一编号51海关编号52提运单号53商品名称54商品编码55规格型号56_公司名称61介质有效期62当前框架63 As String = "") As IJSWebElementCollection Implements ISWWebView2Controller.FindElementsByCss
 			Return SafeInvoke(Of IJSWebElementCollection)(Function(coreWrapper As SWWebView2Core) As SWWebElementCollectionJSWrapper
 													Return New SWWebElementCollectionJSWrapper(Me, baseSelector, searchText, index, R, C, base2, , mode, multi)
 												End Function, Nothing, 180000)
 		End Function
 
-		Public Function FindElementByName(ByVal baseSelector As String, Optional ByVal searchText As String = "") As IJSWebElement
+		Public Function FindElementByName(ByVal baseSelector As String, Optional ByVal searchText As String = "") As IJSWebElement Implements ISWWebView2Controller.FindElementByName
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindElementByName(baseSelector)
 													' When element is Nothing, element?.Exists is
@@ -63,14 +63,14 @@ Namespace SWWebView2
 												End Function, Nothing, 180000)
 		End Function
 
-		Public Function FindElementByXpath(ByVal baseSelector As String, Optional ByVal searchText As String = "") As IJSWebElement
+		Public Function FindElementByXpath(ByVal baseSelector As String, Optional ByVal searchText As String = "") As IJSWebElement Implements ISWWebView2Controller.FindElementByXpath
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindElementByXpath(baseSelector)
 													Return If(element?.Exists, element, Nothing)
 												End Function, Nothing, 180000)
 		End Function
 
-		Public Function FindElementByLinkText(ByVal linkText As String) As IJSWebElement
+		Public Function FindElementByLinkText(ByVal linkText As String) As IJSWebElement Implements ISWWebView2Controller.FindElementByLinkText
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindElementByLinkText(linkText)
 													Return If(element?.Exists, element, Nothing)
@@ -78,7 +78,7 @@ Namespace SWWebView2
 		End Function
 
 
-		Public Function FindElementByPartialLinkText(ByVal partialLinkText As String) As IJSWebElement
+		Public Function FindElementByPartialLinkText(ByVal partialLinkText As String) As IJSWebElement Implements ISWWebView2Controller.FindElementByPartialLinkText
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindElementByPartialLinkText(partialLinkText)
 													Return If(element?.Exists, element, Nothing)
@@ -90,7 +90,7 @@ Namespace SWWebView2
 		''' Index and multi are forwarded together with the label text. The base selector defaults
 		''' to "form[id]".
 		''' </summary>
-		Public Function FindTextForInput(ByVal labelText As String, Optional ByVal baseSelector As String = "form[id]", Optional ByVal index As Integer = 0, Optional ByVal multi As String = "and或or") As IJSWebElement
+		Public Function FindTextForInput(ByVal labelText As String, Optional ByVal baseSelector As String = "form[id]", Optional ByVal index As Integer = 0, Optional ByVal multi As String = "and或or") As IJSWebElement Implements ISWWebView2Controller.FindTextForInput
 
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindTextForInput(labelText, baseSelector, index, multi)
@@ -99,14 +99,14 @@ Namespace SWWebView2
 		End Function
 
 
-		Public Function FindTextForButton(Optional ByVal searchText As String = "查询", Optional ByVal baseSelector As String = "body button", Optional ByVal index As Integer = -1, Optional ByVal multi As String = "and或or") As IJSWebElement
+		Public Function FindTextForButton(Optional ByVal searchText As String = "查询", Optional ByVal baseSelector As String = "body button", Optional ByVal index As Integer = -1, Optional ByVal multi As String = "and或or") As IJSWebElement Implements ISWWebView2Controller.FindTextForButton
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindTextForButton(searchText, baseSelector, index, multi)
 													Return If(element?.Exists, element, Nothing)
 												End Function, Nothing, 180000)
 		End Function
 
-		Public Function FindTextForOption(Optional ByVal optionText As String = "月", Optional ByVal baseSelector As String = "form[id]", Optional ByVal index As Integer = -1, Optional ByVal labelTag As String = "i") As IJSWebElement
+		Public Function FindTextForOption(Optional ByVal optionText As String = "月", Optional ByVal baseSelector As String = "form[id]", Optional ByVal index As Integer = -1, Optional ByVal labelTag As String = "i") As IJSWebElement Implements ISWWebView2Controller.FindTextForOption
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindTextForOption(optionText, baseSelector, , labelTag)
 													Return If(element?.Exists, element, Nothing)
@@ -117,7 +117,7 @@ Namespace SWWebView2
 		''' <summary>
 		''' R, C and index all default to -1. The result is a collection, not a single element.
 		''' </summary>
-		Public Function FindTextForCells(Optional ByVal searchText As String = "", Optional ByVal R As Integer = -1, Optional ByVal C As Integer = -1, Optional ByVal index As Integer = -1, Optional ByVal baseSelector As String = "table[id][style]", Optional ByVal multi As String = "and或or") As IJSWebElementCollection
+		Public Function FindTextForCells(Optional ByVal searchText As String = "", Optional ByVal R As Integer = -1, Optional ByVal C As Integer = -1, Optional ByVal index As Integer = -1, Optional ByVal baseSelector As String = "table[id][style]", Optional ByVal multi As String = "and或or") As IJSWebElementCollection Implements ISWWebView2Controller.FindTextForCells
 			Return SafeInvoke(Of IJSWebElementCollection)(Function(coreWrapper As SWWebView2Core) As IJSWebElementCollection
 													Return coreWrapper.FindTextForCells(searchText, R, C, index, baseSelector, multi)
 												End Function, Nothing, 180000)
@@ -132,7 +132,7 @@ Namespace SWWebView2
 		''' 此方法直接使用原生选择器，不进行3x规范化处理。返回值是一个ListCOM集合，
 		''' 包含所有匹配元素的详细信息，包括标签名、文本内容、属性等。
 		''' </remarks>
-		Public Function QuerySelectorAll(ByVal selector As String) As ListCOM.ListCOM
+		Public Function QuerySelectorAll(ByVal selector As String) As ListCOM.ListCOM Implements ISWWebView2Controller.QuerySelectorAll
 			' A fresh list is built for each call, and it is returned even when the query fails or
 			' yields Nothing. Callers always get a list object, possibly empty.
 			Dim result As New ListCOM.ListCOM()
@@ -161,7 +161,7 @@ Namespace SWWebView2
 		''' 此方法会自动进行3x规范13数字转换：当selector不含类(.)选择器且 1 ≤ 首字符数字 ≤ 3 时，
 		''' 将首字符"数字"规范化为"数字-1"，适配 querySelectorAll 下标从 0 开始的约定。
 		''' </remarks>
-		Public Function ElementExists(ByVal selector As String) As Boolean
+		Public Function ElementExists(ByVal selector As String) As Boolean Implements ISWWebView2Controller.ElementExists
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.ElementExists(selector), False, 180000)
 		End Function
 
@@ -171,7 +171,7 @@ Namespace SWWebView2
 		''' <param name="selector">CSS选择器表达式</param>
 		''' <param name="元素同步赋给变量LastFoundElement">元素变量，用于存储找到的第一个元素的信息</param>
 		''' <returns>如果元素存在返回True，否则返回False</returns>
-		Public Function ElementExistsForEle(ByVal selector As String, Optional ByVal 元素同步赋给变量LastFoundElement As String = "") As Boolean
+		Public Function ElementExistsForEle(ByVal selector As String, Optional ByVal 元素同步赋给变量LastFoundElement As String = "") As Boolean Implements ISWWebView2Controller.ElementExistsForEle
 			' The second argument is forwarded unchanged to the core's ElementExistsForEle.
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper) coreWrapper.ElementExistsForEle(selector, 元素同步赋给变量LastFoundElement), False, 180000)
 		End Function
@@ -182,7 +182,7 @@ Namespace SWWebView2
 		''' <param name="selector">CSS选择器表达式</param>
 		''' <returns>如果元素存在且可见返回True，否则返回False</returns>
 		''' <remarks>此方法会自动进行3x规范化转换。元素必须同时满足存在和可见的条件才会返回True。</remarks>
-		Public Function IsElementVisible(ByVal selector As String) As Boolean
+		Public Function IsElementVisible(ByVal selector As String) As Boolean Implements ISWWebView2Controller.IsElementVisible
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.IsElementVisible(selector), False, 180000)
 		End Function
 
@@ -195,7 +195,7 @@ Namespace SWWebView2
 		''' 此方法会自动进行3x规范化转换。元素必须同时满足存在和启用（disabled=false）、且未设置只写特性的条件才会返回True。
 		''' 若元素无disabled或readonly属性，则视为启用。
 		''' </remarks>
-		Public Function IsElementEnabled(ByVal selector As String) As Boolean
+		Public Function IsElementEnabled(ByVal selector As String) As Boolean Implements ISWWebView2Controller.IsElementEnabled
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.IsElementEnabled(selector), False, 180000)
 		End Function
 
@@ -205,7 +205,7 @@ Namespace SWWebView2
 		''' <param name="selector">CSS选择器表达式</param>
 		''' <returns>如果元素存在且被选中返回True，否则返回False</returns>
 		''' <remarks>此方法会自动进行3x规范化转换。主要用于检查复选框、单选按钮、下拉选项等表单元素的选中状态。</remarks>
-		Public Function IsElementSelected(ByVal selector As String) As Boolean
+		Public Function IsElementSelected(ByVal selector As String) As Boolean Implements ISWWebView2Controller.IsElementSelected
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.IsElementSelected(selector), False, 180000)
 		End Function
 
@@ -215,7 +215,7 @@ Namespace SWWebView2
 		''' <param name="selector">CSS选择器表达式</param>
 		''' <returns>包含元素位置和尺寸信息的DictionaryCOM，包含x、y、width、height属性；如果失败返回空DictionaryCOM</returns>
 		''' <remarks>此方法会自动进行3x规范化转换。返回的DictionaryCOM包含"x"、"y"、"width"、"height"四个字符串键，表示元素的左上角位置和宽高（以像素为单位）。</remarks>
-		Public Function GetElementRect(ByVal selector As String) As DictionaryCOM.DictionaryCOM
+		Public Function GetElementRect(ByVal selector As String) As DictionaryCOM.DictionaryCOM Implements ISWWebView2Controller.GetElementRect
 			Return SafeInvoke(Of DictionaryCOM.DictionaryCOM)(Function(coreWrapper As SWWebView2Core) coreWrapper.GetElementRect(selector), Nothing, 180000)
 
 		End Function
@@ -230,7 +230,7 @@ Namespace SWWebView2
 		''' 包含元素内部所有文本内容（包括子元素的文本），不包括HTML标签。
 		''' 如果元素不存在或获取失败，返回空字符串。
 		''' </remarks>
-		Public Function GetElementText(ByVal selector As String) As String
+		Public Function GetElementText(ByVal selector As String) As String Implements ISWWebView2Controller.GetElementText
 			Return SafeInvoke(Of String)(Function(coreWrapper As SWWebView2Core) coreWrapper.GetElementText(selector), "", 180000)
 		End Function
 
@@ -243,7 +243,7 @@ Namespace SWWebView2
 		''' 此方法会自动进行3x规范化转换。返回元素的innerHTML属性值，
 		''' 包含元素内部所有HTML标记和内容。如果元素不存在或获取失败，返回空字符串。
 		''' </remarks>
-		Public Function GetElementHtml(ByVal selector As String) As String
+		Public Function GetElementHtml(ByVal selector As String) As String Implements ISWWebView2Controller.GetElementHtml
 			Return SafeInvoke(Of String)(Function(coreWrapper As SWWebView2Core) coreWrapper.GetElementHtml(selector), "", 180000)
 		End Function
 
@@ -256,7 +256,7 @@ Namespace SWWebView2
 		''' 此方法会自动进行3x规范化转换。主要用于获取表单元素（如input、textarea、select等）
 		''' 的value属性值。如果元素不存在、没有value属性或获取失败，返回空字符串。
 		''' </remarks>
-		Public Function GetElementValue(ByVal selector As String) As String
+		Public Function GetElementValue(ByVal selector As String) As String Implements ISWWebView2Controller.GetElementValue
 			Return SafeInvoke(Of String)(Function(coreWrapper As SWWebView2Core) coreWrapper.GetElementValue(selector), "", 180000)
 		End Function
 
@@ -270,7 +270,7 @@ Namespace SWWebView2
 		''' 此方法会自动进行3x规范化转换。可用于获取任何HTML属性的值，
 		''' 包括class、id、href、src等。如果属性不存在或获取失败，返回空字符串。
 		''' </remarks>
-		Public Function GetElementAttribute(ByVal selector As String, ByVal attributeName As String) As String
+		Public Function GetElementAttribute(ByVal selector As String, ByVal attributeName As String) As String Implements ISWWebView2Controller.GetElementAttribute
 			Return SafeInvoke(Of String)(Function(coreWrapper As SWWebView2Core) coreWrapper.GetElementAttribute(selector, attributeName), "", 180000)
 		End Function
 
@@ -285,7 +285,7 @@ Namespace SWWebView2
 		''' 此方法会自动进行3x规范化转换。可用于设置任何HTML属性的值，
 		''' 包括class、id、href、src等。如果元素不存在或设置失败，返回False。
 		''' </remarks>
-		Public Function SetElementAttribute(ByVal selector As String, ByVal attributeName As String, ByVal value As String) As Boolean
+		Public Function SetElementAttribute(ByVal selector As String, ByVal attributeName As String, ByVal value As String) As Boolean Implements ISWWebView2Controller.SetElementAttribute
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.SetElementAttribute(selector, attributeName, value), False, 180000)
 		End Function
 
@@ -299,7 +299,7 @@ Namespace SWWebView2
 		''' 触发元素的click事件。如果元素被遮挡或不可点击，可能会影响点击效果。
 		''' 返回的IJSWebElement对象可以用于后续操作。
 		''' </remarks>
-		Public Function ClickElement(ByVal selector As String, Optional ByVal wait As Boolean = False) As IJSWebElement
+		Public Function ClickElement(ByVal selector As String, Optional ByVal wait As Boolean = False) As IJSWebElement Implements ISWWebView2Controller.ClickElement
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) coreWrapper.ClickElement(selector, wait), Nothing, 180000)
 		End Function
 
@@ -309,7 +309,7 @@ Namespace SWWebView2
 		''' <param name="title">标题文本</param>
 		''' <returns>返回IJSWebElement元素包装器实例，用于兼容axNavigate4</returns>
 		''' <remarks>此方法兼容axNavigate4的ClickTitleSidebar方法，用于点击侧边栏中指定标题的元素。</remarks>
-		Public Function ClickTitleSidebar(Optional ByVal title As String = "报关数据查询") As IJSWebElement
+		Public Function ClickTitleSidebar(Optional ByVal title As String = "报关数据查询") As IJSWebElement Implements ISWWebView2Controller.ClickTitleSidebar
 			Try
 				Dim element = FindElementByCss(baseSelector:="31", searchText:=title)
 				' FindElementByCss returns a wrapper even when nothing matches, so Exists decides
@@ -332,7 +332,7 @@ Namespace SWWebView2
 		''' <param name="title">要查找的标题文本</param>
 		''' <returns>点击成功返回元素包装器，失败返回 Nothing</returns>
 		''' <remarks>在顶部标签栏（导航标签）中查找包含指定文本的 menuTab 元素并点击</remarks>
-		Public Function ClickTitleTopbar(Optional ByVal title As String = "报关数据查询") As IJSWebElement
+		Public Function ClickTitleTopbar(Optional ByVal title As String = "报关数据查询") As IJSWebElement Implements ISWWebView2Controller.ClickTitleTopbar
 			Try
 				' Same pattern as ClickTitleSidebar, with a different base selector code for the
 				' wrapper.
@@ -356,7 +356,7 @@ Namespace SWWebView2
 		''' 此方法会自动进行3x规范化转换。通过JavaScript触发元素的dblclick事件，
 		''' 常用于文本编辑、表格单元格编辑等需要双击激活的场景。
 		''' </remarks>
-		Public Function DoubleClickElement(ByVal selector As String) As Boolean
+		Public Function DoubleClickElement(ByVal selector As String) As Boolean Implements ISWWebView2Controller.DoubleClickElement
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.DoubleClickElement(selector), False, 180000)
 		End Function
 
@@ -369,7 +369,7 @@ Namespace SWWebView2
 		''' 此方法会自动进行3x规范化转换。通过JavaScript触发元素的contextmenu事件，
 		''' 用于打开上下文菜单或自定义右键菜单功能。
 		''' </remarks>
-		Public Function RightClickElement(ByVal selector As String) As Boolean
+		Public Function RightClickElement(ByVal selector As String) As Boolean Implements ISWWebView2Controller.RightClickElement
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.RightClickElement(selector), False, 180000)
 		End Function
 
@@ -382,7 +382,7 @@ Namespace SWWebView2
 		''' 此方法会自动进行3x规范化转换。通过JavaScript触发元素的mouseover和mouseenter事件，
 		''' 模拟鼠标悬停效果，可用于显示工具提示、下拉菜单、悬停状态切换等。
 		''' </remarks>
-		Public Function HoverElement(ByVal selector As String) As Boolean
+		Public Function HoverElement(ByVal selector As String) As Boolean Implements ISWWebView2Controller.HoverElement
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.HoverElement(selector), False, 180000)
 		End Function
 
@@ -397,7 +397,7 @@ Namespace SWWebView2
 		''' 根据元素类型自动选择合适的设置方式：对于input/textarea等输入元素，
 		''' 使用activateElementForSendKeys方式设置；对于其他元素，直接设置value属性。
 		''' </remarks>
-		Public Function SetElementValue(ByVal selector As String, ByVal value As String, Optional ByVal IsSendkeys As Boolean = False) As IJSWebElement
+		Public Function SetElementValue(ByVal selector As String, ByVal value As String, Optional ByVal IsSendkeys As Boolean = False) As IJSWebElement Implements ISWWebView2Controller.SetElementValue
 			' IsSendkeys is forwarded so the core can choose keystroke input over direct
 			' assignment.
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) coreWrapper.SetElementValue(selector, value, IsSendkeys), Nothing, 180000)
@@ -416,7 +416,7 @@ Namespace SWWebView2
 		''' 在发送文本前会先激活元素，然后逐字符发送文本，每次发送后等待指定延迟，
 		''' 最后触发change事件。如果元素不存在，返回Nothing。
 		''' </remarks>
-		Public Function SendKeys(Optional ByVal selector As String = "当前", Optional ByVal text As String = "", Optional ByVal delayMs As Integer = 5, Optional ByVal wait As Boolean = False) As IJSWebElement
+		Public Function SendKeys(Optional ByVal selector As String = "当前", Optional ByVal text As String = "", Optional ByVal delayMs As Integer = 5, Optional ByVal wait As Boolean = False) As IJSWebElement Implements ISWWebView2Controller.SendKeys
 			' 如果selector为空或为“当前”，返回焦点元素
 			Dim element As IJSWebElement
 			' Both "当前" and an empty selector mean the focused element. Only the explicit-selector
@@ -453,7 +453,7 @@ Namespace SWWebView2
 		''' 此方法兼容axNavigate4的SendKeysClear方法，会自动进行3x规范化转换。
 		''' 通过采用键盘事件模拟的方式清除元素的所有文本内容，而不是直接修改value属性。
 		''' </remarks>
-		Public Function SendKeysClear(Optional ByVal selector As String = "", Optional ByVal wait As Boolean = False) As IJSWebElement
+		Public Function SendKeysClear(Optional ByVal selector As String = "", Optional ByVal wait As Boolean = False) As IJSWebElement Implements ISWWebView2Controller.SendKeysClear
 			' 如果selector为空，返回焦点元素
 			Dim element As IJSWebElement
 			' Only an empty selector falls back to the focused element here. "当前" is treated as an
@@ -475,7 +475,7 @@ Namespace SWWebView2
 			Return element.SendKeysClear(wait)
 		End Function
 
-		Public Function GetSelectedText(Optional ByVal 基本只能获取焦点元素的选择文本 As String = "") As String
+		Public Function GetSelectedText(Optional ByVal 基本只能获取焦点元素的选择文本 As String = "") As String Implements ISWWebView2Controller.GetSelectedText
 			Return SafeInvoke(Of String)(Function(coreWrapper As SWWebView2Core) coreWrapper.GetSelectedText(基本只能获取焦点元素的选择文本), "", 180000)
 		End Function
 
@@ -489,7 +489,7 @@ Namespace SWWebView2
 		''' 通常是点击元素来获得焦点。当传入空字符串时，激活当前焦点元素。
 		''' 如果元素不存在，返回一个不存在的虚拟元素包装器。
 		''' </remarks>
-		Public Function ActivateElement(Optional ByVal 基本只能获取焦点元素 As String = "") As IJSWebElement
+		Public Function ActivateElement(Optional ByVal 基本只能获取焦点元素 As String = "") As IJSWebElement Implements ISWWebView2Controller.ActivateElement
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) coreWrapper.ActivateElement(基本只能获取焦点元素), Nothing, 180000)
 		End Function
 
@@ -506,7 +506,7 @@ Namespace SWWebView2
 		''' 元素必须是文件输入元素（input[type="file"]）才能设置文件路径。
 		''' 支持多文件选择（如果input元素有multiple属性），文件路径用英文分号分隔。
 		''' </remarks>
-		Public Function SetFileInputFile(ByVal selector As String, ByVal filePath As String, Optional ByVal postDelayMs As Integer = 100) As Boolean
+		Public Function SetFileInputFile(ByVal selector As String, ByVal filePath As String, Optional ByVal postDelayMs As Integer = 100) As Boolean Implements ISWWebView2Controller.SetFileInputFile
 			' postDelayMs is passed on to the core. This method does no waiting of its own.
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.SetFileInputFile(selector, filePath, postDelayMs), False, 180000)
 		End Function
@@ -523,7 +523,7 @@ Namespace SWWebView2
 		''' 选中指定选项后会自动触发change事件。如果元素不存在、不是select元素
 		''' 或指定的选项不存在，返回False。
 		''' </remarks>
-		Public Function SelectOption(ByVal selector As String, ByVal value As String, Optional ByVal selectBy As String = "value") As Boolean
+		Public Function SelectOption(ByVal selector As String, ByVal value As String, Optional ByVal selectBy As String = "value") As Boolean Implements ISWWebView2Controller.SelectOption
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.SelectOption(selector, value, selectBy), False, 180000)
 		End Function
 
@@ -536,7 +536,7 @@ Namespace SWWebView2
 		''' 此方法会自动进行3x规范化转换。将复选框设置为选中状态，
 		''' 并触发change事件。如果元素不存在或不是复选框，返回False。
 		''' </remarks>
-		Public Function CheckCheckbox(ByVal selector As String) As Boolean
+		Public Function CheckCheckbox(ByVal selector As String) As Boolean Implements ISWWebView2Controller.CheckCheckbox
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.CheckCheckbox(selector), False, 180000)
 		End Function
 
@@ -549,7 +549,7 @@ Namespace SWWebView2
 		''' 此方法会自动进行3x规范化转换。将复选框设置为未选中状态，
 		''' 并触发change事件。如果元素不存在或不是复选框，返回False。
 		''' </remarks>
-		Public Function UncheckCheckbox(ByVal selector As String) As Boolean
+		Public Function UncheckCheckbox(ByVal selector As String) As Boolean Implements ISWWebView2Controller.UncheckCheckbox
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.UncheckCheckbox(selector), False, 180000)
 		End Function
 
@@ -562,7 +562,7 @@ Namespace SWWebView2
 		''' 此方法会自动进行3x规范化转换。检查复选框的checked属性值，
 		''' 如果元素不存在或不是复选框，返回False。
 		''' </remarks>
-		Public Function IsCheckboxChecked(ByVal selector As String) As Boolean
+		Public Function IsCheckboxChecked(ByVal selector As String) As Boolean Implements ISWWebView2Controller.IsCheckboxChecked
 			' This returns exactly what IsElementSelected returns for the same selector.
 			Return IsElementSelected(selector)
 		End Function
@@ -577,7 +577,7 @@ Namespace SWWebView2
 		''' 此方法会自动进行3x规范化转换。在一组单选按钮中，根据value属性值选择指定的按钮，
 		''' 并触发其change事件。如果未找到匹配的单选按钮，返回False。
 		''' </remarks>
-		Public Function SelectRadio(ByVal selector As String, ByVal value As String) As Boolean
+		Public Function SelectRadio(ByVal selector As String, ByVal value As String) As Boolean Implements ISWWebView2Controller.SelectRadio
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.SelectRadio(selector, value), False, 180000)
 		End Function
 
@@ -590,7 +590,7 @@ Namespace SWWebView2
 		''' 此方法会自动进行3x规范化转换。检查单选按钮的checked属性值，
 		''' 如果元素不存在或不是单选按钮，返回False。
 		''' </remarks>
-		Public Function IsRadioSelected(ByVal selector As String) As Boolean
+		Public Function IsRadioSelected(ByVal selector As String) As Boolean Implements ISWWebView2Controller.IsRadioSelected
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.IsRadioSelected(selector), False, 180000)
 		End Function
 
@@ -604,7 +604,7 @@ Namespace SWWebView2
 		''' 包含"value"和"text"两个键，分别表示选项的值和显示文本。
 		''' 如果元素不存在或不是select元素，返回空集合。
 		''' </remarks>
-		Public Function GetSelectOptions(ByVal selector As String) As ListCOM.ListCOM
+		Public Function GetSelectOptions(ByVal selector As String) As ListCOM.ListCOM Implements ISWWebView2Controller.GetSelectOptions
 			Return SafeInvoke(Of ListCOM.ListCOM)(Function(coreWrapper As SWWebView2Core) coreWrapper.GetSelectOptions(selector), Nothing, 180000)
 		End Function
 
@@ -617,7 +617,7 @@ Namespace SWWebView2
 		''' 此方法会自动进行3x规范化转换。返回当前选中选项的value属性值，
 		''' 如果元素不存在、不是select元素或没有选中项，返回空字符串。
 		''' </remarks>
-		Public Function GetSelectValue(ByVal selector As String) As String
+		Public Function GetSelectValue(ByVal selector As String) As String Implements ISWWebView2Controller.GetSelectValue
 			Return SafeInvoke(Of String)(Function(coreWrapper As SWWebView2Core) coreWrapper.GetSelectValue(selector), "", 180000)
 		End Function
 
@@ -630,7 +630,7 @@ Namespace SWWebView2
 		''' 此方法会自动进行3x规范化转换。返回当前选中选项的文本内容（textContent），
 		''' 如果元素不存在、不是select元素或没有选中项，返回空字符串。
 		''' </remarks>
-		Public Function GetSelectText(ByVal selector As String) As String
+		Public Function GetSelectText(ByVal selector As String) As String Implements ISWWebView2Controller.GetSelectText
 			Return SafeInvoke(Of String)(Function(coreWrapper As SWWebView2Core) coreWrapper.GetSelectText(selector), "", 180000)
 		End Function
 
@@ -644,7 +644,7 @@ Namespace SWWebView2
 		''' 此方法是对SelectOption(selector, value, "value")的封装，
 		''' 根据选项的value属性值选择指定的选项。
 		''' </remarks>
-		Public Function SetSelectByValue(ByVal selector As String, ByVal value As String) As Boolean
+		Public Function SetSelectByValue(ByVal selector As String, ByVal value As String) As Boolean Implements ISWWebView2Controller.SetSelectByValue
 			' This is SelectOption with the mode fixed to "value".
 			Return SelectOption(selector, value, "value")
 		End Function
@@ -659,7 +659,7 @@ Namespace SWWebView2
 		''' 此方法是对SelectOption(selector, text, "text")的封装，
 		''' 根据选项的显示文本选择指定的选项。
 		''' </remarks>
-		Public Function SetSelectByText(ByVal selector As String, ByVal text As String) As Boolean
+		Public Function SetSelectByText(ByVal selector As String, ByVal text As String) As Boolean Implements ISWWebView2Controller.SetSelectByText
 			' This is SelectOption with the mode fixed to "text".
 			Return SelectOption(selector, text, "text")
 		End Function
@@ -674,7 +674,7 @@ Namespace SWWebView2
 		''' 此方法是对SelectOption(selector, index.ToString(), "index")的封装，
 		''' 根据选项的索引位置选择指定的选项。索引从0开始，第一个选项的索引为0。
 		''' </remarks>
-		Public Function SetSelectByIndex(ByVal selector As String, ByVal index As Integer) As Boolean
+		Public Function SetSelectByIndex(ByVal selector As String, ByVal index As Integer) As Boolean Implements ISWWebView2Controller.SetSelectByIndex
 			' The index goes to SelectOption as a decimal string in "index" mode. For example, 2
 			' is sent as "2".
 			Return SelectOption(selector, index.ToString(), "index")
@@ -689,7 +689,7 @@ Namespace SWWebView2
 		''' 此方法是GetSelectValue方法的别名，返回当前选中选项的value属性值，
 		''' 而不是显示文本。如需获取显示文本，请使用GetSelectText方法。
 		''' </remarks>
-		Public Function GetSelectedOption(ByVal selector As String) As String
+		Public Function GetSelectedOption(ByVal selector As String) As String Implements ISWWebView2Controller.GetSelectedOption
 			Return SafeInvoke(Of String)(Function(coreWrapper As SWWebView2Core) coreWrapper.GetSelectedOption(selector), "", 180000)
 		End Function
 
@@ -703,7 +703,7 @@ Namespace SWWebView2
 		''' 此方法可以批量设置多个表单元素的值，提高表单填写的效率。对于每个字段键值对，
 		''' 会查找对应的表单元素，根据元素类型选择合适的设置方式。
 		''' </remarks>
-		Public Function BatchSetValues(fieldValueMap As Object, Optional ByVal baseSelector As String = "form[id]") As Integer
+		Public Function BatchSetValues(fieldValueMap As Object, Optional ByVal baseSelector As String = "form[id]") As Integer Implements ISWWebView2Controller.BatchSetValues
 			' COM and script callers that omit an Object argument pass System.Reflection.Missing
 			' rather than Nothing, so both are treated as "no map" and 0 is returned without
 			' touching the page.
@@ -727,7 +727,7 @@ Namespace SWWebView2
 		''' <returns>找到元素返回True，超时返回False</returns>
 		Public Function WaitForElement(ByVal baseSelector As String,
 							Optional ByVal timeoutSeconds As Single = 10,
-							Optional ByVal searchText As String = "", Optional ByVal preSleepMs As Integer = 100, Optional ByVal mode As Integer = 0, Optional ByVal multi As String = "and或or") As Boolean
+							Optional ByVal searchText As String = "", Optional ByVal preSleepMs As Integer = 100, Optional ByVal mode As Integer = 0, Optional ByVal multi As String = "and或or") As Boolean Implements ISWWebView2Controller.WaitForElement
 			' This is a single call into the core. Polling and the preSleepMs delay happen there,
 			' not in this class.
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.WaitForElement(baseSelector, timeoutSeconds, searchText, preSleepMs, mode, multi), False, 180000)
@@ -744,7 +744,7 @@ Namespace SWWebView2
 		''' 此方法会自动进行3x规范化转换。轮询检查元素是否存在且可见（visibility为visible，
 		''' display不为none，offsetWidth或offsetHeight大于0）。
 		''' </remarks>
-		Public Function WaitForElementVisible(ByVal selector As String, Optional ByVal timeoutSeconds As Single = 10, Optional ByVal pollIntervalMs As Integer = 200) As Boolean
+		Public Function WaitForElementVisible(ByVal selector As String, Optional ByVal timeoutSeconds As Single = 10, Optional ByVal pollIntervalMs As Integer = 200) As Boolean Implements ISWWebView2Controller.WaitForElementVisible
 			Dim sw As Stopwatch = Stopwatch.StartNew()
 			' The limit is in milliseconds: 10 seconds gives 10000 ms, or at most about 50 checks
 			' at 200 ms. A timeout of 0 or less returns False without checking even once.
@@ -771,7 +771,7 @@ Namespace SWWebView2
 		''' 轮询检查元素是否不存在或不可见（visibility为hidden，display为none，
 		''' offsetWidth和offsetHeight都为0）。
 		''' </remarks>
-		Public Function WaitForElementHidden(ByVal selector As String, Optional ByVal timeoutSeconds As Single = 10, Optional ByVal pollIntervalMs As Integer = 200) As Boolean
+		Public Function WaitForElementHidden(ByVal selector As String, Optional ByVal timeoutSeconds As Single = 10, Optional ByVal pollIntervalMs As Integer = 200) As Boolean Implements ISWWebView2Controller.WaitForElementHidden
 			Dim sw As Stopwatch = Stopwatch.StartNew()
 			While sw.ElapsedMilliseconds < timeoutSeconds * 1000
 				' This succeeds as soon as the element is missing or not visible, so an element
@@ -795,7 +795,7 @@ Namespace SWWebView2
 		''' 此方法会自动进行3x规范化转换。记录元素当前文本内容，然后轮询检查文本是否发生变化，
 		''' 适用于动态更新的文本内容，如计数器、状态消息等。如果元素不存在，初始文本为空字符串。
 		''' </remarks>
-		Public Function WaitForTextChange(ByVal selector As String, Optional ByVal timeoutSeconds As Single = 10, Optional ByVal pollIntervalMs As Integer = 200) As Boolean
+		Public Function WaitForTextChange(ByVal selector As String, Optional ByVal timeoutSeconds As Single = 10, Optional ByVal pollIntervalMs As Integer = 200) As Boolean Implements ISWWebView2Controller.WaitForTextChange
 			' The baseline is read once, before the clock starts. Any later difference counts as a
 			' change, including a drop to an empty string when the text can no longer be read.
 			Dim initialText As String = GetElementText(selector)
@@ -822,7 +822,7 @@ Namespace SWWebView2
 		''' 此方法会自动进行3x规范化转换。轮询检查元素数量是否等于期望值，
 		''' 适用于等待特定数量的元素加载完成（如列表项、表格行等）。
 		''' </remarks>
-		Public Function WaitForElementCount(ByVal selector As String, ByVal expectedCount As Integer, Optional ByVal timeoutSeconds As Single = 10, Optional ByVal pollIntervalMs As Integer = 200) As Boolean
+		Public Function WaitForElementCount(ByVal selector As String, ByVal expectedCount As Integer, Optional ByVal timeoutSeconds As Single = 10, Optional ByVal pollIntervalMs As Integer = 200) As Boolean Implements ISWWebView2Controller.WaitForElementCount
 			Dim sw As Stopwatch = Stopwatch.StartNew()
 			While sw.ElapsedMilliseconds < timeoutSeconds * 1000
 				' The script is rebuilt on every poll. The expression from GetElementAllJs must
@@ -851,7 +851,7 @@ Namespace SWWebView2
 		''' 当最后完成请求时间超过指定时间后没有新的网络请求时返回True。
 		''' </remarks>
 		Public Function WaitForNetworkIdle(Optional ByVal timeoutSeconds As Single = 30,
-			   Optional ByVal idleTimeMS As Integer = 300, Optional ByVal preSleepMs As Integer = 200) As Boolean
+			   Optional ByVal idleTimeMS As Integer = 300, Optional ByVal preSleepMs As Integer = 200) As Boolean Implements ISWWebView2Controller.WaitForNetworkIdle
 			' The idle window (idleTimeMS) and the initial delay (preSleepMs) are both passed
 			' through in milliseconds, while the overall timeout is in seconds.
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.WaitForNetworkIdle(timeoutSeconds, idleTimeMS, preSleepMs), False, 180000)
@@ -862,7 +862,7 @@ Namespace SWWebView2
 		''' </summary>
 		''' <param name="wait">等待关闭：弹出层消失则返回1</param>
 		''' <returns>是否成功关闭所有layer</returns>
-		Public Function CloseAllLayers(Optional ByVal wait As Boolean = False) As Boolean
+		Public Function CloseAllLayers(Optional ByVal wait As Boolean = False) As Boolean Implements ISWWebView2Controller.CloseAllLayers
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.CloseAllLayers(wait), False, 180000)
 		End Function
 
@@ -871,7 +871,7 @@ Namespace SWWebView2
 		''' </summary>
 		Public Function CloseLayer(Optional ByVal buttonText As String = "关闭", Optional ByVal closeMode As String = "button",
 								   Optional ByVal context As String = "", Optional ByVal layerIndex As Integer = -1,
-								   Optional ByVal wait As Boolean = False) As Boolean
+								   Optional ByVal wait As Boolean = False) As Boolean Implements ISWWebView2Controller.CloseLayer
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.CloseLayer(buttonText, closeMode, context, layerIndex, wait), False, 180000)
 		End Function
 
@@ -882,7 +882,7 @@ Namespace SWWebView2
 		''' </summary>
 		Public Function WaitLayerDialog(Optional ByVal timeoutSeconds As Single = 10,
 										Optional ByVal expectedTitle As String = "",
-										Optional ByVal preSleepMs As Integer = 100) As Boolean
+										Optional ByVal preSleepMs As Integer = 100) As Boolean Implements ISWWebView2Controller.WaitLayerDialog
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.WaitLayerDialog(timeoutSeconds, expectedTitle, preSleepMs), False, 180000)
 		End Function
 
@@ -891,21 +891,21 @@ Namespace SWWebView2
 		''' <summary>
 		''' 获取layer弹出层标题
 		''' </summary>
-		Public Function GetLayerTitle(Optional ByVal context As String = "", Optional ByVal layerIndex As Integer = -1) As String
+		Public Function GetLayerTitle(Optional ByVal context As String = "", Optional ByVal layerIndex As Integer = -1) As String Implements ISWWebView2Controller.GetLayerTitle
 			Return SafeInvoke(Of String)(Function(coreWrapper As SWWebView2Core) coreWrapper.GetLayerTitle(context, layerIndex), "", 180000)
 		End Function
 
 		''' <summary>
 		''' 获取layer弹出层内容文本
 		''' </summary>
-		Public Function GetLayerContent(Optional ByVal maxLength As Integer = 500, Optional ByVal context As String = "", Optional ByVal layerIndex As Integer = -1) As String
+		Public Function GetLayerContent(Optional ByVal maxLength As Integer = 500, Optional ByVal context As String = "", Optional ByVal layerIndex As Integer = -1) As String Implements ISWWebView2Controller.GetLayerContent
 			Return SafeInvoke(Of String)(Function(coreWrapper As SWWebView2Core) coreWrapper.GetLayerContent(maxLength, context, layerIndex), "", 180000)
 		End Function
 
 		''' <summary>
 		''' 检查弹出层是否存在
 		''' </summary>
-		Public Function IsLayerExists(Optional ByVal searchAllFrames As Boolean = True, Optional ByVal layerIndex As Integer = -1) As Boolean
+		Public Function IsLayerExists(Optional ByVal searchAllFrames As Boolean = True, Optional ByVal layerIndex As Integer = -1) As Boolean Implements ISWWebView2Controller.IsLayerExists
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.IsLayerExists(searchAllFrames, layerIndex), False, 180000)
 		End Function
 
@@ -914,7 +914,7 @@ Namespace SWWebView2
 		''' <summary>
 		''' 点击layer内按钮
 		''' </summary>
-		Public Function ClickLayerButton(ByVal buttonText As String, Optional ByVal context As String = "", Optional ByVal layerIndex As Integer = -1, Optional ByVal wait As Boolean = False) As Boolean
+		Public Function ClickLayerButton(ByVal buttonText As String, Optional ByVal context As String = "", Optional ByVal layerIndex As Integer = -1, Optional ByVal wait As Boolean = False) As Boolean Implements ISWWebView2Controller.ClickLayerButton
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.ClickLayerButton(buttonText, , , wait), False, 180000)
 		End Function
 
@@ -923,14 +923,14 @@ Namespace SWWebView2
 		''' <summary>
 		''' 获取layer内表格行数
 		''' </summary>
-		Public Function GetLayerTableRows(Optional ByVal tableSelector As String = "table", Optional ByVal context As String = "", Optional ByVal layerIndex As Integer = -1) As Integer
+		Public Function GetLayerTableRows(Optional ByVal tableSelector As String = "table", Optional ByVal context As String = "", Optional ByVal layerIndex As Integer = -1) As Integer Implements ISWWebView2Controller.GetLayerTableRows
 			Return SafeInvoke(Of Integer)(Function(coreWrapper As SWWebView2Core) coreWrapper.GetLayerTableRows(tableSelector, context, layerIndex), 0, 180000)
 		End Function
 
 		''' <summary>
 		''' 序列化layer内的表单数据
 		''' </summary>
-		Public Function SerializeLayerForm(Optional ByVal fieldList As String = "", Optional ByVal context As String = "", Optional ByVal layerIndex As Integer = -1) As String
+		Public Function SerializeLayerForm(Optional ByVal fieldList As String = "", Optional ByVal context As String = "", Optional ByVal layerIndex As Integer = -1) As String Implements ISWWebView2Controller.SerializeLayerForm
 			Return SafeInvoke(Of String)(Function(coreWrapper As SWWebView2Core) As String
 											 ' Only the first layui-layer container and its first
 											 ' form are read. Without either, '{}' is returned.
@@ -946,7 +946,7 @@ Namespace SWWebView2
 		''' <summary>
 		''' 处理JavaScript原生对话框（alert/confirm/prompt）
 		''' </summary>
-		Public Function HandleDialog(Optional ByVal action As String = "accept", Optional ByVal promptText As String = "") As Boolean
+		Public Function HandleDialog(Optional ByVal action As String = "accept", Optional ByVal promptText As String = "") As Boolean Implements ISWWebView2Controller.HandleDialog
 			' The action and prompt text are stored before the event is subscribed, so the first
 			' dialog after this call already sees them. They apply to every later dialog until
 			' HandleDialog is called again.
@@ -997,7 +997,7 @@ Namespace SWWebView2
 		''' </summary>
 		''' <param name="containerSelector">分页容器选择器，默认为".fixed-table-pagination"</param>
 		''' <returns>包含4个元素的数组：(0)总记录数, (1)当前页码, (2)每页条数, (3)总页数</returns>
-		Public Function SubPageInfo(Optional ByVal containerSelector As String = ".fixed-table-pagination", Optional ByVal 返数组_0总记录数1当前页码2每页条数3总页数 As String = "") As Integer()
+		Public Function SubPageInfo(Optional ByVal containerSelector As String = ".fixed-table-pagination", Optional ByVal 返数组_0总记录数1当前页码2每页条数3总页数 As String = "") As Integer() Implements ISWWebView2Controller.SubPageInfo
 			' The fallback New Integer(3) {} has four elements (indices 0 to 3), all zero. Callers
 			' can index 0..3 even on failure.
 			Return SafeInvoke(Of Integer())(Function(coreWrapper As SWWebView2Core) coreWrapper.SubPageInfo(containerSelector, 返数组_0总记录数1当前页码2每页条数3总页数), New Integer(3) {}, 180000)
@@ -1010,7 +1010,7 @@ Namespace SWWebView2
 		''' <param name="containerSelector">分页容器选择器，默认为".fixed-table-pagination"</param>
 		''' <param name="wait">是否等待页面加载，默认为True</param>
 		''' <returns>成功返回True，失败返回False</returns>
-		Public Function SubPageGoTo(ByVal pageNum As Integer, Optional ByVal containerSelector As String = ".fixed-table-pagination", Optional ByVal wait As Boolean = True) As Boolean
+		Public Function SubPageGoTo(ByVal pageNum As Integer, Optional ByVal containerSelector As String = ".fixed-table-pagination", Optional ByVal wait As Boolean = True) As Boolean Implements ISWWebView2Controller.SubPageGoTo
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.SubPageGoTo(pageNum, containerSelector, wait), False, 180000)
 		End Function
 
@@ -1020,7 +1020,7 @@ Namespace SWWebView2
 		''' <param name="containerSelector">分页容器选择器，默认为".fixed-table-pagination"</param>
 		''' <param name="wait">是否等待页面加载，默认为True</param>
 		''' <returns>成功返回True，失败返回False</returns>
-		Public Function SubPageNext(Optional ByVal containerSelector As String = ".fixed-table-pagination", Optional ByVal wait As Boolean = True) As Boolean
+		Public Function SubPageNext(Optional ByVal containerSelector As String = ".fixed-table-pagination", Optional ByVal wait As Boolean = True) As Boolean Implements ISWWebView2Controller.SubPageNext
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.SubPageNext(containerSelector, wait), False, 180000)
 		End Function
 
@@ -1030,7 +1030,7 @@ Namespace SWWebView2
 		''' <param name="containerSelector">分页容器选择器，默认为".fixed-table-pagination"</param>
 		''' <param name="wait">是否等待页面加载，默认为True</param>
 		''' <returns>成功返回True，失败返回False</returns>
-		Public Function SubPagePrev(Optional ByVal containerSelector As String = ".fixed-table-pagination", Optional ByVal wait As Boolean = True) As Boolean
+		Public Function SubPagePrev(Optional ByVal containerSelector As String = ".fixed-table-pagination", Optional ByVal wait As Boolean = True) As Boolean Implements ISWWebView2Controller.SubPagePrev
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.SubPagePrev(containerSelector, wait), False, 180000)
 		End Function
 
@@ -1040,7 +1040,7 @@ Namespace SWWebView2
 		''' <param name="containerSelector">分页容器选择器，默认为".fixed-table-pagination"</param>
 		''' <param name="wait">是否等待页面加载，默认为True</param>
 		''' <returns>成功返回True，失败返回False</returns>
-		Public Function SubPageFirst(Optional ByVal containerSelector As String = ".fixed-table-pagination", Optional ByVal wait As Boolean = True) As Boolean
+		Public Function SubPageFirst(Optional ByVal containerSelector As String = ".fixed-table-pagination", Optional ByVal wait As Boolean = True) As Boolean Implements ISWWebView2Controller.SubPageFirst
 			Return SafeInvoke(Of Boolean)(Function(coreWrapper As SWWebView2Core) coreWrapper.SubPageFirst(containerSelector, wait), False, 180000)
 		End Function
 
