@@ -513,7 +513,8 @@ Namespace MarionetteCOM
                 Path.Combine(pfx86, "Mozilla Firefox\firefox.exe"),
                 Path.Combine(local, "Mozilla Firefox\firefox.exe"),
                 Path.Combine(pf, "Firefox\firefox.exe"),
-                Path.Combine(pfx86, "Firefox\firefox.exe")
+                Path.Combine(pfx86, "Firefox\firefox.exe"),
+                "/usr/bin/firefox-esr", "/usr/bin/firefox"
             }
             For Each g In guess
                 If File.Exists(g) Then Return g
