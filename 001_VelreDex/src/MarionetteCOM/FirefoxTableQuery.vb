@@ -174,6 +174,7 @@ Namespace MarionetteCOM
         "return rows[i];"
             Dim result As String = ""
             If _owner IsNot Nothing Then
+                If _owner.IsJQuerySelector(_selector) AndAlso _owner.EnsureJQuery() Then js = js.Replace("document.querySelector(arguments[0])", "jQuery(arguments[0])[0] || null")
                 Dim args As New JArray()
                 args.Add(New JValue(_selector))
                 ' The index is sent as a JSON number, so the script compares it numerically.
