@@ -1775,7 +1775,7 @@ Module BusinessRunner
                             ' Only the first row is searched. dateCol is 1-based from the array's
                             ' first column, so header index 4 in a 0-based array and index 5 in a
                             ' 1-based one both give 5.
-                            If Convert.ToString(ha.GetValue(ha.GetLowerBound(0), j)).Trim() = "进_出口日期" Then
+                            If System.Convert.ToString(ha.GetValue(ha.GetLowerBound(0), j)).Trim() = "进_出口日期" Then
                                 dateCol = j - ha.GetLowerBound(1) + 1
                                 Exit For
                             End If
@@ -1789,7 +1789,7 @@ Module BusinessRunner
                     Dim ha2 = CType(headData, Array)
                     If ha2 IsNot Nothing AndAlso ha2.Rank = 2 Then
                         For j As Integer = ha2.GetLowerBound(1) To ha2.GetUpperBound(1)
-                            Dim hn = Convert.ToString(ha2.GetValue(ha2.GetLowerBound(0), j)).Trim()
+                            Dim hn = System.Convert.ToString(ha2.GetValue(ha2.GetLowerBound(0), j)).Trim()
                             If hn = "运费币制代码" Then
                                 ' The rename writes into the header row of whatever array headData
                                 ' refers to at this point, which may be the caller's own array.
@@ -1854,7 +1854,7 @@ Module BusinessRunner
             Dim res As Object = cdp.swImportInvtBody(bodyData, bodyAppend, SW_APP_NAME_INVT, mtnoPrefix, mtnoStart, entryGdsSeqnoOn, clyMark, ieFlag)
             Dim rd = TryCast(res, DictionaryCOM)
             If rd Is Nothing Then Return "error:导入返回异常（结果非字典对象）"
-            Dim st As String = Convert.ToString(rd("status"))
+            Dim st As String = System.Convert.ToString(rd("status"))
             If Not st.StartsWith("ok", StringComparison.OrdinalIgnoreCase) Then
                 ' Any non-ok status gets an "error:" prefix unless it already has one, compared
                 ' case-insensitively.
@@ -1862,7 +1862,7 @@ Module BusinessRunner
             End If
             Dim imported As Integer = 0
             ' An unparsable count stays 0.
-            Integer.TryParse(Convert.ToString(rd("imported")), imported)
+            Integer.TryParse(System.Convert.ToString(rd("imported")), imported)
             Return "ok:核注表体已" & If(bodyAppend, "追加 ", "重载 ") & imported & " 行"
         Catch ex As Exception
             Return "error:导入异常（" & GetInner(ex).Message & "）"
@@ -1910,17 +1910,17 @@ Module BusinessRunner
                 outPath = IO.Path.Combine(saveTo, "转关导入模版_" & DateTime.Now.ToString("yyyyMMddHHmmss") & ".xlsx")
             End If
             Dim ens As DictionaryCOM = CDPWebSocket.SwTransitEnsureTemplate(tplPath, outPath)
-            If Not Convert.ToString(ens("status")).StartsWith("ok") Then
+            If Not System.Convert.ToString(ens("status")).StartsWith("ok") Then
                 res("status") = ens("status")
                 Return res
             End If
-            SwLog("转关导入：" & Convert.ToString(ens("说明")))
+            SwLog("转关导入：" & System.Convert.ToString(ens("说明")))
             SwLog("转关导入：开始组装")
             Dim cdp As New CDPWebSocket()
             ' "空" for 特殊模式 means an empty mode. Unset flags default to 箱号模式 1, 品名加等 True, and the
             ' other two flags False.
             Dim built = CType(cdp.SwTransitBuildTemplate(data, TransitRegion(p), Pfs(p, "转关方式", ""), Pfs(p, "预计抵运指运地日期", ""), If(Pfs(p, "特殊模式", "") = "空", "", Pfs(p, "特殊模式", "")), Pfi(p, "箱号模式", 1), Pfb(p, "所有商品完整录入", False), Pfb(p, "成交数量", False), Pfb(p, "品名加等", True), Pfs(p, "境内运输方式名称", ""), Pfs(p, "境内运输工具编号", ""), Pfs(p, "车次号/航次", ""), Pfs(p, "运输工具英文名", ""), Pfs(p, "英文航次", ""), Pfs(p, "关锁号", ""), Pfs(p, "承运单位名称", ""), Pfs(p, "备注", "")), DictionaryCOM)
-            If Not Convert.ToString(built("status")).StartsWith("ok", StringComparison.OrdinalIgnoreCase) Then
+            If Not System.Convert.ToString(built("status")).StartsWith("ok", StringComparison.OrdinalIgnoreCase) Then
                 res("status") = built("status")
                 Return res
             End If
@@ -1933,12 +1933,12 @@ Module BusinessRunner
             ' Compares full paths, so relative and absolute forms of the template count as the
             ' same file.
             res("直写标准模版") = If(String.Compare(IO.Path.GetFullPath(outPath), IO.Path.GetFullPath(tplPath), StringComparison.OrdinalIgnoreCase) = 0, "是", "否")
-            If Convert.ToString(written("status")).StartsWith("ok", StringComparison.OrdinalIgnoreCase) Then
+            If System.Convert.ToString(written("status")).StartsWith("ok", StringComparison.OrdinalIgnoreCase) Then
                 ' outputPath is set only when the write succeeded.
                 res("outputPath") = written("outputPath")
-                SwLog("转关导入：完成（票 " & Convert.ToString(built("票数")) & "，文件 " & written("outputPath") & "）")
+                SwLog("转关导入：完成（票 " & System.Convert.ToString(built("票数")) & "，文件 " & written("outputPath") & "）")
             Else
-                SwLog("转关导入：写入失败（" & Convert.ToString(written("status")) & "）")
+                SwLog("转关导入：写入失败（" & System.Convert.ToString(written("status")) & "）")
             End If
             Return res
         Catch ex As Exception
@@ -1992,7 +1992,7 @@ Module BusinessRunner
         Try
             If p Is Nothing Then Return def
             If Not p.Exists(key) Then Return def
-            Dim v As String = Convert.ToString(p(key))
+            Dim v As String = System.Convert.ToString(p(key))
             ' Whitespace-only counts as missing, returned values are trimmed, and any exception
             ' gives def.
             If v Is Nothing OrElse v.Trim() = "" Then Return def

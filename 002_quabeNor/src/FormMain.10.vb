@@ -501,7 +501,7 @@ Partial Public Class FormMain
         Dim aq As VelreDex.DictionaryCOM.DictionaryCOM
         Dim r As String = "ok"
         If useEmbed Then
-            RunEmbedBackground(Sub() r = BizEmbedFetchSwDec(no, pre0, mCur))
+            RunEmbedBackground(Sub() r = BizEmbedFetchSwDec(no, pre0, mCur, dataKey, titles, what, quiet))
         Else
             aq = BusinessRunner.SwExportSingleDeclarationRenumbered(no, pre0, mCur, False, quiet)   '按票逐次入表
             r = DecCheckAndFill(aq, dataKey, titles, what, quiet, False)   '校验结果后令牌填表/输出区累加

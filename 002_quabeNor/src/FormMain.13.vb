@@ -193,19 +193,12 @@ Partial Public Class FormMain
         ' Download runs off the UI thread; controls and status are only touched inside
         ' RunOnUi.
         Task.Run(Sub()
-                     Dim dic As Dictionary(Of String, System.Object) = Nothing
+                     Dim dic As VelreDex.DictionaryCOM.DictionaryCOM = Nothing
                      Try
-                         Dim b As Boolean = CheckLvm2IfExists("单据进度")
-                         ' Auto-update is toggled only for a progress window that already
-                         ' existed, and it is not switched back off after an exception.
-                         Dim Lvm As LvmController = WndToMirrored2("单据进度") : If b Then Lvm.UpdateAuto(True)
-                         If use_embed Then
-                             dic = BusinessRunner.ExtendDL_SW(nosStr, save_dir, "BusinessP:BrowserDL_EmbedDownload_ByTextLTV@" & dlType, bar_no, False, dlType, dec_nos)
-                         Else
-                             dic = ProgExec_Business_Run(nosStr, save_dir, "BusinessP:BrowserDL_DownloadByText@" & dlType, bar_no, dlType:=dlType, decNos:=dec_nos)
-                         End If : If b Then Lvm.UpdateAuto(False)
+                         ' 进度（反爬节奏约3.5秒/件）实时写状态栏
+                         dic = BusinessRunner.SwDownloadDecDocs(nosStr, dlType, use_embed, dec_nos, bar_no, Sub(m As String) SetBizStatus(m, False), save_dir)
                      Catch ex As Exception
-                         SwLog(pLog & "SafeDicSum(dic)" & SafeDicSum(dic), ex) : MainTimer.Start()
+                         BusinessRunner.SwLog(pLog & "异常：" & BusinessRunner.GetInner(ex).Message & "｜" & SafeDicSum(dic))
                      End Try
                      ' Runs even after the catch, with dic possibly Nothing, so the busy flag
                      ' is always cleared on the UI thread.
@@ -228,7 +221,7 @@ Partial Public Class FormMain
     End Function
 
     ''' <summary>下载结果落表：汇总写日志/状态栏，失败行逐条记日志，完成票（成功+跳过）取消选中</summary>
-    Private Sub BizReportDownloadResult(dic As Dictionary(Of String, Object), useEmbed As Boolean)
+    Private Sub BizReportDownloadResult(dic As VelreDex.DictionaryCOM.DictionaryCOM, useEmbed As Boolean)
         ' Busy flag and button are reset before any early exit, so a failed or empty result
         ' still re-enables the next download.
         _dlBusy = False : btnBizRun.Enabled = True

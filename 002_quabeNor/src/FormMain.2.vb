@@ -197,7 +197,10 @@ End Function
 ''' <summary>设置"业务状态"文字；文本为空时显示默认提示</summary>
 Private Sub SetBizStatus(text As String, Optional isWarn As Boolean = False)
     Dim msg = If(String.IsNullOrEmpty(text), "就绪。选择功能后此显示状态提示。", text)
-    SafeInvoke(Sub() lblBizStatusTitle.Text = msg)
+    SafeInvoke(Sub()
+                   txtBizStatus.Text = msg
+                   txtBizStatus.ForeColor = If(isWarn, Color.FromArgb(200, 60, 50), Color.FromArgb(90, 100, 110))
+               End Sub)
 End Sub
 
 #End Region

@@ -452,7 +452,7 @@ Partial Public Class FormMain
         ' 已以管理员身份运行
         ' 安装检测：本机未完成完善的运行环境配置（缺软件主目录，或 C:\.cqxx 未建立完善）
         ' → 改走"首次完整配置"流程，不再静默 COM 注册
-        If XxMaintain.FindXxMainDir() Is Nothing OrElse Not XxMaintain.IsCqxxEnvComplete() Then
+        If XxMaintain.FindXxMainDir() Is Nothing OrElse Not XxMaintain.IsTorvevelEnvComplete() Then
             Dim ans = MessageBox.Show(
                 "检测到本机运行环境不完善（缺少启明软件主目录，或 C:\.cqxx 未建立完善——其下应有程序工作簿等文件）。" & vbCrLf & vbCrLf &
                 "将执行【首次完整配置】，依次完成：" & vbCrLf &

@@ -7,10 +7,6 @@ Partial Public Class FormMain
     Inherits Form
 
     ''' <summary>
-    ''' Install directory that registration uses and that uninstall deletes recursively, so nothing
-    ''' unrelated should live under it.
-    ''' </summary>
-    Public Const TargetDir As String = "C:\.torvevel\galvalia\VelreDex"
 
     ' ================================================================
     '  VB6 组件注销列表

@@ -8,7 +8,6 @@ Imports ObsClient
 Partial Public Class FormMain
     Inherits System.Windows.Forms.Form
 
-    Public Const TargetDir As String = "C:\.torvevel\xxfile\VelreDex"
 
     ' ═══ 服务器维护清单异步预取（仅 .NET 版本满足时启动）═══
 
@@ -17,7 +16,7 @@ Partial Public Class FormMain
     Private Sub btnConfigChrome_Click(sender As Object, e As EventArgs)
         LogGroupBegin("配置 Chrome")
         Try
-            Dim launcher As New quabeNor.ChromePreferences.ChromeLauncher()
+            Dim launcher As New VelreDex.ChromePreferences.ChromeLauncher()
             launcher.LogAction = Sub(msg) Log(msg, True)
             If Not launcher.IsChromeInstalled() Then
                 MessageBox.Show("未检测到 Chrome 浏览器...", "未安装Chrome", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -477,7 +476,7 @@ Partial Public Class FormMain
 
     Private Sub ConfigureChromeCore(Optional silent As Boolean = False)
         Try
-            Dim launcher As New quabeNor.ChromePreferences.ChromeLauncher()
+            Dim launcher As New VelreDex.ChromePreferences.ChromeLauncher()
             launcher.LogAction = Sub(msg) Log(msg)
             If Not launcher.IsChromeInstalled() Then
                 _lastChromeState = "未检测到Chrome，已跳过"

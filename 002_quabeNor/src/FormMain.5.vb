@@ -224,6 +224,7 @@ Partial Public Class FormMain
         ' Docking is laid out from the last added control backwards. Adding the Fill box before
         ' the bottom panel lets the panel take its strip first, so the box fills only what is
         ' left.
+        _bizDetailBox = tb
         dlg.Controls.Add(tb)
         dlg.Controls.Add(bot)
         tb.SelectionStart = 0

@@ -83,8 +83,6 @@ Partial Public Class FormMain
     Private _frmResume As Form
     Private _lblResumeText As Label
     Private Const ShowRegAsmGenericWarnings As Boolean = False
-    Public Const TargetDir As String = "C:\.cqxx\xxfile\VelreDex"
-    Private Const OldVB6Dir As String = "C:\.cqxx\"
     Private txtLog As TextBox
     Private btnInstall As Button
     Private btnUninstall As Button

@@ -257,7 +257,7 @@ Module XxMaintain
 
     ''' <summary>扫描注册表x64/x86两视图×LocalMachine/CurrentUser两卸载根，返回首个DisplayName命中predicate的条目（并收集其UninstallString）</summary>
     Public Function ScanUninstallEntries(predicate As Func(Of String, Boolean)) As UninstallEntry
-        For Each loc In {Microsoft.Win32.RegistryHive.LocalMachine, Microsoft.Win32.RegistryHive.CurrentUser}
+        For Each loc As Microsoft.Win32.RegistryHive In {Microsoft.Win32.RegistryHive.LocalMachine, Microsoft.Win32.RegistryHive.CurrentUser}
             For Each view In {Microsoft.Win32.RegistryView.Registry64, Microsoft.Win32.RegistryView.Registry32}
                 Dim root As Microsoft.Win32.RegistryKey = Nothing
                 Try
