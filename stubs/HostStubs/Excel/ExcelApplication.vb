@@ -83,6 +83,19 @@ Namespace HostStubs.Excel
             End Set
         End Property
 
+        ''' <summary>Never busy: there is no cell-edit mode here.</summary>
+        Public ReadOnly Property Ready As Boolean = True
+
+        ''' <summary>1 = xlA1, -4150 = xlR1C1.</summary>
+        Public Property ReferenceStyle As Integer
+            Get
+                Return CInt(If(Settings.ContainsKey("ReferenceStyle"), Settings("ReferenceStyle"), 1))
+            End Get
+            Set(value As Integer)
+                Settings("ReferenceStyle") = value
+            End Set
+        End Property
+
         Public Property CutCopyMode As Object
             Get
                 Return ClipboardRange IsNot Nothing
