@@ -45,7 +45,7 @@ Partial Public Class FormControlCache
         If formType = "MultiPage" OrElse formType = "TabStrip" Then
             Try
                 Dim pagesOrTabs = If(formType = "MultiPage", formObj.Pages, formObj.Tabs)
-                For Each pv In pagesOrTabs
+                For Each pv As Object In pagesOrTabs
                     If pv IsNot Nothing AndAlso IsContainerCandidate(pv, "Page", containerTypes, matchedIds, isHit) Then
                         collected.Add(pv)
                     End If
@@ -72,7 +72,7 @@ Partial Public Class FormControlCache
                 If currentType = "MultiPage" OrElse currentType = "TabStrip" Then
                     Try
                         Dim pagesOrTabs = If(currentType = "MultiPage", subItem.Pages, subItem.Tabs)
-                        For Each pv In pagesOrTabs
+                        For Each pv As Object In pagesOrTabs
                             If pv IsNot Nothing AndAlso IsContainerCandidate(pv, "Page", containerTypes, matchedIds, isHit) Then
                                 collected.Add(pv)
                             End If
@@ -84,6 +84,20 @@ Partial Public Class FormControlCache
             Next
         End While
         Return collected
+    End Function
+
+    ''' <summary>容器命中判断：类型前缀（空则任意容器）相符，且 Caption/Tag/Name 任一按模式 5 命中 pattern</summary>
+    Private Function ContainerMatchByType(itemType As String, searchType As String, pattern As String, item As Object) As Boolean
+        If searchType <> "" AndAlso Not String.Equals(itemType, searchType, StringComparison.OrdinalIgnoreCase) Then Return False
+        For Each prop In {"Caption", "Tag", "Name"}
+            Dim text As String = ""
+            Try
+                text = CStrSafe(CallByName(item, prop, CallType.Get))
+            Catch
+            End Try
+            If text <> "" AndAlso MatchMultiPattern(text, pattern, 5) Then Return True
+        Next
+        Return pattern = ""
     End Function
 
     ''' <summary>页/页签候选判断：去重后按实际类型（不在容器类型内时用 assumeType）判定是否命中</summary>

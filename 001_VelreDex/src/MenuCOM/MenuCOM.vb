@@ -496,7 +496,7 @@ Namespace MenuCOM
             Dim all = ad.GetItems()
             Dim sels = ad.GetSelectedTexts()
             Dim numKeys As New List(Of Decimal)(), numItems As New List(Of String)(), noNum As New List(Of String)()
-            For Each val In all
+            For Each val As String In all
                 Dim isNum As Boolean
                 Dim key = NumericKeyOf(val, isNum)
                 If isNum Then

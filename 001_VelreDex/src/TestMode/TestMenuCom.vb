@@ -180,7 +180,7 @@ Module TestMenuCom
         PassIf(rUnknown.Contains("未知功能"), passCount, failCount, "未知功能提示")
 
         ' 非列表框目标: 返回拦截提示（实证：返回 目标不是列表框）
-        Dim rWrongTarget As String = mc.LbMenu(New Button(), "", "", -1, -1)
+        Dim rWrongTarget As String = mc.LbMenu(New System.Windows.Forms.Button(), "", "", -1, -1)
         PassIf(rWrongTarget.Contains("不是列表框"), passCount, failCount, "非列表框目标拦截")
 
         ' 未知模式
