@@ -1,4 +1,4 @@
-' Stand-in for Scripting.Dictionary of the Microsoft Scripting Runtime (scrrun.dll, a Windows COM library) that JsonCOM builds and reads early-bound; only the members JsonCOM calls.
+' Stand-in for Scripting.Dictionary of the Microsoft Scripting Runtime (scrrun.dll, a Windows COM library): JsonCOM builds and reads it early-bound, DictionaryCOM gets it from CreateObject("Scripting.Dictionary"); only the members they and their callers use.
 Namespace Global.Scripting
     ''' <summary>
     ''' Keys stay in the order they were added; Keys() and Items() return zero-based arrays. Keys are
@@ -7,6 +7,12 @@ Namespace Global.Scripting
     Public Class Dictionary
         Private ReadOnly _keys As New List(Of Object)
         Private ReadOnly _items As New System.Collections.Generic.Dictionary(Of Object, Object)
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return _keys.Count
+            End Get
+        End Property
 
         ''' <summary>Adding a key that is already there throws, as in VBA (error 457).</summary>
         Public Sub Add(key As Object, item As Object)

@@ -1,5 +1,5 @@
 Namespace TestMode
-Module TestRegexData
+Public Module TestRegexData
 
     ''' <summary>
     ''' Runs every check in order on shared instances, so later checks depend on the pattern state
