@@ -13,7 +13,7 @@ Partial Public Class RangeCOM
     ''' <summary>
     ''' 设置边框（按索引）
     ''' </summary>
-    Public Function SetBorder(borderIndex As Integer, lineStyle As Integer, Optional weight As Integer = 2, Optional color As Integer = 0) As RangeCOM
+    Public Function SetBorder(borderIndex As Integer, lineStyle As Integer, Optional weight As Integer = 2, Optional color As Integer = 0) As RangeCOM Implements IRangeCOM.SetBorder
         ' Returns Me unchanged when no range is available, so chained calls keep going without
         ' throwing.
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
@@ -26,9 +26,9 @@ Partial Public Class RangeCOM
                     border.LineStyle = lineStyle
                     border.Weight = weight
                     border.Color = color
-                    Marshal.ReleaseComObject(border)
+                    ReleaseComObjectInternal(border)
                 End If
-                Marshal.ReleaseComObject(borders)
+                ReleaseComObjectInternal(borders)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetBorder] 异常: " & ex.Message)
@@ -40,7 +40,7 @@ Partial Public Class RangeCOM
 #End Region
 #Region "公共函数 - OpenFormat"
 
-    Public Function SetRangeFormat(mode As String, Optional refill As Boolean = False, Optional text As String = "") As RangeCOM
+    Public Function SetRangeFormat(mode As String, Optional refill As Boolean = False, Optional text As String = "") As RangeCOM Implements IRangeCOM.SetRangeFormat
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
 
         Dim fmt As String = ResolveFormatMode(mode)
@@ -59,13 +59,13 @@ Partial Public Class RangeCOM
                     ' -4142 is Excel's xlNone constant, which clears every edge of the range at
                     ' once.
                     borders.LineStyle = -4142
-                    Marshal.ReleaseComObject(borders)
+                    ReleaseComObjectInternal(borders)
                 End If
             ElseIf fmt = "no_fill" Then
                 Dim interior = _range.Interior
                 If interior IsNot Nothing Then
                     interior.ColorIndex = -4142
-                    Marshal.ReleaseComObject(interior)
+                    ReleaseComObjectInternal(interior)
                 End If
             ElseIf fmt = "font_size" Then
                 If Not String.IsNullOrEmpty(text) Then
@@ -76,7 +76,7 @@ Partial Public Class RangeCOM
                         Dim font = _range.Font
                         If font IsNot Nothing Then
                             font.Size = fontSize
-                            Marshal.ReleaseComObject(font)
+                            ReleaseComObjectInternal(font)
                         End If
                     End If
                 End If
@@ -107,11 +107,11 @@ Partial Public Class RangeCOM
                                     comArea.Value = arr
                                 End If
                             Finally
-                                Marshal.ReleaseComObject(comArea)
+                                ReleaseComObjectInternal(comArea)
                             End Try
                         Next
                     Finally
-                        Marshal.ReleaseComObject(areas)
+                        ReleaseComObjectInternal(areas)
                     End Try
                 End If
             End If
@@ -129,7 +129,7 @@ Partial Public Class RangeCOM
     ''' 转换单元格格式（064 旧指令 convert_range_format 的 COM 移植）
     ''' 对齐旧实现: 先设置 NumberFormatLocal，再逐 Area 转换值
     ''' </summary>
-    Public Function ConvertRangeFormat(mode As String, Optional dateMode As String = "date", Optional customMode As String = "num_to_cn_upper") As RangeCOM
+    Public Function ConvertRangeFormat(mode As String, Optional dateMode As String = "date", Optional customMode As String = "num_to_cn_upper") As RangeCOM Implements IRangeCOM.ConvertRangeFormat
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
 
         Dim fmt As String = ResolveFormatMode(mode)
@@ -177,11 +177,11 @@ Partial Public Class RangeCOM
 
                         comArea.Value = arr
                     Finally
-                        Marshal.ReleaseComObject(comArea)
+                        ReleaseComObjectInternal(comArea)
                     End Try
                 Next
             Finally
-                Marshal.ReleaseComObject(areas)
+                ReleaseComObjectInternal(areas)
             End Try
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.ConvertRangeFormat] 异常: " & ex.Message)
@@ -199,7 +199,7 @@ Partial Public Class RangeCOM
     ''' on: 恢复
     ''' 与旧逻辑一致：工作簿名含“转关数据录入”且宿主为 Excel 时跳过开启
     ''' </summary>
-    Public Function SetRefreshMode(mode As String) As RangeCOM
+    Public Function SetRefreshMode(mode As String) As RangeCOM Implements IRangeCOM.SetRefreshMode
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
 
         Try
@@ -221,7 +221,7 @@ Partial Public Class RangeCOM
                         Dim activeWb As Object = app.ActiveWorkbook
                         If activeWb IsNot Nothing Then
                             wbName = CStr(activeWb.Name)
-                            Marshal.ReleaseComObject(activeWb)
+                            ReleaseComObjectInternal(activeWb)
                         End If
                     Catch
                     End Try
@@ -251,7 +251,7 @@ Partial Public Class RangeCOM
             Finally
                 ' Released in Finally so the Application reference is freed even when a property
                 ' set throws.
-                Marshal.ReleaseComObject(app)
+                ReleaseComObjectInternal(app)
             End Try
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetRefreshMode] 异常: " & ex.Message)
