@@ -233,7 +233,7 @@ Public Class DataTests
         Assert.Equal(1, row)
         Assert.Equal(1, d.GetGoodsCount())
         Assert.Equal("", d.GetGoodsValue(2, "x"))
-        Assert.Nothing(d.GetGoodsObject(0))
+        Assert.Null(d.GetGoodsObject(0))
         Assert.Equal(0, d.GetErrors().Count)
         Assert.Contains("ErrorsCount", d.ToJsonString())
     End Sub
@@ -267,6 +267,31 @@ Public Class DataTests
         Assert.Equal("S1", resp("SeqNo"))
         Assert.Null(m.ParseImportResponse("<Other/>"))
         Assert.StartsWith("解析回执失败", m.LastError)
+    End Sub
+
+    <Fact>
+    Public Sub DecMessage_GoodsTableValidationAndSignerRefusal()
+        Dim m As New Global.VelreDex.DecMessageCOM()
+        Assert.Equal("", m.GenerateAndSign(New Global.VelreDex.DecUKeySigner(), "8888"))
+        Assert.Contains("缺少进出口标志[IEFlag]", m.LastError)
+        Assert.Contains("表体商品不能为空", m.LastError)
+
+        For Each kv In {"I_E_FLAG=I", "AGENT_CODE=A1", "TRADE_MODE=0110", "TRADE_CO=T1"}
+            m.SetHeadField(kv.Split("="c)(0), kv.Split("="c)(1))
+        Next
+        Dim goods As Object = T2({New Object() {"g_no", "code_ts", "g_name"}, New Object() {"1", "8471300000", "电脑"}, New Object() {"2", "", "鼠标"}})
+        Assert.Equal(2, m.AddListsFromArray(goods))
+        Assert.False(m.ValidateBeforeSign())
+        Assert.Equal("商品[2]缺少商品编号[CodeTS]", m.LastError)
+
+        m.Clear()
+        For Each kv In {"I_E_FLAG=I", "AGENT_CODE=A1", "TRADE_MODE=0110", "TRADE_CO=T1"}
+            m.SetHeadField(kv.Split("="c)(0), kv.Split("="c)(1))
+        Next
+        Assert.True(m.AddListItem(New Object() {"G_NO", "CODE_TS", "G_NAME"}, New Object() {"1", "8471300000", "电脑"}))
+        ' With every field present the call reaches the signer, which refuses without a key.
+        Assert.Equal("", m.GenerateAndSign(New Global.VelreDex.DecUKeySigner(), "8888"))
+        Assert.StartsWith("UKey验证失败", m.LastError)
     End Sub
 
     ' ---------- SwUrlMapping ----------

@@ -536,7 +536,7 @@ Namespace DataFrameCOM
         ' 摘要: 转换为JSON字符串
         ' 返回结果:
         '   JSON格式字符串
-        Public Function ToJson(Optional includeHeader As Boolean = False) As String Implements IDataFrameCOM.ToJson
+        Public Function ToJson(Optional includeHeader As Boolean = True) As String Implements IDataFrameCOM.ToJson
             If RowCount = 0 OrElse ColumnCount = 0 Then Return "[]"
 
             Try

@@ -82,7 +82,7 @@ Public Interface IDataFrameCOM
     Function Clone() As DataFrameCOM
 
     Function ToStr(Optional delimiter As String = ",", Optional lineDelimiter As String = vbCrLf) As String
-    Function ToJson(Optional includeHeader As Boolean = False) As String
+    Function ToJson(Optional includeHeader As Boolean = True) As String
     Function ToArrayCOM(Optional includeHeader As Boolean = True) As Object
     Function ToListCOM(Optional includeHeader As Boolean = True) As VelreDex.ListCOM.ListCOM
     Function ToArrayByColCOM(Optional includeHeader As Boolean = True) As Object
