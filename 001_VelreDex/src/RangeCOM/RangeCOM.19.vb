@@ -18,7 +18,7 @@ Namespace RangeCOM
         Public Function Sort(Optional key1 As Object = Nothing, Optional order1 As Integer = 1, _
                              Optional key2 As Object = Nothing, Optional order2 As Integer = 1, _
                              Optional key3 As Object = Nothing, Optional order3 As Integer = 1, _
-                             Optional header As Integer = 2) As RangeCOM
+                             Optional header As Integer = 2) As RangeCOM Implements IRangeCOM.Sort
             ' Without a range, nothing is sorted and the instance is returned unchanged.
             If Not EnsureRange() Then Return Me
             Try
@@ -36,7 +36,7 @@ Namespace RangeCOM
                     Dim cols = _range.Columns
                     If cols IsNot Nothing Then
                         oKey1 = cols.Item(1)
-                        Marshal.ReleaseComObject(cols)
+                        ReleaseComObjectInternal(cols)
                     End If
                 End If
                 ' Arguments are positional, and the fixed 2 sits between key2 and order2. This
@@ -65,7 +65,7 @@ Namespace RangeCOM
                                Optional value As Object = Nothing, _
                                Optional takeNot As Boolean = False, _
                                Optional includeHeader As Boolean = False, _
-                               Optional addRowIndex As Boolean = False) As Object
+                               Optional addRowIndex As Boolean = False) As Object Implements IRangeCOM.Filter
             If Not EnsureRange() Then Return Nothing
             Try
                 ' The returned indices are row subscripts of the array read here, so both reads
@@ -116,9 +116,9 @@ Namespace RangeCOM
                             Dim areaCount As Integer = areas.Count
                             For areaIndex As Integer = 1 To areaCount
                                 Dim area = areas.Item(areaIndex)
-                                Marshal.ReleaseComObject(area)
+                                ReleaseComObjectInternal(area)
                             Next
-                            Marshal.ReleaseComObject(areas)
+                            ReleaseComObjectInternal(areas)
                         Catch
                         End Try
                     End If
@@ -438,7 +438,7 @@ Namespace RangeCOM
                                    Optional op As String = "=", _
                                    Optional value As Object = Nothing, _
                                    Optional takeNot As Boolean = False, _
-                                   Optional ignoreCase As Boolean = True) As Boolean
+                                   Optional ignoreCase As Boolean = True) As Boolean Implements IRangeCOM.MatchValue
             Try
                 Dim nop As String = DataFrameCOM.DataFrameCOM.NormalizeOp(op)
                 Dim normOp As String = nop.Trim().ToLower()
@@ -466,7 +466,7 @@ Namespace RangeCOM
 
         ''' <summary>获取当前 Range 对象的名称</summary>
         ''' <returns>如 "sheet2"</returns>
-        Public Function GetName() As String
+        Public Function GetName() As String Implements IRangeCOM.GetName
             ' 如果 _range 是 Nothing，尝试重新初始化
             If _range Is Nothing Then
                 If Not EnsureRange() Then
@@ -485,7 +485,7 @@ Namespace RangeCOM
                 End If
                 ' 取 COM 对象的 Name 属性
                 Dim nameStr As Object = rangeName.Name
-                Marshal.ReleaseComObject(rangeName)
+                ReleaseComObjectInternal(rangeName)
                 If nameStr Is Nothing Then
                     Return ""
                 End If

@@ -333,7 +333,7 @@ Namespace RangeCOM
                 Dim cellRange As Object = parentWs.Cells(absRow, absCol)
                 ' Only the worksheet reference is released here. The cell range is owned by the
                 ' new RangeCOM.
-                Marshal.ReleaseComObject(parentWs)
+                ReleaseComObjectInternal(parentWs)
 
                 Return New RangeCOM(cellRange)
             Catch ex As Exception
@@ -375,13 +375,13 @@ Namespace RangeCOM
                     ' the array used for matching.
                     Dim rng As Object = baseRange.Worksheet.Cells(pos(0), pos(1))
                     cellVal = rng.Value
-                    Marshal.ReleaseComObject(rng)
+                    ReleaseComObjectInternal(rng)
                 Catch
                 End Try
                 ' Empty, DBNull or unreadable cells are reported as an empty string.
                 item.Add("Value", If(cellVal IsNot Nothing AndAlso Not IsDBNull(cellVal), cellVal, ""), False)
                 ' The address always uses absolute coordinates, whatever absoluteCoords says.
-                item.Add("Address", ColumnNumberToLetter(pos(1)) & pos(0).ToString(), False)
+                item.Add("Address", ColumnIndexToLetter(pos(1)) & pos(0).ToString(), False)
                 resultList.Add(item)
             Next
 
@@ -412,7 +412,7 @@ Namespace RangeCOM
 
             Try
                 ' The worksheet is released only after every cell has been taken from it.
-                Marshal.ReleaseComObject(refWorksheet)
+                ReleaseComObjectInternal(refWorksheet)
             Catch
             End Try
 

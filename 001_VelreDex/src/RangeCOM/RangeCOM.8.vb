@@ -17,7 +17,7 @@ Partial Public Class RangeCOM
     ''' <param name="wb">Workbook名称，不传=使用调用者所在工作簿</param>
     ''' <param name="sht">Worksheet名称，不传=使用调用者所在工作表</param>
     ''' <returns>RangeCOM（所选列的数据区域行范围，逗号分隔多列的union）</returns>
-    Public Function GetColumns(Optional ByVal columnRef As Object = "A", Optional ByVal wb As String = "", Optional ByVal sht As String = "") As RangeCOM
+    Public Function GetColumns(Optional ByVal columnRef As Object = "A", Optional ByVal wb As String = "", Optional ByVal sht As String = "") As RangeCOM Implements IRangeCOM.GetColumns
         ' If no range can be obtained, this instance is returned as is rather than a new empty
         ' one.
         If Not EnsureRange(wb, sht) Then Return Me
@@ -78,19 +78,19 @@ Partial Public Class RangeCOM
                         ' the accumulated range stays referenced, and the returned RangeCOM owns
                         ' it.
                         Dim newRange As Object = excelApp.Union(finalRange, currentCell)
-                        Marshal.ReleaseComObject(currentCell)
-                        Marshal.ReleaseComObject(finalRange)
+                        ReleaseComObjectInternal(currentCell)
+                        ReleaseComObjectInternal(finalRange)
                         finalRange = newRange
                     End If
                 Next
                 ' The worksheet reference is released. The returned Range remains usable on its
                 ' own.
-                Marshal.ReleaseComObject(targetWorksheet)
+                ReleaseComObjectInternal(targetWorksheet)
                 Return New RangeCOM(finalRange)
             Else
                 ' 正常情况：一次批量Range()
                 Dim resultRange As Object = targetWorksheet.Range(rngString)
-                Marshal.ReleaseComObject(targetWorksheet)
+                ReleaseComObjectInternal(targetWorksheet)
                 Return New RangeCOM(resultRange)
             End If
 
@@ -188,15 +188,15 @@ Partial Public Class RangeCOM
                         unionRange = currentCell
                     Else
                         Dim newRange As Object = excelApp.Union(unionRange, currentCell)
-                        Marshal.ReleaseComObject(currentCell)
-                        Marshal.ReleaseComObject(unionRange)
+                        ReleaseComObjectInternal(currentCell)
+                        ReleaseComObjectInternal(unionRange)
                         unionRange = newRange
                     End If
                 Next
             Else
                 unionRange = targetWorksheet.Range(rngString)
             End If
-            Marshal.ReleaseComObject(targetWorksheet)
+            ReleaseComObjectInternal(targetWorksheet)
             If unionRange Is Nothing Then Return False
             ' Once the union succeeds, the deferred rows and cache are dropped, so later calls
             ' reuse _range directly.
@@ -472,7 +472,7 @@ Partial Public Class RangeCOM
     ''' <summary>
     ''' 通用取区域入口：支持 "锚点@方向" 端点定位、查系模式、扩展判断与表头包含
     ''' </summary>
-    Public Function PickRange(Optional ByVal spec As Object = Nothing, Optional ByVal arg As Object = Nothing, Optional ByVal wb As String = "", Optional ByVal sht As String = "", Optional ByVal includeHeader As Boolean = False, Optional ByVal returnFirst As Boolean = False, Optional ByVal expandJudge As Object = Nothing, Optional ByVal expandMode As String = "same", Optional ByVal returnMode As String = "", Optional ByVal refresh As Object = Nothing) As RangeCOM
+    Public Function PickRange(Optional ByVal spec As Object = Nothing, Optional ByVal arg As Object = Nothing, Optional ByVal wb As String = "", Optional ByVal sht As String = "", Optional ByVal includeHeader As Boolean = False, Optional ByVal returnFirst As Boolean = False, Optional ByVal expandJudge As Object = Nothing, Optional ByVal expandMode As String = "same", Optional ByVal returnMode As String = "", Optional ByVal refresh As Object = Nothing) As RangeCOM Implements IRangeCOM.PickRange
         Dim doRefresh As Boolean = ResolveRefreshIntent(refresh)
         Dim specText As String = If(TypeOf spec Is String, CStr(spec).Trim(), "")
 
