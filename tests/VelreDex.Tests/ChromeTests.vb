@@ -1,0 +1,379 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Security
+Imports System.Net.Sockets
+Imports System.Security.Cryptography.X509Certificates
+Imports Cdp = VelreDex.CDPWebSocket
+
+''' <summary>Headless Debian chromium on DevTools port 9222 with pages served from 127.0.0.1 by the
+''' fixture. The code injects jQuery from cdn.jsdelivr.net: --host-resolver-rules maps that host to a
+''' local HTTPS server (self-signed, openssl) serving Debian's libjs-jquery copy.</summary>
+Public Class ChromeFixture
+    Implements IDisposable
+
+    Public Const Port As Integer = 9222
+    Public ReadOnly BaseUrl As String
+    Private ReadOnly _http As HttpListener
+    Private ReadOnly _tls As TcpListener
+    Private ReadOnly _chrome As Process
+    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "cdp_test_" & Guid.NewGuid().ToString("N"))
+
+    Public Const PAGE As String =
+        "<html><head><meta charset=""utf-8""><title>CDP Test</title></head><body>" &
+        "<h1 id=""t1"">Hello</h1><span id=""out""></span>" &
+        "<form id=""f1""><input name=""uname"" id=""uname"" value=""old""><select name=""city"" id=""city""><option value=""CQ"">重庆</option><option value=""CD"">成都</option></select>" &
+        "<input type=""checkbox"" name=""agree"" id=""agree""><button type=""button"" id=""btn"" onclick=""document.getElementById('out').textContent='clicked'"">Go</button>" &
+        "<button type=""button"" id=""ask"" onclick=""setTimeout(function(){document.getElementById('out').textContent=confirm('sure?')?'yes':'no'},0)"">Ask</button></form>" &
+        "<table id=""tb1"" style=""width:100%""><thead><tr><th>name</th><th>qty</th></tr></thead>" &
+        "<tbody><tr><td>apple</td><td>5</td></tr><tr><td>pear</td><td>8</td></tr></tbody></table>" &
+        "<a href=""/b"">next</a><iframe name=""inner"" src=""/frame""></iframe></body></html>"
+
+    ''' <summary>A page laid out like the single window's shell: sidebar menu, top tab bar, one iframe per tab.</summary>
+    Public Const SHELL As String =
+        "<html><head><meta charset=""utf-8""><title>Shell</title></head><body>" &
+        "<ul id=""menu_li""><li><a data-href=""/frame?m=dec"" menuid=""1""><span class=""nav-label"">报关数据查询</span></a></li>" &
+        "<li><a data-href=""/frame?m=invt"" menuid=""2""><span class=""nav-label"">保税核注清单查询</span></a></li></ul>" &
+        "<div class=""page-tabs-content""><a class=""J_menuTab active"" data-id=""/frame?m=home"">首页</a></div>" &
+        "<div id=""frames""><iframe name=""iframe0"" data-id=""/frame?m=home"" src=""/frame?m=home""></iframe></div><script>" &
+        "function show(u){document.querySelectorAll('a.J_menuTab').forEach(function(x){x.classList.toggle('active',x.getAttribute('data-id')==u)});" &
+        "document.querySelectorAll('#frames iframe').forEach(function(f){f.style.display=f.getAttribute('data-id')==u?'':'none'})}" &
+        "function openTab(u,n){var bar=document.querySelector('.page-tabs-content');var t=bar.querySelector('a[data-id=""'+u+'""]');" &
+        "if(!t){t=document.createElement('a');t.className='J_menuTab';t.setAttribute('data-id',u);t.innerHTML=n+' <i class=""fa fa-times-circle""></i>';bar.appendChild(t);" &
+        "var f=document.createElement('iframe');f.name='iframe'+bar.children.length;f.setAttribute('data-id',u);f.src=u;document.getElementById('frames').appendChild(f);" &
+        "t.onclick=function(){show(u)};t.querySelector('i').onclick=function(e){e.stopPropagation();t.remove();f.remove();show('/frame?m=home')}}show(u)}" &
+        "document.querySelectorAll('#menu_li a').forEach(function(a){a.onclick=function(){openTab(a.getAttribute('data-href'),a.textContent.trim())}});" &
+        "document.querySelector('a.J_menuTab').onclick=function(){show('/frame?m=home')};</script></body></html>"
+
+    Public Sub New()
+        Directory.CreateDirectory(_dir)
+        ' HTTP pages
+        Dim httpPort = FreePort()
+        _http = New HttpListener()
+        _http.Prefixes.Add("http://127.0.0.1:" & httpPort & "/")
+        _http.Start()
+        Dim t As New Threading.Thread(AddressOf ServeHttp) With {.IsBackground = True}
+        t.Start()
+        BaseUrl = "http://127.0.0.1:" & httpPort & "/"
+        ' HTTPS stand-in for cdn.jsdelivr.net
+        Dim tlsPort = FreePort()
+        Dim cert = MakeCert()
+        _tls = New TcpListener(IPAddress.Loopback, tlsPort)
+        _tls.Start()
+        Dim t2 As New Threading.Thread(Sub() ServeTls(cert)) With {.IsBackground = True}
+        t2.Start()
+        ' headless chromium
+        Dim args = "--remote-debugging-port=" & Port & " --remote-allow-origins=* --user-data-dir=" & Path.Combine(_dir, "profile") &
+            " --no-sandbox --headless --disable-gpu --no-first-run --disable-background-networking --disable-component-update --disable-sync" &
+            " --ignore-certificate-errors ""--host-resolver-rules=MAP cdn.jsdelivr.net:443 127.0.0.1:" & tlsPort & """ " & BaseUrl
+        _chrome = Process.Start(New ProcessStartInfo("/usr/bin/chromium", args) With {.UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
+        _chrome.BeginErrorReadLine() : _chrome.BeginOutputReadLine()
+        Dim deadline = DateTime.Now.AddSeconds(30)
+        Using wc As New WebClient()
+            Do
+                Try
+                    If wc.DownloadString("http://127.0.0.1:" & Port & "/json/list").Contains(BaseUrl) Then Exit Do
+                Catch
+                End Try
+                Threading.Thread.Sleep(300)
+            Loop While DateTime.Now < deadline
+        End Using
+    End Sub
+
+    Public Shared Function FreePort() As Integer
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim p = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Return p
+    End Function
+
+    Private Sub ServeHttp()
+        Do
+            Dim ctx As HttpListenerContext
+            Try
+                ctx = _http.GetContext()
+            Catch
+                Return
+            End Try
+            Dim p = ctx.Request.Url.AbsolutePath
+            Dim body As Byte()
+            Select Case p
+                Case "/b" : body = Text.Encoding.UTF8.GetBytes("<html><head><title>Page B</title></head><body>B</body></html>")
+                Case "/shell" : body = Text.Encoding.UTF8.GetBytes(SHELL)
+                Case "/frame" : body = Text.Encoding.UTF8.GetBytes("<html><body><input id=""fin"" value=""inside""><span id=""fs"">frame text</span><span id=""q"">" & ctx.Request.Url.Query & "</span></body></html>")
+                Case "/doc.pdf"
+                    body = Text.Encoding.ASCII.GetBytes("%PDF-1.4" & vbLf & "1 0 obj<</Type/Catalog/Pages 2 0 R>>endobj 2 0 obj<</Type/Pages/Kids[]/Count 0>>endobj" & vbLf & "trailer<</Root 1 0 R>>" & vbLf & "%%EOF" & vbLf)
+                    ctx.Response.ContentType = "application/pdf"
+                Case Else : body = Text.Encoding.UTF8.GetBytes(PAGE)
+            End Select
+            If ctx.Response.ContentType Is Nothing Then ctx.Response.ContentType = "text/html; charset=utf-8"
+            ctx.Response.OutputStream.Write(body, 0, body.Length)
+            ctx.Response.Close()
+        Loop
+    End Sub
+
+    Private Function MakeCert() As X509Certificate2
+        Dim key = Path.Combine(_dir, "k.pem"), crt = Path.Combine(_dir, "c.pem"), pfx = Path.Combine(_dir, "c.pfx")
+        RunTool("openssl", $"req -x509 -newkey rsa:2048 -nodes -keyout {key} -out {crt} -days 2 -subj /CN=cdn.jsdelivr.net")
+        RunTool("openssl", $"pkcs12 -export -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1 -out {pfx} -inkey {key} -in {crt} -passout pass:x")
+        Return New X509Certificate2(pfx, "x")
+    End Function
+
+    Private Shared Sub RunTool(exe As String, args As String)
+        Using p = Process.Start(New ProcessStartInfo(exe, args) With {.UseShellExecute = False, .RedirectStandardError = True})
+            p.StandardError.ReadToEnd()
+            p.WaitForExit()
+        End Using
+    End Sub
+
+    Private Sub ServeTls(cert As X509Certificate2)
+        Dim js = File.ReadAllBytes("/usr/share/javascript/jquery/jquery.min.js")
+        Do
+            Dim c As TcpClient
+            Try
+                c = _tls.AcceptTcpClient()
+            Catch
+                Return
+            End Try
+            Threading.ThreadPool.QueueUserWorkItem(
+                Sub()
+                    Try
+                        Using ssl As New SslStream(c.GetStream())
+                            ssl.AuthenticateAsServer(cert, False, System.Security.Authentication.SslProtocols.Tls12, False)
+                            Dim buf(8191) As Byte
+                            ssl.Read(buf, 0, buf.Length)
+                            Dim head = Text.Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Type: application/javascript" & vbCrLf &
+                                "Access-Control-Allow-Origin: *" & vbCrLf & "Content-Length: " & js.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+                            ssl.Write(head) : ssl.Write(js) : ssl.Flush()
+                        End Using
+                        c.Close()
+                    Catch
+                    End Try
+                End Sub)
+        Loop
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try : _chrome.Kill() : _chrome.WaitForExit(5000) : Catch : End Try
+        Try : _http.Stop() : Catch : End Try
+        Try : _tls.Stop() : Catch : End Try
+        Try : Directory.Delete(_dir, True) : Catch : End Try
+    End Sub
+End Class
+
+''' <summary>CDPWebSocket jobs against the fixture's headless chromium, then the branches and error
+''' paths they rest on; ChromeLauncher/ChromePreferences; SwFunctionCOM against the card-reader stand-in.</summary>
+Public Class ChromeTests
+    Implements IClassFixture(Of ChromeFixture)
+
+    Private ReadOnly _fx As ChromeFixture
+
+    Public Sub New(fx As ChromeFixture)
+        _fx = fx
+    End Sub
+
+    ''' <summary>Connects on the fixture's port and opens page (relative to the base URL).</summary>
+    Private Function Open(Optional page As String = "") As Cdp.CDPWebSocket
+        Dim c As New Cdp.CDPWebSocket()
+        Assert.True(c.Connect(True, ChromeFixture.Port, 0))
+        Assert.True(c.Navigate(_fx.BaseUrl & page, 20, 1, ""))
+        Return c
+    End Function
+
+    <Fact>
+    Public Sub ConnectsNavigatesAndGoesBack()
+        Dim c = Open()
+        Assert.True(c.IsConnected(""))
+        Assert.Equal("CDP Test", c.Title())
+        Assert.True(c.Navigate(_fx.BaseUrl & "b", 20, 1, ""))
+        Assert.Equal("Page B", c.Title())
+        c.GoBack(True)
+        Assert.Equal(_fx.BaseUrl, c.Url())
+    End Sub
+
+    <Fact>
+    Public Sub RunsScripts()
+        Dim c = Open()
+        Assert.Equal("3", c.ExecuteScript("1 + 2", Nothing, 5000, False))
+        Assert.Equal("Hello", c.ExecuteScript("document.getElementById('t1').textContent", Nothing, 5000, False))
+    End Sub
+
+    <Fact>
+    Public Sub FindsElementsAndActsOnThem()
+        Dim c = Open()
+        Assert.Equal("typed", c.FE("#uname").SetText("typed").GetValue())
+        c.ClickElement("#btn", False)
+        Assert.Equal("clicked", c.GetElementText("#out"))
+        Assert.Equal(2, c.FEs("#tb1 tbody tr").Count)
+        Assert.Equal("8", c.FEs("#tb1 tbody td")(3)(False))
+        Assert.NotNull(c.FindElementByLinkText("next"))
+    End Sub
+
+    <Fact>
+    Public Sub TypesKeysIntoAField()
+        Dim c = Open()
+        c.FE("#uname").SendKeys("abc", 5, False, True)
+        Assert.Equal("abc", c.ExecuteScript("document.getElementById('uname').value", Nothing, 5000, False))
+    End Sub
+
+    <Fact>
+    Public Sub JQuerySelectorLoadsJQueryFromTheMappedCdn()
+        Dim c = Open()
+        Dim td = c.FE("#tb1 td:contains('pear')")
+        Assert.NotNull(td)
+        Assert.Equal("pear", td.Text(False))
+        Assert.Equal("function", c.ExecuteScript("typeof jQuery", Nothing, 5000, False))
+    End Sub
+
+    <Fact>
+    Public Sub ReadsAndFillsFormsAndTables()
+        Dim c = Open()
+        Dim form = Newtonsoft.Json.Linq.JObject.Parse(c.SerializeForm("#f1"))
+        Assert.Equal("old", CStr(form("uname")))
+        c.ImportToForm2DArray(New Object(,) {{"uname", "city"}, {"bob", "CD"}}, "#f1")
+        Assert.Equal("bob", c.ExecuteScript("document.getElementById('uname').value", Nothing, 5000, False))
+        Assert.Equal("CD", c.ExecuteScript("document.getElementById('city').value", Nothing, 5000, False))
+        Dim table = c.SerializeTable("#tb1")
+        Assert.Contains("pear", table)
+        Assert.Contains("8", table)
+        c.ImportToTable2DArray(New Object(,) {{"name", "qty"}, {"kiwi", "3"}}, "#tb1")
+        Assert.Equal("3", c.ExecuteScript("document.querySelectorAll('#tb1 tbody tr').length", Nothing, 5000, False))
+    End Sub
+
+    <Fact>
+    Public Sub AcceptsAndDismissesDialogs()
+        Dim c = Open()
+        c.ClickElement("#ask", False)
+        Threading.Thread.Sleep(300)
+        Assert.True(c.AcceptAlert(""))
+        Threading.Thread.Sleep(200)
+        Assert.Equal("yes", c.GetElementText("#out"))
+        c.ClickElement("#ask", False)
+        Threading.Thread.Sleep(300)
+        Assert.True(c.DismissAlert())
+        Threading.Thread.Sleep(200)
+        Assert.Equal("no", c.GetElementText("#out"))
+    End Sub
+
+    <Fact>
+    Public Sub SetsReadsAndClearsCookies()
+        Dim c = Open()
+        Assert.True(c.SetCookie("k1", "v1"))
+        Assert.Equal("v1", c.GetCookie("k1"))
+        Assert.Contains("k1", c.GetCookiesJson())
+        Assert.True(c.ClearCookies())
+        Assert.Equal("", c.GetCookie("k1"))
+    End Sub
+
+    <Fact>
+    Public Sub SwitchesIntoAFrameAndBack()
+        Dim c = Open()
+        Threading.Thread.Sleep(300)
+        Assert.True(c.SwitchToFrame(False, "iframe[name=inner]", Nothing))
+        Assert.Equal("frame text", c.GetElementText("#fs"))
+        Assert.True(c.SwitchToDocument())
+        Assert.Null(c.FE("#fs"))
+        ' a frame that is not there: the switch fails and the main document stays current
+        Assert.False(c.SwitchToFrame(False, "iframe[name=missing]", Nothing))
+        Assert.Equal("Hello", c.GetElementText("#t1"))
+    End Sub
+
+    <Fact>
+    Public Sub ElementNotFoundGivesNothing()
+        Dim c = Open()
+        Assert.Null(c.FE("#nope"))
+        Assert.False(c.ElementExists("#nope"))
+        Assert.Equal("", c.GetElementText("#nope"))
+    End Sub
+
+    <Fact>
+    Public Sub OpensSidebarMenuAndSwitchesTopTabs()
+        Dim c = Open("shell")
+        Assert.True(c.swSidebarTabClick("报关数据查询", 1, True, 10, ""))
+        Assert.Equal("?m=dec", c.GetElementText("#q"))
+        Dim tabs = c.swTopbarTabs(1, "")
+        Assert.Equal(2, CInt(tabs.Count))
+        Assert.Equal("报关数据查询", c.swTopbarTabCurrent(0, ""))
+        Assert.True(c.swTopbarTabClick("首页", 1, True, True, ""))
+        Assert.Equal("?m=home", c.GetElementText("#q"))
+        Assert.Equal(1, c.swTopbarTabClose("报关数据查询", "", True, ""))
+        Assert.False(c.swSidebarTabClick("没有这个菜单", 1, True, 1, ""))
+    End Sub
+
+    <Fact>
+    Public Sub DownloadsFileOverHttpAndRejectsAnErrorPage()
+        Dim c = Open()
+        Dim dir = Path.Combine(Path.GetTempPath(), "cdp_dl_" & Guid.NewGuid().ToString("N"))
+        Dim pdf = Path.Combine(dir, "a.pdf"), bad = Path.Combine(dir, "b.pdf")
+        Assert.True(c.DownloadFileByHttp(_fx.BaseUrl & "doc.pdf", pdf, "", True, 10000))
+        Assert.True(File.Exists(pdf))
+        Assert.False(c.DownloadFileByHttp(_fx.BaseUrl & "b", bad, "", True, 10000))
+        Assert.False(File.Exists(bad))
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub ConnectFailsWhenNoChromeListens()
+        Dim c As New Cdp.CDPWebSocket()
+        Assert.False(c.Connect(True, ChromeFixture.FreePort(), 0))
+        Assert.False(c.IsConnected(""))
+    End Sub
+
+    <Fact>
+    Public Sub TransitProbeAndMissingTemplate()
+        Dim c As New Cdp.CDPWebSocket()
+        Assert.Equal("[[""1"",""TGHU1234567""],[""2"",null]]", c.SwTransitProbe(New Object(,) {{"1", "TGHU1234567"}, {"2", Nothing}}))
+        Dim env = c.SwTransitWriteTemplate(New VelreDex.DictionaryCOM.DictionaryCOM(), Nothing, Nothing, Nothing, Nothing, Path.Combine(Path.GetTempPath(), "missing_tpl.xlsx"), "")
+        Assert.StartsWith("error:", CStr(env("status")))
+    End Sub
+
+    <Fact>
+    Public Sub LauncherFindsChromiumAndWritesPreferencesAndShortcut()
+        Dim dir = Path.Combine(Path.GetTempPath(), "cdp_pref_" & Guid.NewGuid().ToString("N"))
+        Dim launcher As New VelreDex.ChromePreferences.ChromeLauncher(Path.Combine(dir, "profile"))
+        Assert.True(launcher.IsChromeInstalled())
+        Assert.Equal("/usr/bin/chromium", launcher.FindChromePath())
+        Dim lnk = launcher.CreateDebugShortcut(Path.Combine(dir, "dbg.lnk"), Path.Combine(dir, "profile"), 9333, "*")
+        Dim sc = CType(New IWshRuntimeLibrary.WshShell().CreateShortcut(lnk), IWshRuntimeLibrary.IWshShortcut)
+        Assert.Equal("/usr/bin/chromium", sc.TargetPath)
+        Assert.Contains("--remote-debugging-port=9333", sc.Arguments)
+        Dim dl = Path.Combine(dir, "downloads")
+        Dim prefs As New VelreDex.ChromePreferences.ChromePreferences(Path.Combine(dir, "profile"))
+        prefs.InitializeFull(dl)
+        Assert.Equal(dl, prefs.GetDownloadPath())
+        Assert.True(Directory.Exists(dl))
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub CardReaderCommandsAndServiceDown()
+        Dim svc As New HostStubs.CardReader.CardReaderService(61232) With {.CardID = "C123", .EntName = "测试企业", .ValidEnd = Date.Today.AddDays(10)}
+        svc.Start()
+        Try
+            Dim sw As VelreDex.SwFunctionCOM.ISwFunctionCOM = New VelreDex.SwFunctionCOM.SwFunctionCOM()
+            Assert.Equal(1, sw.CardAlive())
+            Dim info = sw.CardGetInfoText()
+            Assert.Contains("【卡号】C123", info)
+            Assert.Contains("【企业名称】测试企业", info)
+            Assert.Contains("【预警】", info)
+            Assert.Equal(Date.Today.AddDays(10).ToString("yyyy-MM-dd") & "|10天|【预警】即将到期", sw.CardValidTimeText())
+            Dim f = Path.GetTempFileName()
+            File.WriteAllText(f, "abc")
+            Assert.Equal("BA7816BF8F01CFEA414140DE5DAE2223B00361A396177A9CB410FF61F20015AD", sw.FileHash(f, ""))
+            File.Delete(f)
+        Finally
+            svc.Stop()
+        End Try
+        Dim down As VelreDex.SwFunctionCOM.ISwFunctionCOM = New VelreDex.SwFunctionCOM.SwFunctionCOM()
+        Assert.Equal(0, down.CardAlive())
+        Assert.StartsWith("error|", down.CardOpen())
+    End Sub
+
+    <Fact>
+    Public Sub TestCdpSelfCheckPassesOnALocalPage()
+        Dim c = Open()
+        c.Disconnect("")
+        Dim output = SelfCheck.RunMain(AddressOf VelreDex.TestMode.TestCDP.Main)
+        SelfCheck.AssertNoFail(output)
+    End Sub
+End Class
