@@ -254,7 +254,7 @@ try{{ {jsCode.Replace("this.", "el.")} }}catch(e){{ return ''; }}
         ''' trimmed textContent. pureText passes the result through the host CleanText with options
         ''' 7.
         ''' </summary>
-        Public Property [Text](Optional pureText As Boolean = False) As String
+        Public Property [Text](Optional pureText As Boolean = False) As String Implements ISWWebElement.Text
             Get
 
                 Dim elementTag As String = TagName().ToLower()
@@ -322,6 +322,20 @@ try{{ {jsCode.Replace("this.", "el.")} }}catch(e){{ return ''; }}
 
 
             End Set
+        End Property
+
+        ''' <summary>默认属性：e(pureText) 即 e.Text(pureText)。</summary>
+        Default Public ReadOnly Property Item(pureText As Boolean) As String Implements ISWWebElement.Item
+            Get
+                Return [Text](pureText)
+            End Get
+        End Property
+
+        ''' <summary>元素是否仍在文档中（节点被替换时按选择器重新定位后再判断）。</summary>
+        Public ReadOnly Property Exists As Boolean Implements ISWWebElement.Exists
+            Get
+                Return ExecuteOnElement("return this.isConnected ? 'yes' : '';").Contains("yes")
+            End Get
         End Property
 
         Public Function GetPureText(Optional options As Integer = 7) As String Implements ISWWebElement.GetPureText

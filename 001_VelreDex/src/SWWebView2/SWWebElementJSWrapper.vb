@@ -48,6 +48,25 @@ Namespace SWWebView2
             _jsExpr = If(jsExpr, "")
         End Sub
 
+        ''' <summary>按 FE 规则建包装器：模式号/表头名/带搜索文本时经 GetSel 换算为 CSS 选择器（取换算结果的首个匹配），
+        ''' 否则 baseSelector 即 CSS、取第 index 个；waitS>0 时先等元素出现。页面只在用到时才查询。</summary>
+        Friend Sub New(ctrl As SWWebView2Controller, baseSelector As String, searchText As String, index As Integer, R As Integer, C As Integer, base2 As String, Optional waitS As Single = 0, Optional mode As Integer = 0, Optional multi As String = "and或or")
+            _ctrl = ctrl
+            _index = index
+            _selector = ResolveSelector(ctrl, baseSelector, searchText, _index, R, C, base2, mode, multi)
+            If waitS > 0 AndAlso _selector <> "" Then ctrl.WaitForElement(_selector, waitS)
+        End Sub
+
+        ''' <summary>FE/FEs 参数换算为选择器；经 GetSel 换算时 index 已用于换算，置为 -1（首个匹配）。</summary>
+        Friend Shared Function ResolveSelector(ctrl As SWWebView2Controller, baseSelector As String, searchText As String, ByRef index As Integer, R As Integer, C As Integer, base2 As String, mode As Integer, multi As String) As String
+            If IsNumeric(baseSelector) OrElse mode > 0 OrElse Not String.IsNullOrWhiteSpace(searchText) Then
+                Dim sel As String = ctrl.GetSel(baseSelector, searchText, index, R, C, base2, mode, multi)
+                index = -1
+                Return sel
+            End If
+            Return baseSelector
+        End Function
+
         ''' <summary>判断是否为 jQuery 特有的选择器语法</summary>
         Private Function IsJQuerySelector(selector As String) As Boolean
             If String.IsNullOrEmpty(selector) Then Return False

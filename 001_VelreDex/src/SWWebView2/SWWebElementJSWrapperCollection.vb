@@ -47,6 +47,23 @@ Namespace SWWebView2
             _expr = If(expr, "")
         End Sub
 
+        ''' <summary>按 FEs 规则建集合：选择器换算同 SWWebElementJSWrapper；index>=0 时只含该位置的元素，否则含全部匹配。</summary>
+        Friend Sub New(ctrl As SWWebView2Controller, baseSelector As String, searchText As String, index As Integer, R As Integer, C As Integer, base2 As String, Optional waitS As Single = 0, Optional mode As Integer = 0, Optional multi As String = "and或or")
+            _ctrl = ctrl
+            Dim idx As Integer = index
+            _selector = SWWebElementJSWrapper.ResolveSelector(ctrl, baseSelector, searchText, idx, R, C, base2, mode, multi)
+            If waitS > 0 AndAlso _selector <> "" Then ctrl.WaitForElement(_selector, waitS)
+            Dim sel As String = JsonConvert.SerializeObject(_selector)
+            Dim total As Integer
+            Integer.TryParse(ctrl.ExecuteJS("(function(){ try{ return document.querySelectorAll(" & sel & ").length; }catch(e){ return (typeof $!=='undefined')?$(" & sel & ").length:0; } })()"), total)
+            If idx >= 0 Then
+                _indices = New List(Of Integer) From {idx}
+                _count = If(idx < total, 1, 0)
+            Else
+                _count = total
+            End If
+        End Sub
+
         ''' <summary>集合元素數量（由建立時取得，WaitForCountGE 成功後會更新）</summary>
         Public ReadOnly Property Count As Integer Implements IJSWebElementCollection.Count
             Get

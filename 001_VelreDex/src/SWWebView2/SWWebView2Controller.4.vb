@@ -454,8 +454,8 @@ Partial Public Class SWWebView2Controller
             If elapsed.ElapsedMilliseconds > timeoutMs Then Return False
             ' If no native handle could be obtained, it falls back to DoEvents plus a 30 ms
             ' managed wait.
-            If h = IntPtr.Zero Then
-                Application.DoEvents()
+            If h = IntPtr.Zero OrElse Environment.OSVersion.Platform = PlatformID.Unix Then
+                System.Windows.Forms.Application.DoEvents()
                 done.Wait(30)
             Else
                 ' Each wait is capped at 250 ms so the deadline is rechecked often. For example,
@@ -472,7 +472,7 @@ Partial Public Class SWWebView2Controller
                 If ret = 258UI Then Continue While
                 ' A return equal to the handle count (1) means input is waiting, so it is pumped.
                 ' A return of 0 means the event is set, and the While condition exits.
-                If ret = 1UI Then Application.DoEvents()
+                If ret = 1UI Then System.Windows.Forms.Application.DoEvents()
             End If
         End While
         Return True
@@ -530,7 +530,7 @@ Partial Public Class SWWebView2Controller
                                      End Sub, Action))
             ' A caller that owns a WinForms message loop pumps its messages while it waits, so its
             ' own windows keep painting. Other callers just poll the event every 30 ms.
-            Dim usePump As Boolean = (TypeOf SynchronizationContext.Current Is WindowsFormsSynchronizationContext)
+            Dim usePump As Boolean = (TypeOf SynchronizationContext.Current Is System.Windows.Forms.WindowsFormsSynchronizationContext)
             Dim sw As Stopwatch = Stopwatch.StartNew()
             If usePump Then
                 If Not MsgPumpWaitDone(done, sw, timeoutMs) Then

@@ -70,7 +70,7 @@ Partial Public Class SWWebView2Core
                 Throw New TimeoutException(tag & " 超时: " & timeoutMs & "ms")
             End If
 
-            If hTaskHandle = IntPtr.Zero Then
+            If hTaskHandle = IntPtr.Zero OrElse Environment.OSVersion.Platform = PlatformID.Unix Then
                 Application.DoEvents()
                 Thread.Sleep(10)
                 Continue While
@@ -104,6 +104,7 @@ Partial Public Class SWWebView2Core
             ' messages.
             Dim remaining As Integer = CInt(Math.Min(250L, ms - sw.ElapsedMilliseconds))
             If remaining <= 0 Then Exit While
+            If Environment.OSVersion.Platform = PlatformID.Unix Then Application.DoEvents() : Thread.Sleep(Math.Min(remaining, 10)) : Continue While
             Dim rc = MsgWaitForMultipleObjectsEx(0, Nothing, CUInt(remaining), QS_ALLINPUT_MASK, 4)
             If rc = 258UI Then Return ' 超时到期
             ' 有消息到达 → 处理后继续泵

@@ -107,7 +107,7 @@ Namespace SWWebView2
 
         Public Function AutoLogin(url As String, Optional cardPwd As String = "88888888", Optional timeoutSec As Integer = 60) As Boolean
             Try
-                Dim task = AutoLoginAsync(url, cardPwd, timeoutSec)
+                Dim task = AutoLoginCoreAsync(url, cardPwd, timeoutSec)
                 ' 简单同步等待
                 Dim sw = Stopwatch.StartNew()
                 ' This loop pumps messages instead of blocking on task.Result, because WebView2

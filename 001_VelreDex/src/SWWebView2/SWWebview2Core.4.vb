@@ -181,7 +181,7 @@ Namespace SWWebView2
                         ' The 15-second limit is fixed and does not depend on waitS. On timeout
                         ' the task is left running and its later result is discarded.
                         If sw.ElapsedMilliseconds > 15000 Then Return "{""error"":""SerializeForm 超时""}"
-                        Application.DoEvents()
+                        System.Windows.Forms.Application.DoEvents()
                         Thread.Sleep(10)
                     End While
                 ElseIf Not task.Wait(15000) Then
