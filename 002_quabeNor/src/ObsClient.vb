@@ -35,7 +35,7 @@ Module ObsClient
         End Sub
     End Class
 
-    Public ReadOnly BucketUrl As String = If(Configuration.ConfigurationManager.AppSettings("ObsBucketUrl"), OBS_BUCKET_URL)
+    Public BucketUrl As String = If(Configuration.ConfigurationManager.AppSettings("ObsBucketUrl"), OBS_BUCKET_URL)
     Private ReadOnly _http As New Net.Http.HttpClient() With {.Timeout = TimeSpan.FromMinutes(30)}
 
     Public Sub EnableTls12()

@@ -2,8 +2,8 @@
 ' lists one folder's files as a ListBucketResult (GET /?list-type=2) and serves each file (GET /<name>).
 ' Usage: mono FileServer.exe [folder] [port]   (defaults: ./files, 8787). quabeNor reaches it through the
 ' appSettings key ObsBucketUrl in quabeNor.exe.config (http://127.0.0.1:8787/).
-Module FileServer
-    Sub Main(args As String())
+Public Module FileServer
+    Public Sub Main(args As String())
         Dim folder As String = IO.Path.GetFullPath(If(args.Length > 0, args(0), "files"))
         Dim port As Integer = If(args.Length > 1, CInt(args(1)), 8787)
         IO.Directory.CreateDirectory(folder)
