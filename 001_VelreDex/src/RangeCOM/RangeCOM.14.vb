@@ -191,7 +191,7 @@ Namespace RangeCOM
 #Region "IRangeCOM 接口补充：Workbook/Worksheet 查找（检索命令原始值）"
 
         ''' <summary>获取当前 Range 所在的 Worksheet COM 对象</summary>
-        Public Function GetWorksheet() As Object
+        Public Function GetWorksheet() As Object Implements IRangeCOM.GetWorksheet
             If Not EnsureRange() Then Return Nothing
             Try
                 ' Parent of a Range is its worksheet; the caller receives this reference and the
@@ -202,7 +202,7 @@ Namespace RangeCOM
             End Try
         End Function
 
-        Public Function GetWorkbook() As Object
+        Public Function GetWorkbook() As Object Implements IRangeCOM.GetWorkbook
             If Not EnsureRange() Then Return Nothing
             Try
                 Dim ws As Object = GetWorksheet()
@@ -210,27 +210,27 @@ Namespace RangeCOM
                 Dim wb As Object = ws.Parent
                 ' The worksheet is released once its Parent is taken; the workbook returned is the
                 ' caller's to release.
-                Marshal.ReleaseComObject(ws)
+                ReleaseComObjectInternal(ws)
                 Return wb
             Catch ex As Exception
                 Return Nothing
             End Try
         End Function
 
-        Public Function GetWorksheetName() As String
+        Public Function GetWorksheetName() As String Implements IRangeCOM.GetWorksheetName
             If Not EnsureRange() Then Return ""
             Try
                 Dim ws As Object = GetWorksheet()
                 If ws Is Nothing Then Return ""
                 Dim name As String = CStr(ws.Name)
-                Marshal.ReleaseComObject(ws)
+                ReleaseComObjectInternal(ws)
                 Return name
             Catch ex As Exception
                 Return ""
             End Try
         End Function
 
-        Public Function GetWorkbookName() As String
+        Public Function GetWorkbookName() As String Implements IRangeCOM.GetWorkbookName
             If Not EnsureRange() Then Return ""
             Try
                 Dim ws As Object = GetWorksheet()
@@ -238,10 +238,10 @@ Namespace RangeCOM
                 Dim wb As Object = ws.Parent
                 ' The sheet is released as soon as its workbook is obtained, before the name is
                 ' read.
-                Marshal.ReleaseComObject(ws)
+                ReleaseComObjectInternal(ws)
                 If wb Is Nothing Then Return ""
                 Dim name As String = CStr(wb.Name)
-                Marshal.ReleaseComObject(wb)
+                ReleaseComObjectInternal(wb)
                 Return name
             Catch ex As Exception
                 Return ""
@@ -250,7 +250,7 @@ Namespace RangeCOM
 
         Public Function FindWorkbook(name As String,
                                      Optional exactMatch As Boolean = True,
-                                     Optional anchorRange As Object = "excel") As Object
+                                     Optional anchorRange As Object = "excel") As Object Implements IRangeCOM.FindWorkbook
             ' A blank name returns Nothing before any application is resolved.
             If String.IsNullOrWhiteSpace(name) Then Return Nothing
             Dim app As Object = Nothing
@@ -291,19 +291,19 @@ Namespace RangeCOM
                             End If
                         Finally
                             If Not found AndAlso wb IsNot Nothing Then
-                                Marshal.ReleaseComObject(wb)
+                                ReleaseComObjectInternal(wb)
                             End If
                         End Try
                     Next
                 Finally
                     ' The collection is released on every path, including the early Return of a
                     ' match.
-                    If wbs IsNot Nothing Then Marshal.ReleaseComObject(wbs)
+                    If wbs IsNot Nothing Then ReleaseComObjectInternal(wbs)
                 End Try
                 Return Nothing
             Finally
                 If appOwned AndAlso app IsNot Nothing Then
-                    Marshal.ReleaseComObject(app)
+                    ReleaseComObjectInternal(app)
                 End If
             End Try
         End Function
@@ -311,7 +311,7 @@ Namespace RangeCOM
         Public Function FindWorksheet(name As String,
                                       Optional exactMatch As Boolean = True,
                                       Optional wbName As String = "",
-                                      Optional anchorRange As Object = "excel") As Object
+                                      Optional anchorRange As Object = "excel") As Object Implements IRangeCOM.FindWorksheet
             If String.IsNullOrWhiteSpace(name) Then Return Nothing
             Dim app As Object = Nothing
             Dim appOwned As Boolean = False
@@ -372,26 +372,26 @@ Namespace RangeCOM
                                         End If
                                     Finally
                                         If Not found AndAlso ws IsNot Nothing Then
-                                            Marshal.ReleaseComObject(ws)
+                                            ReleaseComObjectInternal(ws)
                                         End If
                                     End Try
                                 Next
                             Finally
-                                If wsses IsNot Nothing Then Marshal.ReleaseComObject(wsses)
+                                If wsses IsNot Nothing Then ReleaseComObjectInternal(wsses)
                             End Try
                         Finally
                             ' wb is released on every path, including when a sheet from it is
                             ' being returned.
-                            If wb IsNot Nothing Then Marshal.ReleaseComObject(wb)
+                            If wb IsNot Nothing Then ReleaseComObjectInternal(wb)
                         End Try
                     Next
                 Finally
-                    If wbs IsNot Nothing Then Marshal.ReleaseComObject(wbs)
+                    If wbs IsNot Nothing Then ReleaseComObjectInternal(wbs)
                 End Try
                 Return Nothing
             Finally
                 If appOwned AndAlso app IsNot Nothing Then
-                    Marshal.ReleaseComObject(app)
+                    ReleaseComObjectInternal(app)
                 End If
             End Try
         End Function
@@ -419,15 +419,15 @@ Namespace RangeCOM
                                 result.Add(wbName)
                             End If
                         Finally
-                            If wb IsNot Nothing Then Marshal.ReleaseComObject(wb)
+                            If wb IsNot Nothing Then ReleaseComObjectInternal(wb)
                         End Try
                     Next
                 Finally
-                    If wbs IsNot Nothing Then Marshal.ReleaseComObject(wbs)
+                    If wbs IsNot Nothing Then ReleaseComObjectInternal(wbs)
                 End Try
             Finally
                 If appOwned AndAlso app IsNot Nothing Then
-                    Marshal.ReleaseComObject(app)
+                    ReleaseComObjectInternal(app)
                 End If
             End Try
             Return result
@@ -479,22 +479,22 @@ Namespace RangeCOM
                                             result.Add(fullName)
                                         End If
                                     Finally
-                                        If ws IsNot Nothing Then Marshal.ReleaseComObject(ws)
+                                        If ws IsNot Nothing Then ReleaseComObjectInternal(ws)
                                     End Try
                                 Next
                             Finally
-                                If wsses IsNot Nothing Then Marshal.ReleaseComObject(wsses)
+                                If wsses IsNot Nothing Then ReleaseComObjectInternal(wsses)
                             End Try
                         Finally
-                            If wb IsNot Nothing Then Marshal.ReleaseComObject(wb)
+                            If wb IsNot Nothing Then ReleaseComObjectInternal(wb)
                         End Try
                     Next
                 Finally
-                    If wbs IsNot Nothing Then Marshal.ReleaseComObject(wbs)
+                    If wbs IsNot Nothing Then ReleaseComObjectInternal(wbs)
                 End Try
             Finally
                 If appOwned AndAlso app IsNot Nothing Then
-                    Marshal.ReleaseComObject(app)
+                    ReleaseComObjectInternal(app)
                 End If
             End Try
             Return result
@@ -524,7 +524,7 @@ Namespace RangeCOM
                             app = parentObj.Application
                             ' Only the intermediate parent is released; app is kept for the
                             ' caller.
-                            Marshal.ReleaseComObject(parentObj)
+                            ReleaseComObjectInternal(parentObj)
                         End If
                     Catch ex As Exception
                     End Try
@@ -549,7 +549,7 @@ Namespace RangeCOM
                     Try
                         ' GetActiveObject only attaches to a running instance and throws when none
                         ' is registered; the exception is swallowed so the next ProgID is tried.
-                        app = Marshal.GetActiveObject(progId)
+                        app = ExcelHelper.ExcelHelper.GetActiveObject(progId)
                         If app IsNot Nothing Then
                             ' The caller must release an instance obtained this way.
                             appOwned = True

@@ -49,7 +49,7 @@ Partial Public Class RangeCOM
     ''' <para>原始(COM)获取当前活动单元格提取到此模块，以后便于维护和兼容处理</para>
     ''' </summary>
     ''' <returns>创建好的 RangeCOM，失败返回 Nothing </returns>
-    Public Function GetActiveCell(Optional ByVal anchorRange As Object = "excel") As RangeCOM
+    Public Function GetActiveCell(Optional ByVal anchorRange As Object = "excel") As RangeCOM Implements IRangeCOM.GetActiveCell
         ' Even on failure this returns a RangeCOM wrapping Nothing, never Nothing itself, so
         ' callers must check the wrapped range rather than the result.
         Dim activeCellRaw As Object = GetActiveCellCOM(anchorRange)
@@ -73,14 +73,14 @@ Partial Public Class RangeCOM
                     If parent IsNot Nothing Then
                         app = parent.Application
                         ' Parent is only needed to reach Application, so it is released at once.
-                        Marshal.ReleaseComObject(parent)
+                        ReleaseComObjectInternal(parent)
                     End If
                 End If
                 If app IsNot Nothing Then
                     Dim cell As Object = app.ActiveCell
                     ' Only the application reference is released. The returned cell stays alive
                     ' and belongs to the caller.
-                    Marshal.ReleaseComObject(app)
+                    ReleaseComObjectInternal(app)
                     If cell IsNot Nothing Then Return cell
                 End If
             Catch
@@ -130,10 +130,10 @@ Partial Public Class RangeCOM
                 ' GetActiveObject throws when no instance with that ProgID is running. The throw
                 ' is swallowed and the next ProgID is tried. The first application reporting a
                 ' non-null ActiveCell wins.
-                Dim app3 As Object = Marshal.GetActiveObject(progId)
+                Dim app3 As Object = ExcelHelper.ExcelHelper.GetActiveObject(progId)
                 If app3 IsNot Nothing Then
                     Dim cell = app3.ActiveCell
-                    Marshal.ReleaseComObject(app3)
+                    ReleaseComObjectInternal(app3)
                     If cell IsNot Nothing Then Return cell
                 End If
             Catch
@@ -146,7 +146,7 @@ Partial Public Class RangeCOM
 
 #End Region
 
-    Public Function ClearContents() As RangeCOM
+    Public Function ClearContents() As RangeCOM Implements IRangeCOM.ClearContents
         ' Structural edits always go through EnsureUsableRange, even when a range is already held,
         ' unlike the formatting setters below.
         If Not EnsureUsableRange() Then Return Me
@@ -158,7 +158,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function Clear() As RangeCOM
+    Public Function Clear() As RangeCOM Implements IRangeCOM.Clear
         If Not EnsureUsableRange() Then Return Me
         Try
             _range.Clear()
@@ -172,7 +172,7 @@ Partial Public Class RangeCOM
     ''' The shift value is passed unchanged as the Delete shift argument, and the default -4162 is
     ''' used as is.
     ''' </summary>
-    Public Function Delete(Optional ByVal shift As Integer = -4162) As RangeCOM
+    Public Function Delete(Optional ByVal shift As Integer = -4162) As RangeCOM Implements IRangeCOM.Delete
         If Not EnsureUsableRange() Then Return Me
         Try
             _range.Delete(shift)
@@ -182,7 +182,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function Merge() As RangeCOM
+    Public Function Merge() As RangeCOM Implements IRangeCOM.Merge
         If Not EnsureUsableRange() Then Return Me
         Try
             _range.Merge()
@@ -192,7 +192,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function UnMerge() As RangeCOM
+    Public Function UnMerge() As RangeCOM Implements IRangeCOM.UnMerge
         If Not EnsureUsableRange() Then Return Me
         Try
             _range.UnMerge()
@@ -202,7 +202,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function Copy() As RangeCOM
+    Public Function Copy() As RangeCOM Implements IRangeCOM.Copy
         If Not EnsureUsableRange() Then Return Me
         Try
             _range.Copy()
@@ -216,7 +216,7 @@ Partial Public Class RangeCOM
     ''' Arguments are passed positionally in the order Paste, Operation, SkipBlanks, Transpose, so
     ''' this parameter order must be kept.
     ''' </summary>
-    Public Function PasteSpecial(Optional ByVal paste As Integer = -4104, Optional ByVal operation As Integer = -4142, Optional ByVal skipBlanks As Boolean = False, Optional ByVal transpose As Boolean = False) As RangeCOM
+    Public Function PasteSpecial(Optional ByVal paste As Integer = -4104, Optional ByVal operation As Integer = -4142, Optional ByVal skipBlanks As Boolean = False, Optional ByVal transpose As Boolean = False) As RangeCOM Implements IRangeCOM.PasteSpecial
         If Not EnsureUsableRange() Then Return Me
         Try
             _range.PasteSpecial(paste, operation, skipBlanks, transpose)
@@ -226,7 +226,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function Insert(Optional ByVal shift As Integer = -4121) As RangeCOM
+    Public Function Insert(Optional ByVal shift As Integer = -4121) As RangeCOM Implements IRangeCOM.Insert
         If Not EnsureUsableRange() Then Return Me
         Try
             _range.Insert(shift)
@@ -236,7 +236,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetRowHidden(ByVal hidden As Boolean) As RangeCOM
+    Public Function SetRowHidden(ByVal hidden As Boolean) As RangeCOM Implements IRangeCOM.SetRowHidden
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             ' EntireRow hides every row the range spans, not only its own cells. The row object is
@@ -244,7 +244,7 @@ Partial Public Class RangeCOM
             Dim entireRow As Object = _range.EntireRow
             If entireRow IsNot Nothing Then
                 entireRow.Hidden = hidden
-                Marshal.ReleaseComObject(entireRow)
+                ReleaseComObjectInternal(entireRow)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetRowHidden] 异常: " & ex.Message)
@@ -252,13 +252,13 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetColumnHidden(ByVal hidden As Boolean) As RangeCOM
+    Public Function SetColumnHidden(ByVal hidden As Boolean) As RangeCOM Implements IRangeCOM.SetColumnHidden
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             Dim entireColumn As Object = _range.EntireColumn
             If entireColumn IsNot Nothing Then
                 entireColumn.Hidden = hidden
-                Marshal.ReleaseComObject(entireColumn)
+                ReleaseComObjectInternal(entireColumn)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetColumnHidden] 异常: " & ex.Message)
@@ -266,7 +266,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetNumberFormat(ByVal format As String) As RangeCOM
+    Public Function SetNumberFormat(ByVal format As String) As RangeCOM Implements IRangeCOM.SetNumberFormat
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             _range.NumberFormat = format
@@ -276,7 +276,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function GetNumberFormat() As String
+    Public Function GetNumberFormat() As String Implements IRangeCOM.GetNumberFormat
         ' An empty string is returned both when there is no range and when the read or CStr
         ' conversion fails. Callers cannot tell these apart from an empty format.
         If _range Is Nothing AndAlso Not EnsureRange() Then Return ""
@@ -287,7 +287,7 @@ Partial Public Class RangeCOM
         End Try
     End Function
 
-    Public Function SetFontName(ByVal name As String) As RangeCOM
+    Public Function SetFontName(ByVal name As String) As RangeCOM Implements IRangeCOM.SetFontName
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             ' The Font object is released right after the single property write. The other Font
@@ -295,7 +295,7 @@ Partial Public Class RangeCOM
             Dim font As Object = _range.Font
             If font IsNot Nothing Then
                 font.Name = name
-                Marshal.ReleaseComObject(font)
+                ReleaseComObjectInternal(font)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetFontName] 异常: " & ex.Message)
@@ -303,13 +303,13 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetFontSize(ByVal size As Double) As RangeCOM
+    Public Function SetFontSize(ByVal size As Double) As RangeCOM Implements IRangeCOM.SetFontSize
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             Dim font As Object = _range.Font
             If font IsNot Nothing Then
                 font.Size = size
-                Marshal.ReleaseComObject(font)
+                ReleaseComObjectInternal(font)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetFontSize] 异常: " & ex.Message)
@@ -317,13 +317,13 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetFontBold(ByVal bold As Boolean) As RangeCOM
+    Public Function SetFontBold(ByVal bold As Boolean) As RangeCOM Implements IRangeCOM.SetFontBold
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             Dim font As Object = _range.Font
             If font IsNot Nothing Then
                 font.Bold = bold
-                Marshal.ReleaseComObject(font)
+                ReleaseComObjectInternal(font)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetFontBold] 异常: " & ex.Message)
@@ -331,7 +331,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetFontColor(ByVal rgb As Integer) As RangeCOM
+    Public Function SetFontColor(ByVal rgb As Integer) As RangeCOM Implements IRangeCOM.SetFontColor
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             Dim font As Object = _range.Font
@@ -339,7 +339,7 @@ Partial Public Class RangeCOM
                 ' The integer is handed to Color unchanged. Excel packs it as red + green*256 +
                 ' blue*65536, so pure red is 255 and pure blue is 16711680.
                 font.Color = rgb
-                Marshal.ReleaseComObject(font)
+                ReleaseComObjectInternal(font)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetFontColor] 异常: " & ex.Message)
@@ -347,13 +347,13 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetInteriorColor(ByVal rgb As Integer) As RangeCOM
+    Public Function SetInteriorColor(ByVal rgb As Integer) As RangeCOM Implements IRangeCOM.SetInteriorColor
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             Dim interior As Object = _range.Interior
             If interior IsNot Nothing Then
                 interior.Color = rgb
-                Marshal.ReleaseComObject(interior)
+                ReleaseComObjectInternal(interior)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetInteriorColor] 异常: " & ex.Message)
@@ -361,7 +361,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetHorizontalAlignment(ByVal align As Integer) As RangeCOM
+    Public Function SetHorizontalAlignment(ByVal align As Integer) As RangeCOM Implements IRangeCOM.SetHorizontalAlignment
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             _range.HorizontalAlignment = align
@@ -371,7 +371,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetVerticalAlignment(ByVal align As Integer) As RangeCOM
+    Public Function SetVerticalAlignment(ByVal align As Integer) As RangeCOM Implements IRangeCOM.SetVerticalAlignment
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             _range.VerticalAlignment = align
@@ -381,7 +381,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetColumnWidth(ByVal width As Double) As RangeCOM
+    Public Function SetColumnWidth(ByVal width As Double) As RangeCOM Implements IRangeCOM.SetColumnWidth
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             _range.ColumnWidth = width
@@ -391,7 +391,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetRowHeight(ByVal height As Double) As RangeCOM
+    Public Function SetRowHeight(ByVal height As Double) As RangeCOM Implements IRangeCOM.SetRowHeight
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             _range.RowHeight = height
@@ -401,7 +401,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function AutoFitColumns() As RangeCOM
+    Public Function AutoFitColumns() As RangeCOM Implements IRangeCOM.AutoFitColumns
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             ' AutoFit is applied to all columns of the range at once through its Columns
@@ -409,7 +409,7 @@ Partial Public Class RangeCOM
             Dim columns As Object = _range.Columns
             If columns IsNot Nothing Then
                 columns.AutoFit()
-                Marshal.ReleaseComObject(columns)
+                ReleaseComObjectInternal(columns)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.AutoFitColumns] 异常: " & ex.Message)
@@ -417,13 +417,13 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function AutoFitRows() As RangeCOM
+    Public Function AutoFitRows() As RangeCOM Implements IRangeCOM.AutoFitRows
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             Dim rows As Object = _range.Rows
             If rows IsNot Nothing Then
                 rows.AutoFit()
-                Marshal.ReleaseComObject(rows)
+                ReleaseComObjectInternal(rows)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.AutoFitRows] 异常: " & ex.Message)
@@ -431,7 +431,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function SetWrapText(ByVal wrap As Boolean) As RangeCOM
+    Public Function SetWrapText(ByVal wrap As Boolean) As RangeCOM Implements IRangeCOM.SetWrapText
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             _range.WrapText = wrap
@@ -445,7 +445,7 @@ Partial Public Class RangeCOM
     ''' LineStyle and Weight are applied to the whole Borders collection, so every edge gets the
     ''' same style.
     ''' </summary>
-    Public Function SetBorders(ByVal lineStyle As Integer, Optional ByVal weight As Integer = 2, Optional ByVal color As Integer = 0) As RangeCOM
+    Public Function SetBorders(ByVal lineStyle As Integer, Optional ByVal weight As Integer = 2, Optional ByVal color As Integer = 0) As RangeCOM Implements IRangeCOM.SetBorders
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             Dim borders As Object = _range.Borders
@@ -455,7 +455,7 @@ Partial Public Class RangeCOM
                 ' A colour of 0 means "leave the current border colour", so black (0) can't be set
                 ' explicitly through this method.
                 If color <> 0 Then borders.Color = color
-                Marshal.ReleaseComObject(borders)
+                ReleaseComObjectInternal(borders)
             End If
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetBorders] 异常: " & ex.Message)

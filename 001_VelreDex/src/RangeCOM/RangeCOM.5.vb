@@ -57,11 +57,11 @@ Partial Public Class RangeCOM
                 rowCount = CInt(rowsObj.Count)
                 colCount = CInt(colsObj.Count)
                 Try
-                    Marshal.ReleaseComObject(colsObj)
+                    ReleaseComObjectInternal(colsObj)
                 Catch
                 End Try
                 Try
-                    Marshal.ReleaseComObject(rowsObj)
+                    ReleaseComObjectInternal(rowsObj)
                 Catch
                 End Try
             Catch ' COM对象获取行列数失败，rowCount/colCount 保持0
@@ -123,7 +123,7 @@ Partial Public Class RangeCOM
                 Dim currentStartRow As Integer = currentRange.Row
                 Dim currentColumns As Object = currentRange.Columns
                 Dim currentColumnCount As Integer = currentColumns.Count
-                Marshal.ReleaseComObject(currentColumns)
+                ReleaseComObjectInternal(currentColumns)
                 ' Positions are recorded for every area, even one whose value read returns Nothing
                 ' and is therefore not added to areaData. The count check below treats such a
                 ' mismatch as non-simple.
@@ -134,7 +134,7 @@ Partial Public Class RangeCOM
                 Else
                     areaArray = currentRange.Value
                 End If
-                Marshal.ReleaseComObject(currentRange)
+                ReleaseComObjectInternal(currentRange)
 
                 If areaArray IsNot Nothing Then
                     If Not TypeOf areaArray Is Array Then
@@ -294,7 +294,7 @@ Partial Public Class RangeCOM
             Return formattedArray
         Finally
             ' Areas is released even when the method returns Nothing early.
-            Marshal.ReleaseComObject(areas)
+            ReleaseComObjectInternal(areas)
         End Try
 
     End Function
@@ -324,7 +324,7 @@ Partial Public Class RangeCOM
                 Else
                     av = areaRange.Value
                 End If
-                Marshal.ReleaseComObject(areaRange)
+                ReleaseComObjectInternal(areaRange)
                 If av Is Nothing Then Continue For
                 If Not TypeOf av Is Array Then
                     Dim sa As Array = Array.CreateInstance(GetType(Object), {1, 1}, {1, 1})
@@ -334,7 +334,7 @@ Partial Public Class RangeCOM
                     areaData.Add(CType(av, Array)) : areaRows.Add(areaStartRow)
                 End If
             Next
-            Marshal.ReleaseComObject(areas)
+            ReleaseComObjectInternal(areas)
             If areaData.Count = 0 Then Return Nothing
             Dim shapeMap As New Dictionary(Of String, List(Of Array))
             Dim shapeKeys As New List(Of String)
@@ -393,6 +393,67 @@ Partial Public Class RangeCOM
         Catch ex As Exception
             Console.WriteLine($"[GetMergedValueByColumns] 异常: {ex.Message}")
             Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Single-area form of GetMergedValueByColumns: colList holds 1-based column positions inside the
+    ''' range; the result is a 0-based (rows, colList.Count) array. A position beyond the range's width
+    ''' leaves that column Nothing.
+    ''' </summary>
+    Private Function GetMergedValueByColumnsSingle(useValue2 As Boolean, colList As List(Of Integer)) As Object
+        Dim va As Object = GetMergedValue(useValue2)
+        If va Is Nothing Then Return Nothing
+        If Not TypeOf va Is Array Then
+            Dim one As Array = Array.CreateInstance(GetType(Object), {1, 1}, {1, 1})
+            one.SetValue(If(va Is DBNull.Value, Nothing, va), 1, 1)
+            va = one
+        End If
+        Dim arr As Array = CType(va, Array)
+        Dim rowCnt As Integer = arr.GetLength(0), colCnt As Integer = arr.GetLength(1)
+        Dim lbr As Integer = arr.GetLowerBound(0), lbc As Integer = arr.GetLowerBound(1)
+        Dim result(rowCnt - 1, colList.Count - 1) As Object
+        For ci As Integer = 0 To colList.Count - 1
+            Dim tc As Integer = colList(ci)
+            If tc < 1 OrElse tc > colCnt Then Continue For
+            For ri As Integer = 0 To rowCnt - 1
+                Dim v = arr.GetValue(lbr + ri, lbc + tc - 1)
+                result(ri, ci) = If(v Is DBNull.Value, Nothing, v)
+            Next
+        Next
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' Column-by-column read for ranges too large for one Value read: returns a 1-based (rowCount, colCount)
+    ''' array like GetMergedValue, DBNull turned into Nothing. Nothing if a column cannot be read.
+    ''' </summary>
+    Private Function ReadRangeByColumns(rng As Object, useValue2 As Boolean, rowCount As Integer, colCount As Integer) As Object
+        Dim result As Array = Array.CreateInstance(GetType(Object), {rowCount, colCount}, {1, 1})
+        Dim cols As Object = Nothing
+        Try
+            cols = rng.Columns
+            For c As Integer = 1 To colCount
+                Dim col As Object = cols.Item(c)
+                Dim cv As Object = If(useValue2, col.Value2, col.Value)
+                ReleaseComObjectInternal(col)
+                If TypeOf cv Is Array Then
+                    Dim ca As Array = CType(cv, Array)
+                    Dim lbr As Integer = ca.GetLowerBound(0), lbc As Integer = ca.GetLowerBound(1)
+                    For r As Integer = 1 To Math.Min(rowCount, ca.GetLength(0))
+                        Dim v = ca.GetValue(lbr + r - 1, lbc)
+                        result.SetValue(If(v Is DBNull.Value, Nothing, v), r, c)
+                    Next
+                ElseIf cv IsNot Nothing AndAlso cv IsNot DBNull.Value Then
+                    result.SetValue(cv, 1, c)
+                End If
+            Next
+            Return result
+        Catch ex As Exception
+            Console.WriteLine($"[ReadRangeByColumns] 异常: {ex.Message}")
+            Return Nothing
+        Finally
+            ReleaseComObjectInternal(cols)
         End Try
     End Function
 
