@@ -147,7 +147,15 @@ Partial Public Class FormMain
     End Function
     ' 文本框原生消息：EM_GETFIRSTVISIBLELINE(206)/EM_LINESCROLL(182)。
     <DllImport("user32.dll", EntryPoint:="SendMessageW")>
+    Private Shared Function EmSendMessageRaw(hWnd As IntPtr, msg As Integer, wParam As Integer, lParam As Integer) As IntPtr
+    End Function
+    ' 无 user32 的运行时（Mono/Linux）：不滚动，按第 0 行处理。
     Private Shared Function EmSendMessage(hWnd As IntPtr, msg As Integer, wParam As Integer, lParam As Integer) As IntPtr
+        Try
+            Return EmSendMessageRaw(hWnd, msg, wParam, lParam)
+        Catch
+            Return IntPtr.Zero
+        End Try
     End Function
     ' 剪贴板当前占用窗口。
     <DllImport("user32.dll", EntryPoint:="GetOpenClipboardWindow")>
