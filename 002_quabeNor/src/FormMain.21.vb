@@ -657,6 +657,8 @@ Partial Public Class FormMain
         Dim regAsmPath = Path.Combine(dotNetDir, "RegAsm.exe")
 
         Log($" RegAsm路径: {regAsmPath}", True)
+        ' Mono 运行时没有 RegAsm/COM 注册：与卸载一致，跳过注册并记下（组件文件已释放到 TargetDir）
+        If Not File.Exists(regAsmPath) AndAlso Type.GetType("Mono.Runtime") IsNot Nothing Then Log(" 本机运行时（Mono）无 RegAsm，COM 注册未做（VelreDex.dll 已释放到目标目录）", True) : Return True
 
         If Not File.Exists(regAsmPath) Then
             Log(" 错误: 未找到RegAsm.exe", True)
