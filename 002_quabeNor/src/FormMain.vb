@@ -83,8 +83,6 @@ Partial Public Class FormMain
     Private _frmResume As Form
     Private _lblResumeText As Label
     Private Const ShowRegAsmGenericWarnings As Boolean = False
-    Public Const TargetDir As String = "C:\.cqxx\xxfile\VelreDex"
-    Private Const OldVB6Dir As String = "C:\.cqxx\"
     Private txtLog As TextBox
     Private btnInstall As Button
     Private btnUninstall As Button
@@ -149,7 +147,15 @@ Partial Public Class FormMain
     End Function
     ' 文本框原生消息：EM_GETFIRSTVISIBLELINE(206)/EM_LINESCROLL(182)。
     <DllImport("user32.dll", EntryPoint:="SendMessageW")>
+    Private Shared Function EmSendMessageRaw(hWnd As IntPtr, msg As Integer, wParam As Integer, lParam As Integer) As IntPtr
+    End Function
+    ' 无 user32 的运行时（Mono/Linux）：不滚动，按第 0 行处理。
     Private Shared Function EmSendMessage(hWnd As IntPtr, msg As Integer, wParam As Integer, lParam As Integer) As IntPtr
+        Try
+            Return EmSendMessageRaw(hWnd, msg, wParam, lParam)
+        Catch
+            Return IntPtr.Zero
+        End Try
     End Function
     ' 剪贴板当前占用窗口。
     <DllImport("user32.dll", EntryPoint:="GetOpenClipboardWindow")>

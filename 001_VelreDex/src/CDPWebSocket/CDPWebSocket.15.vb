@@ -177,7 +177,7 @@ Namespace CDPWebSocket
             Dim foundTargetId As String = Nothing
 
             ' 第一轮：精确匹配（URL规范化后比较是否相等）
-            For Each tab In tabs
+            For Each tab As JToken In tabs
                 Dim id = tab("id").ToString()
                 Dim tabUrl = tab("url").ToString()
                 Dim tabTitle = If(tab("title"), "").ToString()
@@ -215,7 +215,7 @@ Namespace CDPWebSocket
             ' ========== 第二轮：模糊匹配回退（仅完整URL，规范化精确匹配失败时） ==========
             If foundTargetId Is Nothing AndAlso isFullUrl Then
                 DebugLog("精确匹配失败，尝试模糊匹配...")
-                For Each tab In tabs
+                For Each tab As JToken In tabs
                     Dim id = tab("id").ToString()
                     Dim tabUrl = tab("url").ToString()
                     Dim tabTitle = If(tab("title"), "").ToString()
@@ -313,7 +313,7 @@ Namespace CDPWebSocket
                             Dim existingIds As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
                             Try
                                 Dim preListJson = _httpClient.GetStringAsync($"http://127.0.0.1:{_currentPort}/json/list").Result
-                                For Each tab In JArray.Parse(FilterTabSearch(preListJson))
+                                For Each tab As JToken In JArray.Parse(FilterTabSearch(preListJson))
                                     If tab("id") IsNot Nothing Then existingIds.Add(tab("id").ToString())
                                 Next
                             Catch
@@ -332,7 +332,7 @@ Namespace CDPWebSocket
                             Do While DateTime.Now < pollDeadline
                                 Try
                                     Dim postListJson = _httpClient.GetStringAsync($"http://127.0.0.1:{_currentPort}/json/list").Result
-                                    For Each tab In JArray.Parse(FilterTabSearch(postListJson))
+                                    For Each tab As JToken In JArray.Parse(FilterTabSearch(postListJson))
                                         Dim tType = If(tab("type") IsNot Nothing, tab("type").ToString(), "")
                                         Dim tId = If(tab("id") IsNot Nothing, tab("id").ToString(), "")
                                         If tType = "page" AndAlso tId <> "" AndAlso Not existingIds.Contains(tId) Then
@@ -625,7 +625,7 @@ Namespace CDPWebSocket
         ''' </summary>
         ''' <param name="searchAllFrames">是否跨frame搜索，默认True</param>
         ''' <param name="layerIndex">指定弹窗序号，-1表示任意</param>
-        Public Function IsLayerExists(Optional searchAllFrames As Boolean = True, Optional layerIndex As Integer = -1) As Boolean
+        Public Function IsLayerExists(Optional searchAllFrames As Boolean = True, Optional layerIndex As Integer = -1) As Boolean Implements ICDPWebSocket.IsLayerExists
             Try
                 If Not searchAllFrames Then
                     ' With searchAllFrames False only the top document is checked. It tries the id
@@ -652,7 +652,7 @@ Namespace CDPWebSocket
         ''' <summary>
         ''' 等待弹窗出现（跨frame）
         ''' </summary>
-        Public Function WaitLayerDialog(Optional timeoutSeconds As Single = 10, Optional expectedTitle As String = "", Optional preSleepMs As Integer = 100) As Boolean
+        Public Function WaitLayerDialog(Optional timeoutSeconds As Single = 10, Optional expectedTitle As String = "", Optional preSleepMs As Integer = 100) As Boolean Implements ICDPWebSocket.WaitLayerDialog
             ' The stopwatch starts before preSleepMs, so the initial sleep is part of the timeout.
             Dim sw = Stopwatch.StartNew()
             Thread.Sleep(preSleepMs)
@@ -684,7 +684,7 @@ Namespace CDPWebSocket
         ''' <summary>
         ''' 等待弹窗出现（返回详细信息，跨frame）
         ''' </summary>
-        Public Function WaitLayerDialogInfo(Optional timeoutSeconds As Single = 10, Optional expectedTitle As String = "") As String
+        Public Function WaitLayerDialogInfo(Optional timeoutSeconds As Single = 10, Optional expectedTitle As String = "") As String Implements ICDPWebSocket.WaitLayerDialogInfo
             Dim sw = Stopwatch.StartNew()
             Dim title_json As String = JsonConvert.ToString(expectedTitle)
             Try
@@ -732,7 +732,7 @@ Namespace CDPWebSocket
         ''' </summary>
         ''' <param name="context">指定弹窗所在frame上下文（如"top"或"top/frame[0]"），空字符串表示任意</param>
         ''' <param name="layerIndex">弹窗序号，不指定时返回第一个</param>
-        Public Function GetLayerTitle(Optional context As String = "", Optional layerIndex As Integer = -1) As String
+        Public Function GetLayerTitle(Optional context As String = "", Optional layerIndex As Integer = -1) As String Implements ICDPWebSocket.GetLayerTitle
             Try
                 Dim item = FindLayerInContext(context, layerIndex)
                 If item IsNot Nothing Then Return item("title").ToString()

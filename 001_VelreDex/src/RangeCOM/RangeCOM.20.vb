@@ -18,7 +18,7 @@ Partial Public Class RangeCOM
     ''' Gives the range a name in the Names collection, replacing any entry of the same name.
     ''' Failures are logged to the console and Me is still returned so calls can be chained.
     ''' </summary>
-    Public Function SetName(name As String) As RangeCOM
+    Public Function SetName(name As String) As RangeCOM Implements IRangeCOM.SetName
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         If String.IsNullOrEmpty(name) Then Return Me
 
@@ -28,12 +28,12 @@ Partial Public Class RangeCOM
                 Return Me
             End If
             Dim app = workbook.Parent
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(workbook)
+            ReleaseComObjectInternal(workbook)
             If app Is Nothing Then
                 Return Me
             End If
             Dim names = app.Names
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(app)
+            ReleaseComObjectInternal(app)
             If names Is Nothing Then
                 Return Me
             End If
@@ -48,14 +48,14 @@ Partial Public Class RangeCOM
                 Dim old = names.Item(name)
                 If old IsNot Nothing Then
                     old.Delete()
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(old)
+                    ReleaseComObjectInternal(old)
                 End If
             Catch
                 ' ignore
             End Try
 
             names.Add(name, refersTo)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(names)
+            ReleaseComObjectInternal(names)
 
         Catch ex As Exception
             Console.WriteLine("[RangeCOM.SetName] 异常: " & ex.Message)
@@ -66,7 +66,7 @@ Partial Public Class RangeCOM
     ''' <summary>
     ''' Any failure reading Comment counts as having no comment.
     ''' </summary>
-    Public Function HasComment() As Boolean
+    Public Function HasComment() As Boolean Implements IRangeCOM.HasComment
         If _range Is Nothing AndAlso Not EnsureRange() Then Return False
 
         Try
@@ -74,14 +74,14 @@ Partial Public Class RangeCOM
             If comment Is Nothing Then
                 Return False
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(comment)
+            ReleaseComObjectInternal(comment)
             Return True
         Catch
             Return False
         End Try
     End Function
 
-    Public Function GetCommentText() As String
+    Public Function GetCommentText() As String Implements IRangeCOM.GetCommentText
         If _range Is Nothing AndAlso Not EnsureRange() Then Return ""
 
         Try
@@ -90,7 +90,7 @@ Partial Public Class RangeCOM
                 Return ""
             End If
             Dim text = comment.Text()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(comment)
+            ReleaseComObjectInternal(comment)
             If text Is Nothing Then
                 Return ""
             End If
@@ -104,14 +104,14 @@ Partial Public Class RangeCOM
     ''' Any existing comment is deleted first because Range.AddComment fails on a cell that already
     ''' has one.
     ''' </summary>
-    Public Function AddComment(text As String) As RangeCOM
+    Public Function AddComment(text As String) As RangeCOM Implements IRangeCOM.AddComment
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
 
         Try
             Dim old = _range.Comment
             If old IsNot Nothing Then
                 old.Delete()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(old)
+                ReleaseComObjectInternal(old)
             End If
             _range.AddComment(text)
         Catch ex As Exception
@@ -120,7 +120,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function ClearComments() As RangeCOM
+    Public Function ClearComments() As RangeCOM Implements IRangeCOM.ClearComments
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
 
         Try
@@ -134,7 +134,7 @@ Partial Public Class RangeCOM
     ''' <summary>
     ''' Returns 0 when there is no range or on any failure.
     ''' </summary>
-    Public Function GetAreaCount() As Integer
+    Public Function GetAreaCount() As Integer Implements IRangeCOM.GetAreaCount
         If _range Is Nothing AndAlso Not EnsureRange() Then Return 0
 
         Try
@@ -144,7 +144,7 @@ Partial Public Class RangeCOM
             End If
 
             Dim count = Convert.ToInt32(areas.Count)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(areas)
+            ReleaseComObjectInternal(areas)
             Return count
         Catch
             Return 0
@@ -155,7 +155,7 @@ Partial Public Class RangeCOM
     ''' The index is 1-based, as Areas.Item is. Bad input gives an empty wrapper rather than
     ''' Nothing, so callers can chain without null checks.
     ''' </summary>
-    Public Function GetArea(index As Integer) As RangeCOM
+    Public Function GetArea(index As Integer) As RangeCOM Implements IRangeCOM.GetArea
         If _range Is Nothing AndAlso Not EnsureRange() Then Return New RangeCOM(Nothing)
         If index < 1 Then Return New RangeCOM(Nothing)
 
@@ -168,7 +168,7 @@ Partial Public Class RangeCOM
             Dim areaObj = areas.Item(index)
             ' Only the collection is released here. The area object goes on to be held by the new
             ' wrapper.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(areas)
+            ReleaseComObjectInternal(areas)
             Return New RangeCOM(areaObj)
         Catch
             Return New RangeCOM(Nothing)
