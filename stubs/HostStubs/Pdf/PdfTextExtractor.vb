@@ -38,6 +38,11 @@ Namespace iTextSharp.text.pdf.parser
         Private Sub New()
         End Sub
 
+        ''' <summary>Text of page pageNumber (1-based) of reader, ordered by location.</summary>
+        Public Shared Function GetTextFromPage(reader As iTextSharp.text.pdf.PdfReader, pageNumber As Integer) As String
+            Return GetTextFromPage(reader, pageNumber, New LocationTextExtractionStrategy())
+        End Function
+
         ''' <summary>Text of page pageNumber (1-based) of reader, as ordered by strategy.</summary>
         Public Shared Function GetTextFromPage(reader As iTextSharp.text.pdf.PdfReader, pageNumber As Integer, strategy As LocationTextExtractionStrategy) As String
             Dim bytes As Byte()
