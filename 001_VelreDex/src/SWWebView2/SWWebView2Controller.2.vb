@@ -52,6 +52,15 @@ Namespace SWWebView2
 												End Function, Nothing, 180000)
 		End Function
 
+		''' <summary>
+		''' 核心层元素（ISWWebElement）转为控制器的 IJSWebElement 包装器（按其选择器延迟查询）；无选择器时为 Nothing。
+		''' </summary>
+		Private Function AsJsElement(ByVal element As ISWWebElement) As IJSWebElement
+			Dim el = TryCast(element, SWWebElement)
+			If el Is Nothing OrElse String.IsNullOrEmpty(el.Selector) Then Return Nothing
+			Return New SWWebElementJSWrapper(Me, el.Selector)
+		End Function
+
 		Public Function FindElementByName(ByVal baseSelector As String, Optional ByVal searchText As String = "") As IJSWebElement Implements ISWWebView2Controller.FindElementByName
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindElementByName(baseSelector)
@@ -59,21 +68,21 @@ Namespace SWWebView2
 													' Nothing, which If treats as False. Both a null
 													' result and a non-existent match therefore come
 													' back as Nothing.
-													Return If(element?.Exists, element, Nothing)
+													Return If(element?.Exists, AsJsElement(element), Nothing)
 												End Function, Nothing, 180000)
 		End Function
 
 		Public Function FindElementByXpath(ByVal baseSelector As String, Optional ByVal searchText As String = "") As IJSWebElement Implements ISWWebView2Controller.FindElementByXpath
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindElementByXpath(baseSelector)
-													Return If(element?.Exists, element, Nothing)
+													Return If(element?.Exists, AsJsElement(element), Nothing)
 												End Function, Nothing, 180000)
 		End Function
 
 		Public Function FindElementByLinkText(ByVal linkText As String) As IJSWebElement Implements ISWWebView2Controller.FindElementByLinkText
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindElementByLinkText(linkText)
-													Return If(element?.Exists, element, Nothing)
+													Return If(element?.Exists, AsJsElement(element), Nothing)
 												End Function, Nothing, 180000)
 		End Function
 
@@ -81,7 +90,7 @@ Namespace SWWebView2
 		Public Function FindElementByPartialLinkText(ByVal partialLinkText As String) As IJSWebElement Implements ISWWebView2Controller.FindElementByPartialLinkText
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindElementByPartialLinkText(partialLinkText)
-													Return If(element?.Exists, element, Nothing)
+													Return If(element?.Exists, AsJsElement(element), Nothing)
 												End Function, Nothing, 180000)
 		End Function
 
@@ -94,7 +103,7 @@ Namespace SWWebView2
 
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindTextForInput(labelText, baseSelector, index, multi)
-													Return If(element?.Exists, element, Nothing)
+													Return If(element?.Exists, AsJsElement(element), Nothing)
 												End Function, Nothing, 180000)
 		End Function
 
@@ -102,14 +111,14 @@ Namespace SWWebView2
 		Public Function FindTextForButton(Optional ByVal searchText As String = "查询", Optional ByVal baseSelector As String = "body button", Optional ByVal index As Integer = -1, Optional ByVal multi As String = "and或or") As IJSWebElement Implements ISWWebView2Controller.FindTextForButton
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindTextForButton(searchText, baseSelector, index, multi)
-													Return If(element?.Exists, element, Nothing)
+													Return If(element?.Exists, AsJsElement(element), Nothing)
 												End Function, Nothing, 180000)
 		End Function
 
 		Public Function FindTextForOption(Optional ByVal optionText As String = "月", Optional ByVal baseSelector As String = "form[id]", Optional ByVal index As Integer = -1, Optional ByVal labelTag As String = "i") As IJSWebElement Implements ISWWebView2Controller.FindTextForOption
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindTextForOption(optionText, baseSelector, , labelTag)
-													Return If(element?.Exists, element, Nothing)
+													Return If(element?.Exists, AsJsElement(element), Nothing)
 												End Function, Nothing, 180000)
 		End Function
 
@@ -300,7 +309,7 @@ Namespace SWWebView2
 		''' 返回的IJSWebElement对象可以用于后续操作。
 		''' </remarks>
 		Public Function ClickElement(ByVal selector As String, Optional ByVal wait As Boolean = False) As IJSWebElement Implements ISWWebView2Controller.ClickElement
-			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) coreWrapper.ClickElement(selector, wait), Nothing, 180000)
+			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) AsJsElement(coreWrapper.ClickElement(selector, wait)), Nothing, 180000)
 		End Function
 
 		''' <summary>
@@ -400,7 +409,7 @@ Namespace SWWebView2
 		Public Function SetElementValue(ByVal selector As String, ByVal value As String, Optional ByVal IsSendkeys As Boolean = False) As IJSWebElement Implements ISWWebView2Controller.SetElementValue
 			' IsSendkeys is forwarded so the core can choose keystroke input over direct
 			' assignment.
-			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) coreWrapper.SetElementValue(selector, value, IsSendkeys), Nothing, 180000)
+			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) AsJsElement(coreWrapper.SetElementValue(selector, value, IsSendkeys)), Nothing, 180000)
 		End Function
 
 		''' <summary>

@@ -206,7 +206,7 @@ Namespace SWWebView2
                 End If
                 ' Json.NET re-serialises the token, so objects and arrays come back indented
                 ' rather than as the raw text.
-                Return parsed.ToString()  ' 数值/布尔/对象等保持原值
+                Return If(parsed.Type = JTokenType.Boolean, raw, parsed.ToString())  ' 数值/布尔/对象等保持原值
             Catch ex As Exception
                 Log("[Phase2a-Catch] " & ex.GetType().Name & ": " & ex.Message)
                 Return raw  ' 非 JSON 格式原值返回

@@ -363,7 +363,7 @@ Partial Public Class SWWebView2Core
 
             Dim trimmed = script.Trim()
             Dim wrapped As String
-            If IsComplexScript(trimmed) Then
+            If IsComplexScript(trimmed) AndAlso Not trimmed.StartsWith("(function") Then
                 wrapped = $"(function(){{ try{{ {trimmed} }}catch(e){{ return null; }} }})()"
             Else
                 wrapped = $"(function(){{ try{{ return ({trimmed}); }}catch(e){{ return null; }} }})()"

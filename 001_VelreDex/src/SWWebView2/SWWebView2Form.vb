@@ -19,7 +19,7 @@ Namespace SWWebView2
         Private txtUrl As TextBox
         Private tabs As TabControl
         Private _debugButtons As New List(Of Button)
-        Private _initTask As Task
+        Private _initTask As Task(Of Boolean)
         Private _closing As Boolean
         Private _noActivate As Boolean
         Private _loginStatus As Integer   ' 登录链：0 空闲 1 进行中 2 完成 3 失败
@@ -99,13 +99,13 @@ Namespace SWWebView2
             BeginInvoke(New Action(Sub() InitializeAsync()))
         End Sub
 
-        ''' <summary>创建 WebView2 核心、绑定 browser 并打开 StartUrl；重复调用返回同一任务。</summary>
-        Public Function InitializeAsync() As Task
+        ''' <summary>创建 WebView2 核心、绑定 browser 并打开 StartUrl；结果为是否成功，重复调用返回同一任务。</summary>
+        Public Function InitializeAsync() As Task(Of Boolean)
             If _initTask Is Nothing Then _initTask = InitializeCoreAsync()
             Return _initTask
         End Function
 
-        Private Async Function InitializeCoreAsync() As Task
+        Private Async Function InitializeCoreAsync() As Task(Of Boolean)
             Try
                 Dim dataDir = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "SWWebView2", "UserData", If(UserDataSuffix, "Default"))
                 Await wv.EnsureCoreWebView2Async(dataDir)
@@ -115,8 +115,10 @@ Namespace SWWebView2
                 If Not String.IsNullOrEmpty(StartUrl) Then wv.CoreWebView2.Navigate(StartUrl)
                 AddHandler core.NavigationCompleted, Sub(u As String, ok As Boolean) txtUrl.Text = u
                 RaiseEvent WebView2Ready()
+                Return True
             Catch ex As Exception
                 RaiseEvent WebView2InitFailed(ex.Message)
+                Return False
             End Try
         End Function
 

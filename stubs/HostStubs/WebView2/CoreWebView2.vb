@@ -209,15 +209,29 @@ Namespace Microsoft.Web.WebView2.Core
             Return 0
         End Function
 
-        ''' <summary>Runs a script and gives its value as JSON ("null" for undefined or a thrown error).</summary>
+        ''' <summary>Runs a script and gives its value as JSON ("null" for undefined or a thrown error).
+        ''' A DOM node comes back as its DevTools remote object (with objectId), which the callers
+        ''' hand to Runtime.callFunctionOn; other objects and arrays come back as their JSON.</summary>
         Friend Async Function Evaluate(script As String, contextId As Long) As Task(Of String)
-            Dim p As New JObject From {{"expression", script}, {"returnByValue", True}, {"awaitPromise", False}, {"userGesture", True}}
+            Dim p As New JObject From {{"expression", script}, {"returnByValue", False}, {"awaitPromise", False}, {"userGesture", True}}
             If contextId > 0 Then p("contextId") = contextId
             Dim r = Await _ch.Send("Runtime.evaluate", p).ConfigureAwait(False)
             If r("exceptionDetails") IsNot Nothing Then Return "null"
-            Dim res = r("result")
-            If res Is Nothing OrElse res("value") Is Nothing Then Return "null"
-            Return res("value").ToString(Formatting.None)
+            Dim res = TryCast(r("result"), JObject)
+            If res Is Nothing Then Return "null"
+            Select Case CStr(res("type"))
+                Case "string", "number", "boolean"
+                    Return If(res("value") Is Nothing, "null", res("value").ToString(Formatting.None))
+                Case "object"
+                    If CStr(res("subtype")) = "null" OrElse res("objectId") Is Nothing Then Return "null"
+                    If CStr(res("subtype")) = "node" Then Return res.ToString(Formatting.None)
+                    Dim j = Await _ch.Send("Runtime.callFunctionOn", New JObject From {{"objectId", res("objectId")}, {"functionDeclaration", "function(){ return JSON.stringify(this); }"}, {"returnByValue", True}}).ConfigureAwait(False)
+                    Dim _r = _ch.Send("Runtime.releaseObject", New JObject From {{"objectId", res("objectId")}})
+                    Dim v = j.SelectToken("result.value")
+                    Return If(v Is Nothing OrElse v.Type <> JTokenType.String, "null", CStr(v))
+                Case Else
+                    Return "null"
+            End Select
         End Function
 
         Public ReadOnly Property Source As String

@@ -1,0 +1,126 @@
+Imports System.IO
+Imports System.Net
+Imports VelreDex.SWWebView2
+
+''' <summary>One embedded-browser window (SWWebView2Controller on the WebView2 stand-in, Chromium on
+''' port 9444) shared by the tests of EmbeddedBrowserTests; pages come from a small server on
+''' 127.0.0.1. Needs a display (the CI runs under xvfb-run).</summary>
+Public Class EmbeddedBrowserFixture
+    Implements IDisposable
+
+    Public Const PAGE As String =
+        "<html><head><meta charset=""utf-8""><title>Embed Test</title></head><body>" &
+        "<h1 id=""t1"">Hello</h1>" &
+        "<form id=""f1""><input name=""uname"" value=""old""><select name=""city""><option value=""CQ"">重庆</option><option value=""CD"">成都</option></select>" &
+        "<input type=""checkbox"" name=""agree""></form>" &
+        "<table id=""tb1"" style=""width:100%""><thead><tr><th>name</th><th>qty</th></tr></thead>" &
+        "<tbody><tr><td>apple</td><td>5</td></tr><tr><td>pear</td><td>8</td></tr></tbody></table></body></html>"
+
+    Public ReadOnly BaseUrl As String
+    Public ReadOnly Ctrl As SWWebView2Controller
+    Public ReadOnly InitOk As Boolean
+    Private ReadOnly _http As New HttpListener()
+
+    Public Sub New()
+        If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("WEBVIEW2_ADDITIONAL_BROWSER_ARGUMENTS")) Then
+            Environment.SetEnvironmentVariable("WEBVIEW2_ADDITIONAL_BROWSER_ARGUMENTS", "--headless --no-sandbox --disable-gpu --disable-dev-shm-usage")
+        End If
+        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        BaseUrl = "http://127.0.0.1:" & CType(probe.LocalEndpoint, IPEndPoint).Port & "/"
+        probe.Stop()
+        _http.Prefixes.Add(BaseUrl)
+        _http.Start()
+        Dim t As New Threading.Thread(
+            Sub()
+                Try
+                    Do
+                        Dim ctx = _http.GetContext()
+                        Dim body = Text.Encoding.UTF8.GetBytes(If(ctx.Request.Url.AbsolutePath = "/b", "<html><head><title>Page B</title></head><body>B</body></html>", PAGE))
+                        ctx.Response.ContentType = "text/html; charset=utf-8"
+                        ctx.Response.OutputStream.Write(body, 0, body.Length)
+                        ctx.Response.Close()
+                    Loop
+                Catch
+                End Try
+            End Sub)
+        t.IsBackground = True
+        t.Start()
+        Ctrl = New SWWebView2Controller()
+        InitOk = Ctrl.InitializeAndWait(BaseUrl, "Tests", "#tb1", False, 60000, True, "内嵌浏览器（测试）", True)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Ctrl.Dispose()
+        _http.Close()
+    End Sub
+End Class
+
+Public Class EmbeddedBrowserTests
+    Implements IClassFixture(Of EmbeddedBrowserFixture)
+
+    Private ReadOnly F As EmbeddedBrowserFixture
+    Private ReadOnly C As SWWebView2Controller
+
+    Public Sub New(fixture As EmbeddedBrowserFixture)
+        F = fixture
+        C = fixture.Ctrl
+        Assert.True(F.InitOk, "InitializeAndWait: " & C.GetLastError())
+        If Not C.Url().StartsWith(F.BaseUrl) OrElse C.Url().EndsWith("/b") Then Assert.True(C.Navigate(F.BaseUrl), C.GetLastError())
+    End Sub
+
+    <Fact>
+    Public Sub OpenShowAndHideWindow()
+        Assert.True(C.IsReady())
+        C.ShowWindow()
+        Assert.True(C.IsWindowVisible())
+        C.HideWindow()
+        Assert.False(C.IsWindowVisible())
+        C.ShowWindow()
+        Assert.True(C.IsWindowVisible())
+        Assert.Equal("Embed Test", C.Title())
+    End Sub
+
+    <Fact>
+    Public Sub NavigateToAnotherPage()
+        Assert.True(C.Navigate(F.BaseUrl & "b"), C.GetLastError())
+        Assert.EndsWith("/b", C.Url())
+        Assert.Equal("Page B", C.Title())
+    End Sub
+
+    <Fact>
+    Public Sub RunScripts()
+        Assert.Equal("3", C.ExecuteJS("1+2"))
+        Assert.Equal("Hello", C.ExecuteJS("document.getElementById('t1').textContent"))
+        Assert.Equal("", C.ExecuteJS("undefinedName.x"))
+    End Sub
+
+    <Fact>
+    Public Sub ReadAndFillForm()
+        C.SetElementValue("input[name=uname]", "张三")
+        Assert.Equal("张三", C.GetElementValue("input[name=uname]"))
+        Assert.True(C.SelectOption("select[name=city]", "CD"))
+        Assert.Equal("成都", C.GetSelectText("select[name=city]"))
+        Assert.True(C.CheckCheckbox("input[name=agree]"))
+        Assert.True(C.IsCheckboxChecked("input[name=agree]"))
+        Dim json = C.SerializeForm("#f1")
+        Assert.Contains("张三", json)
+        Assert.Contains("CD", json)
+    End Sub
+
+    <Fact>
+    Public Sub ReadTable()
+        Assert.Equal(2, C.GetTableRowCount("#tb1"))
+        Assert.Equal("pear", C.GetTableCellText("#tb1", 1, 0))
+        Assert.Contains("apple", C.SerializeTable("#tb1"))
+    End Sub
+
+    <Fact>
+    Public Sub ToolbarButtonsReachTheHost()
+        C.UI.ClearEvents()
+        For Each name In {"btnLogicCheck", "btnDownloadDoc", "btnExportDec"}
+            Assert.True(C.UI.ClickButton(name))
+            Assert.Equal(name & "_Click", C.UI.PollEventWait(3000))
+        Next
+    End Sub
+End Class
