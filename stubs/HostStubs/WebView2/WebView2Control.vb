@@ -55,8 +55,9 @@ Namespace Microsoft.Web.WebView2.WinForms
             Dim ch = _ch
             Try
                 Dim bmp As Bitmap
-                Using ms As New MemoryStream(Convert.FromBase64String(CStr(p("data"))))
-                    bmp = New Bitmap(ms)
+                ' A copy, so the frame does not depend on the stream it was decoded from.
+                Using ms As New MemoryStream(Convert.FromBase64String(CStr(p("data")))), img = Image.FromStream(ms)
+                    bmp = New Bitmap(img)
                 End Using
                 SyncLock _frameLock
                     _frame?.Dispose()
