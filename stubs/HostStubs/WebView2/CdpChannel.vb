@@ -46,12 +46,13 @@ Namespace Microsoft.Web.WebView2.Core
             End Try
         End Function
 
-        ''' <summary>Starts Chromium on the debug port unless one already answers there. Extra flags
-        ''' come from WEBVIEW2_ADDITIONAL_BROWSER_ARGUMENTS, as with the real runtime.</summary>
-        Private Shared Sub EnsureBrowser(userDataFolder As String)
+        ''' <summary>Starts Chromium on the debug port unless one already answers there (True when it
+        ''' was started now). Extra flags come from WEBVIEW2_ADDITIONAL_BROWSER_ARGUMENTS, as with the
+        ''' real runtime.</summary>
+        Private Shared Function EnsureBrowser(userDataFolder As String) As Boolean
             SyncLock _procLock
                 _users += 1
-                If BrowserUp() Then Return
+                If BrowserUp() Then Return False
                 Dim exe = If(File.Exists("/usr/bin/chromium"), "/usr/bin/chromium", "chromium")
                 If String.IsNullOrEmpty(userDataFolder) Then userDataFolder = Path.Combine(Path.GetTempPath(), "WebView2StandIn", "UserData")
                 Directory.CreateDirectory(userDataFolder)
@@ -68,8 +69,9 @@ Namespace Microsoft.Web.WebView2.Core
                     If sw.ElapsedMilliseconds > 20000 Then Throw New TimeoutException("Chromium did not open port " & DebugPort)
                     Thread.Sleep(100)
                 Loop
+                Return True
             End SyncLock
-        End Sub
+        End Function
 
         Private Shared Sub ReleaseBrowser()
             SyncLock _procLock
@@ -84,11 +86,14 @@ Namespace Microsoft.Web.WebView2.Core
             End SyncLock
         End Sub
 
-        ''' <summary>Opens a new page in the Chromium child and connects to it (blocking).</summary>
+        ''' <summary>Connects to the page of a Chromium child started now, or opens a new page in one
+        ''' already running (blocking).</summary>
         Friend Sub New(userDataFolder As String)
-            EnsureBrowser(userDataFolder)
+            Dim started = EnsureBrowser(userDataFolder)
             Try
-                Dim info = JObject.Parse(HttpText(BaseUrl & "/json/new?about:blank", "PUT"))
+                Dim info As JObject = Nothing
+                If started Then info = JArray.Parse(HttpText(BaseUrl & "/json/list", "GET")).OfType(Of JObject)().FirstOrDefault(Function(t) CStr(t("type")) = "page")
+                If info Is Nothing Then info = JObject.Parse(HttpText(BaseUrl & "/json/new?about:blank", "PUT"))
                 TargetId = CStr(info("id"))
                 _ws = New WebSocket4Net.WebSocket(CStr(info("webSocketDebuggerUrl")))
                 Dim opened As New ManualResetEventSlim(False)
