@@ -61,6 +61,13 @@ Namespace Microsoft.Web.WebView2.Core
                            Environment.GetEnvironmentVariable("WEBVIEW2_ADDITIONAL_BROWSER_ARGUMENTS") & " about:blank"
                 Dim psi As New ProcessStartInfo(exe, args) With {.UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True}
                 _proc = Process.Start(psi)
+                Dim launched = _proc
+                AddHandler AppDomain.CurrentDomain.ProcessExit, Sub(o, e)
+                                                                    Try
+                                                                        If Not launched.HasExited Then launched.Kill()
+                                                                    Catch
+                                                                    End Try
+                                                                End Sub
                 _proc.BeginErrorReadLine()
                 _proc.BeginOutputReadLine()
                 Dim sw = Stopwatch.StartNew()
