@@ -14,7 +14,9 @@ Public Class EmbeddedBrowserFixture
         "<form id=""f1""><input name=""uname"" value=""old""><select name=""city""><option value=""CQ"">重庆</option><option value=""CD"">成都</option></select>" &
         "<input type=""checkbox"" name=""agree""></form>" &
         "<table id=""tb1"" style=""width:100%""><thead><tr><th>name</th><th>qty</th></tr></thead>" &
-        "<tbody><tr><td>apple</td><td>5</td></tr><tr><td>pear</td><td>8</td></tr></tbody></table></body></html>"
+        "<tbody><tr><td>apple</td><td>5</td></tr><tr><td>pear</td><td>8</td></tr></tbody></table>" &
+        "<iframe name=""inner"" src=""/f"" style=""width:400px;height:80px""></iframe></body></html>"
+    Public Const FRAME As String = "<html><head><meta charset=""utf-8""><title>Frame F</title></head><body><input id=""fin"" value=""in-frame""></body></html>"
 
     Public ReadOnly BaseUrl As String
     Public ReadOnly Ctrl As SWWebView2Controller
@@ -36,7 +38,8 @@ Public Class EmbeddedBrowserFixture
                 Try
                     Do
                         Dim ctx = _http.GetContext()
-                        Dim body = Text.Encoding.UTF8.GetBytes(If(ctx.Request.Url.AbsolutePath = "/b", "<html><head><title>Page B</title></head><body>B</body></html>", PAGE))
+                        Dim p = ctx.Request.Url.AbsolutePath
+                        Dim body = Text.Encoding.UTF8.GetBytes(If(p = "/b", "<html><head><title>Page B</title></head><body>B</body></html>", If(p = "/f", FRAME, PAGE)))
                         ctx.Response.ContentType = "text/html; charset=utf-8"
                         ctx.Response.OutputStream.Write(body, 0, body.Length)
                         ctx.Response.Close()
@@ -113,6 +116,18 @@ Public Class EmbeddedBrowserTests
         Assert.Equal(2, C.GetTableRowCount("#tb1"))
         Assert.Equal("pear", C.GetTableCellText("#tb1", 1, 0))
         Assert.Contains("apple", C.SerializeTable("#tb1"))
+    End Sub
+
+    <Fact>
+    Public Sub WorkInsideAnIframe()
+        Assert.True(C.SwitchToFrame(False, "iframe[name]:not([style*=""display: none""])"), C.GetLastError())
+        Try
+            Assert.True(C.IsInFrame())
+            Assert.Equal("in-frame", C.GetElementValue("#fin"))
+        Finally
+            C.SwitchToDocument()
+        End Try
+        Assert.Equal("Hello", C.ExecuteJS("document.getElementById('t1').textContent"))
     End Sub
 
     <Fact>

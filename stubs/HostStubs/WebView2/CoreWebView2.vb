@@ -141,6 +141,15 @@ Namespace Microsoft.Web.WebView2.Core
                     If fr("parentId") Is Nothing Then
                         _mainFrameId = id
                         _source = CStr(fr("url"))
+                        ' A new top document ends every frame of the old one.
+                        Dim gone As List(Of CoreWebView2Frame)
+                        SyncLock _frames
+                            gone = _frames.Values.ToList()
+                            _frames.Clear()
+                        End SyncLock
+                        For Each g In gone
+                            OnUi(Sub() g.RaiseDestroyed())
+                        Next
                     Else
                         Dim created As CoreWebView2Frame = Nothing
                         SyncLock _frames
