@@ -50,7 +50,8 @@ Public Class EmbeddedBrowserFixture
         t.IsBackground = True
         t.Start()
         Ctrl = New SWWebView2Controller()
-        InitOk = Ctrl.InitializeAndWait(BaseUrl, "Tests", "#tb1", False, 60000, True, "内嵌浏览器（测试）", True)
+        ' Hidden at start, as the program opens it; ShowWindow reveals it.
+        InitOk = Ctrl.InitializeAndWait(BaseUrl, "Tests", "#tb1", False, 60000, True, "内嵌浏览器（测试）", False)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -76,6 +77,7 @@ Public Class EmbeddedBrowserTests
     Public Sub OpenShowAndHideWindow()
         Assert.True(C.IsReady())
         C.ShowWindow()
+        C.BringToFront()
         Assert.True(C.IsWindowVisible())
         C.HideWindow()
         Assert.False(C.IsWindowVisible())
@@ -132,6 +134,7 @@ Public Class EmbeddedBrowserTests
 
     <Fact>
     Public Sub ToolbarButtonsReachTheHost()
+        C.ShowWindow()
         C.UI.ClearEvents()
         For Each name In {"btnLogicCheck", "btnDownloadDoc", "btnExportDec"}
             Assert.True(C.UI.ClickButton(name))
