@@ -1,5 +1,5 @@
 ' Stand-in for Scripting.Dictionary of the Microsoft Scripting Runtime (scrrun.dll, a Windows COM library): JsonCOM builds and reads it early-bound, DictionaryCOM gets it from CreateObject("Scripting.Dictionary"); only the members they and their callers use.
-Namespace Global.Scripting
+Namespace Scripting
     ''' <summary>
     ''' Keys stay in the order they were added; Keys() and Items() return zero-based arrays. Keys are
     ''' compared as objects (binary compare), so 1 and "1" are two keys.
