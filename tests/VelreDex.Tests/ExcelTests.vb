@@ -213,7 +213,7 @@ Public Class ExcelTests
     Public Sub CustomsFilterForm_FiltersAndExports()
         Using f As New Global.VelreDex.Forms.Customs.CustomsFilterForm()
             f.LoadFromArray(People)
-            f.SetFilterCriteria(1, "北京")
+            f.SetFilterCriteria(2, "北京")
             f.ApplyFilter()
             Dim rows = CType(f.ExportToArray(False), Array)
             Assert.Equal(1, rows.GetLength(0))
@@ -240,8 +240,12 @@ Public Class ExcelTests
 
     <Fact>
     Public Sub TestMode_TestExcelData()
-        Book("自动化助手.xlsx", "合并导出数据", People)
-        Book("测试.xlsx", "数据", People)
+        Dim wide = T2({
+            New Object() {"序号", "海关编号", "统一编号", "商品名称", "数量", "单价"},
+            New Object() {1, "222220000000000001", "I100", "螺丝", 10, 1.5},
+            New Object() {2, "222220000000000002", "I200", "螺母", 20, 0.5}})
+        Book("自动化助手.xlsx", "合并导出数据", wide)
+        Book("测试.xlsx", "数据", wide, "备用", wide)
         SelfCheck.AssertNoFail(SelfCheck.RunMain(AddressOf Global.VelreDex.TestMode.TestExcelData.Main))
     End Sub
 End Class
