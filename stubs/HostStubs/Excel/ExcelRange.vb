@@ -262,9 +262,9 @@ Namespace HostStubs.Excel
             If A.Rows = 1 AndAlso A.Cols = 1 Then Return ReadCell(A.R1, A.C1, asValue2)
             If CLng(A.Rows) * A.Cols > 20000000L Then Throw New COMException("内存不足：区域过大")
             Dim arr = Array.CreateInstance(GetType(Object), {A.Rows, A.Cols}, {1, 1})
-            For Each kv In Sheet.CellMap
+            For Each kv In Sheet.CellsIn(A)
                 Dim kr = Worksheet.KeyRow(kv.Key), kc = Worksheet.KeyCol(kv.Key)
-                If A.Contains(kr, kc) AndAlso kv.Value.Value IsNot Nothing Then arr.SetValue(ReadCell(kr, kc, asValue2), kr - A.R1 + 1, kc - A.C1 + 1)
+                If kv.Value.Value IsNot Nothing Then arr.SetValue(ReadCell(kr, kc, asValue2), kr - A.R1 + 1, kc - A.C1 + 1)
             Next
             Return arr
         End Function
@@ -630,14 +630,15 @@ Namespace HostStubs.Excel
         Private Shared _lastLookIn As Integer = -4123, _lastLookAt As Integer = 2, _lastOrder As Integer = 1
         Private Shared _lastMatchCase As Boolean = False
 
-        ''' <summary>Cells of this range in search order (by rows, or by columns), one list per area.</summary>
-        Private Function OrderedCandidates(byColumns As Boolean) As List(Of Integer())
+        ''' <summary>Cells of this range that hold something (value, formula or comment), optionally only those
+        ''' keep accepts, in search order (by rows, or by columns), area by area.</summary>
+        Private Function OrderedCandidates(byColumns As Boolean, Optional keep As Func(Of Integer, Integer, Boolean) = Nothing) As List(Of Integer())
             Dim list As New List(Of Integer())
             For Each x In AreaList
                 Dim part As New List(Of Integer())
-                For Each kv In Sheet.CellMap
+                For Each kv In Sheet.CellsIn(x)
                     Dim kr = Worksheet.KeyRow(kv.Key), kc = Worksheet.KeyCol(kv.Key)
-                    If x.Contains(kr, kc) AndAlso (Not kv.Value.IsBlank OrElse kv.Value.Comment IsNot Nothing) Then part.Add({kr, kc})
+                    If (Not kv.Value.IsBlank OrElse kv.Value.Comment IsNot Nothing) AndAlso (keep Is Nothing OrElse keep(kr, kc)) Then part.Add({kr, kc})
                 Next
                 If byColumns Then
                     part.Sort(Function(p, q) If(p(1) <> q(1), p(1).CompareTo(q(1)), p(0).CompareTo(q(0))))
@@ -681,25 +682,40 @@ Namespace HostStubs.Excel
 
         Private Function Search(what As String, after As Object, lookIn As Integer, lookAt As Integer, order As Integer, direction As Integer, matchCase As Boolean) As Range
             Dim rx = WildcardRegex(what, lookAt = 1, matchCase)
-            Dim cand = OrderedCandidates(order = 2)
             Dim ar As Integer = A.R1, ac As Integer = A.C1
             If TypeOf after Is Range Then ar = DirectCast(after, Range).Row : ac = DirectCast(after, Range).Column
-            Dim before = Function(p As Integer()) If(order = 2, p(1) < ac OrElse (p(1) = ac AndAlso p(0) < ar), p(0) < ar OrElse (p(0) = ar AndAlso p(1) < ac))
-            Dim isAfter = Function(p As Integer()) Not before(p) AndAlso Not (p(0) = ar AndAlso p(1) = ac)
-            Dim seq As New List(Of Integer())
-            If direction = 2 Then
-                seq.AddRange(cand.Where(Function(p) before(p)).Reverse())
-                seq.AddRange(cand.Where(Function(p) isAfter(p)).Reverse())
-            Else
-                seq.AddRange(cand.Where(Function(p) isAfter(p)))
-                seq.AddRange(cand.Where(Function(p) before(p)))
-            End If
-            seq.AddRange(cand.Where(Function(p) p(0) = ar AndAlso p(1) = ac))
-            For Each p In seq
-                Dim t = SearchText(p(0), p(1), lookIn)
-                If t IsNot Nothing AndAlso rx.IsMatch(t) Then Return Make(New Area(p(0), p(1), p(0), p(1)))
+            ' Search order as one number: area, then row then column (by rows) or column then row (by columns).
+            Dim keyOf = Function(ai As Integer, r As Integer, c As Integer) As Long
+                            Return CLng(ai) * (1L << 40) + If(order = 2, CLng(c) * (1L << 21) + r, CLng(r) * (1L << 15) + c)
+                        End Function
+            Dim afterArea = AreaList.FindIndex(Function(x) x.Contains(ar, ac))
+            Dim kAfter = keyOf(Math.Max(afterArea, 0), ar, ac)
+            Dim prev = direction = 2
+            ' Cells past After in the search direction come first; the rest follow on wrapping, After itself last.
+            Dim better = Function(x As Long, y As Long) If(prev, x > y, x < y)
+            Dim bestA, bestB As Long
+            Dim cellA As Integer() = Nothing, cellB As Integer() = Nothing
+            For ai = 0 To AreaList.Count - 1
+                Dim cells = Sheet.CellsIn(AreaList(ai)).ToList()
+                If prev Then cells.Reverse()
+                For Each kv In cells
+                    Dim r = Worksheet.KeyRow(kv.Key), c = Worksheet.KeyCol(kv.Key)
+                    Dim k = keyOf(ai, r, c)
+                    Dim inA = If(prev, k < kAfter, k > kAfter)
+                    Dim adj = If(Not inA AndAlso k = kAfter, If(prev, Long.MinValue, Long.MaxValue), k)
+                    If inA Then
+                        If cellA IsNot Nothing AndAlso Not better(adj, bestA) Then Continue For
+                    ElseIf cellA IsNot Nothing OrElse (cellB IsNot Nothing AndAlso Not better(adj, bestB)) Then
+                        Continue For
+                    End If
+                    Dim t = SearchText(r, c, lookIn)
+                    If t Is Nothing OrElse Not rx.IsMatch(t) Then Continue For
+                    If inA Then bestA = adj : cellA = {r, c} Else bestB = adj : cellB = {r, c}
+                Next
             Next
-            Return Nothing
+            Dim hit = If(cellA, cellB)
+            If hit Is Nothing Then Return Nothing
+            Return Make(New Area(hit(0), hit(1), hit(0), hit(1)))
         End Function
 
         ''' <summary>

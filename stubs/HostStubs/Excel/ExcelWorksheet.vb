@@ -214,6 +214,24 @@ Namespace HostStubs.Excel
             Return cell
         End Function
 
+        ''' <summary>The stored cells inside an area: looked up cell by cell when the area is smaller than the store,
+        ''' else found by walking the store (so reading a small range costs in proportion to its size).</summary>
+        Friend Iterator Function CellsIn(a As Area) As IEnumerable(Of KeyValuePair(Of Long, Cell))
+            If CLng(a.Rows) * a.Cols <= CellMap.Count Then
+                For r = a.R1 To a.R2
+                    For c = a.C1 To a.C2
+                        Dim k = Key(r, c)
+                        Dim cell As Cell = Nothing
+                        If CellMap.TryGetValue(k, cell) Then Yield New KeyValuePair(Of Long, Cell)(k, cell)
+                    Next
+                Next
+            Else
+                For Each kv In CellMap.ToList()
+                    If a.Contains(KeyRow(kv.Key), KeyCol(kv.Key)) Then Yield kv
+                Next
+            End If
+        End Function
+
         Friend Function IsBlank(r As Integer, c As Integer) As Boolean
             Dim cell = GetCell(r, c)
             Return cell Is Nothing OrElse cell.IsBlank
