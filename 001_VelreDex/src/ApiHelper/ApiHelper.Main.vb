@@ -189,8 +189,13 @@ Namespace ApiHelper
             _licenseValidated = ok
             _licenseCacheTime = Date.Now
             _isValid = ok
-            If Not ok Then _lastErrorMsg = "授权验证未通过" & If(status IsNot Nothing AndAlso status.Exists("msg"), "：" & CStr(status("msg")), "")
+            If Not ok Then _lastErrorMsg = RefusalText(If(status IsNot Nothing AndAlso status.Exists("msg"), CStr(status("msg")), ""))
         End Sub
+
+        Private Shared Function RefusalText(msg As String) As String
+            If msg.StartsWith("授权验证未通过") Then Return msg
+            Return "授权验证未通过" & If(msg <> "", "：" & msg, "")
+        End Function
 
         Public Function CheckLicenseFast(Optional appName As String = "", Optional listMode As Integer = 0, Optional ieFlag As Integer = 0, Optional forceRefresh As Boolean = False, Optional sw As Boolean = True) As Boolean Implements IApiHelper.CheckLicenseFast
             Try
@@ -205,7 +210,7 @@ Namespace ApiHelper
                             Dim age = (DateTime.Now - cached.Item3).TotalSeconds
                             If age < If(cached.Item1, LICENSE_OK_SECONDS, LICENSE_FAIL_SECONDS) Then
                                 _isValid = cached.Item1
-                                If Not cached.Item1 Then _lastErrorMsg = "授权验证未通过：" & cached.Item2
+                                If Not cached.Item1 Then _lastErrorMsg = RefusalText(cached.Item2)
                                 Return cached.Item1
                             End If
                         End If

@@ -16,7 +16,8 @@ Public Module TestFsoData
         PassIf(ver.Contains("FsoOp"), passCount, failCount, "版本号含FsoOp标记")
 
         ' 准备测试目录
-        Dim root As String = Path.Combine("D:\", "FsoOpTest_" & Now.ToString("yyyyMMddHHmmss"))
+        ' VELREDEX_TEST_ROOT, when set, stands in for D:\ (a machine without a D: drive).
+        Dim root As String = Path.Combine(If(Environment.GetEnvironmentVariable("VELREDEX_TEST_ROOT"), "D:\"), "FsoOpTest_" & Now.ToString("yyyyMMddHHmmss"))
         ' The folder name is stamped to the second, so each run starts empty. The exact counts
         ' below depend on that.
         fso.FsoOp(root, "makedirs", Nothing, Nothing, "")

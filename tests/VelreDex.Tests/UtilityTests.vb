@@ -1,0 +1,382 @@
+Imports System.IO
+Imports System.Net
+Imports System.Text
+Imports System.Threading
+Imports System.Security.Cryptography
+Imports System.Security.Cryptography.X509Certificates
+
+''' <summary>
+''' Utilities part: files, forms cache, menus, themes, PDF, push, database, web API and licence, DeepSeek,
+''' UKey signer. Each job once through the library's own classes, then the rules and error paths they rest on.
+''' </summary>
+Public Class UtilityTests
+
+    ' ---------- helpers ----------
+
+    Private Shared Function TempDir() As String
+        Dim d = Path.Combine(Path.GetTempPath(), "velredex-util-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(d)
+        Return d
+    End Function
+
+    ''' <summary>A port on 127.0.0.1 that nothing listens on.</summary>
+    Private Shared Function ClosedPort() As Integer
+        Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim p = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return p
+    End Function
+
+    ''' <summary>Small HTTP receiver on 127.0.0.1: records each request body and answers with the given status and text.</summary>
+    Private Class Receiver
+        Implements IDisposable
+        Private ReadOnly _l As New HttpListener()
+        Public ReadOnly Url As String
+        Public ReadOnly Bodies As New List(Of String)
+        Public ReadOnly Paths As New List(Of String)
+        Public Answer As String = "{""ok"":true}"
+        Public Status As Integer = 200
+
+        Public Sub New(Optional port As Integer = 0)
+            If port = 0 Then port = ClosedPort()
+            Url = "http://127.0.0.1:" & port & "/"
+            _l.Prefixes.Add(Url)
+            _l.Start()
+            Dim t As New Thread(Sub()
+                                    While _l.IsListening
+                                        Try
+                                            Dim ctx = _l.GetContext()
+                                            Using r As New StreamReader(ctx.Request.InputStream, Encoding.UTF8)
+                                                SyncLock Bodies
+                                                    Bodies.Add(r.ReadToEnd())
+                                                    Paths.Add(ctx.Request.Url.AbsolutePath)
+                                                End SyncLock
+                                            End Using
+                                            Dim b = Encoding.UTF8.GetBytes(Answer)
+                                            ctx.Response.StatusCode = Status
+                                            ctx.Response.OutputStream.Write(b, 0, b.Length)
+                                            ctx.Response.Close()
+                                        Catch
+                                            Return
+                                        End Try
+                                    End While
+                                End Sub) With {.IsBackground = True}
+            t.Start()
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Try
+                _l.Stop()
+                _l.Close()
+            Catch
+            End Try
+        End Sub
+    End Class
+
+    Private Shared Function MakePdf(path As String, ParamArray pages As String()) As String
+        Using fs As New FileStream(path, FileMode.Create)
+            Dim doc As New iTextSharp.text.Document()
+            iTextSharp.text.pdf.PdfWriter.GetInstance(doc, fs)
+            doc.Open()
+            For i = 0 To pages.Length - 1
+                If i > 0 Then doc.NewPage()
+                doc.Add(New iTextSharp.text.Paragraph(pages(i)))
+            Next
+            doc.Close()
+        End Using
+        Return path
+    End Function
+
+    Private Shared Sub RunSta(body As Action)
+        Dim err As Exception = Nothing
+        Dim t As New Thread(Sub()
+                                Try
+                                    body()
+                                Catch ex As Exception
+                                    err = ex
+                                End Try
+                            End Sub)
+        t.SetApartmentState(ApartmentState.STA)
+        t.Start()
+        t.Join()
+        If err IsNot Nothing Then Throw New Exception(err.Message, err)
+    End Sub
+
+    ' ---------- files ----------
+
+    <Fact>
+    Public Sub Files_SplitFileCutsSourceIntoOverlappingParts()
+        Dim d = TempDir()
+        Dim src = Path.Combine(d, "Big.vb")
+        File.WriteAllLines(src, Enumerable.Range(1, 250).Select(Function(i) "line " & i))
+        Dim fso As New FileSystemCOM.FileSystemCOM()
+        Dim parts = fso.SplitFile(src, "", Path.Combine(d, "out"), 10, 100)
+        Assert.True(parts.Count >= 3, "parts: " & parts.Count)
+        Dim texts = Directory.GetFiles(Path.Combine(d, "out")).OrderBy(Function(f) f).Select(Function(f) File.ReadAllText(f)).ToList()
+        Assert.StartsWith("line 1", texts(0).TrimStart())
+        Assert.Contains("line 250", texts.Last())
+    End Sub
+
+    <Fact>
+    Public Sub Files_RenameFilesChangesMatchingNamesOnly()
+        Dim d = TempDir()
+        File.WriteAllText(Path.Combine(d, "a.vb"), "x")
+        File.WriteAllText(Path.Combine(d, "b.cs"), "y")
+        Dim fso As New FileSystemCOM.FileSystemCOM()
+        fso.RenameFiles(d)
+        Assert.True(File.Exists(Path.Combine(d, "a.txt")))
+        Assert.True(File.Exists(Path.Combine(d, "b.cs")))
+    End Sub
+
+    <Fact>
+    Public Sub Files_SelfCheck()
+        Dim root = TempDir()
+        Environment.SetEnvironmentVariable("VELREDEX_TEST_ROOT", root)
+        SelfCheck.AssertNoFail(SelfCheck.RunMain(AddressOf TestMode.TestFsoData.main))
+    End Sub
+
+    ' ---------- themes, menus, forms cache ----------
+
+    <Fact>
+    Public Sub Themes_SelfCheck()
+        SelfCheck.AssertNoFail(SelfCheck.RunMain(AddressOf TestMode.TestThemeMgr.Main))
+    End Sub
+
+    <SkippableFact>
+    Public Sub Menus_SelfCheck()
+        Skip.If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")), "MenuCOM needs a display: run under xvfb-run")
+        Dim output As String = ""
+        RunSta(Sub() output = SelfCheck.RunMain(AddressOf TestMode.TestMenuCom.Main))
+        SelfCheck.AssertNoFail(output)
+    End Sub
+
+    ' ---------- PDF ----------
+
+    <Fact>
+    Public Sub Pdf_MergeSplitWatermarkExtract()
+        Dim d = TempDir()
+        Dim a = MakePdf(Path.Combine(d, "a.pdf"), "Alpha page one", "Alpha page two")
+        Dim b = MakePdf(Path.Combine(d, "b.pdf"), "Bravo page")
+        Dim pdf As New PdfHelper.PdfHelper()
+        Dim merged = Path.Combine(d, "merged.pdf")
+        Assert.True(pdf.MergePdfs(merged, New String() {a, b}))
+        Assert.Equal(3, pdf.GetPageCount(merged))
+
+        Dim parts = pdf.SplitPdf(merged, Path.Combine(d, "split"), "2-3")
+        Assert.Equal(2, parts.Count)
+        Assert.Equal("Alpha page two", CStr(pdf.ExtractText(CStr(parts(0)))(0)).Trim())
+
+        Assert.True(pdf.AddTextWatermarkSimple(merged, "WMARK"))
+        Dim text = pdf.ExtractText(merged)
+        Assert.Equal(3, text.Count)
+        Assert.Contains("Bravo page", CStr(text(2)))
+        Assert.Contains("WMARK", CStr(text(0)).Replace(" ", "").Replace(vbLf, ""))
+    End Sub
+
+    <Fact>
+    Public Sub Pdf_MissingInputIsRefusedBeforeAnyOutput()
+        Dim d = TempDir()
+        Dim pdf As New PdfHelper.PdfHelper()
+        Dim outPath = Path.Combine(d, "m.pdf")
+        Assert.Throws(Of FileNotFoundException)(Function() pdf.MergePdfs(outPath, New String() {MakePdf(Path.Combine(d, "a.pdf"), "x"), Path.Combine(d, "none.pdf")}))
+        Assert.False(File.Exists(outPath))
+    End Sub
+
+    ' ---------- push ----------
+
+    <Fact>
+    Public Sub Push_SendsToReceiverAndQueuesWhenItIsDown()
+        Dim port = ClosedPort()
+        Dim profile = "t" & Guid.NewGuid().ToString("N")
+        Dim push As New PushCOM.PushCOM()
+        Assert.True(push.SavePushConfig(profile, "http://127.0.0.1:" & port & "/in", "{}"))
+        Dim json = "{""entryId"":""" & Guid.NewGuid().ToString("N") & """,""v"":1}"
+
+        ' receiver down: the push fails and waits in the queue
+        Dim r1 = Newtonsoft.Json.Linq.JObject.Parse(push.PushJson(json, profile))
+        Assert.False(CBool(r1("success")))
+        Assert.Equal(1, push.PendingCount(profile))
+
+        ' receiver up: the retry delivers it and empties the queue; a second push is a duplicate
+        Using rcv As New Receiver(port)
+            Dim r2 = Newtonsoft.Json.Linq.JObject.Parse(push.RetryPending(CStr(r1("pushId"))))
+            Assert.True(CBool(r2("success")), r2.ToString())
+            Assert.Equal(0, push.PendingCount(profile))
+            Assert.Equal(json, rcv.Bodies.Single())
+            push.PushJson(json, profile)
+            Assert.Single(rcv.Bodies)
+        End Using
+        push.DeletePushConfig(profile)
+    End Sub
+
+    ' ---------- database ----------
+
+    Private Shared ReadOnly MySqlSocket As String =
+        If(Environment.GetEnvironmentVariable("VELREDEX_TEST_MYSQL"), "Server=/run/mysqld/mysqld.sock;Protocol=unix;Uid=root;SslMode=None")
+
+    <SkippableFact>
+    Public Sub Database_WritesAccessLogAndReadsItBack()
+        Dim db As New DatebaseCOM.DatabaseCOM()
+        Skip.IfNot(db.ConnectToDB(MySqlSocket), "MariaDB not reachable (" & MySqlSocket & "): " & db.LastError)
+        Assert.True(db.ExecuteNonQuery("CREATE DATABASE IF NOT EXISTS velredex_util_test") >= 0, db.LastError)
+        db.Disconnect()
+        Dim cs = MySqlSocket & ";Database=velredex_util_test"
+        Assert.True(db.ConnectToDB(cs), db.LastError)
+        db.ExecuteNonQuery("CREATE TABLE IF NOT EXISTS accesslog (id INT AUTO_INCREMENT PRIMARY KEY, 网卡地址 VARCHAR(64), 备注 VARCHAR(200))")
+        Dim mark = Guid.NewGuid().ToString("N")
+        Assert.Equal(1, db.ExecuteNonQuery("INSERT INTO accesslog (网卡地址, 备注) VALUES ('AA', '" & mark & "')"))
+        Dim rows = db.ExecuteQueryAsList("SELECT 网卡地址, 备注 FROM accesslog WHERE 备注 = '" & mark & "'")
+        Assert.Equal(1, rows.Count)
+        Assert.Equal("AA", CStr(CType(rows(0), DictionaryCOM.DictionaryCOM)("网卡地址")))
+        Assert.True(db.ConnectToDB(cs))
+        Dim arr = CType(db.ExecuteQuery("SELECT 备注 FROM accesslog WHERE 备注 = '" & mark & "'", True), String(,))
+        Assert.Equal("备注", arr(0, 0))
+        Assert.Equal(mark, arr(1, 0))
+    End Sub
+
+    <Fact>
+    Public Sub Database_WritesOutsideLogTablesAreRefused()
+        Dim db As New DatebaseCOM.DatabaseCOM()
+        Assert.True(db.CheckNetworkAndConditions("SELECT * FROM param"))
+        Assert.True(db.CheckNetworkAndConditions("insert into write_checking (a) values (1)"))
+        Assert.True(db.CheckNetworkAndConditions("UPDATE accesslog SET a = 1"))
+        Assert.False(db.CheckNetworkAndConditions("DELETE FROM param"))
+        Assert.False(db.CheckNetworkAndConditions("  update mac set a = 1"))
+    End Sub
+
+    ' ---------- web API and licence ----------
+
+    <Fact>
+    Public Sub WebApi_GetRecordPostsCrudQueryAndParsesAnswer()
+        Using rcv As New Receiver()
+            rcv.Answer = "{""id"":""7"",""参数值"":""abc""}"
+            Dim client As New VelreDex.WebApiClient(rcv.Url & "lw")
+            Dim cond As New DictionaryCOM.DictionaryCOM()
+            cond.Add("参数名称", "k1", False)
+            Dim rec = client.GetRecord("param", cond, "参数值", 1)
+            Assert.Equal("abc", CStr(rec("参数值")))
+            Assert.Equal("/lw/CRUD.php", rcv.Paths.Single())
+            Dim body = Uri.UnescapeDataString(rcv.Bodies.Single())
+            Assert.Contains("mode=2", body)
+            Assert.Contains("table=param", body)
+            Assert.Contains("conditions[参数名称]=k1", body)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Licence_UnreachableServerRefusesEveryCheck()
+        Dim api As New ApiHelper.ApiHelper()
+        api.Init("http://127.0.0.1:" & ClosedPort() & "/lw/", "昕熙报关助手")
+        Assert.False(api.CheckLicenseFast("昕熙报关助手", 0, 0, True, True))
+        Assert.Contains("授权验证未通过", api.GetLastError())
+        Dim status = api.CheckLicenseStatus("昕熙报关助手", True, True, True)
+        Assert.False(CBool(status("is_valid")))
+        Assert.False(api.EnsureValidated())
+        Assert.False(ApiHelper.ApiHelper._isValid)
+    End Sub
+
+    <Fact>
+    Public Sub Licence_RefusalStopsEveryGuardedCall()
+        Using rcv As New Receiver()
+            rcv.Answer = "1.1 未授权 异常"
+            Dim api As New ApiHelper.ApiHelper()
+            api.Init(rcv.Url & "lw/", "加工贸易软件")
+            Assert.False(api.CheckLicenseFast("加工贸易软件", 0, 0, True, True))
+            Dim sentBefore = rcv.Bodies.Count
+            Assert.Equal("_ERROR_:授权验证未通过", CStr(api.QuerySql("SELECT 1", New DictionaryCOM.DictionaryCOM())(0)))
+            Assert.Equal(0, CType(api.DbOp("mac", "查"), ListCOM.ListCOM).Count)
+            Assert.Equal(-2, api.ExecuteNonQuery("DELETE FROM mac"))
+            Assert.Equal("", api.GetCriticalParam("CRUD签名密钥"))
+            Assert.Equal("授权验证未通过", CStr(api.GetSwFields(10, 1, False, "加工贸易软件")("message")))
+            ' nothing but licence checks reached the server: no CRUD request went out
+            Assert.DoesNotContain(rcv.Paths, Function(p) p.EndsWith("CRUD.php"))
+            ' lists and dictionaries refuse their licensed adds too
+            Dim dc As New DictionaryCOM.DictionaryCOM()
+            Assert.Equal(0, dc.AddCX("a", 1).Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Version_IsAtLeastComparesNumerically()
+        Dim vm As New VelreDex.VersionManager()
+        Assert.True(vm.IsAtLeast("0.0.1"))
+        Assert.False(vm.IsAtLeast("999.0"))
+    End Sub
+
+    ' ---------- DeepSeek ----------
+
+    <Fact>
+    Public Sub DeepSeek_ChatKeepsHistoryAcrossRounds()
+        Using server As New HostStubs.DeepSeek.ChatApiServer()
+            Dim ai As New DeepSeekHelper.DeepSeekHelper()
+            Assert.True(ai.Init("", "test-key", server.BaseUrl))
+            ai.SetSystemPrompt("你是助手")
+            Dim r1 = ai.Chat("你好")
+            Assert.Equal("ok", CStr(r1("status")))
+            Assert.Equal("第1问：你好", CStr(r1("content")))
+            Dim r2 = ai.Chat("再见")
+            Assert.Equal("第2问：再见", CStr(r2("content")))
+            Assert.Equal(4, ai.GetHistoryCount())
+            Assert.Equal("system", CStr(server.LastRequest("messages")(0)("role")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeepSeek_WithoutKeyTheLicensedLookupRefuses()
+        Dim ai As New DeepSeekHelper.DeepSeekHelper()
+        Assert.False(ai.Init("昕熙报关助手", "", "http://127.0.0.1:" & ClosedPort() & "/"))
+        Assert.Contains("deepseek_api_key", ai.GetLastError())
+        Assert.Equal("error", CStr(ai.Chat("x")("status")))
+    End Sub
+
+    ' ---------- UKey signer ----------
+
+    <Fact>
+    Public Sub Signer_GenerateAndSignPutsVerifiableSignatureInDecSign()
+        Dim msg As New DecMessageCOM()
+        msg.SetHeadField("I_E_FLAG", "I")
+        msg.SetHeadField("AGENT_CODE", "1234567890")
+        msg.SetHeadField("TRADE_CO", "0987654321")
+        msg.SetHeadField("TRADE_MODE", "0110")
+        Assert.True(msg.AddListItem(New String() {"G_NO", "CODE_TS", "G_NAME"}, New String() {"1", "8471300000", "笔记本电脑"}), msg.LastError)
+        Dim signer As New DecUKeySigner()
+        Assert.True(signer.Initialize(), signer.LastError)
+        Dim xml = msg.GenerateAndSign(signer, If(Environment.GetEnvironmentVariable("UKEY_PIN"), "12345678"))
+        Assert.False(String.IsNullOrEmpty(xml), msg.LastError)
+
+        Dim doc As New Xml.XmlDocument()
+        doc.LoadXml(xml)
+        Dim ns As New Xml.XmlNamespaceManager(doc.NameTable)
+        ns.AddNamespace("d", "http://www.chinaport.gov.cn/dec")
+        Assert.Equal("C", doc.SelectSingleNode("//d:DecSign/d:OperType", ns).InnerText)
+        Dim info = CType(signer.GetCertificateInfo(), Dictionary(Of String, String))
+        Assert.Equal(info("ICCode"), doc.SelectSingleNode("//d:DecSign/d:ICCode", ns).InnerText)
+
+        ' SHA1withRSA over the core fields joined by "|" and the signing time (the same second as SignDate or the one before)
+        Dim key = CreateObject("HaiKeyCOM.HaiKey")
+        key.SelectKey(0)
+        Dim cert As New X509Certificate2(CType(key.GetCertificate(0), Byte()))
+        Dim sig = Convert.FromBase64String(doc.SelectSingleNode("//d:DecSign/d:Sign", ns).InnerText)
+        Dim signDate = Date.ParseExact(doc.SelectSingleNode("//d:DecSign/d:SignDate", ns).InnerText, "yyyyMMddHHmmss", Nothing)
+        Dim rsa = CType(cert.PublicKey.Key, RSACryptoServiceProvider)
+        Dim ok = {0, -1, -2}.Any(Function(s) rsa.VerifyData(Encoding.UTF8.GetBytes("||I|1234567890|0987654321|0110||" & signDate.AddSeconds(s).ToString("yyyyMMddHHmmss")), "SHA1", sig))
+        Assert.True(ok)
+    End Sub
+
+    <Fact>
+    Public Sub Signer_WrongPinOrMissingFieldsSignNothing()
+        Dim signer As New DecUKeySigner()
+        Assert.True(signer.InitializeWithVendor(2), signer.LastError)
+        Assert.False(signer.VerifyPin("wrong-pin"))
+        Assert.Contains("PIN码验证失败", signer.LastError)
+        Assert.Equal("", signer.SignDecXml("<a/>"))
+        Assert.True(signer.VerifyPin(If(Environment.GetEnvironmentVariable("UKEY_PIN"), "12345678")))
+
+        Dim msg As New DecMessageCOM()
+        msg.SetHeadField("I_E_FLAG", "E")
+        Assert.Equal("", msg.GenerateAndSign(signer, "12345678"))
+        Assert.Contains("缺少申报单位代码", msg.LastError)
+    End Sub
+
+End Class
