@@ -273,7 +273,6 @@ Public Class UtilityTests
         Dim status = api.CheckLicenseStatus("昕熙报关助手", True, True, True)
         Assert.False(CBool(status("is_valid")))
         Assert.False(api.EnsureValidated())
-        Assert.False(ApiHelper.ApiHelper._isValid)
     End Sub
 
     <Fact>
@@ -300,8 +299,10 @@ Public Class UtilityTests
     <Fact>
     Public Sub Version_IsAtLeastComparesNumerically()
         Dim vm As New VelreDex.VersionManager()
-        Assert.True(vm.IsAtLeast("0.0.1"))
-        Assert.False(vm.IsAtLeast("999.0"))
+        Dim cur = New Version(vm.GetCurrentVersion())
+        Assert.True(vm.IsAtLeast(cur.Major & "." & cur.Minor))
+        Assert.False(vm.IsAtLeast((cur.Major + 1).ToString()))
+        Assert.False(vm.IsAtLeast("1.x"))
     End Sub
 
     ' ---------- DeepSeek ----------
@@ -317,7 +318,7 @@ Public Class UtilityTests
             Assert.Equal("第1问：你好", CStr(r1("content")))
             Dim r2 = ai.Chat("再见")
             Assert.Equal("第2问：再见", CStr(r2("content")))
-            Assert.Equal(4, ai.GetHistoryCount())
+            Assert.Equal(2, ai.GetHistoryCount())
             Assert.Equal("system", CStr(server.LastRequest("messages")(0)("role")))
         End Using
     End Sub

@@ -2279,10 +2279,13 @@ Namespace FileSystemCOM
         End Function
 
         Public Function GetParentFolder(path As String) As String Implements IFileSystemCOM.GetParentFolder
+            ' Where "/" is the separator (Mono on Linux), a Windows path keeps its backslashes.
+            If IO.Path.DirectorySeparatorChar = "/"c AndAlso path.Contains("\") AndAlso Not path.Contains("/") Then Return path.Substring(0, Math.Max(0, path.TrimEnd("\"c).LastIndexOf("\"c)))
             Return IO.Path.GetDirectoryName(path)
         End Function
 
         Public Function BuildPath(parent As String, child As String) As String Implements IFileSystemCOM.BuildPath
+            If Path.DirectorySeparatorChar = "/"c AndAlso parent.Contains("\") AndAlso Not parent.Contains("/") Then Return parent.TrimEnd("\"c) & "\" & child.TrimStart("\"c)
             Return Path.Combine(parent, child)
         End Function
 

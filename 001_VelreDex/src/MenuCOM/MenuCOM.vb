@@ -1175,8 +1175,10 @@ Namespace MenuCOM
             Public Sub InvertAll()
                 If _checked Then
                     Dim clb = DirectCast(_list, CheckedListBox)
+                    ' States are read first: Mono's CheckedListBox checks equal items together.
+                    Dim was As List(Of Boolean) = Enumerable.Range(0, clb.Items.Count).Select(Function(k) clb.GetItemChecked(k)).ToList()
                     For i As Integer = 0 To clb.Items.Count - 1
-                        clb.SetItemChecked(i, Not clb.GetItemChecked(i))
+                        clb.SetItemChecked(i, Not was(i))
                     Next
                 Else
                     For i As Integer = 0 To _list.Items.Count - 1

@@ -12,7 +12,7 @@ Namespace TestMode
 ''' 不开窗，纯控件操作。
 ''' 断言分 PASS/FAIL，失败不终止 Main，留待最终汇总。
 ''' </remarks>
-Module TestMenuCom
+Public Module TestMenuCom
 
     ''' <summary>
     ''' Windows Forms clipboard calls need a single-threaded apartment and throw

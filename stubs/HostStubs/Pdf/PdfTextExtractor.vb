@@ -4,27 +4,55 @@ Imports System.Text
 
 Namespace iTextSharp.text.pdf.parser
 
-    ''' <summary>Orders a page's words by location: lines from top to bottom, words left to right.</summary>
+    ''' <summary>
+    ''' Orders a page's glyphs by location, as text runs along its own baseline: glyphs are grouped by writing
+    ''' direction, then by their distance across that direction (a line), then along it. A gap wider than a quarter
+    ''' of a glyph inside a line becomes a space; a new line or direction becomes a line break.
+    ''' </summary>
     Public Class LocationTextExtractionStrategy
         Private _text As String = ""
 
+        Private Class Chunk
+            Public Text As String
+            Public Orientation As Integer
+            Public Perpendicular As Double
+            Public ParallelStart As Double
+            Public ParallelEnd As Double
+        End Class
+
         Friend Sub Collect(page As UglyToad.PdfPig.Content.Page)
-            Dim words = page.GetWords().Where(Function(w) Not String.IsNullOrEmpty(w.Text)).ToList()
-            Dim lines As New List(Of List(Of UglyToad.PdfPig.Content.Word))
-            ' Words whose baselines lie within half a glyph height of a line's first word belong to that line.
-            For Each w In words.OrderByDescending(Function(x) x.BoundingBox.Bottom).ThenBy(Function(x) x.BoundingBox.Left)
-                Dim tol As Double = Math.Max(1.0, w.BoundingBox.Height / 2)
-                Dim line = lines.FirstOrDefault(Function(l) Math.Abs(l(0).BoundingBox.Bottom - w.BoundingBox.Bottom) <= tol)
-                If line Is Nothing Then
-                    line = New List(Of UglyToad.PdfPig.Content.Word)
-                    lines.Add(line)
+            Dim chunks As New List(Of Chunk)
+            For Each l In page.Letters
+                If String.IsNullOrEmpty(l.Value) Then Continue For
+                Dim sx = l.StartBaseLine.X, sy = l.StartBaseLine.Y, ex = l.EndBaseLine.X, ey = l.EndBaseLine.Y
+                Dim len = Math.Sqrt((ex - sx) ^ 2 + (ey - sy) ^ 2)
+                Dim ox As Double = 1, oy As Double = 0
+                If len > 0 Then
+                    ox = (ex - sx) / len
+                    oy = (ey - sy) / len
                 End If
-                line.Add(w)
+                chunks.Add(New Chunk With {
+                    .Text = l.Value,
+                    .Orientation = CInt(Math.Round(Math.Atan2(oy, ox) * 1000)),
+                    .Perpendicular = sx * oy - sy * ox,
+                    .ParallelStart = sx * ox + sy * oy,
+                    .ParallelEnd = ex * ox + ey * oy})
             Next
+            ' Lines are told apart by their perpendicular distance rounded to whole points.
+            Dim ordered = chunks.OrderBy(Function(c) c.Orientation).ThenBy(Function(c) Math.Round(c.Perpendicular)).ThenBy(Function(c) c.ParallelStart).ToList()
             Dim sb As New StringBuilder()
-            For Each line In lines.OrderByDescending(Function(l) l(0).BoundingBox.Bottom)
-                If sb.Length > 0 Then sb.Append(vbLf)
-                sb.Append(String.Join(" ", line.OrderBy(Function(x) x.BoundingBox.Left).Select(Function(x) x.Text)))
+            Dim prev As Chunk = Nothing
+            For Each c In ordered
+                If prev IsNot Nothing Then
+                    If c.Orientation = prev.Orientation AndAlso Math.Abs(c.Perpendicular - prev.Perpendicular) < 1 Then
+                        Dim advance = Math.Max(c.ParallelEnd - c.ParallelStart, prev.ParallelEnd - prev.ParallelStart)
+                        If c.ParallelStart - prev.ParallelEnd > advance / 4 AndAlso Not prev.Text.EndsWith(" ") AndAlso Not c.Text.StartsWith(" ") Then sb.Append(" ")
+                    Else
+                        sb.Append(vbLf)
+                    End If
+                End If
+                sb.Append(c.Text)
+                prev = c
             Next
             _text = sb.ToString()
         End Sub
