@@ -151,6 +151,24 @@ Public Class UtilityTests
         SelfCheck.AssertNoFail(output)
     End Sub
 
+    <SkippableFact>
+    Public Sub FormsCache_FindsControlsOfAFormByTagNameAndType()
+        Skip.If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")), "WinForms controls need a display: run under xvfb-run")
+        RunSta(Sub()
+                   Using f As New System.Windows.Forms.Form()
+                       f.Controls.Add(New System.Windows.Forms.CheckBox() With {.Name = "chkA", .Tag = "下载单据类型", .Checked = True})
+                       f.Controls.Add(New System.Windows.Forms.CheckBox() With {.Name = "chkB", .Tag = "其他"})
+                       f.Controls.Add(New System.Windows.Forms.Button() With {.Name = "btnOk", .Tag = "下载单据类型确定"})
+                       Dim cache As New FormControlCache.FormControlCache()
+                       Assert.True(cache.BuildCache(f))
+                       Assert.Equal(3, CInt(cache.GetStats()("TotalCount")))
+                       Assert.Equal(2, cache.GetByTag("下载单据类型").Count)
+                       Assert.Equal(1, cache.GetByName("btnOk").Count)
+                       Assert.Equal(2, cache.GetByType("CheckBox").Count)
+                   End Using
+               End Sub)
+    End Sub
+
     ' ---------- PDF ----------
 
     <Fact>

@@ -317,9 +317,8 @@ Namespace FormControlCache
                 ' reference to one object. GetIUnknownForObject adds a reference, and the Finally
                 ' releases it, so taking the id keeps no extra reference.
                 pUnk = Marshal.GetIUnknownForObject(ctrl)
-                ' A pointer that does not fit in Integer makes CInt throw, and the Catch then
-                ' returns 0.
-                Return CInt(pUnk.ToInt64())
+                ' A 64-bit pointer is folded into Integer (its two halves XORed).
+                Return pUnk.ToInt64().GetHashCode()
             Catch ex As Exception
                 Return 0
             Finally
