@@ -169,6 +169,24 @@ Public Class UtilityTests
                End Sub)
     End Sub
 
+    <SkippableFact>
+    Public Sub Menus_OutputGridSelectAllOnAShownList()
+        Skip.If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")), "WinForms controls need a display: run under xvfb-run")
+        RunSta(Sub()
+                   Using f As New System.Windows.Forms.Form()
+                       Dim lv As New System.Windows.Forms.ListView() With {.View = System.Windows.Forms.View.Details, .VirtualMode = True}
+                       lv.Columns.Add("A") : lv.Columns.Add("B")
+                       f.Controls.Add(lv)
+                       f.Show()
+                       Dim rows As New List(Of String()) From {New String() {"1", "x"}, New String() {"2", "y"}, New String() {"3", "z"}}
+                       Dim menu As New MenuCOM.MenuCOM()
+                       Assert.True(menu.LvBind(lv, rows))
+                       menu.LvMenu(lv, "op", "全选")
+                       Assert.Equal(3, lv.SelectedIndices.Count)
+                   End Using
+               End Sub)
+    End Sub
+
     ' ---------- PDF ----------
 
     <Fact>

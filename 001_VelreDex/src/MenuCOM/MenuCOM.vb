@@ -1494,6 +1494,11 @@ Namespace MenuCOM
                     lvi.stateMask = LVIS_SELECTED
                     LvmSetItemState(_lv.Handle, LVM_SETITEMSTATE, i, lvi)
                 Catch e As Exception
+                    ' No user32 here (Mono on Linux): the managed selection list serves instead.
+                    Try
+                        If on_ Then _lv.SelectedIndices.Add(i) Else _lv.SelectedIndices.Remove(i)
+                    Catch
+                    End Try
                 End Try
             End Sub
             Public Function SelectAll() As String
