@@ -333,6 +333,15 @@ Public Class UtilityTests
     End Sub
 
     <Fact>
+    Public Sub Licence_EnvCheckReportsTheRefusal()
+        Dim api As New ApiHelper.ApiHelper()
+        Dim report = api.EnvCheck("昕熙小助理", Nothing, 0, False)
+        Assert.Contains("3、验证结果：", report)
+        Assert.Contains("授权验证未通过", report)
+        Assert.Contains("4、问题汇总：", report)
+    End Sub
+
+    <Fact>
     Public Sub Version_IsAtLeastComparesNumerically()
         Dim vm As New VelreDex.VersionManager()
         Dim cur = New Version(vm.GetCurrentVersion())
