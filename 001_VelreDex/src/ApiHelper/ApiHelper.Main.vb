@@ -14,6 +14,8 @@ Namespace ApiHelper
         Public Code As String = ""
         Public Message As String = ""
         Public ValidatedAt As Date = Date.MinValue
+        ''' <summary>最近一次 CheckLicenseStatus 的结果（未强制刷新时复用）</summary>
+        Public Status As DictionaryCOM.DictionaryCOM
     End Class
 
     ''' <summary>
@@ -238,11 +240,16 @@ Namespace ApiHelper
                 If Not String.IsNullOrEmpty(appName) Then _app = appName
                 Dim appClean As String = If(String.IsNullOrEmpty(_app), "", _app)
                 If _client Is Nothing Then Init("https://service.example/lw/", appClean, "")
-                status = RequestValidation(appClean, sw, includeDetail, 0, 0)
-                StoreValidation(appClean, status)
-                SyncLock _cacheLock
-                    _licenseCache(BuildFastCacheKey(appClean, If(sw, "SW", "NonSW"))) = Tuple.Create(CBool(status("is_valid")), CStr(status("msg")), Date.Now)
-                End SyncLock
+                status = Nothing
+                If Not forceRefresh Then status = CachedStatus(appClean)
+                If status Is Nothing Then
+                    status = RequestValidation(appClean, sw, includeDetail, 0, 0)
+                    StoreValidation(appClean, status)
+                    SyncLock _cacheLock
+                        _validationCache(_currentCacheKey).Status = status
+                        _licenseCache(BuildFastCacheKey(appClean, If(sw, "SW", "NonSW"))) = Tuple.Create(CBool(status("is_valid")), CStr(status("msg")), Date.Now)
+                    End SyncLock
+                End If
             Catch ex As Exception
                 _isValid = False
                 _lastErrorMsg = "授权验证未通过：" & ex.Message
@@ -254,9 +261,26 @@ Namespace ApiHelper
             End Try
             ' detail 默认以 JSON 文本返回；传入 Detail键的值是字典对象 时保留字典对象
             If String.IsNullOrEmpty(Detail键的值是字典对象) AndAlso status.Exists("detail") AndAlso TypeOf status("detail") Is DictionaryCOM.DictionaryCOM Then
-                status("detail") = DirectCast(status("detail"), DictionaryCOM.DictionaryCOM).ToJson()
+                Dim copy As New DictionaryCOM.DictionaryCOM()
+                For Each k As String In status.Keys(False)
+                    copy.Add(k, If(k = "detail", DirectCast(status(k), DictionaryCOM.DictionaryCOM).ToJson(), status(k)), False)
+                Next
+                Return copy
             End If
             Return status
+        End Function
+
+        ''' <summary>未过期的上次校验结果（通过 3000 秒内，未通过 30 秒内），否则 Nothing</summary>
+        Private Function CachedStatus(appName As String) As DictionaryCOM.DictionaryCOM
+            SyncLock _cacheLock
+                Dim key As String = BuildValidationKey(appName)
+                If Not _validationCache.ContainsKey(key) Then Return Nothing
+                Dim ctx = _validationCache(key)
+                If ctx.Status Is Nothing Then Return Nothing
+                If (Date.Now - ctx.ValidatedAt).TotalSeconds >= If(ctx.IsValid, LICENSE_OK_SECONDS, LICENSE_FAIL_SECONDS) Then Return Nothing
+                _isValid = ctx.IsValid
+                Return ctx.Status
+            End SyncLock
         End Function
 
         Public Function CheckLicenseStatusJson(Optional appName As String = "", Optional sw As Boolean = True, Optional includeDetail As Boolean = True, Optional forceRefresh As Boolean = False, Optional Detail键的值是字典对象 As String = "") As String Implements IApiHelper.CheckLicenseStatusJson
