@@ -219,6 +219,22 @@ Public Class UtilityTests
         Assert.False(File.Exists(outPath))
     End Sub
 
+    <Fact>
+    Public Sub Pdf_SetMetadataUpdatesOnlyTheGivenEntries()
+        Dim d = TempDir()
+        Dim a = MakePdf(Path.Combine(d, "a.pdf"), "x")
+        Dim pdf As New PdfHelper.PdfHelper()
+        Dim m1 As New DictionaryCOM.DictionaryCOM()
+        m1.Add("Title", "报关单", False)
+        Assert.True(pdf.SetMetadata(a, m1))
+        Dim m2 As New DictionaryCOM.DictionaryCOM()
+        m2.Add("Author", "VelreDex", False)
+        Assert.True(pdf.SetMetadata(a, m2))
+        Dim meta = pdf.GetMetadata(a)
+        Assert.Equal("报关单", CStr(meta("Title")))
+        Assert.Equal("VelreDex", CStr(meta("Author")))
+    End Sub
+
     ' ---------- push ----------
 
     <Fact>

@@ -1689,14 +1689,14 @@ Namespace PdfHelper
                     Using fs As New FileStream(tempOutputPath, FileMode.Create)
                         Using stamper As New iTextSharp.text.pdf.PdfStamper(reader, fs)
                             ' 先读取已有的 Metadata 字典，合并传入的值（非破坏性更新）
-                            Dim infoDict As New System.Collections.Generic.Dictionary(Of String, String)(reader.Info)
+                            Dim infoDict As New System.util.NullValueDictionary(Of String, String)(reader.Info)
 
                             ' 尝试通过反射遍历所有 Key
                             Try
                                 ' Keys is invoked by late binding, so the method is looked up on
                                 ' the run-time object rather than through the DictionaryCOM type.
                                 Dim keysProp As Object = metaDict.GetType().InvokeMember("Keys",
-                                    System.Reflection.BindingFlags.InvokeMethod, Nothing, metaDict, Nothing)
+                                    System.Reflection.BindingFlags.InvokeMethod Or System.Reflection.BindingFlags.OptionalParamBinding, Nothing, metaDict, Nothing)
                                 If keysProp IsNot Nothing Then
                                     Dim keysEnumerable As IEnumerable = CType(keysProp, IEnumerable)
                                     For Each key As Object In keysEnumerable

@@ -5,9 +5,9 @@ Imports System.Text
 Namespace iTextSharp.text.pdf.parser
 
     ''' <summary>
-    ''' Orders a page's glyphs by location, as text runs along its own baseline: glyphs are grouped by writing
-    ''' direction, then by their distance across that direction (a line), then along it. A gap wider than a quarter
-    ''' of a glyph inside a line becomes a space; a new line or direction becomes a line break.
+    ''' Orders a page's text by location. Glyphs drawn one after another along one baseline form a run; runs are
+    ''' grouped by writing direction, then by their distance across that direction (a line), then along it. A gap
+    ''' wider than a quarter of a glyph inside a line becomes a space; a new line or direction becomes a line break.
     ''' </summary>
     Public Class LocationTextExtractionStrategy
         Private _text As String = ""
@@ -31,12 +31,21 @@ Namespace iTextSharp.text.pdf.parser
                     ox = (ex - sx) / len
                     oy = (ey - sy) / len
                 End If
-                chunks.Add(New Chunk With {
+                Dim c As New Chunk With {
                     .Text = l.Value,
                     .Orientation = CInt(Math.Round(Math.Atan2(oy, ox) * 1000)),
                     .Perpendicular = sx * oy - sy * ox,
                     .ParallelStart = sx * ox + sy * oy,
-                    .ParallelEnd = ex * ox + ey * oy})
+                    .ParallelEnd = ex * ox + ey * oy}
+                ' A glyph that continues the previous one (same direction and line, starting where it ended) joins its run.
+                Dim last As Chunk = If(chunks.Count > 0, chunks(chunks.Count - 1), Nothing)
+                If last IsNot Nothing AndAlso last.Orientation = c.Orientation AndAlso Math.Abs(last.Perpendicular - c.Perpendicular) < 1 AndAlso
+                   c.ParallelStart >= last.ParallelEnd - 0.5 AndAlso c.ParallelStart - last.ParallelEnd <= (c.ParallelEnd - c.ParallelStart) / 4 Then
+                    last.Text &= c.Text
+                    last.ParallelEnd = c.ParallelEnd
+                Else
+                    chunks.Add(c)
+                End If
             Next
             ' Lines are told apart by their perpendicular distance rounded to whole points.
             Dim ordered = chunks.OrderBy(Function(c) c.Orientation).ThenBy(Function(c) Math.Round(c.Perpendicular)).ThenBy(Function(c) c.ParallelStart).ToList()
