@@ -118,6 +118,19 @@ Public Class DataTests
         Assert.Equal("[]", ac.Convert2DToJson("not an array"))
     End Sub
 
+    <Fact>
+    Public Sub Array_ExportToExcel_WritesAtAnchorTransposed()
+        Dim ac As New Global.VelreDex.ArrayCOM.ArrayCOM()
+        Dim app As Object = New Global.HostStubs.Excel.Application()
+        Dim sheet As Object = app.Workbooks.Add().Worksheets(1)
+        Dim data As Object = T2({New Object() {"a", "b", "c"}, New Object() {1, 2, 3}})
+        Assert.True(ac.ExportArrayToExcel(data, sheet.Range("B2"), False, True))
+        Assert.Equal("a", CStr(sheet.Range("B2").Value))
+        Assert.Equal("1", CStr(sheet.Range("C2").Value))
+        Assert.Equal("c", CStr(sheet.Range("B4").Value))
+        Assert.False(ac.ExportArrayToExcel(New Object() {1, 2}, sheet.Range("A1")))
+    End Sub
+
     ' ---------- ArrayChain ----------
 
     <Fact>
