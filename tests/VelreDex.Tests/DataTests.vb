@@ -129,6 +129,8 @@ Public Class DataTests
         Assert.Equal("1", CStr(sheet.Range("C2").Value))
         Assert.Equal("c", CStr(sheet.Range("B4").Value))
         Assert.False(ac.ExportArrayToExcel(New Object() {1, 2}, sheet.Range("A1")))
+        ' A plain address goes to the active sheet of the running Excel.
+        Assert.True(ac.ExportArrayToExcel(data, "H8"))
     End Sub
 
     ' ---------- ArrayChain ----------

@@ -343,7 +343,7 @@ Partial Public Class ArrayCOM
                                         ' GetObject with no path attaches to an already running
                                         ' instance and throws if there is none. The empty Catch
                                         ' lets the next ProgID be tried.
-                                        fallbackApp = GetObject(, "Excel.Application")
+                                        fallbackApp = ExcelHelper.ExcelHelper.GetActiveObject("Excel.Application")
                                     Catch
                                     End Try
                                     If fallbackApp Is Nothing Then
@@ -424,7 +424,7 @@ Partial Public Class ArrayCOM
                 Dim excelAddress As String = CStr(startCell)
                 Dim excelApp As Object = Nothing
                 Try
-                    excelApp = GetObject(, "Excel.Application") ' 获取Excel应用程序对象
+                    excelApp = ExcelHelper.ExcelHelper.GetActiveObject("Excel.Application") ' 获取Excel应用程序对象
                 Catch ex As Exception
                     Console.WriteLine($"[X1诊断] GetObject(Excel.Application) 失败: {ex.Message}")
                     Dim progIds As String() = {"ET.Application", "Ket.Application", "Wps.Application", "Kwps.Application"}
