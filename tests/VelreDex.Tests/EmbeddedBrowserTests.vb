@@ -16,7 +16,9 @@ Public Class EmbeddedBrowserFixture
         "<table id=""tb1"" style=""width:100%""><thead><tr><th>name</th><th>qty</th></tr></thead>" &
         "<tbody><tr><td>apple</td><td>5</td></tr><tr><td>pear</td><td>8</td></tr></tbody></table>" &
         "<iframe name=""inner"" src=""/f"" style=""width:400px;height:80px""></iframe></body></html>"
-    Public Const FRAME As String = "<html><head><meta charset=""utf-8""><title>Frame F</title></head><body><input id=""fin"" value=""in-frame""></body></html>"
+    Public Const FRAME As String = "<html><head><meta charset=""utf-8""><title>Frame F</title></head><body><input id=""fin"" value=""in-frame"">" &
+        "<input id=""cusCiqNo"" value=""I20260000123""><input id=""entryId"" value=""530120260000045678"">" &
+        "<table><tbody><tr><td>1</td></tr><tr><td>2</td></tr></tbody></table></body></html>"
 
     Public ReadOnly BaseUrl As String
     Public ReadOnly Ctrl As SWWebView2Controller
@@ -70,6 +72,7 @@ Public Class EmbeddedBrowserTests
         F = fixture
         C = fixture.Ctrl
         Assert.True(F.InitOk, "InitializeAndWait: " & C.GetLastError())
+        C.SwitchToDocument()
         If Not C.Url().StartsWith(F.BaseUrl) OrElse C.Url().EndsWith("/b") Then Assert.True(C.Navigate(F.BaseUrl), C.GetLastError())
     End Sub
 
@@ -130,6 +133,15 @@ Public Class EmbeddedBrowserTests
             C.SwitchToDocument()
         End Try
         Assert.Equal("Hello", C.ExecuteJS("document.getElementById('t1').textContent"))
+    End Sub
+
+    <Fact>
+    Public Sub EmbeddedOperationReadsDeclarationNumbers()
+        Assert.Equal("1|2", C.SwEmbedReadyCheck())
+        Dim d = C.swEmbedReadEntryNos()
+        Assert.Equal("ok", CStr(d("status")))
+        Assert.Equal("I20260000123", CStr(d("cusCiqNo")))
+        Assert.Equal("530120260000045678", CStr(d("entryId")))
     End Sub
 
     <Fact>
