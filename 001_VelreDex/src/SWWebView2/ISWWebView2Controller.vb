@@ -36,8 +36,6 @@ Namespace SWWebView2
         Sub ShowWindow()
         Sub HideWindow()
         Sub BringToFront()
-        Sub ShowWindowNoActivate()
-        Function IsForegroundWindow() As Boolean
         ''' <summary>
         ''' COM callers see only this interface's members, so teardown has to be reachable here.
         ''' </summary>
@@ -415,9 +413,11 @@ Namespace SWWebView2
         ''' </summary>
         Function WaitListReady(Optional targetPage As Integer = 0, Optional containerSelector As String = ".fixed-table-pagination", Optional tableSelector As String = "table[id][style]", Optional timeoutSeconds As Single = 20, Optional requireChangeFrom As String = "") As Boolean
         ''' <summary>
-        ''' This is the last member. New members go after it so existing slot positions are kept.
+        ''' New members go at the end of the interface so existing slot positions are kept.
         ''' </summary>
         ReadOnly Property LastListFingerprint As String
+        Sub ShowWindowNoActivate()
+        Function IsForegroundWindow() As Boolean
 
     End Interface
 
