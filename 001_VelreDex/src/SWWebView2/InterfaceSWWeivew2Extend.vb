@@ -22,15 +22,6 @@ Namespace SWWebView2
         ''' <remarks>可选等待导航完成（短超时 2 秒）</remarks>
         Function Click(Optional ByVal wait As Boolean = False) As ISWWebElement
 
-        ''' <summary>元素文本；pureText=True 时经 CleanText 清理</summary>
-        Property Text(Optional ByVal pureText As Boolean = False) As String
-
-        ''' <summary>默认属性，e(pureText) 即 e.Text(pureText)</summary>
-        Default ReadOnly Property Item(ByVal pureText As Boolean) As String
-
-        ''' <summary>元素是否仍在文档中</summary>
-        ReadOnly Property Exists As Boolean
-
         ''' <summary>确保元素获得焦点（修复 dispatchMouseEvent 不生成焦点的问题）</summary>
         ''' <remarks>Win32 层面操作前自动调用</remarks>
         Sub EnsureFocus()
@@ -199,6 +190,15 @@ Namespace SWWebView2
 
         ''' <summary>如果是 form/div，把表单字段转 Dictionary</summary>
         Function asFormToDict(Optional ByVal fieldList As String = "", Optional ByVal includeHidden As Boolean = True, Optional ByVal includeDisabled As Boolean = True) As Object
+
+        ''' <summary>元素文本；pureText=True 时经 CleanText 清理</summary>
+        Property Text(Optional ByVal pureText As Boolean = False) As String
+
+        ''' <summary>默认属性，e(pureText) 即 e.Text(pureText)</summary>
+        Default ReadOnly Property Item(ByVal pureText As Boolean) As String
+
+        ''' <summary>元素是否仍在文档中</summary>
+        ReadOnly Property Exists As Boolean
 
     End Interface
 
