@@ -219,8 +219,9 @@ Namespace Microsoft.Web.WebView2.Core
         End Function
 
         ''' <summary>Runs a script and gives its value as JSON ("null" for undefined or a thrown error).
-        ''' A DOM node comes back as its DevTools remote object (with objectId), which the callers
-        ''' hand to Runtime.callFunctionOn; other objects and arrays come back as their JSON.</summary>
+        ''' A DOM node, or a list of DOM nodes, comes back as its DevTools remote object (with
+        ''' objectId), which the callers hand to Runtime.callFunctionOn/getProperties; other objects
+        ''' and arrays come back as their JSON.</summary>
         Friend Async Function Evaluate(script As String, contextId As Long) As Task(Of String)
             Dim p As New JObject From {{"expression", script}, {"returnByValue", False}, {"awaitPromise", False}, {"userGesture", True}}
             If contextId > 0 Then p("contextId") = contextId
@@ -234,9 +235,11 @@ Namespace Microsoft.Web.WebView2.Core
                 Case "object"
                     If CStr(res("subtype")) = "null" OrElse res("objectId") Is Nothing Then Return "null"
                     If CStr(res("subtype")) = "node" Then Return res.ToString(Formatting.None)
-                    Dim j = Await _ch.Send("Runtime.callFunctionOn", New JObject From {{"objectId", res("objectId")}, {"functionDeclaration", "function(){ return JSON.stringify(this); }"}, {"returnByValue", True}}).ConfigureAwait(False)
-                    Dim _r = _ch.Send("Runtime.releaseObject", New JObject From {{"objectId", res("objectId")}})
+                    ' A list holding DOM nodes also stays a remote object; anything else is sent as JSON.
+                    Dim j = Await _ch.Send("Runtime.callFunctionOn", New JObject From {{"objectId", res("objectId")}, {"functionDeclaration", "function(){ try{ if(typeof this.length==='number' && Array.prototype.some.call(this,function(x){ return x && typeof x.nodeType==='number'; })) return undefined; }catch(e){} return JSON.stringify(this); }"}, {"returnByValue", True}}).ConfigureAwait(False)
                     Dim v = j.SelectToken("result.value")
+                    If v Is Nothing AndAlso CStr(j.SelectToken("result.type")) = "undefined" Then Return res.ToString(Formatting.None)
+                    Dim _r = _ch.Send("Runtime.releaseObject", New JObject From {{"objectId", res("objectId")}})
                     Return If(v Is Nothing OrElse v.Type <> JTokenType.String, "null", CStr(v))
                 Case Else
                     Return "null"
