@@ -3,12 +3,15 @@ Partial Public Class FormMain
 
 #Region "线程封送 · 日志 · 输出区文本行"
 
+    ''' <summary>建窗体的线程（界面线程）。Mono 在 Load 期间尚未登记句柄的创建线程，InvokeRequired 恒为 False，故另按线程判断。</summary>
+    Private ReadOnly _uiThread As Threading.Thread = Threading.Thread.CurrentThread
+
     ''' <summary>在界面线程执行（工作线程经 Invoke 同步等待；窗体已关闭则丢弃）</summary>
     Private Sub SafeInvoke(act As Action)
         If act Is Nothing OrElse Me.IsDisposed Then Return
-        If Me.InvokeRequired Then
+        If Me.InvokeRequired OrElse Threading.Thread.CurrentThread IsNot _uiThread Then
             Try
-                Me.Invoke(act)
+                Me.EndInvoke(Me.BeginInvoke(act))   ' Mono 的 Invoke 在 InvokeRequired=False 时就地执行，BeginInvoke 总是投递
             Catch
                 ' 窗口已关闭
             End Try
@@ -19,7 +22,11 @@ Partial Public Class FormMain
 
     ''' <summary>任意线程写主日志（内嵌浏览器/后台任务的日志回调）</summary>
     Private Sub LogUi(msg As String)
-        Log(msg, True)
+        If Threading.Thread.CurrentThread IsNot _uiThread Then
+            SafeInvoke(Sub() Log(msg, True))
+        Else
+            Log(msg, True)
+        End If
     End Sub
 
     ''' <summary>数据输出区追加一行文本（单列；表格已有列时写在首列）</summary>

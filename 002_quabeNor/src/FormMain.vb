@@ -254,7 +254,7 @@ Partial Public Class FormMain
         Dim dpi As Integer
         ' If DeviceDpi cannot be read, the default 9.5pt is kept.
         Try
-            dpi = Me.DeviceDpi
+            dpi = CInt(CallByName(Me, "DeviceDpi", CallType.Get))   ' late-bound: Mono's WinForms has no DeviceDpi
             If dpi >= 144 Then
                 fontSize = 7.5F
             ElseIf dpi >= 120 Then
