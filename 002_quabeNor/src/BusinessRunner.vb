@@ -879,8 +879,6 @@ Module BusinessRunner
                 End Using
             Next
         Next
-        ' Linux（Mono）无 EdgeUpdate 注册键：内嵌浏览器由 Chromium 承载
-        If Type.GetType("Mono.Runtime") IsNot Nothing AndAlso IO.File.Exists("/usr/bin/chromium") Then version = "/usr/bin/chromium" : Return True
         Return False
     End Function
 
