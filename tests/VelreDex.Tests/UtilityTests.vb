@@ -262,6 +262,22 @@ Public Class UtilityTests
         push.DeletePushConfig(profile)
     End Sub
 
+    <Fact>
+    Public Sub Push_BatchSendsEveryItemOfAList()
+        Using rcv As New Receiver()
+            Dim profile = "t" & Guid.NewGuid().ToString("N")
+            Dim push As New PushCOM.PushCOM()
+            push.SavePushConfig(profile, rcv.Url & "in", "{}")
+            Dim items As New ListCOM.ListCOM()
+            items.Add("{""entryId"":""" & Guid.NewGuid().ToString("N") & """}")
+            items.Add("{""entryId"":""" & Guid.NewGuid().ToString("N") & """}")
+            Dim r = Newtonsoft.Json.Linq.JObject.Parse(push.PushJsonBatch(items, profile))
+            Assert.Equal(2, CInt(r("success")))
+            Assert.Equal({CStr(items(0)), CStr(items(1))}, rcv.Bodies.ToArray())
+            push.DeletePushConfig(profile)
+        End Using
+    End Sub
+
     ' ---------- database ----------
 
     Private Shared ReadOnly MySqlSocket As String =

@@ -261,8 +261,8 @@ Public Class PushCOM
         If jsonItems IsNot Nothing Then
             If TypeOf jsonItems Is ListCOM.ListCOM Then
                 Dim list = CType(jsonItems, ListCOM.ListCOM)
-                ' ListCOM is iterated from index 1 through Count.
-                For idx = 1 To list.Count
+                ' ListCOM indexes from 0.
+                For idx = 0 To list.Count - 1
                     items.Add(CType(list.Item(idx), String))
                 Next
             ElseIf TypeOf jsonItems Is String() Then
