@@ -171,6 +171,9 @@ Public Class DataTests
         Assert.Equal("false", m.MyEvaluate("@@>5", "3", ""))
         Assert.Equal("true", m.MyEvaluate("LEN(@@)>5", "abcdef", ""))
         Assert.Equal("true", m.MyEvaluate("3*4=12", "", ""))
+        Assert.StartsWith("[ERR:未知函数", m.MyEvaluate("NOSUCH(1)", "", ""))
+        ' A list filter with the expression operator runs each cell through MyEvaluate.
+        Assert.Equal(2, People().Filter("年龄", "expr", "{0}>28").RowCount)
     End Sub
 
     ' ---------- DataFrameCOM ----------
