@@ -497,7 +497,9 @@ Partial Public Class FormMain
         Try
             Dim lvi As New LVITEM() : lvi.iItem = i : lvi.state = If(on_, 2, 0) : lvi.stateMask = 2
             LvmSetItemState(lvBizOut.Handle, LVM_SETITEMSTATE, i, lvi)
-        Catch : End Try
+        Catch ' 无 user32（Mono）：经托管选中集合
+            If on_ Then lvBizOut.SelectedIndices.Add(i) Else lvBizOut.SelectedIndices.Remove(i)
+        End Try
     End Sub
 
 

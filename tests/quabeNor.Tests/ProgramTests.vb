@@ -174,6 +174,26 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
+    Public Sub OutputMenu_ReadColumnAndCompareWithTheExcelSelection()
+        Dim app As Object = New HostStubs.Excel.Application()
+        Dim wb = app.Workbooks.Add()
+        Try
+            Dim ws = wb.Worksheets(1)
+            ws.Range("A1:B2").Value2 = New Object(,) {{"I1", "I3"}, {"I2", "x"}}
+            ws.Range("A1:B2").Select()
+            Assert.Equal("读入一列完成（详见状态栏）", CStr(UiCall("LvBizOut_BizHandler", "import_col", Nothing)))
+            Dim rows = CType(F.Field("_outRows"), List(Of String()))
+            Assert.Equal("I1,I2,I3,x", String.Join(",", rows.Select(Function(r) r(0))))
+            ws.Range("A2:B2").Select()
+            UiCall("LvBizOut_BizHandler", "cmp_both", Nothing)
+            Dim sel = CType(F.Ui(Function() CType(F.Field("lvBizOut"), System.Windows.Forms.ListView).SelectedIndices.Cast(Of Integer)().ToList()), List(Of Integer))
+            Assert.Equal({1, 3}, sel)
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub MaintenanceTab_TenItemsAndDownloadListFromTheBucket()
         Dim clb = CType(F.Field("clbMaint"), System.Windows.Forms.CheckedListBox)
         Assert.Equal(10, CInt(F.Ui(Function() clb.Items.Count)))   ' the test item stays behind IsDevTestMachine
