@@ -454,15 +454,3 @@ Public Class DEC_RESULT
     Public D_DATE As Date
 
 End Class
-
-''' <summary>
-''' XML 文档注释中一个成员的说明（ApiHelper 读取 VelreDex.xml 时按类/成员缓存）
-''' </summary>
-Public Class XmlMemberInfo
-    Public MemberName As String
-    Public Summary As String
-    Public Params As List(Of Tuple(Of String, String))
-    Public Returns As String
-    Public Remarks As String
-    Public Example As String
-End Class
