@@ -253,13 +253,14 @@ Public Class ExcelTests
 
     ''' <summary>An export sheet in the shape of 合并导出数据: tickets of one to three item rows.</summary>
     Private Shared Function ExportRows(tickets As Integer) As Object(,)
-        Dim rows As New List(Of Object()) From {New Object() {"序号", "海关编号", "统一编号", "项号", "商品编号", "商品名称", "规格型号", "申报地海关", "件数", "申报日期"}}
+        Dim rows As New List(Of Object()) From {New Object() {"序号", "海关编号", "统一编号", "项号", "商品编号", "商品名称", "规格型号", "申报地海关", "件数", "申报日期", "进_出境关别", "成交数量"}}
         Dim ports = {"重庆机场海关", "重庆海关", "上海海关"}
+        Dim gates = {"重庆机场", "重庆港", "上海浦东"}
         For t = 1 To tickets
             For item = 1 To (t Mod 3) + 1
                 rows.Add(New Object() {rows.Count, If(t Mod 2 = 0, "5000", "5100") & (20240000000000 + t).ToString(), "I" & (2024000000000000 + t).ToString(), item,
                                        (8500000000 + t * 10 + item).ToString(), "商品" & t & "-" & item, "型号" & item, ports(t Mod 3), t Mod 7,
-                                       New Date(2021, 1, 1).AddDays(t).ToString("yyyy-MM-dd")})
+                                       New Date(2021, 1, 1).AddDays(t).ToString("yyyy-MM-dd"), gates(t Mod 3), t * item})
             Next
         Next
         Return T2(rows.ToArray())
@@ -269,5 +270,11 @@ Public Class ExcelTests
     Public Sub TestMode_TestBgdData()
         Book("报关自动化助手.xlsx", "合并导出数据", ExportRows(3000), "报关单数据", ExportRows(40))
         SelfCheck.AssertNoFail(SelfCheck.RunMain(AddressOf Global.VelreDex.TestMode.TestBgdData.Main))
+    End Sub
+
+    <Fact>
+    Public Sub TestMode_TestRngData()
+        Book("报关自动化助手.xlsx", "合并导出数据", ExportRows(3000), "表头数据", ExportRows(40))
+        SelfCheck.AssertNoFail(SelfCheck.RunMain(AddressOf Global.VelreDex.TestMode.TestRngData.Main))
     End Sub
 End Class

@@ -29,6 +29,18 @@ Partial Public Module TestRngData
         End If
     End Sub
 
+    ''' <summary>
+    ''' Safe COM release, as ExcelHelper and RangeCOM have: a host object that is not a COM object (where
+    ''' there is no COM) is left alone instead of failing the check.
+    ''' </summary>
+    Private Sub ReleaseComObject(obj As Object)
+        If obj Is Nothing Then Return
+        Try
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(obj)
+        Catch
+        End Try
+    End Sub
+
     Private Sub Fail(ByRef passCount As Integer, ByRef failCount As Integer, label As String)
         Console.WriteLine($"  [FAIL] {label}")
         failCount += 1

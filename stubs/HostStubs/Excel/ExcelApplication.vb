@@ -226,6 +226,12 @@ Namespace HostStubs.Excel
             Return New Range(sheet, cur)
         End Function
 
+        ''' <summary>Selects Reference (a Range, or an address on the active sheet), activating its sheet.</summary>
+        Public Sub [Goto](Optional Reference As Object = Nothing, Optional Scroll As Object = Nothing)
+            Dim r As Range = If(TypeOf Reference Is Range, DirectCast(Reference, Range), ActiveSheet.Range(CStr(Reference)))
+            r.Select()
+        End Sub
+
         Public Sub Calculate()
         End Sub
 
