@@ -202,24 +202,36 @@ Public Class ExcelTests
     End Sub
 
     <Fact>
-    Public Sub DataEditorForm_LoadsAndReturnsList()
+    Public Sub DataEditorForm_ShowsDataAndReturnsIt()
         Dim lc As New Global.VelreDex.ListCOM.ListCOM()
         lc.Add("甲") : lc.Add("乙")
+        Dim d As New Global.VelreDex.DictionaryCOM.DictionaryCOM()
+        d.Add("城市", "上海", False)
         Using f As New DataEditorForm()
             f.LoadListCOM(lc)
+            f.ShowModeless()
+            Assert.True(f.Visible)
             Assert.Equal({"甲", "乙"}, Items(CType(f.GetResultListCOM(), Global.VelreDex.ListCOM.ListCOM)).ToArray())
+            f.LoadDictionaryCOM(d)
+            Assert.Equal("上海", CStr(CType(f.GetResultDictionaryCOM(), Global.VelreDex.DictionaryCOM.DictionaryCOM)("城市")))
+            f.CloseForm()
+            Assert.True(f.IsClosed)
         End Using
     End Sub
 
     <Fact>
-    Public Sub CustomsFilterForm_FiltersAndExports()
+    Public Sub CustomsFilterForm_ShowsFiltersAndExports()
         Using f As New Global.VelreDex.Forms.Customs.CustomsFilterForm()
             f.LoadFromArray(People)
+            f.ShowModeless()
+            Assert.True(f.Visible)
             f.SetFilterCriteria(2, "北京")
             f.ApplyFilter()
             Dim rows = CType(f.ExportToArray(False), Array)
             Assert.Equal(1, rows.GetLength(0))
             Assert.Equal("李四,北京,5", Flat(rows))
+            f.CloseForm()
+            Assert.True(f.IsClosed)
         End Using
     End Sub
 
