@@ -34,7 +34,7 @@ Public Class ExcelTests
         Dim wb = App.Workbooks.Add()
         wb.SaveAs(fileName)
         For i = 0 To sheets.Length - 1 Step 2
-            Dim ws = If(i = 0, wb.Worksheets(1), wb.Worksheets.Add(After:=wb.Worksheets(wb.Worksheets.Count)))
+            Dim ws = If(i = 0, wb.Worksheets(1), wb.Worksheets.Add(Nothing, wb.Worksheets(wb.Worksheets.Count)))
             ws.Name = CStr(sheets(i))
             ws.Cells.NumberFormat = "@"
             Dim rows = CType(sheets(i + 1), Object(,))
@@ -172,6 +172,19 @@ Public Class ExcelTests
         Assert.Equal("I100,I200,", Flat(h))
         Dim b = New RangeCOMT().FromAddress("B2:B4", "excel", "报关自动化助手", "表体数据").GetValue2(Nothing, False)
         Assert.Equal("I100,I200,", Flat(b))
+    End Sub
+
+    <Fact>
+    Public Sub DeclarationWorkbook_CreatedWithItsSheetsThenReused()
+        Dim eh As New ExcelHelperT()
+        Dim wb = eh.EnsureDeclarationWorkbook("excel", "报关单", False)
+        Dim names As New List(Of String)
+        For Each ws In wb.Worksheets
+            names.Add(CStr(ws.Name))
+        Next
+        Assert.Equal({"表头数据", "表体数据", "合并导出数据", "快速登记本"}, names.ToArray())
+        Assert.Equal("统一编号", CStr(wb.Worksheets("表头数据").Range("B1").Value2))
+        Assert.Same(wb, eh.EnsureDeclarationWorkbook("excel", "报关单", True))
     End Sub
 
     <Fact>

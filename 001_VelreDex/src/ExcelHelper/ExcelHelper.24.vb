@@ -5,10 +5,11 @@ Namespace ExcelHelper
     Partial Public Class ExcelHelper
         Implements IExcelHelper
 
-        Private Shared ReadOnly SD_RequiredSheets As String()
-        Private Shared ReadOnly SD_ColWidthTpl As Dictionary(Of String, String)
-        Private Shared ReadOnly SD_ColWidthTplInvt As Dictionary(Of String, String)
-        Private Shared ReadOnly SD_HiddenColsTpl As Dictionary(Of String, String())
+        Private Shared ReadOnly SD_RequiredSheets As String() = {"表头数据", "表体数据", "合并导出数据", "快速登记本"}
+        ' Column widths and hidden columns per sheet ("A:12,B:8.5"); none are configured, so sheets keep Excel's widths.
+        Private Shared ReadOnly SD_ColWidthTpl As New Dictionary(Of String, String)
+        Private Shared ReadOnly SD_ColWidthTplInvt As New Dictionary(Of String, String)
+        Private Shared ReadOnly SD_HiddenColsTpl As New Dictionary(Of String, String())
 
         ''' <summary>在所有已运行的 Excel 实例中找到打开了目标文件的 Workbook 对象。
         ''' 优先返回非只读的那一份；只找到只读的则返回只读的那一份。</summary>

@@ -290,8 +290,9 @@ Namespace HostStubs.Excel
             End Get
         End Property
 
-        ''' <summary>A new workbook (BookN, one sheet "Sheet1") that becomes the active workbook.</summary>
-        Public Function Add(Optional Template As Object = Nothing) As Workbook
+        ''' <summary>A new workbook (BookN, one sheet "Sheet1") that becomes the active workbook. The optional Template is
+        ''' taken as a parameter array so that callers passing no argument list at all (reflection) also reach it.</summary>
+        Public Function Add(ParamArray Template As Object()) As Workbook
             SyncLock Application.Lock
                 Dim wb As New Workbook(Application.NewBookName())
                 wb.AddSheet("Sheet1", Nothing, Nothing)
@@ -492,7 +493,11 @@ Namespace HostStubs.Excel
             End Get
         End Property
 
-        Public Function Add(Optional Before As Object = Nothing, Optional After As Object = Nothing, Optional Count As Object = Nothing, Optional Type As Object = Nothing) As Worksheet
+        ''' <summary>Add(Before, After, Count, Type): new sheets before Before / after After (at the end when neither is
+        ''' given). A parameter array, so callers passing no argument list at all (reflection) also reach it.</summary>
+        Public Function Add(ParamArray args As Object()) As Worksheet
+            Dim arg = Function(i As Integer) If(args IsNot Nothing AndAlso i < args.Length, args(i), Nothing)
+            Dim Before = arg(0), After = arg(1), Count = arg(2)
             Dim n As Integer = If(Count Is Nothing OrElse TypeOf Count Is Reflection.Missing, 1, CInt(Count))
             Dim ws As Worksheet = Nothing
             For i = 1 To n

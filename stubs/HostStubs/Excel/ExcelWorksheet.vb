@@ -174,6 +174,15 @@ Namespace HostStubs.Excel
             If Book.ActiveWs Is Me Then Book.ActiveWs = Nothing
         End Sub
 
+        ''' <summary>Moves the sheet before Before (or after After) within its workbook.</summary>
+        Public Sub Move(Optional Before As Object = Nothing, Optional After As Object = Nothing)
+            Book.SheetList.Remove(Me)
+            Dim pos As Integer = Book.SheetList.Count
+            If TypeOf Before Is Worksheet Then pos = Book.SheetList.IndexOf(DirectCast(Before, Worksheet))
+            If TypeOf After Is Worksheet Then pos = Book.SheetList.IndexOf(DirectCast(After, Worksheet)) + 1
+            Book.SheetList.Insert(Math.Max(0, pos), Me)
+        End Sub
+
         Public Sub Protect(Optional Password As Object = Nothing)
             ProtectContents = True
         End Sub
