@@ -17,16 +17,22 @@ Public Class ChromeFixture
     Private ReadOnly _tls As TcpListener
     Private ReadOnly _chrome As Process
     Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "cdp_test_" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _bootstrapTable As String
 
     Public Const PAGE As String =
-        "<html><head><meta charset=""utf-8""><title>CDP Test</title></head><body>" &
+        "<html><head><meta charset=""utf-8""><title>CDP Test</title><script src=""https://cdn.jsdelivr.net/npm/jquery@3.6.0/dist/jquery.min.js""></script>" &
+        "<script src=""/bootstrap-table.min.js""></script></head><body>" &
         "<h1 id=""t1"">Hello</h1><span id=""out""></span>" &
         "<form id=""f1""><input name=""uname"" id=""uname"" value=""old""><select name=""city"" id=""city""><option value=""CQ"">重庆</option><option value=""CD"">成都</option></select>" &
         "<input type=""checkbox"" name=""agree"" id=""agree""><button type=""button"" id=""btn"" onclick=""document.getElementById('out').textContent='clicked'"">Go</button>" &
         "<button type=""button"" id=""ask"" onclick=""setTimeout(function(){document.getElementById('out').textContent=confirm('sure?')?'yes':'no'},0)"">Ask</button></form>" &
-        "<table id=""tb1"" style=""width:100%""><thead><tr><th>name</th><th>qty</th></tr></thead>" &
-        "<tbody><tr><td>apple</td><td>5</td></tr><tr><td>pear</td><td>8</td></tr></tbody></table>" &
+        "<table id=""tb1"" style=""width:100%""></table><script>$('#tb1').bootstrapTable({columns:[{field:'name',title:'名称'},{field:'qty',title:'数量'}]," &
+        "data:[{name:'apple',qty:'5'},{name:'pear',qty:'8'}]})</script>" &
         "<a href=""/b"">next</a><iframe name=""inner"" src=""/frame""></iframe></body></html>"
+
+    ''' <summary>A page without jQuery: the code injects it from the CDN address when a jQuery selector is used.</summary>
+    Public Const PLAIN As String =
+        "<html><head><meta charset=""utf-8""><title>Plain</title></head><body><table id=""tb2""><tr><td>apple</td><td>pear</td></tr></table></body></html>"
 
     ''' <summary>A page laid out like the single window's shell: sidebar menu, top tab bar, one iframe per tab.</summary>
     Public Const SHELL As String =
@@ -46,6 +52,10 @@ Public Class ChromeFixture
 
     Public Sub New()
         Directory.CreateDirectory(_dir)
+        ' the single window's list pages are bootstrap-table grids: the npm package supplies its script
+        RunTool("npm", "pack bootstrap-table@1.27.3 --pack-destination " & _dir)
+        RunTool("tar", "xzf " & Path.Combine(_dir, "bootstrap-table-1.27.3.tgz") & " -C " & _dir & " package/dist/bootstrap-table.min.js")
+        _bootstrapTable = Path.Combine(_dir, "package", "dist", "bootstrap-table.min.js")
         ' HTTP pages
         Dim httpPort = FreePort()
         _http = New HttpListener()
@@ -67,17 +77,35 @@ Public Class ChromeFixture
             " --ignore-certificate-errors ""--host-resolver-rules=MAP cdn.jsdelivr.net:443 127.0.0.1:" & tlsPort & """ " & BaseUrl
         _chrome = Process.Start(New ProcessStartInfo("/usr/bin/chromium", args) With {.UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
         _chrome.BeginErrorReadLine() : _chrome.BeginOutputReadLine()
+        ' ready once the start page has finished loading (scripts, frame)
         Dim deadline = DateTime.Now.AddSeconds(30)
-        Using wc As New WebClient()
-            Do
-                Try
-                    If wc.DownloadString("http://127.0.0.1:" & Port & "/json/list").Contains(BaseUrl) Then Exit Do
-                Catch
-                End Try
-                Threading.Thread.Sleep(300)
-            Loop While DateTime.Now < deadline
-        End Using
+        Do
+            Try
+                If PageEval("document.readyState").Contains("complete") Then Exit Do
+            Catch
+            End Try
+            Threading.Thread.Sleep(300)
+        Loop While DateTime.Now < deadline
     End Sub
+
+    ''' <summary>Evaluates an expression in the first page target over a separate DevTools socket.</summary>
+    Private Shared Function PageEval(expr As String) As String
+        Dim wsUrl As String = ""
+        Using wc As New WebClient()
+            For Each t As Newtonsoft.Json.Linq.JToken In Newtonsoft.Json.Linq.JArray.Parse(wc.DownloadString("http://127.0.0.1:" & Port & "/json/list"))
+                If CStr(t("type")) = "page" Then wsUrl = CStr(t("webSocketDebuggerUrl")) : Exit For
+            Next
+        End Using
+        Using ws As New WebSockets.ClientWebSocket()
+            ws.ConnectAsync(New Uri(wsUrl), Threading.CancellationToken.None).Wait(3000)
+            Dim msg = Text.Encoding.UTF8.GetBytes("{""id"":1,""method"":""Runtime.evaluate"",""params"":{""expression"":" & Newtonsoft.Json.JsonConvert.ToString(expr) & ",""returnByValue"":true}}")
+            ws.SendAsync(New ArraySegment(Of Byte)(msg), WebSockets.WebSocketMessageType.Text, True, Threading.CancellationToken.None).Wait(3000)
+            Dim buf(65535) As Byte
+            Dim rt = ws.ReceiveAsync(New ArraySegment(Of Byte)(buf), Threading.CancellationToken.None)
+            If Not rt.Wait(3000) Then Return ""
+            Return Text.Encoding.UTF8.GetString(buf, 0, rt.Result.Count)
+        End Using
+    End Function
 
     Public Shared Function FreePort() As Integer
         Dim probe As New TcpListener(IPAddress.Loopback, 0)
@@ -100,6 +128,10 @@ Public Class ChromeFixture
             Select Case p
                 Case "/b" : body = Text.Encoding.UTF8.GetBytes("<html><head><title>Page B</title></head><body>B</body></html>")
                 Case "/shell" : body = Text.Encoding.UTF8.GetBytes(SHELL)
+                Case "/plain" : body = Text.Encoding.UTF8.GetBytes(PLAIN)
+                Case "/bootstrap-table.min.js"
+                    body = File.ReadAllBytes(_bootstrapTable)
+                    ctx.Response.ContentType = "application/javascript"
                 Case "/frame" : body = Text.Encoding.UTF8.GetBytes("<html><body><input id=""fin"" value=""inside""><span id=""fs"">frame text</span><span id=""q"">" & ctx.Request.Url.Query & "</span></body></html>")
                 Case "/doc.pdf"
                     body = Text.Encoding.ASCII.GetBytes("%PDF-1.4" & vbLf & "1 0 obj<</Type/Catalog/Pages 2 0 R>>endobj 2 0 obj<</Type/Pages/Kids[]/Count 0>>endobj" & vbLf & "trailer<</Root 1 0 R>>" & vbLf & "%%EOF" & vbLf)
@@ -120,7 +152,8 @@ Public Class ChromeFixture
     End Function
 
     Private Shared Sub RunTool(exe As String, args As String)
-        Using p = Process.Start(New ProcessStartInfo(exe, args) With {.UseShellExecute = False, .RedirectStandardError = True})
+        Using p = Process.Start(New ProcessStartInfo(exe, args) With {.UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
+            p.StandardOutput.ReadToEnd()
             p.StandardError.ReadToEnd()
             p.WaitForExit()
         End Using
@@ -135,7 +168,7 @@ Public Class ChromeFixture
             Catch
                 Return
             End Try
-            Threading.ThreadPool.QueueUserWorkItem(
+            Dim worker As New Threading.Thread(
                 Sub()
                     Try
                         Using ssl As New SslStream(c.GetStream())
@@ -149,7 +182,8 @@ Public Class ChromeFixture
                         c.Close()
                     Catch
                     End Try
-                End Sub)
+                End Sub) With {.IsBackground = True}
+            worker.Start()
         Loop
     End Sub
 
@@ -218,8 +252,9 @@ Public Class ChromeTests
 
     <Fact>
     Public Sub JQuerySelectorLoadsJQueryFromTheMappedCdn()
-        Dim c = Open()
-        Dim td = c.FE("#tb1 td:contains('pear')")
+        Dim c = Open("plain")
+        Assert.Equal("undefined", c.ExecuteScript("typeof jQuery", Nothing, 5000, False))
+        Dim td = c.FE("#tb2 td:contains('pear')")
         Assert.NotNull(td)
         Assert.Equal("pear", td.Text(False))
         Assert.Equal("function", c.ExecuteScript("typeof jQuery", Nothing, 5000, False))
@@ -241,18 +276,25 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
-    Public Sub AcceptsAndDismissesDialogs()
+    Public Sub HandlesNativeAndPageDialogs()
         Dim c = Open()
-        c.ClickElement("#ask", False)
+        ' a native confirm() is answered over DevTools
+        c.ExecuteScript("document.getElementById('ask').click()", Nothing, 5000, False)
         Threading.Thread.Sleep(300)
-        Assert.True(c.AcceptAlert(""))
+        Assert.True(c.HandleDialog(True, ""))
         Threading.Thread.Sleep(200)
         Assert.Equal("yes", c.GetElementText("#out"))
-        c.ClickElement("#ask", False)
+        c.ExecuteScript("document.getElementById('ask').click()", Nothing, 5000, False)
         Threading.Thread.Sleep(300)
-        Assert.True(c.DismissAlert())
+        Assert.True(c.HandleDialog(False, ""))
         Threading.Thread.Sleep(200)
         Assert.Equal("no", c.GetElementText("#out"))
+        ' a page-drawn dialog answers through the page's window._alertCallback
+        c.ExecuteScript("window._alertCallback=function(ok){document.getElementById('out').textContent=ok?'page-yes':'page-no'};1", Nothing, 5000, False)
+        Assert.True(c.AcceptAlert(""))
+        Assert.Equal("page-yes", c.GetElementText("#out"))
+        Assert.True(c.DismissAlert())
+        Assert.Equal("page-no", c.GetElementText("#out"))
     End Sub
 
     <Fact>

@@ -390,6 +390,7 @@ Namespace CDPWebSocket
                         _lastNetActivityMs = _netClock.ElapsedMilliseconds
                         _lastListFingerprint = "" ' P2：重连=新会话，清列表指纹（指纹里含 sessionId/targetId，跨会话天然失效）
                         EnsureNetworkMonitoring() '常驻事件监听
+                        EnableDomain("Page") ' 原生 alert/confirm/prompt 须在 Page 域启用后弹出，HandleDialog 才能应答
                         DebugLog(String.Format("连接成功，端口：{0}", port))
 
                         '新连接后，向所有已注册COM助手同步当前状态
