@@ -63,6 +63,17 @@ Public Class FirefoxTests
     ''' <summary>Ends the Firefox a test launched (Disconnect kills only a process it started).</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         Call New Mz.MarionetteCOM().Disconnect()
+        ' The kill is asynchronous: wait (up to 10 s) until port 2828 is closed, so the next test
+        ' does not find the dying browser there and launch beside it.
+        For i = 1 To 50
+            Try
+                Using c As New Sockets.TcpClient("127.0.0.1", 2828)
+                End Using
+                Threading.Thread.Sleep(200)
+            Catch
+                Exit For
+            End Try
+        Next
     End Sub
 
     <Fact>
