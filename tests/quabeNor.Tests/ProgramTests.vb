@@ -134,6 +134,14 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
+    Public Sub EmbeddedBrowserButton_ReportsItsStateAndStaysUsable()
+        ' No WebView2 runtime here: the toggle reports that, and the button comes back enabled.
+        UiCall("BtnSwWin_Click", Nothing, EventArgs.Empty)
+        Assert.StartsWith("内嵌浏览器", Status())
+        Assert.True(CBool(F.Ui(Function() CType(F.Field("btnSwWin"), System.Windows.Forms.Button).Enabled)))
+    End Sub
+
+    <Fact>
     Public Sub RowDetailEditor_SavesEditedValuesBackToTheRow()
         Dim rows = CType(F.Field("_outRows"), List(Of String()))
         F.Ui(Function()
