@@ -142,6 +142,26 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
+    Public Sub StatusPopup_OpensOnDoubleClickOfTheStatusBox()
+        UiCall("SetBizStatus", "弹窗测试", False)
+        Dim caption As String = Nothing
+        F.Ui(Function()
+                 Dim t As New System.Windows.Forms.Timer With {.Interval = 300}
+                 AddHandler t.Tick, Sub()
+                                        Dim dlg = System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().FirstOrDefault(Function(x) x.Text.StartsWith("状态信息"))
+                                        If dlg Is Nothing Then Return
+                                        t.Stop()
+                                        caption = dlg.Text
+                                        dlg.Close()
+                                    End Sub
+                 t.Start()
+                 F.CallPriv("ShowBizStatusDialog", F.Field("txtBizStatus"), EventArgs.Empty)
+                 Return Nothing
+             End Function)
+        Assert.Equal("状态信息（已复制到剪贴板）", caption)
+    End Sub
+
+    <Fact>
     Public Sub RowDetailEditor_SavesEditedValuesBackToTheRow()
         Dim rows = CType(F.Field("_outRows"), List(Of String()))
         F.Ui(Function()
