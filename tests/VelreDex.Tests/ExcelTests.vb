@@ -1,6 +1,3 @@
-Imports ExcelHelperT = VelreDex.ExcelHelper.ExcelHelper
-Imports RangeCOMT = VelreDex.RangeCOM.RangeCOM
-
 ''' <summary>Excel part: ExcelHelper, RangeCOM, BgdDataCOM and the two data forms, run against the Excel stand-in
 ''' (stubs/HostStubs/Excel), which the library reaches as the running Excel. Each test lays out its own workbook.</summary>
 Public Class ExcelTests
@@ -11,7 +8,7 @@ Public Class ExcelTests
     ''' <summary>Closes every workbook a test left open, so each test starts with Excel empty (and no anchor or
     ''' BgdDataCOM sheet cache, both process-wide, carries over).</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        Call New ExcelHelperT().AppContextClear()
+        Call New Global.VelreDex.ExcelHelper.ExcelHelper().AppContextClear()
         Call New Global.VelreDex.BgdDataCOM.BgdDataCOM().ClearCache()
         Do While App.Workbooks.Count > 0
             App.Workbooks.Item(1).Close(False)
@@ -53,6 +50,11 @@ Public Class ExcelTests
         Return String.Join(",", parts)
     End Function
 
+    ''' <summary>RangeCOM.FromAddress, as the program reaches a range by address.</summary>
+    Private Shared Function Rc(address As String, anchor As Object, wb As String, sht As String) As Global.VelreDex.RangeCOM.RangeCOM
+        Return New Global.VelreDex.RangeCOM.RangeCOM().FromAddress(address, anchor, wb, sht)
+    End Function
+
     Private Shared Function Items(lc As Global.VelreDex.ListCOM.ListCOM) As List(Of String)
         Dim l As New List(Of String)
         For i = 0 To lc.Count - 1
@@ -73,7 +75,7 @@ Public Class ExcelTests
     Public Sub Listing_WorkbooksAndSheets_AllNamed()
         Book("甲.xlsx", "数据", People)
         Book("乙.xlsx", "表一", People, "表二", People)
-        Dim eh As New ExcelHelperT()
+        Dim eh As New Global.VelreDex.ExcelHelper.ExcelHelper()
         Dim books = Items(eh.GetWorkbookNames("excel", ""))
         Assert.Contains("甲.xlsx", books)
         Assert.Contains("乙.xlsx", books)
@@ -84,7 +86,7 @@ Public Class ExcelTests
     Public Sub Selection_Read_GivesSelectedCells()
         Dim wb = Book("选区.xlsx", "数据", People)
         wb.Worksheets(1).Range("A2:B3").Select()
-        Dim eh As New ExcelHelperT()
+        Dim eh As New Global.VelreDex.ExcelHelper.ExcelHelper()
         Assert.Equal("张三,上海,李四,北京", Flat(eh.GetSelection2DArray("excel", Nothing)))
     End Sub
 
@@ -93,38 +95,38 @@ Public Class ExcelTests
         Dim wb = Book("多区.xlsx", "数据", People)
         Dim ws = wb.Worksheets(1)
         App.Union(ws.Range("A2:C2"), ws.Range("A4:C4")).Select()
-        Dim eh As New ExcelHelperT()
+        Dim eh As New Global.VelreDex.ExcelHelper.ExcelHelper()
         Assert.Equal(2, eh.GetSelectionAreaCount("excel"))
         Assert.Equal(2, eh.GetSelectionAreas("excel").Count)
-        Assert.Equal("张三,上海,3,王五,广州,1", Flat(New RangeCOMT().FromSelection("excel").GetValue2(Nothing, False)))
+        Assert.Equal("张三,上海,3,王五,广州,1", Flat(New Global.VelreDex.RangeCOM.RangeCOM().FromSelection("excel").GetValue2(Nothing, False)))
     End Sub
 
     <Fact>
     Public Sub Range_WriteThenRead_RoundTrip()
         Book("读写.xlsx", "数据", People)
-        Dim eh As New ExcelHelperT()
+        Dim eh As New Global.VelreDex.ExcelHelper.ExcelHelper()
         Assert.True(eh.WriteDataToCell(T2({New Object() {"x", 1}, New Object() {"y", 2}}), "E2"))
-        Assert.Equal("x,1,y,2", Flat(New RangeCOMT().FromAddress("E2:F3", "excel", "", "").GetValue2(Nothing, False)))
+        Assert.Equal("x,1,y,2", Flat(Rc("E2:F3", "excel", "", "").GetValue2(Nothing, False)))
         Assert.Equal("李四", CStr(eh.GetCell("excel", 3, "A", "", "", "").GetValue(Nothing, False)))
     End Sub
 
     <Fact>
     Public Sub Find_CellAndLastRow()
         Book("查找.xlsx", "数据", People)
-        Dim found = New RangeCOMT().FromAddress("A1:C4", "excel", "", "").Find("北京")
+        Dim found = Rc("A1:C4", "excel", "", "").Find("北京")
         Assert.Equal(3, found.GetRow())
         Assert.Equal(2, found.GetColumn())
-        Dim eh As New ExcelHelperT()
+        Dim eh As New Global.VelreDex.ExcelHelper.ExcelHelper()
         Assert.Equal(4, eh.GetLastRowCell("excel", "A", "", "", "").GetRow())
-        Assert.True(New RangeCOMT().FromAddress("A1:C4", "excel", "", "").Find("深圳").IsEmptyRange())
+        Assert.True(Rc("A1:C4", "excel", "", "").Find("深圳").IsEmptyRange())
     End Sub
 
     <Fact>
     Public Sub Sort_RowsByFirstKeyDescending()
         Book("排序.xlsx", "数据", People)
-        Dim rc = New RangeCOMT().FromAddress("A2:C4", "excel", "", "")
-        rc.Sort(New RangeCOMT().FromAddress("C2", "excel", "", ""), 2)
-        Assert.Equal("李四,张三,王五", Flat(New RangeCOMT().FromAddress("A2:A4", "excel", "", "").GetValue2(Nothing, False)))
+        Dim block = Rc("A2:C4", "excel", "", "")
+        block.Sort(Rc("C2", "excel", "", ""), 2)
+        Assert.Equal("李四,张三,王五", Flat(Rc("A2:A4", "excel", "", "").GetValue2(Nothing, False)))
     End Sub
 
     Private Shared ReadOnly Header As Object(,) = T2({
@@ -143,13 +145,13 @@ Public Class ExcelTests
     <Fact>
     Public Sub DeclarationSheets_SortByIdList_ReordersAllThree()
         Book("报关自动化助手.xlsx", "表头数据", Header, "表体数据", Body, "合并导出数据", Body)
-        Dim eh As New ExcelHelperT()
+        Dim eh As New Global.VelreDex.ExcelHelper.ExcelHelper()
         Dim res = eh.SortDeclarationSheets(New String() {"I300", "I100", "I200"}, "报关自动化助手", "表头数据", "表体数据", "合并导出数据", "excel", False, Nothing, False, False)
         Assert.False(res.ContainsKey("警告") AndAlso CStr(res("警告")).Contains("★"), CStr(If(res.ContainsKey("警告"), res("警告"), "")))
         Assert.Equal(3, CInt(res("匹配票数")))
-        Dim h = New RangeCOMT().FromAddress("B2:B4", "excel", "报关自动化助手", "表头数据").GetValue2(Nothing, False)
+        Dim h = Rc("B2:B4", "excel", "报关自动化助手", "表头数据").GetValue2(Nothing, False)
         Assert.Equal("I300,I100,I200", Flat(h))
-        Dim b = New RangeCOMT().FromAddress("B2:D5", "excel", "报关自动化助手", "表体数据").GetValue2(Nothing, False)
+        Dim b = Rc("B2:D5", "excel", "报关自动化助手", "表体数据").GetValue2(Nothing, False)
         Assert.Equal("I300,1,弹簧,I100,1,螺丝,I200,1,螺母,I200,2,垫圈", Flat(b))
     End Sub
 
@@ -166,17 +168,17 @@ Public Class ExcelTests
             New Object() {2, "I200", 1, "螺母"},
             New Object() {3, "I100", 1, "螺丝"}})
         Book("报关自动化助手.xlsx", "表头数据", dupHeader, "表体数据", dupBody, "合并导出数据", dupBody)
-        Dim res = New ExcelHelperT().DeduplicateDeclarationSheets("first", True, False, Nothing, "报关自动化助手", "表头数据", "表体数据", "合并导出数据", "excel", Nothing, False)
+        Dim res = New Global.VelreDex.ExcelHelper.ExcelHelper().DeduplicateDeclarationSheets("first", True, False, Nothing, "报关自动化助手", "表头数据", "表体数据", "合并导出数据", "excel", Nothing, False)
         Assert.Equal(1, CInt(res("检出重复票数")))
-        Dim h = New RangeCOMT().FromAddress("B2:B4", "excel", "报关自动化助手", "表头数据").GetValue2(Nothing, False)
+        Dim h = Rc("B2:B4", "excel", "报关自动化助手", "表头数据").GetValue2(Nothing, False)
         Assert.Equal("I100,I200,", Flat(h))
-        Dim b = New RangeCOMT().FromAddress("B2:B4", "excel", "报关自动化助手", "表体数据").GetValue2(Nothing, False)
+        Dim b = Rc("B2:B4", "excel", "报关自动化助手", "表体数据").GetValue2(Nothing, False)
         Assert.Equal("I100,I200,", Flat(b))
     End Sub
 
     <Fact>
     Public Sub DeclarationWorkbook_CreatedWithItsSheetsThenReused()
-        Dim eh As New ExcelHelperT()
+        Dim eh As New Global.VelreDex.ExcelHelper.ExcelHelper()
         Dim wb = eh.EnsureDeclarationWorkbook("excel", "报关单", False)
         Dim names As New List(Of String)
         For Each ws In wb.Worksheets
@@ -202,14 +204,14 @@ Public Class ExcelTests
     <Fact>
     Public Sub AppContext_AnchorsTheHostAndCountsHits()
         Book("锚定.xlsx", "数据", People)
-        Dim eh As New ExcelHelperT()
-        Assert.Equal("excel", eh.AppContextSet(New RangeCOMT().FromAddress("A1", "excel", "", "")))
-        Call New RangeCOMT().FromAddress("B2", "excel", "", "")
+        Dim eh As New Global.VelreDex.ExcelHelper.ExcelHelper()
+        Assert.Equal("excel", eh.AppContextSet(Rc("A1", "excel", "", "")))
+        Call Rc("B2", "excel", "", "")
         Dim ctx = eh.AppContextGet()
         Assert.True(CBool(ctx("已锚定")))
         Assert.Equal("锚定.xlsx", CStr(ctx("当前工作簿名")))
         Assert.True(CLng(ctx("命中次数")) >= 1)
-        Assert.Equal("excel", ExcelHelperT.DetectAppHost(eh.GetApplication("excel"), ""))
+        Assert.Equal("excel", Global.VelreDex.ExcelHelper.ExcelHelper.DetectAppHost(eh.GetApplication("excel"), ""))
         Assert.True(eh.AppContextClear())
         Assert.False(eh.AppContextClear())
     End Sub
@@ -253,7 +255,7 @@ Public Class ExcelTests
     <Fact>
     Public Sub ErrorPaths_MissingWorkbookSheetAndAnchor()
         Book("在.xlsx", "数据", People)
-        Dim eh As New ExcelHelperT()
+        Dim eh As New Global.VelreDex.ExcelHelper.ExcelHelper()
         Assert.Equal(0, eh.GetWorksheetNames("excel", "不存在的簿", "").Count)
         Dim res = eh.SortDeclarationSheets(Nothing, "在", "表头数据", "表体数据", "合并导出数据", "excel", False, Nothing, False, False)
         Assert.Contains("★ 错误中止", CStr(res("警告")))
