@@ -253,16 +253,33 @@ Public Class ExcelTests
     ' ---------- rules and error paths ----------
 
     <Fact>
-    Public Sub ErrorPaths_MissingWorkbookSheetAndAnchor()
-        Book("在.xlsx", "数据", People)
+    Public Sub ErrorPaths_NoWorkbookBadAddressMissingSheetAndAnchor()
         Dim eh As New Global.VelreDex.ExcelHelper.ExcelHelper()
+        Assert.Equal(0, eh.GetWorkbookNames("excel", "").Count)
+        Assert.Null(eh.GetSelection2DArray("excel", Nothing))
+        Book("在.xlsx", "数据", People)
         Assert.Equal(0, eh.GetWorksheetNames("excel", "不存在的簿", "").Count)
-        Dim res = eh.SortDeclarationSheets(Nothing, "在", "表头数据", "表体数据", "合并导出数据", "excel", False, Nothing, False, False)
-        Assert.Contains("★ 错误中止", CStr(res("警告")))
-        Assert.Contains("未找到[统一编号]标题列", CStr(res("警告")))
+        Assert.True(Rc("ZZZ0", "excel", "", "").IsEmptyRange())
+        Assert.False(eh.WriteDataToCell(Nothing, "A1"))
+        Assert.True(eh.GetLastRowCell("excel", "Z", "", "", "").IsEmptyRange())
         Assert.Equal("", eh.AppContextSet("无效字符串"))
         Assert.False(CBool(eh.AppContextGet()("已锚定")))
-        Assert.True(eh.GetLastRowCell("excel", "Z", "", "", "").IsEmptyRange())
+    End Sub
+
+    <Fact>
+    Public Sub DeclarationSheets_Rules_BadInputsAbortBeforeAnyChange()
+        Book("报关自动化助手.xlsx", "表头数据", Header, "表体数据", Body, "合并导出数据", Body)
+        Dim eh As New Global.VelreDex.ExcelHelper.ExcelHelper()
+        ' Unified and customs numbers mixed in one list: rejected before any sheet is touched.
+        Dim res = eh.SortDeclarationSheets(New String() {"I300", "222220000000000001"}, "报关自动化助手", "表头数据", "表体数据", "合并导出数据", "excel", False, Nothing, False, False)
+        Assert.Contains("编号清单类型无法识别", CStr(res("警告")))
+        Assert.Equal("I100,I200,I300", Flat(Rc("B2:B4", "excel", "报关自动化助手", "表头数据").GetValue2(Nothing, False)))
+        Dim dd = eh.DeduplicateDeclarationSheets("middle", False, False, Nothing, "报关自动化助手", "表头数据", "表体数据", "合并导出数据", "excel", Nothing, False)
+        Assert.Contains("keepDup 参数仅支持", CStr(dd("警告")))
+        ' A header sheet without its 统一编号 column stops the sort.
+        Book("在.xlsx", "数据", People)
+        res = eh.SortDeclarationSheets(Nothing, "在", "表头数据", "表体数据", "合并导出数据", "excel", False, Nothing, False, False)
+        Assert.Contains("未找到[统一编号]标题列", CStr(res("警告")))
     End Sub
 
     ' ---------- TestMode ----------
@@ -295,7 +312,7 @@ Public Class ExcelTests
 
     <Fact>
     Public Sub TestMode_TestBgdData()
-        Book("报关自动化助手.xlsx", "合并导出数据", ExportRows(3000), "报关单数据", ExportRows(40))
+        Book("报关自动化助手.xlsx", "合并导出数据", ExportRows(6000), "报关单数据", ExportRows(40))
         SelfCheck.AssertNoFail(SelfCheck.RunMain(AddressOf Global.VelreDex.TestMode.TestBgdData.Main))
     End Sub
 

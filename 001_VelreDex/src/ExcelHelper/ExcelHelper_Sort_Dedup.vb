@@ -386,19 +386,25 @@ Namespace ExcelHelper
         End Function
 
         Private Function SD_DetectIdType(ids As List(Of String)) As String
+            ' Unified and customs numbers mixed in one list give "" (the caller aborts: "不可混传").
+            Dim found As String = ""
             For Each s In ids
                 If String.IsNullOrEmpty(s) Then Continue For
+                Dim t As String = ""
                 Dim c = s(0)
-                If c = "I"c OrElse c = "E"c Then Return "统一编号"
+                If c = "I"c OrElse c = "E"c Then t = "统一编号"
                 If s.Length = 18 Then
                     Dim allDigit = True
                     For Each ch In s
                         If ch < "0"c OrElse ch > "9"c Then allDigit = False : Exit For
                     Next
-                    If allDigit Then Return "海关编号"
+                    If allDigit Then t = "海关编号"
                 End If
+                If t = "" Then Continue For
+                If found <> "" AndAlso t <> found Then Return ""
+                found = t
             Next
-            Return ""
+            Return found
         End Function
 
         ''' <summary>
