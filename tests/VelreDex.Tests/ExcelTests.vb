@@ -1,12 +1,18 @@
 ''' <summary>Excel part: ExcelHelper, RangeCOM, BgdDataCOM and the two data forms, run against the Excel stand-in
-''' (stubs/HostStubs/Excel), which the library reaches as the running Excel. Each test lays out its own workbook.</summary>
+''' (stubs/HostStubs/Excel), which the library reaches as the running Excel. Each test lays out its own workbook.
+''' The one running Excel is process-wide, so these tests run apart from the parallel ones and start with it empty.</summary>
+<Collection("Excel host")>
 Public Class ExcelTests
     Implements IDisposable
 
     Private ReadOnly App As Object = CreateObject("Excel.Application")
 
-    ''' <summary>Closes every workbook a test left open, so each test starts with Excel empty (and no anchor or
-    ''' BgdDataCOM sheet cache, both process-wide, carries over).</summary>
+    Public Sub New()
+        Dispose()
+    End Sub
+
+    ''' <summary>Closes every open workbook and drops the anchor and the BgdDataCOM sheet cache (all process-wide),
+    ''' so no test sees another's state.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         Call New Global.VelreDex.ExcelHelper.ExcelHelper().AppContextClear()
         Call New Global.VelreDex.BgdDataCOM.BgdDataCOM().ClearCache()
@@ -321,4 +327,8 @@ Public Class ExcelTests
         Book("报关自动化助手.xlsx", "合并导出数据", ExportRows(3000), "表头数据", ExportRows(40))
         SelfCheck.AssertNoFail(SelfCheck.RunMain(AddressOf Global.VelreDex.TestMode.TestRngData.Main))
     End Sub
+End Class
+
+<CollectionDefinition("Excel host", DisableParallelization:=True)>
+Public Class ExcelHostCollection
 End Class
