@@ -96,15 +96,6 @@ Namespace HostStubs.Excel
             End Set
         End Property
 
-        Public Property CutCopyMode As Object
-            Get
-                Return ClipboardRange IsNot Nothing
-            End Get
-            Set(value As Object)
-                If Not CBool(value) Then ClipboardRange = Nothing
-            End Set
-        End Property
-
         Public ReadOnly Property Application As Application
             Get
                 Return Running
@@ -146,12 +137,6 @@ Namespace HostStubs.Excel
                 Dim wb = ActiveWorkbook
                 If wb Is Nothing Then Throw New COMException("没有活动工作簿")
                 Return wb.Worksheets(index)
-            End Get
-        End Property
-
-        Public ReadOnly Property Sheets(Optional index As Object = Nothing) As Object
-            Get
-                Return Worksheets(index)
             End Get
         End Property
 
@@ -233,9 +218,6 @@ Namespace HostStubs.Excel
         End Sub
 
         Public Sub Calculate()
-        End Sub
-
-        Public Sub Quit()
         End Sub
 
         Public Function Run(ParamArray args As Object()) As Object
@@ -353,13 +335,6 @@ Namespace HostStubs.Excel
             End Get
         End Property
 
-        Public ReadOnly Property Path As String
-            Get
-                Return _path
-            End Get
-        End Property
-
-        Public Property Saved As Boolean = True
         Public ReadOnly Property [ReadOnly] As Boolean = False
 
         Public ReadOnly Property Application As Application
@@ -379,12 +354,6 @@ Namespace HostStubs.Excel
                 Dim c As New Sheets(Me)
                 If index Is Nothing Then Return c
                 Return c.Item(index)
-            End Get
-        End Property
-
-        Public ReadOnly Property Sheets(Optional index As Object = Nothing) As Object
-            Get
-                Return Worksheets(index)
             End Get
         End Property
 
@@ -408,17 +377,15 @@ Namespace HostStubs.Excel
         End Sub
 
         Public Sub Save()
-            Saved = True
         End Sub
 
         ''' <summary>Renames the in-memory workbook after the file name (no file is written).</summary>
         Public Sub SaveAs(Optional Filename As Object = Nothing, Optional FileFormat As Object = Nothing, Optional Password As Object = Nothing,
                           Optional WriteResPassword As Object = Nothing, Optional ReadOnlyRecommended As Object = Nothing, Optional CreateBackup As Object = Nothing)
-            If Filename Is Nothing OrElse TypeOf Filename Is Reflection.Missing Then Saved = True : Return
+            If Filename Is Nothing OrElse TypeOf Filename Is Reflection.Missing Then Return
             Dim f As String = CStr(Filename).Replace("\"c, "/"c)
             _name = IO.Path.GetFileName(f)
             _path = If(IO.Path.GetDirectoryName(f), "")
-            Saved = True
         End Sub
 
         Public Sub Close(Optional SaveChanges As Object = Nothing, Optional Filename As Object = Nothing)
@@ -556,18 +523,6 @@ Namespace HostStubs.Excel
         Public ReadOnly Property Name As String
             Get
                 Return _n
-            End Get
-        End Property
-
-        Public ReadOnly Property RefersTo As String
-            Get
-                Return _wb.NameMap(_n)
-            End Get
-        End Property
-
-        Public ReadOnly Property RefersToRange As Range
-            Get
-                Return Worksheet.ResolveExternal(_wb, RefersTo.TrimStart("="c))
             End Get
         End Property
 

@@ -79,12 +79,6 @@ Namespace HostStubs.Excel
             End Get
         End Property
 
-        Public ReadOnly Property CountLarge As Long
-            Get
-                Return Count
-            End Get
-        End Property
-
         ' ---------- sub-ranges ----------
         Public ReadOnly Property Cells(Optional row As Object = Nothing, Optional column As Object = Nothing) As Range
             Get
@@ -1265,30 +1259,12 @@ Namespace HostStubs.Excel
             End Set
         End Property
 
-        Public Property TintAndShade As Object
-            Get
-                Return GetV("TintAndShade", 0)
-            End Get
-            Set(v As Object)
-                SetV("TintAndShade", v)
-            End Set
-        End Property
-
         Public Property Bold As Object
             Get
                 Return GetV("Bold", False)
             End Get
             Set(v As Object)
                 SetV("Bold", CBool(v))
-            End Set
-        End Property
-
-        Public Property Italic As Object
-            Get
-                Return GetV("Italic", False)
-            End Get
-            Set(v As Object)
-                SetV("Italic", CBool(v))
             End Set
         End Property
 

@@ -183,14 +183,6 @@ Namespace HostStubs.Excel
             Book.SheetList.Insert(Math.Max(0, pos), Me)
         End Sub
 
-        Public Sub Protect(Optional Password As Object = Nothing)
-            ProtectContents = True
-        End Sub
-
-        Public Sub Unprotect(Optional Password As Object = Nothing)
-            ProtectContents = False
-        End Sub
-
         Public Sub Calculate()
         End Sub
 
@@ -469,7 +461,6 @@ Namespace HostStubs.Excel
         Public Property Header As Integer = 2
         Public Property MatchCase As Boolean
         Public Property Orientation As Integer = 1
-        Public Property SortMethod As Integer = 1
 
         Friend Sub New(ws As Worksheet)
             _ws = ws
