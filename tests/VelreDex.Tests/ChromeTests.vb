@@ -30,9 +30,9 @@ Public Class ChromeFixture
         "data:[{name:'apple',qty:'5'},{name:'pear',qty:'8'}]})</script>" &
         "<a href=""/b"">next</a><iframe name=""inner"" src=""/frame""></iframe></body></html>"
 
-    ''' <summary>A page without jQuery: the code injects it from the CDN address when a jQuery selector is used.</summary>
+    ''' <summary>A page without jQuery: SerializeForm injects it from the CDN address.</summary>
     Public Const PLAIN As String =
-        "<html><head><meta charset=""utf-8""><title>Plain</title></head><body><table id=""tb2""><tr><td>apple</td><td>pear</td></tr></table></body></html>"
+        "<html><head><meta charset=""utf-8""><title>Plain</title></head><body><form id=""f2""><input name=""k"" value=""v1""></form></body></html>"
 
     ''' <summary>A page laid out like the single window's shell: sidebar menu, top tab bar, one iframe per tab.</summary>
     Public Const SHELL As String =
@@ -241,6 +241,7 @@ Public Class ChromeTests
         Assert.Equal(2, c.FEs("#tb1 tbody tr").Count)
         Assert.Equal("8", c.FEs("#tb1 tbody td")(3)(False))
         Assert.NotNull(c.FindElementByLinkText("next"))
+        Assert.Equal("pear", c.FE("#tb1 td:contains('pear')").Text(False))
     End Sub
 
     <Fact>
@@ -251,12 +252,10 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
-    Public Sub JQuerySelectorLoadsJQueryFromTheMappedCdn()
+    Public Sub SerializeFormInjectsJQueryFromTheMappedCdn()
         Dim c = Open("plain")
         Assert.Equal("undefined", c.ExecuteScript("typeof jQuery", Nothing, 5000, False))
-        Dim td = c.FE("#tb2 td:contains('pear')")
-        Assert.NotNull(td)
-        Assert.Equal("pear", td.Text(False))
+        Assert.Equal("v1", CStr(Newtonsoft.Json.Linq.JObject.Parse(c.SerializeForm("#f2"))("k")))
         Assert.Equal("function", c.ExecuteScript("typeof jQuery", Nothing, 5000, False))
     End Sub
 

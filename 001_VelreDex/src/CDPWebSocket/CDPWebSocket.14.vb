@@ -777,12 +777,12 @@ Partial Public Class CDPWebSocket
             If String.IsNullOrEmpty(promptText) Then
                 ' These scripts only set page globals and call window._alertCallback when the page
                 ' defines one; no native dialog button is pressed.
-                js = "window._alertAccepted = true; if (window._alertCallback) window._alertCallback(true); true"
+                js = "window._alertAccepted = true; if (window._alertCallback) window._alertCallback(true); return true"
             Else
-                js = $"window._alertAccepted = true; if (window._alertCallback) window._alertCallback(true, {JsonConvert.ToString(promptText)}); true"
+                js = $"window._alertAccepted = true; if (window._alertCallback) window._alertCallback(true, {JsonConvert.ToString(promptText)}); return true"
             End If
-            ' The script ends with true, so the result is "true" whenever it ran, whether or not a
-            ' callback existed.
+            ' The script returns true (a statement script is wrapped in a function, so it must say
+            ' return), so the result is "true" whenever it ran, whether or not a callback existed.
             Return ExecuteScript(js, Nothing, 15000, False) = "true"
         Catch ex As Exception
             DebugLog(String.Format("接受警告框异常: {0}", ex.Message))
@@ -796,7 +796,7 @@ Partial Public Class CDPWebSocket
     ''' <returns>是否成功</returns>
     Public Function DismissAlert() As Boolean Implements ICDPWebSocket.DismissAlert
         Try
-            Dim js As String = "window._alertDismissed = true; if (window._alertCallback) window._alertCallback(false); true"
+            Dim js As String = "window._alertDismissed = true; if (window._alertCallback) window._alertCallback(false); return true"
             Return ExecuteScript(js, Nothing, 15000, False) = "true"
         Catch ex As Exception
             DebugLog(String.Format("取消警告框异常: {0}", ex.Message))

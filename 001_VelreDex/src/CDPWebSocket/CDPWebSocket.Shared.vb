@@ -106,8 +106,8 @@ Partial Public Class CDPWebSocket
         _swFormAliasBuiltIn = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
         ' --- 逻辑检查 ---
-        LOGIC_QL = "【"
-        LOGIC_QR = "】"
+        LOGIC_QL = "““"
+        LOGIC_QR = "””"
         _logicHanRegex = New Regex("[\u4e00-\u9fa5]", RegexOptions.Compiled)
         _logicUnitCountSet = New HashSet(Of String) From {
             "个", "件", "台", "套", "只", "双", "张", "支", "把", "条", "根", "块", "片", "卷", "箱", "包", "袋", "瓶", "罐", "桶",
