@@ -38,7 +38,6 @@ Partial Public Class CDPWebSocket
         _rnd = New Random()
         _swFormAliasUser = New ConcurrentDictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         _swFormAliasDomCache = New ConcurrentDictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-        _logicMergeDict = New Dictionary(Of String, Integer)()
         _logicCloudCache = New Dictionary(Of String, Object(,))()
         _swFillUnprotCache = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         _swFillWbKindCache = New ConcurrentDictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
