@@ -22,12 +22,12 @@ Namespace CDPWebSocket
         ''' <summary>
         ''' 是否将调试日志写入文件，可在代码中手动关闭
         ''' </summary>
-        Public Property LogFileEnabled As Boolean Implements ICDPWebSocket.LogFileEnabled
+        Public Property LogFileEnabled As Boolean
 
         ''' <summary>
         ''' 获取最近8次DebugLog的环形缓冲区内容（用于注册表诊断上报）
         ''' </summary>
-        Public ReadOnly Property LastDebugTail As String Implements ICDPWebSocket.LastDebugTail
+        Public ReadOnly Property LastDebugTail As String
             Get
                 Try
                     SyncLock _diagTailLock
@@ -133,7 +133,7 @@ Namespace CDPWebSocket
         ''' <summary>
         ''' 获取当前连接的 TargetId
         ''' </summary>
-        Public ReadOnly Property CurrentTargetId As String Implements ICDPWebSocket.CurrentTargetId
+        Public ReadOnly Property CurrentTargetId As String
             Get
                 Return _targetId
             End Get
@@ -142,7 +142,7 @@ Namespace CDPWebSocket
         ''' <summary>
         ''' 获取当前已连接/连接中的端口号
         ''' </summary>
-        Public ReadOnly Property Port As Integer Implements ICDPWebSocket.Port
+        Public ReadOnly Property Port As Integer
             Get
                 Return _currentPort
             End Get
@@ -153,7 +153,7 @@ Namespace CDPWebSocket
         ''' </summary>
         ''' <param name="targetId">目标TargetId</param>
         ''' <returns>是否成功</returns>
-        Public Function ActivateTarget(targetId As String) As Boolean Implements ICDPWebSocket.ActivateTarget
+        Public Function ActivateTarget(targetId As String) As Boolean
             Try
                 ' Port fallback order is the connected port, then the last requested port, then
                 ' 9222.

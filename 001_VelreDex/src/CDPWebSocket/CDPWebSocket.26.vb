@@ -532,7 +532,7 @@ Namespace CDPWebSocket
 
         '==========单证类列表拼接为格式字符串 -------  -----
         ' 传入二维数组 data，按 col1 列拼接每行内容
-        Public Function Data_单证类列表拼接格式字符串(data As Object, Optional title As String = "随附单据", Optional col1 As Integer = 1, Optional col2 As Integer = 0) As String Implements ICDPWebSocket.Data_单证类列表拼接格式字符串
+        Public Function Data_单证类列表拼接格式字符串(data As Object, Optional title As String = "随附单据", Optional col1 As Integer = 1, Optional col2 As Integer = 0) As String
             ' 检查 data 是否无数据或 data 的数据是 空的
             If data Is Nothing OrElse IsDBNull(data) OrElse TypeName(data) = "Empty" Then
                 Return title & "【0份】"

@@ -98,16 +98,14 @@ Partial Public Class CDPWebSocket
     ''' <summary>
     ''' 将 import 格式的 declarationItems JSON 转为 export 格式
     ''' </summary>
-    Public Function ImportToExport(jsonString As String) As String _
-        Implements ICDPWebSocket.ImportToExport
+    Public Function ImportToExport(jsonString As String) As String
         Return TransformDeclarationJson(jsonString, "I2E")
     End Function
 
     ''' <summary>
     ''' 将 export 格式的 declarationItems JSON 转为 import 格式
     ''' </summary>
-    Public Function ExportToImport(jsonString As String) As String _
-        Implements ICDPWebSocket.ExportToImport
+    Public Function ExportToImport(jsonString As String) As String
         Return TransformDeclarationJson(jsonString, "E2I")
     End Function
 
@@ -175,7 +173,7 @@ Partial Public Class CDPWebSocket
     ''' 列出当前程序集内所有嵌入资源名称，用于验证资源是否正确打包
     ''' </summary>
     <ComVisible(True)>
-    Public Function ListEmbeddedResources() As String Implements ICDPWebSocket.ListEmbeddedResources
+    Public Function ListEmbeddedResources() As String
         Dim names = [Assembly].GetExecutingAssembly().GetManifestResourceNames()
         Return String.Join(vbCrLf, names)
     End Function
@@ -187,7 +185,7 @@ Partial Public Class CDPWebSocket
     ''' <param name="resourceName">资源名称，如 VelreDex.WebScripts.XxxForm.Designer.js</param>
     ''' <returns>资源文件的文本内容</returns>
     <ComVisible(True)>
-    Public Function GetEmbeddedResourceText(resourceName As String) As String Implements ICDPWebSocket.GetEmbeddedResourceText
+    Public Function GetEmbeddedResourceText(resourceName As String) As String
         Dim asm As Assembly = [Assembly].GetExecutingAssembly()
 
         ' 直接匹配

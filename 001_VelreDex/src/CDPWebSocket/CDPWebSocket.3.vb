@@ -48,7 +48,7 @@ Partial Public Class CDPWebSocket : Implements ICDPWebSocket
     ''' 启动心跳保活定时器（无操作时间过长导致会话失效的场景）
     ''' </summary>
     ''' <param name="intervalMinutes">心跳间隔（分钟），默认 5 分钟</param>
-    Public Sub StartHeartbeat(Optional intervalMinutes As Integer = 5) Implements ICDPWebSocket.StartHeartbeat
+    Public Sub StartHeartbeat(Optional intervalMinutes As Integer = 5)
         ' Stopping first means a repeated call replaces the timer instead of leaving a second one
         ' running.
         StopHeartbeat()
@@ -81,7 +81,7 @@ Partial Public Class CDPWebSocket : Implements ICDPWebSocket
     ''' <summary>
     ''' 停止心跳保活定时器
     ''' </summary>
-    Public Sub StopHeartbeat() Implements ICDPWebSocket.StopHeartbeat
+    Public Sub StopHeartbeat()
         ' This is not synchronized with the callback, so a tick already in progress may still
         ' finish after Dispose.
         If _heartbeatTimer IsNot Nothing Then
@@ -92,7 +92,7 @@ Partial Public Class CDPWebSocket : Implements ICDPWebSocket
 
     ' ──────────────────── Phase 1：网络感知（NetworkIdle / NetInFlight） ────────────────────
 
-    Public ReadOnly Property NetInFlightCount As Integer Implements ICDPWebSocket.NetInFlightCount
+    Public ReadOnly Property NetInFlightCount As Integer
         Get
             ' Entries older than 120000 ms are purged before counting, so stuck requests do not
             ' keep the count above zero forever.
@@ -102,19 +102,19 @@ Partial Public Class CDPWebSocket : Implements ICDPWebSocket
     End Property
 
     ''' <summary>是否已为本会话开启 Network 域（true 表示 NetworkIdle 判定可信）</summary>
-    Public ReadOnly Property NetTrackingEnabled As Boolean Implements ICDPWebSocket.NetTrackingEnabled
+    Public ReadOnly Property NetTrackingEnabled As Boolean
         Get
             Return _networkDomainEnabledForSession
         End Get
     End Property
 
-    Public ReadOnly Property NetTrackTypes As String Implements ICDPWebSocket.NetTrackTypes
+    Public ReadOnly Property NetTrackTypes As String
         Get
             Return _netTrackTypes
         End Get
     End Property
 
-    Public ReadOnly Property NetIdleMs As Long Implements ICDPWebSocket.NetIdleMs
+    Public ReadOnly Property NetIdleMs As Long
         Get
             ' CompareExchange with equal values is an atomic 64-bit read. A plain Long read is not
             ' guaranteed atomic on 32-bit processes.

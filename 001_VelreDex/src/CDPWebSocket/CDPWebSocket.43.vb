@@ -384,14 +384,14 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     ''' <param name="fieldName">字段名（单值字段按中文标签、数组字段含 "@序号" 后缀，如 "报验单位代码@23" / "业务协议@2"）</param>
     ''' <param name="fixedValue">强制取值（空串仍视为有效覆盖）</param>
-    Public Sub SetFieldOverride(fieldName As String, fixedValue As String) Implements ICDPWebSocket.SetFieldOverride
+    Public Sub SetFieldOverride(fieldName As String, fixedValue As String)
         ' The table is created on first use. Setting the same field again replaces its value.
         If _fieldOverrides Is Nothing Then _fieldOverrides = New Dictionary(Of String, String)
         _fieldOverrides(fieldName) = fixedValue
     End Sub
 
     ''' <summary>移除单个字段默认值覆盖</summary>
-    Public Sub ClearFieldOverride(fieldName As String) Implements ICDPWebSocket.ClearFieldOverride
+    Public Sub ClearFieldOverride(fieldName As String)
         ' Removing a field that was never set does nothing.
         If _fieldOverrides IsNot Nothing AndAlso _fieldOverrides.ContainsKey(fieldName) Then
             _fieldOverrides.Remove(fieldName)
@@ -399,7 +399,7 @@ Partial Public Class CDPWebSocket
     End Sub
 
     ''' <summary>移除全部字段默认值覆盖</summary>
-    Public Sub ClearAllFieldOverrides() Implements ICDPWebSocket.ClearAllFieldOverrides
+    Public Sub ClearAllFieldOverrides()
         If _fieldOverrides IsNot Nothing Then _fieldOverrides.Clear()
     End Sub
 

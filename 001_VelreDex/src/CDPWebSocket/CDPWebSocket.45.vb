@@ -574,7 +574,7 @@ Namespace CDPWebSocket
         End Function
 
         ''' <summary>可选：进度回调（IDispatch，调 OnProgress(msg)）</summary>
-        Public Property TraverseProgressCallback As Object Implements ICDPWebSocket.TraverseProgressCallback
+        Public Property TraverseProgressCallback As Object
             Get
                 Return Me._traverseProgressCb
             End Get
@@ -594,7 +594,7 @@ Namespace CDPWebSocket
 #Region "听风下载 swDownloadDecListToExcel"
 
         ''' <summary>可选：进度回调（IDispatch，调 OnProgress(msg)，独立于遍历回调）</summary>
-        Public Property DownloadProgressCallback As Object Implements ICDPWebSocket.DownloadProgressCallback
+        Public Property DownloadProgressCallback As Object
             Get
                 Return Me._dlProgressCb
             End Get

@@ -37,7 +37,7 @@ Partial Public Class CDPWebSocket
     ''' 返回空清单并在failReason给出原因;null/""/"{"或"["前缀返回空清单。
     ''' 展开总数超SW_NO_RANGE_MAX即判失败
     ''' </summary>
-    Public Function SwParseDecNoListFlat(ByVal noStr As String, Optional ByRef failReason As String = "") As List(Of String) Implements ICDPWebSocket.SwParseDecNoListFlat
+    Public Function SwParseDecNoListFlat(ByVal noStr As String, Optional ByRef failReason As String = "") As List(Of String)
         failReason = ""
         Dim result As New List(Of String)()
         Try

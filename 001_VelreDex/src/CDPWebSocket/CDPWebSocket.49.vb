@@ -101,11 +101,11 @@ Partial Public Class CDPWebSocket
     End Function
 
     '' 内嵌填表：委托 SwTraverseFillSheetGeneric。
-    Public Function SwFillSheetForEmbed(xh As Global.VelreDex.ExcelHelper.ExcelHelper, detailResult As Global.VelreDex.DictionaryCOM.DictionaryCOM, fillKeys() As String, fillSpecs() As String, seqMode As String, bizKind As String) As String Implements ICDPWebSocket.SwFillSheetForEmbed
+    Public Function SwFillSheetForEmbed(xh As Global.VelreDex.ExcelHelper.ExcelHelper, detailResult As Global.VelreDex.DictionaryCOM.DictionaryCOM, fillKeys() As String, fillSpecs() As String, seqMode As String, bizKind As String) As String
         Return SwTraverseFillSheetGeneric(xh, detailResult, fillKeys, fillSpecs, seqMode, bizKind)
     End Function
     '' 内嵌批量填表：将多票按 fillkey 纵向拼接为一张二维数据再委托 SwTraverseFillSheetGeneric。
-    Public Function SwFillSheetBatchForEmbed(xh As Global.VelreDex.ExcelHelper.ExcelHelper, ticketResults As List(Of Global.VelreDex.DictionaryCOM.DictionaryCOM), fillKeys() As String, fillSpecs() As String, seqMode As String, bizKind As String) As String Implements ICDPWebSocket.SwFillSheetBatchForEmbed
+    Public Function SwFillSheetBatchForEmbed(xh As Global.VelreDex.ExcelHelper.ExcelHelper, ticketResults As List(Of Global.VelreDex.DictionaryCOM.DictionaryCOM), fillKeys() As String, fillSpecs() As String, seqMode As String, bizKind As String) As String
         ' Nothing entries are dropped so the merge loop sees only real tickets.
         Dim tix As New List(Of Global.VelreDex.DictionaryCOM.DictionaryCOM)
         If ticketResults IsNot Nothing Then

@@ -470,7 +470,7 @@ Namespace CDPWebSocket
             End If
         End Function
 
-        Public Function FindElementOnElement(ByVal parent As WebElement, selector As String) As IWebElement Implements ICDPWebSocket.FindElementOnElement
+        Public Function FindElementOnElement(ByVal parent As WebElement, selector As String) As IWebElement
             Try
                 ' 如果parent为Nothing，在整个文档中查找
                 If parent Is Nothing Then
@@ -883,7 +883,7 @@ Namespace CDPWebSocket
         ''' <summary>
         ''' 模拟网速
         ''' </summary>
-        Public Function NetEmulateLatency(latencyMs As Integer) As Boolean Implements ICDPWebSocket.NetEmulateLatency
+        Public Function NetEmulateLatency(latencyMs As Integer) As Boolean
             Try
                 ' offline=False 表示网络在线；吞吐 -1 表示不限制
                 Dim cond As New JObject() From {

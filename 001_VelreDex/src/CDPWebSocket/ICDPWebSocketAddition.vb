@@ -126,33 +126,6 @@ Namespace CDPWebSocket
                              Optional filePath As String = "",
                              Optional waitSecs As Single = 30) As Object
 
-        ' Members the class implements (Implements clauses in its pieces) that this interface lacked.
-        ReadOnly Property CurrentTargetId As String
-        ReadOnly Property Port As Integer
-        Function ActivateTarget(targetId As String) As Boolean
-        Property LogFileEnabled As Boolean
-        ReadOnly Property LastDebugTail As String
-        Function Data_单证类列表拼接格式字符串(data As Object, Optional title As String = "随附单据", Optional col1 As Integer = 1, Optional col2 As Integer = 0) As String
-        Function ImportToExport(jsonString As String) As String
-        Function ExportToImport(jsonString As String) As String
-        Function ListEmbeddedResources() As String
-        Function GetEmbeddedResourceText(resourceName As String) As String
-        ReadOnly Property NetTrackingEnabled As Boolean
-        ReadOnly Property NetTrackTypes As String
-        ReadOnly Property NetIdleMs As Long
-        Sub StartHeartbeat(Optional intervalMinutes As Integer = 5)
-        Sub StopHeartbeat()
-        ReadOnly Property NetInFlightCount As Integer
-        Sub SetFieldOverride(fieldName As String, fixedValue As String)
-        Sub ClearFieldOverride(fieldName As String)
-        Sub ClearAllFieldOverrides()
-        Property TraverseProgressCallback As Object
-        Property DownloadProgressCallback As Object
-        Function SwParseDecNoListFlat(noStr As String, Optional ByRef failReason As String = "") As List(Of String)
-        Function SwFillSheetForEmbed(xh As Global.VelreDex.ExcelHelper.ExcelHelper, detailResult As Global.VelreDex.DictionaryCOM.DictionaryCOM, fillKeys() As String, fillSpecs() As String, seqMode As String, bizKind As String) As String
-        Function SwFillSheetBatchForEmbed(xh As Global.VelreDex.ExcelHelper.ExcelHelper, ticketResults As List(Of Global.VelreDex.DictionaryCOM.DictionaryCOM), fillKeys() As String, fillSpecs() As String, seqMode As String, bizKind As String) As String
-        Function FindElementOnElement(parent As WebElement, selector As String) As IWebElement
-        Function NetEmulateLatency(latencyMs As Integer) As Boolean
     End Interface
 
 
