@@ -118,6 +118,21 @@ Public Class DataTests
         Assert.Equal("[]", ac.Convert2DToJson("not an array"))
     End Sub
 
+    <Fact>
+    Public Sub Array_ExportToExcel_WritesAtAnchorTransposed()
+        Dim ac As New Global.VelreDex.ArrayCOM.ArrayCOM()
+        Dim app As Object = New Global.HostStubs.Excel.Application()
+        Dim sheet As Object = app.Workbooks.Add().Worksheets(1)
+        Dim data As Object = T2({New Object() {"a", "b", "c"}, New Object() {1, 2, 3}})
+        Assert.True(ac.ExportArrayToExcel(data, sheet.Range("B2"), False, True))
+        Assert.Equal("a", CStr(sheet.Range("B2").Value))
+        Assert.Equal("1", CStr(sheet.Range("C2").Value))
+        Assert.Equal("c", CStr(sheet.Range("B4").Value))
+        Assert.False(ac.ExportArrayToExcel(New Object() {1, 2}, sheet.Range("A1")))
+        ' A plain address goes to the active sheet of the running Excel.
+        Assert.True(ac.ExportArrayToExcel(data, "H8"))
+    End Sub
+
     ' ---------- ArrayChain ----------
 
     <Fact>
@@ -156,6 +171,9 @@ Public Class DataTests
         Assert.Equal("false", m.MyEvaluate("@@>5", "3", ""))
         Assert.Equal("true", m.MyEvaluate("LEN(@@)>5", "abcdef", ""))
         Assert.Equal("true", m.MyEvaluate("3*4=12", "", ""))
+        Assert.StartsWith("[ERR:未知函数", m.MyEvaluate("NOSUCH(1)", "", ""))
+        ' A list filter with the expression operator runs each cell through MyEvaluate.
+        Assert.Equal(2, People().Filter("年龄", "expr", "{0}>28").RowCount)
     End Sub
 
     ' ---------- DataFrameCOM ----------
@@ -233,7 +251,7 @@ Public Class DataTests
         Assert.Equal(1, row)
         Assert.Equal(1, d.GetGoodsCount())
         Assert.Equal("", d.GetGoodsValue(2, "x"))
-        Assert.Nothing(d.GetGoodsObject(0))
+        Assert.Null(d.GetGoodsObject(0))
         Assert.Equal(0, d.GetErrors().Count)
         Assert.Contains("ErrorsCount", d.ToJsonString())
     End Sub
@@ -267,6 +285,31 @@ Public Class DataTests
         Assert.Equal("S1", resp("SeqNo"))
         Assert.Null(m.ParseImportResponse("<Other/>"))
         Assert.StartsWith("解析回执失败", m.LastError)
+    End Sub
+
+    <Fact>
+    Public Sub DecMessage_GoodsTableValidationAndSignerRefusal()
+        Dim m As New Global.VelreDex.DecMessageCOM()
+        Assert.Equal("", m.GenerateAndSign(New Global.VelreDex.DecUKeySigner(), "8888"))
+        Assert.Contains("缺少进出口标志[IEFlag]", m.LastError)
+        Assert.Contains("表体商品不能为空", m.LastError)
+
+        For Each kv In {"I_E_FLAG=I", "AGENT_CODE=A1", "TRADE_MODE=0110", "TRADE_CO=T1"}
+            m.SetHeadField(kv.Split("="c)(0), kv.Split("="c)(1))
+        Next
+        Dim goods As Object = T2({New Object() {"g_no", "code_ts", "g_name"}, New Object() {"1", "8471300000", "电脑"}, New Object() {"2", "", "鼠标"}})
+        Assert.Equal(2, m.AddListsFromArray(goods))
+        Assert.False(m.ValidateBeforeSign())
+        Assert.Equal("商品[2]缺少商品编号[CodeTS]", m.LastError)
+
+        m.Clear()
+        For Each kv In {"I_E_FLAG=I", "AGENT_CODE=A1", "TRADE_MODE=0110", "TRADE_CO=T1"}
+            m.SetHeadField(kv.Split("="c)(0), kv.Split("="c)(1))
+        Next
+        Assert.True(m.AddListItem(New Object() {"G_NO", "CODE_TS", "G_NAME"}, New Object() {"1", "8471300000", "电脑"}))
+        ' With every field present the call reaches the signer, which refuses without a key.
+        Assert.Equal("", m.GenerateAndSign(New Global.VelreDex.DecUKeySigner(), "8888"))
+        Assert.StartsWith("UKey验证失败", m.LastError)
     End Sub
 
     ' ---------- SwUrlMapping ----------

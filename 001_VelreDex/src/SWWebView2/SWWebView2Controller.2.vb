@@ -47,9 +47,18 @@ Namespace SWWebView2
 		''' collection wrapper.
 		''' </summary>
 		Public Function FindElementsByCss(Optional ByVal baseSelector As String = "11", Optional ByVal searchText As String = "", Optional ByVal index As Integer = -1, Optional ByVal R As Integer = 1, Optional ByVal C As Integer = 2, Optional base2 As String = "", Optional ByVal waitS As Single = 0, Optional ByVal mode As Integer = 0, Optional ByVal multi As String = "and或or", Optional ByVal mode_当前列表1基础table10指定行列11指定行名称列110指定行列链接12列表抬头名称13报关查询列表14报关单表体列表15当前列表整表16税费单列表17_当前表单2基础form20文本input21报关查询表单元素24税费表单元素25报关详情表头文本框27商品信息文本框28_侧边栏31顶标签栏32顶标签栏关闭33当前顶标签34侧边栏主模块名35当前顶标签关闭36_layer41layer抬头42内容43按钮44_统一编号51海关编号52提运单号53商品名称54商品编码55规格型号56_公司名称61介质有效期62当前框架63 As String = "") As IJSWebElementCollection Implements ISWWebView2Controller.FindElementsByCss
-			Return SafeInvoke(Of IJSWebElementCollection)(Function(coreWrapper As SWWebView2Core) As SWWebElementCollectionJSWrapper
-													Return New SWWebElementCollectionJSWrapper(Me, baseSelector, searchText, index, R, C, base2, , mode, multi)
+			Return SafeInvoke(Of IJSWebElementCollection)(Function(coreWrapper As SWWebView2Core) As SWWebElementJSWrapperCollection
+													Return New SWWebElementJSWrapperCollection(Me, baseSelector, searchText, index, R, C, base2, , mode, multi)
 												End Function, Nothing, 180000)
+		End Function
+
+		''' <summary>
+		''' 核心层元素（ISWWebElement）转为控制器的 IJSWebElement 包装器（按其选择器延迟查询）；无选择器时为 Nothing。
+		''' </summary>
+		Private Function AsJsElement(ByVal element As ISWWebElement) As IJSWebElement
+			Dim el = TryCast(element, SWWebElement)
+			If el Is Nothing OrElse String.IsNullOrEmpty(el.Selector) Then Return Nothing
+			Return New SWWebElementJSWrapper(Me, el.Selector)
 		End Function
 
 		Public Function FindElementByName(ByVal baseSelector As String, Optional ByVal searchText As String = "") As IJSWebElement Implements ISWWebView2Controller.FindElementByName
@@ -59,21 +68,21 @@ Namespace SWWebView2
 													' Nothing, which If treats as False. Both a null
 													' result and a non-existent match therefore come
 													' back as Nothing.
-													Return If(element?.Exists, element, Nothing)
+													Return If(element?.Exists, AsJsElement(element), Nothing)
 												End Function, Nothing, 180000)
 		End Function
 
 		Public Function FindElementByXpath(ByVal baseSelector As String, Optional ByVal searchText As String = "") As IJSWebElement Implements ISWWebView2Controller.FindElementByXpath
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindElementByXpath(baseSelector)
-													Return If(element?.Exists, element, Nothing)
+													Return If(element?.Exists, AsJsElement(element), Nothing)
 												End Function, Nothing, 180000)
 		End Function
 
 		Public Function FindElementByLinkText(ByVal linkText As String) As IJSWebElement Implements ISWWebView2Controller.FindElementByLinkText
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindElementByLinkText(linkText)
-													Return If(element?.Exists, element, Nothing)
+													Return If(element?.Exists, AsJsElement(element), Nothing)
 												End Function, Nothing, 180000)
 		End Function
 
@@ -81,7 +90,7 @@ Namespace SWWebView2
 		Public Function FindElementByPartialLinkText(ByVal partialLinkText As String) As IJSWebElement Implements ISWWebView2Controller.FindElementByPartialLinkText
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindElementByPartialLinkText(partialLinkText)
-													Return If(element?.Exists, element, Nothing)
+													Return If(element?.Exists, AsJsElement(element), Nothing)
 												End Function, Nothing, 180000)
 		End Function
 
@@ -94,7 +103,7 @@ Namespace SWWebView2
 
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindTextForInput(labelText, baseSelector, index, multi)
-													Return If(element?.Exists, element, Nothing)
+													Return If(element?.Exists, AsJsElement(element), Nothing)
 												End Function, Nothing, 180000)
 		End Function
 
@@ -102,14 +111,14 @@ Namespace SWWebView2
 		Public Function FindTextForButton(Optional ByVal searchText As String = "查询", Optional ByVal baseSelector As String = "body button", Optional ByVal index As Integer = -1, Optional ByVal multi As String = "and或or") As IJSWebElement Implements ISWWebView2Controller.FindTextForButton
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindTextForButton(searchText, baseSelector, index, multi)
-													Return If(element?.Exists, element, Nothing)
+													Return If(element?.Exists, AsJsElement(element), Nothing)
 												End Function, Nothing, 180000)
 		End Function
 
 		Public Function FindTextForOption(Optional ByVal optionText As String = "月", Optional ByVal baseSelector As String = "form[id]", Optional ByVal index As Integer = -1, Optional ByVal labelTag As String = "i") As IJSWebElement Implements ISWWebView2Controller.FindTextForOption
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 													Dim element = coreWrapper.FindTextForOption(optionText, baseSelector, , labelTag)
-													Return If(element?.Exists, element, Nothing)
+													Return If(element?.Exists, AsJsElement(element), Nothing)
 												End Function, Nothing, 180000)
 		End Function
 
@@ -300,7 +309,7 @@ Namespace SWWebView2
 		''' 返回的IJSWebElement对象可以用于后续操作。
 		''' </remarks>
 		Public Function ClickElement(ByVal selector As String, Optional ByVal wait As Boolean = False) As IJSWebElement Implements ISWWebView2Controller.ClickElement
-			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) coreWrapper.ClickElement(selector, wait), Nothing, 180000)
+			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) AsJsElement(coreWrapper.ClickElement(selector, wait)), Nothing, 180000)
 		End Function
 
 		''' <summary>
@@ -400,7 +409,7 @@ Namespace SWWebView2
 		Public Function SetElementValue(ByVal selector As String, ByVal value As String, Optional ByVal IsSendkeys As Boolean = False) As IJSWebElement Implements ISWWebView2Controller.SetElementValue
 			' IsSendkeys is forwarded so the core can choose keystroke input over direct
 			' assignment.
-			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) coreWrapper.SetElementValue(selector, value, IsSendkeys), Nothing, 180000)
+			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) AsJsElement(coreWrapper.SetElementValue(selector, value, IsSendkeys)), Nothing, 180000)
 		End Function
 
 		''' <summary>

@@ -141,6 +141,15 @@ Namespace Microsoft.Web.WebView2.Core
                     If fr("parentId") Is Nothing Then
                         _mainFrameId = id
                         _source = CStr(fr("url"))
+                        ' A new top document ends every frame of the old one.
+                        Dim gone As List(Of CoreWebView2Frame)
+                        SyncLock _frames
+                            gone = _frames.Values.ToList()
+                            _frames.Clear()
+                        End SyncLock
+                        For Each g In gone
+                            OnUi(Sub() g.RaiseDestroyed())
+                        Next
                     Else
                         Dim created As CoreWebView2Frame = Nothing
                         SyncLock _frames
@@ -209,15 +218,32 @@ Namespace Microsoft.Web.WebView2.Core
             Return 0
         End Function
 
-        ''' <summary>Runs a script and gives its value as JSON ("null" for undefined or a thrown error).</summary>
+        ''' <summary>Runs a script and gives its value as JSON ("null" for undefined or a thrown error).
+        ''' A DOM node, or a list of DOM nodes, comes back as its DevTools remote object (with
+        ''' objectId), which the callers hand to Runtime.callFunctionOn/getProperties; other objects
+        ''' and arrays come back as their JSON.</summary>
         Friend Async Function Evaluate(script As String, contextId As Long) As Task(Of String)
-            Dim p As New JObject From {{"expression", script}, {"returnByValue", True}, {"awaitPromise", False}, {"userGesture", True}}
+            Dim p As New JObject From {{"expression", script}, {"returnByValue", False}, {"awaitPromise", False}, {"userGesture", True}}
             If contextId > 0 Then p("contextId") = contextId
             Dim r = Await _ch.Send("Runtime.evaluate", p).ConfigureAwait(False)
             If r("exceptionDetails") IsNot Nothing Then Return "null"
-            Dim res = r("result")
-            If res Is Nothing OrElse res("value") Is Nothing Then Return "null"
-            Return res("value").ToString(Formatting.None)
+            Dim res = TryCast(r("result"), JObject)
+            If res Is Nothing Then Return "null"
+            Select Case CStr(res("type"))
+                Case "string", "number", "boolean"
+                    Return If(res("value") Is Nothing, "null", res("value").ToString(Formatting.None))
+                Case "object"
+                    If CStr(res("subtype")) = "null" OrElse res("objectId") Is Nothing Then Return "null"
+                    If CStr(res("subtype")) = "node" Then Return res.ToString(Formatting.None)
+                    ' A list holding DOM nodes also stays a remote object; anything else is sent as JSON.
+                    Dim j = Await _ch.Send("Runtime.callFunctionOn", New JObject From {{"objectId", res("objectId")}, {"functionDeclaration", "function(){ try{ if(typeof this.length==='number' && Array.prototype.some.call(this,function(x){ return x && typeof x.nodeType==='number'; })) return undefined; }catch(e){} return JSON.stringify(this); }"}, {"returnByValue", True}}).ConfigureAwait(False)
+                    Dim v = j.SelectToken("result.value")
+                    If v Is Nothing AndAlso CStr(j.SelectToken("result.type")) = "undefined" Then Return res.ToString(Formatting.None)
+                    Dim _r = _ch.Send("Runtime.releaseObject", New JObject From {{"objectId", res("objectId")}})
+                    Return If(v Is Nothing OrElse v.Type <> JTokenType.String, "null", CStr(v))
+                Case Else
+                    Return "null"
+            End Select
         End Function
 
         Public ReadOnly Property Source As String
