@@ -1,53 +1,31 @@
 Imports System.IO
-Imports System.Net
 Imports Mz = VelreDex.MarionetteCOM
 
-''' <summary>MarionetteCOM against Debian's firefox-esr (headless, Marionette on 2828) on pages served
-''' from 127.0.0.1 by the test itself; jQuery comes from the local server, not from the CDN.</summary>
+''' <summary>MarionetteCOM against Debian's firefox-esr (headless, Marionette on 2828) on local pages the
+''' test writes (file://); jQuery is Debian's libjs-jquery copy beside them, not the CDN.</summary>
 Public Class FirefoxTests
     Implements IDisposable
 
     Private Const PAGE As String =
-        "<html><head><meta charset=""utf-8""><title>FF Test</title><script src=""/jquery.min.js""></script></head><body>" &
+        "<html><head><meta charset=""utf-8""><title>FF Test</title><script src=""jquery.min.js""></script></head><body>" &
         "<h1 id=""t1"">Hello</h1><span id=""out""></span>" &
         "<form id=""f1""><input name=""uname"" value=""old""><select name=""city""><option value=""CQ"">重庆</option><option value=""CD"">成都</option></select>" &
         "<input type=""checkbox"" name=""agree""><button type=""button"" id=""btn"" onclick=""document.getElementById('out').textContent='clicked'"">Go</button></form>" &
         "<table id=""tb1"" style=""width:100%""><thead><tr><th data-field=""name"">name</th><th data-field=""qty"">qty</th></tr></thead>" &
-        "<tbody><tr><td>apple</td><td>5</td></tr><tr><td>pear</td><td>8</td></tr></tbody></table><a href=""/b"">next</a></body></html>"
+        "<tbody><tr><td>apple</td><td>5</td></tr><tr><td>pear</td><td>8</td></tr></tbody></table><a href=""b.html"">next</a></body></html>"
 
     Private Shared _base As String
 
-    ''' <summary>Starts (once) a small HTTP server on 127.0.0.1: "/" is PAGE, "/b" a second page,
-    ''' "/jquery.min.js" Debian's libjs-jquery copy.</summary>
+    ''' <summary>Writes (once) the test pages into a temp folder beside Debian's libjs-jquery copy and
+    ''' returns its file:// URL: "index.html" is PAGE, "b.html" a second page.</summary>
     Private Shared Function BaseUrl() As String
         If _base IsNot Nothing Then Return _base
-        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        Dim http As New HttpListener()
-        http.Prefixes.Add("http://127.0.0.1:" & port & "/")
-        http.Start()
-        Dim t As New Threading.Thread(
-            Sub()
-                Do
-                    Dim ctx = http.GetContext()
-                    Dim p = ctx.Request.Url.AbsolutePath
-                    Dim body As Byte()
-                    If p = "/jquery.min.js" Then
-                        body = File.ReadAllBytes("/usr/share/javascript/jquery/jquery.min.js")
-                        ctx.Response.ContentType = "application/javascript"
-                    Else
-                        body = Text.Encoding.UTF8.GetBytes(If(p = "/b", "<html><head><title>Page B</title></head><body>B</body></html>", PAGE))
-                        ctx.Response.ContentType = "text/html; charset=utf-8"
-                    End If
-                    ctx.Response.OutputStream.Write(body, 0, body.Length)
-                    ctx.Response.Close()
-                Loop
-            End Sub)
-        t.IsBackground = True
-        t.Start()
-        _base = "http://127.0.0.1:" & port & "/"
+        Dim dir = Path.Combine(Path.GetTempPath(), "FirefoxTests_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        File.WriteAllText(Path.Combine(dir, "index.html"), PAGE, New Text.UTF8Encoding(False))
+        File.WriteAllText(Path.Combine(dir, "b.html"), "<html><head><title>Page B</title></head><body>B</body></html>")
+        File.Copy("/usr/share/javascript/jquery/jquery.min.js", Path.Combine(dir, "jquery.min.js"))
+        _base = New Uri(dir & "/").AbsoluteUri
         Return _base
     End Function
 
@@ -56,7 +34,7 @@ Public Class FirefoxTests
         Dim ff As New Mz.MarionetteCOM()
         Dim r = ff.EnsureFirefoxRunning("", "", 2828, "", True)
         Assert.True(r.Contains("""ok"":true"), r)
-        If openPage Then Assert.Contains("""ok"":true", ff.Navigate(BaseUrl()))
+        If openPage Then Assert.Contains("""ok"":true", ff.Navigate(BaseUrl() & "index.html"))
         Return ff
     End Function
 
@@ -67,7 +45,7 @@ Public Class FirefoxTests
         ' does not find the dying browser there and launch beside it.
         For i = 1 To 50
             Try
-                Using c As New Sockets.TcpClient("127.0.0.1", 2828)
+                Using c As New Net.Sockets.TcpClient("127.0.0.1", 2828)
                 End Using
                 Threading.Thread.Sleep(200)
             Catch
@@ -90,10 +68,10 @@ Public Class FirefoxTests
     Public Sub NavigatesAndGoesBack()
         Dim ff = Start()
         Assert.Equal("FF Test", ff.Title())
-        Assert.Contains("""ok"":true", ff.Navigate(BaseUrl() & "b"))
-        Assert.Equal(BaseUrl() & "b", ff.Url())
+        Assert.Contains("""ok"":true", ff.Navigate(BaseUrl() & "b.html"))
+        Assert.Equal(BaseUrl() & "b.html", ff.Url())
         Assert.True(ff.GoBack())
-        Assert.Equal(BaseUrl(), ff.Url())
+        Assert.Equal(BaseUrl() & "index.html", ff.Url())
     End Sub
 
     <Fact>
