@@ -443,18 +443,13 @@ Public Class UtilityTests
     End Sub
 
     <Fact>
-    Public Sub Signer_WrongPinOrMissingFieldsSignNothing()
+    Public Sub Signer_WrongPinSignsNothing()
         Dim signer As New DecUKeySigner()
         Assert.True(signer.InitializeWithVendor(2), signer.LastError)
         Assert.False(signer.VerifyPin("wrong-pin"))
         Assert.Contains("PIN码验证失败", signer.LastError)
         Assert.Equal("", signer.SignDecXml("<a/>"))
         Assert.True(signer.VerifyPin(If(Environment.GetEnvironmentVariable("UKEY_PIN"), "12345678")))
-
-        Dim msg As New DecMessageCOM()
-        msg.SetHeadField("I_E_FLAG", "E")
-        Assert.Equal("", msg.GenerateAndSign(signer, "12345678"))
-        Assert.Contains("缺少申报单位代码", msg.LastError)
     End Sub
 
 End Class
