@@ -98,7 +98,7 @@ Namespace ApiHelper
 
         Public Function PreviewValidateUrl() As String Implements IApiHelper.PreviewValidateUrl
             If _client Is Nothing Then Init("https://service.example/lw/", _app, "")
-            Return _client.BuildDebugUrl("logic.php", BuildValidateParams(_app, ResolveUser(True), 1, True, 0, 0))
+            Return _client.BuildDebugUrl("logic.php", _client.ValidateLicenseParams(_mac, _app, ResolveUser(True), Environment.MachineName, Environment.UserName, 0, Date.Now.ToString("yyyyMMdd"), 1, True))
         End Function
 
         Public Function PreviewQueryUrl(table As String, conditions As DictionaryCOM.DictionaryCOM, Optional fields As String = "*", Optional mode2 As Integer = 1) As String Implements IApiHelper.PreviewQueryUrl
@@ -132,24 +132,6 @@ Namespace ApiHelper
             If Not String.IsNullOrEmpty(_embedSwUser) Then Return _embedSwUser
             If Not String.IsNullOrEmpty(_user) Then Return _user
             Return "忽略使用帐户提取"
-        End Function
-
-        Private Function BuildValidateParams(appName As String, user As String, mode As Integer, sw As Boolean, listMode As Integer, ieFlag As Integer) As DictionaryCOM.DictionaryCOM
-            Dim params As New DictionaryCOM.DictionaryCOM()
-            params.Add("mac", _mac, False)
-            params.Add("app", appName, False)
-            params.Add("user", If(sw, user, "未提取使用帐户"), False)
-            params.Add("computer", Environment.MachineName, False)
-            params.Add("pcuser", Environment.UserName, False)
-            params.Add("votes", "0", False)
-            params.Add("bak1", Date.Now.ToString("yyyyMMdd"), False)
-            params.Add("bak2", "", False)
-            params.Add("bak3", "", False)
-            params.Add("mode", mode.ToString(), False)
-            params.Add("sw", sw.ToString(), False)
-            If listMode > 0 Then params.Add("list_mode", listMode.ToString(), False)
-            If ieFlag > 0 Then params.Add("ie", ieFlag.ToString(), False)
-            Return params
         End Function
 
         ''' <summary>

@@ -243,6 +243,20 @@ Namespace Global.VelreDex
                                         Optional ByVal sw As Boolean = True,
                                         Optional ByVal listMode As Integer = 0,
                                         Optional ByVal ieFlag As Integer = 0) As Global.VelreDex.DictionaryCOM.DictionaryCOM
+            Return GetJson("logic.php", ValidateLicenseParams(mac, app, user, computer, pcuser, votes, bak1, mode, sw, listMode, ieFlag))
+        End Function
+
+        ''' <summary>
+        ''' logic.php 校验请求的参数（ValidateLicense 发送、ApiHelper.PreviewValidateUrl 预览的同一组）
+        ''' </summary>
+        Public Function ValidateLicenseParams(ByVal mac As String, ByVal app As String, ByVal user As String,
+                                        ByVal computer As String, ByVal pcuser As String,
+                                        Optional ByVal votes As Integer = 0,
+                                        Optional ByVal bak1 As String = "20241102",
+                                        Optional ByVal mode As Integer = 1,
+                                        Optional ByVal sw As Boolean = True,
+                                        Optional ByVal listMode As Integer = 0,
+                                        Optional ByVal ieFlag As Integer = 0) As Global.VelreDex.DictionaryCOM.DictionaryCOM
             Dim params As New Global.VelreDex.DictionaryCOM.DictionaryCOM()
             If Not sw Then
                 user = "未提取使用帐户"
@@ -264,7 +278,7 @@ Namespace Global.VelreDex
             If ieFlag > 0 Then
                 params.Add("ie", ieFlag.ToString(), False)
             End If
-            Return GetJson("logic.php", params)
+            Return params
         End Function
 
         ''' <summary>
