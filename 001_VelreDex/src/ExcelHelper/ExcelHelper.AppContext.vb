@@ -35,14 +35,6 @@ Namespace ExcelHelper
                     Dim anchorObj As Object = ExtractRange(anchor)
                     If anchorObj Is Nothing Then Return ""
                     app = GetAppFromAnchor(anchorObj)
-                    ' An Application object passed as the anchor answers Workbooks itself.
-                    If app Is Nothing Then
-                        Try
-                            Dim probe = anchorObj.Workbooks
-                            app = anchorObj
-                        Catch
-                        End Try
-                    End If
                     source = "对象:" & TypeName(anchorObj)
                 End If
                 If app Is Nothing Then Return ""
