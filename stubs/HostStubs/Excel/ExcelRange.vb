@@ -557,8 +557,8 @@ Namespace HostStubs.Excel
             If Mode = 1 Then Return True
             For c = A.C1 To Math.Min(A.C2, A.C1 + 500)
                 Dim longest = 0
-                For Each kv In Sheet.CellMap
-                    If Worksheet.KeyCol(kv.Key) = c AndAlso A.Contains(Worksheet.KeyRow(kv.Key), c) Then longest = Math.Max(longest, DisplayText(Sheet, Worksheet.KeyRow(kv.Key), c).Length)
+                For Each kv In Sheet.CellsIn(New Area(A.R1, c, A.R2, c))
+                    longest = Math.Max(longest, DisplayText(Sheet, Worksheet.KeyRow(kv.Key), c).Length)
                 Next
                 Sheet.SetColFmt(c, "ColumnWidth", Math.Max(8.38, longest + 1.0))
             Next
@@ -758,8 +758,8 @@ Namespace HostStubs.Excel
         ' ---------- clearing / deleting / inserting ----------
         Public Function ClearContents() As Object
             For Each x In AreaList
-                For Each kv In Sheet.CellMap
-                    If x.Contains(Worksheet.KeyRow(kv.Key), Worksheet.KeyCol(kv.Key)) Then kv.Value.Value = Nothing : kv.Value.Formula = Nothing
+                For Each kv In Sheet.CellsIn(x)
+                    kv.Value.Value = Nothing : kv.Value.Formula = Nothing
                 Next
             Next
             Return True
@@ -767,8 +767,8 @@ Namespace HostStubs.Excel
 
         Public Function ClearFormats() As Object
             For Each x In AreaList
-                For Each kv In Sheet.CellMap
-                    If x.Contains(Worksheet.KeyRow(kv.Key), Worksheet.KeyCol(kv.Key)) Then kv.Value.Fmt = Nothing
+                For Each kv In Sheet.CellsIn(x)
+                    kv.Value.Fmt = Nothing
                 Next
                 If x.R1 = 1 AndAlso x.R2 = Worksheet.MaxRows Then
                     For c = x.C1 To x.C2
@@ -792,8 +792,8 @@ Namespace HostStubs.Excel
 
         Public Function ClearComments() As Object
             For Each x In AreaList
-                For Each kv In Sheet.CellMap
-                    If x.Contains(Worksheet.KeyRow(kv.Key), Worksheet.KeyCol(kv.Key)) Then kv.Value.Comment = Nothing
+                For Each kv In Sheet.CellsIn(x)
+                    kv.Value.Comment = Nothing
                 Next
             Next
             Return True
@@ -843,9 +843,8 @@ Namespace HostStubs.Excel
         Private Sub CopyTo(dest As Range, values As Boolean, formats As Boolean, transpose As Boolean, skipBlanks As Boolean)
             Dim src = A
             Dim snapshot As New List(Of Tuple(Of Integer, Integer, Cell))
-            For Each kv In Sheet.CellMap
-                Dim kr = Worksheet.KeyRow(kv.Key), kc = Worksheet.KeyCol(kv.Key)
-                If src.Contains(kr, kc) Then snapshot.Add(Tuple.Create(kr - src.R1, kc - src.C1, kv.Value.CloneCell()))
+            For Each kv In Sheet.CellsIn(src)
+                snapshot.Add(Tuple.Create(Worksheet.KeyRow(kv.Key) - src.R1, Worksheet.KeyCol(kv.Key) - src.C1, kv.Value.CloneCell()))
             Next
             Dim d = dest.AreaList(0)
             For r = 0 To src.Rows - 1
