@@ -263,21 +263,19 @@ Namespace HostStubs.Excel
 
         ''' <summary>Sets a format over an area: whole columns and whole rows keep it at column/row level.</summary>
         Friend Sub SetFmt(a As Area, name As String, value As Object)
-            If a.R1 = 1 AndAlso a.R2 = MaxRows Then
-                For c = a.C1 To a.C2
-                    SetColFmt(c, name, value)
-                Next
-                For Each kv In CellMap
-                    If kv.Value.Fmt IsNot Nothing AndAlso a.Contains(KeyRow(kv.Key), KeyCol(kv.Key)) Then kv.Value.Fmt.Remove(name)
-                Next
-                Return
-            End If
-            If a.C1 = 1 AndAlso a.C2 = MaxCols Then
-                For r = a.R1 To a.R2
-                    SetRowFmt(r, name, value)
-                Next
-                For Each kv In CellMap
-                    If kv.Value.Fmt IsNot Nothing AndAlso a.Contains(KeyRow(kv.Key), KeyCol(kv.Key)) Then kv.Value.Fmt.Remove(name)
+            Dim wholeCols = a.R1 = 1 AndAlso a.R2 = MaxRows
+            If wholeCols OrElse (a.C1 = 1 AndAlso a.C2 = MaxCols) Then
+                If wholeCols Then
+                    For c = a.C1 To a.C2
+                        SetColFmt(c, name, value)
+                    Next
+                Else
+                    For r = a.R1 To a.R2
+                        SetRowFmt(r, name, value)
+                    Next
+                End If
+                For Each kv In CellsIn(a)
+                    If kv.Value.Fmt IsNot Nothing Then kv.Value.Fmt.Remove(name)
                 Next
                 Return
             End If
@@ -308,50 +306,31 @@ Namespace HostStubs.Excel
         Friend Sub DeleteRows(r1 As Integer, r2 As Integer)
             Dim n = r2 - r1 + 1
             Remap(Function(r, c) If(r < r1, {r, c}, If(r > r2, {r - n, c}, Nothing)))
-            Dim nf As New Dictionary(Of Integer, Dictionary(Of String, Object))
-            For Each kv In RowFmt
-                If kv.Key < r1 Then nf(kv.Key) = kv.Value Else If kv.Key > r2 Then nf(kv.Key - n) = kv.Value
-            Next
-            RowFmt.Clear()
-            For Each kv In nf
-                RowFmt(kv.Key) = kv.Value
-            Next
+            ShiftKeys(RowFmt, Function(k) If(k < r1, k, If(k > r2, k - n, 0)))
         End Sub
 
         Friend Sub DeleteCols(c1 As Integer, c2 As Integer)
             Dim n = c2 - c1 + 1
             Remap(Function(r, c) If(c < c1, {r, c}, If(c > c2, {r, c - n}, Nothing)))
-            Dim nf As New Dictionary(Of Integer, Dictionary(Of String, Object))
-            For Each kv In ColFmt
-                If kv.Key < c1 Then nf(kv.Key) = kv.Value Else If kv.Key > c2 Then nf(kv.Key - n) = kv.Value
-            Next
-            ColFmt.Clear()
-            For Each kv In nf
-                ColFmt(kv.Key) = kv.Value
-            Next
+            ShiftKeys(ColFmt, Function(k) If(k < c1, k, If(k > c2, k - n, 0)))
         End Sub
 
         Friend Sub InsertRows(r1 As Integer, n As Integer)
             Remap(Function(r, c) If(r < r1, {r, c}, {r + n, c}))
-            Dim nf As New Dictionary(Of Integer, Dictionary(Of String, Object))
-            For Each kv In RowFmt
-                nf(If(kv.Key < r1, kv.Key, kv.Key + n)) = kv.Value
-            Next
-            RowFmt.Clear()
-            For Each kv In nf
-                RowFmt(kv.Key) = kv.Value
-            Next
+            ShiftKeys(RowFmt, Function(k) If(k < r1, k, k + n))
         End Sub
 
         Friend Sub InsertCols(c1 As Integer, n As Integer)
             Remap(Function(r, c) If(c < c1, {r, c}, {r, c + n}))
-            Dim nf As New Dictionary(Of Integer, Dictionary(Of String, Object))
-            For Each kv In ColFmt
-                nf(If(kv.Key < c1, kv.Key, kv.Key + n)) = kv.Value
-            Next
-            ColFmt.Clear()
-            For Each kv In nf
-                ColFmt(kv.Key) = kv.Value
+            ShiftKeys(ColFmt, Function(k) If(k < c1, k, k + n))
+        End Sub
+
+        ''' <summary>Moves each row/column format to map(its number); 0 drops it.</summary>
+        Private Shared Sub ShiftKeys(fmt As Dictionary(Of Integer, Dictionary(Of String, Object)), map As Func(Of Integer, Integer))
+            Dim before = fmt.ToList()
+            fmt.Clear()
+            For Each kv In before
+                If map(kv.Key) > 0 Then fmt(map(kv.Key)) = kv.Value
             Next
         End Sub
 
