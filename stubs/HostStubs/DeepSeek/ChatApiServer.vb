@@ -23,12 +23,6 @@ Namespace HostStubs.DeepSeek
         ''' <summary>The body of the last chat request received.</summary>
         Public Property LastRequest As JObject
 
-        Public ReadOnly Property RequestCount As Integer
-            Get
-                Return _requests
-            End Get
-        End Property
-
         Public Sub New()
             Dim port As Integer
             Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
@@ -53,7 +47,7 @@ Namespace HostStubs.DeepSeek
                 Try
                     Handle(ctx)
                 Catch ex As Exception
-                    Reply(ctx, 500, New JObject(New JProperty("error", New JObject(New JProperty("code", "server_error"), New JProperty("message", ex.Message)))))
+                    ReplyError(ctx, 500, "server_error", ex.Message)
                 End Try
             End While
         End Sub
@@ -61,12 +55,12 @@ Namespace HostStubs.DeepSeek
         Private Sub Handle(ctx As HttpListenerContext)
             Interlocked.Increment(_requests)
             If ctx.Request.HttpMethod <> "POST" OrElse Not ctx.Request.Url.AbsolutePath.TrimEnd("/"c).EndsWith("/chat/completions") Then
-                Reply(ctx, 404, New JObject(New JProperty("error", New JObject(New JProperty("code", "not_found"), New JProperty("message", "no such endpoint")))))
+                ReplyError(ctx, 404, "not_found", "no such endpoint")
                 Return
             End If
             Dim auth As String = If(ctx.Request.Headers("Authorization"), "")
             If Not auth.StartsWith("Bearer ") OrElse auth.Length <= 7 Then
-                Reply(ctx, 401, New JObject(New JProperty("error", New JObject(New JProperty("code", "invalid_api_key"), New JProperty("message", "Authentication Fails")))))
+                ReplyError(ctx, 401, "invalid_api_key", "Authentication Fails")
                 Return
             End If
             Dim body As String
@@ -108,6 +102,10 @@ Namespace HostStubs.DeepSeek
             ctx.Response.ContentLength64 = bytes.Length
             ctx.Response.OutputStream.Write(bytes, 0, bytes.Length)
             ctx.Response.Close()
+        End Sub
+
+        Private Shared Sub ReplyError(ctx As HttpListenerContext, status As Integer, code As String, message As String)
+            Reply(ctx, status, New JObject(New JProperty("error", New JObject(New JProperty("code", code), New JProperty("message", message)))))
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
