@@ -709,18 +709,18 @@ Partial Public Class ArrayCOM
     ' 辅助函数: 提取子数组
     '================================================================================
     Private Function ExtractRange(target As Array, rowStart As Integer, rowEnd As Integer,
-                              colStart As Integer, colEnd As Integer) As Object
+                              colStart As Integer, colEnd As Integer, Optional newBase As Integer = 1) As Object
         Dim rowCount As Integer = rowEnd - rowStart + 1
         Dim colCount As Integer = colEnd - colStart + 1
 
-        ' The result always has lower bounds 1,1 whatever the source bounds. Rows 3..5 of the
-        ' source become rows 1..3.
+        ' The result always has lower bounds newBase (1,1 unless given) whatever the source bounds.
+        ' Rows 3..5 of the source become rows 1..3.
         Dim result As Array = Array.CreateInstance(GetType(Object),
                                                New Integer() {rowCount, colCount},
-                                               New Integer() {1, 1})
+                                               New Integer() {newBase, newBase})
         For r As Integer = 0 To rowCount - 1
             For c As Integer = 0 To colCount - 1
-                result.SetValue(target.GetValue(rowStart + r, colStart + c), r + 1, c + 1)
+                result.SetValue(target.GetValue(rowStart + r, colStart + c), r + newBase, c + newBase)
             Next
         Next
         Return result

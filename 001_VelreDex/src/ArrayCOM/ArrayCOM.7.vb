@@ -362,13 +362,7 @@ Namespace ArrayCOM
                 End If
                 Dim lowR As Integer = srcArr.GetLowerBound(0) + startRow - 1
                 Dim lowC As Integer = srcArr.GetLowerBound(1)
-                Dim result As Array = Array.CreateInstance(GetType(Object), {endRow - startRow + 1, colCount}, {newBase, newBase})
-                For r As Integer = 0 To endRow - startRow
-                    For c As Integer = 0 To colCount - 1
-                        result.SetValue(srcArr.GetValue(lowR + r, lowC + c), newBase + r, newBase + c)
-                    Next
-                Next
-                Return result
+                Return ExtractRange(srcArr, lowR, lowR + endRow - startRow, lowC, lowC + colCount - 1, newBase)
             Catch ex As Exception
                 Throw New Exception($"GetRows error: {ex.Message}")
             End Try
@@ -393,13 +387,7 @@ Namespace ArrayCOM
                 End If
                 Dim lowR As Integer = srcArr.GetLowerBound(0)
                 Dim lowC As Integer = srcArr.GetLowerBound(1) + c1 - 1
-                Dim result As Array = Array.CreateInstance(GetType(Object), {rowCount, c2 - c1 + 1}, {newBase, newBase})
-                For r As Integer = 0 To rowCount - 1
-                    For c As Integer = 0 To c2 - c1
-                        result.SetValue(srcArr.GetValue(lowR + r, lowC + c), newBase + r, newBase + c)
-                    Next
-                Next
-                Return result
+                Return ExtractRange(srcArr, lowR, lowR + rowCount - 1, lowC, lowC + c2 - c1, newBase)
             Catch ex As Exception
                 Throw New Exception($"GetColumns error: {ex.Message}")
             End Try
