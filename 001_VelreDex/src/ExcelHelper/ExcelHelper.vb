@@ -112,15 +112,7 @@ Namespace ExcelHelper
             Dim lastCell As Object = Nothing
 
             Try
-                If Not String.IsNullOrEmpty(wb) OrElse Not String.IsNullOrEmpty(sht) Then
-                    sheet = ResolveSheetByName(anchorRange, wb, sht)
-                Else
-                    Dim anchorCell As Object = ResolveAnchorRange(ExtractRange(anchorRange))
-                    If anchorCell IsNot Nothing Then
-                        sheet = GetParentSheet(anchorCell)
-                        ReleaseComObject(anchorCell)
-                    End If
-                End If
+                sheet = ResolveTargetSheet(wb, sht, anchorRange)
                 If sheet Is Nothing Then Return New RangeCOM.RangeCOM(Nothing)
 
                 colRange = sheet.Columns(columnRef)
