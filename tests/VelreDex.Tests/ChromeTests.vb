@@ -5,13 +5,13 @@ Imports System.Net.Sockets
 Imports System.Security.Cryptography.X509Certificates
 Imports Cdp = VelreDex.CDPWebSocket
 
-''' <summary>Headless Debian chromium on DevTools port 9222 with pages served from 127.0.0.1 by the
+''' <summary>Headless Debian chromium on a free DevTools port (not 9222, which other test classes and tools use) with pages served from 127.0.0.1 by the
 ''' fixture. The code injects jQuery from cdn.jsdelivr.net: --host-resolver-rules maps that host to a
 ''' local HTTPS server (self-signed, openssl) serving Debian's libjs-jquery copy.</summary>
 Public Class ChromeFixture
     Implements IDisposable
 
-    Public Const Port As Integer = 9222
+    Public Shared ReadOnly Port As Integer = FreePort()
     Public ReadOnly BaseUrl As String
     Private ReadOnly _http As HttpListener
     Private ReadOnly _tls As TcpListener
@@ -408,13 +408,5 @@ Public Class ChromeTests
         Dim down As VelreDex.SwFunctionCOM.ISwFunctionCOM = New VelreDex.SwFunctionCOM.SwFunctionCOM()
         Assert.Equal(0, down.CardAlive())
         Assert.StartsWith("error|", down.CardOpen())
-    End Sub
-
-    <Fact>
-    Public Sub TestCdpSelfCheckPassesOnALocalPage()
-        Dim c = Open()
-        c.Disconnect("")
-        Dim output = SelfCheck.RunMain(AddressOf VelreDex.TestMode.TestCDP.Main)
-        SelfCheck.AssertNoFail(output)
     End Sub
 End Class

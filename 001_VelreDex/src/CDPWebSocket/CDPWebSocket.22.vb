@@ -168,7 +168,7 @@ Partial Public Class CDPWebSocket
         End If
 
         ' 修正：使用更可靠的jQuery注入方式
-        Dim js As String = " (function(){ if (typeof jQuery === 'function') return; var s = document.createElement('script'); s.src = 'https://cdn.jsdelivr.net/npm/jquery@3.6.0/dist/jquery.min.js'; s.onload = function() { console.log('jQuery loaded successfully'); }; s.onerror = function() { console.error('jQuery load failed'); }; document.head.appendChild(s); })();"
+        Dim js As String = " (function(){ if (typeof jQuery === 'function') return; var s = document.createElement('script'); s.src = 'https://cdn.jsdelivr.net/npm/jquery@3.6.0/dist/jquery.min.js'; s.onload = function() { console.log('jQuery loaded successfully'); }; s.onerror = function() { console.error('jQuery load failed'); }; document.head.appendChild(s); })()"
         ' Appending the script tag returns before the file downloads, so this call says nothing
         ' about jQuery being present. The polling below decides.
         ExecuteScript(js, Nothing, 15000, False)
