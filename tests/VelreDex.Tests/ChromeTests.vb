@@ -354,6 +354,28 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
+    Public Sub LaunchesChromeThroughTheDebugShortcutWhenNoneRuns()
+        Dim port = ChromeFixture.FreePort()
+        Dim profile = Path.Combine(Path.GetTempPath(), "cdp_launch_" & Guid.NewGuid().ToString("N"))
+        Dim c As New Cdp.CDPWebSocket()
+        Assert.True(c.EnsureChromeRunning(port, profile))
+        Try
+            Assert.True(c.Connect(True, port, 0))
+            Assert.True(c.IsConnected(""))
+        Finally
+            ' end the browser this test started
+            Using ws As New WebSockets.ClientWebSocket(), wc As New WebClient()
+                Dim url = CStr(Newtonsoft.Json.Linq.JObject.Parse(wc.DownloadString("http://127.0.0.1:" & port & "/json/version"))("webSocketDebuggerUrl"))
+                ws.ConnectAsync(New Uri(url), Threading.CancellationToken.None).Wait(3000)
+                Dim msg = Text.Encoding.UTF8.GetBytes("{""id"":1,""method"":""Browser.close""}")
+                ws.SendAsync(New ArraySegment(Of Byte)(msg), WebSockets.WebSocketMessageType.Text, True, Threading.CancellationToken.None).Wait(3000)
+            End Using
+            Threading.Thread.Sleep(1000)
+            Try : Directory.Delete(profile, True) : Catch : End Try
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ConnectFailsWhenNoChromeListens()
         Dim c As New Cdp.CDPWebSocket()
         Assert.False(c.Connect(True, ChromeFixture.FreePort(), 0))

@@ -508,7 +508,7 @@ Partial Public Class CDPWebSocket
                 psi.UseShellExecute = True
                 If Environment.OSVersion.Platform = PlatformID.Unix Then ' Linux 无 .lnk 外壳：直接以快捷方式的目标与参数启动
                     Dim lnk As IWshRuntimeLibrary.IWshShortcut = CType(New IWshRuntimeLibrary.WshShell().CreateShortcut(shortcutPath), IWshRuntimeLibrary.IWshShortcut)
-                    psi = New ProcessStartInfo(lnk.TargetPath, lnk.Arguments) With {.UseShellExecute = False}
+                    psi = New ProcessStartInfo(lnk.TargetPath, lnk.Arguments & If(Environment.UserName = "root", " --no-sandbox", "")) With {.UseShellExecute = False} ' root 下 chromium 须关沙箱
                 End If
                 Process.Start(psi)
             Catch ex As Exception
