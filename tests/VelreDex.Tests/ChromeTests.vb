@@ -409,6 +409,23 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
+    Public Sub PreferencesSkipUnchangedSettingsAndDuplicateBookmarks()
+        Dim dir = Path.Combine(Path.GetTempPath(), "cdp_pref_" & Guid.NewGuid().ToString("N"))
+        Dim prefs As New VelreDex.ChromePreferences.ChromePreferences(dir)
+        Assert.Equal(0, prefs.SetSettingsBatch(New Object() {"translate.enabled", "download.prompt_for_download"}, New Object() {"false", "true"}).Count)
+        ' setting the same values again writes nothing and returns both as not executed
+        Assert.Equal(2, prefs.SetSettingsBatch(New Object() {"translate.enabled", "download.prompt_for_download"}, New Object() {"false", "true"}).Count)
+        Assert.Equal(True, CBool(prefs.ConfigByMode(VelreDex.ChromePreferences.ChromeConfigMode.BlockPopups)))
+        Dim json = Newtonsoft.Json.Linq.JObject.Parse(prefs.GetPreferencesJson())
+        Assert.Equal(2, CInt(json.SelectToken("profile.default_content_setting_values.popups")))
+        Assert.False(CBool(json.SelectToken("translate.enabled")))
+        Assert.True(prefs.AddBookmarkToBar("单一窗口", "https://www.singlewindow.cn/", "报关"))
+        Assert.False(prefs.AddBookmarkToBar("单一窗口", "https://www.singlewindow.cn/", "报关"))
+        Assert.Equal(1, prefs.AddBookmarksBatch(New Object(,) {{"单一窗口", "https://www.singlewindow.cn/"}, {"海关查询", "http://query.customs.gov.cn/"}}, "报关"))
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
     Public Sub CardReaderCommandsAndServiceDown()
         Dim svc As New HostStubs.CardReader.CardReaderService(61232) With {.CardID = "C123", .EntName = "测试企业", .ValidEnd = Date.Today.AddDays(10)}
         svc.Start()
