@@ -297,6 +297,17 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
+    Public Sub OpensAndClosesATab()
+        Dim c = Open()
+        ' No=2 opens the page in a new tab; the connection stays until switched
+        Assert.True(c.Navigate(_fx.BaseUrl & "b", 20, 2, ""))
+        Assert.Equal("CDP Test", c.Title())
+        Assert.True(c.SwitchToWindow(_fx.BaseUrl & "b", 20, 1, True, ""))
+        Assert.Equal("Page B", c.Title())
+        Assert.True(c.CloseCurrentTab())
+    End Sub
+
+    <Fact>
     Public Sub SetsReadsAndClearsCookies()
         Dim c = Open()
         Assert.True(c.SetCookie("k1", "v1"))
