@@ -402,6 +402,42 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
+    Public Sub WritesTheTransitTemplateIntoTheOpenWorkbook()
+        ' the template workbook is open in the (stand-in) Excel host; its file exists on disk
+        Dim dir = Path.Combine(Path.GetTempPath(), "cdp_tr_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Dim tpl = Path.Combine(dir, "转关模板.xlsx")
+        File.WriteAllText(tpl, "")
+        Dim app As Object = HostStubs.Excel.Application.Running
+        Dim wb As Object = app.Workbooks.Add()
+        wb.Worksheets(1).Name = "转关单表头信息"
+        For Each n In {"提运单信息", "集装箱信息", "商品信息", "集装箱商品关联信息"}
+            wb.Worksheets.Add(Nothing, wb.Worksheets(wb.Worksheets.Count)).Name = n
+        Next
+        Dim hs As Object = wb.Worksheets("转关单表头信息")
+        hs.Range("A3").Value = "*进出口标识" : hs.Range("C3").Value = "申报地海关" : hs.Range("E4").Value = "申报单位编码："
+        wb.Worksheets("商品信息").Range("A3").Value = "旧数据"
+        wb.SaveAs(tpl)
+        Try
+            Dim head As New VelreDex.DictionaryCOM.DictionaryCOM()
+            head("进出口标识") = "I" : head("申报地海关") = "8003" : head("申报单位编码") = "5000000001" : head("备注") = "无此标签"
+            Dim goods(,) As Object = {{"1", "1", "6110300090", "半高领打底衫", "2", "5", "", "035"}}
+            Dim env = CType(New Cdp.CDPWebSocket().SwTransitWriteTemplate(head, Nothing, Nothing, goods, Nothing, tpl, ""), VelreDex.DictionaryCOM.DictionaryCOM)
+            Assert.Equal("ok", CStr(env("status")))
+            Assert.Equal(3, CInt(env("表头写入数")))
+            Assert.Equal("I", CStr(hs.Range("B3").Value))
+            Assert.Equal("5000000001", CStr(hs.Range("F4").Value))
+            Dim gs As Object = wb.Worksheets("商品信息")
+            Assert.Equal("6110300090", CStr(gs.Range("C3").Value))
+            Assert.Equal("035", CStr(gs.Range("H3").Value))
+            Assert.Equal("@", CStr(gs.Range("H3").NumberFormat))
+        Finally
+            wb.Close(False)
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub LauncherFindsChromiumAndWritesPreferencesAndShortcut()
         Dim dir = Path.Combine(Path.GetTempPath(), "cdp_pref_" & Guid.NewGuid().ToString("N"))
         Dim launcher As New VelreDex.ChromePreferences.ChromeLauncher(Path.Combine(dir, "profile"))
