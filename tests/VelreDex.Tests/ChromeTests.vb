@@ -487,6 +487,11 @@ Public Class ChromeTests
             Dim f = Path.GetTempFileName()
             File.WriteAllText(f, "abc")
             Assert.Equal("BA7816BF8F01CFEA414140DE5DAE2223B00361A396177A9CB410FF61F20015AD", sw.FileHash(f, ""))
+            ' printing: a PDF reaches the printer, other content is refused
+            Assert.Contains("PDF Printer", sw.PrinterGetList())
+            Assert.Equal("0", sw.PrinterPrintPdfBase64(Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("%PDF-1.4 x")), "PDF Printer"))
+            Assert.Single(svc.PrintJobs)
+            Assert.StartsWith("error|", sw.PrinterPrintPdfFile(f, "PDF Printer"))
             File.Delete(f)
         Finally
             svc.Stop()

@@ -1,5 +1,5 @@
 ' Stand-in for the single-window client control's local card-reader service (WebSocket at ws://127.0.0.1:61232) that SwFunctionCOM talks to.
-' It holds one card record and answers the commands SwFunctionCOM sends: env setup/clear, card fields, validity times, file hash.
+' It holds one card record and answers the commands SwFunctionCOM sends: env setup/clear, card fields, validity times, file hash, local printers and PDF print jobs.
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Security.Cryptography
@@ -20,6 +20,11 @@ Namespace HostStubs.CardReader
         Public Property ValidEnd As Date = Date.Today.AddYears(1)
         ''' <summary>False: a card is not inserted; card commands then fail as the device does.</summary>
         Public Property CardInserted As Boolean = True
+        ''' <summary>Printers the machine has; the first is the default until base_SetDefaultPrinter changes it.</summary>
+        Public Property Printers As New List(Of String) From {"PDF Printer"}
+        Public Property DefaultPrinter As String = "PDF Printer"
+        ''' <summary>Print jobs received (printer name, PDF bytes).</summary>
+        Public ReadOnly Property PrintJobs As New List(Of KeyValuePair(Of String, Byte()))
 
         Private ReadOnly _listener As TcpListener
         Private _envOpen As Boolean
@@ -168,6 +173,28 @@ Namespace HostStubs.CardReader
                                     data.Add(BitConverter.ToString(h.ComputeHash(IO.File.ReadAllBytes(path))).Replace("-", ""))
                                 End If
                             End Using
+                        End If
+                    Case "base_GetLocalPrinters"
+                        data.Add(New JArray(Printers.ToArray()).ToString(Newtonsoft.Json.Formatting.None))
+                    Case "base_SetDefaultPrinter"
+                        Dim pn As String = CStr(args("printerName"))
+                        If Printers.Contains(pn) Then DefaultPrinter = pn : data.Add("0") Else ok = False : err = "打印机不存在：" & pn
+                    Case "base_PrintPdf"
+                        Dim pn As String = CStr(args("printerName"))
+                        Dim bytes As Byte() = Nothing
+                        Try
+                            bytes = Convert.FromBase64String(CStr(args("fileContent")))
+                        Catch
+                        End Try
+                        If Not Printers.Contains(pn) Then
+                            ok = False : err = "打印机不存在：" & pn
+                        ElseIf bytes Is Nothing OrElse bytes.Length < 5 OrElse Encoding.ASCII.GetString(bytes, 0, 5) <> "%PDF-" Then
+                            ok = False : err = "不是 PDF 文件"
+                        Else
+                            SyncLock PrintJobs
+                                PrintJobs.Add(New KeyValuePair(Of String, Byte())(pn, bytes))
+                            End SyncLock
+                            data.Add("0")
                         End If
                     Case Else
                         ok = False : err = "不支持的方法：" & method
