@@ -130,7 +130,7 @@ Public Class ChromeFixture
                 Case "/shell" : body = Text.Encoding.UTF8.GetBytes(SHELL)
                 Case "/plain" : body = Text.Encoding.UTF8.GetBytes(PLAIN)
                 Case "/bootstrap-table.min.js"
-                    body = File.ReadAllBytes(_bootstrapTable)
+                    body = If(File.Exists(_bootstrapTable), File.ReadAllBytes(_bootstrapTable), New Byte() {})
                     ctx.Response.ContentType = "application/javascript"
                 Case "/frame" : body = Text.Encoding.UTF8.GetBytes("<html><body><input id=""fin"" value=""inside""><span id=""fs"">frame text</span><span id=""q"">" & ctx.Request.Url.Query & "</span></body></html>")
                 Case "/doc.pdf"
@@ -138,9 +138,12 @@ Public Class ChromeFixture
                     ctx.Response.ContentType = "application/pdf"
                 Case Else : body = Text.Encoding.UTF8.GetBytes(PAGE)
             End Select
-            If ctx.Response.ContentType Is Nothing Then ctx.Response.ContentType = "text/html; charset=utf-8"
-            ctx.Response.OutputStream.Write(body, 0, body.Length)
-            ctx.Response.Close()
+            Try
+                If ctx.Response.ContentType Is Nothing Then ctx.Response.ContentType = "text/html; charset=utf-8"
+                ctx.Response.OutputStream.Write(body, 0, body.Length)
+                ctx.Response.Close()
+            Catch
+            End Try
         Loop
     End Sub
 
