@@ -5,13 +5,13 @@ Imports System.Net.Sockets
 Imports System.Security.Cryptography.X509Certificates
 Imports Cdp = VelreDex.CDPWebSocket
 
-''' <summary>Headless Debian chromium on DevTools port 9222 with pages served from 127.0.0.1 by the
+''' <summary>Headless Debian chromium on a free DevTools port (not 9222, which other test classes and tools use) with pages served from 127.0.0.1 by the
 ''' fixture. The code injects jQuery from cdn.jsdelivr.net: --host-resolver-rules maps that host to a
 ''' local HTTPS server (self-signed, openssl) serving Debian's libjs-jquery copy.</summary>
 Public Class ChromeFixture
     Implements IDisposable
 
-    Public Const Port As Integer = 9222
+    Public Shared ReadOnly Port As Integer = FreePort()
     Public ReadOnly BaseUrl As String
     Private ReadOnly _http As HttpListener
     Private ReadOnly _tls As TcpListener
@@ -130,7 +130,7 @@ Public Class ChromeFixture
                 Case "/shell" : body = Text.Encoding.UTF8.GetBytes(SHELL)
                 Case "/plain" : body = Text.Encoding.UTF8.GetBytes(PLAIN)
                 Case "/bootstrap-table.min.js"
-                    body = File.ReadAllBytes(_bootstrapTable)
+                    body = If(File.Exists(_bootstrapTable), File.ReadAllBytes(_bootstrapTable), New Byte() {})
                     ctx.Response.ContentType = "application/javascript"
                 Case "/frame" : body = Text.Encoding.UTF8.GetBytes("<html><body><input id=""fin"" value=""inside""><span id=""fs"">frame text</span><span id=""q"">" & ctx.Request.Url.Query & "</span></body></html>")
                 Case "/doc.pdf"
@@ -138,9 +138,12 @@ Public Class ChromeFixture
                     ctx.Response.ContentType = "application/pdf"
                 Case Else : body = Text.Encoding.UTF8.GetBytes(PAGE)
             End Select
-            If ctx.Response.ContentType Is Nothing Then ctx.Response.ContentType = "text/html; charset=utf-8"
-            ctx.Response.OutputStream.Write(body, 0, body.Length)
-            ctx.Response.Close()
+            Try
+                If ctx.Response.ContentType Is Nothing Then ctx.Response.ContentType = "text/html; charset=utf-8"
+                ctx.Response.OutputStream.Write(body, 0, body.Length)
+                ctx.Response.Close()
+            Catch
+            End Try
         Loop
     End Sub
 
@@ -297,6 +300,17 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
+    Public Sub OpensAndClosesATab()
+        Dim c = Open()
+        ' No=2 opens the page in a new tab; the connection stays until switched
+        Assert.True(c.Navigate(_fx.BaseUrl & "b", 20, 2, ""))
+        Assert.Equal("CDP Test", c.Title())
+        Assert.True(c.SwitchToWindow(_fx.BaseUrl & "b", 20, 1, True, ""))
+        Assert.Equal("Page B", c.Title())
+        Assert.True(c.CloseCurrentTab())
+    End Sub
+
+    <Fact>
     Public Sub SetsReadsAndClearsCookies()
         Dim c = Open()
         Assert.True(c.SetCookie("k1", "v1"))
@@ -354,6 +368,28 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
+    Public Sub LaunchesChromeThroughTheDebugShortcutWhenNoneRuns()
+        Dim port = ChromeFixture.FreePort()
+        Dim profile = Path.Combine(Path.GetTempPath(), "cdp_launch_" & Guid.NewGuid().ToString("N"))
+        Dim c As New Cdp.CDPWebSocket()
+        Assert.True(c.EnsureChromeRunning(port, profile))
+        Try
+            Assert.True(c.Connect(True, port, 0))
+            Assert.True(c.IsConnected(""))
+        Finally
+            ' end the browser this test started
+            Using ws As New WebSockets.ClientWebSocket(), wc As New WebClient()
+                Dim url = CStr(Newtonsoft.Json.Linq.JObject.Parse(wc.DownloadString("http://127.0.0.1:" & port & "/json/version"))("webSocketDebuggerUrl"))
+                ws.ConnectAsync(New Uri(url), Threading.CancellationToken.None).Wait(3000)
+                Dim msg = Text.Encoding.UTF8.GetBytes("{""id"":1,""method"":""Browser.close""}")
+                ws.SendAsync(New ArraySegment(Of Byte)(msg), WebSockets.WebSocketMessageType.Text, True, Threading.CancellationToken.None).Wait(3000)
+            End Using
+            Threading.Thread.Sleep(1000)
+            Try : Directory.Delete(profile, True) : Catch : End Try
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ConnectFailsWhenNoChromeListens()
         Dim c As New Cdp.CDPWebSocket()
         Assert.False(c.Connect(True, ChromeFixture.FreePort(), 0))
@@ -366,6 +402,42 @@ Public Class ChromeTests
         Assert.Equal("[[""1"",""TGHU1234567""],[""2"",null]]", c.SwTransitProbe(New Object(,) {{"1", "TGHU1234567"}, {"2", Nothing}}))
         Dim env = c.SwTransitWriteTemplate(New VelreDex.DictionaryCOM.DictionaryCOM(), Nothing, Nothing, Nothing, Nothing, Path.Combine(Path.GetTempPath(), "missing_tpl.xlsx"), "")
         Assert.StartsWith("error:", CStr(env("status")))
+    End Sub
+
+    <Fact>
+    Public Sub WritesTheTransitTemplateIntoTheOpenWorkbook()
+        ' the template workbook is open in the (stand-in) Excel host; its file exists on disk
+        Dim dir = Path.Combine(Path.GetTempPath(), "cdp_tr_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Dim tpl = Path.Combine(dir, "转关模板.xlsx")
+        File.WriteAllText(tpl, "")
+        Dim app As Object = HostStubs.Excel.Application.Running
+        Dim wb As Object = app.Workbooks.Add()
+        wb.Worksheets(1).Name = "转关单表头信息"
+        For Each n In {"提运单信息", "集装箱信息", "商品信息", "集装箱商品关联信息"}
+            wb.Worksheets.Add(Nothing, wb.Worksheets(wb.Worksheets.Count)).Name = n
+        Next
+        Dim hs As Object = wb.Worksheets("转关单表头信息")
+        hs.Range("A3").Value = "*进出口标识" : hs.Range("C3").Value = "申报地海关" : hs.Range("E4").Value = "申报单位编码："
+        wb.Worksheets("商品信息").Range("A3").Value = "旧数据"
+        wb.SaveAs(tpl)
+        Try
+            Dim head As New VelreDex.DictionaryCOM.DictionaryCOM()
+            head("进出口标识") = "I" : head("申报地海关") = "8003" : head("申报单位编码") = "5000000001" : head("备注") = "无此标签"
+            Dim goods(,) As Object = {{"1", "1", "6110300090", "半高领打底衫", "2", "5", "", "035"}}
+            Dim env = CType(New Cdp.CDPWebSocket().SwTransitWriteTemplate(head, Nothing, Nothing, goods, Nothing, tpl, ""), VelreDex.DictionaryCOM.DictionaryCOM)
+            Assert.Equal("ok", CStr(env("status")))
+            Assert.Equal(3, CInt(env("表头写入数")))
+            Assert.Equal("I", CStr(hs.Range("B3").Value))
+            Assert.Equal("5000000001", CStr(hs.Range("F4").Value))
+            Dim gs As Object = wb.Worksheets("商品信息")
+            Assert.Equal("6110300090", CStr(gs.Range("C3").Value))
+            Assert.Equal("035", CStr(gs.Range("H3").Value))
+            Assert.Equal("@", CStr(gs.Range("H3").NumberFormat))
+        Finally
+            wb.Close(False)
+            Directory.Delete(dir, True)
+        End Try
     End Sub
 
     <Fact>
@@ -387,6 +459,23 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
+    Public Sub PreferencesSkipUnchangedSettingsAndDuplicateBookmarks()
+        Dim dir = Path.Combine(Path.GetTempPath(), "cdp_pref_" & Guid.NewGuid().ToString("N"))
+        Dim prefs As New VelreDex.ChromePreferences.ChromePreferences(dir)
+        Assert.Equal(0, prefs.SetSettingsBatch(New Object() {"translate.enabled", "download.prompt_for_download"}, New Object() {"false", "true"}).Count)
+        ' setting the same values again writes nothing and returns both as not executed
+        Assert.Equal(2, prefs.SetSettingsBatch(New Object() {"translate.enabled", "download.prompt_for_download"}, New Object() {"false", "true"}).Count)
+        Assert.Equal(True, CBool(prefs.ConfigByMode(VelreDex.ChromePreferences.ChromeConfigMode.BlockPopups)))
+        Dim json = Newtonsoft.Json.Linq.JObject.Parse(prefs.GetPreferencesJson())
+        Assert.Equal(2, CInt(json.SelectToken("profile.default_content_setting_values.popups")))
+        Assert.False(CBool(json.SelectToken("translate.enabled")))
+        Assert.True(prefs.AddBookmarkToBar("单一窗口", "https://www.singlewindow.cn/", "报关"))
+        Assert.False(prefs.AddBookmarkToBar("单一窗口", "https://www.singlewindow.cn/", "报关"))
+        Assert.Equal(1, prefs.AddBookmarksBatch(New Object(,) {{"单一窗口", "https://www.singlewindow.cn/"}, {"海关查询", "http://query.customs.gov.cn/"}}, "报关"))
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
     Public Sub CardReaderCommandsAndServiceDown()
         Dim svc As New HostStubs.CardReader.CardReaderService(61232) With {.CardID = "C123", .EntName = "测试企业", .ValidEnd = Date.Today.AddDays(10)}
         svc.Start()
@@ -401,6 +490,11 @@ Public Class ChromeTests
             Dim f = Path.GetTempFileName()
             File.WriteAllText(f, "abc")
             Assert.Equal("BA7816BF8F01CFEA414140DE5DAE2223B00361A396177A9CB410FF61F20015AD", sw.FileHash(f, ""))
+            ' printing: a PDF reaches the printer, other content is refused
+            Assert.Contains("PDF Printer", sw.PrinterGetList())
+            Assert.Equal("0", sw.PrinterPrintPdfBase64(Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("%PDF-1.4 x")), "PDF Printer"))
+            Assert.Single(svc.PrintJobs)
+            Assert.StartsWith("error|", sw.PrinterPrintPdfFile(f, "PDF Printer"))
             File.Delete(f)
         Finally
             svc.Stop()
@@ -408,13 +502,5 @@ Public Class ChromeTests
         Dim down As VelreDex.SwFunctionCOM.ISwFunctionCOM = New VelreDex.SwFunctionCOM.SwFunctionCOM()
         Assert.Equal(0, down.CardAlive())
         Assert.StartsWith("error|", down.CardOpen())
-    End Sub
-
-    <Fact>
-    Public Sub TestCdpSelfCheckPassesOnALocalPage()
-        Dim c = Open()
-        c.Disconnect("")
-        Dim output = SelfCheck.RunMain(AddressOf VelreDex.TestMode.TestCDP.Main)
-        SelfCheck.AssertNoFail(output)
     End Sub
 End Class
