@@ -27,7 +27,7 @@ Namespace HostStubs.Excel
         Public ReadOnly Property Version As String = "16.0"
         Private Shared ReadOnly Settings As New Dictionary(Of String, Object) From {
             {"ScreenUpdating", True}, {"DisplayAlerts", True}, {"EnableEvents", True}, {"Calculation", -4105},
-            {"Visible", True}, {"WindowState", -4143}}
+            {"Visible", True}, {"WindowState", -4143}, {"ReferenceStyle", 1}}
 
         Public Property ScreenUpdating As Boolean
             Get
@@ -89,7 +89,7 @@ Namespace HostStubs.Excel
         ''' <summary>1 = xlA1, -4150 = xlR1C1.</summary>
         Public Property ReferenceStyle As Integer
             Get
-                Return CInt(If(Settings.ContainsKey("ReferenceStyle"), Settings("ReferenceStyle"), 1))
+                Return CInt(Settings("ReferenceStyle"))
             End Get
             Set(value As Integer)
                 Settings("ReferenceStyle") = value
