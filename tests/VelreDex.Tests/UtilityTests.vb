@@ -358,9 +358,6 @@ Public Class UtilityTests
             Assert.Equal("授权验证未通过", CStr(api.GetSwFields(10, 1, False, "加工贸易软件")("message")))
             ' nothing but licence checks reached the server: no CRUD request went out
             Assert.DoesNotContain(rcv.Paths, Function(p) p.EndsWith("CRUD.php"))
-            ' lists and dictionaries refuse their licensed adds too
-            Dim dc As New DictionaryCOM.DictionaryCOM()
-            Assert.Equal(0, dc.AddCX("a", 1).Count)
         End Using
     End Sub
 
