@@ -147,15 +147,21 @@ Namespace ApiHelper
             If resp IsNot Nothing AndAlso resp.Exists("raw_response") AndAlso resp.Exists("_is_text") Then raw = CStr(resp("raw_response"))
             If raw <> "" Then Return ParseLogicResponse(raw, includeDetail)
 
-            Dim result As New DictionaryCOM.DictionaryCOM()
             Dim why As String = ""
             If resp IsNot Nothing AndAlso resp.Exists("msg") Then why = CStr(resp("msg"))
             If why = "" Then why = _client.LastError
+            Dim result = RefusedStatus("授权验证未通过" & If(why <> "", "：" & why, ""))
+            result.Add("raw_response", If(resp IsNot Nothing AndAlso resp.Exists("raw_response"), CStr(resp("raw_response")), ""), False)
+            Return result
+        End Function
+
+        ''' <summary>未通过的校验结果：code 0、status error、is_valid False</summary>
+        Private Shared Function RefusedStatus(msg As String) As DictionaryCOM.DictionaryCOM
+            Dim result As New DictionaryCOM.DictionaryCOM()
             result.Add("code", "0", False)
             result.Add("status", "error", False)
-            result.Add("msg", "授权验证未通过" & If(why <> "", "：" & why, ""), False)
+            result.Add("msg", msg, False)
             result.Add("is_valid", False, False)
-            result.Add("raw_response", If(resp IsNot Nothing AndAlso resp.Exists("raw_response"), CStr(resp("raw_response")), ""), False)
             Return result
         End Function
 
@@ -235,11 +241,7 @@ Namespace ApiHelper
             Catch ex As Exception
                 _isValid = False
                 _lastErrorMsg = "授权验证未通过：" & ex.Message
-                status = New DictionaryCOM.DictionaryCOM()
-                status.Add("code", "0", False)
-                status.Add("status", "error", False)
-                status.Add("msg", _lastErrorMsg, False)
-                status.Add("is_valid", False, False)
+                status = RefusedStatus(_lastErrorMsg)
             End Try
             ' detail 默认以 JSON 文本返回；传入 Detail键的值是字典对象 时保留字典对象
             If String.IsNullOrEmpty(Detail键的值是字典对象) AndAlso status.Exists("detail") AndAlso TypeOf status("detail") Is DictionaryCOM.DictionaryCOM Then
