@@ -1,0 +1,409 @@
+' Stand-in for the customs single-window site's pages and XHR endpoints, backed by the data store file (data.json).
+Imports Newtonsoft.Json
+
+Namespace CustomsSite
+
+    Public Class Site
+        Private ReadOnly _dataPath, _www, _jquery As String
+        Private ReadOnly _lock As New Object()
+        Private _store As JObject
+        Private ReadOnly _sessions As New HashSet(Of String)
+
+        Public Sub New(dataPath As String, www As String, jquery As String)
+            _dataPath = dataPath : _www = www : _jquery = jquery
+            _store = JObject.Parse(File.ReadAllText(dataPath, Encoding.UTF8))
+        End Sub
+
+        Private Sub SaveStore()
+            File.WriteAllText(_dataPath, _store.ToString(Formatting.Indented), New UTF8Encoding(False))
+        End Sub
+
+        Public Function Handle(req As Request) As Response
+            Dim p = req.Path
+            Dim host = req.Host.Split(":"c)(0).ToLowerInvariant()
+            Console.WriteLine(req.Method & " " & host & req.RawUrl)
+            ' jQuery, as the CDN and the pages serve it
+            If p.EndsWith("/jquery.min.js", StringComparison.OrdinalIgnoreCase) OrElse p.EndsWith("/jquery.js", StringComparison.OrdinalIgnoreCase) Then
+                If _jquery = "" OrElse Not File.Exists(_jquery) Then Return Response.Text("jquery not installed", "text/plain", 404)
+                Return New Response With {.Body = File.ReadAllBytes(_jquery), .ContentType = "application/javascript; charset=utf-8"}
+            End If
+            If p.StartsWith("/static/") Then Return StaticFile(p.Substring(8))
+            If p = "/favicon.ico" Then Return Response.Text("", "image/x-icon", 404)
+            If host = "query.customs.gov.cn" Then Return ManifestQuery(req)
+            If host = "www.singlewindow.cn" AndAlso (p = "/" OrElse p = "") Then Return Page("portal.html")
+            If p.StartsWith("/cas/login") Then Return Login(req)
+            If p.StartsWith("/cas/logout") Then
+                Dim r = Response.Redirect("https://app.singlewindow.cn/cas/login")
+                r.Headers.Add("Set-Cookie: SWSESSION=; Domain=.singlewindow.cn; Path=/; Max-Age=0")
+                Return r
+            End If
+            ' everything below needs a session
+            If Not LoggedIn(req) Then
+                If p.EndsWith(".pdf") OrElse req.Headers.ContainsKey("X-Requested-With") Then Return Response.Text("{""ok"":false,""msg"":""未登录""}", "application/json; charset=utf-8", 401)
+                Return Response.Redirect("https://app.singlewindow.cn/cas/login?service=" & Uri.EscapeDataString(req.FullUrl))
+            End If
+            If p.EndsWith(".pdf", StringComparison.OrdinalIgnoreCase) Then Return PrintPdf(p)
+            Select Case p
+                Case "/deskserver/sw/deskIndex" : Return Page("desk.html", New Dictionary(Of String, String) From {{"USER", Str(_store("account")("user"))}, {"COMPANY", Str(_store("account")("company"))}})
+                Case "/decserver/sw/dec/merge/queryDec" : Return Page("decquery.html")
+                Case "/decserver/sw/dec/merge/cusQueryNew" : Return Response.Json(DecList(req))
+                Case "/decserver/sw/dec/merge/decDetail", "/decserver/sw/dec/merge/decEdit" : Return Page("decdetail.html")
+                Case "/decserver/sw/dec/merge/queryDecData" : Return Response.Json(DecData(req.Arg("cusCiqNo")))
+                Case "/decserver/sw/dec/merge/saveDec" : Return Response.Json(SaveDec(req.Body))
+                Case "/decserver/sw/dec/common/queryCusDecRet" : Return Response.Json(DecReturns(req.Arg("cusCiqNo")))
+                Case "/invtwebserver/sw/ems/invt/query" : Return Page("invtquery.html", New Dictionary(Of String, String) From {{"TRADECODE", Str(_store("account")("tradeCode"))}})
+                Case "/invtwebserver/sw/ems/invt/list" : Return Response.Json(InvtList(req))
+                Case "/invtwebserver/sw/ems/invt/detail" : Return Page("invtdetail.html")
+                Case "/invtwebserver/sw/ems/invt/detailData" : Return Response.Json(InvtData(req.Arg("seqNo")))
+                Case "/invtwebserver/sw/ems/invt/save" : Return Response.Json(SaveInvt(req.Body))
+                Case "/swob/SwImportDeclareAppOb/list" : Return Page("transit.html")
+                Case "/swob/SwImportDeclareAppOb/upload" : Return Response.Json(TransitUpload(req.Body))
+                Case "/swob/SwImportDeclareAppOb/records" : Return Response.Json(New JObject From {{"rows", _store("transits")}})
+            End Select
+            Return Response.Text("not found: " & p, "text/plain; charset=utf-8", 404)
+        End Function
+
+        Private Shared Function Str(t As JToken) As String
+            Return If(t Is Nothing OrElse t.Type = JTokenType.Null, "", t.ToString())
+        End Function
+
+        Private Function StaticFile(rel As String) As Response
+            Dim f = Path.Combine(_www, "static", rel.Replace("..", ""))
+            If Not File.Exists(f) Then Return Response.Text("not found", "text/plain", 404)
+            Dim type = If(f.EndsWith(".js"), "application/javascript; charset=utf-8", If(f.EndsWith(".css"), "text/css; charset=utf-8", "application/octet-stream"))
+            Return New Response With {.Body = File.ReadAllBytes(f), .ContentType = type}
+        End Function
+
+        Private Function Page(name As String, Optional vars As Dictionary(Of String, String) = Nothing) As Response
+            Dim html = File.ReadAllText(Path.Combine(_www, name), Encoding.UTF8)
+            If vars IsNot Nothing Then
+                For Each kv In vars
+                    html = html.Replace("{{" & kv.Key & "}}", Net.WebUtility.HtmlEncode(kv.Value))
+                Next
+            End If
+            Return Response.Text(html)
+        End Function
+
+        Private Function LoggedIn(req As Request) As Boolean
+            Dim c = req.Cookie("SWSESSION")
+            SyncLock _lock
+                Return c <> "" AndAlso _sessions.Contains(c)
+            End SyncLock
+        End Function
+
+        ' CAS login: GET shows the card/account login page; POST checks the card password (or account) against the store.
+        Private Function Login(req As Request) As Response
+            If req.Method <> "POST" Then Return Page("login.html")
+            Dim acc = _store("account")
+            Dim ok As Boolean
+            If req.Arg("loginType") = "account" Then
+                ok = req.Arg("username") = Str(acc("username")) AndAlso req.Arg("password") = Str(acc("accountPassword"))
+            Else
+                ok = req.Arg("password") = Str(acc("cardPassword"))
+            End If
+            If Not ok Then Return Response.Json(New JObject From {{"ok", False}, {"msg", If(req.Arg("password") = "", "请输入卡口令", "口令错误，请重新输入")}})
+            Dim token = Guid.NewGuid().ToString("N")
+            SyncLock _lock
+                _sessions.Add(token)
+            End SyncLock
+            Dim service = req.Arg("service")
+            If service = "" Then service = "https://swapp.singlewindow.cn/deskserver/sw/deskIndex?menu_id=dec001"
+            Dim r = Response.Json(New JObject From {{"ok", True}, {"url", service}})
+            r.Headers.Add("Set-Cookie: SWSESSION=" & token & "; Domain=.singlewindow.cn; Path=/")
+            Return r
+        End Function
+
+        ' ---------- declarations ----------
+
+        Private Function Decls() As JArray
+            Return CType(_store("declarations"), JArray)
+        End Function
+
+        Private Shared Function ParseDay(s As String, ByRef d As Date) As Boolean
+            s = If(s, "").Trim()
+            If s = "" Then Return False
+            If s.Length >= 10 AndAlso Date.TryParseExact(s.Substring(0, 10), "yyyy-MM-dd", Nothing, Globalization.DateTimeStyles.None, d) Then Return True
+            Return Date.TryParseExact(s, "yyyyMMdd", Nothing, Globalization.DateTimeStyles.None, d)
+        End Function
+
+        ' The query list: filters by the query form's inputs, sorts by updateTime (newest first), pages by limit/offset.
+        Private Function DecList(req As Request) As JObject
+            Dim rows As New List(Of JObject)
+            Dim dFrom, dTo As Date
+            Dim hasFrom = ParseDay(req.Arg("updateTime"), dFrom), hasTo = ParseDay(req.Arg("updateTimeEnd"), dTo)
+            SyncLock _lock
+                For Each d As JObject In Decls()
+                    If Not Matches(Str(d("entryId")), req.Arg("entryId")) Then Continue For
+                    If Not Matches(Str(d("cusCiqNo")), req.Arg("cusCiqNo")) Then Continue For
+                    If req.Arg("billType") <> "" AndAlso Str(d("billType")) <> req.Arg("billType") Then Continue For
+                    If req.Arg("cusIEFlag") <> "" AndAlso Str(d("cusIEFlagName")) <> req.Arg("cusIEFlag") Then Continue For
+                    If req.Arg("closed") <> "" AndAlso Str(d("closed")) <> req.Arg("closed") Then Continue For
+                    If req.Arg("decStatus") = "结关" AndAlso Str(d("closed")) <> "是" Then Continue For
+                    If req.Arg("etpsCategory") <> "" AndAlso Not d("etpsRoles").Values(Of String)().Contains(req.Arg("etpsCategory")) Then Continue For
+                    Dim ud As Date
+                    If (hasFrom OrElse hasTo) AndAlso Not ParseDay(Str(d("updateTime")), ud) Then Continue For
+                    If hasFrom AndAlso ud < dFrom Then Continue For
+                    If hasTo AndAlso ud > dTo Then Continue For
+                    Dim row = CType(d.DeepClone(), JObject)
+                    row.Remove("goods")
+                    rows.Add(row)
+                Next
+            End SyncLock
+            rows = rows.OrderByDescending(Function(r) Str(r("updateTime"))).ToList()
+            Return PageOf(rows, req)
+        End Function
+
+        Private Shared Function Matches(value As String, want As String) As Boolean
+            Return want.Trim() = "" OrElse value.IndexOf(want.Trim(), StringComparison.OrdinalIgnoreCase) >= 0
+        End Function
+
+        Private Shared Function PageOf(rows As List(Of JObject), req As Request) As JObject
+            Dim limit = 10, offset = 0
+            Integer.TryParse(req.Arg("limit"), limit)
+            Integer.TryParse(req.Arg("offset"), offset)
+            If limit <= 0 Then limit = 10
+            Dim pageRows As New JArray(rows.Skip(offset).Take(limit))
+            Return New JObject From {{"total", rows.Count}, {"rows", pageRows}}
+        End Function
+
+        Private Function FindDec(no As String) As JObject
+            For Each d As JObject In Decls()
+                If Str(d("cusCiqNo")) = no OrElse (no <> "" AndAlso Str(d("entryId")) = no) Then Return d
+            Next
+            Return Nothing
+        End Function
+
+        Private Function DecData(no As String) As JObject
+            SyncLock _lock
+                If no = "" Then Return New JObject From {{"ok", True}, {"data", New JObject From {{"cusCiqNo", ""}, {"goods", New JArray()}}}}
+                Dim d = FindDec(no)
+                If d Is Nothing Then Return New JObject From {{"ok", False}, {"msg", "未找到报关单：" & no}}
+                Return New JObject From {{"ok", True}, {"data", d.DeepClone()}}
+            End SyncLock
+        End Function
+
+        ' The edit page's save: merges the posted head fields and replaces the goods of the declaration (a new one gets a unified number).
+        Private Function SaveDec(body As String) As JObject
+            Dim posted = JObject.Parse(body)
+            SyncLock _lock
+                Dim no = Str(posted("cusCiqNo"))
+                Dim d = If(no = "", Nothing, FindDec(no))
+                If d Is Nothing Then
+                    Dim ie = If(Str(posted("cusIEFlag")) = "E", "E", "I")
+                    no = ie & Date.Now.ToString("yyyy") & (Decls().Count + 1).ToString("D14")
+                    d = New JObject From {{"cusCiqNo", no}, {"entryId", ""}, {"billType", "一般报关单"}, {"closed", "否"},
+                        {"cusDecStatusName", "暂存"}, {"etpsRoles", New JArray("报关申报单位")}, {"cusIEFlagName", If(ie = "E", "出口", "进口")}}
+                    Decls().Add(d)
+                End If
+                For Each kv In posted
+                    If kv.Key = "cusCiqNo" Then Continue For
+                    d(kv.Key) = kv.Value
+                Next
+                d("updateTime") = Date.Now.ToString("yyyy-MM-dd HH:mm:ss")
+                d("goodsNum") = If(d("goods") Is Nothing, 0, CType(d("goods"), JArray).Count)
+                SaveStore()
+                Return New JObject From {{"ok", True}, {"cusCiqNo", no}}
+            End SyncLock
+        End Function
+
+        Private Function DecReturns(no As String) As JObject
+            SyncLock _lock
+                Dim d = FindDec(no)
+                Dim rows As New JArray()
+                If d IsNot Nothing AndAlso d("returns") IsNot Nothing Then rows = CType(d("returns"), JArray)
+                Return New JObject From {{"total", rows.Count}, {"rows", rows}}
+            End SyncLock
+        End Function
+
+        ' ---------- bonded inventory lists ----------
+
+        Private Function Invts() As JArray
+            Return CType(_store("inventories"), JArray)
+        End Function
+
+        Private Function InvtList(req As Request) As JObject
+            Dim rows As New List(Of JObject)
+            Dim dFrom, dTo As Date
+            Dim hasFrom = ParseDay(req.Arg("startDate"), dFrom), hasTo = ParseDay(req.Arg("endDate"), dTo)
+            Dim dateField = If(req.Arg("dateType") = "inputDate", "inputDate", "invtDclTime")
+            SyncLock _lock
+                For Each d As JObject In Invts()
+                    If req.Arg("listStat") <> "" AndAlso Str(d("listStat")) <> req.Arg("listStat") Then Continue For
+                    If req.Arg("tradeCode") <> "" AndAlso Str(d("bizopEtpsno")) <> req.Arg("tradeCode") Then Continue For
+                    If req.Arg("impExpMarkcd") <> "" AndAlso Str(d("impExpMarkCd")) <> req.Arg("impExpMarkcd") Then Continue For
+                    If Not Matches(Str(d("bondInvtNo")), req.Arg("bondInvtNo")) Then Continue For
+                    If Not Matches(Str(d("seqNo")), req.Arg("seqNo")) Then Continue For
+                    Dim ud As Date
+                    If (hasFrom OrElse hasTo) AndAlso Not ParseDay(Str(d(dateField)), ud) Then Continue For
+                    If hasFrom AndAlso ud < dFrom Then Continue For
+                    If hasTo AndAlso ud > dTo Then Continue For
+                    Dim row = CType(d.DeepClone(), JObject)
+                    row.Remove("items")
+                    rows.Add(row)
+                Next
+            End SyncLock
+            rows = rows.OrderByDescending(Function(r) Str(r(dateField))).ToList()
+            Return PageOf(rows, req)
+        End Function
+
+        Private Function FindInvt(no As String) As JObject
+            For Each d As JObject In Invts()
+                If Str(d("seqNo")) = no OrElse (no <> "" AndAlso Str(d("bondInvtNo")) = no) Then Return d
+            Next
+            Return Nothing
+        End Function
+
+        Private Function InvtData(no As String) As JObject
+            SyncLock _lock
+                Dim d = FindInvt(no)
+                If d Is Nothing Then Return New JObject From {{"ok", False}, {"msg", "未找到核注清单：" & no}}
+                Return New JObject From {{"ok", True}, {"data", d.DeepClone()}}
+            End SyncLock
+        End Function
+
+        Private Function SaveInvt(body As String) As JObject
+            Dim posted = JObject.Parse(body)
+            SyncLock _lock
+                Dim d = FindInvt(Str(posted("seqNo")))
+                If d Is Nothing Then Return New JObject From {{"ok", False}, {"msg", "未找到核注清单：" & Str(posted("seqNo"))}}
+                For Each kv In posted
+                    If kv.Key = "seqNo" Then Continue For
+                    d(kv.Key) = kv.Value
+                Next
+                SaveStore()
+                Return New JObject From {{"ok", True}, {"seqNo", d("seqNo")}}
+            End SyncLock
+        End Function
+
+        ' ---------- transit template upload ----------
+
+        ' The upload page posts {fileName, base64}; the template's rows are read from the workbook's first sheet and recorded.
+        Private Function TransitUpload(body As String) As JObject
+            Dim posted = JObject.Parse(body)
+            Dim bytes = Convert.FromBase64String(Str(posted("base64")))
+            Dim rows = XlsxRows(bytes)
+            If rows.Count = 0 Then Return New JObject From {{"ok", False}, {"msg", "模板文件无法读取或为空"}}
+            SyncLock _lock
+                Dim seq = "T" & Date.Now.ToString("yyyy") & (CType(_store("transits"), JArray).Count + 1).ToString("D12")
+                Dim rec As New JObject From {{"seqNo", seq}, {"fileName", Str(posted("fileName"))}, {"size", bytes.Length}, {"rows", rows.Count},
+                    {"firstRow", New JArray(rows(0))}, {"uploadTime", Date.Now.ToString("yyyy-MM-dd HH:mm:ss")}}
+                CType(_store("transits"), JArray).Add(rec)
+                SaveStore()
+                Return New JObject From {{"ok", True}, {"msg", "导入成功，统一编号：" & seq & "，共 " & rows.Count & " 行"}, {"rows", rows.Count}}
+            End SyncLock
+        End Function
+
+        ' Rows of the first worksheet of an xlsx (cell texts, shared strings resolved); an empty list when it is no xlsx.
+        Private Shared Function XlsxRows(bytes As Byte()) As List(Of String())
+            Dim result As New List(Of String())
+            Try
+                Using zip As New IO.Compression.ZipArchive(New MemoryStream(bytes))
+                    Dim sharedStr As New List(Of String)
+                    Dim sst = zip.GetEntry("xl/sharedStrings.xml")
+                    If sst IsNot Nothing Then
+                        Dim x = Xml.Linq.XDocument.Load(sst.Open())
+                        For Each si In x.Descendants().Where(Function(e) e.Name.LocalName = "si")
+                            sharedStr.Add(String.Concat(si.Descendants().Where(Function(e) e.Name.LocalName = "t").Select(Function(e) e.Value)))
+                        Next
+                    End If
+                    Dim sheet = zip.Entries.Where(Function(e) e.FullName.StartsWith("xl/worksheets/sheet")).OrderBy(Function(e) e.FullName).FirstOrDefault()
+                    If sheet Is Nothing Then Return result
+                    Dim sx = Xml.Linq.XDocument.Load(sheet.Open())
+                    For Each row In sx.Descendants().Where(Function(e) e.Name.LocalName = "row")
+                        Dim cells As New List(Of String)
+                        For Each c In row.Elements().Where(Function(e) e.Name.LocalName = "c")
+                            Dim v = c.Elements().FirstOrDefault(Function(e) e.Name.LocalName = "v")
+                            Dim t = CStr(c.Attribute("t"))
+                            Dim txt As String
+                            If t = "s" AndAlso v IsNot Nothing Then
+                                txt = sharedStr(CInt(v.Value))
+                            ElseIf t = "inlineStr" Then
+                                txt = String.Concat(c.Descendants().Where(Function(e) e.Name.LocalName = "t").Select(Function(e) e.Value))
+                            Else
+                                txt = If(v Is Nothing, "", v.Value)
+                            End If
+                            cells.Add(txt)
+                        Next
+                        If cells.Any(Function(s) s <> "") Then result.Add(cells.ToArray())
+                    Next
+                End Using
+            Catch
+            End Try
+            Return result
+        End Function
+
+        ' ---------- print cluster (PDF) ----------
+
+        ' Any print URL ending in {number}.pdf gives a PDF of that declaration or inventory list; unknown numbers give 404.
+        Private Function PrintPdf(p As String) As Response
+            Dim no = Path.GetFileNameWithoutExtension(p)
+            Dim lines As New List(Of String)
+            SyncLock _lock
+                Dim d = FindDec(no)
+                If d IsNot Nothing Then
+                    Dim kind = p.Split("/"c).Skip(1).Take(6).Aggregate(Function(a, b) a & "/" & b)
+                    lines.Add("Customs declaration  " & kind)
+                    lines.Add("Unified no: " & Str(d("cusCiqNo")) & "   Entry no: " & Str(d("entryId")))
+                    lines.Add("Bill no: " & Str(d("billNo")) & "   Date: " & Str(d("iEDate")) & "   Contract: " & Str(d("contrNo")))
+                    For Each g As JObject In If(CType(d("goods"), JArray), New JArray())
+                        lines.Add(Str(g("gNo")) & "  " & Str(g("codeTs")) & "  qty " & Str(g("gQty")) & "  total " & Str(g("declTotal")) & " " & Str(g("tradeCurr")))
+                    Next
+                Else
+                    Dim v = FindInvt(no)
+                    If v Is Nothing Then Return Response.Text("no such document: " & no, "text/plain; charset=utf-8", 404)
+                    lines.Add("Bonded inventory list")
+                    lines.Add("Seq no: " & Str(v("seqNo")) & "   List no: " & Str(v("bondInvtNo")))
+                    For Each g As JObject In If(CType(v("items"), JArray), New JArray())
+                        lines.Add(Str(g("gdsSeqno")) & "  " & Str(g("gdsMtno")) & "  " & Str(g("gdecd")) & "  qty " & Str(g("dclQty")))
+                    Next
+                End If
+            End SyncLock
+            Return New Response With {.Body = Pdf(lines), .ContentType = "application/pdf"}
+        End Function
+
+        ' A one-page PDF with the given ASCII lines (Helvetica).
+        Public Shared Function Pdf(lines As List(Of String)) As Byte()
+            Dim content As New StringBuilder("BT /F1 11 Tf 50 800 Td 14 TL" & vbLf)
+            For Each l In lines
+                Dim safe = New String(l.Select(Function(ch) If(AscW(ch) < 32 OrElse AscW(ch) > 126, "?"c, ch)).ToArray())
+                content.Append("(" & safe.Replace("\", "\\").Replace("(", "\(").Replace(")", "\)") & ") Tj T*" & vbLf)
+            Next
+            content.Append("ET")
+            Dim objs = {"<< /Type /Catalog /Pages 2 0 R >>", "<< /Type /Pages /Kids [3 0 R] /Count 1 >>",
+                "<< /Type /Page /Parent 2 0 R /MediaBox [0 0 595 842] /Resources << /Font << /F1 4 0 R >> >> /Contents 5 0 R >>",
+                "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica >>",
+                "<< /Length " & content.Length & " >>" & vbLf & "stream" & vbLf & content.ToString() & vbLf & "endstream"}
+            Dim sb As New StringBuilder("%PDF-1.4" & vbLf)
+            Dim offsets As New List(Of Integer)
+            For i = 0 To objs.Length - 1
+                offsets.Add(sb.Length)
+                sb.Append((i + 1) & " 0 obj" & vbLf & objs(i) & vbLf & "endobj" & vbLf)
+            Next
+            Dim xref = sb.Length
+            sb.Append("xref" & vbLf & "0 " & (objs.Length + 1) & vbLf & "0000000000 65535 f " & vbLf)
+            For Each o In offsets
+                sb.Append(o.ToString("D10") & " 00000 n " & vbLf)
+            Next
+            sb.Append("trailer" & vbLf & "<< /Size " & (objs.Length + 1) & " /Root 1 0 R >>" & vbLf & "startxref" & vbLf & xref & vbLf & "%%EOF" & vbLf)
+            Return Encoding.ASCII.GetBytes(sb.ToString())
+        End Function
+
+        ' ---------- query.customs.gov.cn manifest query ----------
+
+        Private Function ManifestQuery(req As Request) As Response
+            Dim bill = req.Arg("billNo").Trim()
+            Dim rows As New StringBuilder()
+            If bill <> "" Then
+                SyncLock _lock
+                    For Each d As JObject In Decls()
+                        If Str(d("billNo")).Equals(bill, StringComparison.OrdinalIgnoreCase) Then
+                            rows.Append("<tr><td>" & Net.WebUtility.HtmlEncode(Str(d("billNo"))) & "</td><td>" & Net.WebUtility.HtmlEncode(Str(d("trafName"))) & "</td><td>" & Net.WebUtility.HtmlEncode(Str(d("iEDate"))) & "</td><td>" & Net.WebUtility.HtmlEncode(Str(d("cusDecStatusName"))) & "</td></tr>")
+                        End If
+                    Next
+                End SyncLock
+            End If
+            Dim html = File.ReadAllText(Path.Combine(_www, "mquery.html"), Encoding.UTF8).Replace("{{BILL}}", Net.WebUtility.HtmlEncode(bill)).Replace("{{ROWS}}", rows.ToString())
+            Return Response.Text(html)
+        End Function
+    End Class
+End Namespace
