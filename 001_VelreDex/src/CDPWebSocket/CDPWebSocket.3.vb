@@ -196,7 +196,7 @@ Partial Public Class CDPWebSocket : Implements ICDPWebSocket
                 Dim targetLower = targetUrl.ToLower()
 
                 ' 先尝试按 URL 匹配已存在的标签页
-                Dim existingList = GetList(6, Nothing, "page", False, 9222, 0, Nothing)
+                Dim existingList = GetList(6, Nothing, "page", False, _port, 0, Nothing)
                 If existingList IsNot Nothing Then
                     ' Each row holds the target id in column 0 and the URL in column 1.
                     Dim targets = TryCast(existingList, String(,))
