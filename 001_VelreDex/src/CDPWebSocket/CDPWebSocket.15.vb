@@ -593,6 +593,7 @@ Namespace CDPWebSocket
         ''' 为指定context构建正确的JS选择器前缀
         ''' </summary>
         Private Function BuildLayerSelectorJS(ByVal layerSel As String, ByVal context As String) As String
+            layerSel = layerSel.Replace("'", "\'")   ' the selector goes into a single-quoted JS string
             ' An empty context and "top" both mean the top document.
             If String.IsNullOrEmpty(context) OrElse context = "top" Then
                 Return $"window.top.document.querySelector('{layerSel}')"
