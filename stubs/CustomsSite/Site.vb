@@ -190,7 +190,7 @@ Namespace CustomsSite
                 Dim d = If(no = "", Nothing, FindDec(no))
                 If d Is Nothing Then
                     Dim ie = If(Str(posted("cusIEFlag")) = "E", "E", "I")
-                    no = ie & Date.Now.ToString("yyyy") & (Decls().Count + 1).ToString("D14")
+                    no = ie & Date.Now.ToString("yyyy") & (Decls().Count + 1).ToString("D13")
                     d = New JObject From {{"cusCiqNo", no}, {"entryId", ""}, {"billType", "一般报关单"}, {"closed", "否"},
                         {"cusDecStatusName", "暂存"}, {"etpsRoles", New JArray("报关申报单位")}, {"cusIEFlagName", If(ie = "E", "出口", "进口")}}
                     Decls().Add(d)

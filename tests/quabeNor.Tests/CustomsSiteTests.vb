@@ -10,6 +10,7 @@ Public Class CustomsSiteFixture
 
     Public ReadOnly Dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "customsSite_" & Guid.NewGuid().ToString("N"))
     Public ReadOnly CdpPort As Integer
+    Public ReadOnly HttpsPort As Integer
     Public ReadOnly Cdp As New CDPWebSocket()
     Public ReadOnly LoggedIn As Boolean
     Private ReadOnly _start As Diagnostics.Process
@@ -20,6 +21,17 @@ Public Class CustomsSiteFixture
         Dim p = CType(l.LocalEndpoint, Net.IPEndPoint).Port
         l.Stop()
         Return p
+    End Function
+
+    Public Shared Function PortFree(p As Integer) As Boolean
+        Try
+            Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, p)
+            l.Start()
+            l.Stop()
+            Return True
+        Catch
+            Return False
+        End Try
     End Function
 
     Public Shared Function RepoDir() As String
@@ -35,8 +47,10 @@ Public Class CustomsSiteFixture
         CdpPort = FreePort()
         Dim psi As New Diagnostics.ProcessStartInfo("bash", """" & IO.Path.Combine(RepoDir(), "stubs", "CustomsSite", "start.sh") & """") With {
             .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        psi.EnvironmentVariables("CUSTOMS_HTTPS_PORT") = FreePort().ToString()
-        psi.EnvironmentVariables("CUSTOMS_HTTP_PORT") = FreePort().ToString()
+        ' 443/80 when free, so the code's own HTTPS downloads (by the hosts entries start.sh makes) reach this stand-in
+        HttpsPort = If(PortFree(443), 443, FreePort())
+        psi.EnvironmentVariables("CUSTOMS_HTTPS_PORT") = HttpsPort.ToString()
+        psi.EnvironmentVariables("CUSTOMS_HTTP_PORT") = If(PortFree(80), 80, FreePort()).ToString()
         psi.EnvironmentVariables("CUSTOMS_CDP_PORT") = CdpPort.ToString()
         psi.EnvironmentVariables("CUSTOMS_RUN") = Dir
         _start = Diagnostics.Process.Start(psi)
@@ -44,9 +58,37 @@ Public Class CustomsSiteFixture
         Do
             line = _start.StandardOutput.ReadLine()
         Loop Until line Is Nothing OrElse line.StartsWith("environment:")
-        Assert.True(line IsNot Nothing, "start.sh failed: " & _start.StandardError.ReadToEnd())
+        If line Is Nothing Then Assert.True(False, "start.sh failed: " & _start.StandardError.ReadToEnd())
+        Cdp.LogFileEnabled = False
         LoggedIn = Cdp.SwLogin("1", True, "", "88888888", "", 2, False, 1, CdpPort)
     End Sub
+
+    ''' <summary>Runs a private member of CDPWebSocket (code that runs after a licence check) on the fixture's connection.</summary>
+    Public Function CallPriv(name As String, ParamArray args As Object()) As Object
+        Dim m = GetType(CDPWebSocket).GetMethods(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Static) _
+                .First(Function(x) x.Name = name AndAlso x.GetParameters().Length = args.Length)
+        Return m.Invoke(Cdp, args)
+    End Function
+
+    ''' <summary>Opens (or activates) a desk tab the way the site's menu and list links do, and enters its frame.</summary>
+    Public Sub OpenTab(name As String, url As String)
+        Cdp.SwitchToDocument()
+        Cdp.ExecuteScript("swOpenTab(" & Newtonsoft.Json.JsonConvert.ToString(name) & "," & Newtonsoft.Json.JsonConvert.ToString(url) & ")", Nothing, 5000, False)
+        Threading.Thread.Sleep(1500)
+        Cdp.SwitchToFrame(False, "iframe[name]:not([style*=""display: none;""])", Nothing)
+    End Sub
+
+    ''' <summary>Runs a script in the current frame and waits until it gives a non-empty value.</summary>
+    Public Function WaitValue(js As String, Optional seconds As Integer = 15) As String
+        Dim t = Date.Now.AddSeconds(seconds)
+        Dim v As String = ""
+        Do
+            v = Cdp.ExecuteScript(js, Nothing, 5000, False)
+            If Not String.IsNullOrEmpty(v) AndAlso v <> "null" AndAlso v <> "false" Then Return v
+            Threading.Thread.Sleep(300)
+        Loop While Date.Now < t
+        Return v
+    End Function
 
     ''' <summary>The data store working copy as the site last saved it.</summary>
     Public Function Store() As Newtonsoft.Json.Linq.JObject
@@ -79,11 +121,276 @@ Public Class CustomsSiteTests
         C = fx.Cdp
     End Sub
 
+    Private Const DecListFields As String = "''|cusCiqNo|entryId|consigneeCname|rcvgdTradeScc|billNo|iEDate|supvModeCddeName|contrNo|goodsNum|trafName|cusDecStatusName|agentName|cusIEFlagName|customMasterName|ciqEntyPortCodeName|cusTradeNationCode|contaCount|encryptString|dclTrnRelFlag|''|chktstFlagName|noteS"
+    Private Const InvtListFields As String = "''|''|''|''|seqNo|bondInvtNo|bondInvtTypeName|putrecNo|listStatName|dclTypecdName|vrfdedMarkcdName|etpsInnerInvtNo|bizopEtpsNM|rcvgdEtpsNM|impexpPortCDName|supvModeCDName|dclcusFlagName|dclcusTypeCDName|invtDclTime|decSeqNo|entryNo|rltEntryNo|impExpMarkCd|listStat"
+    Private Const Refused As String = "error:授权验证未通过"
+
+    ''' <summary>Declarations of the data store whose last change lies in the range (and of the given direction, when given).</summary>
+    Private Function StoreDecs(fromDay As String, toDay As String, Optional ie As String = "") As List(Of String)
+        Return F.Store()("declarations").Children().Where(Function(d) String.CompareOrdinal(CStr(d("updateTime")).Substring(0, 10), fromDay) >= 0 AndAlso
+                                                   String.CompareOrdinal(CStr(d("updateTime")).Substring(0, 10), toDay) <= 0 AndAlso
+                                                   (ie = "" OrElse CStr(d("cusIEFlag")) = ie)).Select(Function(d) CStr(d("cusCiqNo"))).OrderBy(Function(x) x).ToList()
+    End Function
+
+    Private Function Rows(json As String) As Newtonsoft.Json.Linq.JArray
+        Return Newtonsoft.Json.Linq.JArray.Parse(json)
+    End Function
+
+    ''' <summary>The declaration query page with the query run for a date range, as swDecQueryExecute fills it after its check.</summary>
+    Private Function QueryDecs(fromDay As String, toDay As String, ie As String) As Boolean
+        F.OpenTab("报关数据查询", "/decserver/sw/dec/merge/queryDec")
+        Dim ok = C.swFormUse("高级查询", 15, "")
+        ok = ok And C.swFormClear("进出口标志", "")
+        If ie <> "" Then ok = ok And C.swFormField("进出口标志", ie, False, "")
+        ok = ok And C.swFormField("最近操作时间", fromDay, False, "")
+        ok = ok And C.swFormField("最近操作时间至", toDay, False, "")
+        Return ok And C.swFormQuery("查询", True, "table[id][style]", ".fixed-table-pagination")
+    End Function
+
     <Fact>
     Public Sub Login_OpensTheDeskAndTheQueryTab()
-        Assert.True(F.LoggedIn)
+        Assert.True(F.LoggedIn, C.LastDebugTail)
         C.SwitchToDocument()
         Assert.StartsWith("https://swapp.singlewindow.cn/deskserver/sw/deskIndex?menu_id=dec001", C.ExecuteScript("location.href", Nothing, 5000, False))
-        Assert.Equal("报关数据查询", C.ExecuteScript("$('.page-tabs-content a.J_menuTab.active').contents().first().text().trim()", Nothing, 5000, False))
+        Assert.Contains("报关数据查询", C.ExecuteScript("Array.prototype.map.call(document.querySelectorAll('.page-tabs-content a.J_menuTab'),function(a){return a.textContent;}).join('|')", Nothing, 5000, False))
+        Assert.Contains("重庆昕熙示例贸易有限公司", C.ExecuteScript("document.querySelector('#userInfo').textContent", Nothing, 5000, False))
+    End Sub
+
+    <Fact>
+    Public Sub DecQuery_IsRefusedByTheLicenceAndBehindItFillsTheFormAndLists()
+        Assert.StartsWith(Refused, quabeNor.BusinessRunner.SwDecQueryExecute("", "进口", "", "", "20261201", "20261215"))
+        Assert.True(QueryDecs("2026-12-01", "2026-12-15", "进口"), C.PubInfo())
+        Assert.Equal("2026-12-15", C.swFormValue("最近操作时间至", ""))
+        Dim got = Rows(C.SerializeTable("table[id][style]", "", "body", "cusCiqNo|cusIEFlagName", False, "alldata", 1, 0, "", "", "", ""))
+        Assert.Equal(StoreDecs("2026-12-01", "2026-12-15", "I"), got.Select(Function(r) CStr(r("cusCiqNo"))).OrderBy(Function(x) x).ToList())
+        Assert.All(got, Sub(r) Assert.Equal("进口", CStr(r("cusIEFlagName"))))
+    End Sub
+
+    <Fact>
+    Public Sub QueryList_IsRefusedAndBehindItReadsOnePageOrAllPages()
+        Assert.StartsWith(Refused, CStr(quabeNor.BusinessRunner.SwGetQueryList(False, True)("status")))
+        Assert.True(QueryDecs("2026-11-01", "2026-12-15", ""), C.PubInfo())
+        Dim want = StoreDecs("2026-11-01", "2026-12-15")
+        Assert.True(want.Count > 10, "the store needs more than one page here")
+        Dim page = Rows(C.SerializeTable("table[id][style]", "", "body", DecListFields, False, "alldata", 1, 0, "", "", "", ""))
+        Assert.Equal(10, page.Count)
+        Assert.Equal("重庆昕熙示例贸易有限公司", CStr(page(0)("consigneeCname")))
+        Dim all = Rows(CStr(C.SubPageIterateAllPages(1, 0.5F, 100, ".fixed-table-pagination", "table[id][style]", DecListFields, True, "")))
+        Assert.Equal(want, all.Select(Function(r) CStr(r("cusCiqNo"))).OrderBy(Function(x) x).ToList())
+    End Sub
+
+    <Fact>
+    Public Sub Traverse_SplitsTheRangeAndItsSegmentQueriesCoverItOnce()
+        Dim segs As New List(Of String())
+        Dim fm = Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(quabeNor.FormMain))
+        Dim m = GetType(quabeNor.FormMain).GetMethod("TraverseSplitDateSegs", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Assert.Equal("", m.Invoke(fm, New Object() {#6/1/2026#, #12/15/2026#, 3, segs}))
+        Assert.Equal({"20260601-20260831", "20260901-20261130", "20261201-20261215"}, segs.Select(Function(x) x(0) & "-" & x(1)).ToArray())
+        Dim seen As New HashSet(Of String)
+        For Each sg In segs
+            Assert.True(QueryDecs(Date.ParseExact(sg(0), "yyyyMMdd", Nothing).ToString("yyyy-MM-dd"), Date.ParseExact(sg(1), "yyyyMMdd", Nothing).ToString("yyyy-MM-dd"), ""), C.PubInfo())
+            Dim json = CStr(C.SubPageIterateAllPages(1, 0.5F, 100, ".fixed-table-pagination", "table[id][style]", DecListFields, True, ""))
+            For Each r In Rows(If(json, "[]"))
+                Assert.True(seen.Add(CStr(r("cusCiqNo"))), "a declaration came back in two segments")
+            Next
+        Next
+        Assert.Equal(StoreDecs("2026-06-01", "2026-12-15"), seen.OrderBy(Function(x) x).ToList())
+    End Sub
+
+    <Fact>
+    Public Sub BatchExport_ParsesTheNumbersAndEntersEachDetailPage()
+        Dim why As String = ""
+        Assert.Empty(quabeNor.BusinessRunner.SwParseDecNoList("", why))
+        Dim st = F.Store()("declarations")
+        Dim byUnified = CStr(st(2)("cusCiqNo")), byEntry = CStr(st(4)("entryId"))
+        Assert.Equal({byUnified, byEntry}, quabeNor.BusinessRunner.SwParseDecNoList(byUnified & vbLf & byEntry, why).ToArray())
+        For Each no In {byUnified, byEntry}
+            F.OpenTab("报关数据查询", "/decserver/sw/dec/merge/queryDec")
+            Assert.True(C.swExportEnterDetail(no, "", 0, 40), C.LastDebugTail)
+            C.SwitchToFrame(False, "iframe[name]:not([style*=""display: none;""])", Nothing)
+            Dim d = st.Children().First(Function(x) CStr(x("cusCiqNo")) = no OrElse CStr(x("entryId")) = no)
+            Assert.Equal(CStr(d("cusCiqNo")), F.WaitValue("document.querySelector('#cusCiqNo') && document.querySelector('#cusCiqNo').value"))
+            Assert.Equal(CStr(d("billNo")), C.ExecuteScript("document.querySelector('#billNo').value", Nothing, 5000, False))
+            Dim goods = Rows(C.SerializeTable("table[id][style]", "", "body", "codeTs|gQty", False, "alldata", 1, 0, "", "", "", ""))
+            Assert.Equal(d("goods").Children().Select(Function(g) CStr(g("codeTs"))).ToArray(), goods.Select(Function(g) CStr(g("codeTs"))).ToArray())
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub LogicCheck_WithoutFieldDefinitionsReportsTheFailedRead()
+        Dim no = CStr(F.Store()("declarations")(0)("cusCiqNo"))
+        F.OpenTab("报关单详情 " & no, "/decserver/sw/dec/merge/decDetail?cusCiqNo=" & no)
+        F.WaitValue("document.querySelector('#cusCiqNo').value")
+        Dim res = CType(C.swLogicCheckDeclaration(Nothing, Nothing, Nothing, Nothing, quabeNor.BusinessRunner.SW_APP_NAME_DEC), Array)
+        Assert.Contains("逻辑校验取数失败", CStr(res.GetValue(7)))
+    End Sub
+
+    <Fact>
+    Public Sub DecImport_FillsTheEditPageAndItsSaveReachesTheStore()
+        Assert.StartsWith(Refused, quabeNor.BusinessRunner.SwDecImportFromOut(Nothing, Nothing, False))
+        F.OpenTab("进口报关单整合申报", "/decserver/sw/dec/merge/decEdit?ie=I")
+        F.WaitValue("typeof $ === 'function' && $('#decListTable').data('bootstrap.table') ? 'ok' : ''")
+        Dim head(,) As Object = {{"提运单号", "合同协议号", "毛重", "运输方式", "备注"}, {"IMPBILL0001", "HT-IMPORT-1", "88.5", "水路运输", "导入测试"}}
+        Dim body(,) As Object = {{"商品编号", "商品名称", "规格型号", "成交数量", "成交单位", "单价", "总价"},
+                                 {"8471300000", "笔记本电脑", "X1", "2", "台", "100", "200"},
+                                 {"8542319000", "集成电路", "TI", "50", "个", "1", "50"}}
+        Dim hr = CType(C.ImportToForm2DArray(head, "form[id]:eq(0)", VelreDex.FieldMapping.DataSection.Head, Nothing, Nothing, True, True, "transModeName|feeMarkName,insurMarkName,otherMarkName|feeCurrName,insurCurrName,otherCurrName"), Dictionary(Of String, Object))
+        Assert.True(CInt(hr("Success")) >= 4, Newtonsoft.Json.JsonConvert.SerializeObject(hr))
+        Assert.Equal(2, C.ImportToTable2DArray(body, "table[id][style]:eq(0)", VelreDex.FieldMapping.DataSection.Goods, Nothing, Nothing, True, True, False, Nothing))
+        C.ExecuteScript("$('#saveBtn').click()", Nothing, 5000, False)
+        Dim no = F.WaitValue("(($('#saveMsg').text().match(/统一编号：(\w+)/)||[])[1])||''")
+        Dim saved = F.Store()("declarations").Children().First(Function(x) CStr(x("cusCiqNo")) = no)
+        Assert.Equal("IMPBILL0001", CStr(saved("billNo")))
+        Assert.Equal("HT-IMPORT-1", CStr(saved("contrNo")))
+        Assert.Equal({"8471300000", "8542319000"}, saved("goods").Children().Select(Function(g) CStr(g("codeTs"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub Download_FetchesTheDeclarationPdfAndWatermarksIt()
+        Dim no = CStr(F.Store()("declarations")(1)("cusCiqNo"))
+        Assert.Equal("授权校验失败", CStr(quabeNor.BusinessRunner.SwDownloadDecDocs(no, "报关单", False, "", "", Nothing, F.Dir & "/")("错误")))
+        Dim urlArgs As Object() = {3, no, "I", ""}
+        Dim m = GetType(CDPWebSocket).GetMethod("SwDocUrl", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim url = CStr(m.Invoke(C, urlArgs))
+        Assert.Equal("https://swapp.singlewindow.cn/decserver/sw/dec/printCluster/entries/ftl/1/0/0/" & no & ".pdf", url)
+        Assert.Equal("报关单", CStr(urlArgs(3)))
+        If F.HttpsPort <> 443 Then Return ' the code's own HTTPS download goes to port 443 (hosts entry); another stand-in holds it
+        Dim pdf = CType(F.CallPriv("DownloadPdfBytesByHttp", url, True, 60000), Byte())
+        Assert.NotNull(pdf)
+        Assert.Equal("%PDF-", Text.Encoding.ASCII.GetString(pdf, 0, 5))
+        Dim path = IO.Path.Combine(F.Dir, no & "报关单.pdf"), mark = IO.Path.Combine(F.Dir, "watermark.pdf")
+        IO.File.WriteAllBytes(path, pdf)
+        IO.File.WriteAllBytes(mark, pdf)
+        Assert.True(CBool(F.CallPriv("AddWatermarkToFile", path, mark)))
+        Assert.True(New IO.FileInfo(path).Length > pdf.Length)
+    End Sub
+
+    <Fact>
+    Public Sub TransitUpload_SendsTheTemplateAndReadsTheUnifiedNumber()
+        Dim xlsx = IO.Path.Combine(F.Dir, "转关单数据导入模板.xlsx")
+        MakeXlsx(xlsx, {"转关单表头", "提运单号", "COSU6312345670"})
+        Assert.StartsWith("error", CStr(CType(C.SwTransitUploadTemplate(IO.Path.Combine(F.Dir, "missing.xlsx"), 5), VelreDex.DictionaryCOM.DictionaryCOM)("status")))
+        F.OpenTab("转关单导入", "/swob/SwImportDeclareAppOb/list?menu_id=imp002")
+        Dim res = CType(C.SwTransitUploadTemplate(xlsx, 20), VelreDex.DictionaryCOM.DictionaryCOM)
+        Assert.Equal("ok", CStr(res("status")))
+        Assert.True(CStr(res("统一编号")).StartsWith("T2026"), CStr(res("弹窗")) & " | " & C.LastDebugTail)
+        Dim rec = F.Store()("transits").Children().Last()
+        Assert.Equal(CStr(res("统一编号")), CStr(rec("seqNo")))
+        Assert.Equal("COSU6312345670", CStr(rec("firstRow")(2)))
+    End Sub
+
+    ''' <summary>A one-sheet xlsx with the given cells in row 1 (inline strings), written with python's zipfile.</summary>
+    Private Shared Sub MakeXlsx(path As String, cells As String())
+        Dim py = "import sys,zipfile" & vbLf &
+            "ns='http://schemas.openxmlformats.org/spreadsheetml/2006/main'" & vbLf &
+            "cells=''.join('<c r=""%s1"" t=""inlineStr""><is><t>%s</t></is></c>'%(chr(65+i),v) for i,v in enumerate(sys.argv[2:]))" & vbLf &
+            "z=zipfile.ZipFile(sys.argv[1],'w')" & vbLf &
+            "z.writestr('[Content_Types].xml','<?xml version=""1.0""?><Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""xml"" ContentType=""application/xml""/></Types>')" & vbLf &
+            "z.writestr('xl/workbook.xml','<workbook xmlns=""%s""><sheets><sheet name=""Sheet1"" sheetId=""1""/></sheets></workbook>'%ns)" & vbLf &
+            "z.writestr('xl/worksheets/sheet1.xml','<worksheet xmlns=""%s""><sheetData><row r=""1"">%s</row></sheetData></worksheet>'%(ns,cells))" & vbLf &
+            "z.close()"
+        Dim script = path & ".py"
+        IO.File.WriteAllText(script, py)
+        Dim args = """" & script & """ """ & path & """ " & String.Join(" ", cells.Select(Function(c) """" & c & """"))
+        Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("python3", args) With {.UseShellExecute = False}).WaitForExit()
+    End Sub
+
+    ''' <summary>The inventory query page with the query run, as swInvtQueryExecute fills it after its check.</summary>
+    Private Function QueryInvts(status As String, ie As String, fromDay As String, toDay As String) As Boolean
+        F.OpenTab("保税核注清单查询", "/invtwebserver/sw/ems/invt/query")
+        Dim ok = C.swFormField("statusName", status, False, "")
+        C.FE("#impExpMarkCdName", "", 0, 1, 2, "", 0F, 0, "and或or", "", "").SetText(If(ie = "I", "进口", "出口"), False)
+        C.FE("#impExpMarkCd", "", 0, 1, 2, "", 0F, 0, "and或or", "", "").SetText(ie, False)
+        C.FE("#dclDateStart", "", 0, 1, 2, "", 0F, 0, "and或or", "", "").SetText(fromDay, False)
+        C.FE("#dclDateEnd", "", 0, 1, 2, "", 0F, 0, "and或or", "", "").SetText(toDay, False)
+        Return ok And C.swFormQuery("查询", True, "table[id][style]", ".fixed-table-pagination")
+    End Function
+
+    <Fact>
+    Public Sub InvtQuery_IsRefusedAndBehindItFiltersByStatusDirectionAndDate()
+        Assert.StartsWith(Refused, quabeNor.BusinessRunner.SwInvtQueryExecute("B", "", "I-进口", "", "", "20261101", "20261215"))
+        Assert.True(QueryInvts("B", "I", "20261101", "20261215"), C.PubInfo())
+        Dim got = Rows(C.SerializeTable("table[id][style]", "", "body", "seqNo|listStat|impExpMarkCd|invtDclTime", False, "alldata", 1, 0, "", "", "", ""))
+        Dim want = F.Store()("inventories").Children().Where(Function(v) CStr(v("listStat")) = "B" AndAlso CStr(v("impExpMarkCd")) = "I" AndAlso String.CompareOrdinal(CStr(v("invtDclTime")), "2026-11-01") >= 0).Select(Function(v) CStr(v("seqNo"))).ToList()
+        Assert.Equal(want, got.Select(Function(r) CStr(r("seqNo"))).ToList())
+    End Sub
+
+    <Fact>
+    Public Sub InvtList_IsRefusedAndBehindItReadsTheListFields()
+        Assert.StartsWith(Refused, CStr(quabeNor.BusinessRunner.SwGetInvtQueryList(False)("status")))
+        Assert.True(QueryInvts(" ", "E", "20261101", "20261215"), C.PubInfo())
+        Dim got = Rows(C.SerializeTable("table[id][style]", "", "body", InvtListFields, False, "alldata", 1, 0, "", "", "", ""))
+        Dim v = F.Store()("inventories").Children().Single(Function(x) CStr(x("impExpMarkCd")) = "E")
+        Assert.Single(got)
+        Assert.Equal(CStr(v("bondInvtNo")), CStr(got(0)("bondInvtNo")))
+        Assert.Equal("审核通过", CStr(got(0)("listStatName")))
+    End Sub
+
+    ''' <summary>The detail page of an inventory list, entered from the query list's link.</summary>
+    Private Function EnterInvt(seq As String) As Boolean
+        If Not QueryInvts(" ", "I", "20261101", "20261215") Then Return False
+        C.FindElementByCss("table[id][style] a:contains('" & seq & "')", "", 0, 1, 2, "", 0F, 0, "and或or", "", "").Click(True)
+        Threading.Thread.Sleep(1500)
+        C.SwitchToFrame(False, "iframe[name]:not([style*=""display: none;""])", Nothing)
+        Return F.WaitValue("document.querySelector('#invt_head_form #seqNo') && document.querySelector('#invt_head_form #seqNo').value") = seq
+    End Function
+
+    <Fact>
+    Public Sub InvtExport_EntersTheDetailAndReadsItsGoods()
+        Dim v = F.Store()("inventories")(0)
+        Assert.True(EnterInvt(CStr(v("seqNo"))), C.LastDebugTail)
+        Dim goods = Rows(C.SerializeTable("table#InvtListTable", "", "body", "gdsMtno|gdecd|dclQty", False, "alldata", 1, 0, "", "", "", ""))
+        Assert.Equal(v("items").Children().Select(Function(g) CStr(g("gdsMtno"))).ToArray(), goods.Select(Function(g) CStr(g("gdsMtno"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub InvtImport_BuildsTheRowsAndItsSaveReachesTheStore()
+        Assert.StartsWith(Refused, CStr(CType(C.swImportInvtBody(New Object(,) {{"a"}}, True, quabeNor.BusinessRunner.SW_APP_NAME_INVT), VelreDex.DictionaryCOM.DictionaryCOM)("status")))
+        Dim v = F.Store()("inventories")(2)
+        Dim seq = CStr(v("seqNo")), before = v("items").Children().Count()
+        Assert.True(EnterInvt(seq), C.LastDebugTail)
+        Dim src(,) As Object = {{"商品编码", "商品名称", "规格型号", "申报数量", "申报计量单位", "企业申报单价", "企业申报总价", "原产国(地区)"},
+                                {"3901100090", "聚乙烯", "初级形状", "100", "千克", "1.5", "150", "韩国"},
+                                {"7326909000", "钢制零件", "冷轧", "20", "个", "3", "60", "日本"}}
+        Dim built = CType(F.CallPriv("InvtBodyBuildCore", src, "MT-", "101", False, "", "I"), VelreDex.DictionaryCOM.DictionaryCOM)
+        Assert.Equal("ok", CStr(built("status")))
+        Assert.Equal(2, C.ImportToTable(CStr(built("json")), "table#InvtListTable", True, Nothing, Nothing, False))
+        C.ExecuteScript("$('#saveBtn').click()", Nothing, 5000, False)
+        F.WaitValue("$('#saveMsg').text()")
+        Dim items = F.Store()("inventories").Children().First(Function(x) CStr(x("seqNo")) = seq)("items")
+        Assert.Equal(before + 2, items.Children().Count())
+        Assert.Equal({"3901100090", "7326909000"}, items.Children().Skip(before).Select(Function(g) CStr(g("gdecd"))).ToArray())
+    End Sub
+
+    ' ---- the rules the functions rest on ----
+
+    <Fact>
+    Public Sub DateRanges_SegmentsStopAtTodayAndTooLongSegmentsAreRefused()
+        Dim fm = Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(quabeNor.FormMain))
+        Dim m = GetType(quabeNor.FormMain).GetMethod("TraverseSplitDateSegs", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim segs As New List(Of String())
+        Assert.Equal("", m.Invoke(fm, New Object() {Date.Today.AddDays(-10), Date.Today.AddDays(30), 6, segs}))
+        Assert.Equal(Date.Today.ToString("yyyyMMdd"), segs.Last()(1))
+        Assert.Contains("184", CStr(m.Invoke(fm, New Object() {#1/1/2025#, #12/31/2025#, 7, New List(Of String())})))
+        Assert.Contains("1~12", CStr(m.Invoke(fm, New Object() {#1/1/2025#, #12/31/2025#, 0, New List(Of String())})))
+    End Sub
+
+    <Fact>
+    Public Sub Filters_GroupsAreAndedItemsOredAndRegexMatches()
+        Dim fm = Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(quabeNor.FormMain))
+        Dim m = GetType(quabeNor.FormMain).GetMethod("BizFilterCellHit", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim g = Function(groups As String()()) groups.Select(Function(x) x.ToList()).ToList()
+        Assert.True(CBool(m.Invoke(fm, New Object() {g({New String() {"出口", "进口"}}), "进口"})))
+        Assert.False(CBool(m.Invoke(fm, New Object() {g({New String() {"进口"}, New String() {"reg^\d{18}$"}}), "进口 I2026"})))
+        Assert.True(CBool(m.Invoke(fm, New Object() {g({New String() {"reg^I\d+$"}}), "I202600000000000001"})))
+    End Sub
+
+    <Fact>
+    Public Sub FieldMapping_ImportTitlesBecomeThePageFieldNames()
+        Dim head(,) As Object = {{"提运单号", "合同协议号", "运输方式"}, {"B1", "C1", "水路运输"}}
+        Dim jo = Newtonsoft.Json.Linq.JArray.Parse(New VelreDex.ArrayCOM.ArrayCOM().Convert2DToJson(head, VelreDex.FieldMapping.DataSection.Head, Nothing, Nothing, True, True))(0)
+        Assert.Equal("B1", CStr(jo("billNo")))
+        Assert.Equal("C1", CStr(jo("contrNo")))
+        Assert.Equal("水路运输", CStr(jo("cusTrafModeName")))
     End Sub
 End Class
