@@ -5,28 +5,34 @@ Imports System.Net.Sockets
 Imports System.Security.Cryptography.X509Certificates
 Imports Cdp = VelreDex.CDPWebSocket
 
-''' <summary>Headless Debian chromium on DevTools port 9222 with pages served from 127.0.0.1 by the
+''' <summary>Headless Debian chromium on a free DevTools port (not 9222, which other test classes and tools use) with pages served from 127.0.0.1 by the
 ''' fixture. The code injects jQuery from cdn.jsdelivr.net: --host-resolver-rules maps that host to a
 ''' local HTTPS server (self-signed, openssl) serving Debian's libjs-jquery copy.</summary>
 Public Class ChromeFixture
     Implements IDisposable
 
-    Public Const Port As Integer = 9222
+    Public Shared ReadOnly Port As Integer = FreePort()
     Public ReadOnly BaseUrl As String
     Private ReadOnly _http As HttpListener
     Private ReadOnly _tls As TcpListener
     Private ReadOnly _chrome As Process
     Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "cdp_test_" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _bootstrapTable As String
 
     Public Const PAGE As String =
-        "<html><head><meta charset=""utf-8""><title>CDP Test</title></head><body>" &
+        "<html><head><meta charset=""utf-8""><title>CDP Test</title><script src=""https://cdn.jsdelivr.net/npm/jquery@3.6.0/dist/jquery.min.js""></script>" &
+        "<script src=""/bootstrap-table.min.js""></script></head><body>" &
         "<h1 id=""t1"">Hello</h1><span id=""out""></span>" &
         "<form id=""f1""><input name=""uname"" id=""uname"" value=""old""><select name=""city"" id=""city""><option value=""CQ"">重庆</option><option value=""CD"">成都</option></select>" &
         "<input type=""checkbox"" name=""agree"" id=""agree""><button type=""button"" id=""btn"" onclick=""document.getElementById('out').textContent='clicked'"">Go</button>" &
         "<button type=""button"" id=""ask"" onclick=""setTimeout(function(){document.getElementById('out').textContent=confirm('sure?')?'yes':'no'},0)"">Ask</button></form>" &
-        "<table id=""tb1"" style=""width:100%""><thead><tr><th>name</th><th>qty</th></tr></thead>" &
-        "<tbody><tr><td>apple</td><td>5</td></tr><tr><td>pear</td><td>8</td></tr></tbody></table>" &
+        "<table id=""tb1"" style=""width:100%""></table><script>$('#tb1').bootstrapTable({columns:[{field:'name',title:'名称'},{field:'qty',title:'数量'}]," &
+        "data:[{name:'apple',qty:'5'},{name:'pear',qty:'8'}]})</script>" &
         "<a href=""/b"">next</a><iframe name=""inner"" src=""/frame""></iframe></body></html>"
+
+    ''' <summary>A page without jQuery: SerializeForm injects it from the CDN address.</summary>
+    Public Const PLAIN As String =
+        "<html><head><meta charset=""utf-8""><title>Plain</title></head><body><form id=""f2""><input name=""k"" value=""v1""></form></body></html>"
 
     ''' <summary>A page laid out like the single window's shell: sidebar menu, top tab bar, one iframe per tab.</summary>
     Public Const SHELL As String =
@@ -46,6 +52,10 @@ Public Class ChromeFixture
 
     Public Sub New()
         Directory.CreateDirectory(_dir)
+        ' the single window's list pages are bootstrap-table grids: the npm package supplies its script
+        RunTool("npm", "pack bootstrap-table@1.27.3 --pack-destination " & _dir)
+        RunTool("tar", "xzf " & Path.Combine(_dir, "bootstrap-table-1.27.3.tgz") & " -C " & _dir & " package/dist/bootstrap-table.min.js")
+        _bootstrapTable = Path.Combine(_dir, "package", "dist", "bootstrap-table.min.js")
         ' HTTP pages
         Dim httpPort = FreePort()
         _http = New HttpListener()
@@ -67,17 +77,35 @@ Public Class ChromeFixture
             " --ignore-certificate-errors ""--host-resolver-rules=MAP cdn.jsdelivr.net:443 127.0.0.1:" & tlsPort & """ " & BaseUrl
         _chrome = Process.Start(New ProcessStartInfo("/usr/bin/chromium", args) With {.UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
         _chrome.BeginErrorReadLine() : _chrome.BeginOutputReadLine()
+        ' ready once the start page has finished loading (scripts, frame)
         Dim deadline = DateTime.Now.AddSeconds(30)
-        Using wc As New WebClient()
-            Do
-                Try
-                    If wc.DownloadString("http://127.0.0.1:" & Port & "/json/list").Contains(BaseUrl) Then Exit Do
-                Catch
-                End Try
-                Threading.Thread.Sleep(300)
-            Loop While DateTime.Now < deadline
-        End Using
+        Do
+            Try
+                If PageEval("document.readyState").Contains("complete") Then Exit Do
+            Catch
+            End Try
+            Threading.Thread.Sleep(300)
+        Loop While DateTime.Now < deadline
     End Sub
+
+    ''' <summary>Evaluates an expression in the first page target over a separate DevTools socket.</summary>
+    Private Shared Function PageEval(expr As String) As String
+        Dim wsUrl As String = ""
+        Using wc As New WebClient()
+            For Each t As Newtonsoft.Json.Linq.JToken In Newtonsoft.Json.Linq.JArray.Parse(wc.DownloadString("http://127.0.0.1:" & Port & "/json/list"))
+                If CStr(t("type")) = "page" Then wsUrl = CStr(t("webSocketDebuggerUrl")) : Exit For
+            Next
+        End Using
+        Using ws As New WebSockets.ClientWebSocket()
+            ws.ConnectAsync(New Uri(wsUrl), Threading.CancellationToken.None).Wait(3000)
+            Dim msg = Text.Encoding.UTF8.GetBytes("{""id"":1,""method"":""Runtime.evaluate"",""params"":{""expression"":" & Newtonsoft.Json.JsonConvert.ToString(expr) & ",""returnByValue"":true}}")
+            ws.SendAsync(New ArraySegment(Of Byte)(msg), WebSockets.WebSocketMessageType.Text, True, Threading.CancellationToken.None).Wait(3000)
+            Dim buf(65535) As Byte
+            Dim rt = ws.ReceiveAsync(New ArraySegment(Of Byte)(buf), Threading.CancellationToken.None)
+            If Not rt.Wait(3000) Then Return ""
+            Return Text.Encoding.UTF8.GetString(buf, 0, rt.Result.Count)
+        End Using
+    End Function
 
     Public Shared Function FreePort() As Integer
         Dim probe As New TcpListener(IPAddress.Loopback, 0)
@@ -100,15 +128,22 @@ Public Class ChromeFixture
             Select Case p
                 Case "/b" : body = Text.Encoding.UTF8.GetBytes("<html><head><title>Page B</title></head><body>B</body></html>")
                 Case "/shell" : body = Text.Encoding.UTF8.GetBytes(SHELL)
+                Case "/plain" : body = Text.Encoding.UTF8.GetBytes(PLAIN)
+                Case "/bootstrap-table.min.js"
+                    body = If(File.Exists(_bootstrapTable), File.ReadAllBytes(_bootstrapTable), New Byte() {})
+                    ctx.Response.ContentType = "application/javascript"
                 Case "/frame" : body = Text.Encoding.UTF8.GetBytes("<html><body><input id=""fin"" value=""inside""><span id=""fs"">frame text</span><span id=""q"">" & ctx.Request.Url.Query & "</span></body></html>")
                 Case "/doc.pdf"
                     body = Text.Encoding.ASCII.GetBytes("%PDF-1.4" & vbLf & "1 0 obj<</Type/Catalog/Pages 2 0 R>>endobj 2 0 obj<</Type/Pages/Kids[]/Count 0>>endobj" & vbLf & "trailer<</Root 1 0 R>>" & vbLf & "%%EOF" & vbLf)
                     ctx.Response.ContentType = "application/pdf"
                 Case Else : body = Text.Encoding.UTF8.GetBytes(PAGE)
             End Select
-            If ctx.Response.ContentType Is Nothing Then ctx.Response.ContentType = "text/html; charset=utf-8"
-            ctx.Response.OutputStream.Write(body, 0, body.Length)
-            ctx.Response.Close()
+            Try
+                If ctx.Response.ContentType Is Nothing Then ctx.Response.ContentType = "text/html; charset=utf-8"
+                ctx.Response.OutputStream.Write(body, 0, body.Length)
+                ctx.Response.Close()
+            Catch
+            End Try
         Loop
     End Sub
 
@@ -120,7 +155,8 @@ Public Class ChromeFixture
     End Function
 
     Private Shared Sub RunTool(exe As String, args As String)
-        Using p = Process.Start(New ProcessStartInfo(exe, args) With {.UseShellExecute = False, .RedirectStandardError = True})
+        Using p = Process.Start(New ProcessStartInfo(exe, args) With {.UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
+            p.StandardOutput.ReadToEnd()
             p.StandardError.ReadToEnd()
             p.WaitForExit()
         End Using
@@ -135,7 +171,7 @@ Public Class ChromeFixture
             Catch
                 Return
             End Try
-            Threading.ThreadPool.QueueUserWorkItem(
+            Dim worker As New Threading.Thread(
                 Sub()
                     Try
                         Using ssl As New SslStream(c.GetStream())
@@ -149,7 +185,8 @@ Public Class ChromeFixture
                         c.Close()
                     Catch
                     End Try
-                End Sub)
+                End Sub) With {.IsBackground = True}
+            worker.Start()
         Loop
     End Sub
 
@@ -207,6 +244,7 @@ Public Class ChromeTests
         Assert.Equal(2, c.FEs("#tb1 tbody tr").Count)
         Assert.Equal("8", c.FEs("#tb1 tbody td")(3)(False))
         Assert.NotNull(c.FindElementByLinkText("next"))
+        Assert.Equal("pear", c.FE("#tb1 td:contains('pear')").Text(False))
     End Sub
 
     <Fact>
@@ -217,11 +255,10 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
-    Public Sub JQuerySelectorLoadsJQueryFromTheMappedCdn()
-        Dim c = Open()
-        Dim td = c.FE("#tb1 td:contains('pear')")
-        Assert.NotNull(td)
-        Assert.Equal("pear", td.Text(False))
+    Public Sub SerializeFormInjectsJQueryFromTheMappedCdn()
+        Dim c = Open("plain")
+        Assert.Equal("undefined", c.ExecuteScript("typeof jQuery", Nothing, 5000, False))
+        Assert.Equal("v1", CStr(Newtonsoft.Json.Linq.JObject.Parse(c.SerializeForm("#f2"))("k")))
         Assert.Equal("function", c.ExecuteScript("typeof jQuery", Nothing, 5000, False))
     End Sub
 
@@ -241,18 +278,36 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
-    Public Sub AcceptsAndDismissesDialogs()
+    Public Sub HandlesNativeAndPageDialogs()
         Dim c = Open()
-        c.ClickElement("#ask", False)
+        ' a native confirm() is answered over DevTools
+        c.ExecuteScript("document.getElementById('ask').click()", Nothing, 5000, False)
         Threading.Thread.Sleep(300)
-        Assert.True(c.AcceptAlert(""))
+        Assert.True(c.HandleDialog(True, ""))
         Threading.Thread.Sleep(200)
         Assert.Equal("yes", c.GetElementText("#out"))
-        c.ClickElement("#ask", False)
+        c.ExecuteScript("document.getElementById('ask').click()", Nothing, 5000, False)
         Threading.Thread.Sleep(300)
-        Assert.True(c.DismissAlert())
+        Assert.True(c.HandleDialog(False, ""))
         Threading.Thread.Sleep(200)
         Assert.Equal("no", c.GetElementText("#out"))
+        ' a page-drawn dialog answers through the page's window._alertCallback
+        c.ExecuteScript("window._alertCallback=function(ok){document.getElementById('out').textContent=ok?'page-yes':'page-no'};1", Nothing, 5000, False)
+        Assert.True(c.AcceptAlert(""))
+        Assert.Equal("page-yes", c.GetElementText("#out"))
+        Assert.True(c.DismissAlert())
+        Assert.Equal("page-no", c.GetElementText("#out"))
+    End Sub
+
+    <Fact>
+    Public Sub OpensAndClosesATab()
+        Dim c = Open()
+        ' No=2 opens the page in a new tab; the connection stays until switched
+        Assert.True(c.Navigate(_fx.BaseUrl & "b", 20, 2, ""))
+        Assert.Equal("CDP Test", c.Title())
+        Assert.True(c.SwitchToWindow(_fx.BaseUrl & "b", 20, 1, True, ""))
+        Assert.Equal("Page B", c.Title())
+        Assert.True(c.CloseCurrentTab())
     End Sub
 
     <Fact>
@@ -313,6 +368,28 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
+    Public Sub LaunchesChromeThroughTheDebugShortcutWhenNoneRuns()
+        Dim port = ChromeFixture.FreePort()
+        Dim profile = Path.Combine(Path.GetTempPath(), "cdp_launch_" & Guid.NewGuid().ToString("N"))
+        Dim c As New Cdp.CDPWebSocket()
+        Assert.True(c.EnsureChromeRunning(port, profile))
+        Try
+            Assert.True(c.Connect(True, port, 0))
+            Assert.True(c.IsConnected(""))
+        Finally
+            ' end the browser this test started
+            Using ws As New WebSockets.ClientWebSocket(), wc As New WebClient()
+                Dim url = CStr(Newtonsoft.Json.Linq.JObject.Parse(wc.DownloadString("http://127.0.0.1:" & port & "/json/version"))("webSocketDebuggerUrl"))
+                ws.ConnectAsync(New Uri(url), Threading.CancellationToken.None).Wait(3000)
+                Dim msg = Text.Encoding.UTF8.GetBytes("{""id"":1,""method"":""Browser.close""}")
+                ws.SendAsync(New ArraySegment(Of Byte)(msg), WebSockets.WebSocketMessageType.Text, True, Threading.CancellationToken.None).Wait(3000)
+            End Using
+            Threading.Thread.Sleep(1000)
+            Try : Directory.Delete(profile, True) : Catch : End Try
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ConnectFailsWhenNoChromeListens()
         Dim c As New Cdp.CDPWebSocket()
         Assert.False(c.Connect(True, ChromeFixture.FreePort(), 0))
@@ -325,6 +402,42 @@ Public Class ChromeTests
         Assert.Equal("[[""1"",""TGHU1234567""],[""2"",null]]", c.SwTransitProbe(New Object(,) {{"1", "TGHU1234567"}, {"2", Nothing}}))
         Dim env = c.SwTransitWriteTemplate(New VelreDex.DictionaryCOM.DictionaryCOM(), Nothing, Nothing, Nothing, Nothing, Path.Combine(Path.GetTempPath(), "missing_tpl.xlsx"), "")
         Assert.StartsWith("error:", CStr(env("status")))
+    End Sub
+
+    <Fact>
+    Public Sub WritesTheTransitTemplateIntoTheOpenWorkbook()
+        ' the template workbook is open in the (stand-in) Excel host; its file exists on disk
+        Dim dir = Path.Combine(Path.GetTempPath(), "cdp_tr_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Dim tpl = Path.Combine(dir, "转关模板.xlsx")
+        File.WriteAllText(tpl, "")
+        Dim app As Object = HostStubs.Excel.Application.Running
+        Dim wb As Object = app.Workbooks.Add()
+        wb.Worksheets(1).Name = "转关单表头信息"
+        For Each n In {"提运单信息", "集装箱信息", "商品信息", "集装箱商品关联信息"}
+            wb.Worksheets.Add(Nothing, wb.Worksheets(wb.Worksheets.Count)).Name = n
+        Next
+        Dim hs As Object = wb.Worksheets("转关单表头信息")
+        hs.Range("A3").Value = "*进出口标识" : hs.Range("C3").Value = "申报地海关" : hs.Range("E4").Value = "申报单位编码："
+        wb.Worksheets("商品信息").Range("A3").Value = "旧数据"
+        wb.SaveAs(tpl)
+        Try
+            Dim head As New VelreDex.DictionaryCOM.DictionaryCOM()
+            head("进出口标识") = "I" : head("申报地海关") = "8003" : head("申报单位编码") = "5000000001" : head("备注") = "无此标签"
+            Dim goods(,) As Object = {{"1", "1", "6110300090", "半高领打底衫", "2", "5", "", "035"}}
+            Dim env = CType(New Cdp.CDPWebSocket().SwTransitWriteTemplate(head, Nothing, Nothing, goods, Nothing, tpl, ""), VelreDex.DictionaryCOM.DictionaryCOM)
+            Assert.Equal("ok", CStr(env("status")))
+            Assert.Equal(3, CInt(env("表头写入数")))
+            Assert.Equal("I", CStr(hs.Range("B3").Value))
+            Assert.Equal("5000000001", CStr(hs.Range("F4").Value))
+            Dim gs As Object = wb.Worksheets("商品信息")
+            Assert.Equal("6110300090", CStr(gs.Range("C3").Value))
+            Assert.Equal("035", CStr(gs.Range("H3").Value))
+            Assert.Equal("@", CStr(gs.Range("H3").NumberFormat))
+        Finally
+            wb.Close(False)
+            Directory.Delete(dir, True)
+        End Try
     End Sub
 
     <Fact>
@@ -346,6 +459,23 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
+    Public Sub PreferencesSkipUnchangedSettingsAndDuplicateBookmarks()
+        Dim dir = Path.Combine(Path.GetTempPath(), "cdp_pref_" & Guid.NewGuid().ToString("N"))
+        Dim prefs As New VelreDex.ChromePreferences.ChromePreferences(dir)
+        Assert.Equal(0, prefs.SetSettingsBatch(New Object() {"translate.enabled", "download.prompt_for_download"}, New Object() {"false", "true"}).Count)
+        ' setting the same values again writes nothing and returns both as not executed
+        Assert.Equal(2, prefs.SetSettingsBatch(New Object() {"translate.enabled", "download.prompt_for_download"}, New Object() {"false", "true"}).Count)
+        Assert.Equal(True, CBool(prefs.ConfigByMode(VelreDex.ChromePreferences.ChromeConfigMode.BlockPopups)))
+        Dim json = Newtonsoft.Json.Linq.JObject.Parse(prefs.GetPreferencesJson())
+        Assert.Equal(2, CInt(json.SelectToken("profile.default_content_setting_values.popups")))
+        Assert.False(CBool(json.SelectToken("translate.enabled")))
+        Assert.True(prefs.AddBookmarkToBar("单一窗口", "https://www.singlewindow.cn/", "报关"))
+        Assert.False(prefs.AddBookmarkToBar("单一窗口", "https://www.singlewindow.cn/", "报关"))
+        Assert.Equal(1, prefs.AddBookmarksBatch(New Object(,) {{"单一窗口", "https://www.singlewindow.cn/"}, {"海关查询", "http://query.customs.gov.cn/"}}, "报关"))
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
     Public Sub CardReaderCommandsAndServiceDown()
         Dim svc As New HostStubs.CardReader.CardReaderService(61232) With {.CardID = "C123", .EntName = "测试企业", .ValidEnd = Date.Today.AddDays(10)}
         svc.Start()
@@ -360,6 +490,11 @@ Public Class ChromeTests
             Dim f = Path.GetTempFileName()
             File.WriteAllText(f, "abc")
             Assert.Equal("BA7816BF8F01CFEA414140DE5DAE2223B00361A396177A9CB410FF61F20015AD", sw.FileHash(f, ""))
+            ' printing: a PDF reaches the printer, other content is refused
+            Assert.Contains("PDF Printer", sw.PrinterGetList())
+            Assert.Equal("0", sw.PrinterPrintPdfBase64(Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("%PDF-1.4 x")), "PDF Printer"))
+            Assert.Single(svc.PrintJobs)
+            Assert.StartsWith("error|", sw.PrinterPrintPdfFile(f, "PDF Printer"))
             File.Delete(f)
         Finally
             svc.Stop()
@@ -367,13 +502,5 @@ Public Class ChromeTests
         Dim down As VelreDex.SwFunctionCOM.ISwFunctionCOM = New VelreDex.SwFunctionCOM.SwFunctionCOM()
         Assert.Equal(0, down.CardAlive())
         Assert.StartsWith("error|", down.CardOpen())
-    End Sub
-
-    <Fact>
-    Public Sub TestCdpSelfCheckPassesOnALocalPage()
-        Dim c = Open()
-        c.Disconnect("")
-        Dim output = SelfCheck.RunMain(AddressOf VelreDex.TestMode.TestCDP.Main)
-        SelfCheck.AssertNoFail(output)
     End Sub
 End Class

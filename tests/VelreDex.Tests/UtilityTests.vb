@@ -219,6 +219,22 @@ Public Class UtilityTests
         Assert.False(File.Exists(outPath))
     End Sub
 
+    <Fact>
+    Public Sub Pdf_SetMetadataUpdatesOnlyTheGivenEntries()
+        Dim d = TempDir()
+        Dim a = MakePdf(Path.Combine(d, "a.pdf"), "x")
+        Dim pdf As New PdfHelper.PdfHelper()
+        Dim m1 As New DictionaryCOM.DictionaryCOM()
+        m1.Add("Title", "报关单", False)
+        Assert.True(pdf.SetMetadata(a, m1))
+        Dim m2 As New DictionaryCOM.DictionaryCOM()
+        m2.Add("Author", "VelreDex", False)
+        Assert.True(pdf.SetMetadata(a, m2))
+        Dim meta = pdf.GetMetadata(a)
+        Assert.Equal("报关单", CStr(meta("Title")))
+        Assert.Equal("VelreDex", CStr(meta("Author")))
+    End Sub
+
     ' ---------- push ----------
 
     <Fact>
@@ -244,6 +260,22 @@ Public Class UtilityTests
             Assert.Single(rcv.Bodies)
         End Using
         push.DeletePushConfig(profile)
+    End Sub
+
+    <Fact>
+    Public Sub Push_BatchSendsEveryItemOfAList()
+        Using rcv As New Receiver()
+            Dim profile = "t" & Guid.NewGuid().ToString("N")
+            Dim push As New PushCOM.PushCOM()
+            push.SavePushConfig(profile, rcv.Url & "in", "{}")
+            Dim items As New ListCOM.ListCOM()
+            items.Add("{""entryId"":""" & Guid.NewGuid().ToString("N") & """}")
+            items.Add("{""entryId"":""" & Guid.NewGuid().ToString("N") & """}")
+            Dim r = Newtonsoft.Json.Linq.JObject.Parse(push.PushJsonBatch(items, profile))
+            Assert.Equal(2, CInt(r("success")))
+            Assert.Equal({CStr(items(0)), CStr(items(1))}, rcv.Bodies.ToArray())
+            push.DeletePushConfig(profile)
+        End Using
     End Sub
 
     ' ---------- database ----------

@@ -99,7 +99,10 @@ Public Class ProgramTests
     Public Sub BusinessList_SelectionLoadsParamsAndHelpAndIsSaved()
         Dim lb = CType(F.Field("lbBiz"), System.Windows.Forms.ListBox)
         Assert.Equal(13, CInt(F.Ui(Function() lb.Items.Count)))
-        UiDo(Sub() lb.SelectedIndex = lb.Items.IndexOf("下载报关单"))
+        UiDo(Sub()
+                 lb.ClearSelected()
+                 lb.SelectedIndex = lb.Items.IndexOf("下载报关单")
+             End Sub)
         Dim box = CStr(F.Ui(Function() CType(F.Field("txtBizIn"), System.Windows.Forms.TextBox).Text))
         Assert.Contains("单据类型：", box)
         Assert.NotEqual("就绪。选择功能后此显示状态提示。", Status())
@@ -109,7 +112,10 @@ Public Class ProgramTests
     <Fact>
     Public Sub ChannelCombo_SetsChannelRowAndResets()
         Dim lb = CType(F.Field("lbBiz"), System.Windows.Forms.ListBox)
-        UiDo(Sub() lb.SelectedIndex = lb.Items.IndexOf("报关数据查询"))
+        UiDo(Sub()
+                 lb.ClearSelected()
+                 lb.SelectedIndex = lb.Items.IndexOf("报关数据查询")
+             End Sub)
         Dim cbo = CType(F.Field("cboBizChannel"), System.Windows.Forms.ComboBox)
         UiDo(Sub() cbo.SelectedIndex = 2)
         Assert.Equal(0, CInt(F.Ui(Function() cbo.SelectedIndex)))
@@ -125,6 +131,34 @@ Public Class ProgramTests
         Assert.Equal("测试警告", Status())
         Dim c = CType(F.Ui(Function() CType(F.Field("txtBizStatus"), System.Windows.Forms.TextBox).ForeColor), System.Drawing.Color)
         Assert.Equal(System.Drawing.Color.FromArgb(200, 60, 50).ToArgb(), c.ToArgb())
+    End Sub
+
+    <Fact>
+    Public Sub EmbeddedBrowserButton_ReportsItsStateAndStaysUsable()
+        ' No WebView2 runtime here: the toggle reports that, and the button comes back enabled.
+        UiCall("BtnSwWin_Click", Nothing, EventArgs.Empty)
+        Assert.StartsWith("内嵌浏览器", Status())
+        Assert.True(CBool(F.Ui(Function() CType(F.Field("btnSwWin"), System.Windows.Forms.Button).Enabled)))
+    End Sub
+
+    <Fact>
+    Public Sub StatusPopup_OpensOnDoubleClickOfTheStatusBox()
+        UiCall("SetBizStatus", "弹窗测试", False)
+        Dim caption As String = Nothing
+        F.Ui(Function()
+                 Dim t As New System.Windows.Forms.Timer With {.Interval = 300}
+                 AddHandler t.Tick, Sub()
+                                        Dim dlg = System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().FirstOrDefault(Function(x) x.Text.StartsWith("状态信息"))
+                                        If dlg Is Nothing Then Return
+                                        t.Stop()
+                                        caption = dlg.Text
+                                        dlg.Close()
+                                    End Sub
+                 t.Start()
+                 F.CallPriv("ShowBizStatusDialog", F.Field("txtBizStatus"), EventArgs.Empty)
+                 Return Nothing
+             End Function)
+        Assert.Equal("状态信息（已复制到剪贴板）", caption)
     End Sub
 
     <Fact>
@@ -165,6 +199,26 @@ Public Class ProgramTests
         Assert.Equal("未选中任何功能", CStr(UiCall("LbBiz_BizHandler", "run_selected", lb)))
         Assert.Equal("输出区已清空", CStr(UiCall("LbBiz_BizHandler", "clear_out", lb)))
         Assert.Empty(rows)
+    End Sub
+
+    <Fact>
+    Public Sub OutputMenu_ReadColumnAndCompareWithTheExcelSelection()
+        Dim app As Object = New HostStubs.Excel.Application()
+        Dim wb = app.Workbooks.Add()
+        Try
+            Dim ws = wb.Worksheets(1)
+            ws.Range("A1:B2").Value2 = New Object(,) {{"I1", "I3"}, {"I2", "x"}}
+            ws.Range("A1:B2").Select()
+            Assert.Equal("读入一列完成（详见状态栏）", CStr(UiCall("LvBizOut_BizHandler", "import_col", Nothing)))
+            Dim rows = CType(F.Field("_outRows"), List(Of String()))
+            Assert.Equal("I1,I2,I3,x", String.Join(",", rows.Select(Function(r) r(0))))
+            ws.Range("A2:B2").Select()
+            UiCall("LvBizOut_BizHandler", "cmp_both", Nothing)
+            Dim sel = CType(F.Ui(Function() CType(F.Field("lvBizOut"), System.Windows.Forms.ListView).SelectedIndices.Cast(Of Integer)().ToList()), List(Of Integer))
+            Assert.Equal({1, 3}, sel)
+        Finally
+            wb.Close(False)
+        End Try
     End Sub
 
     <Fact>

@@ -22,12 +22,12 @@ Namespace CDPWebSocket
         ''' <summary>
         ''' 是否将调试日志写入文件，可在代码中手动关闭
         ''' </summary>
-        Public Property LogFileEnabled As Boolean Implements ICDPWebSocket.LogFileEnabled
+        Public Property LogFileEnabled As Boolean
 
         ''' <summary>
         ''' 获取最近8次DebugLog的环形缓冲区内容（用于注册表诊断上报）
         ''' </summary>
-        Public ReadOnly Property LastDebugTail As String Implements ICDPWebSocket.LastDebugTail
+        Public ReadOnly Property LastDebugTail As String
             Get
                 Try
                     SyncLock _diagTailLock
@@ -133,7 +133,7 @@ Namespace CDPWebSocket
         ''' <summary>
         ''' 获取当前连接的 TargetId
         ''' </summary>
-        Public ReadOnly Property CurrentTargetId As String Implements ICDPWebSocket.CurrentTargetId
+        Public ReadOnly Property CurrentTargetId As String
             Get
                 Return _targetId
             End Get
@@ -142,7 +142,7 @@ Namespace CDPWebSocket
         ''' <summary>
         ''' 获取当前已连接/连接中的端口号
         ''' </summary>
-        Public ReadOnly Property Port As Integer Implements ICDPWebSocket.Port
+        Public ReadOnly Property Port As Integer
             Get
                 Return _currentPort
             End Get
@@ -153,7 +153,7 @@ Namespace CDPWebSocket
         ''' </summary>
         ''' <param name="targetId">目标TargetId</param>
         ''' <returns>是否成功</returns>
-        Public Function ActivateTarget(targetId As String) As Boolean Implements ICDPWebSocket.ActivateTarget
+        Public Function ActivateTarget(targetId As String) As Boolean
             Try
                 ' Port fallback order is the connected port, then the last requested port, then
                 ' 9222.
@@ -390,6 +390,7 @@ Namespace CDPWebSocket
                         _lastNetActivityMs = _netClock.ElapsedMilliseconds
                         _lastListFingerprint = "" ' P2：重连=新会话，清列表指纹（指纹里含 sessionId/targetId，跨会话天然失效）
                         EnsureNetworkMonitoring() '常驻事件监听
+                        EnableDomain("Page") ' 原生 alert/confirm/prompt 须在 Page 域启用后弹出，HandleDialog 才能应答
                         DebugLog(String.Format("连接成功，端口：{0}", port))
 
                         '新连接后，向所有已注册COM助手同步当前状态

@@ -96,15 +96,6 @@ Namespace HostStubs.Excel
             End Set
         End Property
 
-        Public Property CutCopyMode As Object
-            Get
-                Return ClipboardRange IsNot Nothing
-            End Get
-            Set(value As Object)
-                If Not CBool(value) Then ClipboardRange = Nothing
-            End Set
-        End Property
-
         Public ReadOnly Property Application As Application
             Get
                 Return Running
@@ -146,12 +137,6 @@ Namespace HostStubs.Excel
                 Dim wb = ActiveWorkbook
                 If wb Is Nothing Then Throw New COMException("没有活动工作簿")
                 Return wb.Worksheets(index)
-            End Get
-        End Property
-
-        Public ReadOnly Property Sheets(Optional index As Object = Nothing) As Object
-            Get
-                Return Worksheets(index)
             End Get
         End Property
 
@@ -226,10 +211,13 @@ Namespace HostStubs.Excel
             Return New Range(sheet, cur)
         End Function
 
-        Public Sub Calculate()
+        ''' <summary>Selects Reference (a Range, or an address on the active sheet), activating its sheet.</summary>
+        Public Sub [Goto](Optional Reference As Object = Nothing, Optional Scroll As Object = Nothing)
+            Dim r As Range = If(TypeOf Reference Is Range, DirectCast(Reference, Range), ActiveSheet.Range(CStr(Reference)))
+            r.Select()
         End Sub
 
-        Public Sub Quit()
+        Public Sub Calculate()
         End Sub
 
         Public Function Run(ParamArray args As Object()) As Object
@@ -284,8 +272,9 @@ Namespace HostStubs.Excel
             End Get
         End Property
 
-        ''' <summary>A new workbook (BookN, one sheet "Sheet1") that becomes the active workbook.</summary>
-        Public Function Add(Optional Template As Object = Nothing) As Workbook
+        ''' <summary>A new workbook (BookN, one sheet "Sheet1") that becomes the active workbook. The optional Template is
+        ''' taken as a parameter array so that callers passing no argument list at all (reflection) also reach it.</summary>
+        Public Function Add(ParamArray Template As Object()) As Workbook
             SyncLock Application.Lock
                 Dim wb As New Workbook(Application.NewBookName())
                 wb.AddSheet("Sheet1", Nothing, Nothing)
@@ -346,13 +335,6 @@ Namespace HostStubs.Excel
             End Get
         End Property
 
-        Public ReadOnly Property Path As String
-            Get
-                Return _path
-            End Get
-        End Property
-
-        Public Property Saved As Boolean = True
         Public ReadOnly Property [ReadOnly] As Boolean = False
 
         Public ReadOnly Property Application As Application
@@ -372,12 +354,6 @@ Namespace HostStubs.Excel
                 Dim c As New Sheets(Me)
                 If index Is Nothing Then Return c
                 Return c.Item(index)
-            End Get
-        End Property
-
-        Public ReadOnly Property Sheets(Optional index As Object = Nothing) As Object
-            Get
-                Return Worksheets(index)
             End Get
         End Property
 
@@ -401,17 +377,15 @@ Namespace HostStubs.Excel
         End Sub
 
         Public Sub Save()
-            Saved = True
         End Sub
 
         ''' <summary>Renames the in-memory workbook after the file name (no file is written).</summary>
         Public Sub SaveAs(Optional Filename As Object = Nothing, Optional FileFormat As Object = Nothing, Optional Password As Object = Nothing,
                           Optional WriteResPassword As Object = Nothing, Optional ReadOnlyRecommended As Object = Nothing, Optional CreateBackup As Object = Nothing)
-            If Filename Is Nothing OrElse TypeOf Filename Is Reflection.Missing Then Saved = True : Return
+            If Filename Is Nothing OrElse TypeOf Filename Is Reflection.Missing Then Return
             Dim f As String = CStr(Filename).Replace("\"c, "/"c)
             _name = IO.Path.GetFileName(f)
             _path = If(IO.Path.GetDirectoryName(f), "")
-            Saved = True
         End Sub
 
         Public Sub Close(Optional SaveChanges As Object = Nothing, Optional Filename As Object = Nothing)
@@ -486,7 +460,11 @@ Namespace HostStubs.Excel
             End Get
         End Property
 
-        Public Function Add(Optional Before As Object = Nothing, Optional After As Object = Nothing, Optional Count As Object = Nothing, Optional Type As Object = Nothing) As Worksheet
+        ''' <summary>Add(Before, After, Count, Type): new sheets before Before / after After (at the end when neither is
+        ''' given). A parameter array, so callers passing no argument list at all (reflection) also reach it.</summary>
+        Public Function Add(ParamArray args As Object()) As Worksheet
+            Dim arg = Function(i As Integer) If(args IsNot Nothing AndAlso i < args.Length, args(i), Nothing)
+            Dim Before = arg(0), After = arg(1), Count = arg(2)
             Dim n As Integer = If(Count Is Nothing OrElse TypeOf Count Is Reflection.Missing, 1, CInt(Count))
             Dim ws As Worksheet = Nothing
             For i = 1 To n
@@ -545,18 +523,6 @@ Namespace HostStubs.Excel
         Public ReadOnly Property Name As String
             Get
                 Return _n
-            End Get
-        End Property
-
-        Public ReadOnly Property RefersTo As String
-            Get
-                Return _wb.NameMap(_n)
-            End Get
-        End Property
-
-        Public ReadOnly Property RefersToRange As Range
-            Get
-                Return Worksheet.ResolveExternal(_wb, RefersTo.TrimStart("="c))
             End Get
         End Property
 

@@ -174,12 +174,13 @@ Namespace HostStubs.Excel
             If Book.ActiveWs Is Me Then Book.ActiveWs = Nothing
         End Sub
 
-        Public Sub Protect(Optional Password As Object = Nothing)
-            ProtectContents = True
-        End Sub
-
-        Public Sub Unprotect(Optional Password As Object = Nothing)
-            ProtectContents = False
+        ''' <summary>Moves the sheet before Before (or after After) within its workbook.</summary>
+        Public Sub Move(Optional Before As Object = Nothing, Optional After As Object = Nothing)
+            Book.SheetList.Remove(Me)
+            Dim pos As Integer = Book.SheetList.Count
+            If TypeOf Before Is Worksheet Then pos = Book.SheetList.IndexOf(DirectCast(Before, Worksheet))
+            If TypeOf After Is Worksheet Then pos = Book.SheetList.IndexOf(DirectCast(After, Worksheet)) + 1
+            Book.SheetList.Insert(Math.Max(0, pos), Me)
         End Sub
 
         Public Sub Calculate()
@@ -212,6 +213,24 @@ Namespace HostStubs.Excel
                 CellMap(k) = cell
             End If
             Return cell
+        End Function
+
+        ''' <summary>The stored cells inside an area: looked up cell by cell when the area is smaller than the store,
+        ''' else found by walking the store (so reading a small range costs in proportion to its size).</summary>
+        Friend Iterator Function CellsIn(a As Area) As IEnumerable(Of KeyValuePair(Of Long, Cell))
+            If CLng(a.Rows) * a.Cols <= CellMap.Count Then
+                For r = a.R1 To a.R2
+                    For c = a.C1 To a.C2
+                        Dim k = Key(r, c)
+                        Dim cell As Cell = Nothing
+                        If CellMap.TryGetValue(k, cell) Then Yield New KeyValuePair(Of Long, Cell)(k, cell)
+                    Next
+                Next
+            Else
+                For Each kv In CellMap.ToList()
+                    If a.Contains(KeyRow(kv.Key), KeyCol(kv.Key)) Then Yield kv
+                Next
+            End If
         End Function
 
         Friend Function IsBlank(r As Integer, c As Integer) As Boolean
@@ -442,7 +461,6 @@ Namespace HostStubs.Excel
         Public Property Header As Integer = 2
         Public Property MatchCase As Boolean
         Public Property Orientation As Integer = 1
-        Public Property SortMethod As Integer = 1
 
         Friend Sub New(ws As Worksheet)
             _ws = ws
