@@ -152,8 +152,8 @@ Public Class CustomsSiteTests
         Assert.True(F.LoggedIn, C.LastDebugTail)
         C.SwitchToDocument()
         Assert.StartsWith("https://swapp.singlewindow.cn/deskserver/sw/deskIndex?menu_id=dec001", C.ExecuteScript("location.href", Nothing, 5000, False))
-        Assert.Contains("报关数据查询", C.ExecuteScript("Array.prototype.map.call(document.querySelectorAll('.page-tabs-content a.J_menuTab'),function(a){return a.textContent;}).join('|')", Nothing, 5000, False))
-        Assert.Contains("重庆昕熙示例贸易有限公司", C.ExecuteScript("document.querySelector('#userInfo').textContent", Nothing, 5000, False))
+        Assert.Contains("报关数据查询", C.ExecuteScript("(function(){return Array.prototype.map.call(document.querySelectorAll('.page-tabs-content a.J_menuTab'),function(a){return a.textContent;}).join('|');})()", Nothing, 5000, False))
+        Assert.Contains("重庆昕熙示例贸易有限公司", C.ExecuteScript("(function(){return document.querySelector('#userInfo').textContent;})()", Nothing, 5000, False))
     End Sub
 
     <Fact>
