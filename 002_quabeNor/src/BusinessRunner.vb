@@ -879,6 +879,7 @@ Module BusinessRunner
                 End Using
             Next
         Next
+        If Environment.OSVersion.Platform = PlatformID.Unix AndAlso IO.File.Exists("/usr/bin/chromium") Then version = "chromium（Linux 替身）" : Return True
         Return False
     End Function
 
