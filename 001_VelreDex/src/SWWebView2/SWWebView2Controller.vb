@@ -72,6 +72,7 @@ Namespace SWWebView2
       Private _pendingTitle As String = ""
       Private _pendingShowBts As Boolean = False
       Private _showOnInit As Boolean = True
+      Private _onHostLoop As Boolean = False   ' Mono: the form lives on the host form's UI thread (see Initialize)
 
       ' 单窗口模式: 所有实例共享一个 STA 窗体
       Private Shared _defaultForm As SWWebView2Form = Nothing
@@ -138,6 +139,11 @@ Namespace SWWebView2
                If _initCompleted IsNot Nothing Then
                   ' A second caller waits at most 5 s for the first caller's WebView2 startup. On
                   ' timeout it fails without touching the shared instance.
+                  ' On the form's own thread (Mono host loop) the wait pumps, so the first caller's startup can finish.
+                  Dim pumpSw As Stopwatch = Stopwatch.StartNew()
+                  Do While Not _form.InvokeRequired AndAlso Not _initCompleted.IsSet AndAlso pumpSw.ElapsedMilliseconds < 5000
+                     Application.DoEvents() : Threading.Thread.Sleep(10)
+                  Loop
                   If _initCompleted.Wait(5000) Then
                      If _status = "error" OrElse _status = "disposed" Then
                         _lastError = "共享实例初始化失败: " & _lastError
@@ -172,6 +178,21 @@ Namespace SWWebView2
             _pendingShowBts = ShowBts
             _showOnInit = showWindow
             _status = "initializing"
+            ' Mono: its X11 driver serves every thread from one display connection, and a second message loop takes
+            ' X events that the first loop waits for (the program's main window froze). Under Mono the form is
+            ' therefore built on the UI thread of the first open form, whose loop then serves it too (from another
+            ' thread once that form's handle is bound to its thread: under Mono only after its Load has run).
+            Dim host As Form = If(Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Application.OpenForms.Count > 0, Application.OpenForms(0), Nothing)
+            If host IsNot Nothing Then
+               _onHostLoop = True
+               If Application.MessageLoop Then
+                  StaThreadProc(url, userDataSuffix)
+               Else
+                  Threading.SpinWait.SpinUntil(Function() host.InvokeRequired, 30000)
+                  host.BeginInvoke(New Action(Sub() StaThreadProc(url, userDataSuffix)))
+               End If
+               Return True
+            End If
             Dim staThread As New Threading.Thread(Sub() StaThreadProc(url, userDataSuffix))
             ' The apartment must be set before Start. Windows Forms and WebView2 need an STA
             ' thread.
@@ -208,6 +229,8 @@ Namespace SWWebView2
                Return False
             End If
             If Not IsReady() Then
+               ' On the form's own thread (Mono host loop) the wait pumps, so the form can come up.
+               If _defaultForm IsNot Nothing AndAlso Not _defaultForm.InvokeRequired Then Application.DoEvents()
                Threading.Thread.Sleep(100)
             Else
                ' The element lookup expression becomes a ternary, so the script returns the string

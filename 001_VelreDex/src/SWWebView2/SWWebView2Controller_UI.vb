@@ -66,7 +66,7 @@ Namespace SWWebView2
                ' An ApplicationContext without a main form does not end its loop when the form
                ' closes, so the loop is ended here.
                AddHandler form.FormClosed, Sub(s, e) appCtx.ExitThread()
-               Application.Run(appCtx)
+               If Not _onHostLoop Then Application.Run(appCtx)   ' Mono host loop (see Initialize): that loop serves the form
 
             Else
                ' ○ 显示模式：先加载WebView 后显示窗体
@@ -76,7 +76,7 @@ Namespace SWWebView2
                form.Show()
                ' Application.Run(form) ends the message loop, and with it this thread, when the
                ' form closes.
-               Application.Run(form)
+               If Not _onHostLoop Then Application.Run(form)   ' Mono host loop (see Initialize): that loop serves the form
             End If
 
          Catch ex As Exception
