@@ -174,12 +174,13 @@ Namespace HostStubs.Excel
             If Book.ActiveWs Is Me Then Book.ActiveWs = Nothing
         End Sub
 
-        Public Sub Protect(Optional Password As Object = Nothing)
-            ProtectContents = True
-        End Sub
-
-        Public Sub Unprotect(Optional Password As Object = Nothing)
-            ProtectContents = False
+        ''' <summary>Moves the sheet before Before (or after After) within its workbook.</summary>
+        Public Sub Move(Optional Before As Object = Nothing, Optional After As Object = Nothing)
+            Book.SheetList.Remove(Me)
+            Dim pos As Integer = Book.SheetList.Count
+            If TypeOf Before Is Worksheet Then pos = Book.SheetList.IndexOf(DirectCast(Before, Worksheet))
+            If TypeOf After Is Worksheet Then pos = Book.SheetList.IndexOf(DirectCast(After, Worksheet)) + 1
+            Book.SheetList.Insert(Math.Max(0, pos), Me)
         End Sub
 
         Public Sub Calculate()
@@ -460,7 +461,6 @@ Namespace HostStubs.Excel
         Public Property Header As Integer = 2
         Public Property MatchCase As Boolean
         Public Property Orientation As Integer = 1
-        Public Property SortMethod As Integer = 1
 
         Friend Sub New(ws As Worksheet)
             _ws = ws
