@@ -58,6 +58,7 @@ Namespace Microsoft.Web.WebView2.Core
                 Directory.CreateDirectory(userDataFolder)
                 Dim args = "--remote-debugging-port=" & DebugPort & " --remote-allow-origins=* --no-first-run --no-default-browser-check" &
                            " --disable-site-isolation-trials --user-data-dir=""" & userDataFolder & """ " &
+                           "--headless " & If(Environment.UserName = "root", "--no-sandbox ", "") &   ' frames are painted into the control; as root Chromium needs --no-sandbox
                            Environment.GetEnvironmentVariable("WEBVIEW2_ADDITIONAL_BROWSER_ARGUMENTS") & " about:blank"
                 Dim psi As New ProcessStartInfo(exe, args) With {.UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True}
                 _proc = Process.Start(psi)
