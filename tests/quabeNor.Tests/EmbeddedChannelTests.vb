@@ -4,9 +4,6 @@ Partial Public Class ProgramTests
 
     <Fact>
     Public Sub EmbeddedBrowserButton_OpensTheWindowWithAPage()
-        If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("WEBVIEW2_ADDITIONAL_BROWSER_ARGUMENTS")) Then
-            Environment.SetEnvironmentVariable("WEBVIEW2_ADDITIONAL_BROWSER_ARGUMENTS", "--headless --no-sandbox --disable-gpu --disable-dev-shm-usage")
-        End If
         ' The button toggles: a window left open by another test is hidden first.
         If quabeNor.BusinessRunner.SwWindowLightVisible() Then UiCall("BtnSwWin_Click", Nothing, EventArgs.Empty)
         UiCall("BtnSwWin_Click", Nothing, EventArgs.Empty)
