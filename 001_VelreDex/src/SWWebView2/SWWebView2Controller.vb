@@ -72,12 +72,12 @@ Namespace SWWebView2
       Private _pendingTitle As String = ""
       Private _pendingShowBts As Boolean = False
       Private _showOnInit As Boolean = True
-      Private _onHostLoop As Boolean = False   ' Mono: the form lives on the host form's UI thread (see Initialize)
 
       ' 单窗口模式: 所有实例共享一个 STA 窗体
       Private Shared _defaultForm As SWWebView2Form = Nothing
       Private Shared _defaultStaThread As Threading.Thread = Nothing
       Private Shared _defaultInitCompleted As Threading.ManualResetEventSlim = Nothing
+      Private Shared _onHostLoop As Boolean = False   ' Mono: the shared form lives on the host form's UI thread (see Initialize)
       Private Shared ReadOnly _defaultLock As New Object()
 
       ' ================================================================
@@ -141,7 +141,7 @@ Namespace SWWebView2
                   ' timeout it fails without touching the shared instance.
                   ' On the form's own thread (Mono host loop) the wait pumps, so the first caller's startup can finish.
                   Dim pumpSw As Stopwatch = Stopwatch.StartNew()
-                  Do While Not _form.InvokeRequired AndAlso Not _initCompleted.IsSet AndAlso pumpSw.ElapsedMilliseconds < 5000
+                  Do While _onHostLoop AndAlso Application.MessageLoop AndAlso Not _initCompleted.IsSet AndAlso pumpSw.ElapsedMilliseconds < 5000
                      Application.DoEvents() : Threading.Thread.Sleep(10)
                   Loop
                   If _initCompleted.Wait(5000) Then
@@ -181,16 +181,20 @@ Namespace SWWebView2
             ' Mono: its X11 driver serves every thread from one display connection, and a second message loop takes
             ' X events that the first loop waits for (the program's main window froze). Under Mono the form is
             ' therefore built on the UI thread of the first open form, whose loop then serves it too (from another
-            ' thread once that form's handle is bound to its thread: under Mono only after its Load has run).
+            ' thread once that form's handle is bound to its thread, under Mono only after its Load has run, and
+            ' only when that thread does run a loop).
             Dim host As Form = If(Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Application.OpenForms.Count > 0, Application.OpenForms(0), Nothing)
-            If host IsNot Nothing Then
-               _onHostLoop = True
-               If Application.MessageLoop Then
-                  StaThreadProc(url, userDataSuffix)
-               Else
+            If host IsNot Nothing AndAlso Not Application.MessageLoop Then
+               Try
                   Threading.SpinWait.SpinUntil(Function() host.InvokeRequired, 30000)
-                  host.BeginInvoke(New Action(Sub() StaThreadProc(url, userDataSuffix)))
-               End If
+                  If Not host.BeginInvoke(New Action(Sub() Exit Sub)).AsyncWaitHandle.WaitOne(5000) Then host = Nothing
+               Catch ex As Exception
+                  host = Nothing
+               End Try
+            End If
+            _onHostLoop = host IsNot Nothing
+            If _onHostLoop Then
+               If Application.MessageLoop Then StaThreadProc(url, userDataSuffix) Else host.BeginInvoke(New Action(Sub() StaThreadProc(url, userDataSuffix)))
                Return True
             End If
             Dim staThread As New Threading.Thread(Sub() StaThreadProc(url, userDataSuffix))
@@ -230,7 +234,7 @@ Namespace SWWebView2
             End If
             If Not IsReady() Then
                ' On the form's own thread (Mono host loop) the wait pumps, so the form can come up.
-               If _defaultForm IsNot Nothing AndAlso Not _defaultForm.InvokeRequired Then Application.DoEvents()
+               If _onHostLoop AndAlso Application.MessageLoop Then Application.DoEvents()
                Threading.Thread.Sleep(100)
             Else
                ' The element lookup expression becomes a ternary, so the script returns the string
