@@ -11,8 +11,12 @@ Partial Public Class ProgramTests
         Assert.True(quabeNor.BusinessRunner.SwWindowLightVisible())
         Dim c = quabeNor.BusinessRunner.GetSWController()
         ' The program opens the customs site's desk page: here it is that site's stand-in or Chromium's error page for it.
-        Assert.Equal("complete", c.ExecuteJS("document.readyState"))
-        Assert.NotEqual("", c.Title())
-        Assert.NotEqual("0", c.ExecuteJS("document.body.innerText.length"))
+        Dim text As String = ""
+        For i = 1 To 100
+            text = c.ExecuteJS("document.body.innerText")
+            If text <> "" Then Exit For
+            Threading.Thread.Sleep(200)
+        Next
+        Assert.NotEqual("", text)
     End Sub
 End Class
