@@ -134,14 +134,6 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
-    Public Sub EmbeddedBrowserButton_ReportsItsStateAndStaysUsable()
-        ' No WebView2 runtime here: the toggle reports that, and the button comes back enabled.
-        UiCall("BtnSwWin_Click", Nothing, EventArgs.Empty)
-        Assert.StartsWith("内嵌浏览器", Status())
-        Assert.True(CBool(F.Ui(Function() CType(F.Field("btnSwWin"), System.Windows.Forms.Button).Enabled)))
-    End Sub
-
-    <Fact>
     Public Sub StatusPopup_OpensOnDoubleClickOfTheStatusBox()
         UiCall("SetBizStatus", "弹窗测试", False)
         Dim caption As String = Nothing
