@@ -103,6 +103,10 @@ Public Class CustomsSiteFixture
         ' start.sh stops the site and Chromium it started when it gets TERM
         Diagnostics.Process.Start("kill", "-TERM " & _start.Id).WaitForExit()
         _start.WaitForExit(15000)
+        Try
+            IO.Directory.Delete(Dir, True)
+        Catch
+        End Try
     End Sub
 End Class
 
