@@ -135,11 +135,12 @@ Namespace CustomsSite
                 For Each d As JObject In Decls()
                     If Not Matches(Str(d("entryId")), req.Arg("entryId")) Then Continue For
                     If Not Matches(Str(d("cusCiqNo")), req.Arg("cusCiqNo")) Then Continue For
-                    If req.Arg("billType") <> "" AndAlso Str(d("billType")) <> req.Arg("billType") Then Continue For
-                    If req.Arg("cusIEFlag") <> "" AndAlso Str(d("cusIEFlagName")) <> req.Arg("cusIEFlag") Then Continue For
-                    If req.Arg("closed") <> "" AndAlso Str(d("closed")) <> req.Arg("closed") Then Continue For
-                    If req.Arg("decStatus") = "结关" AndAlso Str(d("closed")) <> "是" Then Continue For
-                    If req.Arg("etpsCategory") <> "" AndAlso Not d("etpsRoles").Values(Of String)().Contains(req.Arg("etpsCategory")) Then Continue For
+                    ' the query form sends the codes of its autocompleter fields
+                    If req.Arg("dclTrnRelFlag") <> "" AndAlso Str(d("billType")) <> Code(BillTypes, req.Arg("dclTrnRelFlag")) Then Continue For
+                    If req.Arg("cusIEFlag") <> "" AndAlso Str(d("cusIEFlag")) <> req.Arg("cusIEFlag") Then Continue For
+                    If req.Arg("tableFlag") <> "" AndAlso Str(d("closed")) <> If(req.Arg("tableFlag") = "1", "是", "否") Then Continue For
+                    If req.Arg("cusDecStatus") <> "" AndAlso Str(d("cusDecStatusName")) <> Code(DecStatuses, req.Arg("cusDecStatus")) Then Continue For
+                    If req.Arg("etpsCategory") <> "" AndAlso Not d("etpsRoles").Values(Of String)().Contains(Code(EtpsCategories, req.Arg("etpsCategory"))) Then Continue For
                     Dim ud As Date
                     If (hasFrom OrElse hasTo) AndAlso Not ParseDay(Str(d("updateTime")), ud) Then Continue For
                     If hasFrom AndAlso ud < dFrom Then Continue For
@@ -151,6 +152,16 @@ Namespace CustomsSite
             End SyncLock
             rows = rows.OrderByDescending(Function(r) Str(r("updateTime"))).ToList()
             Return PageOf(rows, req)
+        End Function
+
+        Private Shared ReadOnly BillTypes As String() = {"0一般报关单", "1转关提前报关单", "2备案清单", "3转关提前备案清单", "4出口二次转关", "5内贸货物备案清单"}
+        Private Shared ReadOnly DecStatuses As String() = {"0暂存", "1已申报", "P放行", "J结关"}
+        Private Shared ReadOnly EtpsCategories As String() = {"A报关申报单位", "C消费使用/生产销售单位", "D报关收发货人", "B报关录入单位"}
+
+        ' The name a one-character code stands for in a code list ("" for an unknown code).
+        Private Shared Function Code(list As String(), c As String) As String
+            Dim hit = list.FirstOrDefault(Function(x) x.Substring(0, 1) = c)
+            Return If(hit Is Nothing, "", hit.Substring(1))
         End Function
 
         Private Shared Function Matches(value As String, want As String) As Boolean
