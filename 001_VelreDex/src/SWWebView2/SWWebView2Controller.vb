@@ -78,6 +78,14 @@ Namespace SWWebView2
       Private Shared _defaultStaThread As Threading.Thread = Nothing
       Private Shared _defaultInitCompleted As Threading.ManualResetEventSlim = Nothing
       Private Shared _onHostLoop As Boolean = False   ' Mono: the shared form lives on the host form's UI thread (see Initialize)
+
+      ''' <summary>Mono: whether this thread runs the host form's loop. Mono's Application.MessageLoop turns False on the UI
+      ''' thread once a modal dialog has closed, so the UI thread (STA, not pooled, owning the first open form) counts too.</summary>
+      Private Shared Function OnLoopThread() As Boolean
+         Dim t = Threading.Thread.CurrentThread
+         Return Application.MessageLoop OrElse (t.GetApartmentState() = Threading.ApartmentState.STA AndAlso Not t.IsThreadPoolThread AndAlso
+                Application.OpenForms.Count > 0 AndAlso Application.OpenForms(0).IsHandleCreated AndAlso Not Application.OpenForms(0).InvokeRequired)
+      End Function
       Private Shared ReadOnly _defaultLock As New Object()
 
       ' ================================================================
@@ -141,7 +149,7 @@ Namespace SWWebView2
                   ' timeout it fails without touching the shared instance.
                   ' On the form's own thread (Mono host loop) the wait pumps, so the first caller's startup can finish.
                   Dim pumpSw As Stopwatch = Stopwatch.StartNew()
-                  Do While _onHostLoop AndAlso Application.MessageLoop AndAlso Not _initCompleted.IsSet AndAlso pumpSw.ElapsedMilliseconds < 5000
+                  Do While _onHostLoop AndAlso OnLoopThread() AndAlso Not _initCompleted.IsSet AndAlso pumpSw.ElapsedMilliseconds < 5000
                      Application.DoEvents() : Threading.Thread.Sleep(10)
                   Loop
                   If _initCompleted.Wait(5000) Then
@@ -184,7 +192,7 @@ Namespace SWWebView2
             ' thread once that form's handle is bound to its thread, under Mono only after its Load has run, and
             ' only when that thread does run a loop).
             Dim host As Form = If(Type.GetType("Mono.Runtime") IsNot Nothing AndAlso Application.OpenForms.Count > 0, Application.OpenForms(0), Nothing)
-            If host IsNot Nothing AndAlso Not Application.MessageLoop Then
+            If host IsNot Nothing AndAlso Not OnLoopThread() Then
                Try
                   Threading.SpinWait.SpinUntil(Function() host.InvokeRequired, 30000)
                   If Not host.BeginInvoke(New Action(Sub() Exit Sub)).AsyncWaitHandle.WaitOne(5000) Then host = Nothing
@@ -194,7 +202,7 @@ Namespace SWWebView2
             End If
             _onHostLoop = host IsNot Nothing
             If _onHostLoop Then
-               If Application.MessageLoop Then StaThreadProc(url, userDataSuffix) Else host.BeginInvoke(New Action(Sub() StaThreadProc(url, userDataSuffix)))
+               If OnLoopThread() Then StaThreadProc(url, userDataSuffix) Else host.BeginInvoke(New Action(Sub() StaThreadProc(url, userDataSuffix)))
                Return True
             End If
             Dim staThread As New Threading.Thread(Sub() StaThreadProc(url, userDataSuffix))
@@ -234,7 +242,7 @@ Namespace SWWebView2
             End If
             If Not IsReady() Then
                ' On the form's own thread (Mono host loop) the wait pumps, so the form can come up.
-               If _onHostLoop AndAlso Application.MessageLoop Then Application.DoEvents()
+               If _onHostLoop AndAlso OnLoopThread() Then Application.DoEvents()
                Threading.Thread.Sleep(100)
             Else
                ' The element lookup expression becomes a ternary, so the script returns the string
