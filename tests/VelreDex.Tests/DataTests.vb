@@ -326,11 +326,6 @@ Public Class DataTests
     ' ---------- TestMode self-checks (host-free) ----------
 
     <Fact>
-    Public Sub SelfCheck_TestMethodData()
-        SelfCheck.AssertNoFail(SelfCheck.RunMain(AddressOf Global.VelreDex.TestMode.TestMethodData.Main))
-    End Sub
-
-    <Fact>
     Public Sub SelfCheck_TestDfData()
         SelfCheck.AssertNoFail(SelfCheck.RunMain(AddressOf Global.VelreDex.TestMode.TestDfData.Main))
     End Sub
@@ -352,4 +347,17 @@ Public Class DataTests
         Assert.Contains("/ FAIL 0 =====", output)
     End Sub
 
+End Class
+
+''' <summary>TestMethodData times its evaluator (10000 calls within a limit): run alone, not beside other tests.</summary>
+<Collection("Timed self-checks")>
+Public Class TimedDataTests
+    <Fact>
+    Public Sub SelfCheck_TestMethodData()
+        SelfCheck.AssertNoFail(SelfCheck.RunMain(AddressOf Global.VelreDex.TestMode.TestMethodData.Main))
+    End Sub
+End Class
+
+<CollectionDefinition("Timed self-checks", DisableParallelization:=True)>
+Public Class TimedSelfChecksCollection
 End Class
