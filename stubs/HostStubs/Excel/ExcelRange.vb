@@ -678,38 +678,55 @@ Namespace HostStubs.Excel
             Dim rx = WildcardRegex(what, lookAt = 1, matchCase)
             Dim ar As Integer = A.R1, ac As Integer = A.C1
             If TypeOf after Is Range Then ar = DirectCast(after, Range).Row : ac = DirectCast(after, Range).Column
-            ' Search order as one number: area, then row then column (by rows) or column then row (by columns).
-            Dim keyOf = Function(ai As Integer, r As Integer, c As Integer) As Long
-                            Return CLng(ai) * (1L << 40) + If(order = 2, CLng(c) * (1L << 21) + r, CLng(r) * (1L << 15) + c)
+            ' Search order within an area as one number: row then column (by rows) or column then row (by columns).
+            Dim keyOf = Function(r As Integer, c As Integer) As Long
+                            Return If(order = 2, CLng(c) * (1L << 21) + r, CLng(r) * (1L << 15) + c)
                         End Function
             Dim afterArea = AreaList.FindIndex(Function(x) x.Contains(ar, ac))
-            Dim kAfter = keyOf(Math.Max(afterArea, 0), ar, ac)
-            Dim prev = direction = 2
-            ' Cells past After in the search direction come first; the rest follow on wrapping, After itself last.
-            Dim better = Function(x As Long, y As Long) If(prev, x > y, x < y)
-            Dim bestA, bestB As Long
-            Dim cellA As Integer() = Nothing, cellB As Integer() = Nothing
-            For ai = 0 To AreaList.Count - 1
-                Dim cells = Sheet.CellsIn(AreaList(ai)).ToList()
-                If prev Then cells.Reverse()
-                For Each kv In cells
-                    Dim r = Worksheet.KeyRow(kv.Key), c = Worksheet.KeyCol(kv.Key)
-                    Dim k = keyOf(ai, r, c)
-                    Dim inA = If(prev, k < kAfter, k > kAfter)
-                    Dim adj = If(Not inA AndAlso k = kAfter, If(prev, Long.MinValue, Long.MaxValue), k)
-                    If inA Then
-                        If cellA IsNot Nothing AndAlso Not better(adj, bestA) Then Continue For
-                    ElseIf cellA IsNot Nothing OrElse (cellB IsNot Nothing AndAlso Not better(adj, bestB)) Then
-                        Continue For
-                    End If
-                    Dim t = SearchText(r, c, lookIn)
-                    If t Is Nothing OrElse Not rx.IsMatch(t) Then Continue For
-                    If inA Then bestA = adj : cellA = {r, c} Else bestB = adj : cellB = {r, c}
+            Dim kAfter = keyOf(ar, ac)
+            Dim prev = direction = 2, n = AreaList.Count
+            Dim stored As New Area(1, 1, Math.Max(Sheet.MaxRow, 1), Math.Max(Sheet.MaxCol, 1))
+            ' Cells are walked in search order from After's area on, wrapping round to it (pass n), up to the first match:
+            ' in After's area the cells past After come first (pass 0), those before it later (pass n), After itself last.
+            For i = 0 To n
+                Dim ai = ((Math.Max(afterArea, 0) + If(prev, -i, i)) Mod n + n) Mod n
+                Dim x = AreaList(ai).Intersect(stored)
+                Dim ends = i = 0 OrElse i = n, fromAfter = (i = 0) <> prev
+                If x IsNot Nothing AndAlso ends Then
+                    Dim ao = If(order = 2, ac, ar)
+                    x = x.Intersect(If(order = 2, New Area(1, ao, Worksheet.MaxRows, If(fromAfter, Worksheet.MaxCols, 1)), New Area(ao, 1, If(fromAfter, Worksheet.MaxRows, 1), Worksheet.MaxCols)))
+                End If
+                If x Is Nothing Then Continue For
+                For Each p In InSearchOrder(x, order = 2, prev)
+                    Dim k = keyOf(p(0), p(1))
+                    If ends AndAlso (k = kAfter OrElse (k > kAfter) <> fromAfter) Then Continue For
+                    Dim t = SearchText(p(0), p(1), lookIn)
+                    If t IsNot Nothing AndAlso rx.IsMatch(t) Then Return Make(New Area(p(0), p(1), p(0), p(1)))
                 Next
             Next
-            Dim hit = If(cellA, cellB)
-            If hit Is Nothing Then Return Nothing
-            Return Make(New Area(hit(0), hit(1), hit(0), hit(1)))
+            Dim ta = If(afterArea < 0, Nothing, SearchText(ar, ac, lookIn))
+            If ta Is Nothing OrElse Not rx.IsMatch(ta) Then Return Nothing
+            Return Make(New Area(ar, ac, ar, ac))
+        End Function
+
+        ''' <summary>Positions of area x in search order (backwards when back): every cell of x when x is no larger than
+        ''' a few times the store, else only the stored cells, sorted.</summary>
+        Private Iterator Function InSearchOrder(x As Area, byColumns As Boolean, back As Boolean) As IEnumerable(Of Integer())
+            If CLng(x.Rows) * x.Cols > 4L * Sheet.CellMap.Count Then
+                Dim list = Make(x).OrderedCandidates(byColumns)
+                If back Then list.Reverse()
+                For Each p In list
+                    Yield p
+                Next
+                Return
+            End If
+            Dim st = If(back, -1, 1)
+            Dim o1 = If(byColumns, x.C1, x.R1), o2 = If(byColumns, x.C2, x.R2), i1 = If(byColumns, x.R1, x.C1), i2 = If(byColumns, x.R2, x.C2)
+            For o = If(back, o2, o1) To If(back, o1, o2) Step st
+                For i = If(back, i2, i1) To If(back, i1, i2) Step st
+                    Yield If(byColumns, New Integer() {i, o}, New Integer() {o, i})
+                Next
+            Next
         End Function
 
         ''' <summary>
@@ -1110,6 +1127,7 @@ Namespace HostStubs.Excel
             Next
             For Each kv In moved
                 ws.CellMap(kv.Key) = kv.Value
+                ws.MaxRow = Math.Max(ws.MaxRow, Worksheet.KeyRow(kv.Key))
             Next
         End Sub
 

@@ -38,6 +38,8 @@ Namespace HostStubs.Excel
         Friend ReadOnly Book As Workbook
         Private _name As String
         Friend CellMap As New Dictionary(Of Long, Cell)
+        ' No stored cell lies past row MaxRow or column MaxCol (they grow as cells are stored; Remap sets them anew).
+        Friend MaxRow, MaxCol As Integer
         Friend ReadOnly RowFmt As New Dictionary(Of Integer, Dictionary(Of String, Object))
         Friend ReadOnly ColFmt As New Dictionary(Of Integer, Dictionary(Of String, Object))
         Friend ReadOnly Merged As New List(Of Area)
@@ -211,6 +213,7 @@ Namespace HostStubs.Excel
             If Not CellMap.TryGetValue(k, cell) Then
                 cell = New Cell()
                 CellMap(k) = cell
+                MaxRow = Math.Max(MaxRow, r) : MaxCol = Math.Max(MaxCol, c)
             End If
             Return cell
         End Function
@@ -291,9 +294,10 @@ Namespace HostStubs.Excel
         ''' <summary>Moves every stored cell through map (Nothing drops it); merged areas follow their top-left cell.</summary>
         Friend Sub Remap(map As Func(Of Integer, Integer, Integer()))
             Dim nm As New Dictionary(Of Long, Cell)
+            MaxRow = 0 : MaxCol = 0
             For Each kv In CellMap
                 Dim p = map(KeyRow(kv.Key), KeyCol(kv.Key))
-                If p IsNot Nothing AndAlso p(0) >= 1 AndAlso p(0) <= MaxRows AndAlso p(1) >= 1 AndAlso p(1) <= MaxCols Then nm(Key(p(0), p(1))) = kv.Value
+                If p IsNot Nothing AndAlso p(0) >= 1 AndAlso p(0) <= MaxRows AndAlso p(1) >= 1 AndAlso p(1) <= MaxCols Then nm(Key(p(0), p(1))) = kv.Value : MaxRow = Math.Max(MaxRow, p(0)) : MaxCol = Math.Max(MaxCol, p(1))
             Next
             CellMap = nm
             For i = Merged.Count - 1 To 0 Step -1
