@@ -350,7 +350,7 @@ Public Class DataTests
 End Class
 
 ''' <summary>TestMethodData times its evaluator (10000 calls within a limit): run alone, not beside other tests.</summary>
-<Collection("Timed self-checks")>
+<Collection("Run alone")>
 Public Class TimedDataTests
     <Fact>
     Public Sub SelfCheck_TestMethodData()
@@ -358,6 +358,7 @@ Public Class TimedDataTests
     End Sub
 End Class
 
-<CollectionDefinition("Timed self-checks", DisableParallelization:=True)>
-Public Class TimedSelfChecksCollection
+' Tests in this collection run after the parallel ones, one at a time.
+<CollectionDefinition("Run alone", DisableParallelization:=True)>
+Public Class RunAloneCollection
 End Class

@@ -5,10 +5,12 @@ Imports System.Threading
 Imports System.Security.Cryptography
 Imports System.Security.Cryptography.X509Certificates
 
+' PdfPig's first use (PDF text) failed now and then under Mono beside parallel tests ("Method has zero rva"): run alone.
 ''' <summary>
 ''' Utilities part: files, forms cache, menus, themes, PDF, push, database, web API and licence, DeepSeek,
 ''' UKey signer. Each job once through the library's own classes, then the rules and error paths they rest on.
 ''' </summary>
+<Collection("Run alone")>
 Public Class UtilityTests
 
     ' ---------- helpers ----------
