@@ -13,22 +13,7 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     ''' <param name="No">1=名称列表(ListCOM)，2=元素集合，3=Json明细</param>
     Public Function swSidebarTabs(Optional No As Integer = 1, Optional No_名称1元素2Json明细3 As String = "") As Object Implements ICDPWebSocket.swSidebarTabs
-        Try
-            If Not IsConnectedTrue("") Then Return Nothing
-            SwitchToDocument()
-            If No = 2 Then Return FEs("#menu_li a[data-href]", "", -1, 1, 2, "", 0F, 0, "and或or", "", "")
-            Dim ret As String = ExecuteScript(SwSidebarCollectJs(), Nothing, 3000, False)
-            If String.IsNullOrEmpty(ret) Then ret = "[]"
-            If No = 3 Then Return ret
-            Dim names As New ListCOM.ListCOM()
-            For Each item As JToken In JArray.Parse(ret)
-                names.Add(CStr(item("name")))
-            Next
-            Return names
-        Catch ex As Exception
-            DebugLog($"[swSidebarTabs] 异常: {ex.Message}")
-            Return Nothing
-        End Try
+        Return SwTabsList(No, "#menu_li a[data-href]", SwSidebarCollectJs(), "swSidebarTabs")
     End Function
 
     ''' <summary>
@@ -83,22 +68,7 @@ Partial Public Class CDPWebSocket
     ''' </summary>
     ''' <param name="No">1=名称列表(ListCOM)，2=元素集合，3=Json明细</param>
     Public Function swTopbarTabs(Optional No As Integer = 1, Optional No_名称1元素2Json明细3 As String = "") As Object Implements ICDPWebSocket.swTopbarTabs
-        Try
-            If Not IsConnectedTrue("") Then Return Nothing
-            SwitchToDocument()
-            If No = 2 Then Return FEs(".page-tabs-content a.J_menuTab", "", -1, 1, 2, "", 0F, 0, "and或or", "", "")
-            Dim ret As String = ExecuteScript(SwTopbarCollectJs(), Nothing, 3000, False)
-            If String.IsNullOrEmpty(ret) Then ret = "[]"
-            If No = 3 Then Return ret
-            Dim names As New ListCOM.ListCOM()
-            For Each item As JToken In JArray.Parse(ret)
-                names.Add(CStr(item("name")))
-            Next
-            Return names
-        Catch ex As Exception
-            DebugLog($"[swTopbarTabs] 异常: {ex.Message}")
-            Return Nothing
-        End Try
+        Return SwTabsList(No, ".page-tabs-content a.J_menuTab", SwTopbarCollectJs(), "swTopbarTabs")
     End Function
 
     ''' <summary>
@@ -147,6 +117,26 @@ Partial Public Class CDPWebSocket
     End Function
 
 #End Region
+
+    ''' <summary>swSidebarTabs / swTopbarTabs: 1=名称列表(ListCOM)，2=元素集合（selector），3=Json明细（collectJs 的结果）</summary>
+    Private Function SwTabsList(No As Integer, selector As String, collectJs As String, caller As String) As Object
+        Try
+            If Not IsConnectedTrue("") Then Return Nothing
+            SwitchToDocument()
+            If No = 2 Then Return FEs(selector, "", -1, 1, 2, "", 0F, 0, "and或or", "", "")
+            Dim ret As String = ExecuteScript(collectJs, Nothing, 3000, False)
+            If String.IsNullOrEmpty(ret) Then ret = "[]"
+            If No = 3 Then Return ret
+            Dim names As New ListCOM.ListCOM()
+            For Each item As JToken In JArray.Parse(ret)
+                names.Add(CStr(item("name")))
+            Next
+            Return names
+        Catch ex As Exception
+            DebugLog($"[{caller}] 异常: {ex.Message}")
+            Return Nothing
+        End Try
+    End Function
 
 End Class
 End Namespace
