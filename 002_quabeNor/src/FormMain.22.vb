@@ -575,6 +575,10 @@ Partial Public Class FormMain
         ' argument exactly.
         If cmdLine.Contains("--install-elevated") OrElse cmdLine.Contains("--uninstall-elevated") Then
             Log("[SW] 安装/卸载模式：跳过内嵌浏览器预热（安装不需要它，避免与安装赛跑）")
+        ElseIf Type.GetType("Mono.Runtime") IsNot Nothing Then
+            ' Mono: a browser started from a background thread while the main window comes up can freeze both on the
+            ' shared X11 connection; the browser starts on the first click instead.
+            Log("[SW] Mono：跳过内嵌浏览器预热，点页签时启动")
         Else
             ' 后台预热内嵌浏览器
             Task.Run(Sub()

@@ -147,9 +147,10 @@ Namespace SWWebView2
                If _initCompleted IsNot Nothing Then
                   ' A second caller waits at most 5 s for the first caller's WebView2 startup. On
                   ' timeout it fails without touching the shared instance.
-                  ' On the form's own thread (Mono host loop) the wait pumps, so the first caller's startup can finish.
+                  ' Mono: on the UI thread the wait pumps, so the first caller's startup (posted to this loop, or
+                  ' sharing its display connection) can finish.
                   Dim pumpSw As Stopwatch = Stopwatch.StartNew()
-                  Do While _onHostLoop AndAlso OnLoopThread() AndAlso Not _initCompleted.IsSet AndAlso pumpSw.ElapsedMilliseconds < 5000
+                  Do While Type.GetType("Mono.Runtime") IsNot Nothing AndAlso OnLoopThread() AndAlso Not _initCompleted.IsSet AndAlso pumpSw.ElapsedMilliseconds < 5000
                      Application.DoEvents() : Threading.Thread.Sleep(10)
                   Loop
                   If _initCompleted.Wait(5000) Then
