@@ -398,3 +398,57 @@ Public Class CustomsSiteTests
         Assert.Equal("水路运输", CStr(jo("cusTrafModeName")))
     End Sub
 End Class
+
+''' <summary>
+''' The library's own TestMode.TestCDP, whole, as its Main runs it: the offline groups, then every live group on the
+''' logged-in declaration list of the customs site stand-in, reached through a Chromium on the port TestCDP names (9222).
+''' Run alone: its timing checks measure waits.
+''' </summary>
+<Collection("Run alone")>
+Public Class TestCdpOnCustomsSiteTests
+    <Fact>
+    Public Sub TestCdpMain_PassesOnTheDeclarationList()
+        Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "testCdp_" & Guid.NewGuid().ToString("N"))
+        Dim psi As New Diagnostics.ProcessStartInfo("bash", """" & IO.Path.Combine(CustomsSiteFixture.RepoDir(), "stubs", "CustomsSite", "start.sh") & """") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        psi.EnvironmentVariables("CUSTOMS_HTTPS_PORT") = If(CustomsSiteFixture.PortFree(443), 443, CustomsSiteFixture.FreePort()).ToString()
+        psi.EnvironmentVariables("CUSTOMS_HTTP_PORT") = If(CustomsSiteFixture.PortFree(80), 80, CustomsSiteFixture.FreePort()).ToString()
+        psi.EnvironmentVariables("CUSTOMS_CDP_PORT") = "9222"
+        psi.EnvironmentVariables("CUSTOMS_RUN") = dir
+        Dim start = Diagnostics.Process.Start(psi)
+        Try
+            Dim line As String
+            Do
+                line = start.StandardOutput.ReadLine()
+            Loop Until line Is Nothing OrElse line.StartsWith("environment:")
+            If line Is Nothing Then Assert.True(False, "start.sh failed: " & start.StandardError.ReadToEnd())
+            Dim c As New CDPWebSocket() With {.LogFileEnabled = False}
+            Assert.True(c.SwLogin("1", True, "", "88888888", "", 2, False, 1, 9222))
+            c.SwitchToDocument()
+            c.ExecuteScript("swOpenTab(""报关数据查询"",""/decserver/sw/dec/merge/queryDec"")", Nothing, 5000, False)
+            Threading.Thread.Sleep(3000)
+            c.Disconnect()
+            Dim oldOut = Console.Out, oldIn = Console.In
+            Dim sw As New IO.StringWriter()
+            Try
+                Console.SetOut(sw)
+                Console.SetIn(New IO.StringReader(""))
+                VelreDex.TestMode.TestCDP.Main()
+            Finally
+                Console.SetOut(oldOut)
+                Console.SetIn(oldIn)
+            End Try
+            Dim output = sw.ToString()
+            Assert.True(Not output.Contains("[FAIL]"), String.Join(vbLf, output.Split(CChar(vbLf)).Where(Function(l) l.Contains("[FAIL]"))))
+            Assert.Contains("列表页就绪门：table#declareTable 在位", output)
+            Assert.Contains("FAIL: 0", output)
+        Finally
+            Diagnostics.Process.Start("kill", "-TERM " & start.Id).WaitForExit()
+            start.WaitForExit(15000)
+        End Try
+    End Sub
+End Class
+
+<CollectionDefinition("Run alone", DisableParallelization:=True)>
+Public Class RunAloneCollection
+End Class

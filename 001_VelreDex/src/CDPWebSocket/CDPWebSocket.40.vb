@@ -118,8 +118,9 @@ Namespace CDPWebSocket
                     Next
                 Case "and"
                     For Each part As String In LogicSplitVba(expr, ",")
-                        ' False as soon as any part is missing from val.
-                        If InStr(val, part) <> 0 Then bool_ = True Else bool_ = False : Exit For
+                        ' False as soon as any part is missing from val. It never sets True (VBA truth): as the
+                        ' first judge it never fires; after another judge it keeps that judge's True.
+                        If InStr(val, part) = 0 Then bool_ = False : Exit For
                     Next
                 Case "函数表达式"
                     expr = LogicBindOperands(expr, rows, m, mergeDict, val)

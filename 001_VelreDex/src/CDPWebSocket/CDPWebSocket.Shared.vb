@@ -74,11 +74,12 @@ Partial Public Class CDPWebSocket
         XIANGHUI_FIELDS_LEGACY = New String() {}
         XIANGHUI_POS_FIELDS = XIANGHUI_FIELDS_LEGACY
 
-        ' --- 税费支付页签：tab_id → {pane, form, table, toolbar, pagination}（元素 id 后缀 N/P/S，见 swGetTaxGoodsInfo）---
+        ' --- 税费支付页签：tab_id → {pane, form, table, toolbar, pagination}（元素 id 后缀 N/P/S，见 swGetTaxGoodsInfo；
+        '     页签窗格依次为 div#tab-1/2/3，见 TestCDP 的税费沙盒）---
         _taxPayTabMap = New Dictionary(Of String, String())()
         _taxPayTabNames = New Dictionary(Of String, String)()
-        For Each t In {New String() {"unPay", "N", "未支付"}, New String() {"payProcess", "P", "支付处理中"}, New String() {"payFinish", "S", "支付完成"}}
-            _taxPayTabMap(t(0)) = {"#" & t(0), "#" & t(0) & " form", "#taxationQuery" & t(1) & "Table", "#" & t(0) & " .fixed-table-toolbar", "#" & t(0) & " .fixed-table-pagination"}
+        For Each t In {New String() {"unPay", "N", "未支付", "#tab-1"}, New String() {"payProcess", "P", "支付处理中", "#tab-2"}, New String() {"payFinish", "S", "支付完成", "#tab-3"}}
+            _taxPayTabMap(t(0)) = {t(3), t(3) & " form", "#taxationQuery" & t(1) & "Table", t(3) & " .fixed-table-toolbar", t(3) & " .fixed-table-pagination"}
             _taxPayTabNames(t(0)) = t(2)
         Next
         _taxPayNextTab = New Dictionary(Of String, String) From {{"unPay", "payProcess"}, {"payProcess", "payFinish"}, {"payFinish", "unPay"}}
