@@ -178,7 +178,10 @@ Public Class CustomsSiteTests
         Assert.True(want.Count > 10, "the store needs more than one page here")
         Dim page = Rows(C.SerializeTable("table[id][style]", "", "body", DecListFields, False, "alldata", 1, 0, "", "", "", ""))
         Assert.Equal(10, page.Count)
-        Assert.Equal("重庆昕熙示例贸易有限公司", CStr(page(0)("consigneeCname")))
+        ' newest first; an import test may have added a newer declaration to the store
+        Dim newest = F.Store()("declarations").Children().Where(Function(d) want.Contains(CStr(d("cusCiqNo")))).OrderByDescending(Function(d) CStr(d("updateTime"))).First()
+        Assert.Equal(CStr(newest("cusCiqNo")), CStr(page(0)("cusCiqNo")))
+        Assert.Equal(If(CStr(newest("consigneeCname")), ""), CStr(page(0)("consigneeCname")))
         Dim all = Rows(CStr(C.SubPageIterateAllPages(1, 0.5F, 100, ".fixed-table-pagination", "table[id][style]", DecListFields, True, "")))
         Assert.Equal(want, all.Select(Function(r) CStr(r("cusCiqNo"))).OrderBy(Function(x) x).ToList())
     End Sub
