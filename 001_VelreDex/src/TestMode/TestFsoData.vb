@@ -234,7 +234,8 @@ Public Module TestFsoData
         Console.WriteLine()
         Console.WriteLine("--- 时间族 :folders ---")
         Threading.Thread.Sleep(200)
-        fso.FsoOp(Path.Combine(root, "sub", "deep"), "write", "再更新", Path.Combine(root, "sub", "deep", "m.txt"), "")
+        ' A new file changes deep's last-write time; rewriting m.txt would not, and deep could tie with sub.
+        fso.FsoOp(Path.Combine(root, "sub", "deep"), "write", "再更新", Path.Combine(root, "sub", "deep", "n.txt"), "")
         Dim newestFolder = fso.FsoOp(root, "newest:folders", Nothing, Nothing, "")
         ' deep sits inside sub, so this check expects newest:folders to look at nested folders,
         ' not just the top level.
