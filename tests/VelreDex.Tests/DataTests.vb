@@ -2,24 +2,6 @@
 ''' customs XML messages and URL mapping, through the library's own classes.</summary>
 Public Class DataTests
 
-    Private Shared Function T2(rows As Object()()) As Object(,)
-        Dim a(rows.Length - 1, rows(0).Length - 1) As Object
-        For r = 0 To rows.Length - 1
-            For c = 0 To rows(0).Length - 1
-                a(r, c) = rows(r)(c)
-            Next
-        Next
-        Return a
-    End Function
-
-    Private Shared Function Flat(a As Object) As String
-        Dim parts As New List(Of String)
-        For Each v In CType(a, Array)
-            parts.Add(If(v Is Nothing, "", v.ToString()))
-        Next
-        Return String.Join(",", parts)
-    End Function
-
     Private Shared ReadOnly Sales As Object(,) = T2({
         New Object() {"区域", "产品", "数量"},
         New Object() {"东", "A", 3},

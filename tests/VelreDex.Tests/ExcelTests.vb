@@ -21,16 +21,6 @@ Public Class ExcelTests
         Loop
     End Sub
 
-    Private Shared Function T2(rows As Object()()) As Object(,)
-        Dim a(rows.Length - 1, rows(0).Length - 1) As Object
-        For r = 0 To rows.Length - 1
-            For c = 0 To rows(0).Length - 1
-                a(r, c) = rows(r)(c)
-            Next
-        Next
-        Return a
-    End Function
-
     ''' <summary>A workbook named fileName whose sheets are (name, rows) pairs written from A1 (text kept as text,
     ''' as in the declaration workbooks); the first sheet is active.</summary>
     Private Function Book(fileName As String, ParamArray sheets As Object()) As Object
@@ -45,15 +35,6 @@ Public Class ExcelTests
         Next
         wb.Worksheets(1).Activate()
         Return wb
-    End Function
-
-    Private Shared Function Flat(a As Object) As String
-        If Not TypeOf a Is Array Then Return If(a Is Nothing, "", a.ToString())
-        Dim parts As New List(Of String)
-        For Each v In CType(a, Array)
-            parts.Add(If(v Is Nothing, "", v.ToString()))
-        Next
-        Return String.Join(",", parts)
     End Function
 
     ''' <summary>RangeCOM.FromAddress, as the program reaches a range by address.</summary>
