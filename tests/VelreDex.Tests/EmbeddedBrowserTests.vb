@@ -29,10 +29,7 @@ Public Class EmbeddedBrowserFixture
         If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("WEBVIEW2_ADDITIONAL_BROWSER_ARGUMENTS")) Then
             Environment.SetEnvironmentVariable("WEBVIEW2_ADDITIONAL_BROWSER_ARGUMENTS", "--headless --no-sandbox --disable-gpu --disable-dev-shm-usage")
         End If
-        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        BaseUrl = "http://127.0.0.1:" & CType(probe.LocalEndpoint, IPEndPoint).Port & "/"
-        probe.Stop()
+        BaseUrl = "http://127.0.0.1:" & ChromeFixture.FreePort() & "/"
         _http.Prefixes.Add(BaseUrl)
         _http.Start()
         Dim t As New Threading.Thread(

@@ -21,15 +21,6 @@ Public Class UtilityTests
         Return d
     End Function
 
-    ''' <summary>A port on 127.0.0.1 that nothing listens on.</summary>
-    Private Shared Function ClosedPort() As Integer
-        Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim p = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return p
-    End Function
-
     ''' <summary>Small HTTP receiver on 127.0.0.1: records each request body and answers with the given status and text.</summary>
     Private Class Receiver
         Implements IDisposable
@@ -41,7 +32,7 @@ Public Class UtilityTests
         Public Status As Integer = 200
 
         Public Sub New(Optional port As Integer = 0)
-            If port = 0 Then port = ClosedPort()
+            If port = 0 Then port = ChromeFixture.FreePort()
             Url = "http://127.0.0.1:" & port & "/"
             _l.Prefixes.Add(Url)
             _l.Start()
@@ -241,7 +232,7 @@ Public Class UtilityTests
 
     <Fact>
     Public Sub Push_SendsToReceiverAndQueuesWhenItIsDown()
-        Dim port = ClosedPort()
+        Dim port = ChromeFixture.FreePort()
         Dim profile = "t" & Guid.NewGuid().ToString("N")
         Dim push As New PushCOM.PushCOM()
         Assert.True(push.SavePushConfig(profile, "http://127.0.0.1:" & port & "/in", "{}"))
@@ -337,7 +328,7 @@ Public Class UtilityTests
     <Fact>
     Public Sub Licence_UnreachableServerRefusesEveryCheck()
         Dim api As New ApiHelper.ApiHelper()
-        api.Init("http://127.0.0.1:" & ClosedPort() & "/lw/", "昕熙报关助手")
+        api.Init("http://127.0.0.1:" & ChromeFixture.FreePort() & "/lw/", "昕熙报关助手")
         Assert.False(api.CheckLicenseFast("昕熙报关助手", 0, 0, True, True))
         Assert.Contains("授权验证未通过", api.GetLastError())
         Dim status = api.CheckLicenseStatus("昕熙报关助手", True, True, True)
@@ -402,7 +393,7 @@ Public Class UtilityTests
     <Fact>
     Public Sub DeepSeek_WithoutKeyTheLicensedLookupRefuses()
         Dim ai As New DeepSeekHelper.DeepSeekHelper()
-        Assert.False(ai.Init("昕熙报关助手", "", "http://127.0.0.1:" & ClosedPort() & "/"))
+        Assert.False(ai.Init("昕熙报关助手", "", "http://127.0.0.1:" & ChromeFixture.FreePort() & "/"))
         Assert.Contains("deepseek_api_key", ai.GetLastError())
         Assert.Equal("error", CStr(ai.Chat("x")("status")))
     End Sub
