@@ -859,22 +859,24 @@ Namespace HostStubs.Excel
         ' ---------- copy / paste ----------
         Private Sub CopyTo(dest As Range, values As Boolean, formats As Boolean, transpose As Boolean, skipBlanks As Boolean)
             Dim src = A
-            Dim snapshot As New List(Of Tuple(Of Integer, Integer, Cell))
+            ' copies of the source cells by their offset in the source (the source may be the destination)
+            Dim snapshot As New Dictionary(Of Long, Cell)
             For Each kv In Sheet.CellsIn(src)
-                snapshot.Add(Tuple.Create(Worksheet.KeyRow(kv.Key) - src.R1, Worksheet.KeyCol(kv.Key) - src.C1, kv.Value.CloneCell()))
+                snapshot(Worksheet.Key(Worksheet.KeyRow(kv.Key) - src.R1, Worksheet.KeyCol(kv.Key) - src.C1)) = kv.Value.CloneCell()
             Next
             Dim d = dest.AreaList(0)
             For r = 0 To src.Rows - 1
                 For c = 0 To src.Cols - 1
                     Dim tr = d.R1 + If(transpose, c, r), tc = d.C1 + If(transpose, r, c)
-                    Dim sc = snapshot.FirstOrDefault(Function(t) t.Item1 = r AndAlso t.Item2 = c)
-                    If skipBlanks AndAlso (sc Is Nothing OrElse sc.Item3.IsBlank) Then Continue For
+                    Dim sc As Cell = Nothing
+                    snapshot.TryGetValue(Worksheet.Key(r, c), sc)
+                    If skipBlanks AndAlso (sc Is Nothing OrElse sc.IsBlank) Then Continue For
                     Dim target = dest.Sheet.EnsureCell(tr, tc)
                     If values Then
-                        target.Value = If(sc Is Nothing, Nothing, sc.Item3.Value)
-                        target.Formula = If(sc Is Nothing, Nothing, sc.Item3.Formula)
+                        target.Value = If(sc Is Nothing, Nothing, sc.Value)
+                        target.Formula = If(sc Is Nothing, Nothing, sc.Formula)
                     End If
-                    If formats Then target.Fmt = If(sc Is Nothing OrElse sc.Item3.Fmt Is Nothing, Nothing, New Dictionary(Of String, Object)(sc.Item3.Fmt))
+                    If formats Then target.Fmt = If(sc Is Nothing OrElse sc.Fmt Is Nothing, Nothing, New Dictionary(Of String, Object)(sc.Fmt))
                 Next
             Next
         End Sub
