@@ -43,8 +43,13 @@ Public Class CustomsSiteFixture
     End Function
 
     Public Sub New()
+        Me.New(FreePort())
+    End Sub
+
+    ''' <summary>With Chromium on the given DevTools port (not public: xunit makes a class fixture through its one public constructor).</summary>
+    Friend Sub New(cdpPort As Integer)
         IO.Directory.CreateDirectory(Dir)
-        CdpPort = FreePort()
+        Me.CdpPort = cdpPort
         Dim psi As New Diagnostics.ProcessStartInfo("bash", """" & IO.Path.Combine(RepoDir(), "stubs", "CustomsSite", "start.sh") & """") With {
             .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         ' 443/80 when free, so the code's own HTTPS downloads (by the hosts entries start.sh makes) reach this stand-in
@@ -411,26 +416,11 @@ End Class
 Public Class TestCdpOnCustomsSiteTests
     <Fact>
     Public Sub TestCdpMain_PassesOnTheDeclarationList()
-        Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "testCdp_" & Guid.NewGuid().ToString("N"))
-        Dim psi As New Diagnostics.ProcessStartInfo("bash", """" & IO.Path.Combine(CustomsSiteFixture.RepoDir(), "stubs", "CustomsSite", "start.sh") & """") With {
-            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        psi.EnvironmentVariables("CUSTOMS_HTTPS_PORT") = If(CustomsSiteFixture.PortFree(443), 443, CustomsSiteFixture.FreePort()).ToString()
-        psi.EnvironmentVariables("CUSTOMS_HTTP_PORT") = If(CustomsSiteFixture.PortFree(80), 80, CustomsSiteFixture.FreePort()).ToString()
-        psi.EnvironmentVariables("CUSTOMS_CDP_PORT") = "9222"
-        psi.EnvironmentVariables("CUSTOMS_RUN") = dir
-        Dim start = Diagnostics.Process.Start(psi)
-        Try
-            Dim line As String
-            Do
-                line = start.StandardOutput.ReadLine()
-            Loop Until line Is Nothing OrElse line.StartsWith("environment:")
-            If line Is Nothing Then Assert.True(False, "start.sh failed: " & start.StandardError.ReadToEnd())
-            Dim c As New CDPWebSocket() With {.LogFileEnabled = False}
-            Assert.True(c.SwLogin("1", True, "", "88888888", "", 2, False, 1, 9222))
-            c.SwitchToDocument()
-            c.ExecuteScript("swOpenTab(""报关数据查询"",""/decserver/sw/dec/merge/queryDec"")", Nothing, 5000, False)
-            Threading.Thread.Sleep(3000)
-            c.Disconnect()
+        Using f As New CustomsSiteFixture(9222)
+            Assert.True(f.LoggedIn, f.Cdp.PubInfo())
+            f.OpenTab("报关数据查询", "/decserver/sw/dec/merge/queryDec")
+            Assert.Equal("ok", f.WaitValue("document.querySelector('table#declareTable tbody tr') ? 'ok' : ''"))
+            f.Cdp.Disconnect()
             Dim oldOut = Console.Out, oldIn = Console.In
             Dim sw As New IO.StringWriter()
             Try
@@ -445,10 +435,7 @@ Public Class TestCdpOnCustomsSiteTests
             Assert.True(Not output.Contains("[FAIL]"), String.Join(vbLf, output.Split(CChar(vbLf)).Where(Function(l) l.Contains("[FAIL]"))))
             Assert.Contains("列表页就绪门：table#declareTable 在位", output)
             Assert.Contains("FAIL: 0", output)
-        Finally
-            Diagnostics.Process.Start("kill", "-TERM " & start.Id).WaitForExit()
-            start.WaitForExit(15000)
-        End Try
+        End Using
     End Sub
 End Class
 
