@@ -265,23 +265,9 @@ Module BusinessRunner
         Return s.ToString()
     End Function
 
-    '当前活动单元格：窗口法优先+ProgId兜底 → (地址, 值, 工作表名) 元组；未检测到返 Nothing
+    '当前活动单元格：ExcelHelper 的取法（锚定实例，否则按 ProgId 取运行实例）→ (地址, 值, 工作表名) 元组；未检测到返 Nothing
     Public Function GetActiveCell() As Tuple(Of String, Object, String)
-        Dim excelApp As Object = GetExcelAppViaWindow()
-        If excelApp Is Nothing Then
-            '窗口法未命中 → ProgId 兜底
-            Dim progIds = New String() {"Excel.Application", "ET.Application", "Ket.Application", "KWPS.Application"}
-            ' The first ProgId that GetActiveObject resolves wins; a ProgId that throws moves the
-            ' loop on to the next one.
-            For Each progId In progIds
-                Try
-                    excelApp = Marshal.GetActiveObject(progId)
-                Catch
-                    Continue For
-                End Try
-                Exit For
-            Next
-        End If
+        Dim excelApp As Object = NewExcelHelper().GetApplication("excel")
         ' Nothing is returned both when no host is found and when any property read below fails.
         If excelApp Is Nothing Then Return Nothing
         Try
@@ -359,19 +345,8 @@ Module BusinessRunner
     'cellUnique=True 选不在列表中的格；False 选命中列表值的格。只设选区，不写用户数据。
     Public Function SelectCellsByValues(values As List(Of String), cellUnique As Boolean) As String
         If values Is Nothing OrElse values.Count = 0 Then Return "列表值为空，未比对"
-        Dim excelApp As Object = GetExcelAppViaWindow()
-        If excelApp Is Nothing Then
-            Dim progIds = New String() {"Excel.Application", "ET.Application", "Ket.Application", "KWPS.Application"}
-            For Each progId In progIds
-                Try
-                    excelApp = Marshal.GetActiveObject(progId)
-                Catch
-                    Continue For
-                End Try
-                Exit For
-            Next
-        End If
-        If excelApp Is Nothing Then Return "未检测到 Excel/WPS（窗口法+ProgId兜底均失败，请确认 Excel/WPS 已打开且表内有选区）"
+        Dim excelApp As Object = NewExcelHelper().GetApplication("excel")
+        If excelApp Is Nothing Then Return "未检测到 Excel/WPS（请确认 Excel/WPS 已打开且表内有选区）"
         Dim selection As Object = Nothing, toSelect As Object = Nothing
         Dim matched As Integer = 0
         Try

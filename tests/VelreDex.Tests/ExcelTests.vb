@@ -6,6 +6,7 @@ Public Class ExcelTests
     Implements IDisposable
 
     Private ReadOnly App As Object = CreateObject("Excel.Application")
+    Private Shared ReadOnly Dir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "velredex-excel-" & Guid.NewGuid().ToString("N"))).FullName
 
     Public Sub New()
         Dispose()
@@ -25,7 +26,7 @@ Public Class ExcelTests
     ''' as in the declaration workbooks); the first sheet is active.</summary>
     Private Function Book(fileName As String, ParamArray sheets As Object()) As Object
         Dim wb = App.Workbooks.Add()
-        wb.SaveAs(fileName)
+        wb.SaveAs(IO.Path.Combine(Dir, fileName))
         For i = 0 To sheets.Length - 1 Step 2
             Dim ws = If(i = 0, wb.Worksheets(1), wb.Worksheets.Add(Nothing, wb.Worksheets(wb.Worksheets.Count)))
             ws.Name = CStr(sheets(i))
@@ -235,6 +236,24 @@ Public Class ExcelTests
             f.CloseForm()
             Assert.True(f.IsClosed)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub TransitTemplate_OpenedFromItsFileFilledAndSavedAs()
+        Dim wb = Book("转关模板.xlsx", "转关单表头信息", T2({New Object() {"转关单", ""}, New Object() {"", ""}, New Object() {"*进出口标识", ""}}),
+                      "提运单信息", T2({New Object() {"提运单"}}), "集装箱信息", T2({New Object() {"集装箱"}}), "商品信息", T2({New Object() {"商品"}}), "集装箱商品关联信息", T2({New Object() {"关联"}}))
+        wb.Save()
+        wb.Close(False)
+        Dim head As New Global.VelreDex.DictionaryCOM.DictionaryCOM()
+        head("进出口标识") = "I"
+        Dim goods(,) As Object = {{"1", "6110300090", "035"}}
+        Dim outPath = IO.Path.Combine(Dir, "out", "转关导入.xlsx")
+        Dim env = CType(New Global.VelreDex.CDPWebSocket.CDPWebSocket().SwTransitWriteTemplate(head, Nothing, Nothing, goods, Nothing, IO.Path.Combine(Dir, "转关模板.xlsx"), outPath), Global.VelreDex.DictionaryCOM.DictionaryCOM)
+        Assert.Equal("ok", CStr(env("status")))
+        App.Workbooks.Item(1).Close(False)
+        Dim saved = App.Workbooks.Open(outPath)
+        Assert.Equal("I", CStr(saved.Worksheets("转关单表头信息").Range("B3").Value))
+        Assert.Equal("6110300090,035", Flat(saved.Worksheets("商品信息").Range("B3:C3").Value2))
     End Sub
 
     ' ---------- rules and error paths ----------

@@ -193,14 +193,23 @@ Public Class ProgramTests
         Assert.Empty(rows)
     End Sub
 
-    <Fact>
-    Public Sub OutputMenu_ReadColumnAndCompareWithTheExcelSelection()
+    ''' <summary>The user's workbook file, saved with values at A1 and sel selected, opened as Excel opens it (Workbooks.Open).</summary>
+    Private Function OpenBook(values As Object(,), sel As String) As Object
         Dim app As Object = New HostStubs.Excel.Application()
         Dim wb = app.Workbooks.Add()
+        wb.Worksheets(1).Range("A1").Resize(values.GetLength(0), values.GetLength(1)).Value2 = values
+        wb.Worksheets(1).Range(sel).Select()
+        Dim file = System.IO.Path.Combine(F.Dir, Guid.NewGuid().ToString("N") & ".xlsx")
+        wb.SaveAs(file)
+        wb.Close(False)
+        Return app.Workbooks.Open(file)
+    End Function
+
+    <Fact>
+    Public Sub OutputMenu_ReadColumnAndCompareWithTheExcelSelection()
+        Dim wb = OpenBook(New Object(,) {{"I1", "I3"}, {"I2", "x"}}, "A1:B2")
         Try
             Dim ws = wb.Worksheets(1)
-            ws.Range("A1:B2").Value2 = New Object(,) {{"I1", "I3"}, {"I2", "x"}}
-            ws.Range("A1:B2").Select()
             Assert.Equal("读入一列完成（详见状态栏）", CStr(UiCall("LvBizOut_BizHandler", "import_col", Nothing)))
             Dim rows = CType(F.Field("_outRows"), List(Of String()))
             Assert.Equal("I1,I2,I3,x", String.Join(",", rows.Select(Function(r) r(0))))
@@ -208,6 +217,36 @@ Public Class ProgramTests
             UiCall("LvBizOut_BizHandler", "cmp_both", Nothing)
             Dim sel = CType(F.Ui(Function() CType(F.Field("lvBizOut"), System.Windows.Forms.ListView).SelectedIndices.Cast(Of Integer)().ToList()), List(Of Integer))
             Assert.Equal({1, 3}, sel)
+            ws.Range("A1:B2").Select()
+            UiCall("LvBizOut_BizHandler", "cmp_sel_both", Nothing)
+            Assert.Equal("$A$2,$B$2", CStr(wb.Application.Selection.Address))
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub OutputMenu_ExportToTheActiveCell()
+        Dim rows = CType(F.Field("_outRows"), List(Of String()))
+        Dim wb = OpenBook(New Object(,) {{"表"}}, "C2")
+        Try
+            F.Ui(Function()
+                     rows.Clear()
+                     rows.Add(New String() {"I1", "a"})
+                     rows.Add(New String() {"I2", ""})
+                     Dim t As New System.Windows.Forms.Timer With {.Interval = 300}
+                     AddHandler t.Tick, Sub()
+                                            Dim dlg = System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().FirstOrDefault(Function(x) x.Text = "【导出】标题行")
+                                            If dlg Is Nothing Then Return
+                                            t.Stop()
+                                            dlg.DialogResult = System.Windows.Forms.DialogResult.No
+                                        End Sub
+                     t.Start()
+                     F.CallPriv("LvBizOut_BizHandler", "export_cells", Nothing)
+                     Return Nothing
+                 End Function)
+            Assert.Contains("已导出 2 行", Status())
+            Assert.Equal("I1,a,I2,", String.Join(",", CType(wb.Worksheets(1).Range("C2:D3").Value2, Object(,)).Cast(Of Object)()))
         Finally
             wb.Close(False)
         End Try

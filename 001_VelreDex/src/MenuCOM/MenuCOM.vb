@@ -2517,13 +2517,8 @@ Namespace MenuCOM
                 For i As Integer = 0 To _rows.Count - 1
                     If selSet.Contains(i) Then sel.Add(_rows(i)) Else rest.Add(_rows(i))
                 Next
-                If toTop Then
-                    sel.AddRange(rest)
-                Else
-                    rest.AddRange(sel)
-                    sel = rest
-                End If
-                ReplaceRows(sel) : SyncCount(True) : SelectByRefs(sel)
+                ' Only the moved rows (sel) stay selected afterwards; the new order is built apart.
+                ReplaceRows(If(toTop, sel.Concat(rest), rest.Concat(sel)).ToList()) : SyncCount(True) : SelectByRefs(sel)
                 Return If(toTop, "已移动至首行 ", "已移动至尾行 ") & idxs.Count.ToString() & " 行（当前选中 " & SafeSelCount().ToString() & " 行）"
             End Function
             ''' <summary>上移(dir_&lt;0)/下移(dir_&gt;0) 选中行各 1 位；相邻为未选中行才互换，选中块内部相对顺序不变</summary>

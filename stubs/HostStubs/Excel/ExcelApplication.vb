@@ -1,7 +1,10 @@
-' Stand-in for the Excel host program (COM ProgId "Excel.Application"): the object-model members the library calls late-bound, with workbooks held in memory.
+' Stand-in for the Excel host program (COM ProgId "Excel.Application"): the object-model members the library calls late-bound, with workbooks held in memory
+' and read from / written to .xlsx files by Workbooks.Open and Save/SaveAs.
 Imports System.Globalization
 Imports System.Runtime.InteropServices
 Imports System.Text.RegularExpressions
+Imports Ox = DocumentFormat.OpenXml
+Imports Xl = DocumentFormat.OpenXml.Spreadsheet
 
 Namespace HostStubs.Excel
 
@@ -22,6 +25,18 @@ Namespace HostStubs.Excel
         Friend Shared BookCounter As Integer
 
         Public Shared ReadOnly Property Running As New Application()
+
+        ''' <summary>As Excel opens the files named on its command line, the stand-in opens at start the workbooks named in
+        ''' EXCEL_WORKBOOKS (paths separated as in PATH); one it cannot open is reported and skipped, as Excel does.</summary>
+        Shared Sub New()
+            For Each f In If(Environment.GetEnvironmentVariable("EXCEL_WORKBOOKS"), "").Split({IO.Path.PathSeparator}, StringSplitOptions.RemoveEmptyEntries)
+                Try
+                    Call New Workbooks().Open(f)
+                Catch ex As Exception
+                    Console.Error.WriteLine("Excel: " & ex.Message)
+                End Try
+            Next
+        End Sub
 
         Public ReadOnly Property Name As String = "Microsoft Excel"
         Public ReadOnly Property Version As String = "16.0"
@@ -285,8 +300,8 @@ Namespace HostStubs.Excel
         End Function
 
         ''' <summary>
-        ''' Workbooks live in memory only: a path that names an open workbook (by full name or file name)
-        ''' activates it; any other path fails as Excel does for a file it cannot open.
+        ''' A path that names an open workbook (by full name or file name) activates it; else the .xlsx file is read
+        ''' into a new workbook that becomes the active one; a missing file fails as in Excel.
         ''' </summary>
         Public Function Open(Filename As String, Optional UpdateLinks As Object = Nothing, Optional [ReadOnly] As Object = Nothing,
                              Optional Format As Object = Nothing, Optional Password As Object = Nothing) As Workbook
@@ -301,7 +316,12 @@ Namespace HostStubs.Excel
                 Next
             End SyncLock
             If Not IO.File.Exists(Filename) Then Throw New COMException("找不到文件 " & Filename)
-            Throw New COMException("无法打开文件（内存工作簿宿主不读取磁盘文件）: " & Filename)
+            Dim wb = Workbook.ReadFile(IO.Path.GetFullPath(Filename))
+            SyncLock Application.Lock
+                Application.Books.Add(wb)
+                Application.ActiveBook = wb
+            End SyncLock
+            Return wb
         End Function
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
@@ -376,17 +396,100 @@ Namespace HostStubs.Excel
             End SyncLock
         End Sub
 
+        ''' <summary>Writes the workbook to its file (a workbook never saved has none yet).</summary>
         Public Sub Save()
+            If _path <> "" Then WriteFile()
         End Sub
 
-        ''' <summary>Renames the in-memory workbook after the file name (no file is written).</summary>
+        ''' <summary>Renames the workbook after the file name (relative to the current folder) and writes it there as .xlsx.</summary>
         Public Sub SaveAs(Optional Filename As Object = Nothing, Optional FileFormat As Object = Nothing, Optional Password As Object = Nothing,
                           Optional WriteResPassword As Object = Nothing, Optional ReadOnlyRecommended As Object = Nothing, Optional CreateBackup As Object = Nothing)
             If Filename Is Nothing OrElse TypeOf Filename Is Reflection.Missing Then Return
-            Dim f As String = CStr(Filename).Replace("\"c, "/"c)
+            Dim f As String = IO.Path.GetFullPath(CStr(Filename).Replace("\"c, "/"c))
             _name = IO.Path.GetFileName(f)
-            _path = If(IO.Path.GetDirectoryName(f), "")
+            _path = IO.Path.GetDirectoryName(f)
+            WriteFile()
         End Sub
+
+        ''' <summary>Reads an .xlsx file into a new workbook: its sheets, cell values, active sheet and the selection on it.
+        ''' The file format is left to the DocumentFormat.OpenXml package.</summary>
+        Friend Shared Function ReadFile(fullPath As String) As Workbook
+            Dim wb As New Workbook(IO.Path.GetFileName(fullPath)) With {._path = IO.Path.GetDirectoryName(fullPath)}
+            Using doc = Ox.Packaging.SpreadsheetDocument.Open(fullPath, False)
+                Dim wbPart = doc.WorkbookPart
+                Dim strings As New List(Of String)
+                If wbPart.SharedStringTablePart IsNot Nothing Then strings.AddRange(wbPart.SharedStringTablePart.SharedStringTable.Elements(Of Xl.SharedStringItem)().Select(Function(i) i.InnerText))
+                Dim parts As New List(Of Ox.Packaging.WorksheetPart)
+                For Each sh In wbPart.Workbook.Sheets.Elements(Of Xl.Sheet)()
+                    Dim ws = wb.AddSheet(sh.Name.Value, Nothing, Nothing)
+                    Dim part = CType(wbPart.GetPartById(sh.Id.Value), Ox.Packaging.WorksheetPart)
+                    parts.Add(part)
+                    For Each c In part.Worksheet.Descendants(Of Xl.Cell)()
+                        If c.CellValue Is Nothing AndAlso c.InlineString Is Nothing Then Continue For
+                        Dim a = Worksheet.ParsePart(c.CellReference.Value)
+                        Dim text = If(c.CellValue Is Nothing, "", c.CellValue.Text)
+                        Dim v As Object
+                        Select Case If(c.DataType Is Nothing, "n", c.DataType.InnerText)
+                            Case "s" : v = strings(CInt(text))
+                            Case "inlineStr" : v = c.InlineString.InnerText
+                            Case "b" : v = text = "1"
+                            Case "n" : v = Double.Parse(text, CultureInfo.InvariantCulture)
+                            Case Else : v = text
+                        End Select
+                        ws.EnsureCell(a.R1, a.C1).Value = v
+                    Next
+                Next
+                Dim view = If(wbPart.Workbook.BookViews Is Nothing, Nothing, wbPart.Workbook.BookViews.GetFirstChild(Of Xl.WorkbookView)())
+                Dim tab = If(view Is Nothing OrElse view.ActiveTab Is Nothing, 0, CInt(view.ActiveTab.Value))
+                wb.ActiveWs = wb.SheetList(Math.Min(tab, wb.SheetList.Count - 1))
+                Dim sel = parts(wb.SheetList.IndexOf(wb.ActiveWs)).Worksheet.Descendants(Of Xl.Selection)().LastOrDefault()
+                If sel IsNot Nothing AndAlso sel.SequenceOfReferences IsNot Nothing Then
+                    Application.SelectionRange = wb.ActiveWs.Range(sel.SequenceOfReferences.InnerText.Replace(" ", ","))
+                    Application.ActiveCellRange = If(sel.ActiveCell Is Nothing, Application.SelectionRange.Cells(1, 1), wb.ActiveWs.Range(sel.ActiveCell.Value))
+                End If
+            End Using
+            Return wb
+        End Function
+
+        ''' <summary>Writes the workbook to FullName as .xlsx: its sheets, cell values, active sheet and the selection on it.
+        ''' The file format is left to the DocumentFormat.OpenXml package.</summary>
+        Private Sub WriteFile()
+            Using doc = Ox.Packaging.SpreadsheetDocument.Create(FullName, Ox.SpreadsheetDocumentType.Workbook)
+                Dim wbPart = doc.AddWorkbookPart()
+                Dim sheets As New Xl.Sheets()
+                wbPart.Workbook = New Xl.Workbook(New Xl.BookViews(New Xl.WorkbookView() With {.ActiveTab = CUInt(SheetList.IndexOf(ActiveSheet))}), sheets)
+                For i = 0 To SheetList.Count - 1
+                    Dim ws = SheetList(i)
+                    Dim data As New Xl.SheetData()
+                    For Each g In ws.CellMap.Where(Function(kv) kv.Value.Value IsNot Nothing).GroupBy(Function(kv) Worksheet.KeyRow(kv.Key)).OrderBy(Function(x) x.Key)
+                        Dim row As New Xl.Row() With {.RowIndex = CUInt(g.Key)}
+                        For Each kv In g.OrderBy(Function(x) x.Key)
+                            row.Append(NewCell(Worksheet.ColLetter(Worksheet.KeyCol(kv.Key)) & g.Key, kv.Value.Value))
+                        Next
+                        data.Append(row)
+                    Next
+                    Dim sv As New Xl.SheetView() With {.WorkbookViewId = 0UI, .TabSelected = ws Is ActiveSheet}
+                    Dim sel = Application.SelectionRange
+                    If sel IsNot Nothing AndAlso sel.Sheet Is ws Then
+                        Dim act = If(Application.ActiveCellRange IsNot Nothing AndAlso Application.ActiveCellRange.Sheet Is ws, Application.ActiveCellRange, sel.Cells(1, 1))
+                        sv.Append(New Xl.Selection() With {.ActiveCell = act.Address(False, False), .SequenceOfReferences = New Ox.ListValue(Of Ox.StringValue) With {.InnerText = sel.Address(False, False).Replace(",", " ")}})
+                    End If
+                    Dim part = wbPart.AddNewPart(Of Ox.Packaging.WorksheetPart)()
+                    part.Worksheet = New Xl.Worksheet(New Xl.SheetViews(sv), data)
+                    sheets.Append(New Xl.Sheet() With {.Name = ws.Name, .SheetId = CUInt(i + 1), .Id = wbPart.GetIdOfPart(part)})
+                Next
+            End Using
+        End Sub
+
+        ''' <summary>A cell of the file: numbers, dates (as serial numbers) and booleans as such, anything else as text.</summary>
+        Private Shared Function NewCell(ref As String, v As Object) As Xl.Cell
+            If TypeOf v Is Boolean Then Return New Xl.Cell(New Xl.CellValue(If(CBool(v), "1", "0"))) With {.CellReference = ref, .DataType = Xl.CellValues.Boolean}
+            If TypeOf v Is Date Then v = CDate(v).ToOADate()
+            If TypeOf v Is Double OrElse TypeOf v Is Single OrElse TypeOf v Is Decimal OrElse TypeOf v Is Integer OrElse TypeOf v Is Long OrElse TypeOf v Is Short OrElse TypeOf v Is Byte Then
+                Return New Xl.Cell(New Xl.CellValue(Convert.ToDouble(v).ToString("R", CultureInfo.InvariantCulture))) With {.CellReference = ref}
+            End If
+            Return New Xl.Cell(New Xl.InlineString(New Xl.Text(CStr(v)) With {.Space = Ox.SpaceProcessingModeValues.Preserve})) With {.CellReference = ref, .DataType = Xl.CellValues.InlineString}
+        End Function
 
         Public Sub Close(Optional SaveChanges As Object = Nothing, Optional Filename As Object = Nothing)
             SyncLock Application.Lock

@@ -106,9 +106,12 @@ Namespace HostStubs.Excel
             End Get
         End Property
 
+        ' Rows, Columns, Areas, Value and Address take their optional arguments as a parameter array: IDispatch lets a caller
+        ' leave optional arguments out, and so do the program's Type.InvokeMember calls, which bind only to a parameter array.
         ''' <summary>Rows of the first area; Rows(i) is its i-th row, Rows("2:4") rows 2 to 4 of it.</summary>
-        Public ReadOnly Property Rows(Optional index As Object = Nothing) As Range
+        Public ReadOnly Property Rows(ParamArray args As Object()) As Range
             Get
+                Dim index = If(args Is Nothing OrElse args.Length = 0, Nothing, args(0))
                 If Not Given(index) Then Return New Range(Sheet, AreaList, 1)
                 If TypeOf index Is String AndAlso CStr(index).Contains(":") Then
                     Dim p = CStr(index).Split(":"c)
@@ -120,8 +123,9 @@ Namespace HostStubs.Excel
         End Property
 
         ''' <summary>Columns of the first area; Columns(i) / Columns("B") / Columns("B:D") relative to it.</summary>
-        Public ReadOnly Property Columns(Optional index As Object = Nothing) As Range
+        Public ReadOnly Property Columns(ParamArray args As Object()) As Range
             Get
+                Dim index = If(args Is Nothing OrElse args.Length = 0, Nothing, args(0))
                 If Not Given(index) Then Return New Range(Sheet, AreaList, 2)
                 If TypeOf index Is String Then
                     Dim p = CStr(index).Replace("$", "").Split(":"c)
@@ -147,8 +151,9 @@ Namespace HostStubs.Excel
             End Get
         End Property
 
-        Public ReadOnly Property Areas(Optional index As Object = Nothing) As Object
+        Public ReadOnly Property Areas(ParamArray args As Object()) As Object
             Get
+                Dim index = If(args Is Nothing OrElse args.Length = 0, Nothing, args(0))
                 Dim c As New Areas(Me)
                 If Not Given(index) Then Return c
                 Return c.Item(CInt(index))
@@ -332,7 +337,7 @@ Namespace HostStubs.Excel
             Next
         End Sub
 
-        Public Property Value(Optional RangeValueDataType As Object = Nothing) As Object
+        Public Property Value(ParamArray RangeValueDataType As Object()) As Object
             Get
                 Return ReadArea(False)
             End Get
@@ -940,9 +945,10 @@ Namespace HostStubs.Excel
         End Function
 
         ''' <summary>Address(RowAbsolute, ColumnAbsolute, ReferenceStyle (1 = A1), External, RelativeTo): "$A$1", "A1:C3", "$A:$A", "[Book1]Sheet1!$A$1".</summary>
-        Public ReadOnly Property Address(Optional RowAbsolute As Object = Nothing, Optional ColumnAbsolute As Object = Nothing, Optional ReferenceStyle As Object = Nothing,
-                                         Optional External As Object = Nothing, Optional RelativeTo As Object = Nothing) As String
+        Public ReadOnly Property Address(ParamArray args As Object()) As String
             Get
+                Dim arg = Function(i As Integer) If(args IsNot Nothing AndAlso i < args.Length, args(i), Nothing)
+                Dim RowAbsolute = arg(0), ColumnAbsolute = arg(1), External = arg(3)
                 Dim ra = Not Given(RowAbsolute) OrElse CBool(RowAbsolute)
                 Dim ca = Not Given(ColumnAbsolute) OrElse CBool(ColumnAbsolute)
                 Dim rs = If(ra, "$", ""), cs = If(ca, "$", "")
