@@ -107,7 +107,7 @@ Namespace HostStubs.Excel
         End Property
 
         ' Rows, Columns, Areas, Value and Address take their optional arguments as a parameter array: IDispatch lets a caller
-        ' leave optional arguments out, and so do the program's Type.InvokeMember calls, which bind only to a parameter array.
+        ' leave them out, as the program's Type.InvokeMember calls do, and InvokeMember binds such a call only to a parameter array.
         ''' <summary>Rows of the first area; Rows(i) is its i-th row, Rows("2:4") rows 2 to 4 of it.</summary>
         Public ReadOnly Property Rows(ParamArray args As Object()) As Range
             Get
