@@ -418,6 +418,58 @@ Namespace SWWebView2
         ReadOnly Property LastListFingerprint As String
         Sub ShowWindowNoActivate()
         Function IsForegroundWindow() As Boolean
+        ' Members of the controller pieces SWWebView2Controller.6/.7/.8.vb, added at the end.
+        Function ReadTableRowCount(xpath As String) As Integer
+        Function ReadCellText(tableXpath As String, rowIndex As Integer, colIndex As Integer) As String
+        Function GetColumnName(tableXpath As String, colIndex As Integer) As String
+        Function GetColumnNames(tableXpath As String, includeHeader As Boolean, colIndex As Integer) As ListCOM.ListCOM
+        Function readSelector(xpath As String, iframeUrl As String, shadowRootId As Integer, childIndex As Integer, parentIndex As Integer, fullText As String, waitMs As Integer, newXpath As String) As String
+        Function JsonToComMap(script As String) As DictionaryCOM.DictionaryCOM
+        Function JsonToComMapList(script As String, Optional args As Object = Nothing, Optional returnsJson As Boolean = True) As Object
+        Function getSessionStorageComMapList() As Object
+        Function getLocalStorageComMapList() As Object
+        Function FetchByXHR(url As String, Optional method As String = "", Optional data As String = "", Optional referer As String = "", Optional kwargs As Object = Nothing, Optional expectResponseType As String = "html", Optional waitTime As Integer = Nothing) As String
+        Function scroll(elementXpath As String, smoothy As Boolean, leftX As Integer, topY As Integer) As Boolean
+        Function executeTopJS(script As String) As String
+        Function executeTopScript(script As String) As String
+        Function getLauchFormId(id As String, pass As String, msg As String, needLoginQuery As Boolean, Optional waitDialogIncludeXpath As String = "") As Boolean
+        Function getCssSelector(xpath As String) As String
+        Function readElementValueDefaultSelector(readyEl As String, iframeUrl As String, shadowRootId As Integer, childIndex As Integer, parentIndex As Integer, fullText As String, waitMs As Integer, newXpath As String) As String
+        Function assignEleBySerialize(comMapSerialized As Object, triggerEvent As Boolean) As Integer
+        Function getContainerTextListCOM(filterDuplicated As Boolean, Optional containerCss As String = "") As ListCOM.ListCOM
+        Function SetProperty(propName As String, value As Object) As Boolean
+        Function GetProperty(propName As String) As Object
+        Sub ShowForm()
+        Sub HideForm()
+        Sub CloseForm()
+        Sub SetForegroundWindow()
+        Sub CloseFormAsync()
+        Function NavigateAsync(url As String, delayMS As Single, ResourceTimeoutMS As Integer) As Boolean
+        Function ReloadAsync([New] As Boolean) As Boolean
+        Function GetHtmlAsync(path As String, mode As String) As String
+        Function GetDefaultSelectorAll(wildcard As String, tagname As String, pos As Integer, using_find As Integer, using_nv As Integer, selvalue As String, ispattern As Integer, filter As String) As IJSWebElementCollection
+        Function GetDefaultSelectorByName(nametext As String) As IJSWebElement
+        Function FindByTextAndParentFirst(parentXPath As String, text As String, Optional tagName As String = "button") As IJSWebElement
+        Function Click(webElement As IJSWebElement, Optional restoreCursor As Boolean = False, Optional checkIdle As Boolean = True) As IJSWebElement
+        Function DoubleClick(webElement As IJSWebElement) As Boolean
+        Function RightClick(webElement As IJSWebElement) As Boolean
+        Function MouseOver(webElement As IJSWebElement) As Boolean
+        Function SendKeys(webElement As IJSWebElement, text As String, Optional clearFirst As Boolean = False) As IJSWebElement
+        Function GetRect(webElement As IJSWebElement) As IDictionary
+        Function GetText(webElement As IJSWebElement) As String
+        Function GetHtml(webElement As IJSWebElement) As String
+        Function GetValue(webElement As IJSWebElement) As String
+        Function GetAttribute(webElement As IJSWebElement, attr As String) As String
+        Function SetAttribute(webElement As IJSWebElement, attributeName As String, attributeValue As String) As Boolean
+        Function IsVisible(webElement As IJSWebElement) As Boolean
+        Function IsEnabled(webElement As IJSWebElement) As Boolean
+        Function IsChecked(webElement As IJSWebElement) As Boolean
+        Function GetSelectedText(webElement As IJSWebElement) As String
+        Function ActivateElement(webElement As IJSWebElement) As IJSWebElement
+        Function SetFileInputFile(webElement As IJSWebElement, filePath As String, Optional timeoutMs As Integer = 0) As Boolean
+        Function SelectOption(webElement As IJSWebElement, selectBy As String, selectValue As String) As Boolean
+        Function SetChecked(webElement As IJSWebElement) As Boolean
+        Function SetUnChecked(webElement As IJSWebElement) As Boolean
 
     End Interface
 

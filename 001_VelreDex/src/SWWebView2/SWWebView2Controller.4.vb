@@ -479,7 +479,7 @@ Partial Public Class SWWebView2Controller
     End Function
 
     Private Function SafeInvoke(Of T)(ByVal func As Func(Of SWWebView2Core, T),
-                                  ByVal defaultValue As T,
+                                  Optional ByVal defaultValue As T = Nothing,
                                   Optional timeoutMs As Integer = 180000) As T
         Dim f = If(_form, _defaultForm)
         If f Is Nothing OrElse f.IsDisposed Then

@@ -32,7 +32,7 @@ Partial Public Class SWWebView2Controller
     ''' defaultValue as the result and put the reason in _lastError. _lastError is never cleared on
     ''' success.
     ''' </summary>
-    Friend Function SafeInvokeOnForm(Of T)(ByVal func As Func(Of SWWebView2Form, T), ByVal defaultValue As T) As T
+    Friend Function SafeInvokeOnForm(Of T)(ByVal func As Func(Of SWWebView2Form, T), Optional ByVal defaultValue As T = Nothing) As T
         Dim targetForm As SWWebView2Form = If(_form, _defaultForm)
         If targetForm Is Nothing OrElse targetForm.IsDisposed Then
             _lastError = "未初始化或已释放"
@@ -202,12 +202,6 @@ Partial Public Class SWWebView2Controller
 
 #Region "下载与浏览器设置"
 
-    Public Function SetDownloadPath(ByVal path As String) As Boolean Implements ISWWebView2Controller.SetDownloadPath
-        ' False is the fallback handed to SafeInvoke. The 180000 ms timeout matches the limit in
-        ' SafeInvokeOnForm.
-        Return SafeInvoke(Of Boolean)(Function(core) core.SetDownloadPath(path), False, 180000)
-    End Function
-
     ''' <summary>设置 PDF 打开行为</summary>
     Public Function SetPdfBehavior(ByVal mode As Integer) As Boolean Implements ISWWebView2Controller.SetPdfBehavior
         Return SafeInvoke(Of Boolean)(Function(core) core.SetPdfBehavior(mode), False, 180000)
@@ -221,14 +215,6 @@ Partial Public Class SWWebView2Controller
     ''' <summary>获取浏览器设置</summary>
     Public Function GetBrowserSetting(ByVal settingName As String) As Object Implements ISWWebView2Controller.GetBrowserSetting
         Return SafeInvoke(Of Object)(Function(core) core.GetBrowserSetting(settingName), Nothing, 180000)
-    End Function
-
-    ''' <summary>获取窗体所有控件信息</summary>
-    Public Function GetFormControlsInfo(Optional ByVal includeWebView2 As Boolean = True) As Object Implements ISWWebView2Controller.GetFormControlsInfo
-        ' Only this member checks EnsureForm first. When the browser is not ready yet, it returns
-        ' Nothing with the more specific readiness message in _lastError.
-        If Not EnsureForm() Then Return Nothing
-        Return SafeInvoke(Of Object)(Function(core) core.GetFormControlsInfo(includeWebView2), Nothing, 180000)
     End Function
 
 #End Region

@@ -17,47 +17,6 @@ Imports iTextSharp.text
 Namespace SWWebView2
     Partial Public Class SWWebView2Controller
         Implements ISWWebView2Controller
-#Region "COM可见公共方法——当前表单ID"
-        ''' <summary>
-        ''' 获取当前表单（div.yi-dialog）的 ID
-        ''' 查找逻辑：
-        '''   1. 优先用 xpath 定位 div.yi-dialog 元素
-        '''   2. 取该元素的 ID，若有 ID 则直接返回
-        '''   3. 若 div 本身无 ID，则在该 div 内查找 form 元素，返回其 ID
-        ''' </summary>
-        ''' <param name="xpath">定位 div.yi-dialog 的 XPath，为空时使用默认路径</param>
-        ''' <param name="formXpath">xpath 失效时的备用 div.yi-dialog XPath</param>
-        ''' <param name="maxRetry">最大重试次数，默认 3</param>
-        ''' <returns>form 元素的 ID（取自 div.yi-dialog 内嵌的 form），未找到时返回空字符串</returns>
-        Public Function CurrentFormId(
-            xpath As String,
-            formXpath As String,
-            maxRetry As Integer
-        ) As String Implements ISWWebView2Controller.CurrentFormId
-            ' Every COM method runs its work inside SafeInvoke, which passes the browser object b
-            ' to the lambda.
-            Return SafeInvoke(Function(b) b.CurrentFormId(xpath, formXpath, maxRetry))
-        End Function
-
-#End Region
-#Region "COM可见公共方法——当前表格ID"
-        ''' <summary>
-        ''' 获取当前表格（table.dataGridView）的 ID
-        ''' </summary>
-        ''' <param name="xpath">定位 table.dataGridView 的 XPath，为空时使用默认路径</param>
-        ''' <param name="htmlXpath">xpath 失效时的备用 XPath</param>
-        ''' <param name="maxRetry">最大重试次数，默认 3</param>
-        ''' <returns>成功返回表格的 ID，失败返回空字符串</returns>
-        Public Function CurrentTableId(
-            xpath As String,
-            htmlXpath As String,
-            maxRetry As Integer
-        ) As String Implements ISWWebView2Controller.CurrentTableId
-            Return SafeInvoke(Function(b) b.CurrentTableId(xpath, htmlXpath, maxRetry))
-
-        End Function
-
-#End Region
 #Region "COM可见公共方法——读取当前表格行数"
         ''' <summary>
         ''' 不依赖 ID，直接通过 DOM 实时统计当前页表体（tbody）内的行数
@@ -130,7 +89,7 @@ Namespace SWWebView2
         ''' <param name="includeHeader">是否包含表头列名</param>
         ''' <param name="colIndex">列索引（从 0 开始）</param>
         ''' <returns>文本列表，失败返回 null</returns>
-        Public Function GetColumnNames(tableXpath As String, includeHeader As Boolean, colIndex As Integer) As ListCOM Implements ISWWebView2Controller.GetColumnNames
+        Public Function GetColumnNames(tableXpath As String, includeHeader As Boolean, colIndex As Integer) As ListCOM.ListCOM Implements ISWWebView2Controller.GetColumnNames
             Return SafeInvoke(Function(b)
                                   ' A missing table yields the string '[]', which converts to an
                                   ' empty list.
@@ -146,52 +105,6 @@ Namespace SWWebView2
                                   ' 返回ListCOM 所以需要转换
                                   Return b.JsonToListCOM(sv)
                               End Function)
-        End Function
-#End Region
-#Region "COM可见公共方法——获取Cookie"
-        ''' <summary>
-        ''' 根据名称获取 Cookie 值
-        ''' 使用 CDP Network.getCookies 查询
-        ''' </summary>
-        ''' <param name="name">Cookie 名称</param>
-        ''' <returns>Cookie 值，未找到返回空字符串</returns>
-        Function GetCookie(name As String) As String Implements ISWWebView2Controller.GetCookie
-            Return SafeInvoke(Function(b) b.GetCookie(name))
-        End Function
-
-        ''' <summary>
-        ''' 设置 Cookie
-        ''' </summary>
-        ''' <param name="name">Cookie 名称</param>
-        ''' <param name="value">Cookie 值</param>
-        ''' <param name="domain">域名（可选，默认使用当前域名）</param>
-        ''' <param name="path">路径（可选，默认 /）</param>
-        ''' <param name="expires">过期时间（可选，默认 0 表示会话级 Cookie）</param>
-        ''' <returns>成功返回 True，失败返回 False</returns>
-        Function SetCookie(name As String, value As String, domain As String, path As String, expires As Double) As Boolean Implements ISWWebView2Controller.SetCookie
-            Return SafeInvoke(Function(b) b.SetCookie(name, value, domain, path, expires))
-        End Function
-
-        ''' <summary>
-        ''' 删除指定名称的 Cookie（也可删所有）
-        ''' </summary>
-        ''' <param name="name">要删除的 Cookie 名称，为空则删除所有</param>
-        ''' <param name="domain">限定域名（可选）</param>
-        ''' <param name="path">限定路径（可选）</param>
-        ''' <returns>成功返回 True，失败返回 False</returns>
-        Function DeleteCookie(name As String, domain As String, path As String) As Boolean Implements ISWWebView2Controller.DeleteCookie
-            Return SafeInvoke(Function(b) b.DeleteCookie(name, domain, path))
-        End Function
-#End Region
-#Region "COM可见公共方法——获取截图，返回base64编码"
-        ''' <summary>
-        ''' 截取 WebView2 页面，并根据 filepath 尾缀将截图保存为图片、PDF 或 MHTML 文件。
-        ''' filepath 为空时增加到base64编码字符串（截图）、整页 HTML、单文件（PDF 或 MHTML）。
-        ''' </summary>
-        ''' <param name="filepath">目标文件的绝对路径。为空字符串时增加到base64编码字符串（截图）、整页 HTML字符串、单文件（PDF 或 MHTML）</param>
-        ''' <returns>执行结果字符串</returns>
-        Function GetScreenshot(filepath As String) As String Implements ISWWebView2Controller.GetScreenshot
-            Return SafeInvoke(Function(b) b.GetScreenshot(filepath))
         End Function
 #End Region
 #Region "表单操作——获取可下拉选项内容的控件值"
@@ -221,53 +134,13 @@ Namespace SWWebView2
             Return SafeInvoke(Function(b) b.GetSel(xpath, iframeUrl, shadowRootId, childIndex, parentIndex, fullText, waitMs, newXpath))
         End Function
 #End Region
-#Region "COM可见公共方法——获取字段selector"
-        ''' <summary>
-        ''' 获取字段selector
-        ''' </summary>
-        ''' <param name="ready">ready评分元素selector</param>
-        ''' <param name="iframeUrl">iframe URL</param>
-        ''' <param name="shadowRootId">日期时间选择控件id</param>
-        ''' <param name="childIndex">子级筛选 [1,5]（0=不筛选）</param>
-        ''' <param name="parentIndex">父级筛选 [1,5]（0=不筛选）</param>
-        ''' <param name="fullText">完整文本匹配关键词</param>
-        ''' <param name="waitMs">最长等待时间(毫秒内，0=不等待)</param>
-        ''' <param name="newXpath">行内新 xpath（格式：xpath/new_xpath_content[n...]，可指定局部位置筛选，0=不指定，可用）</param>
-        ''' <returns>成功返回selector，失败返回空</returns>
-        Public Function getDefaultSelector(ready As String, iframeURl As String, shadowRootId As Integer, childIndex As Integer, parentIndex As Integer, fullText As String, waitMs As Integer, newXpath As String) As String Implements ISWWebView2Controller.getDefaultSelector
-            Return SafeInvoke(Function(b) b.GetDefaultSelector(ready, iframeURl, shadowRootId, childIndex, parentIndex, fullText, waitMs, newXpath))
-        End Function
-#End Region
-#Region "COM可见公共方法——获取字段名对应xpath在表格中的列序号"
-        ''' <summary>
-        ''' 获取字段名对应xpath在表格中的列序号
-        ''' </summary>
-        ''' <param name="fieldXpath">字段 XPath</param>
-        ''' <param name="tableXpath">表格 XPath</param>
-        ''' <returns>列序号</returns>
-        Public Function getColumnIndex(fieldXpath As String, tableXpath As String) As Integer Implements ISWWebView2Controller.getColumnIndex
-            Return SafeInvoke(Function(b) b.GetColumnIndex(fieldXpath, tableXpath))
-        End Function
-#End Region
-#Region "COM可见公共方法——清理文本"
-        ''' <summary>
-        ''' 清理文本内容
-        ''' </summary>
-        ''' <param name="rawText">原始文本</param>
-        ''' <param name="clearType">清理类型</param>
-        ''' <param name="customClearStrList">自定义字符串/正则表达式，英文逗号分隔，双杠号分隔正则表达式</param>
-        ''' <returns>成功返回清除后文本，失败返回空(可查询历史错误）</returns>
-        Public Function cleanText(rawText As String, clearType As Integer, customClearStrList As String) As String Implements ISWWebView2Controller.cleanText
-            Return SafeInvoke(Function(b) b.CleanText(rawText, clearType, customClearStrList))
-        End Function
-#End Region
 #Region "COM可见公共方法——JSON解析为ComMap"
         ''' <summary>
         ''' 将 JSON 解析为 COM 可见的 ComMap（DictionaryCOM）对象。
         ''' </summary>
         ''' <param name="script">要解析的 JSON 内容</param>
         ''' <returns>解析后的 ComMap 对象</returns>
-        Public Function JsonToComMap(script As String) As DictionaryCOM Implements ISWWebView2Controller.JsonToComMap
+        Public Function JsonToComMap(script As String) As DictionaryCOM.DictionaryCOM Implements ISWWebView2Controller.JsonToComMap
             Return SafeInvoke(Function(b) b.JsonParseToVba(script))
         End Function
 #End Region
@@ -284,20 +157,6 @@ Namespace SWWebView2
             ' JSON array back.
             Return (SafeInvoke(Function(b) b.ExecuteScriptToDicListCOM(script, args, returnsJson)))
 
-        End Function
-#End Region
-#Region "COM可见公共方法——CDP调用"
-        ''' <summary>
-        ''' 调用 Chrome DevTools Protocol（CDP）命令。
-        ''' 通过底层的 WebView2/Chrome 内核发送 CDP 命令，实现浏览器级别的控制，
-        ''' 如Browser.setDownloadBehavior设置下载选项
-        ''' 例如设置下载行为：callCdp("Browser.setDownloadBehavior", jsonToString({"downloadPath":"c:/test","behavior": "allow"}))
-        ''' </summary>
-        ''' <param name="commandName">CDP 命令名称，例如 "Browser.setDownloadBehavior"</param>
-        ''' <param name="commandParams">CDP 命令参数，JSON 格式字符串</param>
-        ''' <returns>CDP 命令执行结果，JSON 格式字符串； 失败返回空</returns>
-        Function callCdp(commandName As String, commandParams As String) As String Implements ISWWebView2Controller.callCdp
-            Return SafeInvoke(Function(b) b.CallCdp(commandName, commandParams))
         End Function
 #End Region
 #Region "COM可见公共方法——执行JS并返回当前页面DOM的SessionStorage，返回ComMap list"
@@ -329,33 +188,6 @@ Namespace SWWebView2
                               End Function)
         End Function
 #End Region
-#Region "COM可见公共方法——HTTP请求"
-        ''' <summary>
-        ''' 在浏览器环境中发起 HTTP 请求
-        ''' 优先使用 fetch，失败后尝试 XHR，再失败改用隐藏表单提交
-        ''' </summary>
-        ''' <param name="httpUrl">请求 URL</param>
-        ''' <param name="method">请求方法：GET / POST / PUT / DELETE / PATCH 等，默认 GET</param>
-        ''' <param name="headers">请求头，JSON 字符串格式，如：{"Content-Type":"application/json","Authorization":"Bearer xxx"}，可为空</param>
-        ''' <param name="referer">Referer URL，模拟从哪个页面跳转，可为空</param>
-        ''' <param name="body">请求体（JSON / form-data），GET 时忽略，可为空</param>
-        ''' <param name="expectResponseType">期望的响应类型：0=自动判断（成功用JSON，失败用HTML），1-16=指定类型（见ResponseDataType枚举），默认16(html)</param>
-        ''' <param name="nest">是否嵌套请求（最多一层），默认 false</param>
-        ''' <returns>响应 ComMap，包含 success(Boolean) 和 request(请求状态CDP-Code)、responseData(响应数据) 三个键</returns>
-        Public Function httpRequest(httpUrl As String, method As String, headers As String, referer As String, body As Object, expectResponseType As Integer, nest As Boolean) As Object Implements ISWWebView2Controller.httpRequest
-            Return SafeInvoke(Function(b) b.HttpRequest(httpUrl, method, headers, referer, body, expectResponseType, nest))
-        End Function
-#End Region
-#Region "COM可见公共方法——HTTP GET 请求"
-        Public Function httpGet(getUrl As String, waitMs As Integer) As String Implements ISWWebView2Controller.httpGet
-            Return SafeInvoke(Function(b) b.HttpGet(getUrl, waitMs))
-        End Function
-#End Region
-#Region "COM可见公共方法——HTTP POST 请求"
-        Public Function httpPost(postUrl As String, referer As String, body As String, waitMs As Integer) As String Implements ISWWebView2Controller.httpPost
-            Return SafeInvoke(Function(b) b.HttpPost(postUrl, referer, body, waitMs))
-        End Function
-#End Region
 #Region "新增COM可见公共方法——纯 XHR 异步获取资源"
         ''' <summary>
         ''' 纯 XHR 方式获取资源。
@@ -372,102 +204,6 @@ Namespace SWWebView2
             ' waitTime is declared with a default of Nothing, which for an Integer in Visual Basic
             ' is 0.
             Return SafeInvoke(Function(b) b.FetchByXHR(url, method, data, kwargs, expectResponseType, waitTime))
-        End Function
-#End Region
-#Region "COM可见公共方法——异步获取内容"
-        Public Function fastDownload(url As String, expectResponseType As String, waitMs As Integer, isDownload As Boolean) As String Implements ISWWebView2Controller.fastDownload
-            Return SafeInvoke(Function(b) b.FastDownload(url, expectResponseType, waitMs, isDownload))
-        End Function
-#End Region
-#Region "COM可见公共方法——单一窗口查询与嵌入页操作"
-        ''' <summary>
-        ''' 通过 XHR 查询报关单列表
-        ''' </summary>
-        Public Function queryDecListByXHR(url As String, data As String, referer As String) As DictionaryCOM Implements ISWWebView2Controller.queryDecListByXHR
-            Return SafeInvoke(Function(b) b.QueryDecListByXHR(url, data, referer))
-        End Function
-
-        ''' <summary>
-        ''' 获取查询列表
-        ''' </summary>
-        Public Function swGetQueryList(url As String, data As String, waitMs As Integer, nest As Boolean) As DictionaryCOM Implements ISWWebView2Controller.swGetQueryList
-            Return SafeInvoke(Function(b) b.swGetQueryList(url, data, waitMs, nest))
-        End Function
-
-        ''' <summary>
-        ''' 检查嵌入页是否就绪
-        ''' </summary>
-        Public Function swEmbedReadyCheck(waitMs As Integer) As String Implements ISWWebView2Controller.swEmbedReadyCheck
-            Return SafeInvoke(Function(b) b.SwEmbedReadyCheck(waitMs))
-        End Function
-
-        ''' <summary>
-        ''' 导出单票报关单
-        ''' </summary>
-        Public Function swEmbedExportSingleDeclaration(decId As String, waitMs As Integer) As DictionaryCOM Implements ISWWebView2Controller.swEmbedExportSingleDeclaration
-            Return SafeInvoke(Function(b) b.swEmbedExportSingleDeclaration(decId, waitMs))
-        End Function
-
-        ''' <summary>
-        ''' 进入报关单详情
-        ''' </summary>
-        Public Function swEmbedEnterDetail(decId As String, waitMs As Integer) As Boolean Implements ISWWebView2Controller.swEmbedEnterDetail
-            Return SafeInvoke(Function(b) b.swEmbedEnterDetail(decId, waitMs))
-        End Function
-
-        ''' <summary>
-        ''' 执行报关单查询
-        ''' </summary>
-        Public Function swEmbedDecQueryExecute(condition1 As String, condition2 As String, condition3 As String, condition4 As String, condition5 As String, condition6 As String, condition7 As String, flag As Boolean) As String Implements ISWWebView2Controller.swEmbedDecQueryExecute
-            Return SafeInvoke(Function(b) b.swEmbedDecQueryExecute(condition1, condition2, condition3, condition4, condition5, condition6, condition7, flag))
-        End Function
-
-        ''' <summary>
-        ''' 清理嵌入页顶栏
-        ''' </summary>
-        Public Function swEmbedTopbarCleanup(keyword As String) As Integer Implements ISWWebView2Controller.swEmbedTopbarCleanup
-            Return SafeInvoke(Function(b) b.swEmbedTopbarCleanup(keyword))
-        End Function
-#End Region
-#Region "COM可见公共方法——异步获取内容并保存到文件"
-        ''' <summary>
-        ''' 批量异步获取资源
-        ''' </summary>
-        ''' <param name="urlDict">URL字典，键为任务ID，值为目标URL</param>
-        ''' <param name="profile">Profile配置字典，可选，包含method,data,referer,kwargs,expectResponseType,waitTime，都有默认值</param>
-        ''' <param name="waitMs">总超时毫秒数，达到后中断所有任务，默认0=等待至所有任务完成</param>
-        ''' <param name="limit">并发限制，默认0=有多少任务并发多少</param>
-        ''' <returns>结果ComMap：SUCCESSFUL=成功列表，FAILED=失败列表</returns>
-        Public Function FastDownloadBatch(urlDict As Object, profile As Object, waitMs As Integer, limit As Integer) As DictionaryCOM Implements ISWWebView2Controller.FastDownloadBatch
-            Return SafeInvoke(Function(b) b.FastDownloadBatch(urlDict, profile, waitMs, limit))
-        End Function
-
-        Public Function downloadFileByHttp(url As String, filepath As String, method As String, headers As Object, data As Object) As Boolean Implements ISWWebView2Controller.downloadFileByHttp
-            Return SafeInvoke(Function(b) b.DownloadFileByHttp(url, filepath, method, headers, data))
-        End Function
-#End Region
-#Region "COM可见公共方法——下载PDF 并合并"
-        ''' <summary>
-        ''' 下载多个pdf
-        ''' </summary>
-        ''' <param name="urls">包含多个URL的列表</param>
-        ''' <param name="folder">存储目的文件夹</param>
-        ''' <param name="filename">文件名</param>
-        ''' <param name="openFile">是否打开，默认True</param>
-        ''' <param name="merge">是否合并，默认False</param>
-        ''' <param name="removeFiles">是否下载后删除，默认对merge为True时为True</param>
-        ''' <returns>是否成功</returns>
-        Function downloadAndMergePdfs(urls As Object, folder As String, filename As String, openFile As Object, merge As Object, removeFiles As Object) As Boolean Implements ISWWebView2Controller.downloadAndMergePdfs
-            Return SafeInvoke(Function(b) b.DownloadAndMergePdfs(urls, folder, filename, openFile, merge, removeFiles))
-        End Function
-
-        Public Function downloadViaBrowser(url As String, destinationPath As String, openFile As Object, waitForSuccess As Object, consecFilePart As Object, method As String) As Boolean Implements ISWWebView2Controller.downloadViaBrowser
-            Return SafeInvoke(Function(b) b.DownloadViaBrowser(url, destinationPath, openFile, waitForSuccess, consecFilePart, method))
-        End Function
-#End Region
-#Region "COM可见公共方法——设置浏览器视图大小"
-        Function setViewportSize(width As Integer, height As Integer) As Boolean Implements ISWWebView2Controller.setViewportSize
-            Return SafeInvoke(Function(b) b.SetViewportSize(width, height))
         End Function
 #End Region
 #Region "COM可见公共方法——滚动浏览器"
@@ -506,71 +242,6 @@ Namespace SWWebView2
         End Function
 
 #End Region
-#Region "COM可见公共方法—延时"
-        ''' <summary>
-        ''' 定时器延时，毫秒级
-        ''' </summary>
-        ''' <param name="ms">要睡眠的时长，单位毫秒</param>
-        ''' <returns>固定返回 True</returns>
-        Public Function sleepWithDoEvents(ms As Integer) As Boolean Implements ISWWebView2Controller.sleepWithDoEvents
-            ' The result of SafeInvoke is discarded, so True comes back whether or not the sleep
-            ' ran.
-            SafeInvoke(Sub(b) b.SleepWithDoEvents(ms))
-            Return True
-        End Function
-        ''' <summary>
-        ''' 定时器延时，支持随机降低被快速识别的风险，单位毫秒
-        ''' </summary>
-        ''' <param name="minMs"> 延时区间的下限，单位毫秒</param>
-        ''' <param name="maxMs">延时区间的上限，单位毫秒</param>
-        ''' <returns>固定返回 True</returns>
-        Public Function sleepRandomWithDoEvents(minMs As Integer, maxMs As Integer) As Boolean Implements ISWWebView2Controller.sleepRandomWithDoEvents
-            ' The bounds are passed through unchecked, and True is returned regardless of the
-            ' outcome.
-            SafeInvoke(Sub(b) b.SleepRandomWithDoEvents(minMs, maxMs))
-            Return True
-        End Function
-#End Region
-#Region "COM可见公共方法——定时器核心方法"
-        ''' <summary>
-        ''' 启动指定名称的定时器
-        ''' 如果已存在则重新开始
-        ''' </summary>
-        ''' <param name="timerName">定时器名称</param>
-        ''' <returns>成功返回 True，失败返回 False</returns>
-        Public Function timerStart(timerName As String) As Boolean Implements ISWWebView2Controller.timerStart
-            Return SafeInvoke(Function(b) b.TimerStart(timerName))
-        End Function
-
-        ''' <summary>
-        ''' 停止指定名称的定时器
-        ''' </summary>
-        ''' <param name="timerName">定时器名称</param>
-        ''' <returns>成功返回 True（即使定时器本就不存在也返回 True）</returns>
-        Public Function timerStop(timerName As String) As Boolean Implements ISWWebView2Controller.timerStop
-            Return SafeInvoke(Function(b) b.TimerStop(timerName))
-        End Function
-
-        ''' <summary>
-        ''' 获取指定名称定时器的已运行毫秒数
-        ''' 不存在或未启动返回 0.0
-        ''' </summary>
-        ''' <param name="timerName">定时器名称</param>
-        ''' <returns>毫秒数（Double）</returns>
-        Public Function timerElapsedMs(timerName As String) As Double Implements ISWWebView2Controller.timerElapsedMs
-            Return SafeInvoke(Function(b) b.TimerElapsedMs(timerName))
-        End Function
-
-        ''' <summary>
-        ''' 获取指定名称定时器的已运行秒数
-        ''' 不存在或未启动返回 0.0
-        ''' </summary>
-        ''' <param name="timerName">定时器名称</param>
-        ''' <returns>秒数（Double）</returns>
-        Public Function timerElapsedSeconds(timerName As String) As Double Implements ISWWebView2Controller.timerElapsedSeconds
-            Return SafeInvoke(Function(b) b.TimerElapsedSeconds(timerName))
-        End Function
-#End Region
 #Region "COM可见公共方法——执行顶层js"
         Function executeTopJS(script As String) As String Implements ISWWebView2Controller.executeTopJS
             Return SafeInvoke(Function(b) b.ExecuteTopJS(script))
@@ -583,29 +254,16 @@ Namespace SWWebView2
             Return SafeInvoke(Function(b) b.ExecuteTopJS(script))
         End Function
 #End Region
-#Region "COM可见公共方法——自动登陆，使用sw的id和pass登陆"
-        ''' <summary>
-        ''' 界面执行自动登陆
-        ''' </summary>
-        ''' <param name="url">界面URL</param>
-        ''' <param name="pageType">网页类型</param>
-        ''' <param name="timeoutSec">超时秒数</param>
-        ''' <returns>是否成功</returns>
-        Function AutoLogin(url As String, pageType As String, timeoutSec As Integer) As Boolean Implements ISWWebView2Controller.AutoLogin
-            ' A null or empty url falls back to b.Url, so the login runs against the page already
-            ' open.
-            Return SafeInvoke(Function(b) b.AutoLogin(If(String.IsNullOrEmpty(url), b.Url, url), pageType, timeoutSec))
-        End Function
-#End Region
 #Region "基于sw的id和pass实现SW登陆，登陆到表单DOM"
         Function getLauchFormId(id As String, pass As String, msg As String, needLoginQuery As Boolean, Optional waitDialogIncludeXpath As String = "") As Boolean Implements ISWWebView2Controller.getLauchFormId
 
-            ' This goes through SafeInvokeOnForm because RunSwLoginChain belongs to
-            ' SWWebView2Form, not to the browser object. The 60 is fixed here rather than taken
-            ' from the caller. True is returned once RunSwLoginChain returns, without looking at
-            ' its outcome.
+            ' This goes through SafeInvokeOnForm because the login chain (SwLoginChainStartEmbed)
+            ' belongs to SWWebView2Form, not to the browser object. It logs in on the current page;
+            ' its 60 s limit is fixed in the chain rather than taken from the caller, and
+            ' needLoginQuery opens the query entry of the sidebar afterwards. True is returned once
+            ' the chain has started, without looking at its outcome.
             Return SafeInvokeOnForm(Function(f As SWWebView2Form)
-                                        f.RunSwLoginChain(id, pass, 60, needLoginQuery, waitDialogIncludeXpath)
+                                        f.SwLoginChainStartEmbed("", pass, needLoginQuery, "报关数据查询")
                                         Return True
                                     End Function)
         End Function
@@ -704,7 +362,7 @@ Namespace SWWebView2
         ''' </summary>
         ''' <param name="filterDuplicated">是否过滤重复文本（包含/相同），默认 0=关闭 1=开启</param>
         ''' <returns>文本 ComList（空数组表示未找到）</returns>
-        Function getContainerTextListCOM(filterDuplicated As Boolean, Optional containerCss As String = "") As ListCOM Implements ISWWebView2Controller.getContainerTextListCOM
+        Function getContainerTextListCOM(filterDuplicated As Boolean, Optional containerCss As String = "") As ListCOM.ListCOM Implements ISWWebView2Controller.getContainerTextListCOM
             Return SafeInvoke(Function(b)
                                   Dim flag As String = If(filterDuplicated, "1", "0")
 
@@ -730,19 +388,6 @@ Namespace SWWebView2
                               End Function)
         End Function
 #End Region
-#Region "COM可见公共方法——等待裸xpath列表中所有元素同时出现"
-        ''' <summary>
-        ''' 轮询等待裸xpath列表中的所有元素同时出现在 DOM 中。
-        ''' </summary>
-        ''' <param name="waitTime">最长等待毫秒数</param>
-        ''' <param name="iframeUrl">需要等待的 iframeUrl写法见接口文档</param>
-        ''' <param name="xpath">要等待的裸xpath列表</param>
-        ''' <returns>是否在超时前全部出现</returns>
-        Public Function waitListReady(waitTime As Integer, iframeUrl As String, xpath As String, shadowRootId As Single, innerXpath As String) As Boolean Implements ISWWebView2Controller.waitListReady
-            Return SafeInvoke(Function(b) b.WaitListReady(waitTime, iframeUrl, xpath, shadowRootId, innerXpath))
-        End Function
-#End Region
-
 #Region "下载相关"
         ''' <summary>
         ''' 设置下载文件的保存路径

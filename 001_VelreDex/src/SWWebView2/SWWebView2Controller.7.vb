@@ -14,7 +14,7 @@ Namespace SWWebView2
         ''' learn the outcome only from _lastResult or _lastError.
         ''' </summary>
         Private Sub PDFBehavior(ByVal bhv As Integer)
-            RunOnWebView(Of Boolean)(Function(core As SWWebView2Core)
+            SafeInvoke(Of Boolean)(Function(core As SWWebView2Core)
                                          Try
                                              ' 获取下载目录
                                              Dim downloadPath As String = core.Core.Profile.DefaultDownloadFolderPath
@@ -95,7 +95,7 @@ Namespace SWWebView2
         ''' <param name="value">属性值</param>
         ''' <returns>是否成功设置</returns>
         Public Function SetProperty(ByVal propName As String, ByVal value As Object) As Boolean Implements ISWWebView2Controller.SetProperty
-            Return RunOnWebView(Of Boolean)(Function(core)
+            Return SafeInvoke(Of Boolean)(Function(core)
                                                 Try
                                                     ' Null or empty names are rejected before Trim is
                                                     ' called. A name made only of spaces passes this
@@ -196,7 +196,7 @@ Namespace SWWebView2
             ' Nothing is returned for an empty name, an unsupported name and a failure alike. Only
             ' the last two set _lastError, so an empty name leaves any earlier error text in
             ' place.
-            Return RunOnWebView(Of Object)(Function(core)
+            Return SafeInvoke(Of Object)(Function(core)
                                                Try
                                                    If String.IsNullOrEmpty(propName) Then
                                                        Return Nothing
@@ -267,7 +267,7 @@ Namespace SWWebView2
         ''' <param name="includeAll">是否包含WebView2控件及其子控件，默认True</param>
         ''' <returns>控件信息列表，窗体不存在返回Nothing</returns>
         Public Function GetFormControlsInfo(Optional ByVal includeAll As Boolean = True) As Object Implements ISWWebView2Controller.GetFormControlsInfo
-            Return RunOnWebView(Of Object)(Function(core)
+            Return SafeInvoke(Of Object)(Function(core)
                                                Dim info As New ListCOM.ListCOM()
                                                ' The explicitly assigned form takes precedence over
                                                ' the default form.
@@ -370,7 +370,7 @@ Namespace SWWebView2
             ' The form is resolved on the calling thread before marshaling. Any exception inside
             ' Show is swallowed, so the caller gets no signal.
             Dim f As SWWebView2Form = If(_form, _defaultForm)
-            InvokeOnUI(Sub()
+            SafeInvokeSub(Sub(core)
                            Try
                                f.Show()
                            Catch
@@ -383,7 +383,7 @@ Namespace SWWebView2
         ''' <para>使用Hide()隐藏窗体但不销毁；可用 ShowForm 重新显示</para>
         ''' </summary>
         Public Sub HideForm() Implements ISWWebView2Controller.HideForm
-            InvokeOnUI(Sub()
+            SafeInvokeSub(Sub(core)
                            Try
                                Dim f As SWWebView2Form = If(_form, _defaultForm)
                                ' Hide keeps the form and its browser alive for a later ShowForm.
@@ -400,7 +400,7 @@ Namespace SWWebView2
         ''' 关闭窗体
         ''' </summary>
         Public Sub CloseForm() Implements ISWWebView2Controller.CloseForm
-            InvokeOnUI(Sub()
+            SafeInvokeSub(Sub(core)
                            Try
                                Dim f As SWWebView2Form = If(_form, _defaultForm)
                                ' Every exception from closing is swallowed.
@@ -410,32 +410,9 @@ Namespace SWWebView2
                        End Sub)
         End Sub
 
-        ''' <summary>
-        ''' 执行JS并返回结果
-        ''' </summary>
-        ''' <param name="js">JS表达式</param>
-        ''' <returns>执行结果字符串</returns>
-        Public Function ExecuteJS(ByVal js As String) As String Implements ISWWebView2Controller.ExecuteJS
-            Return RunOnWebView(Of String)(Function(core) core.ExecuteJS(js))
-        End Function
-
         Public Sub SetForegroundWindow() Implements ISWWebView2Controller.SetForegroundWindow
-            InvokeOnUI(Sub()
-                           Dim f As SWWebView2Form = If(_form, _defaultForm)
-                           ' Handle is read inside the UI callback because reading it can create
-                           ' the window, which must happen on the thread that owns the form.
-                           Program.SetForegroundWindow(f.Handle)
-                       End Sub)
-        End Sub
-
-        ''' <summary>
-        ''' 按名称配置自动登陆：内部调用
-        ''' 传入的脚本只包含点击事件设置，这是由于自动登录必须需要传入点赞事件，
-        ''' 而提交数据层是否点击或者输入文本都是可以重复的，会因为PORTAL设计的自动登陆特性，最终效果是无论怎样构造文本
-        ''' 都会导致PORTAL解析token登陆操作时候失败，因此可以自动登录后，再加载登陆现场并且更换点赞流程来辅助自动登录
-        ''' </summary>
-        Public Sub AutoLogin(ByVal script As String, ByVal TokenName As String, ByVal delay As Integer) Implements ISWWebView2Controller.AutoLogin
-            RunOnWebView(Sub(core) core.AutoLogin(script, TokenName, delay))
+            ' BringToFront reveals the window and raises it above the others on the form's thread.
+            BringToFront()
         End Sub
 
         ''' <summary>
@@ -445,7 +422,7 @@ Namespace SWWebView2
             ' This does the same work as CloseForm but resolves the form before switching to the
             ' UI thread.
             Dim f As SWWebView2Form = If(_form, _defaultForm)
-            InvokeOnUI(Sub()
+            SafeInvokeSub(Sub(core)
                            Try
                                f.CloseForm()
                            Catch
@@ -464,7 +441,7 @@ Namespace SWWebView2
         ''' <param name="ResourceTimeoutMS">等待文件资源加载超时毫秒数，为计算总超时的因子</param>
         ''' <returns>传入的URL为空字符串返回False，是完整的URL格式返回True，其他默认返回False</returns>
         Public Function NavigateAsync(ByVal url As String, ByVal delayMS As Single, ByVal ResourceTimeoutMS As Integer) As Boolean Implements ISWWebView2Controller.NavigateAsync
-            Return RunOnWebView(Of Boolean)(Function(core) core.Navigate(url, delayMS, ResourceTimeoutMS, ""))
+            Return SafeInvoke(Of Boolean)(Function(core) core.Navigate(url, delayMS, ResourceTimeoutMS, ""))
         End Function
 
         ''' <summary>
@@ -475,7 +452,7 @@ Namespace SWWebView2
         ''' <param name="New">设置导航的加载方式状态</param>
         ''' <returns>重置失败返回 False，包括控件关闭，发生错误，未知错误返回 True</returns>
         Public Function ReloadAsync(ByVal [New] As Boolean) As Boolean Implements ISWWebView2Controller.ReloadAsync
-            Return RunOnWebView(Of Boolean)(Function(core) core.Reload([New]))
+            Return SafeInvoke(Of Boolean)(Function(core) core.Reload([New]))
         End Function
 
         ''' <summary>
@@ -485,7 +462,7 @@ Namespace SWWebView2
         ''' <param name="mode">保存模式</param>
         ''' <returns>保存的文件路径</returns>
         Public Function GetHtmlAsync(ByVal path As String, ByVal mode As String) As String Implements ISWWebView2Controller.GetHtmlAsync
-            Return RunOnWebView(Function(core)
+            Return SafeInvoke(Function(core)
                                     Dim html As String = core.GetHtml()
                                     ' The default file name has one-second resolution, using the
                                     ' pattern yyyyMMdd_HHmmss. Two saves within the same second
@@ -499,9 +476,9 @@ Namespace SWWebView2
                                     If mode = "mhtml" Then
                                         ' WriteAllText replaces any existing file. Encoding.UTF8
                                         ' writes a byte-order mark at the start.
-                                        File.WriteAllText(path, html, Text.Encoding.UTF8)
+                                        File.WriteAllText(path, html, System.Text.Encoding.UTF8)
                                     Else
-                                        File.WriteAllText(path, html, Text.Encoding.UTF8)
+                                        File.WriteAllText(path, html, System.Text.Encoding.UTF8)
                                     End If
                                     ' The returned path is the generated temp path whenever the
                                     ' caller passed none.
@@ -509,29 +486,8 @@ Namespace SWWebView2
                                 End Function)
         End Function
 
-        Public Function SwitchToFrame(ByVal newtab As Boolean, ByVal name As String, ByVal url As String) As Boolean Implements ISWWebView2Controller.SwitchToFrame
-            Return RunOnWebView(Of Boolean)(Function(core) core.SwitchToFrame(newtab, name, url))
-        End Function
-
-        Public Function SwitchToWindow(ByVal windowname As String, ByVal delayMS As Single, ByVal ResourceTimeoutMS As Integer, ByVal title As String, ByVal url As String) As Boolean Implements ISWWebView2Controller.SwitchToWindow
-            Return RunOnWebView(Of Boolean)(Function(core) core.SwitchToWindow(windowname, delayMS, ResourceTimeoutMS, title, url))
-        End Function
-
-        Public Function GetDefaultSelector(ByVal wildcard As String, ByVal tagname As String, ByVal pos As Integer, ByVal using_find As Integer, ByVal using_nv As Integer, ByVal selvalue As String, ByVal ispattern As Integer, ByVal filter As String) As IJSWebElement Implements ISWWebView2Controller.GetDefaultSelector
-            Return RunOnWebView(Of IJSWebElement)(Function(core)
-                                                      Dim selector As String = core.GetDefaultSelector(
-                                wildcard, tagname, pos, using_find, using_nv, selvalue, ispattern, filter)
-                                                      ' An empty selector yields Nothing, so COM callers
-                                                      ' can test the result with Is Nothing.
-                                                      If String.IsNullOrEmpty(selector) Then Return Nothing
-                                                      ' The wrapper holds the selector text and this
-                                                      ' controller, not a resolved node.
-                                                      Return New SWWebElementJSWrapper(Me, selector)
-                                                  End Function)
-        End Function
-
         Public Function GetDefaultSelectorAll(ByVal wildcard As String, ByVal tagname As String, ByVal pos As Integer, ByVal using_find As Integer, ByVal using_nv As Integer, ByVal selvalue As String, ByVal ispattern As Integer, ByVal filter As String) As IJSWebElementCollection Implements ISWWebView2Controller.GetDefaultSelectorAll
-            Return RunOnWebView(Of IJSWebElementCollection)(Function(core)
+            Return SafeInvoke(Of IJSWebElementCollection)(Function(core)
                                                                 Dim selector As String = core.GetDefaultSelector(
                                     wildcard, tagname, pos, using_find, using_nv, selvalue, ispattern, filter)
                                                                 Dim webElement As New SWWebElementJSWrapper(Me, selector)
@@ -541,7 +497,7 @@ Namespace SWWebView2
         End Function
 
         Public Function GetDefaultSelectorByName(ByVal nametext As String) As IJSWebElement Implements ISWWebView2Controller.GetDefaultSelectorByName
-            Return RunOnWebView(Of IJSWebElement)(Function(core)
+            Return SafeInvoke(Of IJSWebElement)(Function(core)
                                                       ' The name is escaped before it goes into the
                                                       ' single-quoted attribute selector. For example,
                                                       ' user gives [name='user'].

@@ -19,7 +19,7 @@ Namespace SWWebView2
 
         ''' <summary>通过 XPath 获取第一个匹配的 IJSWebElement</summary>
         Public Function FindXPathFirst(xpath As String) As IJSWebElement
-            Return Invoke(Function(core As SWWebView2Core) As IJSWebElement
+            Return SafeInvoke(Function(core As SWWebView2Core) As IJSWebElement
                               ' Converts the first XPath match into a CSS-style path. It walks up
                               ' at most 8 element ancestors and stops early at the first one with
                               ' an id, which becomes the path root. ':nth-of-type(n)' is added
@@ -38,7 +38,7 @@ Namespace SWWebView2
 
         ''' <summary>通过链接文本查找第一个 a 元素</summary>
         Public Function FindByLinkText(text As String) As IJSWebElement
-            Return Invoke(Function(core As SWWebView2Core) As IJSWebElement
+            Return SafeInvoke(Function(core As SWWebView2Core) As IJSWebElement
                               ' This builds the same selector as FindByPartialLinkText. The page
                               ' is not queried here, so a link that does not exist is not
                               ' reported.
@@ -50,7 +50,7 @@ Namespace SWWebView2
 
         ''' <summary>通过部分链接文本查找第一个 a 元素</summary>
         Public Function FindByPartialLinkText(text As String) As IJSWebElement
-            Return Invoke(Function(core As SWWebView2Core) As IJSWebElement
+            Return SafeInvoke(Function(core As SWWebView2Core) As IJSWebElement
                               Dim selector = $"a:contains('{EscapeJS(text)}'):first"
                               Return New SWWebElementJSWrapper(Me, selector)
                           End Function)
@@ -58,7 +58,7 @@ Namespace SWWebView2
 
         ''' <summary>按搜索条件查找第一个匹配元素，找不到时返回 Nothing</summary>
         Public Function FindBySearchFirst(search As String, scope As String, isElementTextOrAttr As Integer, append As String) As IJSWebElement
-            Return Invoke(Function(core As SWWebView2Core) As IJSWebElement
+            Return SafeInvoke(Function(core As SWWebView2Core) As IJSWebElement
                               ' This differs from FindBySearch only in the seventh argument. An
                               ' empty selector means no match and gives Nothing.
                               Dim selector = core.GetDefaultSelector(search, scope, isElementTextOrAttr, 1, 2, "", 24, append)
@@ -72,7 +72,7 @@ Namespace SWWebView2
 
         ''' <summary>按搜索条件生成选择器并返回对应元素</summary>
         Public Function FindBySearch(search As String, scope As String, isElementTextOrAttr As Integer, append As String) As IJSWebElement
-            Return Invoke(Function(core As SWWebView2Core) As IJSWebElement
+            Return SafeInvoke(Function(core As SWWebView2Core) As IJSWebElement
                               ' There is no empty check here, so the wrapper may hold an empty
                               ' selector.
                               Dim selector = core.GetDefaultSelector(search, scope, isElementTextOrAttr, 1, 2, "", 0, append)
@@ -82,17 +82,12 @@ Namespace SWWebView2
 
         ''' <summary>按搜索条件查找所有匹配元素</summary>
         Public Function FindBySearchAll(search As String, scope As String, isElementTextOrAttr As Integer, searchType As Integer, matchType As Integer, append As String) As IJSWebElementCollection
-            Return Invoke(Function(core As SWWebView2Core) As IJSWebElementCollection
+            Return SafeInvoke(Function(core As SWWebView2Core) As IJSWebElementCollection
                               Dim selector = core.GetDefaultSelector(search, scope, isElementTextOrAttr, searchType, matchType, "", 11, append)
                               ' The empty child selector makes FindAll use the generated selector
                               ' itself.
                               Return New SWWebElementJSWrapper(Me, selector).FindAll("")
                           End Function)
-        End Function
-
-        ''' <summary>通过选择器获取所有匹配元素</summary>
-        Public Function QuerySelectorAll(selector As String) As Object
-            Return Invoke(Function(core As SWWebView2Core) core.QuerySelectorAll(selector))
         End Function
 
         ''' <summary>通过文本和父元素获取匹配文本的元素
@@ -103,7 +98,7 @@ Namespace SWWebView2
             ' A blank tagName falls back to "button", and the tag is lowercased. This is computed
             ' before Invoke.
             Dim tag = If(String.IsNullOrWhiteSpace(tagName), "button", tagName.ToLower())
-            Return Invoke(Function(core As SWWebView2Core) As IJSWebElement
+            Return SafeInvoke(Function(core As SWWebView2Core) As IJSWebElement
                               ' parentXPath is inserted unescaped as the ancestor part of a
                               ' descendant selector. It must therefore be a selector string, not
                               ' XPath. Only text is escaped.
@@ -124,7 +119,7 @@ Namespace SWWebView2
             ' Read before Invoke. A Nothing element passes Nothing to NormalizeSelector instead of
             ' throwing.
             Dim rawSelector As String = webElement?.Selector
-            Return Invoke(Function(core As SWWebView2Core) As IJSWebElement
+            Return SafeInvoke(Function(core As SWWebView2Core) As IJSWebElement
                               Dim selector As String = NormalizeSelector(rawSelector)
                               ' mousedown and mouseup are dispatched before click so that press
                               ' and release handlers run as they would for a real click. focus
@@ -140,7 +135,7 @@ Namespace SWWebView2
         ''' <summary>双击元素（通过 IJSWebElement）</summary>
         Public Function DoubleClick(webElement As IJSWebElement) As Boolean Implements ISWWebView2Controller.DoubleClick
             Dim selector As String = NormalizeSelector(webElement?.Selector)
-            Return Invoke(Function(core As SWWebView2Core)
+            Return SafeInvoke(Function(core As SWWebView2Core)
                               Dim res = core.ExecuteJS($"(function(){{ var el={GetElementJs(selector)}; if(!el) return false; el.dispatchEvent(new MouseEvent('dblclick',{{bubbles:true}})); return true; }})()")
                               ' Anything other than "true", including a missing element, gives
                               ' False. The same holds for the other Boolean actions.
@@ -151,7 +146,7 @@ Namespace SWWebView2
         ''' <summary>右键单击（通过 IJSWebElement），触发 contextmenu 事件（无法获取光标位置，触发常规事件）</summary>
         Public Function RightClick(webElement As IJSWebElement) As Boolean Implements ISWWebView2Controller.RightClick
             Dim selector As String = NormalizeSelector(webElement?.Selector)
-            Return Invoke(Function(core As SWWebView2Core)
+            Return SafeInvoke(Function(core As SWWebView2Core)
                               Dim res = core.ExecuteJS($"(function(){{ var el={GetElementJs(selector)}; if(!el) return false; el.dispatchEvent(new MouseEvent('contextmenu',{{bubbles:true}})); return true; }})()")
                               Return res = "true"
                           End Function)
@@ -160,7 +155,7 @@ Namespace SWWebView2
         ''' <summary>鼠标悬停（通过 IJSWebElement），触发 mouseenter/mouseover 事件（无法获取光标位置，触发常规事件）</summary>
         Public Function MouseOver(webElement As IJSWebElement) As Boolean Implements ISWWebView2Controller.MouseOver
             Dim selector As String = NormalizeSelector(webElement?.Selector)
-            Return Invoke(Function(core As SWWebView2Core)
+            Return SafeInvoke(Function(core As SWWebView2Core)
                               Dim res = core.ExecuteJS($"(function(){{ var el={GetElementJs(selector)}; if(!el) return false; el.dispatchEvent(new MouseEvent('mouseenter',{{bubbles:true}})); el.dispatchEvent(new MouseEvent('mouseover',{{bubbles:true}})); return true; }})()")
                               Return res = "true"
                           End Function)
@@ -178,7 +173,7 @@ Namespace SWWebView2
 
         Public Function SendKeys(webElement As IJSWebElement, text As String, Optional clearFirst As Boolean = False) As IJSWebElement Implements ISWWebView2Controller.SendKeys
             Dim rawSelector As String = webElement?.Selector
-            Return Invoke(Function(core As SWWebView2Core) As IJSWebElement
+            Return SafeInvoke(Function(core As SWWebView2Core) As IJSWebElement
                               Dim selector As String = NormalizeSelector(rawSelector)
                               If clearFirst Then
                                   core.ExecuteJS($"(function(){{ var el={GetElementJs(selector)}; if(el){{ el.value=''; el.dispatchEvent(new Event('change',{{bubbles:true}})); el.dispatchEvent(new Event('input',{{bubbles:true}})); }} }})()")
@@ -226,7 +221,7 @@ Namespace SWWebView2
             ' A Nothing element throws here, before any script runs. The same holds for the other
             ' property getters below.
             Dim selector As String = webElement.Selector
-            Dim skipError = Invoke(Function(core As SWWebView2Core)
+            Dim skipError = SafeInvoke(Function(core As SWWebView2Core)
                                        ' A missing element gives zeros rather than Nothing. The
                                        ' keys are x, y, w and h, relative to the viewport, so
                                        ' scrolling changes them. Example: an element 10px from the
@@ -240,13 +235,13 @@ Namespace SWWebView2
         ''' <summary>获取元素文本（通过 IJSWebElement）</summary>
         Public Function GetText(webElement As IJSWebElement) As String Implements ISWWebView2Controller.GetText
             Dim selector As String = webElement.Selector
-            Return Invoke(Function(core As SWWebView2Core) core.GetElementText(selector))
+            Return SafeInvoke(Function(core As SWWebView2Core) core.GetElementText(selector))
         End Function
 
         ''' <summary>获取元素 HTML（通过 IJSWebElement）</summary>
         Public Function GetHtml(webElement As IJSWebElement) As String Implements ISWWebView2Controller.GetHtml
             Dim selector As String = webElement.Selector
-            Return Invoke(Function(core As SWWebView2Core) core.GetElementHtml(selector))
+            Return SafeInvoke(Function(core As SWWebView2Core) core.GetElementHtml(selector))
         End Function
 
         ''' <summary>获取元素的值（用于输入框、下拉菜单等）
@@ -256,19 +251,19 @@ Namespace SWWebView2
         Public Function GetValue(webElement As IJSWebElement) As String Implements ISWWebView2Controller.GetValue
             Dim selector As String = webElement.Selector
             ' A missing element gives an empty string, the same as an empty value.
-            Return Invoke(Function(core As SWWebView2Core) core.ExecuteJS($"(function(){{ var el={GetElementJs(selector)}; return el?el.value:''; }})()"))
+            Return SafeInvoke(Function(core As SWWebView2Core) core.ExecuteJS($"(function(){{ var el={GetElementJs(selector)}; return el?el.value:''; }})()"))
         End Function
 
         ''' <summary>获取元素属性（通过 IJSWebElement）</summary>
         Public Function GetAttribute(webElement As IJSWebElement, attr As String) As String Implements ISWWebView2Controller.GetAttribute
             Dim selector As String = webElement.Selector
-            Return Invoke(Function(core As SWWebView2Core) core.GetElementAttribute(selector, attr))
+            Return SafeInvoke(Function(core As SWWebView2Core) core.GetElementAttribute(selector, attr))
         End Function
 
         ''' <summary>设置元素属性（通过 IJSWebElement）</summary>
         Public Function SetAttribute(webElement As IJSWebElement, attributeName As String, attributeValue As String) As Boolean Implements ISWWebView2Controller.SetAttribute
             Dim selector As String = webElement.Selector
-            Return Invoke(Function(core As SWWebView2Core)
+            Return SafeInvoke(Function(core As SWWebView2Core)
                               Dim res = core.ExecuteJS($"(function(){{ var el={GetElementJs(selector)}; if(!el) return false; el.setAttribute('{EscapeJS(attributeName)}','{EscapeJS(attributeValue)}'); return true; }})()")
                               Return res = "true"
                           End Function)
@@ -277,7 +272,7 @@ Namespace SWWebView2
         ''' <summary>检查元素是否可见（通过 IJSWebElement）</summary>
         Public Function IsVisible(webElement As IJSWebElement) As Boolean Implements ISWWebView2Controller.IsVisible
             Dim selector As String = webElement.Selector
-            Return Invoke(Function(core As SWWebView2Core)
+            Return SafeInvoke(Function(core As SWWebView2Core)
                               ' Only the element's own computed style is tested. A zero-size or
                               ' off-screen element still counts as visible, and only opacity
                               ' exactly '0' counts as hidden.
@@ -289,7 +284,7 @@ Namespace SWWebView2
         ''' <summary>检查元素是否可用（通过 IJSWebElement）</summary>
         Public Function IsEnabled(webElement As IJSWebElement) As Boolean Implements ISWWebView2Controller.IsEnabled
             Dim selector As String = webElement.Selector
-            Return Invoke(Function(core As SWWebView2Core)
+            Return SafeInvoke(Function(core As SWWebView2Core)
                               ' A missing element gives False. An element with no disabled
                               ' property gives True, because !undefined is true.
                               Dim res = core.ExecuteJS($"(function(){{ var el={GetElementJs(selector)}; return el?!el.disabled:false; }})()")
@@ -300,7 +295,7 @@ Namespace SWWebView2
         ''' <summary>检查复选框是否已勾选（通过 IJSWebElement）</summary>
         Public Function IsChecked(webElement As IJSWebElement) As Boolean Implements ISWWebView2Controller.IsChecked
             Dim selector As String = webElement.Selector
-            Return Invoke(Function(core As SWWebView2Core)
+            Return SafeInvoke(Function(core As SWWebView2Core)
                               ' A missing element, or one with no checked property, gives False.
                               Dim res = core.ExecuteJS($"(function(){{ var el={GetElementJs(selector)}; return el?el.checked:false; }})()")
                               Return res = "true"
@@ -315,7 +310,7 @@ Namespace SWWebView2
         ''' <summary>获取元素中的选中文本（通过 IJSWebElement）</summary>
         Public Function GetSelectedText(webElement As IJSWebElement) As String Implements ISWWebView2Controller.GetSelectedText
             Dim selector As String = webElement.Selector
-            Return Invoke(Function(core As SWWebView2Core) core.GetSelectedText(selector))
+            Return SafeInvoke(Function(core As SWWebView2Core) core.GetSelectedText(selector))
         End Function
 
 #End Region
@@ -330,7 +325,7 @@ Namespace SWWebView2
         Public Function ActivateElement(webElement As IJSWebElement) As IJSWebElement Implements ISWWebView2Controller.ActivateElement
             Dim selector As String = webElement?.Selector
             ' 返回 body 的包装对象
-            Return Invoke(Function(core As SWWebView2Core) As IJSWebElement
+            Return SafeInvoke(Function(core As SWWebView2Core) As IJSWebElement
                               Dim el = core.ActivateElement(selector)
                               If el Is Nothing Then
                                   Return Nothing
@@ -351,22 +346,7 @@ Namespace SWWebView2
 
         Public Function SetFileInputFile(webElement As IJSWebElement, filePath As String, Optional timeoutMs As Integer = 0) As Boolean Implements ISWWebView2Controller.SetFileInputFile
             Dim selector As String = webElement?.Selector
-            Return Invoke(Function(core As SWWebView2Core) core.SetFileInputFile(selector, filePath, timeoutMs))
-        End Function
-
-#End Region
-
-        ' ==================== ElementExists ====================
-#Region "Element Exists"
-
-        ''' <summary>检查元素是否存在</summary>
-        Public Function ElementExists(selector As String) As Boolean
-            Return Invoke(Function(core As SWWebView2Core) core.ElementExists(selector))
-        End Function
-
-        ''' <summary>检查元素内是否存在指定子元素</summary>
-        Public Function ElementExistsForEle(selector As String, childSelector As String) As Boolean
-            Return Invoke(Function(core As SWWebView2Core) core.ElementExistsForEle(selector, childSelector))
+            Return SafeInvoke(Function(core As SWWebView2Core) core.SetFileInputFile(selector, filePath, timeoutMs))
         End Function
 
 #End Region
@@ -379,7 +359,7 @@ Namespace SWWebView2
         ''' </summary>
         Public Function SelectOption(webElement As IJSWebElement, selectBy As String, selectValue As String) As Boolean Implements ISWWebView2Controller.SelectOption
             Dim selector As String = webElement?.Selector
-            Return Invoke(Function(core As SWWebView2Core)
+            Return SafeInvoke(Function(core As SWWebView2Core)
                               ' A missing element or a non-SELECT element returns false before any
                               ' change is made or any event fires.
                               Dim js As String = $"(function(){{ var sel={GetElementJs(selector)}; if(!sel||sel.tagName!=='SELECT') return false; "
@@ -417,7 +397,7 @@ Namespace SWWebView2
         ''' <summary>将复选框或单选框设为勾选</summary>
         Public Function SetChecked(webElement As IJSWebElement) As Boolean Implements ISWWebView2Controller.SetChecked
             Dim selector As String = webElement?.Selector
-            Return Invoke(Function(core As SWWebView2Core)
+            Return SafeInvoke(Function(core As SWWebView2Core)
                               ' Sets checked directly with no click event, and does not check the
                               ' element type. For a radio, the rest of the group is cleared by the
                               ' browser.
@@ -429,7 +409,7 @@ Namespace SWWebView2
         ''' <summary>取消复选框或单选框的勾选</summary>
         Public Function SetUnChecked(webElement As IJSWebElement) As Boolean Implements ISWWebView2Controller.SetUnChecked
             Dim selector As String = webElement?.Selector
-            Return Invoke(Function(core As SWWebView2Core)
+            Return SafeInvoke(Function(core As SWWebView2Core)
                               ' Unchecking a radio this way can leave its group with nothing
                               ' selected.
                               Dim res = core.ExecuteJS($"(function(){{ var el={GetElementJs(selector)}; if(!el) return false; el.checked=false; el.dispatchEvent(new Event('change',{{bubbles:true}})); return true; }})()")

@@ -125,6 +125,23 @@ Namespace Microsoft.Web.WebView2.Core
             End Get
         End Property
 
+        Private _settings As CoreWebView2Settings
+        Private _profile As CoreWebView2Profile
+
+        Public ReadOnly Property Settings As CoreWebView2Settings
+            Get
+                If _settings Is Nothing Then _settings = New CoreWebView2Settings(_ch)
+                Return _settings
+            End Get
+        End Property
+
+        Public ReadOnly Property Profile As CoreWebView2Profile
+            Get
+                If _profile Is Nothing Then _profile = New CoreWebView2Profile(_ch)
+                Return _profile
+            End Get
+        End Property
+
         Private Sub OnUi(a As Action)
             If _ui Is Nothing Then
                 a()
