@@ -121,6 +121,16 @@ Public Class EmbeddedBrowserTests
     End Sub
 
     <Fact>
+    Public Sub FindByXPathAndSetCheckbox()
+        Dim box = C.FindXPathFirst("//form[@id='f1']/input[@type='checkbox']")
+        Assert.True(C.SetUnChecked(box))
+        Assert.False(C.IsChecked(box))
+        Assert.True(C.SetChecked(box))
+        Assert.True(C.IsChecked(box))
+        Assert.Equal("true", C.ExecuteJS("document.querySelector('input[name=agree]').checked"))
+    End Sub
+
+    <Fact>
     Public Sub WorkInsideAnIframe()
         Assert.True(C.SwitchToFrame(False, "iframe[name]:not([style*=""display: none""])"), C.GetLastError())
         Try

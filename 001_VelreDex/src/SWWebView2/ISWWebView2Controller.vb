@@ -455,7 +455,7 @@ Namespace SWWebView2
         Function RightClick(webElement As IJSWebElement) As Boolean
         Function MouseOver(webElement As IJSWebElement) As Boolean
         Function SendKeys(webElement As IJSWebElement, text As String, Optional clearFirst As Boolean = False) As IJSWebElement
-        Function GetRect(webElement As IJSWebElement) As IDictionary
+        Function GetRect(webElement As IJSWebElement) As DictionaryCOM.DictionaryCOM
         Function GetText(webElement As IJSWebElement) As String
         Function GetHtml(webElement As IJSWebElement) As String
         Function GetValue(webElement As IJSWebElement) As String

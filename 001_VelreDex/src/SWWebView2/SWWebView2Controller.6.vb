@@ -141,7 +141,7 @@ Namespace SWWebView2
         ''' <param name="script">要解析的 JSON 内容</param>
         ''' <returns>解析后的 ComMap 对象</returns>
         Public Function JsonToComMap(script As String) As DictionaryCOM.DictionaryCOM Implements ISWWebView2Controller.JsonToComMap
-            Return SafeInvoke(Function(b) b.JsonParseToVba(script))
+            Return SafeInvoke(Function(b) b.JsonToDictionaryCOM(script))
         End Function
 #End Region
 #Region "COM可见公共方法——执行JS并返回ComMap list"

@@ -367,12 +367,13 @@ Namespace SWWebView2
         ''' 显示窗体
         ''' </summary>
         Public Sub ShowForm() Implements ISWWebView2Controller.ShowForm
-            ' The form is resolved on the calling thread before marshaling. Any exception inside
-            ' Show is swallowed, so the caller gets no signal.
+            ' The form is resolved on the calling thread before marshaling. RevealWindow also lifts
+            ' the hide-on-first-show of a form opened hidden, which a plain Show leaves hidden. Any
+            ' exception inside it is swallowed, so the caller gets no signal.
             Dim f As SWWebView2Form = If(_form, _defaultForm)
             SafeInvokeSub(Sub(core)
                            Try
-                               f.Show()
+                               f.RevealWindow()
                            Catch
                            End Try
                        End Sub)

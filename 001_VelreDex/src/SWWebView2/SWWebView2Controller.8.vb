@@ -217,7 +217,7 @@ Namespace SWWebView2
         ''' <summary>获取元素的 Rect 坐标（IElement 版本）
         ''' 返回 Rect Object with X, Y, Width, Height properties
         ''' </summary>
-        Public Function GetRect(webElement As IJSWebElement) As IDictionary Implements ISWWebView2Controller.GetRect
+        Public Function GetRect(webElement As IJSWebElement) As DictionaryCOM.DictionaryCOM Implements ISWWebView2Controller.GetRect
             ' A Nothing element throws here, before any script runs. The same holds for the other
             ' property getters below.
             Dim selector As String = webElement.Selector
