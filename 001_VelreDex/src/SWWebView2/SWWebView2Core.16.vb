@@ -396,7 +396,6 @@ Partial Public Class SWWebView2Core
 
 #Region "浏览器、登录与杂项"
 
-    Private _downloadPath As String = ""
     Private ReadOnly _browserSettings As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
 
     ''' <summary>同步执行 CDP 命令，返回结果 JSON 文本；失败返回空串。</summary>
@@ -457,7 +456,6 @@ Partial Public Class SWWebView2Core
         If String.IsNullOrEmpty(path) Then Return False
         Try
             IO.Directory.CreateDirectory(path)
-            _downloadPath = path
             Return SendCommandSync("Browser.setDownloadBehavior", New JObject From {{"behavior", "allow"}, {"downloadPath", path}}, 3000) IsNot Nothing
         Catch ex As Exception
             Log("[SetDownloadPath] 异常: " & ex.Message)
@@ -468,7 +466,7 @@ Partial Public Class SWWebView2Core
     ''' <summary>PDF 打开方式：0 内置查看器（浏览器默认下载行为），1 强制下载到下载目录。</summary>
     Public Function SetPdfBehavior(mode As Integer) As Boolean
         If mode = 1 Then
-            Return SetDownloadPath(If(String.IsNullOrEmpty(_downloadPath), IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "Downloads"), _downloadPath))
+            Return SetDownloadPath(_core.Profile.DefaultDownloadFolderPath)
         End If
         Return SendCommandSync("Browser.setDownloadBehavior", New JObject From {{"behavior", "default"}}, 3000) IsNot Nothing
     End Function
