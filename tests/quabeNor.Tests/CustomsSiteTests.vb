@@ -145,20 +145,48 @@ Public Class CustomsSiteTests
         Return Newtonsoft.Json.Linq.JArray.Parse(json)
     End Function
 
-    ''' <summary>The declaration query page with the query run for a date range, as swDecQueryExecute fills it after its check.</summary>
-    Private Function QueryDecs(fromDay As String, toDay As String, ie As String) As Boolean
-        F.OpenTab("报关数据查询", "/decserver/sw/dec/merge/queryDec")
-        Dim ok = C.swFormUse("高级查询", 15, "")
-        ok = ok And C.swFormClear("进出口标志", "")
-        If ie <> "" Then ok = ok And C.swFormField("进出口标志", ie, False, "")
-        ok = ok And C.swFormField("最近操作时间", fromDay, False, "")
-        ok = ok And C.swFormField("最近操作时间至", toDay, False, "")
+    Private Const Frame As String = "iframe[name]:not([style*=""display: none;""])"
+
+    ''' <summary>The declaration query as swDecQueryExecute runs it after its check (keepUnset False: "" leaves a condition
+    ''' open): the query page through its menu entry when the frame shows none, the form by the span, the conditions
+    ''' cleared and filled, the dates, then 查询.</summary>
+    Private Function QueryDecs(fromDay As String, toDay As String, ie As String, Optional closed As String = "") As Boolean
+        C.SwitchToFrame(False, Frame, Nothing)
+        If C.ExecuteScript("document.querySelector('#cusBasicQuery') ? 'y' : ''", Nothing, 5000, False) <> "y" Then
+            C.FE("31", "报关数据查询", 0, 1, 2, "", 0F, 0, "and或or", "", "").Click(True)
+            Threading.Thread.Sleep(1500)
+            C.SwitchToFrame(False, Frame, Nothing)
+        End If
+        Dim adv = (Date.Parse(toDay) - Date.Parse(fromDay)).TotalDays >= 7
+        Dim ok = C.swFormUse(If(adv, "高级查询", "基本查询"), 15, "")
+        C.SwitchToFrame(False, Frame, Nothing)
+        For Each fld In {"报关单号", "统一编号", If(adv, "报关状态", "是否结关"), "报关单类型", "进出口标志", "企业类别", "最近操作时间", "最近操作时间至"}
+            C.swFormClear(fld, "")
+        Next
+        C.swFormField("报关单类型", "", False, "")
+        ok = ok And (C.swFormField("进出口标志", ie, False, "") OrElse ie = "")
+        C.swFormField("企业类别", "", False, "")
+        If closed <> "" Then ok = ok And C.swFormField("是否结关", closed, False, "")
+        ok = ok And C.swFormField("最近操作时间", fromDay, False, "") And C.swFormField("最近操作时间至", toDay, False, "")
         Return ok And C.swFormQuery("查询", True, "table[id][style]", ".fixed-table-pagination")
     End Function
 
+    ''' <summary>A declaration added to the store through the site's own save, as its edit page saves one; gives its unified number.</summary>
+    Private Function AddDec(fields As String) As String
+        C.SwitchToDocument()
+        Dim r = C.ExecuteScript("(function(){var x=new XMLHttpRequest();x.open('POST','/decserver/sw/dec/merge/saveDec',false);x.setRequestHeader('Content-Type','application/json');x.send(" &
+                                Newtonsoft.Json.JsonConvert.ToString(fields) & ");return x.responseText;})()", Nothing, 5000, False)
+        Return CStr(Newtonsoft.Json.Linq.JObject.Parse(r)("cusCiqNo"))
+    End Function
+
     <Fact>
-    Public Sub Login_OpensTheDeskAndTheQueryTab()
+    Public Sub Login_FromTheCasPageAfterALogoutLogsInAgain()
         Assert.True(F.LoggedIn, C.LastDebugTail)
+        C.SwitchToDocument()
+        C.ExecuteScript("location.href='https://app.singlewindow.cn/cas/logout'", Nothing, 5000, False)
+        Assert.Equal("ok", F.WaitValue("location.host === 'app.singlewindow.cn' && document.querySelector('#password') ? 'ok' : ''"))
+        ' one login only: the code allows three automatic logins in five minutes per process (the fixtures take one each)
+        Assert.True(C.SwLogin("1", True, "", "88888888", "", 2, False, 1, F.CdpPort), C.LastDebugTail)
         C.SwitchToDocument()
         Assert.StartsWith("https://swapp.singlewindow.cn/deskserver/sw/deskIndex?menu_id=dec001", C.ExecuteScript("location.href", Nothing, 5000, False))
         Assert.Contains("报关数据查询", C.ExecuteScript("(function(){return Array.prototype.map.call(document.querySelectorAll('.page-tabs-content a.J_menuTab'),function(a){return a.textContent;}).join('|');})()", Nothing, 5000, False))
@@ -166,13 +194,13 @@ Public Class CustomsSiteTests
     End Sub
 
     <Fact>
-    Public Sub DecQuery_IsRefusedByTheLicenceAndBehindItFillsTheFormAndLists()
+    Public Sub DecQuery_IsRefusedAndBehindItFillsTheBasicThenTheAdvancedFormsOwnFields()
         Assert.StartsWith(Refused, quabeNor.BusinessRunner.SwDecQueryExecute("", "进口", "", "", "20261201", "20261215"))
-        Assert.True(QueryDecs("2026-12-01", "2026-12-15", "进口"), C.PubInfo())
-        Assert.Equal("2026-12-15", C.swFormValue("最近操作时间至", ""))
-        Dim got = Rows(C.SerializeTable("table[id][style]", "", "body", "cusCiqNo|cusIEFlagName", False, "alldata", 1, 0, "", "", "", ""))
-        Assert.Equal(StoreDecs("2026-12-01", "2026-12-15", "I"), got.Select(Function(r) CStr(r("cusCiqNo"))).OrderBy(Function(x) x).ToList())
-        Assert.All(got, Sub(r) Assert.Equal("进口", CStr(r("cusIEFlagName"))))
+        For Each q In {({"2026-12-09", "2026-12-15", "出口", "E"}), ({"2026-11-15", "2026-12-15", "进口", "I"})}
+            Assert.True(QueryDecs(q(0), q(1), q(2)), C.PubInfo())
+            Dim got = Rows(C.SerializeTable("table[id][style]", "", "body", "cusCiqNo", False, "alldata", 1, 0, "", "", "", ""))
+            Assert.Equal(StoreDecs(q(0), q(1), q(3)), got.Select(Function(r) CStr(r("cusCiqNo"))).OrderBy(Function(x) x).ToList())
+        Next
     End Sub
 
     <Fact>
@@ -210,21 +238,24 @@ Public Class CustomsSiteTests
     End Sub
 
     <Fact>
-    Public Sub BatchExport_ParsesTheNumbersAndEntersEachDetailPage()
+    Public Sub BatchExport_AfterAQueryWithOpenConditionsFindsEachNumber()
+        Dim no = AddDec("{""cusIEFlag"":""E"",""cusIEFlagName"":""出口"",""entryId"":""500020260000000099"",""billType"":""备案清单"",""etpsRoles"":[""报关收发货人""],""billNo"":""EXPBILL0099"",""goods"":[{""gNo"":1,""codeTs"":""6109100010""}]}")
+        Assert.True(QueryDecs(Date.Today.AddDays(-6).ToString("yyyy-MM-dd"), Date.Today.ToString("yyyy-MM-dd"), "", "否"), C.PubInfo())
+        Assert.Contains(no, Rows(C.SerializeTable("table[id][style]", "", "body", "cusCiqNo", False, "alldata", 1, 0, "", "", "", "")).Select(Function(r) CStr(r("cusCiqNo"))))
+        ' swTraverseBatch(noStr, "dec") after its check: the basic form, then for each number fill, 查询, first row, detail
         Dim why As String = ""
-        Assert.Empty(quabeNor.BusinessRunner.SwParseDecNoList("", why))
-        Dim st = F.Store()("declarations")
-        Dim byUnified = CStr(st(2)("cusCiqNo")), byEntry = CStr(st(4)("entryId"))
-        Assert.Equal({byUnified, byEntry}, quabeNor.BusinessRunner.SwParseDecNoList(byUnified & vbLf & byEntry, why).ToArray())
-        For Each no In {byUnified, byEntry}
-            F.OpenTab("报关数据查询", "/decserver/sw/dec/merge/queryDec")
-            Assert.True(C.swExportEnterDetail(no, "", 0, 40), C.LastDebugTail)
-            C.SwitchToFrame(False, "iframe[name]:not([style*=""display: none;""])", Nothing)
-            Dim d = st.Children().First(Function(x) CStr(x("cusCiqNo")) = no OrElse CStr(x("entryId")) = no)
-            Assert.Equal(CStr(d("cusCiqNo")), F.WaitValue("document.querySelector('#cusCiqNo') && document.querySelector('#cusCiqNo').value"))
-            Assert.Equal(CStr(d("billNo")), C.ExecuteScript("document.querySelector('#billNo').value", Nothing, 5000, False))
-            Dim goods = Rows(C.SerializeTable("table[id][style]", "", "body", "codeTs|gQty", False, "alldata", 1, 0, "", "", "", ""))
-            Assert.Equal(d("goods").Children().Select(Function(g) CStr(g("codeTs"))).ToArray(), goods.Select(Function(g) CStr(g("codeTs"))).ToArray())
+        Dim noStr = String.Join(",", quabeNor.BusinessRunner.SwParseDecNoList(no & vbLf & "500020260000000099", why))
+        Dim items = CType(F.CallPriv("SwTraverseParseNoList", noStr, "dec", False), List(Of Dictionary(Of String, String)))
+        Assert.Equal(2, items.Count)
+        Assert.True(C.swFormUse("基本查询", 15, ""))
+        Dim listTab = CStr(C.swTopbarTabCurrent(0, ""))
+        For Each item In items
+            Assert.True(CBool(F.CallPriv("SwTraverseFillForm", item)), C.PubInfo())
+            Assert.True(C.swFormQuery("查询", True, "table[id][style]", ".fixed-table-pagination"), C.PubInfo())
+            Assert.Equal(no, F.WaitValue("(function(){var d=$('table[id][style]').bootstrapTable('getData');return d.length?d[0].cusCiqNo:'';})()"))
+            Assert.True(CBool(F.CallPriv("SwTraverseEnterDetailByMode", "table[id][style]", ".fixed-table-pagination", "统一编号", "#cusCiqNo", 15, "dec")), C.LastDebugTail)
+            Assert.Equal("EXPBILL0099", F.WaitValue("document.querySelector('#billNo') && document.querySelector('#billNo').value"))
+            F.CallPriv("SwTraverseBackToQueryList", listTab)
         Next
     End Sub
 

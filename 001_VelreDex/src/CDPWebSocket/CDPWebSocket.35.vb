@@ -543,10 +543,11 @@ Partial Public Class CDPWebSocket
             "hit.click();" &
             "return dv;}catch(e){return '';}})()"
             ' Retries until the drop-down list has produced a hit. Each call may itself take up to
-            ' 3000 ms, so a call started just before 4000 ms can push the total to about 7 s.
+            ' 3000 ms, so a call started just before 4000 ms can push the total to about 7 s. An
+            ' empty text picks nothing (it leaves the condition open), so no entry is sought.
             Dim deadline As Stopwatch = Stopwatch.StartNew()
             Dim dataValue As String = ""
-            Do While deadline.ElapsedMilliseconds < 4000
+            Do While text <> "" AndAlso deadline.ElapsedMilliseconds < 4000
                 dataValue = ExecuteScript(pickScript, Nothing, 3000, False)
                 If Not String.IsNullOrEmpty(dataValue) Then Exit Do
                 Thread.Sleep(300)

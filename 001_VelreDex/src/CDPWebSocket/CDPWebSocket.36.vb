@@ -238,7 +238,7 @@ Partial Public Class CDPWebSocket
             Dim shStCode As String = ""
             ' When SwInvtQueryStatusNorm returns False, the status field is left as the page has
             ' it and no error is returned.
-            Dim shHasStatus As Boolean = SwInvtQueryStatusNorm(dataStatus, shStName, shStCode)
+            Dim shHasStatus As Boolean = SwInvtQueryStatusNorm(dataStatus, shStCode, shStName)
             '进出口标志归一化+校验
             Dim shIeFlag As String = SwDecQueryNorm("进出口标志", ieMark)
             If shIeFlag = "?" Then Return "error:进出口标志无法识别：" & ieMark
@@ -247,7 +247,7 @@ Partial Public Class CDPWebSocket
             Dim shEtpTypeCode As String = ""
             ' An empty entType passes as "no limit". Only a non-empty value that cannot be
             ' normalized returns an error.
-            Dim shHasEtpType As Boolean = SwInvtQueryEntTypeNorm(entType, shEtpTypeName, shEtpTypeCode)
+            Dim shHasEtpType As Boolean = SwInvtQueryEntTypeNorm(entType, shEtpTypeCode, shEtpTypeName)
             If entType.Trim <> "" AndAlso Not shHasEtpType _
        Then Return "error:查询企业类型无法识别：" & entType & "（支持 A经营单位 B加工单位 C申报单位 D录入单位）"
 

@@ -47,7 +47,7 @@ Partial Public Class CDPWebSocket
         mLogicRegex = New Global.VelreDex.RegexCOM.RegexCOM()
 
         ' --- 单一窗口站点 ---
-        SwStandardHosts = {"www.singlewindow.cn", "swapp.singlewindow.cn"}
+        SwStandardHosts = {"www.singlewindow.cn", "swapp.singlewindow.cn", "app.singlewindow.cn"}
         ' 地方版门户（host 后缀，小写）
         SwLocalPortalHosts = {".chinaport.gov.cn"}
         ' 免登录入口（小写前缀）：门户首页与海关公开查询（SwIndexEnsureInit 的 18、25 号入口）
@@ -102,8 +102,8 @@ Partial Public Class CDPWebSocket
             If SwPackNoToCol.TryGetValue(kv.Value, col) Then SwPackSpec(kv.Key) = kv.Value & "|" & col & If(kv.Value = "19", "|预查", "")
         Next
 
-        ' --- 表单别名内置表（键 "前缀|别名" → 字段名）：无内置条目，靠用户登记与 DOM 自学习 ---
-        _swFormAliasBuiltIn = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        ' --- 表单别名内置表（键 "前缀|别名" → 字段名）：SwFormBuildAliasTable 的内置条目（基本/高级查询各用其字段名）---
+        _swFormAliasBuiltIn = SwFormBuildAliasTable()
 
         ' --- 逻辑检查 ---
         LOGIC_QL = "““"
