@@ -28,7 +28,7 @@ Public Class ChromeFixture
         "<button type=""button"" id=""ask"" onclick=""setTimeout(function(){document.getElementById('out').textContent=confirm('sure?')?'yes':'no'},0)"">Ask</button></form>" &
         "<table id=""tb1"" style=""width:100%""></table><script>$('#tb1').bootstrapTable({columns:[{field:'name',title:'名称'},{field:'qty',title:'数量'}]," &
         "data:[{name:'apple',qty:'5'},{name:'pear',qty:'8'}]})</script>" &
-        "<a href=""/b"">next</a><iframe name=""inner"" src=""/frame""></iframe></body></html>"
+        "<a href=""/b"">next</a><a href=""/b"">next page</a><iframe name=""inner"" src=""/frame""></iframe></body></html>"
 
     ''' <summary>A page without jQuery: SerializeForm injects it from the CDN address.</summary>
     Public Const PLAIN As String =
@@ -245,6 +245,35 @@ Public Class ChromeTests
         Assert.Equal("8", c.FEs("#tb1 tbody td")(3)(False))
         Assert.NotNull(c.FindElementByLinkText("next"))
         Assert.Equal("pear", c.FE("#tb1 td:contains('pear')").Text(False))
+    End Sub
+
+    <Fact>
+    Public Sub SerializesTheMainDocumentTableInVisibleAndDomModes()
+        Dim c = Open()
+        Assert.Contains("pear", c.SerializeTable("#tb1", "", "body", "", False, "visible"))
+        Assert.Contains("pear", c.SerializeTable("#tb1", "", "body", "", False, "alldom"))
+    End Sub
+
+    <Fact>
+    Public Sub FindsEveryLinkByTextAndByPartOfIt()
+        Dim c = Open()
+        Assert.Equal(1, c.FindElementsByLinkText("next").Count)
+        Assert.Equal(2, c.FindElementsByPartialLinkText("next").Count)
+    End Sub
+
+    <Fact>
+    Public Sub PicksASelectOptionByItsText()
+        Dim c = Open()
+        Assert.True(c.QF("#f1").PickOption("city", "成都"))
+        Assert.Equal("CD", c.ExecuteScript("document.getElementById('city').value", Nothing, 5000, False))
+    End Sub
+
+    <Fact>
+    Public Sub ReconnectsToTheBrowserOnThePortInUse()
+        Dim c = Open()
+        c.Disconnect()
+        ' the next call reconnects by itself, to the fixture's browser (not one on 9222)
+        Assert.StartsWith(_fx.BaseUrl, c.ExecuteScript("location.href", Nothing, 5000, False))
     End Sub
 
     <Fact>

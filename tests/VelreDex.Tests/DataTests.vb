@@ -129,6 +129,14 @@ Public Class DataTests
         Assert.True(bad.HasError)
     End Sub
 
+    <Fact>
+    Public Sub Chain_WhereKeepsRowsMatchingACondition()
+        Dim ledger As Object = T2({New Object() {"科目", "金额"}, New Object() {"房租", 1200}, New Object() {"水费", 80},
+                                   New Object() {"货款", 650}, New Object() {"电费", 500}, New Object() {"运费", 900}})
+        Dim r = New Global.VelreDex.ArrayCOM.ArrayChain().From(ledger).Where("金额", ">", 500, False, True)
+        Assert.Equal("科目,金额,房租,1200,货款,650,运费,900", Flat(r.Value))
+    End Sub
+
     ' ---------- ArrayAggregator ----------
 
     <Fact>

@@ -237,6 +237,18 @@ Public Class ExcelTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub CustomsFilterForm_SelectedRawRowBeforeStatistics()
+        Using f As New Global.VelreDex.Forms.Customs.CustomsFilterForm()
+            f.LoadFromArray(People)
+            f.ShowModeless()
+            f.Controls.OfType(Of Windows.Forms.ListView)().Single().SelectedIndices.Add(1)   ' the user picks 李四's row
+            Dim row = CType(f.GetSelectedRawRow(), Global.VelreDex.DictionaryCOM.DictionaryCOM)
+            Assert.Equal("北京", CStr(row("城市")))
+            f.CloseForm()
+        End Using
+    End Sub
+
     ' ---------- rules and error paths ----------
 
     <Fact>

@@ -271,6 +271,22 @@ Public Class UtilityTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Push_RetryAllPendingDeliversWhatWaitsInTheQueue()
+        Dim port = ChromeFixture.FreePort()
+        Dim profile = "t" & Guid.NewGuid().ToString("N")
+        Dim push As New PushCOM.PushCOM()
+        push.SavePushConfig(profile, "http://127.0.0.1:" & port & "/in", "{}")
+        Dim json = "{""entryId"":""" & Guid.NewGuid().ToString("N") & """}"
+        push.PushJson(json, profile)
+        Using rcv As New Receiver(port)
+            push.RetryAllPending()
+            Assert.Equal(json, rcv.Bodies.Single())
+            Assert.Equal(0, push.PendingCount(profile))
+        End Using
+        push.DeletePushConfig(profile)
+    End Sub
+
     ' ---------- database ----------
 
     Private Shared ReadOnly MySqlSocket As String =
@@ -387,6 +403,20 @@ Public Class UtilityTests
             Assert.Equal("第2问：再见", CStr(r2("content")))
             Assert.Equal(2, ai.GetHistoryCount())
             Assert.Equal("system", CStr(server.LastRequest("messages")(0)("role")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeepSeek_HistoryIsTrimmedAndRolledBack()
+        Using server As New HostStubs.DeepSeek.ChatApiServer()
+            Dim ai As New DeepSeekHelper.DeepSeekHelper()
+            Assert.True(ai.Init("", "test-key", server.BaseUrl))
+            ai.SetMaxHistoryRounds(1)
+            ai.Chat("你好")
+            Assert.Equal("第1问：再见", CStr(ai.Chat("再见")("content")))
+            Assert.Equal(1, ai.GetHistoryCount())
+            ai.RemoveLastExchange()
+            Assert.Equal(0, ai.GetHistoryCount())
         End Using
     End Sub
 

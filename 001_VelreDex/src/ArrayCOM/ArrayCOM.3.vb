@@ -577,7 +577,7 @@ Namespace ArrayCOM
                         If TypeOf condValue Is String AndAlso ContainsNewline(CStr(condValue)) Then
                             ' "in"/"notin" 跳过拆行，将整个多行字符串作为单一 InSet 值
                             If condOp = "in" OrElse condOp = "notin" OrElse condOp = "not in" Then
-                                Dim cond As AdvFilterCondition
+                                Dim cond As New AdvFilterCondition
                                 cond.ColIndex = condColIdx
                                 cond.Op = condOp
                                 cond.Value = CStr(condValue)
@@ -595,7 +595,7 @@ Namespace ArrayCOM
                             For Each v As String In splitVals
                                 v = v.Trim()
                                 If v = "" Then Continue For
-                                Dim cond As AdvFilterCondition
+                                Dim cond As New AdvFilterCondition
                                 cond.ColIndex = condColIdx
                                 cond.Op = If(splitOps.Length > 0, splitOps(0), condOp)
                                 cond.Value = v
@@ -606,7 +606,7 @@ Namespace ArrayCOM
                             ' A condition with a missing or blank value is dropped rather than
                             ' matching empty cells.
                             If condValue Is Nothing OrElse (TypeOf condValue Is String AndAlso CStr(condValue).Trim() = "") Then Continue For
-                            Dim cond As AdvFilterCondition
+                            Dim cond As New AdvFilterCondition
                             cond.ColIndex = condColIdx
                             cond.Op = condOp
                             cond.Value = condValue
@@ -648,7 +648,7 @@ Namespace ArrayCOM
                 ' conditions.
                 Dim maxCount As Integer = Math.Max(ops.Length, values.Count)
                 For i As Integer = 0 To maxCount - 1
-                    Dim cond As AdvFilterCondition
+                    Dim cond As New AdvFilterCondition
                     cond.ColIndex = c
                     cond.Op = If(i < ops.Length, ops(i).Trim(), ops(0).Trim())
                     cond.Value = If(i < values.Count, values(i), Nothing)
@@ -658,7 +658,7 @@ Namespace ArrayCOM
             ElseIf TypeOf value Is String AndAlso ContainsNewline(CStr(value)) Then
                 ' "in"/"notin" 跳过拆行，将整个多行字符串作为单一 InSet 值
                 If ops(0) = "in" OrElse ops(0) = "notin" OrElse ops(0) = "not in" Then
-                    Dim cond As AdvFilterCondition
+                    Dim cond As New AdvFilterCondition
                     cond.ColIndex = c
                     cond.Op = ops(0)
                     cond.Value = CStr(value)
@@ -671,7 +671,7 @@ Namespace ArrayCOM
                 For Each v As String In strings
                     v = v.Trim()
                     If v = "" Then Continue For
-                    Dim cond As AdvFilterCondition
+                    Dim cond As New AdvFilterCondition
                     cond.ColIndex = c
                     cond.Op = ops(0)
                     cond.Value = v
@@ -679,7 +679,7 @@ Namespace ArrayCOM
                     conditions.Add(cond)
                 Next
             Else
-                Dim cond As AdvFilterCondition
+                Dim cond As New AdvFilterCondition
                 cond.ColIndex = c
                 cond.Op = ops(0)
                 cond.Value = value

@@ -246,53 +246,15 @@ Partial Public Class CDPWebSocket
     Public Function FindElementsByLinkText(linkText As String) As IWebElementCollection Implements ICDPWebSocket.FindElementsByLinkText
         Dim escapedText As String = JsonConvert.ToString(linkText)
         Dim js As String = BuildLinkTextScript(escapedText, True, False)
-
-        Dim result As JObject = ExecuteScriptWithResult(js)
-        If result Is Nothing Then Return New WebElementCollection(New IWebElement() {}, "")
-
-        Dim elementData As JToken = result.SelectToken("result.result")
-        If elementData Is Nothing OrElse elementData.Type = JTokenType.Null Then
-            Return New WebElementCollection(New IWebElement() {}, "")
-        End If
-
-        If elementData.Type = JTokenType.Array Then
-            Dim elements As New List(Of IWebElement)
-            For Each item In elementData
-                Dim objectId As String = TryCast(item("objectId"), JValue)?.ToString()
-                If Not String.IsNullOrEmpty(objectId) Then
-                    elements.Add(New WebElement(Me, objectId, $"a:contains('{linkText}')"))
-                End If
-            Next
-            Return New WebElementCollection(elements.ToArray(), "")
-        End If
-
-        Return New WebElementCollection(New IWebElement() {}, "")
+        ' The script returns the links as one array, which ExecuteScriptToElements hands back as elements.
+        Return ExecuteScriptToElements(js)
     End Function
 
     Public Function FindElementsByPartialLinkText(partialLinkText As String) As IWebElementCollection Implements ICDPWebSocket.FindElementsByPartialLinkText
         Dim escapedText As String = JsonConvert.ToString(partialLinkText)
         Dim js As String = BuildLinkTextScript(escapedText, False, False)
-
-        Dim result As JObject = ExecuteScriptWithResult(js)
-        If result Is Nothing Then Return New WebElementCollection(New IWebElement() {}, "")
-
-        Dim elementData As JToken = result.SelectToken("result.result")
-        If elementData Is Nothing OrElse elementData.Type = JTokenType.Null Then
-            Return New WebElementCollection(New IWebElement() {}, "")
-        End If
-
-        If elementData.Type = JTokenType.Array Then
-            Dim elements As New List(Of IWebElement)
-            For Each item In elementData
-                Dim objectId As String = TryCast(item("objectId"), JValue)?.ToString()
-                If Not String.IsNullOrEmpty(objectId) Then
-                    elements.Add(New WebElement(Me, objectId, $"a:contains('{partialLinkText}')"))
-                End If
-            Next
-            Return New WebElementCollection(elements.ToArray(), "")
-        End If
-
-        Return New WebElementCollection(New IWebElement() {}, "")
+        ' The script returns the links as one array, which ExecuteScriptToElements hands back as elements.
+        Return ExecuteScriptToElements(js)
     End Function
 
     ''' <summary>

@@ -76,8 +76,8 @@ Partial Public Class CDPWebSocket
             ' -------------------- 3/18 优化：使用更健壮的循环和错误处理 --------------------
             sb.AppendLine("(function(){")
             ' Inside the iframe wrapper below, __doc is the frame's document, so every query in
-            ' this script runs against the frame instead of the top page.
-            sb.AppendLine("var doc=__doc||document;")
+            ' this script runs against the frame instead of the top page; elsewhere it is document.
+            sb.AppendLine("var doc=(typeof __doc!=='undefined'&&__doc)||document;")
             sb.AppendLine("var allowFld=").Append(allowJsonSafe).AppendLine(";")
             sb.AppendLine("var useTitle=").Append(useTitleTxt).AppendLine(";")
             sb.Append("var part='").Append(partLower).AppendLine("';")

@@ -171,7 +171,7 @@ Namespace CDPWebSocket
             DisconnectInternal()
             ' 重置连接状态
             _lastConnectTime = DateTime.MinValue
-            _currentPort = 0
+            ' _currentPort is kept, so a reconnect (ConnectCurrent, Connect with port 0) returns to the same browser.
             ' 重置框架和页面上下文
             _currentFrameSelector = ""
             _currentFrameInfo = ""

@@ -274,7 +274,7 @@ Namespace CDPWebSocket
                 ' <select> 元素：使用原生 JS 设置选项
                 If ftype = "select" Then
                     ' 方法1: 原生 JS 设置 select 的值
-                    Dim js = $"(function(){{ try{{ var sel = document.querySelector('{el.GetIdOrPath().Replace("'", "\'")}'); if(!sel) return false; sel.value = '{value.Replace("'", "\'")}'; sel.dispatchEvent(new Event('change',{{bubbles:true}})); return true; }}catch(e){{ return false; }} }})()"
+                    Dim js = $"(function(){{ try{{ var sel = document.querySelector('{el.GetIdOrPath().Replace("'", "\'")}'); if(!sel) return false; sel.value = '{value.Replace("'", "\'")}'; if(sel.selectedIndex < 0) return false; sel.dispatchEvent(new Event('change',{{bubbles:true}})); return true; }}catch(e){{ return false; }} }})()"
                     Dim result = _cdp.ExecuteScript(js, Nothing, 15000, False)
                     If result = "true" Then Return True
 

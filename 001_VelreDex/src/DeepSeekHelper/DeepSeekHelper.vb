@@ -134,11 +134,11 @@ Namespace DeepSeekHelper
                 ' The assistant reply must be removed first so the user message under it becomes
                 ' last. If the last message is a user message with no reply, only that message is
                 ' removed.
-                _history.Remove(_history.Count - 1)
+                _history.RemoveAt(_history.Count - 1)
             End If
             ' 删除最后一条user提问
             If _history.Count >= 1 AndAlso GetRole(CType(_history(_history.Count - 1), DictionaryCOM.DictionaryCOM)) = "user" Then
-                _history.Remove(_history.Count - 1)
+                _history.RemoveAt(_history.Count - 1)
             End If
         End Sub
 
@@ -271,7 +271,7 @@ Namespace DeepSeekHelper
                     _history.Add(assistantMsg)
                 Else
                     ' 请求失败则回滚，删除刚添加的user消息
-                    _history.Remove(_history.Count - 1)
+                    _history.RemoveAt(_history.Count - 1)
                 End If
 
             Catch ex As Exception
@@ -702,7 +702,7 @@ Namespace DeepSeekHelper
                 ' message. A _maxRounds of 0 or less turns this pass off.
                 Dim removeCount As Integer = _history.Count - _maxRounds * 2
                 For i As Integer = 1 To removeCount
-                    _history.Remove(0)
+                    _history.RemoveAt(0)
                 Next
             End If
 
@@ -710,7 +710,7 @@ Namespace DeepSeekHelper
             While _history.Count > 2 AndAlso TotalChars() > MAX_CONTEXT_CHARS
                 ' At least two messages always stay, even if they alone exceed MAX_CONTEXT_CHARS,
                 ' so one long question is still sent whole. The system prompt is not counted.
-                _history.Remove(0)
+                _history.RemoveAt(0)
             End While
         End Sub
 

@@ -444,7 +444,7 @@ Public Class PushCOM
 
         ' Unlike AutoRetryQueue, this ignores nextRetryTime and retries every non-exhausted entry
         ' now. Entries without a pushId count toward total but toward neither success nor failed.
-        For i = 1 To total
+        For i = 0 To total - 1
             Dim metaJson As String = CType(queue.Item(i), String)
             Dim meta = JObject.Parse(metaJson)
             Dim pushId = SafeStr(meta("pushId"))

@@ -886,8 +886,10 @@ Partial Public Class CustomsFilterForm
 
         Dim dict = New DictionaryCOM.DictionaryCOM()
         Dim row = _sourceRows(srcIdx)
-        For i = 0 To _preStatHeaders.Count - 1
-            If i < row.Length Then dict.Add(_preStatHeaders(i), row(i), False)
+        ' The loaded headers are _preStatHeaders once statistics have run, else _sourceHeaders.
+        Dim headers = If(_preStatHeaders, _sourceHeaders)
+        For i = 0 To headers.Count - 1
+            If i < row.Length Then dict.Add(headers(i), row(i), False)
         Next
         Return dict
     End Function
