@@ -127,20 +127,37 @@ Namespace CustomsSite
         End Function
 
         ' The query list: filters by the query form's inputs, sorts by updateTime (newest first), pages by limit/offset.
+        ' The code's own list calls (QueryDecNoByXHR, QueryDecListByXHR) send the conditions as JSON in decStatusInfo,
+        ' URL-encoded three times; there a number (entryId or cusCiqNo) alone picks the declaration, since the code sends
+        ' it with fixed defaults (today, 一般报关单, A, 未结关) to find that declaration for any number.
         Private Function DecList(req As Request) As JObject
+            Dim info As JObject = Nothing
+            Dim raw = req.Arg("decStatusInfo")
+            For i = 1 To 3
+                If raw = "" OrElse raw.StartsWith("{") Then Exit For
+                raw = Uri.UnescapeDataString(raw)
+            Next
+            If raw.StartsWith("{") Then info = JObject.Parse(raw)
+            Dim arg = Function(k As String) If(info Is Nothing, req.Arg(k), Str(info(k)).Trim())
+            Dim byNo = info IsNot Nothing AndAlso (arg("entryId") <> "" OrElse arg("cusCiqNo") <> "")
             Dim rows As New List(Of JObject)
             Dim dFrom, dTo As Date
-            Dim hasFrom = ParseDay(req.Arg("updateTime"), dFrom), hasTo = ParseDay(req.Arg("updateTimeEnd"), dTo)
+            Dim hasFrom = Not byNo AndAlso ParseDay(arg("updateTime"), dFrom), hasTo = Not byNo AndAlso ParseDay(arg("updateTimeEnd"), dTo)
             SyncLock _lock
                 For Each d As JObject In Decls()
-                    If Not Matches(Str(d("entryId")), req.Arg("entryId")) Then Continue For
-                    If Not Matches(Str(d("cusCiqNo")), req.Arg("cusCiqNo")) Then Continue For
-                    ' the query form sends the codes of its autocompleter fields
-                    If req.Arg("dclTrnRelFlag") <> "" AndAlso Str(d("billType")) <> Code(BillTypes, req.Arg("dclTrnRelFlag")) Then Continue For
-                    If req.Arg("cusIEFlag") <> "" AndAlso Str(d("cusIEFlag")) <> req.Arg("cusIEFlag") Then Continue For
-                    If req.Arg("tableFlag") <> "" AndAlso Str(d("closed")) <> If(req.Arg("tableFlag") = "1", "是", "否") Then Continue For
-                    If req.Arg("cusDecStatus") <> "" AndAlso Str(d("cusDecStatusName")) <> Code(DecStatuses, req.Arg("cusDecStatus")) Then Continue For
-                    If req.Arg("etpsCategory") <> "" AndAlso Not d("etpsRoles").Values(Of String)().Contains(Code(EtpsCategories, req.Arg("etpsCategory"))) Then Continue For
+                    If byNo Then
+                        If arg("entryId") <> "" AndAlso Str(d("entryId")) <> arg("entryId") Then Continue For
+                        If arg("cusCiqNo") <> "" AndAlso Str(d("cusCiqNo")) <> arg("cusCiqNo") Then Continue For
+                    Else
+                        If Not Matches(Str(d("entryId")), arg("entryId")) Then Continue For
+                        If Not Matches(Str(d("cusCiqNo")), arg("cusCiqNo")) Then Continue For
+                        ' the query form sends the codes of its autocompleter fields
+                        If arg("dclTrnRelFlag") <> "" AndAlso Str(d("billType")) <> Code(BillTypes, arg("dclTrnRelFlag")) Then Continue For
+                        If arg("cusIEFlag") <> "" AndAlso Str(d("cusIEFlag")) <> arg("cusIEFlag") Then Continue For
+                        If arg("tableFlag") <> "" AndAlso Str(d("closed")) <> If(arg("tableFlag") = "1", "是", "否") Then Continue For
+                        If arg("cusDecStatus") <> "" AndAlso Str(d("cusDecStatusName")) <> Code(DecStatuses, arg("cusDecStatus")) Then Continue For
+                        If arg("etpsCategory") <> "" AndAlso Not d("etpsRoles").Values(Of String)().Contains(Code(EtpsCategories, arg("etpsCategory"))) Then Continue For
+                    End If
                     Dim ud As Date
                     If (hasFrom OrElse hasTo) AndAlso Not ParseDay(Str(d("updateTime")), ud) Then Continue For
                     If hasFrom AndAlso ud < dFrom Then Continue For
@@ -345,57 +362,145 @@ Namespace CustomsSite
 
         ' ---------- print cluster (PDF) ----------
 
-        ' Any print URL ending in {number}.pdf gives a PDF of that declaration or inventory list; unknown numbers give 404.
+        ' Any print URL ending in {number}.pdf gives a print of that declaration or inventory list (its header fields and
+        ' its goods table); unknown numbers give 404.
         Private Function PrintPdf(p As String) As Response
             Dim no = Path.GetFileNameWithoutExtension(p)
-            Dim lines As New List(Of String)
+            Dim title As String, head As New List(Of String()), cols As String()(), goods As New List(Of String())
             SyncLock _lock
                 Dim d = FindDec(no)
                 If d IsNot Nothing Then
-                    Dim kind = p.Split("/"c).Skip(1).Take(6).Aggregate(Function(a, b) a & "/" & b)
-                    lines.Add("Customs declaration  " & kind)
-                    lines.Add("Unified no: " & Str(d("cusCiqNo")) & "   Entry no: " & Str(d("entryId")))
-                    lines.Add("Bill no: " & Str(d("billNo")) & "   Date: " & Str(d("iEDate")) & "   Contract: " & Str(d("contrNo")))
+                    title = "中华人民共和国海关" & If(Str(d("cusIEFlag")) = "E", "出口", "进口") & "货物报关单"
+                    For Each f In {"预录入编号=cusCiqNo", "海关编号=entryId", "境内收发货人=consigneeCname", "统一社会信用代码=rcvgdTradeScc",
+                                   "申报地海关=customMasterName", "进出口日期=iEDate", "运输方式=cusTrafModeName", "运输工具名称=trafName",
+                                   "提运单号=billNo", "监管方式=supvModeCddeName", "合同协议号=contrNo", "贸易国别=cusTradeNationCode",
+                                   "入境口岸=ciqEntyPortCodeName", "成交方式=transModeName", "件数=packNo", "毛重(千克)=grossWt",
+                                   "净重(千克)=netWt", "集装箱数=contaCount", "申报单位=agentName", "报关状态=cusDecStatusName",
+                                   "报关单类型=billType", "标记唛码及备注=noteS"}
+                        Dim kv = f.Split("="c)
+                        head.Add({kv(0), Str(d(kv(1)))})
+                    Next
+                    cols = {New String() {"项号", "gNo", "28"}, New String() {"商品编号", "codeTs", "62"}, New String() {"商品名称及规格型号", "gName|gModel", "140"},
+                            New String() {"数量及单位", "gQty|gUnitName", "62"}, New String() {"单价/总价/币制", "declPrice|declTotal|tradeCurr", "100"},
+                            New String() {"原产国", "originCountryName", "45"}, New String() {"最终目的国", "destinationCountryName", "50"}, New String() {"征免", "dutyModeName", "48"}}
                     For Each g As JObject In If(CType(d("goods"), JArray), New JArray())
-                        lines.Add(Str(g("gNo")) & "  " & Str(g("codeTs")) & "  qty " & Str(g("gQty")) & "  total " & Str(g("declTotal")) & " " & Str(g("tradeCurr")))
+                        goods.Add(cols.Select(Function(c) String.Join(" ", c(1).Split("|"c).Select(Function(k) Str(g(k))).Where(Function(v) v <> ""))).ToArray())
                     Next
                 Else
                     Dim v = FindInvt(no)
                     If v Is Nothing Then Return Response.Text("no such document: " & no, "text/plain; charset=utf-8", 404)
-                    lines.Add("Bonded inventory list")
-                    lines.Add("Seq no: " & Str(v("seqNo")) & "   List no: " & Str(v("bondInvtNo")))
+                    title = "保税核注清单"
+                    For Each f In {"预录入统一编号=seqNo", "清单编号=bondInvtNo", "清单类型=bondInvtTypeName", "手(账)册编号=putrecNo",
+                                   "经营单位=bizopEtpsNM", "加工单位=rcvgdEtpsNM", "进出境关别=impexpPortCDName", "监管方式=supvModeCDName",
+                                   "报关标志=dclcusFlagName", "报关类型=dclcusTypeCDName", "申报类型=dclTypecdName", "核扣标志=vrfdedMarkcdName",
+                                   "企业内部编号=etpsInnerInvtNo", "录入日期=inputDate", "清单申报时间=invtDclTime", "数据状态=listStatName"}
+                        Dim kv = f.Split("="c)
+                        head.Add({kv(0), Str(v(kv(1)))})
+                    Next
+                    cols = {New String() {"序号", "gdsSeqno", "28"}, New String() {"备案序号", "putrecSeqno", "40"}, New String() {"料号", "gdsMtno", "55"}, New String() {"商品编码", "gdecd", "60"},
+                            New String() {"商品名称", "gdsNm", "90"}, New String() {"申报数量", "dclQty", "55"}, New String() {"单位", "dclUnitcd", "30"}, New String() {"单价", "dclUprcAmt", "45"},
+                            New String() {"总价", "dclTotalAmt", "55"}, New String() {"币制", "dclCurrcd", "30"}, New String() {"原产国", "natcd", "47"}}
                     For Each g As JObject In If(CType(v("items"), JArray), New JArray())
-                        lines.Add(Str(g("gdsSeqno")) & "  " & Str(g("gdsMtno")) & "  " & Str(g("gdecd")) & "  qty " & Str(g("dclQty")))
+                        goods.Add(cols.Select(Function(c) Str(g(c(1)))).ToArray())
                     Next
                 End If
             End SyncLock
-            Return New Response With {.Body = Pdf(lines), .ContentType = "application/pdf"}
+            Return New Response With {.Body = PrintDoc(title, head, cols, goods), .ContentType = "application/pdf"}
         End Function
 
-        ' A one-page PDF with the given ASCII lines (Helvetica).
-        Public Shared Function Pdf(lines As List(Of String)) As Byte()
-            Dim content As New StringBuilder("BT /F1 11 Tf 50 800 Td 14 TL" & vbLf)
-            For Each l In lines
-                Dim safe = New String(l.Select(Function(ch) If(AscW(ch) < 32 OrElse AscW(ch) > 126, "?"c, ch)).ToArray())
-                content.Append("(" & safe.Replace("\", "\\").Replace("(", "\(").Replace(")", "\)") & ") Tj T*" & vbLf)
+        ' The print on A4 pages: title, header fields two to a row (label and value boxes), then the goods as a ruled table
+        ' whose head is repeated on each further page. Text is set in the PDF's standard Chinese font STSong-Light.
+        Public Shared Function PrintDoc(title As String, head As List(Of String()), cols As String()(), goods As List(Of String())) As Byte()
+            Dim pages As New List(Of StringBuilder)
+            Dim pg As StringBuilder = Nothing
+            Dim width = Function(t As String, size As Double) t.Sum(Function(ch) If(AscW(ch) < 128, 0.5, 1.0)) * size
+            Dim fit = Function(t As String, w As Double, size As Double) As String
+                          While t <> "" AndAlso width(t, size) > w - 4
+                              t = t.Substring(0, t.Length - 1)
+                          End While
+                          Return t
+                      End Function
+            Dim text = Sub(x As Double, ty As Double, size As Double, t As String)
+                           pg.Append("BT /F1 " & size & " Tf " & x.ToString("0.##", Globalization.CultureInfo.InvariantCulture) & " " & ty.ToString("0.##", Globalization.CultureInfo.InvariantCulture) & " Td <" & String.Concat(t.Select(Function(ch) Convert.ToInt32(ch).ToString("X4"))) & "> Tj ET" & vbLf)
+                       End Sub
+            Dim box = Sub(x As Double, by As Double, w As Double, h As Double) pg.Append(String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0.##} {1:0.##} {2:0.##} {3:0.##} re S" & vbLf, x, by, w, h))
+            Dim newPage = Sub()
+                              pg = New StringBuilder("0.5 w" & vbLf)
+                              pages.Add(pg)
+                          End Sub
+            newPage()
+            text((595 - width(title, 16)) / 2, 800, 16, title)
+            Dim y As Double = 770
+            For i = 0 To head.Count - 1
+                Dim x = If(i Mod 2 = 0, 40.0, 307.5)
+                box(x, y - 4, 80, 18) : box(x + 80, y - 4, 187.5, 18)
+                text(x + 3, y + 1, 9, fit(head(i)(0), 80, 9))
+                text(x + 83, y + 1, 9, fit(head(i)(1), 187.5, 9))
+                If i Mod 2 = 1 OrElse i = head.Count - 1 Then y -= 18
             Next
-            content.Append("ET")
-            Dim objs = {"<< /Type /Catalog /Pages 2 0 R >>", "<< /Type /Pages /Kids [3 0 R] /Count 1 >>",
-                "<< /Type /Page /Parent 2 0 R /MediaBox [0 0 595 842] /Resources << /Font << /F1 4 0 R >> >> /Contents 5 0 R >>",
-                "<< /Type /Font /Subtype /Type1 /BaseFont /Helvetica >>",
-                "<< /Length " & content.Length & " >>" & vbLf & "stream" & vbLf & content.ToString() & vbLf & "endstream"}
+            y -= 16
+            Dim tableHead = Sub()
+                                Dim cx As Double = 40
+                                For Each c In cols
+                                    box(cx, y - 4, CDbl(c(2)), 18) : text(cx + 2, y + 1, 8, fit(c(0), CDbl(c(2)), 8))
+                                    cx += CDbl(c(2))
+                                Next
+                                y -= 18
+                            End Sub
+            tableHead()
+            For Each row In goods
+                If y < 50 Then
+                    newPage()
+                    y = 800
+                    tableHead()
+                End If
+                Dim cx As Double = 40
+                For k = 0 To cols.Length - 1
+                    box(cx, y - 4, CDbl(cols(k)(2)), 18) : text(cx + 2, y + 1, 8, fit(row(k), CDbl(cols(k)(2)), 8))
+                    cx += CDbl(cols(k)(2))
+                Next
+                y -= 18
+            Next
+            For i = 0 To pages.Count - 1
+                pg = pages(i)
+                text(500, 30, 8, "第 " & (i + 1) & " 页 / 共 " & pages.Count & " 页")
+            Next
+            ' objects: 1 catalog, 2 pages, 3 font, 4 CID font, 5 descriptor, 6 ToUnicode, then per page a page and its contents
+            Dim toUni As New StringBuilder("/CIDInit /ProcSet findresource begin 12 dict begin begincmap /CMapName /UCS2-Identity def /CMapType 2 def" & vbLf &
+                                           "1 begincodespacerange <0000> <FFFF> endcodespacerange" & vbLf)
+            For blk = 0 To 255 Step 100
+                Dim n = Math.Min(100, 256 - blk)
+                toUni.Append(n & " beginbfrange" & vbLf)
+                For hi = blk To blk + n - 1
+                    toUni.Append("<" & hi.ToString("X2") & "00> <" & hi.ToString("X2") & "FF> <" & hi.ToString("X2") & "00>" & vbLf)
+                Next
+                toUni.Append("endbfrange" & vbLf)
+            Next
+            toUni.Append("endcmap CMapName currentdict /CMap defineresource pop end end")
+            Dim objs As New List(Of String) From {
+                "<< /Type /Catalog /Pages 2 0 R >>",
+                "<< /Type /Pages /Kids [" & String.Join(" ", Enumerable.Range(0, pages.Count).Select(Function(i) (7 + 2 * i) & " 0 R")) & "] /Count " & pages.Count & " >>",
+                "<< /Type /Font /Subtype /Type0 /BaseFont /STSong-Light /Encoding /UniGB-UCS2-H /DescendantFonts [4 0 R] /ToUnicode 6 0 R >>",
+                "<< /Type /Font /Subtype /CIDFontType0 /BaseFont /STSong-Light /CIDSystemInfo << /Registry (Adobe) /Ordering (GB1) /Supplement 2 >> /FontDescriptor 5 0 R /DW 1000 /W [1 95 500] >>",
+                "<< /Type /FontDescriptor /FontName /STSong-Light /Flags 6 /FontBBox [-25 -254 1000 880] /ItalicAngle 0 /Ascent 880 /Descent -120 /CapHeight 880 /StemV 93 >>",
+                "<< /Length " & toUni.Length & " >>" & vbLf & "stream" & vbLf & toUni.ToString() & vbLf & "endstream"}
+            For i = 0 To pages.Count - 1
+                objs.Add("<< /Type /Page /Parent 2 0 R /MediaBox [0 0 595 842] /Resources << /Font << /F1 3 0 R >> >> /Contents " & (8 + 2 * i) & " 0 R >>")
+                Dim body = Encoding.ASCII.GetBytes(pages(i).ToString())
+                objs.Add("<< /Length " & body.Length & " >>" & vbLf & "stream" & vbLf & pages(i).ToString() & "endstream")
+            Next
             Dim sb As New StringBuilder("%PDF-1.4" & vbLf)
             Dim offsets As New List(Of Integer)
-            For i = 0 To objs.Length - 1
+            For i = 0 To objs.Count - 1
                 offsets.Add(sb.Length)
                 sb.Append((i + 1) & " 0 obj" & vbLf & objs(i) & vbLf & "endobj" & vbLf)
             Next
             Dim xref = sb.Length
-            sb.Append("xref" & vbLf & "0 " & (objs.Length + 1) & vbLf & "0000000000 65535 f " & vbLf)
+            sb.Append("xref" & vbLf & "0 " & (objs.Count + 1) & vbLf & "0000000000 65535 f " & vbLf)
             For Each o In offsets
                 sb.Append(o.ToString("D10") & " 00000 n " & vbLf)
             Next
-            sb.Append("trailer" & vbLf & "<< /Size " & (objs.Length + 1) & " /Root 1 0 R >>" & vbLf & "startxref" & vbLf & xref & vbLf & "%%EOF" & vbLf)
+            sb.Append("trailer" & vbLf & "<< /Size " & (objs.Count + 1) & " /Root 1 0 R >>" & vbLf & "startxref" & vbLf & xref & vbLf & "%%EOF" & vbLf)
             Return Encoding.ASCII.GetBytes(sb.ToString())
         End Function
 
