@@ -258,19 +258,22 @@ Public Class CustomsSiteTests
     End Sub
 
     <Fact>
-    Public Sub Download_FetchesTheDeclarationPdfAndWatermarksIt()
-        Dim no = CStr(F.Store()("declarations")(1)("cusCiqNo"))
-        Assert.Equal("授权校验失败", CStr(quabeNor.BusinessRunner.SwDownloadDecDocs(no, "报关单", False, "", "", Nothing, F.Dir & "/")("错误")))
+    Public Sub Download_ByEntryNumberFetchesThatDeclarationsPrintAndWatermarksIt()
+        ' the oldest declaration with one goods line: the number lookup must find it, and its print must not be empty
+        Dim d = F.Store()("declarations").Children().Where(Function(x) CStr(x("entryId")) <> "" AndAlso x("goods").Count() = 1).OrderBy(Function(x) CStr(x("updateTime"))).First()
+        Dim entry = CStr(d("entryId"))
+        Assert.Equal("授权校验失败", CStr(quabeNor.BusinessRunner.SwDownloadDecDocs(entry, "报关单", False, "", "", Nothing, F.Dir & "/")("错误")))
+        ' behind the check: the entry number converted to the unified number (type 3 prints by it), the URL, the bytes and the empty-file floor
+        Dim no = C.QueryDecNoByXHR(entry, 1)
+        Assert.Equal(CStr(d("cusCiqNo")), no)
         Dim urlArgs As Object() = {3, no, "I", ""}
-        Dim m = GetType(CDPWebSocket).GetMethod("SwDocUrl", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        Dim url = CStr(m.Invoke(C, urlArgs))
+        Dim url = CStr(GetType(CDPWebSocket).GetMethod("SwDocUrl", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(C, urlArgs))
         Assert.Equal("https://swapp.singlewindow.cn/decserver/sw/dec/printCluster/entries/ftl/1/0/0/" & no & ".pdf", url)
-        Assert.Equal("报关单", CStr(urlArgs(3)))
         If F.HttpsPort <> 443 Then Return ' the code's own HTTPS download goes to port 443 (hosts entry); another stand-in holds it
         Dim pdf = CType(F.CallPriv("DownloadPdfBytesByHttp", url, True, 60000), Byte())
-        Assert.NotNull(pdf)
         Assert.Equal("%PDF-", Text.Encoding.ASCII.GetString(pdf, 0, 5))
-        Dim path = IO.Path.Combine(F.Dir, no & "报关单.pdf"), mark = IO.Path.Combine(F.Dir, "watermark.pdf")
+        Assert.Equal("", CStr(F.CallPriv("SwPdfEmptyReason", pdf)))
+        Dim path = IO.Path.Combine(F.Dir, no & CStr(urlArgs(3)) & ".pdf"), mark = IO.Path.Combine(F.Dir, "watermark.pdf")
         IO.File.WriteAllBytes(path, pdf)
         IO.File.WriteAllBytes(mark, pdf)
         Assert.True(CBool(F.CallPriv("AddWatermarkToFile", path, mark)))
@@ -281,9 +284,11 @@ Public Class CustomsSiteTests
     Public Sub TransitUpload_SendsTheTemplateAndReadsTheUnifiedNumber()
         Dim xlsx = IO.Path.Combine(F.Dir, "转关单数据导入模板.xlsx")
         MakeXlsx(xlsx, {"转关单表头", "提运单号", "COSU6312345670"})
-        Assert.StartsWith("error", CStr(CType(C.SwTransitUploadTemplate(IO.Path.Combine(F.Dir, "missing.xlsx"), 5), VelreDex.DictionaryCOM.DictionaryCOM)("status")))
-        F.OpenTab("转关单导入", "/swob/SwImportDeclareAppOb/list?menu_id=imp002")
+        Assert.StartsWith(Refused, CStr(quabeNor.BusinessRunner.SwTransitUploadRun("2", xlsx)("status")))
+        ' behind the check, as SwTransitUploadRun goes on: the login into module 2 (the 转关 desk and its page), then the upload
+        Assert.True(C.SwLogin("2", True, "", "88888888", "", 2, False, 1, F.CdpPort), C.LastDebugTail)
         Dim res = CType(C.SwTransitUploadTemplate(xlsx, 20), VelreDex.DictionaryCOM.DictionaryCOM)
+        C.SwLogin("1", True, "", "88888888", "", 2, False, 1, F.CdpPort) ' back to the declaration desk the other tests start from
         Assert.Equal("ok", CStr(res("status")))
         Assert.True(CStr(res("统一编号")).StartsWith("T2026"), CStr(res("弹窗")) & " | " & C.LastDebugTail)
         Dim rec = F.Store()("transits").Children().Last()
@@ -348,9 +353,16 @@ Public Class CustomsSiteTests
     End Function
 
     <Fact>
-    Public Sub InvtExport_EntersTheDetailAndReadsItsGoods()
-        Dim v = F.Store()("inventories")(0)
-        Assert.True(EnterInvt(CStr(v("seqNo"))), C.LastDebugTail)
+    Public Sub InvtExport_QueriesTheNumberTicksRowOneAndOpensItsDetail()
+        Dim v = F.Store()("inventories")(3)
+        ' swTraverseBatch("invt") after its check: the query page from the sidebar, the number into the form, the query,
+        ' then row 1 ticked and 查看明细, and the detail page's goods
+        Assert.True(C.swSidebarTabClick("保税核注清单查询", 1, True, 15, ""), C.PubInfo())
+        Dim items = CType(F.CallPriv("SwTraverseParseNoList", CStr(v("seqNo")), "invt", False), List(Of Dictionary(Of String, String)))
+        Assert.True(CBool(F.CallPriv("SwTraverseFillForm", items(0))), C.LastDebugTail)
+        Assert.True(C.swFormQuery("查询", True, "table[id][style]", ".fixed-table-pagination"), C.PubInfo())
+        Assert.True(CBool(F.CallPriv("SwTraverseEnterDetailByMode", "table[id][style]", ".fixed-table-pagination", "seqNo", "#invt_head_form", 15, "invt")), C.LastDebugTail)
+        Assert.Equal(CStr(v("seqNo")), C.ExecuteScript("document.querySelector('#invt_head_form #seqNo').value", Nothing, 5000, False))
         Dim goods = Rows(C.SerializeTable("table#InvtListTable", "", "body", "gdsMtno|gdecd|dclQty", False, "alldata", 1, 0, "", "", "", ""))
         Assert.Equal(v("items").Children().Select(Function(g) CStr(g("gdsMtno"))).ToArray(), goods.Select(Function(g) CStr(g("gdsMtno"))).ToArray())
     End Sub
