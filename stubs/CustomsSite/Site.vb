@@ -249,16 +249,19 @@ Namespace CustomsSite
             Return CType(_store("inventories"), JArray)
         End Function
 
+        ' The list: a number (统一编号 or 清单编号) alone picks its lists, as the export by number expects (SwTraverseFillForm fills
+        ' only the number and leaves the other fields as the last query left them); otherwise the form's conditions filter.
         Private Function InvtList(req As Request) As JObject
             Dim rows As New List(Of JObject)
+            Dim byNo = req.Arg("seqNo").Trim() <> "" OrElse req.Arg("bondInvtNo").Trim() <> ""
             Dim dFrom, dTo As Date
-            Dim hasFrom = ParseDay(req.Arg("startDate"), dFrom), hasTo = ParseDay(req.Arg("endDate"), dTo)
+            Dim hasFrom = Not byNo AndAlso ParseDay(req.Arg("startDate"), dFrom), hasTo = Not byNo AndAlso ParseDay(req.Arg("endDate"), dTo)
             Dim dateField = If(req.Arg("dateType") = "inputDate", "inputDate", "invtDclTime")
             SyncLock _lock
                 For Each d As JObject In Invts()
-                    If req.Arg("listStat") <> "" AndAlso Str(d("listStat")) <> req.Arg("listStat") Then Continue For
-                    If req.Arg("tradeCode") <> "" AndAlso Str(d("bizopEtpsno")) <> req.Arg("tradeCode") Then Continue For
-                    If req.Arg("impExpMarkcd") <> "" AndAlso Str(d("impExpMarkCd")) <> req.Arg("impExpMarkcd") Then Continue For
+                    If Not byNo AndAlso req.Arg("listStat") <> "" AndAlso Str(d("listStat")) <> req.Arg("listStat") Then Continue For
+                    If Not byNo AndAlso req.Arg("tradeCode") <> "" AndAlso Str(d("bizopEtpsno")) <> req.Arg("tradeCode") Then Continue For
+                    If Not byNo AndAlso req.Arg("impExpMarkcd") <> "" AndAlso Str(d("impExpMarkCd")) <> req.Arg("impExpMarkcd") Then Continue For
                     If Not Matches(Str(d("bondInvtNo")), req.Arg("bondInvtNo")) Then Continue For
                     If Not Matches(Str(d("seqNo")), req.Arg("seqNo")) Then Continue For
                     Dim ud As Date

@@ -271,6 +271,7 @@ Public Class CustomsSiteTests
         Assert.Equal("https://swapp.singlewindow.cn/decserver/sw/dec/printCluster/entries/ftl/1/0/0/" & no & ".pdf", url)
         If F.HttpsPort <> 443 Then Return ' the code's own HTTPS download goes to port 443 (hosts entry); another stand-in holds it
         Dim pdf = CType(F.CallPriv("DownloadPdfBytesByHttp", url, True, 60000), Byte())
+        Assert.True(pdf IsNot Nothing, C.LastDebugTail)
         Assert.Equal("%PDF-", Text.Encoding.ASCII.GetString(pdf, 0, 5))
         Assert.Equal("", CStr(F.CallPriv("SwPdfEmptyReason", pdf)))
         Dim path = IO.Path.Combine(F.Dir, no & CStr(urlArgs(3)) & ".pdf"), mark = IO.Path.Combine(F.Dir, "watermark.pdf")
