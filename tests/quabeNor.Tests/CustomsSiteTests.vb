@@ -65,8 +65,15 @@ Public Class CustomsSiteFixture
         Loop Until line Is Nothing OrElse line.StartsWith("environment:")
         If line Is Nothing Then Assert.True(False, "start.sh failed: " & _start.StandardError.ReadToEnd())
         Cdp.LogFileEnabled = False
-        LoggedIn = Cdp.SwLogin("1", True, "", "88888888", "", 2, False, 1, CdpPort)
+        LoggedIn = Login("1")
     End Sub
+
+    ''' <summary>SwLogin as the program calls it. The code allows three automatic logins in five minutes per process; the
+    ''' tests log in as several program runs within one process, so each login starts with an empty record.</summary>
+    Public Function Login(moduleSel As String) As Boolean
+        CType(GetType(CDPWebSocket).GetField("_autoLoginTimes", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), List(Of DateTime)).Clear()
+        Return Cdp.SwLogin(moduleSel, True, "", "88888888", "", 2, False, 1, CdpPort)
+    End Function
 
     ''' <summary>Runs a private member of CDPWebSocket (code that runs after a licence check) on the fixture's connection.</summary>
     Public Function CallPriv(name As String, ParamArray args As Object()) As Object
@@ -185,8 +192,7 @@ Public Class CustomsSiteTests
         C.SwitchToDocument()
         C.ExecuteScript("location.href='https://app.singlewindow.cn/cas/logout'", Nothing, 5000, False)
         Assert.Equal("ok", F.WaitValue("location.host === 'app.singlewindow.cn' && document.querySelector('#password') ? 'ok' : ''"))
-        ' one login only: the code allows three automatic logins in five minutes per process (the fixtures take one each)
-        Assert.True(C.SwLogin("1", True, "", "88888888", "", 2, False, 1, F.CdpPort), C.LastDebugTail)
+        Assert.True(F.Login("1"), C.LastDebugTail)
         C.SwitchToDocument()
         Assert.StartsWith("https://swapp.singlewindow.cn/deskserver/sw/deskIndex?menu_id=dec001", C.ExecuteScript("location.href", Nothing, 5000, False))
         Assert.Contains("报关数据查询", C.ExecuteScript("(function(){return Array.prototype.map.call(document.querySelectorAll('.page-tabs-content a.J_menuTab'),function(a){return a.textContent;}).join('|');})()", Nothing, 5000, False))
@@ -318,9 +324,9 @@ Public Class CustomsSiteTests
         MakeXlsx(xlsx, {"转关单表头", "提运单号", "COSU6312345670"})
         Assert.StartsWith(Refused, CStr(quabeNor.BusinessRunner.SwTransitUploadRun("2", xlsx)("status")))
         ' behind the check, as SwTransitUploadRun goes on: the login into module 2 (the 转关 desk and its page), then the upload
-        Assert.True(C.SwLogin("2", True, "", "88888888", "", 2, False, 1, F.CdpPort), C.LastDebugTail)
+        Assert.True(F.Login("2"), C.LastDebugTail)
         Dim res = CType(C.SwTransitUploadTemplate(xlsx, 20), VelreDex.DictionaryCOM.DictionaryCOM)
-        C.SwLogin("1", True, "", "88888888", "", 2, False, 1, F.CdpPort) ' back to the declaration desk the other tests start from
+        F.Login("1") ' back to the declaration desk the other tests start from
         Assert.Equal("ok", CStr(res("status")))
         Assert.True(CStr(res("统一编号")).StartsWith("T2026"), CStr(res("弹窗")) & " | " & C.LastDebugTail)
         Dim rec = F.Store()("transits").Children().Last()
