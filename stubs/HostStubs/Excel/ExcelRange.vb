@@ -108,10 +108,15 @@ Namespace HostStubs.Excel
 
         ' Rows, Columns, Areas, Value and Address take their optional arguments as a parameter array: IDispatch lets a caller
         ' leave them out, as the program's Type.InvokeMember calls do, and InvokeMember binds such a call only to a parameter array.
+        ''' <summary>The i-th argument a caller gave to a parameter array, or Nothing where it left it out.</summary>
+        Private Shared Function ArgAt(args As Object(), i As Integer) As Object
+            Return If(args IsNot Nothing AndAlso i < args.Length, args(i), Nothing)
+        End Function
+
         ''' <summary>Rows of the first area; Rows(i) is its i-th row, Rows("2:4") rows 2 to 4 of it.</summary>
         Public ReadOnly Property Rows(ParamArray args As Object()) As Range
             Get
-                Dim index = If(args Is Nothing OrElse args.Length = 0, Nothing, args(0))
+                Dim index = ArgAt(args, 0)
                 If Not Given(index) Then Return New Range(Sheet, AreaList, 1)
                 If TypeOf index Is String AndAlso CStr(index).Contains(":") Then
                     Dim p = CStr(index).Split(":"c)
@@ -125,7 +130,7 @@ Namespace HostStubs.Excel
         ''' <summary>Columns of the first area; Columns(i) / Columns("B") / Columns("B:D") relative to it.</summary>
         Public ReadOnly Property Columns(ParamArray args As Object()) As Range
             Get
-                Dim index = If(args Is Nothing OrElse args.Length = 0, Nothing, args(0))
+                Dim index = ArgAt(args, 0)
                 If Not Given(index) Then Return New Range(Sheet, AreaList, 2)
                 If TypeOf index Is String Then
                     Dim p = CStr(index).Replace("$", "").Split(":"c)
@@ -153,7 +158,7 @@ Namespace HostStubs.Excel
 
         Public ReadOnly Property Areas(ParamArray args As Object()) As Object
             Get
-                Dim index = If(args Is Nothing OrElse args.Length = 0, Nothing, args(0))
+                Dim index = ArgAt(args, 0)
                 Dim c As New Areas(Me)
                 If Not Given(index) Then Return c
                 Return c.Item(CInt(index))
@@ -947,8 +952,7 @@ Namespace HostStubs.Excel
         ''' <summary>Address(RowAbsolute, ColumnAbsolute, ReferenceStyle (1 = A1), External, RelativeTo): "$A$1", "A1:C3", "$A:$A", "[Book1]Sheet1!$A$1".</summary>
         Public ReadOnly Property Address(ParamArray args As Object()) As String
             Get
-                Dim arg = Function(i As Integer) If(args IsNot Nothing AndAlso i < args.Length, args(i), Nothing)
-                Dim RowAbsolute = arg(0), ColumnAbsolute = arg(1), External = arg(3)
+                Dim RowAbsolute = ArgAt(args, 0), ColumnAbsolute = ArgAt(args, 1), External = ArgAt(args, 3)
                 Dim ra = Not Given(RowAbsolute) OrElse CBool(RowAbsolute)
                 Dim ca = Not Given(ColumnAbsolute) OrElse CBool(ColumnAbsolute)
                 Dim rs = If(ra, "$", ""), cs = If(ca, "$", "")
