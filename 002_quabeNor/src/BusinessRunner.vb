@@ -77,7 +77,9 @@ Module BusinessRunner
 
     '取选中单元格：返回 2D object 数组（GetSelection2DArray）。
     Public Function ReadSelectionArray() As Object
-        Return NewExcelHelper().GetSelection2DArray("excel", Nothing)
+        Dim v = NewExcelHelper().GetSelection2DArray("excel", Nothing)
+        ' One cell comes back as its plain value (as Excel gives it); it counts as a 1x1 area.
+        Return If(v Is Nothing OrElse TypeOf v Is Array, v, New Object(,) {{v}})
     End Function
 
     '取多选区选中单元格并压成一整张 2D：逐选区 To2DArray 收齐再按行拼接。
@@ -94,7 +96,7 @@ Module BusinessRunner
             ' With zero or one area the plain selection read is used, so that result keeps the
             ' host's original value types.
             If lcA Is Nothing OrElse lcA.Count <= 1 Then
-                Return helper.GetSelection2DArray("excel", Nothing)
+                Return ReadSelectionArray()
             End If
             '多区：逐区取 2D，找最大列数
             Dim arrs As New List(Of Object(,))
@@ -107,6 +109,7 @@ Module BusinessRunner
                 If ra Is Nothing OrElse ra.IsEmptyRange() Then Continue For  '空区跳过
                 Try
                     Dim aa = ra.To2DArray(Nothing)
+                    If Not TypeOf aa Is Array Then aa = New Object(,) {{aa}}  '单格区：To2DArray 给原值，算 1x1
                     If TypeOf aa Is Object(,) Then
                         Dim a2 = CType(aa, Object(,))
                         arrs.Add(a2)

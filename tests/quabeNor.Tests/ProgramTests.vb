@@ -225,6 +225,40 @@ Public Class ProgramTests
         End Try
     End Sub
 
+    ''' <summary>A grid menu item (导入 answered No to its 标题行 question); the grid's rows after it, cells joined by "," and rows by "|".</summary>
+    Private Function OutItem(tag As String) As String
+        Dim rows = CType(F.Field("_outRows"), List(Of String()))
+        Return CStr(F.Ui(Function()
+                             Dim t As New System.Windows.Forms.Timer With {.Interval = 300}
+                             AddHandler t.Tick, Sub()
+                                                    Dim dlg = System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().FirstOrDefault(Function(x) x.Text = "【导入】标题行")
+                                                    If dlg IsNot Nothing Then dlg.DialogResult = System.Windows.Forms.DialogResult.No
+                                                End Sub
+                             t.Start()
+                             F.CallPriv("LvBizOut_BizHandler", tag, Nothing)
+                             t.Stop()
+                             Return String.Join("|", rows.Select(Function(r) String.Join(",", r)))
+                         End Function))
+    End Function
+
+    <Fact>
+    Public Sub OutputMenu_OneCellSelectionsAndAreasAreRead()
+        Dim wb = OpenBook(New Object(,) {{"a1", "b1", "c1"}, {"a2", "b2", "b1"}}, "B1")
+        Try
+            Assert.Equal("b1", OutItem("import_col"))
+            Assert.Equal("b1", OutItem("import_cells"))
+            wb.Worksheets(1).Range("A1:C2").Select()
+            UiCall("LvBizOut_BizHandler", "cmp_sel_both", Nothing)
+            Assert.Equal("$B$1,$C$2", CStr(wb.Application.Selection.Address))
+            Assert.Equal("b1|b1", OutItem("import_col"))
+            Assert.Equal("b1|b1", OutItem("import_cells"))
+            wb.Worksheets(1).Range("A1:B2,C1").Select()
+            Assert.Equal("a1,b1|a2,b2|c1,", OutItem("import_cells"))
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub OutputMenu_ExportToTheActiveCell()
         Dim rows = CType(F.Field("_outRows"), List(Of String()))

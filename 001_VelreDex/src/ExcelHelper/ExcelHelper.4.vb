@@ -130,11 +130,12 @@ Namespace ExcelHelper
                         Dim areaRange As RangeCOM.RangeCOM = TryCast(areaObj, RangeCOM.RangeCOM)
                         If areaRange IsNot Nothing AndAlso Not areaRange.IsEmptyRange Then
                             Dim value As Object = areaRange.To2DArray(columns)
+                            If Not TypeOf value Is Array Then value = New Object(,) {{value}} ' a one-cell area's plain value counts as 1x1
                             If TypeOf value Is Object(,) Then
                                 Dim arr As Object(,) = CType(value, Object(,))
                                 ' Each area is flattened row by row and areas are appended in
                                 ' order. For areas A1:B2 and D1:D2 the list is A1, B1, A2, B2, D1,
-                                ' D2. Results that are neither Object(,) nor Object() are dropped.
+                                ' D2. Arrays that are neither Object(,) nor Object() are dropped.
                                 For r As Integer = arr.GetLowerBound(0) To arr.GetUpperBound(0)
                                     For c As Integer = arr.GetLowerBound(1) To arr.GetUpperBound(1)
                                         merged.Add(arr(r, c))
