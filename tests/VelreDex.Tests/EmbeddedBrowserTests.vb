@@ -114,6 +114,14 @@ Public Class EmbeddedBrowserTests
     End Sub
 
     <Fact>
+    Public Sub ListsSessionAndLocalStorage()
+        C.ExecuteJS("sessionStorage.clear();sessionStorage.setItem('s1','a');sessionStorage.setItem('s2','b');localStorage.clear();localStorage.setItem('l1','c');localStorage.setItem('l2','d');")
+        Dim ss As Object = C.getSessionStorageComMapList(), ls As Object = C.getLocalStorageComMapList()
+        Assert.Equal("a|b|c|d", ss(0)("s1") & "|" & ss(1)("s2") & "|" & ls(0)("l1") & "|" & ls(1)("l2"))
+        Assert.Equal(4, CInt(ss.Count + ls.Count))
+    End Sub
+
+    <Fact>
     Public Sub ReadTable()
         Assert.Equal(2, C.GetTableRowCount("#tb1"))
         Assert.Equal("pear", C.GetTableCellText("#tb1", 1, 0))

@@ -164,11 +164,11 @@ Namespace SWWebView2
             Return SafeInvoke(Function(b)
                                   ' Each entry becomes a one-key object, so the result is a list
                                   ' of single-entry maps in sessionStorage.key index order.
-                                  Dim script As String = "copy(Array.from({ length: sessionStorage.length }, (_, i) => {
+                                  Dim script As String = "return JSON.stringify(Array.from({ length: sessionStorage.length }, (_, i) => {
     const key = sessionStorage.key(i);
     const value = sessionStorage.getItem(key);
     return { [key]: value };
-}));return '';"
+}));"
                                   Return ExecuteScriptToDicListCOM(script, Nothing, False)
                               End Function)
         End Function
@@ -183,7 +183,7 @@ Namespace SWWebView2
             Return SafeInvoke(Function(b)
                                   ' Same shape as the session storage list: one single-entry map
                                   ' per key, in Object.keys order.
-                                  Dim script As String = "copy(Object.keys(localStorage).map(key => ({ [key]: localStorage.getItem(key) })));return true;"
+                                  Dim script As String = "return JSON.stringify(Object.keys(localStorage).map(key => ({ [key]: localStorage.getItem(key) })));"
                                   Return ExecuteScriptToDicListCOM(script, Nothing, False)
                               End Function)
         End Function
