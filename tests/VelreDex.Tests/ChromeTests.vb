@@ -132,7 +132,9 @@ Public Class ChromeFixture
                 Case "/bootstrap-table.min.js"
                     body = If(File.Exists(_bootstrapTable), File.ReadAllBytes(_bootstrapTable), New Byte() {})
                     ctx.Response.ContentType = "application/javascript"
-                Case "/frame" : body = Text.Encoding.UTF8.GetBytes("<html><body><input id=""fin"" value=""inside""><span id=""fs"">frame text</span><span id=""q"">" & ctx.Request.Url.Query & "</span></body></html>")
+                Case "/frame" : body = Text.Encoding.UTF8.GetBytes("<html><body><input id=""fin"" value=""inside""><span id=""fs"">frame text</span><span id=""q"">" & ctx.Request.Url.Query & "</span>" &
+                    "<form id=""fq""><input name=""a"" value=""x""><input name=""b"" value=""y""></form></body></html>")
+                Case "/keys" : body = Text.Encoding.UTF8.GetBytes("<html><body><form action=""/b""><input id=""a"" name=""a""><input id=""b"" name=""b""><input type=""submit""></form></body></html>")
                 Case "/doc.pdf"
                     body = Text.Encoding.ASCII.GetBytes("%PDF-1.4" & vbLf & "1 0 obj<</Type/Catalog/Pages 2 0 R>>endobj 2 0 obj<</Type/Pages/Kids[]/Count 0>>endobj" & vbLf & "trailer<</Root 1 0 R>>" & vbLf & "%%EOF" & vbLf)
                     ctx.Response.ContentType = "application/pdf"
@@ -281,6 +283,23 @@ Public Class ChromeTests
         Dim c = Open()
         c.FE("#uname").SendKeys("abc", 5, False, True)
         Assert.Equal("abc", c.ExecuteScript("document.getElementById('uname').value", Nothing, 5000, False))
+    End Sub
+
+    <Fact>
+    Public Sub NamedKeysMoveTheFocusAndSubmitTheForm()
+        Dim c = Open("keys")
+        Dim k As New Cdp.KeysCOM()
+        c.FE("#a").SendKeys("x" & k.TAB, 5, False, True)
+        Assert.Equal("b", c.ExecuteScript("document.activeElement.id", Nothing, 5000, False))
+        c.FE("#b").SendKeys("y" & k.ENTER, 5, True, True)
+        Assert.Equal(_fx.BaseUrl & "b?a=x&b=y", c.Url())
+    End Sub
+
+    <Fact>
+    Public Sub FormResetEmptiesTheTextBoxesOfTheBusinessFrame()
+        Dim c = Open("shell")
+        Assert.True(c.swFormReset())
+        Assert.Equal("|", c.ExecuteScript("document.querySelector('[name=a]').value+'|'+document.querySelector('[name=b]').value", Nothing, 5000, False))
     End Sub
 
     <Fact>

@@ -883,9 +883,15 @@ Namespace CDPWebSocket
                 ' 将键名转为 Windows 虚拟键码和 code 属性
                 Dim keyUpper As String = key.ToUpper()
                 Dim keyCode As Integer = GetKeyCode(keyUpper)
-                ' Text is set only for a single letter or digit. Named keys such as Enter, Tab or
-                ' F5 carry no text, while "^a" still carries "a".
-                Dim textVal As String = If(key.Length = 1 AndAlso Char.IsLetterOrDigit(key(0)), key, "")
+                ' Named keys (KeysCOM gives {ENTER}, {TAB}, {ARROWUP} ...) go out under their DOM key
+                ' spelling (Enter, Tab, ArrowUp, " " for SPACE); other names are sent as given.
+                For Each domName In {"Enter", "Tab", "Backspace", "Delete", "Escape", "ArrowUp", "ArrowDown", "ArrowLeft", "ArrowRight", "Home", "End", "PageUp", "PageDown", "Insert"}
+                    If domName.ToUpper() = keyUpper Then key = domName
+                Next
+                If keyUpper = "SPACE" Then key = " "
+                ' Text is set for a single letter or digit, and for Enter the carriage return a real
+                ' Enter types. Other named keys such as Tab or F5 carry none, while "^a" carries "a".
+                Dim textVal As String = If(key.Length = 1 AndAlso Char.IsLetterOrDigit(key(0)), key, If(key = "Enter", vbCr, ""))
 
                 ' 日志：发送前打印 token 和最终键码
                 DebugLog($"发送组合键: token={token}, key={key}, modifiers={modifiers}, keyCode={keyCode}")
