@@ -107,7 +107,7 @@ Namespace CustomsSite
             Dim pfx = Path.Combine(certDir, "site.pfx")
             If Not File.Exists(pfx) Then
                 Dim key = Path.Combine(certDir, "site.key"), crt = Path.Combine(certDir, "site.crt")
-                Dim san = "subjectAltName=DNS:swapp.singlewindow.cn,DNS:www.singlewindow.cn,DNS:app.singlewindow.cn,DNS:*.singlewindow.cn,DNS:query.customs.gov.cn,DNS:cdn.jsdelivr.net,DNS:i.chinaport.gov.cn,DNS:localhost,IP:127.0.0.1"
+                Dim san = "subjectAltName=DNS:swapp.singlewindow.cn,DNS:www.singlewindow.cn,DNS:app.singlewindow.cn,DNS:*.singlewindow.cn,DNS:query.customs.gov.cn,DNS:cdn.jsdelivr.net,DNS:i.chinaport.gov.cn,DNS:table-sync.example,DNS:localhost,IP:127.0.0.1"
                 RunTool("openssl", "req -x509 -newkey rsa:2048 -nodes -days 3650 -subj ""/CN=swapp.singlewindow.cn"" -addext """ & san & """ -keyout """ & key & """ -out """ & crt & """")
                 RunTool("openssl", "pkcs12 -export -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1 -passout pass:site -inkey """ & key & """ -in """ & crt & """ -out """ & pfx & """")
             End If

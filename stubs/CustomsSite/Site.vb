@@ -22,6 +22,7 @@ Namespace CustomsSite
             Dim p = req.Path
             Dim host = req.Host.Split(":"c)(0).ToLowerInvariant()
             Console.WriteLine(req.Method & " " & host & req.RawUrl)
+            If host = "table-sync.example" Then Return TableSync.Handle(req, Path.GetDirectoryName(_dataPath))
             ' jQuery, as the CDN and the pages serve it
             If p.EndsWith("/jquery.min.js", StringComparison.OrdinalIgnoreCase) OrElse p.EndsWith("/jquery.js", StringComparison.OrdinalIgnoreCase) Then
                 If _jquery = "" OrElse Not File.Exists(_jquery) Then Return Response.Text("jquery not installed", "text/plain", 404)

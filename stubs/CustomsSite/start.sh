@@ -11,7 +11,7 @@ run="${CUSTOMS_RUN:-/tmp/customs-site}"
 https_port="${CUSTOMS_HTTPS_PORT:-443}"
 http_port="${CUSTOMS_HTTP_PORT:-80}"
 cdp_port="${CUSTOMS_CDP_PORT:-9222}"
-hosts=(swapp.singlewindow.cn www.singlewindow.cn app.singlewindow.cn query.customs.gov.cn cdn.jsdelivr.net i.chinaport.gov.cn)
+hosts=(swapp.singlewindow.cn www.singlewindow.cn app.singlewindow.cn query.customs.gov.cn cdn.jsdelivr.net i.chinaport.gov.cn table-sync.example)
 mkdir -p "$run"
 
 # jQuery from the npm package jquery@3.6.0 (fetched once, kept out of git)

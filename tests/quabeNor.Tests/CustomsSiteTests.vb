@@ -266,6 +266,28 @@ Public Class CustomsSiteTests
     End Sub
 
     <Fact>
+    Public Sub TableSync_APushedTableIsReadBackUnderEachNameInAFreshProfile()
+        If F.HttpsPort <> 443 Then Return ' the code reaches the table service on port 443 (hosts entry); another stand-in holds it
+        Dim names = {"t" & Guid.NewGuid().ToString("N").Substring(0, 8), "u" & Guid.NewGuid().ToString("N").Substring(0, 8)}
+        ' the local copy a push or read leaves in the profile, removed so the next read starts from a fresh profile
+        Dim dropLocal = Sub(n As String) IO.File.Delete(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "VelreDex", n & ".json.gz"))
+        Dim data(,) As Object = {{"编码", "名称", ""}, {"2915210000", "乙酸", "备注"}}
+        Dim pusher As New CloudTableSync()
+        For Each n In names
+            Assert.Contains("云端响应: {""ok"":true", pusher.PushData(data, n))
+            dropLocal(n)
+        Next
+        For Each n In names
+            Dim reader As New CloudTableSync()
+            Assert.Equal(data, CType(reader.GetData(n), Object(,)))
+            dropLocal(n)
+            Assert.Matches("^当前版本=(\d{8}_\d{6}), 最新版本=\1, 有更新=False$", reader.CheckUpdate())
+        Next
+        Dim listed = New CloudTableSync().GetTableNames()
+        Assert.True(listed.Contains(names(0)) AndAlso listed.Contains(names(1)), listed.JoinText(","))
+    End Sub
+
+    <Fact>
     Public Sub LogicCheck_WithoutFieldDefinitionsReportsTheFailedRead()
         Dim no = CStr(F.Store()("declarations")(0)("cusCiqNo"))
         F.OpenTab("报关单详情 " & no, "/decserver/sw/dec/merge/decDetail?cusCiqNo=" & no)
