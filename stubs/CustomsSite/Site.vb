@@ -129,8 +129,9 @@ Namespace CustomsSite
 
         ' The query list: filters by the query form's inputs, sorts by updateTime (newest first), pages by limit/offset.
         ' The code's own list calls (QueryDecNoByXHR, QueryDecListByXHR) send the conditions as JSON in decStatusInfo,
-        ' URL-encoded three times; there a number (entryId or cusCiqNo) alone picks the declaration, since the code sends
-        ' it with fixed defaults (today, 一般报关单, A, 未结关) to find that declaration for any number.
+        ' URL-encoded three times. A number (entryId or cusCiqNo) alone picks the declaration: those calls send it with fixed
+        ' defaults (today, 一般报关单, A, 未结关), and the export by number (SwTraverseFillForm) fills only the number into the
+        ' form and leaves the other conditions as the last query left them.
         Private Function DecList(req As Request) As JObject
             Dim info As JObject = Nothing
             Dim raw = req.Arg("decStatusInfo")
@@ -140,7 +141,7 @@ Namespace CustomsSite
             Next
             If raw.StartsWith("{") Then info = JObject.Parse(raw)
             Dim arg = Function(k As String) If(info Is Nothing, req.Arg(k), Str(info(k)).Trim())
-            Dim byNo = info IsNot Nothing AndAlso (arg("entryId") <> "" OrElse arg("cusCiqNo") <> "")
+            Dim byNo = arg("entryId") <> "" OrElse arg("cusCiqNo") <> ""
             Dim rows As New List(Of JObject)
             Dim dFrom, dTo As Date
             Dim hasFrom = Not byNo AndAlso ParseDay(arg("updateTime"), dFrom), hasTo = Not byNo AndAlso ParseDay(arg("updateTimeEnd"), dTo)
@@ -150,8 +151,6 @@ Namespace CustomsSite
                         If arg("entryId") <> "" AndAlso Str(d("entryId")) <> arg("entryId") Then Continue For
                         If arg("cusCiqNo") <> "" AndAlso Str(d("cusCiqNo")) <> arg("cusCiqNo") Then Continue For
                     Else
-                        If Not Matches(Str(d("entryId")), arg("entryId")) Then Continue For
-                        If Not Matches(Str(d("cusCiqNo")), arg("cusCiqNo")) Then Continue For
                         ' the query form sends the codes of its autocompleter fields
                         If arg("dclTrnRelFlag") <> "" AndAlso Str(d("billType")) <> Code(BillTypes, arg("dclTrnRelFlag")) Then Continue For
                         If arg("cusIEFlag") <> "" AndAlso Str(d("cusIEFlag")) <> arg("cusIEFlag") Then Continue For
@@ -252,6 +251,7 @@ Namespace CustomsSite
 
         ' The list: a number (统一编号 or 清单编号) alone picks its lists, as the export by number expects (SwTraverseFillForm fills
         ' only the number and leaves the other fields as the last query left them); otherwise the form's conditions filter.
+        ' The code fills a 清单编号 into seqNo too (its alias 清单编号=seqNo), so seqNo matches either number.
         Private Function InvtList(req As Request) As JObject
             Dim rows As New List(Of JObject)
             Dim byNo = req.Arg("seqNo").Trim() <> "" OrElse req.Arg("bondInvtNo").Trim() <> ""
@@ -264,7 +264,7 @@ Namespace CustomsSite
                     If Not byNo AndAlso req.Arg("tradeCode") <> "" AndAlso Str(d("bizopEtpsno")) <> req.Arg("tradeCode") Then Continue For
                     If Not byNo AndAlso req.Arg("impExpMarkcd") <> "" AndAlso Str(d("impExpMarkCd")) <> req.Arg("impExpMarkcd") Then Continue For
                     If Not Matches(Str(d("bondInvtNo")), req.Arg("bondInvtNo")) Then Continue For
-                    If Not Matches(Str(d("seqNo")), req.Arg("seqNo")) Then Continue For
+                    If Not Matches(Str(d("seqNo")), req.Arg("seqNo")) AndAlso Not Matches(Str(d("bondInvtNo")), req.Arg("seqNo")) Then Continue For
                     Dim ud As Date
                     If (hasFrom OrElse hasTo) AndAlso Not ParseDay(Str(d(dateField)), ud) Then Continue For
                     If hasFrom AndAlso ud < dFrom Then Continue For

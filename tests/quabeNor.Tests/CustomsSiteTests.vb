@@ -266,6 +266,28 @@ Public Class CustomsSiteTests
     End Sub
 
     <Fact>
+    Public Sub BatchExport_AfterANarrowQueryFindsNumbersOutsideItAndAListByItsListNumber()
+        ' an older declaration asked by 报关单号 and a closed one by 统一编号, after a query of the last days, 未结关
+        Assert.True(QueryDecs(Date.Today.AddDays(-6).ToString("yyyy-MM-dd"), Date.Today.ToString("yyyy-MM-dd"), "", "否"), C.PubInfo())
+        Dim why As String = ""
+        Dim noStr = String.Join(",", quabeNor.BusinessRunner.SwParseDecNoList("500020261000000006" & vbLf & "E20260000000000004", why))
+        Dim want = {"I20260000000000006", "E20260000000000004"}, k = 0
+        For Each item In CType(F.CallPriv("SwTraverseParseNoList", noStr, "dec", False), List(Of Dictionary(Of String, String)))
+            Assert.True(CBool(F.CallPriv("SwTraverseFillForm", item)), C.PubInfo())
+            Assert.True(C.swFormQuery("查询", True, "table[id][style]", ".fixed-table-pagination"), C.PubInfo())
+            Assert.Equal(want(k), F.WaitValue("(function(){var d=$('table[id][style]').bootstrapTable('getData');return d.length?d[0].cusCiqNo:'';})()"))
+            k += 1
+        Next
+        Assert.Equal(2, k)
+        ' an inventory list asked by its 清单编号 after a query of other lists
+        Assert.True(QueryInvts("B", "I", "20261201", "20261215"), C.PubInfo())
+        Dim items = CType(F.CallPriv("SwTraverseParseNoList", "QD5000202600000003", "invt", False), List(Of Dictionary(Of String, String)))
+        Assert.True(CBool(F.CallPriv("SwTraverseFillForm", items(0))), C.LastDebugTail)
+        Assert.True(C.swFormQuery("查询", True, "table[id][style]", ".fixed-table-pagination"), C.PubInfo())
+        Assert.Equal("202600000000000003", F.WaitValue("(function(){var d=$('table[id][style]').bootstrapTable('getData');return d.length?d[0].seqNo:'';})()"))
+    End Sub
+
+    <Fact>
     Public Sub TableSync_APushedTableIsReadBackUnderEachNameInAFreshProfile()
         If F.HttpsPort <> 443 Then Return ' the code reaches the table service on port 443 (hosts entry); another stand-in holds it
         Dim names = {"t" & Guid.NewGuid().ToString("N").Substring(0, 8), "u" & Guid.NewGuid().ToString("N").Substring(0, 8)}
