@@ -3,7 +3,7 @@ Imports Newtonsoft.Json
 
 Namespace CustomsSite
 
-    Public Class Site
+    Partial Public Class Site
         Private ReadOnly _dataPath, _www, _jquery As String
         Private ReadOnly _lock As New Object()
         Private _store As JObject
@@ -44,13 +44,17 @@ Namespace CustomsSite
             End If
             If p.EndsWith(".pdf", StringComparison.OrdinalIgnoreCase) Then Return PrintPdf(p)
             Select Case p
-                Case "/deskserver/sw/deskIndex" : Return Page("desk.html", New Dictionary(Of String, String) From {{"USER", Str(_store("account")("user"))}, {"COMPANY", Str(_store("account")("company"))}})
+                Case "/deskserver/sw/deskIndex" : Return Desk(req)
                 Case "/decserver/sw/dec/merge/queryDec" : Return Page("decquery.html")
                 Case "/decserver/sw/dec/merge/cusQueryNew" : Return Response.Json(DecList(req))
                 Case "/decserver/sw/dec/merge/decDetail", "/decserver/sw/dec/merge/decEdit" : Return Page("decdetail.html")
                 Case "/decserver/sw/dec/merge/queryDecData" : Return Response.Json(DecData(req.Arg("cusCiqNo")))
                 Case "/decserver/sw/dec/merge/saveDec" : Return Response.Json(SaveDec(req.Body))
                 Case "/decserver/sw/dec/common/queryCusDecRet" : Return Response.Json(DecReturns(req.Arg("cusCiqNo")))
+                Case "/decserver/sw/dec/merge/queryDecAcdAgr" : Return Response.Json(Agreements(req.Body))
+                Case "/decserver/sw/dec/ciq/FLSrImw9C" : Return Response.Json(CommodityPart(req.Body, "ciq"))
+                Case "/decserver/sw/dec/common/FLSrImw9D" : Return Response.Json(Tariffs(req.Arg("keyValue")))
+                Case "/decserver/sw/dec/common/FLSrImw9E" : Return Response.Json(CommodityPart(req.Body, "elements"))
                 Case "/invtwebserver/sw/ems/invt/query" : Return Page("invtquery.html", New Dictionary(Of String, String) From {{"TRADECODE", Str(_store("account")("tradeCode"))}})
                 Case "/invtwebserver/sw/ems/invt/list" : Return Response.Json(InvtList(req))
                 Case "/invtwebserver/sw/ems/invt/detail" : Return Page("invtdetail.html")
