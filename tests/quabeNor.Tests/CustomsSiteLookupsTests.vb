@@ -3,8 +3,10 @@ Imports Newtonsoft.Json.Linq
 
 ''' <summary>
 ''' The desk banner and the XHR lookups of the library on the customs site stand-in, after the program's own login,
-''' against the data store's own records.
+''' against the data store's own records. In the collection of CustomsSiteTests (xunit's name for a class without one), so
+''' the two classes' stand-ins, which take the same ports when free, start one after the other.
 ''' </summary>
+<Collection("Test collection for quabeNor.Tests.CustomsSiteTests")>
 Public Class CustomsSiteLookupsTests
     Implements IClassFixture(Of CustomsSiteFixture)
 
