@@ -3,7 +3,7 @@ Imports Newtonsoft.Json
 
 Namespace CustomsSite
 
-    Public Class Site
+    Partial Public Class Site
         Private ReadOnly _dataPath, _www, _jquery As String
         Private ReadOnly _lock As New Object()
         Private _store As JObject
@@ -43,6 +43,7 @@ Namespace CustomsSite
                 Return Response.Redirect("https://app.singlewindow.cn/cas/login?service=" & Uri.EscapeDataString(req.FullUrl))
             End If
             If p.EndsWith(".pdf", StringComparison.OrdinalIgnoreCase) Then Return PrintPdf(p)
+            If p.StartsWith("/taxserver/") OrElse p.StartsWith("/swlogistics/") Then Return TaxLogistics(req)
             Select Case p
                 Case "/deskserver/sw/deskIndex" : Return Page("desk.html", New Dictionary(Of String, String) From {{"USER", Str(_store("account")("user"))}, {"COMPANY", Str(_store("account")("company"))}})
                 Case "/decserver/sw/dec/merge/queryDec" : Return Page("decquery.html")

@@ -93,7 +93,8 @@
     refresh: function (p) { if (p && p.query) this.options.extraQuery = p.query; if (this.options.url) { this.options.pageNumber = 1; this.load(); } else this.render(); },
     resetView: function () { },
     selectPage: function (n) { this.selectPage(n); },
-    check: function (i) { var f = this.stateField(); if (this.data[i]) this.data[i][f] = true; this.render(); },
+    check: function (i) { var f = this.stateField(); if (this.options.singleSelect) $.each(this.data, function (_, r) { r[f] = false; }); if (this.data[i]) this.data[i][f] = true; this.render(); },
+    uncheck: function (i) { var f = this.stateField(); if (this.data[i]) this.data[i][f] = false; this.render(); },
     checkAll: function () { var f = this.stateField(); $.each(this.data, function (_, r) { r[f] = true; }); this.render(); }
   };
   $.fn.bootstrapTable = function (opt) {
