@@ -10,6 +10,7 @@ Partial Public Class CustomsSiteTests
         F.WaitValue("typeof $ === 'function' && $('#taxationQuerySTable').data('bootstrap.table') ? 'ok' : ''")
         Assert.True(CBool(C.swTaxPayTab("支付完成")))
         Assert.Equal("#taxationQuerySTable", C.swTaxPaySelector("当前", "table"))
+        Assert.Equal(F.Store()("taxBills").Children().Count(Function(b) CStr(b("payStatus")) = "S"), C.swTaxPayTable("当前").RowCount)
         Dim entries = {"500020261000000001", "500020261000000002"}
         Dim got = C.swGetTaxGoodsInfo(entries)
         ' the paid bills of each ticket and each bill's goods; rate type and duty mode come from the goods detail only
