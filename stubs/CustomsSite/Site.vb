@@ -44,6 +44,7 @@ Namespace CustomsSite
                 Return Response.Redirect("https://app.singlewindow.cn/cas/login?service=" & Uri.EscapeDataString(req.FullUrl))
             End If
             If p.EndsWith(".pdf", StringComparison.OrdinalIgnoreCase) Then Return PrintPdf(p)
+            If p.StartsWith("/taxserver/") OrElse p.StartsWith("/swlogistics/") Then Return TaxLogistics(req)
             Select Case p
                 Case "/deskserver/sw/deskIndex" : Return Desk(req)
                 Case "/decserver/sw/dec/merge/queryDec" : Return Page("decquery.html")
