@@ -267,7 +267,7 @@ Partial Public Class FormMain
         SetBizStatus(If(LE = "", "正在校验当前详情页…", "正在进入 [" & LE & "] 详情页校验…"), False)
         If useEmbed Then
             RunEmbedBackground(Sub()
-                                   Dim lgBg = BusinessRunner.SwLogicCheckDeclaration(LE, False)
+                                   Dim lgBg = BusinessRunner.SwLogicCheckDeclaration(LE, useEmbed)
                                    ' The fill touches list controls, so the result is passed back
                                    ' to the UI thread.
                                    RunOnUi(Sub() LogicCheckResultFill(lgBg, LE))

@@ -63,6 +63,9 @@ Partial Public Class SWWebView2Core
             If focusR <> "1" Then
                 Return False
             End If
+            ' An empty value picks no entry (it is a prefix of every label): the emptied input leaves
+            ' the condition open.
+            If value = "" Then Return True
             ' ② 输入过滤词
             If value.Length > 1 Then
                 ' Everything but the last character goes in with a single insertText. Only the

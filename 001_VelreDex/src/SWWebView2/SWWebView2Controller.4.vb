@@ -241,10 +241,13 @@ Partial Public Class SWWebView2Controller
             isKeyword = True
             Return
         End If
-        ' A number of 0 or less, or a mapping that throws, returns a non-string, starts with "=",
-        ' or lacks the deskIndex menu path, falls through to the fixed default URL below.
+        ' A DeclarationCategory number takes its desk first (2 = 转关查询), as the Chrome login's
+        ' index chain does. A number of 0 or less, or a mapping that throws, returns a non-string,
+        ' starts with "=", or lacks the deskIndex menu path, falls through to the fixed default URL below.
         If urlNum > 0 Then
             Try
+                Dim catUrl As String = If([Enum].IsDefined(GetType(DeclarationCategory), urlNum), New SwUrlMapping().GetDeclarationUrl(CType(urlNum, DeclarationCategory), Region.Standard, False), "")
+                If catUrl.Contains("/deskserver/sw/deskIndex?menu_id=") Then outUrl = catUrl : Return
                 Dim res = New SwUrlMapping().SwUrlOp(urlNum, Nothing, Nothing)
                 Dim mapped As String = If(TypeOf res Is String, CStr(res), "")
                 If Not String.IsNullOrEmpty(mapped) AndAlso Not mapped.StartsWith("=") AndAlso mapped.Contains("/deskserver/sw/deskIndex?menu_id=") Then
