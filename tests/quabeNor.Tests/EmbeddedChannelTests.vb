@@ -23,7 +23,9 @@ End Class
 
 ''' <summary>The business functions on the embedded channel (通道：内嵌浏览器), against the customs site stand-in: its
 ''' fixture starts before any test here opens the embedded browser, whose Chromium takes the stand-in's host rules
-''' (start.sh's env.sh) when it starts; it stops with the test process.</summary>
+''' (start.sh's env.sh) when it starts; it stops with the test process. The class runs alone: the fixture's Chrome login
+''' and the embedded channel's DevTools connection share the library's per-process state with CustomsSiteTests' own.</summary>
+<Collection("Run alone")>
 Partial Public Class ProgramTests
 
     Private Shared ReadOnly Site As CustomsSiteFixture = StartSite()
