@@ -2,21 +2,10 @@ Imports VelreDex.CDPWebSocket
 Imports Newtonsoft.Json.Linq
 
 ''' <summary>
-''' The desk banner and the XHR lookups of the library on the customs site stand-in, after the program's own login,
-''' against the data store's own records. In the collection of CustomsSiteTests (xunit's name for a class without one), so
-''' the two classes' stand-ins, which take the same ports when free, start one after the other.
+''' The desk banner and the XHR lookups of the library on the customs site stand-in (in the class of
+''' <see cref="CustomsSiteTests"/>, so on its logged-in fixture), against the data store's own records.
 ''' </summary>
-<Collection("Test collection for quabeNor.Tests.CustomsSiteTests")>
-Public Class CustomsSiteLookupsTests
-    Implements IClassFixture(Of CustomsSiteFixture)
-
-    Private ReadOnly F As CustomsSiteFixture
-    Private ReadOnly C As CDPWebSocket
-
-    Public Sub New(fx As CustomsSiteFixture)
-        F = fx
-        C = fx.Cdp
-    End Sub
+Partial Public Class CustomsSiteTests
 
     <Fact>
     Public Sub Banner_GivesEveryFieldFromTheStoresAccount()
