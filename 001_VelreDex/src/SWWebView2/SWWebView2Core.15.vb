@@ -239,6 +239,8 @@ Partial Public Class SWWebView2Core
         sb.AppendLine(" var trs = Array.from(tbl.querySelectorAll('tbody tr'));")
         sb.AppendLine(" for (var r = 0; r < trs.length; r++) {")
         sb.AppendLine(" var tr = trs[r];")
+        ' The table's "no records" row (tr.no-records-found) is no data row, as the library's other table readers count it.
+        sb.AppendLine(" if (tr.classList.contains('no-records-found')) continue;")
         sb.AppendLine(" var tds = Array.from(tr.querySelectorAll('td'));")
         sb.AppendLine(" var row = {};")
         sb.AppendLine(" for (var h = 0; h < headers.length; h++) {")

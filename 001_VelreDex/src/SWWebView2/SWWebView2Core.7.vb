@@ -274,9 +274,6 @@ Partial Public Class SWWebView2Core
             End While
             If seriN > 0 Then Log("[内嵌查询] 序列化重试 " & seriN.ToString() & " 次，总耗时 " & stSer.ElapsedMilliseconds & "ms")
             Log("[内嵌查询·计时] 序列化段: " & swCtInner.ElapsedMilliseconds & "ms（含 jQuery 加载超时路径）")
-            ' The table's "no records" row (tr.no-records-found) is no data row, as the library's other
-            ' table readers count it: a table holding that row gives no rows.
-            If ExecuteJS("(function(){var t=document.querySelector('table[id][style]');return t&&t.querySelector('tbody tr.no-records-found')?'1':'0';})()") = "1" Then flatD = "[]"
             If String.IsNullOrEmpty(flatD) Then
                 Dic("status") = "error:列表序列化返回空（请确认已在报关数据查询页面且列表已加载）"
                 Dic("状态") = Dic("status")
