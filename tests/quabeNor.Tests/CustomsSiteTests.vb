@@ -310,6 +310,23 @@ Public Class CustomsSiteTests
     End Sub
 
     <Fact>
+    Public Sub ParameterConverter_WithNoDataConvertsThroughTheTableServiceInAFreshProfile()
+        If F.HttpsPort <> 443 Then Return ' the code reaches the table service on port 443 (hosts entry); another stand-in holds it
+        Dim local = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "VelreDex", "customs_params.json.gz")
+        Dim data(,) As Object = {{"序号", "备注", "1计量单位", "", "2币制", "", "", "3国别（地区）", ""},
+                                 {"", "", "代码", "名称", "代码", "名称", "英文代码", "代码", "名称"},
+                                 {"1", "", "035", "千克", "502", "美元", "USD", "116", "日本"},
+                                 {"2", "", "007", "个", "142", "人民币", "CNY", "142", "中国"}}
+        Assert.Contains("云端响应: {""ok"":true", New CloudTableSync().PushData(data, "参数"))
+        IO.File.Delete(local)
+        Dim cv As New CustomsParameterConverter()
+        Assert.Equal("502", cv.Convert("美元", "币制", "代码"))
+        Assert.Equal("035", cv.Convert("千克", "单位", "代码"))
+        Assert.Equal("116", cv.Convert("日本", "国别", "代码"))
+        IO.File.Delete(local)
+    End Sub
+
+    <Fact>
     Public Sub LogicCheck_WithoutFieldDefinitionsReportsTheFailedRead()
         Dim no = CStr(F.Store()("declarations")(0)("cusCiqNo"))
         F.OpenTab("报关单详情 " & no, "/decserver/sw/dec/merge/decDetail?cusCiqNo=" & no)

@@ -23,19 +23,17 @@ End Class
 
 ''' <summary>The business functions on the embedded channel (通道：内嵌浏览器), against the customs site stand-in: its
 ''' fixture starts before any test here opens the embedded browser, whose Chromium takes the stand-in's host rules
-''' (start.sh's env.sh) when it starts; it stops with the test process. The class runs alone: the fixture's Chrome login
-''' and the embedded channel's DevTools connection share the library's per-process state with CustomsSiteTests' own.</summary>
+''' (start.sh's env.sh) when it starts; it is part of <see cref="ProgramFixture"/> and stops with it. The class runs
+''' alone: the fixture's Chrome login and the embedded channel's DevTools connection share the library's per-process
+''' state with CustomsSiteTests' own.</summary>
 <Collection("Run alone")>
 Partial Public Class ProgramTests
 
-    Private Shared ReadOnly Site As CustomsSiteFixture = StartSite()
-
-    Private Shared Function StartSite() As CustomsSiteFixture
+    Friend Shared Function StartSite() As CustomsSiteFixture
         Dim s As New CustomsSiteFixture()
         Dim env = IO.File.ReadAllText(IO.Path.Combine(s.Dir, "env.sh"))
         Dim arg = Text.RegularExpressions.Regex.Match(env, "WEBVIEW2_ADDITIONAL_BROWSER_ARGUMENTS=(.*)").Groups(1).Value
         Environment.SetEnvironmentVariable("WEBVIEW2_ADDITIONAL_BROWSER_ARGUMENTS", Text.RegularExpressions.Regex.Replace(arg, "\\(.)", "$1"))
-        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() s.Dispose()
         Return s
     End Function
 
@@ -47,7 +45,7 @@ Partial Public Class ProgramTests
     End Function
 
     Private Function StoreDecNos(fromDay As String, toDay As String, keep As Func(Of Newtonsoft.Json.Linq.JToken, Boolean)) As List(Of String)
-        Return Site.Store()("declarations").Where(Function(d) String.CompareOrdinal(CStr(d("updateTime")), fromDay) >= 0 AndAlso String.CompareOrdinal(CStr(d("updateTime")).Substring(0, 10), toDay) <= 0 AndAlso keep(d)) _
+        Return F.Site.Store()("declarations").Where(Function(d) String.CompareOrdinal(CStr(d("updateTime")), fromDay) >= 0 AndAlso String.CompareOrdinal(CStr(d("updateTime")).Substring(0, 10), toDay) <= 0 AndAlso keep(d)) _
                    .Select(Function(d) CStr(d("cusCiqNo"))).OrderBy(Function(x) x).ToList()
     End Function
 
@@ -94,7 +92,7 @@ Partial Public Class ProgramTests
         cdp.Disconnect()
         Assert.Equal("ok", CStr(res("status")))
         Assert.StartsWith("T2026", CStr(res("统一编号")))
-        Assert.Equal("COSU6312345671", CStr(Site.Store()("transits").Last()("firstRow")(2)))
+        Assert.Equal("COSU6312345671", CStr(F.Site.Store()("transits").Last()("firstRow")(2)))
     End Sub
 
     <Fact>

@@ -8,6 +8,8 @@ Public Class ProgramFixture
     Public ReadOnly Dir As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "quabeNorTests_" & Guid.NewGuid().ToString("N"))
     Public ReadOnly BucketDir As String
     Public Form As quabeNor.FormMain
+    ''' <summary>The customs site stand-in of the embedded-channel tests (EmbeddedChannelTests.vb).</summary>
+    Public ReadOnly Site As CustomsSiteFixture = ProgramTests.StartSite()
     Private ReadOnly _shown As New Threading.ManualResetEventSlim(False)
 
     Public Sub New()
@@ -57,6 +59,7 @@ Public Class ProgramFixture
             Form.Invoke(New Action(Sub() Form.Close()))
         Catch
         End Try
+        Site.Dispose()
     End Sub
 End Class
 

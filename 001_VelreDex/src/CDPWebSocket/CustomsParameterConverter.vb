@@ -772,8 +772,8 @@ Namespace CDPWebSocket
             Dim colLow = data.GetLowerBound(1)
             Dim colHigh = data.GetUpperBound(1)
 
-            ' 代码来源：固定从第3列（index 3）开始扫描
-            Dim scanStart = Math.Max(colLow, 3)
+            ' 代码来源：从表的第3列开始扫描（下界 + 2，Excel 区域与云端表相同）
+            Dim scanStart = colLow + 2
 
             Dim lastParamCode = ""
             Dim lastParamName = ""
