@@ -287,22 +287,26 @@ Public Class CustomsSiteTests
         Assert.Equal("202600000000000003", F.WaitValue("(function(){var d=$('table[id][style]').bootstrapTable('getData');return d.length?d[0].seqNo:'';})()"))
     End Sub
 
+    ''' <summary>Removes the local copy of a table that a push or read leaves in the profile, so the next read starts from
+    ''' a fresh profile.</summary>
+    Private Shared Sub DropLocalTable(name As String)
+        IO.File.Delete(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "VelreDex", name & ".json.gz"))
+    End Sub
+
     <Fact>
     Public Sub TableSync_APushedTableIsReadBackUnderEachNameInAFreshProfile()
         If F.HttpsPort <> 443 Then Return ' the code reaches the table service on port 443 (hosts entry); another stand-in holds it
         Dim names = {"t" & Guid.NewGuid().ToString("N").Substring(0, 8), "u" & Guid.NewGuid().ToString("N").Substring(0, 8)}
-        ' the local copy a push or read leaves in the profile, removed so the next read starts from a fresh profile
-        Dim dropLocal = Sub(n As String) IO.File.Delete(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "VelreDex", n & ".json.gz"))
         Dim data(,) As Object = {{"编码", "名称", ""}, {"2915210000", "乙酸", "备注"}}
         Dim pusher As New CloudTableSync()
         For Each n In names
             Assert.Contains("云端响应: {""ok"":true", pusher.PushData(data, n))
-            dropLocal(n)
+            DropLocalTable(n)
         Next
         For Each n In names
             Dim reader As New CloudTableSync()
             Assert.Equal(data, CType(reader.GetData(n), Object(,)))
-            dropLocal(n)
+            DropLocalTable(n)
             Assert.Matches("^当前版本=(\d{8}_\d{6}), 最新版本=\1, 有更新=False$", reader.CheckUpdate())
         Next
         Dim listed = New CloudTableSync().GetTableNames()
@@ -312,18 +316,17 @@ Public Class CustomsSiteTests
     <Fact>
     Public Sub ParameterConverter_WithNoDataConvertsThroughTheTableServiceInAFreshProfile()
         If F.HttpsPort <> 443 Then Return ' the code reaches the table service on port 443 (hosts entry); another stand-in holds it
-        Dim local = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "VelreDex", "customs_params.json.gz")
         Dim data(,) As Object = {{"序号", "备注", "1计量单位", "", "2币制", "", "", "3国别（地区）", ""},
                                  {"", "", "代码", "名称", "代码", "名称", "英文代码", "代码", "名称"},
                                  {"1", "", "035", "千克", "502", "美元", "USD", "116", "日本"},
                                  {"2", "", "007", "个", "142", "人民币", "CNY", "142", "中国"}}
         Assert.Contains("云端响应: {""ok"":true", New CloudTableSync().PushData(data, "参数"))
-        IO.File.Delete(local)
+        DropLocalTable("customs_params")
         Dim cv As New CustomsParameterConverter()
         Assert.Equal("502", cv.Convert("美元", "币制", "代码"))
         Assert.Equal("035", cv.Convert("千克", "单位", "代码"))
         Assert.Equal("116", cv.Convert("日本", "国别", "代码"))
-        IO.File.Delete(local)
+        DropLocalTable("customs_params")
     End Sub
 
     <Fact>
