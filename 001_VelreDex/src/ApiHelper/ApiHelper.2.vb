@@ -248,8 +248,9 @@ Partial Public Class ApiHelper
         If _osVersionCache IsNot Nothing Then Return _osVersionCache
 
         Try
-            Dim searcher As New System.Management.ManagementObjectSearcher("SELECT Caption, Version, OSArchitecture FROM Win32_OperatingSystem")
-            For Each os As System.Management.ManagementObject In searcher.Get()
+            Using searcher As New System.Management.ManagementObjectSearcher("SELECT Caption, Version, OSArchitecture FROM Win32_OperatingSystem")
+            Using results As System.Management.ManagementObjectCollection = searcher.Get()
+            For Each os As System.Management.ManagementObject In results
                 Dim caption As String = ""
                 Dim version As String = ""
                 Dim arch As String = ""
@@ -275,6 +276,8 @@ Partial Public Class ApiHelper
                     Return _osVersionCache
                 End If
             Next
+            End Using
+            End Using
         Catch ex As Exception
             DebugLog(String.Format("[GetOsVersionInfo] WMI查询失败: {0}", ex.Message))
         End Try

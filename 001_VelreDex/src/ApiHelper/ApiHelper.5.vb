@@ -639,12 +639,14 @@ Namespace ApiHelper
             Try
                 Using searcher As New ManagementObjectSearcher("SELECT Caption, OSArchitecture FROM Win32_OperatingSystem")
                     ' Only the first WMI result is read.
-                    For Each obj As ManagementObject In searcher.Get()
+                    Using results As ManagementObjectCollection = searcher.Get()
+                    For Each obj As ManagementObject In results
                         If obj("Caption") IsNot Nothing Then osName = obj("Caption").ToString().Trim()
                         If obj("OSArchitecture") IsNot Nothing Then osArch = obj("OSArchitecture").ToString().Trim()
                         obj.Dispose()
                         Exit For
                     Next
+                    End Using
                 End Using
             Catch
             End Try
