@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports VelreDex.VelreDex
@@ -480,7 +481,7 @@ Namespace ApiHelper
             For i As Integer = 0 To keys.Length - 1
                 If i > 0 Then sb.Append(" AND ")
                 Dim key As String = CStr(keys(i))
-                Dim raw As String = conditions(key)?.ToString()
+                Dim raw As String = If(conditions(key)?.ToString(), "")
                 Dim escaped As String = EscapeSqlValue(raw)
                 Select Case mode2
                     Case 2
@@ -513,7 +514,7 @@ Namespace ApiHelper
         Private Function EscapeSqlValue(val As String) As String
             If String.IsNullOrEmpty(val) Then Return "''"
             Dim num As Double
-            If Double.TryParse(val, num) Then Return val
+            If Double.TryParse(val, NumberStyles.Float, CultureInfo.InvariantCulture, num) AndAlso num.ToString("R", CultureInfo.InvariantCulture) = val Then Return val
             Return "'" & val.Replace("\", "\\").Replace("'", "''") & "'"
         End Function
 
