@@ -141,7 +141,7 @@ Namespace ApiHelper
                     End If
                 Next
 
-                Dim interfaceClassKeys As List(Of String) = _xmlDocCache.Keys.Where(Function(k) k.Length > 1 AndAlso k(0) = "i"c OrElse k(0) = "I"c).ToList()
+                Dim interfaceClassKeys As List(Of String) = _xmlDocCache.Keys.Where(Function(k) k.Length > 1 AndAlso _xmlClassNameMap.ContainsKey(k) AndAlso _xmlClassNameMap(k).Length > 1 AndAlso _xmlClassNameMap(k)(0) = "I"c AndAlso Char.IsUpper(_xmlClassNameMap(k)(1))).ToList()
                 For Each ifaceKey As String In interfaceClassKeys
                     Dim implKey As String = ifaceKey.Substring(1)
                     If _xmlDocCache.ContainsKey(implKey) Then
