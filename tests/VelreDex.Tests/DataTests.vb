@@ -25,6 +25,27 @@ Public Class DataTests
     End Sub
 
     <Fact>
+    Public Sub Array_PickTailAndChainInsertFromEnd()
+        ' Asking for more rows or columns than the table has numbers the rows 1 to 5.
+        Dim ac As New Global.VelreDex.ArrayCOM.ArrayCOM()
+        Dim tail As Array = CType(ac.Pick(Sales, "后", 10, False, True), Array)
+        Assert.Equal(5, tail.GetValue(5, 4))
+        Assert.Equal(Flat(Sales), Flat(ac.Pick(Sales, "后列", 10)))
+        ' Index -2 inserts before the last row; a Double table is exported, not an error.
+        Dim ch = New Global.VelreDex.ArrayCOM.ArrayChain().From(Sales).AddRow(New Object() {"南", "C", 2}, -2)
+        Assert.EndsWith("南,C,2,西,A,1", Flat(ch.Value))
+        Assert.Equal("1.5,2", Flat(New Global.VelreDex.ArrayCOM.ArrayChain().From(New Double(,) {{1.5, 2}}).To2D()))
+    End Sub
+
+    <Fact>
+    Public Sub GroupAndPivot_KeepValuesHoldingTheSeparatorApart()
+        Dim data As Object(,) = T2({New Object() {"r", "c", "v"}, New Object() {"a|b", "c", 1}, New Object() {"a", "b|c", 2}})
+        Assert.Equal(2, New Global.VelreDex.ArrayAggregator.ArrayAggregator().GroupByAdvanced(data, {0, 1}, {2}, {0}, False).GroupCount)
+        Dim p = New Global.VelreDex.DataFrameCOM.DataFrameCOM().LoadFromArray(data, Nothing, True).Pivot("r", "c", "v", "sum")
+        Assert.Equal("1,", Flat(p.Col("c").ToArray()))
+    End Sub
+
+    <Fact>
     Public Sub Array_Slicing_RowsColumnsByNumberLetterAndTitle()
         Dim ac As New Global.VelreDex.ArrayCOM.ArrayCOM()
         Dim data As Object = Sales

@@ -67,7 +67,7 @@ Namespace ArrayAggregator
                         Dim cellValue As Object = sourceArray(rowIndex, colIndex)
                         ' A null cell is keyed as "[NULL]". This keeps a null cell from joining
                         ' the empty-string group, because an empty string keys as "".
-                        keyParts.Add(If(cellValue Is Nothing, "[NULL]", cellValue.ToString()))
+                        keyParts.Add(EscapeKeyPart(cellValue))
                     End If
                 Next
                 ' For example, the values "East" and 2024 give the key "East|2024". The key is
@@ -390,6 +390,12 @@ Namespace ArrayAggregator
 
         Private Function SafeStr(obj As Object) As String
             Return If(obj Is Nothing, "", obj.ToString())
+        End Function
+
+        Private Function EscapeKeyPart(cellValue As Object) As String
+            If cellValue Is Nothing Then Return "[NULL]"
+            Dim s As String = If(cellValue.ToString(), "").Replace("\", "\\").Replace("|", "\|")
+            Return If(s = "[NULL]", "\" & s, s)
         End Function
 
         Private Function IsNumeric(obj As Object) As Boolean
