@@ -358,6 +358,32 @@ Public Class DataTests
         Assert.Contains("/ FAIL 0 =====", output)
     End Sub
 
+    ' ---------- ArrayCOM: sheet ranges (1-based), list rows, blank cells ----------
+
+    <Fact>
+    Public Sub Array_JoinsOneBasedRangesAndListRows()
+        Dim ac As New Global.VelreDex.ArrayCOM.ArrayCOM()
+        Dim a As Object(,) = ac.ToVBA2DArray(T2({New Object() {"a", "b"}, New Object() {"c", "d"}}))
+        Assert.Equal("a,b,c,d,a,b,c,d", Flat(ac.Concat2DArrayVertical(a, a)))
+        Assert.Equal("a,b,a,b,c,d,c,d", Flat(ac.Concat2DArrayHorizontal(a, a)))
+        Dim blocks As New Global.VelreDex.ListCOM.ListCOM()
+        blocks.Add(a).Add(a)
+        Assert.Equal("a,b,a,b,c,d,c,d", Flat(ac.ConcatList2DArrayHorizontal(blocks)))
+        Assert.Equal("a,b,c,d,a,b,c,d", Flat(ac.ConcatList2DArrayVertical(blocks)))
+        Dim rows As New Global.VelreDex.ListCOM.ListCOM()
+        rows.Add(New Global.VelreDex.ListCOM.ListCOM().Add(1).Add(2)).Add(New Global.VelreDex.ListCOM.ListCOM().Add(3).Add(4))
+        Assert.Equal("1,2,3,4", Flat(ac.ConvertJaggedArrayTo2D(rows, True)))
+    End Sub
+
+    <Fact>
+    Public Sub Array_OneDimensionalColumnOpsAndBlankCells()
+        Dim ac As New Global.VelreDex.ArrayCOM.ArrayCOM()
+        Assert.Equal("xa,xb", Flat(ac.ArrayColumnOperation(New Object() {"a", "b"}, 1, "x", 71)))
+        Assert.Equal("ax,x", Flat(ac.Map(New Object() {"a", Nothing}, 3, "x")))
+        Dim d = ac.ToDictFromAdjacent(T2({New Object() {"名称", "钢", "数量", 2}}))
+        Assert.Equal(2, d.Count)
+    End Sub
+
 End Class
 
 ''' <summary>TestMethodData times its evaluator (10000 calls within a limit): run alone, not beside other tests.</summary>

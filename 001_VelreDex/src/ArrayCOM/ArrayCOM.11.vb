@@ -338,6 +338,7 @@ Partial Public Class ArrayCOM
                 ' Also raised for list data whose first row is not a ListCOM, since colCount is
                 ' then 0.
                 If colCount <= 1 Then Throw New InvalidOperationException("只剩一列，无法删除")
+                If colIdx < colLow OrElse colIdx > colHigh Then Throw New ArgumentOutOfRangeException("列号超出范围")
                 Dim newColLow As Integer = colLow, newColHigh As Integer = colHigh - 1
                 result = CreateEmptyContainer(is2D, isJagged, isList, rowLow, rowHigh, newColLow, newColHigh)
                 For r As Integer = rowLow To rowHigh
@@ -388,7 +389,7 @@ Partial Public Class ArrayCOM
         Dim low As Integer = arr.GetLowerBound(0)
         Dim high As Integer = arr.GetUpperBound(0)
         Dim count As Integer = arr.Length
-        Dim outerArr As Array = Array.CreateInstance(GetType(Object), count, low)
+        Dim outerArr As Array = Array.CreateInstance(GetType(Object), New Integer() {count}, New Integer() {low})
         For i As Integer = low To high
             outerArr.SetValue(arr.GetValue(i), i)
         Next
@@ -510,9 +511,9 @@ Partial Public Class ArrayCOM
                                     New Integer() {rowCount, colCount},
                                     New Integer() {rowLow, colLow})
         ElseIf isJagged Then
-            Dim outer As Array = Array.CreateInstance(GetType(Array), rowCount, rowLow)
+            Dim outer As Array = Array.CreateInstance(GetType(Array), New Integer() {rowCount}, New Integer() {rowLow})
             For r As Integer = rowLow To rowHigh
-                Dim inner As Array = Array.CreateInstance(GetType(Object), colCount, colLow)
+                Dim inner As Array = Array.CreateInstance(GetType(Object), New Integer() {colCount}, New Integer() {colLow})
                 outer.SetValue(inner, r)
             Next
             Return outer
