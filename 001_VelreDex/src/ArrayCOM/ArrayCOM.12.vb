@@ -424,13 +424,12 @@ Namespace ArrayCOM
                 Dim uc As Integer = a.GetUpperBound(1)
                 Dim rows As Integer = ur - lr + 1
                 Dim cols As Integer = uc - lc + 1
-                ' Both layouts need at least two rows and two columns. Anything smaller returns an
-                ' empty dictionary.
-                If rows < 2 OrElse cols < 2 Then Return d
-
                 Dim lay As String = (If(layout, "")).Trim().ToLowerInvariant()
                 ' An unrecognised layout returns an empty dictionary rather than failing.
                 If lay <> "right" AndAlso lay <> "bottom" Then Return d
+                ' The right layout needs at least two columns and the bottom layout at least two
+                ' rows. Anything smaller returns an empty dictionary.
+                If (lay = "right" AndAlso cols < 2) OrElse (lay = "bottom" AndAlso rows < 2) Then Return d
 
                 If lay = "right" Then
                     ' 每行按 标签,值 两列一组
