@@ -68,8 +68,7 @@ Namespace ArrayCOM
                 Dim src As ListCOM.ListCOM = DirectCast(sourceArray, ListCOM.ListCOM)
                 Dim fillRows As Integer = Math.Min(targetRows, src.Count)
                 For dr As Integer = 0 To fillRows - 1
-                    ' The container is read from index 1, so dr + 1 maps the 0-based loop onto it.
-                    Dim rowObj As Object = src(dr + 1)   ' ListCOM 内部 1 基索引
+                    Dim rowObj As Object = src(dr)
                     Dim rowArr As Array = TryCast(rowObj, Array)
                     ' Row entries that are neither a one-dimensional array nor a ListCOM are
                     ' skipped, leaving that target row unchanged.
@@ -83,7 +82,7 @@ Namespace ArrayCOM
                         Dim strow As ListCOM.ListCOM = DirectCast(rowObj, ListCOM.ListCOM)
                         Dim fillCols As Integer = Math.Min(targetCols, strow.Count)
                         For dc As Integer = 0 To fillCols - 1
-                            target.SetValue(strow(dc + 1), rowStart + dr, colStart + dc)
+                            target.SetValue(strow(dc), rowStart + dr, colStart + dc)
                         Next
                     End If
                 Next
@@ -312,14 +311,13 @@ Namespace ArrayCOM
         ''' </summary>
         Private Function ParseTitles(titles As Object, expectedCount As Integer) As String()
             Try
-                ' ListCOM 是 1 基索引
                 If TypeOf titles Is ListCOM.ListCOM Then
                     Dim lc As ListCOM.ListCOM = DirectCast(titles, ListCOM.ListCOM)
                     ' An empty ListCOM gives a zero-length array, and that then fails the
                     ' column-count indexing.
                     Dim arr(lc.Count - 1) As String
                     For i As Integer = 0 To lc.Count - 1
-                        arr(i) = (If(lc(i + 1)?.ToString(), "")).Trim()
+                        arr(i) = (If(lc(i)?.ToString(), "")).Trim()
                     Next
                     Return arr
                 End If

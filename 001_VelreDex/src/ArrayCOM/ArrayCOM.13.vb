@@ -169,7 +169,7 @@ Partial Public Class ArrayCOM
                     End If
                 ElseIf TypeOf headers Is ListCOM.ListCOM Then
                     Dim lolp As ListCOM.ListCOM = CType(headers, ListCOM.ListCOM)
-                    For i As Integer = 1 To lolp.Count
+                    For i As Integer = 0 To lolp.Count - 1
                         hs.Add(lolp(i))
                     Next
                 Else

@@ -491,8 +491,7 @@ Namespace ArrayCOM
             If TypeOf columns Is ListCOM.ListCOM Then
                 Dim listParam As ListCOM.ListCOM = CType(columns, ListCOM.ListCOM)
                 Dim listCount As Integer = listParam.Count
-                ' ListCOM items are read at positions 1 through Count.
-                For i As Integer = 1 To listCount
+                For i As Integer = 0 To listCount - 1
                     Dim paramItem As Object = listParam(i)
                     Dim resolved As Integer = ResolveSingleColumnEx(arr, paramItem, colCount)
                     If resolved > 0 Then colList.Add(resolved)

@@ -28,7 +28,7 @@ Partial Public Class ArrayCOM
     Private Function GetJaggedElementValue(item As Object, index As Integer) As Object
         If TypeOf item Is ListCOM.ListCOM Then
             Dim list As ListCOM.ListCOM = DirectCast(item, ListCOM.ListCOM)
-            Return list(index + 1)  ' ListCOM 兼容 1-based
+            Return list(index)
         ElseIf TypeOf item Is Array Then
             Dim arr As Array = DirectCast(item, Array)
             Dim lb As Integer = arr.GetLowerBound(0)

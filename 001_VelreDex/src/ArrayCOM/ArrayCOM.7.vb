@@ -599,8 +599,8 @@ Namespace ArrayCOM
                 Dim lc As ListCOM.ListCOM = CType(fillValue, ListCOM.ListCOM)
                 Dim n As Integer = lc.Count
                 ReDim list(n - 1)
-                For i As Integer = 1 To n
-                    list(i - 1) = lc.Item(i)
+                For i As Integer = 0 To n - 1
+                    list(i) = lc.Item(i)
                 Next
 
             ElseIf TypeOf fillValue Is Array Then
@@ -643,8 +643,8 @@ Namespace ArrayCOM
                 Dim lc As ListCOM.ListCOM = CType(fillValue, ListCOM.ListCOM)
                 Dim n As Integer = lc.Count
                 ReDim list(n - 1)
-                For i As Integer = 1 To n
-                    list(i - 1) = lc.Item(i)
+                For i As Integer = 0 To n - 1
+                    list(i) = lc.Item(i)
                 Next
 
             ElseIf TypeOf fillValue Is Array Then

@@ -818,11 +818,8 @@ Partial Public Class ArrayCOM
                 jLen = lcom.Count
                 If jLen = 0 Then Throw New ArgumentException("输入 ListCOM 不能为空")
 
-                ' 提取数据（1-based）
                 Dim i As Integer
-                ' A ListCOM is read through Item(1) to Item(Count), and jSources itself is
-                ' 0-based.
-                For i = 1 To jLen
+                For i = 0 To jLen - 1
                     jSources.Add(lcom.Item(i))
                 Next
 
