@@ -95,6 +95,9 @@ Namespace ArrayCOM
                             is2D = True
                         Else
                             ' 3D+ → 按 1D 处理
+                            Dim flatN As Object() = arr.Cast(Of Object)().ToArray()
+                            data = flatN
+                            arr = flatN
                             orig1D = True
                         End If
                     Else
@@ -589,9 +592,8 @@ Namespace ArrayCOM
                 Dim arr2D As System.Array = Nothing
                 Dim is1D1 As Boolean = False
                 Dim is2D1 As Boolean = False
-                ' ListCOM inputs are always classified as 1D. If lc(0) is a 1D array, only that
-                ' first element is used. If lc(0) is a ListCOM or a 2D array, the input is an
-                ' empty 1D array.
+                ' A ListCOM whose lc(0) is a ListCOM or an array is read as the rows of a 2D
+                ' grid; if that conversion fails, the input is an empty 1D array.
                 Merge_ClassifyInput(data, arr1D, arr2D, is1D1, is2D1)
 
                 ' 分类 arr2
@@ -674,9 +676,9 @@ Namespace ArrayCOM
             If lc IsNot Nothing Then
                 If lc.Count > 0 AndAlso (TypeOf lc(0) Is System.Array OrElse
                                          TypeOf lc(0) Is ListCOM.ListCOM) Then
-                    Dim a = TryCast(lc(0), System.Array)
-                    If a IsNot Nothing AndAlso a.Rank = 1 Then
-                        arr1D = a : is1D = True
+                    Dim a = TryCast(ConvertListComToArray2D(lc), System.Array)
+                    If a IsNot Nothing Then
+                        arr2D = a : is2D = True
                     Else
                         ' This is an empty 1D array, not an error.
                         arr1D = New Object(-1) {} : is1D = True
