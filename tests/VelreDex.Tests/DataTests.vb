@@ -384,6 +384,23 @@ Public Class DataTests
         Assert.Equal(2, d.Count)
     End Sub
 
+    <Fact>
+    Public Sub Array_SetOpUnionValuesTakeWithKeys()
+        Dim ac As New Global.VelreDex.ArrayCOM.ArrayCOM()
+        Dim data As Object = T2({New Object() {"a", 1}, New Object() {"b", 2}})
+        Assert.Equal("a,b,c", Flat(ac.SetOp(data, "union", New Object() {"b", "c"}, 1, "values")))
+        Assert.Equal("a,b,z", Flat(ac.SetOp(data, "union", T2({New Object() {9, "z"}}), "1|2", "values")))
+    End Sub
+
+    <Fact>
+    Public Sub Array_GroupByNumericGridAndRangeOfAggTypes()
+        Dim ac As New Global.VelreDex.ArrayCOM.ArrayCOM()
+        Dim nums As Double(,) = {{0, 0}, {1, 10}, {2, 5}, {1, 7}}
+        Assert.Contains("1,17", Flat(ac.GroupBySimple(nums, 1, 2, 0)))
+        Dim types As Object(,) = ac.ToVBA2DArray(T2({New Object() {"sum", "max"}}))
+        Assert.Equal(2, CInt(ac.GroupByAdvanced(Sales, 1, 3, types)("分组数")))
+    End Sub
+
 End Class
 
 ''' <summary>TestMethodData times its evaluator (10000 calls within a limit): run alone, not beside other tests.</summary>

@@ -543,8 +543,10 @@ Namespace ArrayCOM
             If a Is Nothing OrElse a.Rank <> 2 Then Return Nothing
             Dim lb0 As Integer = a.GetLowerBound(0)
             Dim lb1 As Integer = a.GetLowerBound(1)
-            ' A zero-based input is returned as the same instance, not a copy.
-            If lb0 = 0 AndAlso lb1 = 0 Then Return TryCast(data, Object(,))
+            ' A zero-based Object(,) input is returned as the same instance, not a copy.
+            ' Other element types are copied below.
+            Dim asObj As Object(,) = TryCast(data, Object(,))
+            If lb0 = 0 AndAlso lb1 = 0 AndAlso asObj IsNot Nothing Then Return asObj
             Dim d0 As Integer = a.GetLength(0)
             Dim d1 As Integer = a.GetLength(1)
             ' Other lower bounds, such as a 1-based array from COM, are copied into a new
