@@ -96,12 +96,12 @@ Namespace ArrayCOM
                 ' 解析条件
                 Dim argText As String = FilterArgToString(args)
                 Dim patterns As New List(Of String)()
-                ' An array of conditions is read with one index along dimension 0. A scalar
+                ' An array of conditions is read element by element in storage order. A scalar
                 ' becomes one pattern.
                 If TypeOf args Is Array Then
                     Dim argArr As Array = DirectCast(args, Array)
-                    For idx As Integer = argArr.GetLowerBound(0) To argArr.GetUpperBound(0)
-                        patterns.Add(FilterArgToString(argArr.GetValue(idx)))
+                    For Each argItem As Object In argArr
+                        patterns.Add(FilterArgToString(argItem))
                     Next
                 ElseIf Not String.IsNullOrEmpty(argText) Then
                     patterns.Add(argText)
