@@ -236,7 +236,7 @@ Namespace ArrayCOM
                     ' 一维数组
                     Dim result(arr.Length - 1) As Object
                     For i As Integer = 0 To arr.Length - 1
-                        result(i) = arr.GetValue(i)
+                        result(i) = arr.GetValue(arr.GetLowerBound(0) + i)
                     Next
                     Return result
 
@@ -393,7 +393,7 @@ Namespace ArrayCOM
                     Dim compositeKey As String = sbKey.ToString()
 
                     ' 如果行键为空，跳过
-                    If String.IsNullOrEmpty(compositeKey) Then
+                    If String.IsNullOrEmpty(compositeKey.Trim(keyDelimiter)) Then
                         Continue For
                     End If
 
@@ -479,8 +479,7 @@ Namespace ArrayCOM
             ' ── 2. 数组 ──
             If TypeOf columns Is Array Then
                 Dim arrParam As Array = CType(columns, Array)
-                For i As Integer = 0 To arrParam.Length - 1
-                    Dim paramItem As Object = arrParam.GetValue(i)
+                For Each paramItem As Object In arrParam
                     Dim resolved As Integer = ResolveSingleColumnEx(arr, paramItem, colCount)
                     If resolved > 0 Then colList.Add(resolved)
                 Next
