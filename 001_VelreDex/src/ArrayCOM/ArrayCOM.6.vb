@@ -97,9 +97,9 @@ Partial Public Class ArrayCOM
 
             ' Array.Copy treats both arrays as flat row-major sequences whose indices start at the
             ' first dimension's lower bound. Destination index 1 is therefore result(1,1), and
-            ' source index 0 is the first element of a zero-based source. Row-major order keeps
+            ' the source's first lower bound is its first element. Row-major order keeps
             ' every cell in the same row and column.
-            Array.Copy(arr, 0, result, 1, arr.Length)
+            Array.Copy(arr, arr.GetLowerBound(0), result, 1, arr.Length)
 
             Return result
 
@@ -111,9 +111,8 @@ Partial Public Class ArrayCOM
             Dim rows = DirectCast(arr, Object()())
             rowCount = rows.Length
 
-            ' An empty jagged input yields New Object(0, 0) {}, which is a zero-based array with
-            ' one row and one column.
-            If rowCount = 0 Then Return New Object(0, 0) {}
+            ' An empty jagged input yields an empty 1-based array with no rows and no columns.
+            If rowCount = 0 Then Return DirectCast(Array.CreateInstance(GetType(Object), New Integer() {0, 0}, New Integer() {1, 1}), Object(,))
 
             ' The first row fixes the column count, and every later row must match it or the loop
             ' throws.
