@@ -814,6 +814,7 @@ Namespace ArrayCOM
                 Dim upperBoundCol As Integer = srcArr.GetUpperBound(1)
                 Dim rowCount As Integer = upperBoundRow - lowerBoundRow + 1
                 Dim colCount As Integer = upperBoundCol - lowerBoundCol + 1
+                rowsToRemove.RemoveWhere(Function(x) x < 1 OrElse x > rowCount)
                 Dim remainingRows As Integer = rowCount - rowsToRemove.Count
 
                 If remainingRows <= 0 Then
@@ -911,6 +912,7 @@ Namespace ArrayCOM
                 Dim upperBoundCol As Integer = srcArr.GetUpperBound(1)
                 Dim rowCount As Integer = upperBoundRow - lowerBoundRow + 1
                 Dim colCount As Integer = upperBoundCol - lowerBoundCol + 1
+                colsToRemove.RemoveWhere(Function(x) x < 1 OrElse x > colCount)
                 Dim remainingCols As Integer = colCount - colsToRemove.Count
 
                 If remainingCols <= 0 Then
@@ -954,7 +956,7 @@ Namespace ArrayCOM
             ' 1x3 bottom, the bottom's 3 cells start at flat offset 6, which is row 2 of the
             ' result.
             Array.Copy(arrayTop, result, arrayTop.Length)
-            Array.Copy(arrayBottom, 0, result, arrayTop.Length, arrayBottom.Length)
+            Array.Copy(arrayBottom, arrayBottom.GetLowerBound(0), result, arrayTop.Length, arrayBottom.Length)
 
             Return result
         End Function

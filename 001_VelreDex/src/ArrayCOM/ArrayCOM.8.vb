@@ -126,8 +126,8 @@ Partial Public Class ArrayCOM
             ' Array.Copy treats both arrays as flattened in row-major order, so row r of a table
             ' with c columns starts at flat index r*c. For example, with 2 left and 3 right
             ' columns, row 1 of the left lands at index 5 and row 1 of the right at index 7.
-            Array.Copy(arrayLeft, rowIdx * leftColCount, resultArray, rowIdx * (leftColCount + rightColCount), leftColCount)
-            Array.Copy(arrayRight, rowIdx * rightColCount, resultArray, rowIdx * (leftColCount + rightColCount) + leftColCount, rightColCount)
+            Array.Copy(arrayLeft, arrayLeft.GetLowerBound(0) + rowIdx * leftColCount, resultArray, rowIdx * (leftColCount + rightColCount), leftColCount)
+            Array.Copy(arrayRight, arrayRight.GetLowerBound(0) + rowIdx * rightColCount, resultArray, rowIdx * (leftColCount + rightColCount) + leftColCount, rightColCount)
         Next
 
         Return resultArray
@@ -205,7 +205,7 @@ Partial Public Class ArrayCOM
                 ' which works only because every array has the same column count. For example, a
                 ' 2x3 array then a 4x3 array: the second copy starts at flat index 6 and copies 12
                 ' elements.
-                Array.Copy(arr, 0, resultArray, currentRowOffset * targetColCount, rowCount * targetColCount)
+                Array.Copy(arr, arr.GetLowerBound(0), resultArray, currentRowOffset * targetColCount, rowCount * targetColCount)
 
                 currentRowOffset += rowCount
             Next
