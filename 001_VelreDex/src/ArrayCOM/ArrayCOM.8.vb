@@ -81,7 +81,7 @@ Partial Public Class ArrayCOM
                     For col As Integer = 0 To colCount - 1
                         ' currentColOffset places each array after the columns of all earlier
                         ' ones, in list order.
-                        resultArray(row, currentColOffset + col) = arr(row, col)
+                        resultArray(row, currentColOffset + col) = arr(arr.GetLowerBound(0) + row, arr.GetLowerBound(1) + col)
                     Next
                 Next
 
@@ -554,7 +554,9 @@ Partial Public Class ArrayCOM
             Dim currentRowArray As Array = arrayList(i)
             Dim copyLength As Integer = Math.Min(currentRowArray.Length, maxColCount)
             If copyLength > 0 Then
-                Array.Copy(currentRowArray, 0, resultArray, i * maxColCount, copyLength)
+                For j As Integer = 0 To copyLength - 1
+                    resultArray(i, j) = currentRowArray.GetValue(currentRowArray.GetLowerBound(0) + j)
+                Next
             End If
         Next
 
