@@ -640,9 +640,18 @@ Namespace ArrayCOM
                     ' 提取第一键列的值
                     Dim firstDataCol0 As Integer = dataCols(0)
                     Dim resultList As New List(Of Object)()
-                    For Each rv In selectedRows
-                        ' rv is a 0-based copy of the row, so key column c sits at c - 1.
-                        resultList.Add(rv(firstDataCol0 - 1))
+                    For si As Integer = 0 To selectedIdx.Count - 1
+                        Dim idx As Integer = selectedIdx(si)
+                        If idx > 0 Then
+                            ' Each data row is a 0-based copy, so key column c sits at c - 1.
+                            resultList.Add(selectedRows(si)(firstDataCol0 - 1))
+                        ElseIf withArr.Rank = 2 Then
+                            Dim withColsV = ResolveColumnsForArray(withArr, withKeyCols)
+                            Dim firstWithCol As Integer = withColsV(0)
+                            resultList.Add(GetArrayValueSafely(withArr, withArr.GetLowerBound(0) - idx - 1, withArr.GetLowerBound(1) + firstWithCol - 1))
+                        Else
+                            resultList.Add(GetArrayValueSafely(withArr, withArr.GetLowerBound(0) - idx - 1, -1))
+                        End If
                     Next
                     Return resultList.ToArray()
             End Select
