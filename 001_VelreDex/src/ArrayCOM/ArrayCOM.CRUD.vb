@@ -599,8 +599,8 @@ Partial Public Class ArrayCOM
             h_piece = Tail(data, labelQty)
             ' For example, with 10 rows and a quantity of 3, the start row is 8 and the rows are
             ' 8, 9 and 10.
-            Dim tailStartRow As Integer = totalRows - labelQty + 1
-            For rIdx As Integer = 0 To labelQty - 1 : v_resIdx.Add(tailStartRow + rIdx) : Next
+            Dim tailStartRow As Integer = Math.Max(totalRows - labelQty + 1, 1)
+            For rIdx As Integer = tailStartRow To totalRows : v_resIdx.Add(rIdx) : Next
             Return BuildPickResult(h_piece, m, v_resIdx.ToArray(), includeHeader, addRowIndex, returnCode, Nothing)
 
         ElseIf v_key1 = "隔" OrElse v_key1 = "stride" Then
@@ -631,7 +631,7 @@ Partial Public Class ArrayCOM
         ElseIf v_key1 = "后列" OrElse v_key1 = "tailcol" Then
             If labelQty <= 0 Then labelQty = 5
             ' For example, with 8 columns and a quantity of 2, the column spec becomes "7:8".
-            h_piece = Slice2DByIndices(data, "", CStr(totalCols - labelQty + 1) & ":" & CStr(totalCols))
+            h_piece = Slice2DByIndices(data, "", CStr(Math.Max(totalCols - labelQty + 1, 1)) & ":" & CStr(totalCols))
             Return BuildPickResult(h_piece, m, BuildAllRowNumbers(totalRows), False, addRowIndex, 0, Nothing)
 
         ElseIf v_key1 = "首格" OrElse v_key1 = "firstcell" Then
