@@ -118,14 +118,16 @@ Partial Public Class ArrayCOM
             End If
         End If
 
-        ' Indexing from the lower bound makes arrays that start at 1 read the same as zero-based
-        ' ones. An empty array gives an empty result.
+        ' Enumerating every element makes arrays that start at 1, and multi-dimensional ranges, read
+        ' the same as zero-based ones. An empty array gives an empty result.
         Dim arrObj = TryCast(arr, System.Array)
         If arrObj Is Nothing Then Return {NormalizeAggType(arr)}
         Dim len = arrObj.Length
         Dim aggTypes(len - 1) As Integer
-        For i As Integer = 0 To len - 1
-            aggTypes(i) = NormalizeAggType(arrObj.GetValue(arrObj.GetLowerBound(0) + i))
+        Dim k As Integer = 0
+        For Each item As Object In arrObj
+            aggTypes(k) = NormalizeAggType(item)
+            k += 1
         Next
         Return aggTypes
     End Function
