@@ -212,7 +212,7 @@ Namespace ArrayCOM
             Dim insertIndex As Integer
             If index = -1 OrElse index >= currentCount + 1 Then
                 insertIndex = -1 ' -1 表示插入到末尾
-            ElseIf index <= 0 Then
+            ElseIf index = 0 Then
                 insertIndex = 1
             ElseIf index < 0 Then
                 insertIndex = Math.Max(1, currentCount + index + 2)
@@ -509,9 +509,7 @@ Namespace ArrayCOM
                     Dim lst As VelreDex.ListCOM.ListCOM = DirectCast(data, VelreDex.ListCOM.ListCOM)
                     Dim tempArr(lst.Count - 1) As Object
                     For i As Integer = 0 To tempArr.Length - 1
-                        ' ListCOM items are read from index 1 here, so the copy shifts every item
-                        ' down by one.
-                        tempArr(i) = lst(i + 1)
+                        tempArr(i) = lst(i)
                     Next
                     arr = tempArr
                 End If
@@ -570,7 +568,7 @@ Namespace ArrayCOM
                     Dim lst As VelreDex.ListCOM.ListCOM = DirectCast(data, VelreDex.ListCOM.ListCOM)
                     Dim tempArr(lst.Count - 1) As Object
                     For i As Integer = 0 To tempArr.Length - 1
-                        tempArr(i) = lst(i + 1)
+                        tempArr(i) = lst(i)
                     Next
                     arr = tempArr
                 End If
@@ -593,7 +591,7 @@ Namespace ArrayCOM
                     ' y, item2, item3, item4.
                     If index = -1 OrElse index >= src.Length + 1 Then
                         insertPos = src.Length
-                    ElseIf index <= 0 Then
+                    ElseIf index = 0 Then
                         insertPos = 0
                     ElseIf index < 0 Then
                         insertPos = Math.Max(0, src.Length + index + 1)
@@ -702,7 +700,7 @@ Namespace ArrayCOM
         Public Function To2D() As Object(,) Implements IArrayChain.To2D
             ' New Object(-1, -1) is a 0×0 array. A vector becomes an N×1 zero-based table.
             If _hasError Then Return New Object(-1, -1) {}
-            If _rank = 2 Then Return DirectCast(_data, Object(,))
+            If _rank = 2 Then Return If(TryCast(_data, Object(,)), _arrayCom.ArrayVbaToNet(_data))
             If _rank = 1 Then
                 Dim arr As Array = DirectCast(_data, Array)
                 Dim lb As Integer = arr.GetLowerBound(0)
@@ -1716,7 +1714,7 @@ Namespace ArrayCOM
                     Return CreateError("ConcatList", "参数必须是 ListCOM")
                 End If
                 Dim listParam As New VelreDex.ListCOM.ListCOM
-                For i As Integer = 1 To tmp.Count
+                For i As Integer = 0 To tmp.Count - 1
                     listParam.Add(tmp(i))
                 Next i
                 ' The caller's list is copied into a new ListCOM so that it is not altered. The
@@ -1746,7 +1744,7 @@ Namespace ArrayCOM
                 End If
 
                 Dim listParam As New VelreDex.ListCOM.ListCOM
-                For i As Integer = 1 To tmp.Count
+                For i As Integer = 0 To tmp.Count - 1
                     listParam.Add(tmp(i))
                 Next i
                 ' As in ConcatList, the current table is appended after the list's tables, so it
@@ -1786,7 +1784,7 @@ Namespace ArrayCOM
                 Dim lst As VelreDex.ListCOM.ListCOM = DirectCast(arg, VelreDex.ListCOM.ListCOM)
                 Dim tmp(lst.Count - 1) As Object
                 For i As Integer = 0 To tmp.Length - 1
-                    tmp(i) = lst(i + 1)
+                    tmp(i) = lst(i)
                 Next
                 Return tmp
             End If
