@@ -441,20 +441,20 @@ Partial Public Class ArrayCOM
                     If Not Double.TryParse(val.ToString(), numVal) Then
                         Throw New ArgumentException("模式 1 需要有效的数值参数 val")
                     End If
-                    resultQuery = arr.Select(Function(x) CalcArithmetic(x.ToString(), opStr, numVal))
+                    resultQuery = arr.Select(Function(x) CalcArithmetic(If(x, "").ToString(), opStr, numVal))
 
                 Case 2 ' 模式2: 正则提取
                     Dim regexPattern As String = param.ToString()
                     Dim regex As New Regex(regexPattern)
-                    resultQuery = arr.Select(Function(x) RegexExtract(x.ToString(), regex))
+                    resultQuery = arr.Select(Function(x) RegexExtract(If(x, "").ToString(), regex))
 
                 Case 3 ' 模式3: 字符串插入
                     Dim insertText As String = param.ToString()
                     Dim insertIdx As Integer
                     ' A val that does not parse leaves insertIdx at 0, so the text is inserted at
                     ' the start.
-                    Integer.TryParse(val.ToString(), insertIdx)
-                    resultQuery = arr.Select(Function(x) InsertAtIndex(x.ToString(), insertText, insertIdx))
+                    Integer.TryParse((If(val, "-1")).ToString(), insertIdx)
+                    resultQuery = arr.Select(Function(x) InsertAtIndex(If(x, "").ToString(), insertText, insertIdx))
 
                 Case Else
                     Throw New ArgumentException("未知的模式: " & mode)
