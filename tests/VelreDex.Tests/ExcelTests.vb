@@ -339,6 +339,34 @@ Public Class ExcelTests
         Book("报关自动化助手.xlsx", "合并导出数据", ExportRows(3000), "表头数据", ExportRows(40))
         SelfCheck.AssertNoFail(SelfCheck.RunMain(AddressOf Global.VelreDex.TestMode.TestRngData.Main))
     End Sub
+
+    ' ---------- issue 29 ----------
+
+    Private Shared ReadOnly Goods As Object(,) = T2({
+        New Object() {"序号", "海关编号", "商品名称", "数量"},
+        New Object() {1, "A1", "螺丝", 3},
+        New Object() {2, "A2", "螺母", 5},
+        New Object() {3, "A3", "垫圈", 1}})
+
+    <Fact>
+    Public Sub BgdData_RowOrderSecondSheetAndLastRow()
+        Book("报关自动化助手.xlsx", "合并导出数据", Goods, "报关单数据", T2({New Object() {"序号", "海关编号", "商品名称"}, New Object() {1, "B1", "弹簧"}}))
+        Dim bgd As New Global.VelreDex.BgdDataCOM.BgdDataCOM()
+        Assert.Equal("垫圈,螺丝", Flat(bgd.GetBgdData("[报关自动化助手]合并导出数据", "商品名称", "海关编号", "3,1", 0, "1", False, 2, "tab", 0, False, False, 0)(0)))
+        Assert.Equal({"1", "3"}, Items(CType(bgd.GetBgdData("[报关自动化助手]合并导出数据", "商品名称", "海关编号", "1,3", 0, "2", False, 2, "tab", 0, False, False, 0)(0), Global.VelreDex.ListCOM.ListCOM)).ToArray())
+        Assert.Equal("弹簧", Flat(bgd.GetBgdData("[报关自动化助手]报关单数据", "商品名称", "海关编号", "B1", 1, "1", False, 2, "tab", 0, False, False, 0)(0)))
+        Assert.Equal("垫圈", Flat(bgd.GetBgdDataByRows("3:4", "商品名称", "[报关自动化助手]合并导出数据")(0)))
+    End Sub
+
+    <Fact>
+    Public Sub BgdData_NegatedKeyRegexTermsAndTopNWithOr()
+        Book("报关自动化助手.xlsx", "合并导出数据", Goods)
+        Dim bgd As New Global.VelreDex.BgdDataCOM.BgdDataCOM()
+        Const S = "[报关自动化助手]合并导出数据"
+        Assert.Equal("螺母,垫圈", Flat(bgd.GetBgdData(S, "商品名称", "海关编号", "!A1", 1, "1", False, 2, "tab", 0, False, False, 0)(0)))
+        Assert.Equal("螺丝,垫圈", Flat(bgd.GetBgdDataByKey("^A1$,^A3$", "海关编号", 3, "商品名称", S)(0)))
+        Assert.Equal("螺母", Flat(bgd.GetBgdDataMulti(S, "商品名称", "数量", "1", 13, False, "OR")(0)))
+    End Sub
 End Class
 
 <CollectionDefinition("Excel host", DisableParallelization:=True)>

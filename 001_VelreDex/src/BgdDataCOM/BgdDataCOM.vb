@@ -125,10 +125,10 @@ Public Class BgdDataCOM
             Return True
         End If
 
-        ' Reuse is decided by age alone. For CACHE_SECONDS after the last load, a sheet name or
-        ' Nothing is served the cached arrays.
+        ' Reuse needs the cache to be younger than CACHE_SECONDS. Nothing is served the cached
+        ' arrays, and a sheet name only when it is the source they were loaded from.
         Dim canUseCache As Boolean = _cachedData IsNot Nothing AndAlso _cacheSW.IsRunning AndAlso _
-            _cacheSW.Elapsed.TotalSeconds < CACHE_SECONDS
+            _cacheSW.Elapsed.TotalSeconds < CACHE_SECONDS AndAlso (dataS Is Nothing OrElse _cacheKey = cacheKey)
         If canUseCache Then
             _data = _cachedData : _header = _cachedHeader : _colDict = _cachedColDict
             _idIndex = _cachedIdIndex : _hgIndex = _cachedHgIndex
@@ -668,7 +668,8 @@ Public Class BgdDataCOM
         If matchMode = 0 AndAlso Not takeNot AndAlso Not autoExpand AndAlso
            indexOffset = 0 AndAlso Not returnParts.Contains(":") AndAlso
            TypeOf dataS Is String AndAlso IsPureRowSpec(judgeText) AndAlso
-           judgeText.Split(","c).Length <= 100 AndAlso Not _rowsFallback Then
+           judgeText.Split(","c).Length <= 100 AndAlso Not _rowsFallback AndAlso
+           Not returnPartList.Contains(2) AndAlso IsAscendingUnique(ParseNumberRange(judgeText, 1048576)) Then
             ' Rows are read straight from the sheet when the text is only numbers, commas and
             ' colons, has at most 100 items, and no option needs the full table. _rowsFallback is
             ' set while GetBgdDataByRowsFallback calls back in, which keeps ByRows and this method
@@ -952,12 +953,13 @@ Public Class BgdDataCOM
 
         ' Any colLogic other than "OR", in any case, means AND.
         Dim isOr As Boolean = String.Equals(colLogic, "OR", StringComparison.OrdinalIgnoreCase)
+        Dim hasRowSpec As Boolean = specs.Exists(Function(s) s.Mode <> 13 AndAlso s.Mode <> 14)
 
         For r As Integer = 1 To rowCount - 1
             ' With AND, Top/Bottom columns leave allMatch True. The ranking is then applied
             ' afterwards to the rows that survived the other columns.
             Dim allMatch As Boolean = True   ' AND: 所有列都满足
-            Dim anyMatch As Boolean = False   ' OR: 至少一列满足
+            Dim anyMatch As Boolean = Not hasRowSpec   ' OR: 至少一列满足
 
             For Each spec In specs
                 ' Top/Bottom 在逐行筛选中跳过，最后统一处理
@@ -1333,8 +1335,9 @@ Public Class BgdDataCOM
             ElseIf String.Equals(judgeColName, "海关编号", StringComparison.OrdinalIgnoreCase) Then
                 idxDict = _hgIndex
             End If
-            If idxDict IsNot Nothing Then
-                Dim key As String = groups(0)(0)
+            Dim negKey As Boolean = False
+            Dim key As String = DataFrameCOM.DataFrameCOM.ParseNegationPrefix(groups(0)(0), negKey)
+            If idxDict IsNot Nothing AndAlso Not negKey Then
                 If idxDict.ContainsKey(key) Then matchRows.AddRange(idxDict(key))
                 ' Index lists are ascending, so returnFirst=1 takes the lowest matching row and
                 ' widens it to its declaration.
@@ -2403,16 +2406,16 @@ Public Class BgdDataCOM
             End If
 
             ' ===== 步骤3: 解析 rowSpec 为行号列表（支持范围语法） =====
-            Dim rowList As List(Of Integer) = ParseRowSpec(rowSpec, totalRows)
+            Dim rowList As List(Of Integer) = ParseRowSpec(rowSpec, totalRows - 1)
 
             ' ===== 步骤3b: rowOffset 偏移 =====
             If rowOffset <> 0 AndAlso rowList.Count > 0 Then
-                ' The offset is applied after parsing, and shifted rows outside 1..totalRows are
+                ' The offset is applied after parsing, and shifted rows outside 1..totalRows - 1 are
                 ' dropped. Rows 1:3 with offset 5 become 6, 7, 8.
                 Dim shiftedRows As New List(Of Integer)(rowList.Count)
                 For Each r In rowList
                     Dim nr As Integer = r + rowOffset
-                    If nr >= 1 AndAlso nr <= totalRows Then shiftedRows.Add(nr)
+                    If nr >= 1 AndAlso nr < totalRows Then shiftedRows.Add(nr)
                 Next
                 rowList = shiftedRows
             End If
@@ -2517,8 +2520,7 @@ Public Class BgdDataCOM
             Return ParseNumberRange(s, totalRows)
         ElseIf TypeOf rowSpec Is Array Then
             Dim arr As Array = DirectCast(rowSpec, Array)
-            For i As Integer = 0 To arr.Length - 1
-                Dim v As Object = arr.GetValue(i)
+            For Each v As Object In arr
                 If v IsNot Nothing Then
                     Dim rn As Integer
                     If Integer.TryParse(v.ToString(), rn) Then
@@ -2529,7 +2531,7 @@ Public Class BgdDataCOM
             Return result
         ElseIf TypeOf rowSpec Is ListCOM.ListCOM Then
             Dim lst As ListCOM.ListCOM = DirectCast(rowSpec, ListCOM.ListCOM)
-            For i As Integer = 1 To lst.Count
+            For i As Integer = 0 To lst.Count - 1
                 Dim v As Object = lst(i)
                 If v IsNot Nothing Then
                     Dim rn As Integer
@@ -2563,6 +2565,13 @@ Public Class BgdDataCOM
                     If Not Char.IsDigit(ch) Then Return False
                 Next
             Next
+        Next
+        Return True
+    End Function
+
+    Private Shared Function IsAscendingUnique(rows As List(Of Integer)) As Boolean
+        For i As Integer = 1 To rows.Count - 1
+            If rows(i) <= rows(i - 1) Then Return False
         Next
         Return True
     End Function
@@ -3058,20 +3067,20 @@ Public Class BgdDataCOM
             negFlags.Add(flags)
         Next
 
-        ' 预编译正则（只有 mode 3 使用）：取第一个可编译的表达式
-        Dim regexObj As Regex = Nothing
-        ' Every regex term is tested with this one pattern, the first that compiles.
+        ' 预编译正则（只有 mode 3 使用）：每个表达式各自编译
+        Dim regexArr As New List(Of Regex())(groups.Count)
+        ' Each regex term is tested with its own pattern. One that fails to compile stays Nothing.
         If matchMode = 3 Then
             For Each grp In groups
-                For Each term In grp
+                Dim regs(grp.Length - 1) As Regex
+                For t As Integer = 0 To grp.Length - 1
                     Try
-                        regexObj = New Regex(term, RegexOptions.Compiled)
-                        Exit For
+                        regs(t) = New Regex(grp(t), RegexOptions.Compiled)
                     Catch
                         ' 正则编译失败跳过
                     End Try
                 Next
-                If regexObj IsNot Nothing Then Exit For
+                regexArr.Add(regs)
             Next
         End If
 
@@ -3090,7 +3099,7 @@ Public Class BgdDataCOM
 
                     ' Mode 15 here applies Like to the cell and term as they are, without the
                     ' lower-casing used in the other paths.
-                    Dim termMatch As Boolean = SingleMatch(cellVal, term, matchMode, regexObj)
+                    Dim termMatch As Boolean = SingleMatch(cellVal, term, matchMode, If(matchMode = 3, regexArr(g)(t), Nothing))
                     If negFlags(g)(t) Then termMatch = Not termMatch
                     If Not termMatch Then
                         allConditionsMet = False
