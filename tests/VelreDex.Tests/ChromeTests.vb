@@ -231,6 +231,22 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
+    Public Sub FindsAChildOfAnElementAndCssPseudoClassesWithoutJQuery()
+        Dim c = Open()
+        Assert.Equal("old", c.FindElementOnElement(CType(c.FE("#f1"), Cdp.WebElement), "#uname").GetValue())
+        c = Open("plain")
+        Assert.NotNull(c.FE("input:not([type=checkbox])"))
+    End Sub
+
+    <Fact>
+    Public Sub GivesTheSelectorPathAndTheFormIdOfMatchedElements()
+        Dim c = Open()
+        Dim sel = c.FindSelectorBaseByText("a", "next page")
+        Assert.Equal("next page", c.ExecuteScript("document.querySelector(" & Newtonsoft.Json.JsonConvert.ToString(sel) & ").textContent", Nothing, 5000, False))
+        Assert.Equal("#fq", c.CurrentFormId("form[id='fq']"))
+    End Sub
+
+    <Fact>
     Public Sub RunsScripts()
         Dim c = Open()
         Assert.Equal("3", c.ExecuteScript("1 + 2", Nothing, 5000, False))

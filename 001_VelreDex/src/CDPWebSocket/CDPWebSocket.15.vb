@@ -87,14 +87,14 @@ Namespace CDPWebSocket
             ' is zero-based into all matches inside the first visible named iframe.
             Return 前缀 & ExecuteScript($"
                     var frame = top.document.querySelector('iframe[name]:not([style*=""display: none;""])').contentDocument;
-                    var ele = frame.querySelectorAll('{selector}')[{index}]; 
+                    var ele = frame.querySelectorAll({JsonConvert.ToString(selector)})[{index}]; 
                     return ele.getAttribute('id')", Nothing, 15000, False)
         End Function
 
         Public Function CurrentFormId(Optional selector As String = "form[id]", Optional 前缀 As String = "#", Optional index As Integer = 0) As String Implements ICDPWebSocket.CurrentFormId
             Return 前缀 & ExecuteScript($"
                     var frame = top.document.querySelector('iframe[name]:not([style*=""display: none;""])').contentDocument;
-                    var ele = frame.querySelectorAll('{selector}')[{index}]; 
+                    var ele = frame.querySelectorAll({JsonConvert.ToString(selector)})[{index}]; 
                     return ele.getAttribute('id')", Nothing, 15000, False)
         End Function
 
@@ -432,9 +432,9 @@ Namespace CDPWebSocket
                 Dim js = $"window.open({JsonConvert.ToString(url)}, '_blank'); 'ok';"
                 ExecuteScript(js, Nothing, 15000, False)
                 DebugLog($"新开标签并导航到: {url}")
-                If wait Then WaitForNetworkIdle(30, 300, 100) ' 可选：如果需要等待页面加载完成，则等待
                 ' 重新连接到新标签页
                 Connect(True, _currentPort, 0)
+                If wait Then WaitForNetworkIdle(30, 300, 100) ' 可选：如果需要等待页面加载完成，则等待
                 Return True
             Catch ex As Exception
                 DebugLog("新开标签失败: " & ex.Message)
@@ -502,7 +502,7 @@ Namespace CDPWebSocket
                                                     info.hasIframe = !!iframe;
                                                     var clone = content.cloneNode(true);
                                                     clone.querySelectorAll('script,style').forEach(function(s){{ s.remove(); }});
-                                                    info.contentText = (clone.innerText || '').replace(/\\s+/g, ' ').trim().substring(0, 200);
+                                                    info.contentText = (clone.innerText || '').replace(/\s+/g, ' ').trim().substring(0, 200);
                                                 }}
                                                 allLayers.push(info);
                                             }});
