@@ -239,6 +239,23 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
+    Public Sub UpdatesAPlainTableRowWithZeroAndFalse()
+        Dim c = Open()
+        c.ExecuteScript("document.body.insertAdjacentHTML('beforeend', '<table id=""nt""><tbody><tr><td>a</td><td>b</td></tr></tbody></table>')", Nothing, 5000, False)
+        Assert.Equal(1, c.UpdateTableRow("[{""q"":0,""ok"":false}]", "#nt"))
+        Assert.Equal("0|false", c.ExecuteScript("[].map.call(document.querySelectorAll('#nt td'), function(d){ return d.textContent }).join('|')", Nothing, 5000, False))
+    End Sub
+
+    <Fact>
+    Public Sub FindsTheElementsOfATopLayerFromInsideAFrame()
+        Dim c = Open()
+        c.ExecuteScript("document.body.insertAdjacentHTML('beforeend', '<div class=""layui-layer"" times=""1""><div class=""layui-layer-content""><input></div></div>')", Nothing, 5000, False)
+        Assert.True(c.SwitchToFrame(False, "iframe[name=inner]", Nothing))
+        Assert.Equal(1, c.FindElementsInLayer("input").Count)
+        Assert.Equal("frame text", c.GetElementText("#fs"))
+    End Sub
+
+    <Fact>
     Public Sub GivesTheSelectorPathAndTheFormIdOfMatchedElements()
         Dim c = Open()
         Dim sel = c.FindSelectorBaseByText("a", "next page")

@@ -40,7 +40,7 @@ Partial Public Class CDPWebSocket
                                 }}
                                 var clone = content.cloneNode(true);
                                 clone.querySelectorAll('script,style').forEach(function(s){{ s.remove(); }});
-                                return (clone.innerText || '').replace(/\\s+/g, ' ').trim().substring(0, {maxLength});
+                                return (clone.innerText || '').replace(/\s+/g, ' ').trim().substring(0, {maxLength});
                             }} catch(e) {{ return ''; }}
                         }})()"
             Return ExecuteScript(jq, Nothing, 15000, False)
@@ -471,8 +471,10 @@ Partial Public Class CDPWebSocket
                 Dim result As String = GetAllLayersCrossFrame()
                 ' An empty string, "[]" or "{}" from the scan all count as closed.
                 If Not String.IsNullOrEmpty(result) AndAlso result <> "[]" AndAlso result <> "{}" Then
-                    Dim layers As JArray = JArray.Parse(result)
-                    If layers.Count = 0 Then Return True
+                    If result.StartsWith("[") Then
+                        Dim layers As JArray = JArray.Parse(result)
+                        If layers.Count = 0 Then Return True
+                    End If
                 Else
                     Return True
                 End If
@@ -533,7 +535,18 @@ Partial Public Class CDPWebSocket
                     ' "a, b" becomes ".layui-layer[times='2'] .layui-layer-content a, b", so b
                     ' matches anywhere in the current document.
                     Dim layerContentSelector As String = $".layui-layer[times='{timesIndex}'] .layui-layer-content {selector}"
-                    Return FindElementsByCss(layerContentSelector, "", -1, 1, 2, "", 0F, 0, "and或or", "", "")
+                    If layerContext = "top" Then
+                        SwitchToDocument()
+                    Else
+                        SwitchToFrameByContext(layerContext, "")
+                    End If
+                    Dim result As IWebElementCollection = FindElementsByCss(layerContentSelector, "", -1, 1, 2, "", 0F, 0, "and或or", "", "")
+                    If String.IsNullOrEmpty(savedSelector) Then
+                        SwitchToDocument()
+                    Else
+                        SwitchToFrame(False, savedSelector, Nothing)
+                    End If
+                    Return result
                 End If
             Catch
                 If String.IsNullOrEmpty(savedSelector) Then
@@ -677,7 +690,7 @@ Partial Public Class CDPWebSocket
                                 if (!layerEl) return JSON.stringify({{error:'layer_not_found'}});
                                 var content = layerEl.querySelector('.layui-layer-content');
                                 var fn = new Function('layer', 'content', 'window', 'document', {escapedScript});
-                                var result = fn(window, content, window, document);
+                                var result = fn(layerEl, content, window, document);
                                 if (result === undefined) return JSON.stringify({{success:true, result:null}});
                                 return JSON.stringify({{success:true, result:result}});
                             }} catch(e) {{
