@@ -242,15 +242,15 @@ Partial Public Class CDPWebSocket
                                             $el[0].dispatchEvent(new Event('change', {{ bubbles: true }}));
                                             $el.trigger('change');
                                         }} else if (tagName === 'select' || isBootstrapSelect) {{
-                                            $el.val(value.toString());
-                                            if (isBootstrapSelect && $el.selectpicker) {{ $el.selectpicker('refresh'); $el.selectpicker('val', value.toString()); }}
+                                            $el.val(value == null ? '' : value.toString());
+                                            if (isBootstrapSelect && $el.selectpicker) {{ $el.selectpicker('refresh'); $el.selectpicker('val', value == null ? '' : value.toString()); }}
                                             $el[0].dispatchEvent(new Event('focus', {{ bubbles: true }}));
                                             $el[0].dispatchEvent(new Event('input', {{ bubbles: true }}));
                                             $el[0].dispatchEvent(new Event('change', {{ bubbles: true }}));
                                             $el[0].dispatchEvent(new Event('blur', {{ bubbles: true }}));
                                             $el.trigger('change').trigger('select:change');
                                         }} else if (tagName === 'input' || tagName === 'textarea') {{
-                                            if (dateFields.indexOf(fieldName) >= 0) {{
+                                            if (dateFields.indexOf(key) >= 0) {{
                                                 // 2026-11-12 测试台实证配方：原生 value setter 赋 8 位+
                                                 // input 事件——页面模型同步（class=valid 暂存通过）。
                                                 // 标准链（val+focus/input/change/blur）会让 laydate 弹面板
@@ -267,7 +267,7 @@ Partial Public Class CDPWebSocket
                                                 dsc.set.call($el[0], value.toString());
                                                 $el[0].dispatchEvent(new Event('input', {{ bubbles: true }}));
                                             }} else {{
-                                            $el.val('').val(value.toString());
+                                            $el.val('').val(value == null ? '' : value.toString());
                                             $el[0].dispatchEvent(new Event('focus', {{ bubbles: true }}));
                                             $el[0].dispatchEvent(new Event('input', {{ bubbles: true }}));
                                             $el[0].dispatchEvent(new Event('change', {{ bubbles: true }}));
@@ -359,7 +359,7 @@ Partial Public Class CDPWebSocket
                     Dim guardJson As String = ExecuteScript(guardJs, Nothing, 15000, False)
                     ' BaseType is True when the returned text shows a non-empty refilled list. Any
                     ' True round resets the stable count to zero.
-                    Dim BaseType As Boolean = guardJson.Contains("refilled:[i") OrElse (guardJson.Contains("refilled:[") AndAlso Not guardJson.Contains("refilled:[]"))
+                    Dim BaseType As Boolean = guardJson.Contains("""refilled"":[""") OrElse (guardJson.Contains("""refilled"":[") AndAlso Not guardJson.Contains("""refilled"":[]"))
                     DebugLog($"[ImportToForm] 日期守门第{guardRound}轮：" & guardJson)
                     If Not BaseType Then
                         stableRounds += 1
