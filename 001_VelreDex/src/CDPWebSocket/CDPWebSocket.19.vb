@@ -156,14 +156,20 @@ Namespace CDPWebSocket
                         ' row is written back as "[]".
                         If ls.TrimStart().StartsWith("[") Then
                             Dim jsonText As String = ls.Trim()
-                            ' One pair of wrapping quotes is stripped. Then doubled quotes are
-                            ' collapsed, so [{""a"":""1""}] becomes [{"a":"1"}] before parsing.
+                            ' One pair of wrapping quotes is stripped. If the text does not parse
+                            ' as it is, doubled quotes are collapsed, so [{""a"":""1""}] becomes
+                            ' [{"a":"1"}] before parsing again.
                             If jsonText.StartsWith("""") AndAlso jsonText.EndsWith("""") AndAlso jsonText.Length >= 2 Then
                                 jsonText = jsonText.Substring(1, jsonText.Length - 2)
                             End If
-                            jsonText = jsonText.Replace("""""", """")
+                            Dim parsedDirect As Boolean = False
                             Try
-                                arr = JArray.Parse(jsonText)
+                                arr = JArray.Parse(jsonText) : parsedDirect = True
+                            Catch
+                            End Try
+                            If Not parsedDirect Then jsonText = jsonText.Replace("""""", """")
+                            Try
+                                If Not parsedDirect Then arr = JArray.Parse(jsonText)
                             Catch ex As Exception
                                 DebugLog("[WARN] 资质JSON解析失败，保留原串: " & ex.Message & " | 前80字符: " & jsonText.Substring(0, Math.Min(80, jsonText.Length)))
                                 ' If parsing fails, the original string stays in the row and this
