@@ -648,7 +648,7 @@ Partial Public Class CDPWebSocket
                                     }} else {{
                                         var keys = Object.keys(rowData);
                                         for (var c = 0; c < keys.length && c < tr.cells.length; c++) {{
-                                            tr.cells[c].textContent = String(rowData[keys[c]] || '');
+                                            tr.cells[c].textContent = (rowData[keys[c]] === null || rowData[keys[c]] === undefined) ? '' : String(rowData[keys[c]]);
                                         }}
                                     }}
                                     updatedCount++;
@@ -684,7 +684,7 @@ Partial Public Class CDPWebSocket
                                     }} else {{
                                         var keys = Object.keys(rowData);
                                         for (var c = 0; c < keys.length && c < tr.cells.length; c++) {{
-                                            tr.cells[c].textContent = String(rowData[keys[c]] || '');
+                                            tr.cells[c].textContent = (rowData[keys[c]] === null || rowData[keys[c]] === undefined) ? '' : String(rowData[keys[c]]);
                                         }}
                                     }}
                                     updatedCount++;
