@@ -504,7 +504,7 @@ Namespace CDPWebSocket
                 Using cts As New CancellationTokenSource(ct)
                     ' ResponseHeadersRead returns once headers arrive, so the body is streamed to
                     ' disk in 8 KB chunks and is not held in memory.
-                    Dim resp = _httpClientLong.GetAsync(targetUrl, HttpCompletionOption.ResponseHeadersRead, cts.Token).GetAwaiter().GetResult()
+                    Using resp = _httpClientLong.GetAsync(targetUrl, HttpCompletionOption.ResponseHeadersRead, cts.Token).GetAwaiter().GetResult()
 
                     ' A non-success status returns before the target file is created or truncated.
                     If Not resp.IsSuccessStatusCode Then Return $"HTTP错误: {CInt(resp.StatusCode)} {resp.ReasonPhrase}"
@@ -529,6 +529,7 @@ Namespace CDPWebSocket
                             Loop While n > 0
                             fs.Flush()
                         End Using
+                    End Using
                     End Using
 
                 End Using
