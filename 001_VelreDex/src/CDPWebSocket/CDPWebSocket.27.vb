@@ -398,6 +398,7 @@ Partial Public Class CDPWebSocket
                     '等待弹窗1就绪
                     If Not WaitForLayerOpen("税单货物信息", 10) Then
                         DebugLog($"[swGetTaxGoodsInfo] 弹窗1未打开: {entryId} 税种{taxIdx}")
+                        ExecuteScript($"$('#{mainTableId}').bootstrapTable('uncheck', {taxIdx})", Nothing, 15000, False)
                         Continue For
                     End If
 
