@@ -377,7 +377,7 @@ Partial Public Class CDPWebSocket
             Next
         ElseIf TypeOf fields Is IEnumerable(Of String) Then
             result.AddRange(CType(fields, IEnumerable(Of String)))
-        ElseIf TypeOf fields Is IEnumerable Then
+        ElseIf TypeOf fields Is IEnumerable AndAlso Not TypeOf fields Is String Then
             For Each o In CType(fields, IEnumerable)
                 result.Add(If(o IsNot Nothing, o.ToString(), ""))
             Next
