@@ -381,6 +381,25 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
+    Public Sub AFailedDownloadKeepsTheFileItWouldReplace()
+        Dim c = Open()
+        Dim pdf = Path.Combine(Path.GetTempPath(), "cdp_keep_" & Guid.NewGuid().ToString("N") & ".pdf")
+        Assert.True(c.DownloadFileByHttp(_fx.BaseUrl & "doc.pdf", pdf, "", True, 10000))
+        Dim good = File.ReadAllBytes(pdf)
+        ' an error page for the same path fails, directly and as a background task, and the earlier file stays
+        Assert.False(c.DownloadFileByHttp(_fx.BaseUrl & "b", pdf, "", True, 10000))
+        Assert.Equal(good, File.ReadAllBytes(pdf))
+        Dim id = c.DownloadFileByHttpAsync(_fx.BaseUrl & "b", pdf, "", True, 10000)
+        For i = 1 To 100
+            If c.GetDownloadStatus(id) = "failed" Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Equal("failed", c.GetDownloadStatus(id))
+        Assert.Equal(good, File.ReadAllBytes(pdf))
+        File.Delete(pdf)
+    End Sub
+
+    <Fact>
     Public Sub OpensAndClosesATab()
         Dim c = Open()
         ' No=2 opens the page in a new tab; the connection stays until switched

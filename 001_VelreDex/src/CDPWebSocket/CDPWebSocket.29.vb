@@ -78,11 +78,11 @@ Partial Public Class CDPWebSocket
                     ' JObject.Add throws when the name already exists, so an existing property
                     ' with the target name is dropped first and the renamed one replaces it.
                     If obj.Property(newName) IsNot Nothing Then obj.Remove(newName)
+                    ReplaceFieldNamesRecursive(value, mapping)
                     ' Add appends, so a renamed property moves to the end of the object's property
                     ' order.
                     obj.Add(newName, value)
                     obj.Remove(prop.Name)
-                    ReplaceFieldNamesRecursive(value, mapping)
                 Else
                     ReplaceFieldNamesRecursive(prop.Value, mapping)
                 End If
@@ -356,10 +356,8 @@ Partial Public Class CDPWebSocket
                     Next
 
                     Dim hasInProgress As Boolean = False
-                    For Each f In currentFiles
-                        ' Any .crdownload or .tmp file in the folder holds back completion of a
-                        ' non-.crdownload target, including such files that were there before the
-                        ' download started.
+                    For Each f In newFiles
+                        ' Any new .crdownload or .tmp file in the folder holds back completion.
                         If f.EndsWith(".crdownload", StringComparison.OrdinalIgnoreCase) OrElse
                            f.EndsWith(".tmp", StringComparison.OrdinalIgnoreCase) Then
                             hasInProgress = True
@@ -382,7 +380,7 @@ Partial Public Class CDPWebSocket
 
                         Dim fi2 As New FileInfo(targetFile)
 
-                        If hasInProgress AndAlso Not targetFile.EndsWith(".crdownload", StringComparison.OrdinalIgnoreCase) Then
+                        If hasInProgress Then
                             stableCount = 0
                         ElseIf fi2.Length = lastSize AndAlso fi2.Length > 0 Then
                             stableCount += 1
@@ -539,12 +537,15 @@ Partial Public Class CDPWebSocket
             If Not String.IsNullOrEmpty(dir) AndAlso Not Directory.Exists(dir) Then
                 Directory.CreateDirectory(dir)
             End If
-            ' The file is written, overwriting any existing file, before its content is validated.
+            ' The file is written, overwriting any existing file, before its content is validated;
+            ' an existing file's content is restored if validation fails.
+            Dim previousBytes() As Byte = If(File.Exists(savePath), File.ReadAllBytes(savePath), Nothing)
             File.WriteAllBytes(savePath, pdfBytes)
             DebugLog($"[DownloadFileByHttp] 保存完成: {savePath} ({pdfBytes.Length} 字节)")
 
             '下载后内容有效性校验：拦截服务器返回的错误页/HTML/过短内容
             If Not ValidateDownloadedFile(savePath, pdfBytes) Then
+                If previousBytes IsNot Nothing Then File.WriteAllBytes(savePath, previousBytes)
                 DebugLog($"[DownloadFileByHttp] 文件校验失败，已删除错误文件: {savePath}")
                 Return False
             End If

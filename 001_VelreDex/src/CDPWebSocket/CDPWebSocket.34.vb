@@ -188,10 +188,12 @@ Partial Public Class CDPWebSocket
         End If
 
         ' The bytes are written before validation, and ValidateDownloadedFile receives both the
-        ' path and the bytes. On a failed check the written file is not removed here.
+        ' path and the bytes. On a failed check an existing file's content is restored.
+        Dim previousBytes() As Byte = If(File.Exists(task.SavePath), File.ReadAllBytes(task.SavePath), Nothing)
         File.WriteAllBytes(task.SavePath, fileBytes)
 
         If Not ValidateDownloadedFile(task.SavePath, fileBytes) Then
+            If previousBytes IsNot Nothing Then File.WriteAllBytes(task.SavePath, previousBytes)
             task.Status = "failed"
             task.ResultMessage = "下载内容校验失败（可能是HTML错误页或文件格式异常）"
             Return
