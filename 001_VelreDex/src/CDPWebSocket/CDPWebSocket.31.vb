@@ -492,6 +492,7 @@ Partial Public Class CDPWebSocket
                             data(p, 2) = "失败" : data(p, 3) = "合并阶段失败(分件留盘,重跑可补)"
                         Next
                         succ = 0
+                        skip = 0
                         ' A merge failure turns every item into a failure and refills failCodes
                         ' with all of them.
                         fail = total + 1  ' 合并失败：全部计为失败
