@@ -157,7 +157,7 @@ Namespace CDPWebSocket
                     End If
                     ' A row with no converted code is marked I.
                     Dim allNoRowIE As String = "I" ' 进出口标记：默认 I，编号以 E 开头为 E
-                    If allNo1.StartsWith("E") Then allNoRowIE = "E"
+                    If allNo1.StartsWith("E", StringComparison.OrdinalIgnoreCase) Then allNoRowIE = "E"
                     If allNo1.StartsWith("I") Then allNoRowIE = "I"
                     ' 本行重命名值（仅显式传 renameCol 时取）
                     Dim renameRowAll As String = ""
