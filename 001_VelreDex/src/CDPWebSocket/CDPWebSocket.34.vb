@@ -144,7 +144,10 @@ Partial Public Class CDPWebSocket
         Dim task As AsyncDownloadTask = CType(state, AsyncDownloadTask)
 
         Try
-            task.Status = "downloading"
+            SyncLock task
+                If task.Status = "cancelled" Then Return
+                task.Status = "downloading"
+            End SyncLock
 
             ' A non-empty Urls list takes precedence over Url and selects merge mode.
             If task.Urls IsNot Nothing AndAlso task.Urls.Count > 0 Then
@@ -207,13 +210,15 @@ Partial Public Class CDPWebSocket
 
         ' A cancel that arrives during watermarking leaves the saved file in place, but the task
         ' stays "cancelled" instead of reporting its path.
-        If task.Status = "cancelled" Then Return
+        SyncLock task
+            If task.Status = "cancelled" Then Return
 
-        task.Status = "completed"
-        ' ResultMessage holds the saved path on success and an error text otherwise.
-        ' GetDownloadResult returns it unchanged.
-        task.ResultMessage = task.SavePath
-        task.CompletedTime = DateTime.Now
+            task.Status = "completed"
+            ' ResultMessage holds the saved path on success and an error text otherwise.
+            ' GetDownloadResult returns it unchanged.
+            task.ResultMessage = task.SavePath
+            task.CompletedTime = DateTime.Now
+        End SyncLock
 
         DebugLog($"[AsyncSingleFileWorkerInternal] 任务 {task.Id} 完成: {task.SavePath} ({fileBytes.Length} 字节)")
     End Sub
@@ -329,11 +334,13 @@ Partial Public Class CDPWebSocket
             AddWatermarkToFile(task.SavePath, task.WatermarkPdfPath)
         End If
 
-        If task.Status = "cancelled" Then Return
+        SyncLock task
+            If task.Status = "cancelled" Then Return
 
-        task.Status = "completed"
-        task.ResultMessage = task.SavePath
-        task.CompletedTime = DateTime.Now
+            task.Status = "completed"
+            task.ResultMessage = task.SavePath
+            task.CompletedTime = DateTime.Now
+        End SyncLock
 
         DebugLog($"[AsyncMergeWorkerInternal] 任务 {task.Id} 合并完成: {task.SavePath}")
     End Sub
@@ -393,11 +400,13 @@ Partial Public Class CDPWebSocket
             ' Cancellation only sets the status flag. The worker checks it at fixed points between
             ' steps, so an HTTP call or merge already running still finishes first. Completed,
             ' failed and cancelled tasks cannot be cancelled.
-            If task.Status = "pending" OrElse task.Status = "downloading" Then
-                task.Status = "cancelled"
-                task.ResultMessage = "用户取消"
-                Return True
-            End If
+            SyncLock task
+                If task.Status = "pending" OrElse task.Status = "downloading" Then
+                    task.Status = "cancelled"
+                    task.ResultMessage = "用户取消"
+                    Return True
+                End If
+            End SyncLock
         End If
 
         Return False
