@@ -400,6 +400,15 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
+    Public Sub AFieldByItsLabelSkipsEmptyLabelsAndIgnoresCase()
+        Dim c = Open("plain")
+        c.ExecuteScript("document.body.insertAdjacentHTML('beforeend','<form id=""lf""><div class=""itswLable""><label></label></div><div class=""itswInput""><input name=""other""></div>" &
+                        "<div class=""itswLable""><label>Box Count</label></div><div class=""itswInput""><input name=""boxes""></div></form>');1", Nothing, 5000, False)
+        Assert.True(c.swFormField("Box Count", "7", False, "#lf"))
+        Assert.Equal("|7", c.ExecuteScript("document.querySelector('[name=other]').value+'|'+document.querySelector('[name=boxes]').value", Nothing, 5000, False))
+    End Sub
+
+    <Fact>
     Public Sub OpensAndClosesATab()
         Dim c = Open()
         ' No=2 opens the page in a new tab; the connection stays until switched

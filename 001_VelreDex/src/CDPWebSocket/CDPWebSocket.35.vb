@@ -448,7 +448,7 @@ Partial Public Class CDPWebSocket
             "var t=" & JsonConvert.ToString(aliasName) & ".toLowerCase();" &
             "var labels=base.querySelectorAll('label,span.control-label,div.itswLable label');" &
             "for(var i=0;i<labels.length;i++){" &
-            "var nm=(labels[i].textContent||'').trim();" &
+            "var nm=(labels[i].textContent||'').trim().toLowerCase();if(!nm)continue;" &
             "if(nm.indexOf(t)===-1&&t.indexOf(nm)===-1)continue;" &
             "var box=labels[i].closest('div.itswLable')||labels[i].closest('div');" &
             "if(!box)continue;" &
