@@ -170,14 +170,14 @@ Partial Public Class CDPWebSocket
                     Dim ok3 As Boolean = swFormField("报关状态", "结关", False, "")
                     shCondTotal += 1 : If ok3 Then shCondOK += 1 Else shCondSkip &= "报关状态 "
                 Else
-                    shCondTotal += 1 '不填，不计入未满足
+                    shCondTotal += 1 : shCondOK += 1 '不填，不计入未满足
                 End If
             Else
                 If shClosed <> "" Then
                     Dim ok3 As Boolean = swFormField("是否结关", shClosed, False, "")
                     shCondTotal += 1 : If ok3 Then shCondOK += 1 Else shCondSkip &= "是否结关 "
                 Else
-                    shCondTotal += 1 '保留：不填，不计入未满足
+                    shCondTotal += 1 : shCondOK += 1 '保留：不填，不计入未满足
                 End If
             End If
             Dim shDtSDone As Boolean = swFormField("最近操作时间", dtS.ToString("yyyy-MM-dd"), False, "")
