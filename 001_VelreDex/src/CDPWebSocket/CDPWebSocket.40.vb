@@ -166,7 +166,7 @@ Namespace CDPWebSocket
             If trigger = "不符合触发" Then bool_ = Not bool_
             ' Only the last judge (j = num1) can report, and only when its outcome is true.
             If j <> num1 OrElse bool_ = False Then Return
-            itemCnt += 1 : Dim message As String = LogicSheetCell(logicArr, i, 15)
+            Dim message As String = LogicSheetCell(logicArr, i, 15)
             For Each key As String In mergeDict.Keys
                 message = Replace(message, """[" & key & "]""", LogicCell(rows, m, mergeDict(key)))
                 message = Replace(message, "[" & key & "]", LogicCell(rows, m, mergeDict(key)))
@@ -174,6 +174,7 @@ Namespace CDPWebSocket
             message = Replace(message, """@@""", val)
             message = Replace(message, "@@", val)
             If message = "" Then Return
+            itemCnt += 1
             ' The target column comes from the last judge's name column.
             Dim targetCol As Integer = LogicTryGetCol(mergeDict, LogicSheetCell(logicArr, i, (num1 - 1) * 4 + 3))
             ' Without a known column, the message is added without a number prefix.
