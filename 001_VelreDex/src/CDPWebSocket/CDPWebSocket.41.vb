@@ -38,8 +38,8 @@ Partial Public Class CDPWebSocket
         Dim SumW As Decimal = 0
         Dim SumY As Decimal = 0
         Dim values(2) As Decimal
-        ' The three blocks are declared outside the loop, so a row whose units match no dictionary
-        ' keeps the previous row's block.
+        ' The three blocks are declared outside the loop and cleared at the start of each row, so a
+        ' row whose units match no dictionary has an empty block.
         Dim BlockW As String = ""
         Dim BlockX As String = ""
         Dim BlockY As String = ""
@@ -47,6 +47,9 @@ Partial Public Class CDPWebSocket
 
         ' 遍历行，计算和值
         For i = 1 To rowCount
+            BlockW = ""
+            BlockX = ""
+            BlockY = ""
 
             ' 获取数值
             LogicSetCurrency(values, 0, LogicCell(rows, i, 105))
@@ -221,9 +224,9 @@ Partial Public Class CDPWebSocket
                 ' 跳过无法累加的值
             End Try
             Try
-                ' This total uses CDec on the raw cell, while the per-row value uses Val. Text
-                ' such as "12 kg" is 12 in the row but adds nothing here.
-                SumY += CDec(LogicCell(rows, i, 108))
+                ' This total adds the per-row value, which uses Val. Text such as "12 kg" is 12
+                ' in the row and here.
+                SumY += CDec(SumValuesZ(i))
             Catch ex As Exception
                 ' 跳过无法累加的值
             End Try
