@@ -454,10 +454,12 @@ Namespace CDPWebSocket
                         ' ===== B4: 执行补录 =====
                         Dim doModifyFb As String = ""
                         If SwLogisticsDoModify(fillDict, jsonCode, targetRowIndex, testMode, password, doModifyFb) Then
-                            ' A successful SwLogisticsDoModify only stamps the time and never sets
-                            ' isDone. A ticket counts as done only when a later round's
-                            ' SwLogisticsCheckComplete passes. This also holds in testMode.
+                            ' Outside testMode, a successful SwLogisticsDoModify only stamps the
+                            ' time and never sets isDone. A ticket counts as done only when a later
+                            ' round's SwLogisticsCheckComplete passes. In testMode nothing is
+                            ' submitted, so a passing readback marks the ticket done.
                             lastStamp(tk) = DateTime.Now
+                            If testMode Then isDone(tk) = True
 
                             ' 明确拒绝的票号不标记完成，下一轮继续尝试
                             If Not testMode AndAlso (doModifyFb.IndexOf("失败") >= 0 OrElse doModifyFb.IndexOf("错误") >= 0 OrElse doModifyFb.IndexOf("不存在") >= 0) Then
