@@ -457,6 +457,7 @@ Partial Public Class CDPWebSocket
                                             fillFailList.Add("定票存档(" & batchFillDecs.Count.ToString() & "票) → " & batchErrB)
                                             DebugLog($"[swTraverseBatch] 定票存档失败: {batchErrB}")
                                             SwDiagLog("[填表]", "失败: 定票存档(" & batchFillDecs.Count.ToString() & "票) → " & batchErrB)
+                                            Try : ticketMap(sw_ikey) = ticketResult : Catch : End Try
                                             ' A failed flush marks the buffered tickets' results
                                             ' through ticketMap. A ticket that already has a
                                             ' fillStatus keeps it.
