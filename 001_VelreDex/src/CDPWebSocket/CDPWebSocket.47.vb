@@ -64,7 +64,7 @@ Namespace CDPWebSocket
                     Next
                     Return L_s_w_resultList
                 End If
-                If TypeOf dataList Is DictionaryCOM.DictionaryCOM Then
+                If TypeOf dataList Is DictionaryCOM.DictionaryCOM OrElse TypeOf dataList Is Dictionary(Of String, Object) OrElse TypeOf dataList Is Dictionary(Of String, String) Then
                     Dim L_s_w_singleDict = SwTraverseObjectToDict(dataList)
                     If L_s_w_singleDict IsNot Nothing AndAlso L_s_w_singleDict.Count > 0 Then L_s_w_resultList.Add(L_s_w_singleDict)
                     Return L_s_w_resultList
