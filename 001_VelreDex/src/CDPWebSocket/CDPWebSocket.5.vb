@@ -71,12 +71,10 @@ Namespace CDPWebSocket
                     ' Scripting.Dictionary compares keys case-sensitively by default, while the
                     ' fallback ignores case, so "a" and "A" are both kept here but merge in the
                     ' fallback, where the later one wins.
-                    Dim addMethod = _scriptingDictType.GetMethod("Add")
-
                     For Each prop As JProperty In jObject.Properties()
                         Dim vbaKey As String = prop.Name
                         Dim vbaValue As Object = ConvertJTokenToVba(prop.Value)
-                        addMethod.Invoke(vbaDict, New Object() {vbaKey, vbaValue})
+                        _scriptingDictType.InvokeMember("Add", Reflection.BindingFlags.InvokeMethod, Nothing, vbaDict, New Object() {vbaKey, vbaValue})
                     Next
 
                     Return vbaDict
@@ -144,10 +142,11 @@ Namespace CDPWebSocket
 
                 ' 清理所有待处理的同步消息
                 SyncLock _messageLock
-                    ' Pending waits are released through disposal. Clearing the responses means no
-                    ' stale reply is handed to a later command with a reused id.
+                    ' Pending waits are released by setting their events; each waiter disposes its
+                    ' own. Clearing the responses means no stale reply is handed to a later command
+                    ' with a reused id.
                     For Each kvp In _messageQueue.Values
-                        kvp.Dispose()
+                        kvp.Set()
                     Next
                     _messageQueue.Clear()
                     _messageResponses.Clear()
@@ -702,10 +701,12 @@ Namespace CDPWebSocket
                 Dim arr As Array = CType(args, Array)
                 If arr.Length > 0 Then
                     sb.AppendLine("var __arguments = new Array(" & arr.Length & ");")
-                    For i As Integer = 0 To arr.Length - 1
-                        Dim jsonArg As String = SerializeArgument(arr.GetValue(i))
+                    Dim i As Integer = 0
+                    For Each argVal In arr
+                        Dim jsonArg As String = SerializeArgument(argVal)
                         sb.AppendLine($"__arguments[{i}] = {jsonArg};")
                         sb.AppendLine($"var arg{i} = __arguments[{i}];")
+                        i += 1
                     Next
                     ' Scripts can always read the values through argN or __arguments, whether or
                     ' not this assignment to arguments works.

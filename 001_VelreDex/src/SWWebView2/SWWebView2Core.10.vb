@@ -68,10 +68,8 @@ Partial Public Class SWWebView2Core
             Dim dictType As Type = Type.GetTypeFromProgID("Scripting.Dictionary")
             If dictType IsNot Nothing Then
                 Dim dict As Object = Activator.CreateInstance(dictType)
-                Dim addMethod = dictType.GetMethod("Add")
-
                 For Each prop As JProperty In jObject.Properties()
-                    addMethod.Invoke(dict, New Object() {prop.Name, ConvertJTokenToVba(prop.Value)})
+                    dictType.InvokeMember("Add", Reflection.BindingFlags.InvokeMethod, Nothing, dict, New Object() {prop.Name, ConvertJTokenToVba(prop.Value)})
                 Next
 
                 Return dict
