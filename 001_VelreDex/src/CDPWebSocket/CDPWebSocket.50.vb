@@ -30,21 +30,24 @@ Partial Public Class CDPWebSocket
                 Return
             End If
             Dim target As Object = Nothing
+            Dim fuzzy As Object = Nothing
             For Each wb In app.Workbooks
                 Dim sheets = wb.Worksheets
                 For i As Integer = 1 To sheets.Count
                     Dim cand = sheets.Item(i)
                     Dim cname As String = cand.Name
                     ' A sheet matches on an exact name, a VB Like pattern (so *, ?, # and [ ] in
-                    ' sn act as wildcards) or a substring, so "表体" also matches "表体数据". The first
-                    ' match in workbook and sheet order wins.
-                    If String.Equals(cname, sn, StringComparison.OrdinalIgnoreCase) _
-                       OrElse cname Like sn OrElse cname.IndexOf(sn, StringComparison.OrdinalIgnoreCase) >= 0 Then
+                    ' sn act as wildcards) or a substring, so "表体" also matches "表体数据". An exact
+                    ' match wins; otherwise the first other match in workbook and sheet order is used.
+                    If String.Equals(cname, sn, StringComparison.OrdinalIgnoreCase) Then
                         target = cand : Exit For
+                    ElseIf fuzzy Is Nothing AndAlso (cname Like sn OrElse cname.IndexOf(sn, StringComparison.OrdinalIgnoreCase) >= 0) Then
+                        fuzzy = cand
                     End If
                 Next
                 If target IsNot Nothing Then Exit For
             Next
+            If target Is Nothing Then target = fuzzy
             If target Is Nothing Then Return
             Dim prot As Boolean = False
             Try : prot = CBool(target.ProtectContents) : Catch : End Try
@@ -99,20 +102,23 @@ Partial Public Class CDPWebSocket
                 If spec Is Nothing OrElse spec = "-" OrElse Not spec.Contains("!") Then Continue For
                 Dim sn As String = spec.Split("!"c)(0).Trim()
                 If sn = "" Then Continue For
+                Dim fuzzy As Object = Nothing
                 Try
                     For Each wb In app.Workbooks
                         Dim sheets = wb.Worksheets
                         For i As Integer = 1 To sheets.Count
                             Dim cand = sheets.Item(i)
                             Dim cname As String = cand.Name
-                            If String.Equals(cname, sn, StringComparison.OrdinalIgnoreCase) _
-                               OrElse cname Like sn OrElse cname.IndexOf(sn, StringComparison.OrdinalIgnoreCase) >= 0 Then
+                            If String.Equals(cname, sn, StringComparison.OrdinalIgnoreCase) Then
                                 target = wb : Exit For
+                            ElseIf fuzzy Is Nothing AndAlso (cname Like sn OrElse cname.IndexOf(sn, StringComparison.OrdinalIgnoreCase) >= 0) Then
+                                fuzzy = wb
                             End If
                         Next
                         If target IsNot Nothing Then Exit For
                     Next
                 Catch : End Try
+                If target Is Nothing Then target = fuzzy
                 If target IsNot Nothing Then Exit For
             Next
             If target Is Nothing Then
