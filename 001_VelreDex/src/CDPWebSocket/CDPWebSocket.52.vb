@@ -320,7 +320,7 @@ Partial Public Class CDPWebSocket
                 Dim tablejson As String = SerializeTable("table#InvtListTable", "", "body", "seqNo", False, "alldata", 1, 5.0F, "", "", "", "")
                 ' The serialized table may be a bare array or an object with a "data" array, and
                 ' both shapes are accepted.
-                If tablejson IsNot Nothing AndAlso tablejson.Trim().StartsWith("[") Then
+                If tablejson IsNot Nothing AndAlso (tablejson.Trim().StartsWith("[") OrElse tablejson.Trim().StartsWith("{")) Then
                     Dim arr As JArray = Nothing
                     Dim jParsed As JToken = JToken.Parse(tablejson.Trim())
                     If jParsed.Type = JTokenType.Array Then
