@@ -519,6 +519,14 @@ Public Class CustomsSiteTests
         Assert.Equal("C1", CStr(jo("contrNo")))
         Assert.Equal("水路运输", CStr(jo("cusTrafModeName")))
     End Sub
+
+    <Fact>
+    Public Sub InvtBodyBuild_TakesTheSecondLegalUnitUnderItsOtherTitle()
+        Dim src(,) As Object = {{"商品编码", "商品名称", "规格型号", "申报数量", "申报计量单位", "第二法定计量单位"},
+                                {"3901100090", "聚乙烯", "初级形状", "100", "千克", "个"}}
+        Dim built = CType(F.CallPriv("InvtBodyBuildCore", src, "MT-", "101", False, "", "I"), VelreDex.DictionaryCOM.DictionaryCOM)
+        Assert.Equal("个", CStr(Newtonsoft.Json.Linq.JArray.Parse(CStr(built("json")))(0)("secdLawfUnitcdName")))
+    End Sub
 End Class
 
 ''' <summary>

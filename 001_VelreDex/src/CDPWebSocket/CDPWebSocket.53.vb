@@ -384,7 +384,7 @@ Partial Public Class CDPWebSocket
         m("法定第二数量") = "SECDLAWFQTY"
         m("第二法定数量") = "SECDLAWFQTY"
         m("法定第二计量单位") = "SECDLAWFUNITNM"
-        m("法定第二计量单位") = "SECDLAWFUNITNM"
+        m("第二法定计量单位") = "SECDLAWFUNITNM"
         m("原产国(地区)") = "NATNM"
         m("商品料号") = "MTNO"
         m("进出口标识") = "IE"
