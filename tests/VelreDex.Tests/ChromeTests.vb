@@ -409,6 +409,33 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
+    Public Sub TheTransitTemplateOpensInTheUsersExcelWithoutHidingIt()
+        Dim dir = Path.Combine(Path.GetTempPath(), "cdp_tr_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Dim tpl = Path.Combine(dir, "转关模板.xlsx")
+        Dim app As Object = HostStubs.Excel.Application.Running
+        Dim wb As Object = app.Workbooks.Add()
+        wb.Worksheets(1).Name = "转关单表头信息"
+        For Each n In {"提运单信息", "集装箱信息", "商品信息", "集装箱商品关联信息"}
+            wb.Worksheets.Add(Nothing, wb.Worksheets(wb.Worksheets.Count)).Name = n
+        Next
+        wb.SaveAs(tpl)
+        wb.Close(False)
+        Try
+            ' the template is not open: it opens in the running Excel, which stays as the user has it
+            Dim env = CType(New Cdp.CDPWebSocket().SwTransitWriteTemplate(New VelreDex.DictionaryCOM.DictionaryCOM(), Nothing, Nothing, Nothing, Nothing, tpl, ""), VelreDex.DictionaryCOM.DictionaryCOM)
+            Assert.Equal("ok", CStr(env("status")))
+            Assert.True(CBool(app.Visible) AndAlso CBool(app.DisplayAlerts))
+        Finally
+            app.Visible = True : app.DisplayAlerts = True
+            For Each w In app.Workbooks
+                If String.Equals(CStr(w.FullName), tpl) Then w.Close(False) : Exit For
+            Next
+            Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub OpensAndClosesATab()
         Dim c = Open()
         ' No=2 opens the page in a new tab; the connection stays until switched

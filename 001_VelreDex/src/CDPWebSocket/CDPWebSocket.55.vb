@@ -119,12 +119,13 @@ Public Shared Function SwTransitEnsureTemplate(
             Return result
         End If
 
-        ' --- 阶段2：取得宿主实例后台打开备用（Visible/DisplayAlerts=false）---
+        ' --- 阶段2：取得宿主实例后台打开备用（自起实例 Visible/DisplayAlerts=false）---
         Dim _backGuardApp As New ExcelHelper.ExcelHelper
         ' A running host is preferred; a new instance is created only when none is found.
         Dim app As Object = ExcelHelper.ExcelHelper.FindBestAppViaWindows()
         If app Is Nothing Then app = _backGuardApp.GetApplication("excel")
         TrLog("阶段2 GetApplication 现役=" & (app IsNot Nothing))
+        Dim _ownsApp As Boolean = False
         '   仍无现役实例才兜底：按 progId 顺序试建首个可创实例
         If app Is Nothing Then
             For Each _hpid As String In _rotProgIds
@@ -132,7 +133,7 @@ Public Shared Function SwTransitEnsureTemplate(
                     Dim _ht As Type = Type.GetTypeFromProgID(_hpid)
                     If _ht Is Nothing Then TrLog("阶段2 " & _hpid & " 未安装") : Continue For
                     app = Activator.CreateInstance(_ht)
-                    If app IsNot Nothing Then TrLog("阶段2 起实例 " & _hpid) : Exit For
+                    If app IsNot Nothing Then _ownsApp = True : TrLog("阶段2 起实例 " & _hpid) : Exit For
                 Catch hex As Exception
                     TrLog("阶段2 " & _hpid & " 起实例异常:" & hex.Message)
                 End Try
@@ -144,8 +145,10 @@ Public Shared Function SwTransitEnsureTemplate(
             Return result
         End If
         ' Each setting has its own Try so a host lacking the property does not abort the open.
-        Try : app.Visible = False : Catch : End Try
-        Try : app.DisplayAlerts = False : Catch : End Try
+        If _ownsApp Then
+            Try : app.Visible = False : Catch : End Try
+            Try : app.DisplayAlerts = False : Catch : End Try
+        End If
         wbWorkbook = Nothing
         Try
             Dim wbs3 As Object = app.Workbooks
@@ -164,6 +167,7 @@ Public Shared Function SwTransitEnsureTemplate(
             TrLog("阶段2 Open 后 wb=" & (wbWorkbook IsNot Nothing) & " 只读=" & _retStr)
             If wbWorkbook IsNot Nothing Then
                 Try : wbWorkbook.Close(False) : Catch : End Try
+                wbWorkbook = Nothing
                 Try
                     Dim _wbs4 As Object = app.Workbooks
                     wbWorkbook = _wbs4.Open(fileKey, UpdateLinks:=0, ReadOnly:=False)
@@ -183,7 +187,9 @@ Public Shared Function SwTransitEnsureTemplate(
                 End Try
                 TrLog("阶段2 仍只读。" & _dbgRo)
                 Try : wbWorkbook.Close(False) : Catch : End Try
-                Try : app.Quit() : Catch : End Try
+                If _ownsApp Then
+                    Try : app.Quit() : Catch : End Try
+                End If
                 wbWorkbook = Nothing : wbApp = Nothing
                 result("status") = "error:模版文件被以只读打开——文件正被其他进程锁定：请关闭查看该文件的其他 Excel/WPS 窗口后重跑；若仍失败=任务管理器结束残留 EXCEL.EXE/WPS 进程后重跑（诊断日志 %TEMP%\VelreDex_TransitTemplate.log）"
                 Return result
