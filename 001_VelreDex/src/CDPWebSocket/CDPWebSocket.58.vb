@@ -244,13 +244,13 @@ Partial Public Class CDPWebSocket
 
             ' 使用异步发送，避免阻塞UI线程
             Dim sendAction As Action = Sub()
-                                           ' Send exceptions are logged and swallowed, so the
-                                           ' awaited task finishes normally even when sending
-                                           ' fails.
+                                           ' Send exceptions are logged and rethrown, so the
+                                           ' awaited task faults when sending fails.
                                            Try
                                                _ws.Send(commandJson)
                                            Catch ex As Exception
                                                DebugLog($"发送会话命令异常: {ex.Message}")
+                                               Throw
                                            End Try
                                        End Sub
 
