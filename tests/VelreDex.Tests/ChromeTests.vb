@@ -264,6 +264,15 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
+    Public Sub RunsAFunctionEndingInASemicolonOneValueArgumentAndTextResults()
+        Dim c = Open()
+        Assert.Equal("5", c.ExecuteScript("(function(){ return 5; })();", Nothing, 5000, False))
+        Assert.Equal("42", c.ExecuteScript("return arguments[0] + 1", 41, 5000, False))
+        Assert.Equal("CDP Test", c.ExecToObject("document.title"))
+        Assert.Equal("string", c.GetScriptType("document.title;"))
+    End Sub
+
+    <Fact>
     Public Sub RunsScripts()
         Dim c = Open()
         Assert.Equal("3", c.ExecuteScript("1 + 2", Nothing, 5000, False))

@@ -41,7 +41,7 @@ Partial Public Class CDPWebSocket
             Return If(CBool(arg), "true", "false")
         ElseIf TypeOf arg Is Integer OrElse TypeOf arg Is Long OrElse TypeOf arg Is Short OrElse TypeOf arg Is Double Then
             ' Single, Decimal, Date and other types fall through to JSON serialization below.
-            Return arg.ToString()
+            Return Convert.ToString(arg, System.Globalization.CultureInfo.InvariantCulture)
         Else
             ' 其他类型用 JSON 序列化
             Return JsonConvert.SerializeObject(arg)
@@ -82,12 +82,13 @@ Partial Public Class CDPWebSocket
                 If argArray.Length > 0 Then
                     Dim sb As New StringBuilder()
                     sb.AppendLine($"var __arguments = new Array({argArray.Length});")
-                    For i As Integer = 0 To argArray.Length - 1
-                        Dim argVal = argArray.GetValue(i)
+                    Dim i As Integer = 0
+                    For Each argVal In argArray
                         Dim serialized = SerializeArgument(argVal)
                         sb.AppendLine($"__arguments[{i}] = {serialized};")
                         ' 标准化变量名 arg0, arg1, ...
                         sb.AppendLine($"var arg{i} = __arguments[{i}];")
+                        i += 1
                     Next
                     ' 绑定 arguments
                     sb.AppendLine("var arguments = __arguments;")
@@ -96,9 +97,12 @@ Partial Public Class CDPWebSocket
             ElseIf TypeOf args Is String Then
                 ' 兼容原 string 参数
                 Dim escaped = JsonConvert.SerializeObject(CStr(args))
-                ' A single string becomes arg0 and __arguments[0]. Any other non-array args value
-                ' declares nothing, yet still enables the rewrite below.
+                ' A single string becomes arg0 and __arguments[0]. A single value-type args value
+                ' is declared the same way; any other non-array value declares nothing, yet still
+                ' enables the rewrite below.
                 argumentsDeclaration = $"var __arguments = [{escaped}]; var arg0 = __arguments[0]; var arguments = __arguments;"
+            ElseIf TypeOf args Is ValueType Then
+                argumentsDeclaration = $"var __arguments = [{SerializeArgument(args)}]; var arg0 = __arguments[0]; var arguments = __arguments;"
             End If
             
             If args IsNot Nothing Then
@@ -126,7 +130,12 @@ Partial Public Class CDPWebSocket
                 ' The declarations run as statements before the wrapped script. Runtime.evaluate
                 ' returns the completion value of the last statement, which is the wrapper's
                 ' result.
-                finalScript = argumentsDeclaration & finalScript
+                If String.IsNullOrEmpty(_currentFrameSelector) Then
+                    finalScript = argumentsDeclaration & finalScript
+                Else
+                    ' With a frame, the declarations and the wrapped script form one function expression.
+                    finalScript = $"(function(){{ {argumentsDeclaration} return {finalScript}" & vbLf & "})()"
+                End If
             End If
 
             ' 添加框架上下文
@@ -345,6 +354,7 @@ Partial Public Class CDPWebSocket
         If lower.StartsWith("(function") Or lower.StartsWith("function") Or lower.StartsWith("(async") Then
             ' A form ending in ")" is returned unchanged whether or not it is invoked. For
             ' example, "(function(){return 1})" stays a function value rather than being called.
+            s = s.TrimEnd(";"c).TrimEnd()
             If Not s.EndsWith(")") Then
                 s = s & "()"
             End If
@@ -525,13 +535,19 @@ Partial Public Class CDPWebSocket
     End Function
     Public Function ExecuteScriptToDicListCOM(script As String, Optional args As Object = Nothing, Optional wait As Boolean = False, Optional 返回COM字典数组及简单值 As String = "") As Object Implements ICDPWebSocket.ExecuteScriptToDicListCOM
         Try
-            ' A string result comes back unquoted, so text such as abc fails JToken.Parse and the
-            ' Catch returns Nothing. Only text that is itself JSON parses. For example, "42" gives
+            ' A string result comes back unquoted, so text such as abc fails JToken.Parse and is
+            ' returned as the text itself. Only text that is itself JSON parses. For example, "42" gives
             ' the string "42", "true" gives Boolean True, and "null" or "" gives Nothing.
             Dim result As String = ExecuteScript(script, args, , wait)
 
             ' 先解析 JSON 判断类型
-            Dim token As JToken = JToken.Parse(result)
+            Dim token As JToken
+            Try
+                token = JToken.Parse(result)
+            Catch parseEx As JsonReaderException
+                If String.IsNullOrEmpty(result) OrElse result.StartsWith("__JSERR__:") Then Return Nothing
+                Return result
+            End Try
 
             ' 根据 JSON 类型直接调用对应的扩展方法
             Select Case token.Type
@@ -640,7 +656,7 @@ Partial Public Class CDPWebSocket
                 pre = "var arg0=undefined, arg1=undefined, arg2=undefined, __arguments=[];"
             End If
 
-            Dim codeTrim = script.Trim()
+            Dim codeTrim = script.Trim().TrimEnd(";"c).TrimEnd()
             ' 判断原始脚本是否需要作为语句块（包含; var if 等）
             Dim isStmtBlock As Boolean = codeTrim.Contains(";") OrElse
                                      codeTrim.Contains(vbCr) OrElse codeTrim.Contains(vbLf) OrElse
