@@ -136,6 +136,7 @@ Partial Public Class CDPWebSocket
 
         Catch ex As Exception
             ' On failure callers get Nothing, while LastFoundElements holds an empty collection.
+            DebugLog($"FindElementsByCss异常: {ex.Message}")
             LastFoundElements = New WebElementCollection(New IWebElement() {}, "")
             Return Nothing
         End Try
@@ -328,6 +329,7 @@ Partial Public Class CDPWebSocket
             ' ==================== 基础选择器自解析缓存 ====================
             ' 首次：执行 JS 探测，若基础选择器命中带 id 的元素，则缓存 "检测URL ↔ #id"
             ' 之后：校验 URL 与元素是否仍存在，命中则直接使用 #id
+            If New Integer() {31, 32, 33, 34, 35, 36, 61, 62, 63}.Contains(mode) Then SwitchToDocument()
             If Not String.IsNullOrEmpty(baseSelector) AndAlso Not baseSelector.StartsWith("#") AndAlso
                Not base2.StartsWith(":eq(") AndAlso
                (mode < 51 OrElse mode > INVT_MERGE_HEAD_END) Then
@@ -370,8 +372,8 @@ Partial Public Class CDPWebSocket
                         If foundId.StartsWith("#") Then
                             ' The indexer overwrites a stale entry for the same key.
                             BaseResolveCache(fullKey) = detectedUrl & "↔" & foundId
-                            baseSelector = foundId
                             DebugLog($"[基础选择器解析+缓存] {baseSelector} → {foundId}")
+                            baseSelector = foundId
                         End If
                     Catch
                         ' JSON解析失败，忽略缓存，继续使用原始选择器
@@ -384,8 +386,8 @@ BaseCacheDone:
             Select Case mode
                 ' Building a selector for these modes moves the session to the main document, and
                 ' modes 51 to 56 move it into the visible named iframe, so even GetSel changes the
-                ' frame context. The cache key above was taken in the frame that was current
-                ' before this switch.
+                ' frame context. For modes 31 to 36 and 61 to 63 the main document was already
+                ' made current before the cache key above was taken.
                 Case 31, 32, 33, 34, 35, 36, 61, 62, 63
                     SwitchToDocument()
                 Case 51 To INVT_MERGE_HEAD_END
@@ -440,12 +442,12 @@ BaseCacheDone:
             Case 25 : Return $"{base}{b2} label[class]{cont} + input[type='text']{eq},{base}{b2} button{cont}{eq}" ' 税费表单元素
             Case 27, 28 : Return $"{base}{b2} tbody>tr>td{cont} + td input[type='text']{eq}" ' 报关详情表头文本框 / 商品信息文本框
             ' Mode 31 matches the raw text against the title attribute instead of using :contains.
-            ' When called from BuildMultiSelector, it gets the whole unsplit searchText.
-            Case 31 : Return $"{base}{b2} #menu_li li > a[class*=""J_menuItem""][title*=""{rawText}""]{b2}{eq}" ' 侧边栏
+            ' From BuildMultiSelector's or branch it gets one split text; otherwise the whole searchText.
+            Case 31 : Return $"{base}{b2} #menu_li li > a[class*=""J_menuItem""][title*=""{rawText}""]{eq}" ' 侧边栏
             Case 32 : Return $"{base} .page-tabs-content a{cont}{b2}{eq}"                    ' 顶标签栏
             Case 33 : Return $"{base} .page-tabs-content a{cont} > i{b2}{eq}"                ' 顶标签栏关闭
             Case 34 : Return $"{base} .page-tabs-content a[class*='active']{b2}{eq}"         ' 当前顶标签
-            Case 35 : Return $"{base}{b2} #menu_li > a{b2}{eq}"                              ' 侧边栏主模块名
+            Case 35 : Return $"{base}{b2} #menu_li > a{eq}"                                  ' 侧边栏主模块名
             Case 36 : Return $"{base} .page-tabs-content a[class*='active']{cont} > i{b2}{eq}" ' 当前顶标签关闭
             ' Each layer mode lists the page and dialog layer types, joined by a comma.
             Case 41 : Return GetLayerSelector("page", base, cont, b2, eq, "", "") & ", " & GetLayerSelector("dialog", base, cont, b2, eq, "", "")                 ' 弹窗主体
@@ -566,7 +568,7 @@ BaseCacheDone:
             ' combined list.
             Case Else ' 输出示例：td:contains('AAA'), td:contains('BBB')
                 ' 每个文本生成一个完整选择器
-                Dim selectors = textList.Select(Function(text) RouteByTemplate(mode, base, b2, eq, $":contains('{text}')", tr, td, searchText))
+                Dim selectors = textList.Select(Function(text) RouteByTemplate(mode, base, b2, eq, $":contains('{text}')", tr, td, text))
                 Return String.Join(", ", selectors)
         End Select
     End Function
