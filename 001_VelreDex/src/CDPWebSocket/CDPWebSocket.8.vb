@@ -437,7 +437,7 @@ Partial Public Class CDPWebSocket
                         let sibling = el, nth = 1;
                         while (sibling = sibling.previousElementSibling)
                         if (sibling.nodeName.toLowerCase() === selector) nth++;
-                        if (nth !== 1) selector += ':nth-child(' + nth + ')';
+                        if (nth !== 1) selector += ':nth-of-type(' + nth + ')';
                         }}
                         path.unshift(selector);
                         el = el.parentNode;
@@ -518,7 +518,7 @@ Partial Public Class CDPWebSocket
                                     let sibling = el, nth = 1;
                                     while (sibling = sibling.previousElementSibling)
                                         if (sibling.nodeName.toLowerCase() === selector) nth++;
-                                    if (nth !== 1) selector += ':nth-child(' + nth + ')';
+                                    if (nth !== 1) selector += ':nth-of-type(' + nth + ')';
                                     path.unshift(selector);
                                     el = el.parentNode;
                                 }}
