@@ -375,9 +375,9 @@ Namespace CDPWebSocket
             Dim selectorJson = JsonConvert.ToString(selector)
             Dim script As String
 
-            ' The jQuery branch returns null when $ is not defined on the page rather than falling
-            ' back to querySelector. Both branches return the DOM node itself, which only a
-            ' by-reference result can carry.
+            ' When $ is not defined on the page, the jQuery branch falls back to querySelector and
+            ' returns null if the selector is not valid CSS. Both branches return the DOM node
+            ' itself, which only a by-reference result can carry.
             If isJQuery Then
                 ' jQuery选择器：使用jQuery的方式查找第一个元素
                 script = $"(function(){{
@@ -385,7 +385,7 @@ Namespace CDPWebSocket
                             var $element = $({selectorJson});
                             return $element.length > 0 ? $element[0] : null;
                         }}
-                        return null;
+                        try {{ return document.querySelector({selectorJson}); }} catch (e) {{ return null; }}
                     }})()"
             Else
                 ' CSS选择器：使用原生方法
@@ -584,14 +584,14 @@ Namespace CDPWebSocket
                 Dim selectorJson = JsonConvert.ToString(selector)
                 ' At most 1000 elements are collected, matching the 1000 cap in
                 ' GetElementsFromArray.
-                Dim resultScript As String = $"(function(){{
+                Dim resultScript As String = $"return (function(){{
                                         var elements = this.querySelectorAll({selectorJson});
                                         var result = [];
                                         for (var i = 0; i < elements.length && i < 1000; i++) {{
                                             result.push(elements[i]);
                                         }}
                                         return result;
-                                    }})()"
+                                    }}).call(this)"
 
                 ' 执行查询获取数组
                 Dim resultObjId As String = ExecuteScriptOnElementAndGetId(parent._remoteObjId, resultScript)
@@ -625,9 +625,9 @@ Namespace CDPWebSocket
                 Dim elements As New List(Of IWebElement)
 
                 ' 获取数组长度
-                Dim lengthScript As String = "(function(){
+                Dim lengthScript As String = "return (function(){
                                         return this.length;
-                                    })()"
+                                    }).call(this)"
                 Dim lengthStr As String = ExecuteScriptOnElement(arrayObjId, lengthScript)
                 Dim length As Integer = 0
                 ' A missing or non-numeric length parses as 0 and yields an empty array.
@@ -641,9 +641,9 @@ Namespace CDPWebSocket
 
                 ' 获取每个元素的objectId
                 For i As Integer = 0 To Math.Min(length - 1, 999)
-                    Dim indexScript As String = $"(function(){{
+                    Dim indexScript As String = $"return (function(){{
                                                 return this[{i}];
-                                            }})()"
+                                            }}).call(this)"
                     Dim elementObjId As String = ExecuteScriptOnElementAndGetId(arrayObjId, indexScript)
 
                     ' Failed lookups are skipped, so positions in the result need not match
