@@ -76,7 +76,7 @@ Partial Public Class CDPWebSocket
             "var head=document.querySelector(" & headJson & ");" & _
             "if(head){var htds=head.querySelectorAll('td[field]');  for(var k=0;k<htds.length;k++){titles[htds[k].getAttribute('field')]=(htds[k].textContent||'').trim();}}" & _
             "var total=0,page=1,size=10,pages=1;" & _
-            "var pg=document.querySelector('.datagrid-pager');" & _
+            "var pw=body.closest('.datagrid-wrap');var pg=(pw||document).querySelector('.datagrid-pager');" & _
             "if(pg){" & _
             "  var info=pg.querySelector('.pagination-info');" & _
             "  if(info){var tx=info.textContent||'';    var m=tx.match(/共\s*(\d+)\s*记录/)||tx.match(/共\s*(\d+)\s*条/);    if(m)total=parseInt(m[1],10);}" & _
@@ -346,11 +346,11 @@ Partial Public Class CDPWebSocket
                     Int32.TryParse(parts(0), n)
                     ' parts(1) exists because the reply contains a comma.
                     Int32.TryParse(parts(1), none)
-                    ' With minRows above zero a no-records row does not count, so an empty result
-                    ' keeps polling until the timeout and returns False.
+                    ' With minRows above zero an empty result (a no-records row) also counts as
+                    ' ready.
                     If minRows > 0 Then
                         ' 要求最少行数
-                        If n >= minRows Then Return True
+                        If n >= minRows OrElse none > 0 Then Return True
                     Else
                         ' 放宽条件: 有数据 或 空结果都算就绪 (none>0)
                         If n > 0 OrElse none > 0 Then Return True
