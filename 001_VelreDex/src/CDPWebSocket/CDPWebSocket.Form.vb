@@ -618,7 +618,7 @@ Namespace CDPWebSocket
             
                                 return JSON.stringify(result);
                             }} catch(e) {{
-                                return '{{""error"":""' + e.message + '""}}';
+                                return JSON.stringify({{error: String(e.message)}});
                             }}
                         }})()"
             Return script
@@ -637,6 +637,9 @@ Namespace CDPWebSocket
                 formSel = selector
             End If
             Dim selJson As String = JsonConvert.ToString(formSel)
+            Dim fieldsJson As String = JsonConvert.SerializeObject(mJson.PlaceHolderFields(fieldList, True))
+            Dim hiddenFlag As String = includeHidden.ToString().ToLower()
+            Dim disabledFlag As String = includeDisabled.ToString().ToLower()
             Dim script As String
             If String.IsNullOrEmpty(_currentFrameSelector) Then
                 script = $"
@@ -647,10 +650,14 @@ Namespace CDPWebSocket
                             if (!form) return '{{}}';
         
                             var result = {{}};
+                            var arrFld = {fieldsJson};
                             var inputs = form.querySelectorAll('input[name], select[name], textarea[name]');
         
                             for (var i = 0; i < inputs.length; i++) {{
                                 var input = inputs[i];
+                                if (!{hiddenFlag} && (input.type === 'hidden' || !(input.offsetWidth || input.offsetHeight || input.getClientRects().length))) continue;
+                                if (!{disabledFlag} && input.disabled) continue;
+                                if (arrFld.length > 0 && arrFld.indexOf(input.name) === -1) continue;
                                 result[input.name] = input.value || '';
                             }}
         
@@ -675,10 +682,14 @@ Namespace CDPWebSocket
                             if (!form) return '{{}}';
         
                             var result = {{}};
+                            var arrFld = {fieldsJson};
                             var inputs = form.querySelectorAll('input[name], select[name], textarea[name]');
         
                             for (var i = 0; i < inputs.length; i++) {{
                                 var input = inputs[i];
+                                if (!{hiddenFlag} && (input.type === 'hidden' || !(input.offsetWidth || input.offsetHeight || input.getClientRects().length))) continue;
+                                if (!{disabledFlag} && input.disabled) continue;
+                                if (arrFld.length > 0 && arrFld.indexOf(input.name) === -1) continue;
                                 result[input.name] = input.value || '';
                             }}
         
