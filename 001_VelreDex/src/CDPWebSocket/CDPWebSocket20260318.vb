@@ -233,7 +233,11 @@ Partial Public Class CDPWebSocket
             EnsureWebView2LoaderPath()
             _uiForm = New SWWebView2.SWWebView2Form()
             Dim initTask = _uiForm.InitializeAsync()
-            initTask.Wait()
+            '初始化期间抽泵消息，使异步续体可在本线程执行
+            Do While Not initTask.IsCompleted
+                Application.DoEvents()
+                Thread.Sleep(10)
+            Loop
             If Not initTask.Result Then
                 _uiInitEvent.Set()
                 Return
@@ -267,8 +271,10 @@ Partial Public Class CDPWebSocket
                             stream = Me.GetType().Assembly.GetManifestResourceStream(targetRes)
                         End If
                         If stream IsNot Nothing Then
-                            Using fs As New FileStream(loaderDest, FileMode.Create, FileAccess.Write)
-                                stream.CopyTo(fs)
+                            Using stream
+                                Using fs As New FileStream(loaderDest, FileMode.Create, FileAccess.Write)
+                                    stream.CopyTo(fs)
+                                End Using
                             End Using
                             DebugLog($"[EnsureWebView2LoaderPath] 嵌入资源提取 WebView2Loader.dll → {loaderDest}")
                         End If
