@@ -29,12 +29,13 @@ Partial Public Class CDPWebSocket
         Dim exportMode As TableExportMode = ParseMode(mode)
         ' An empty selector falls back to the default. Single quotes are backslash-escaped before
         ' the selector reaches the generated script.
-        Dim selector As String = If(String.IsNullOrEmpty(baseSelector), SW_TRV_TABLE_SEL, baseSelector).Replace("'", "\'")
+        Dim selector As String = If(String.IsNullOrEmpty(baseSelector), SW_TRV_TABLE_SEL, baseSelector)
         ' searchText goes unquoted inside :contains(), so text with parentheses or commas changes
         ' the meaning of the selector.
         If (searchText <> "") Then
             selector = (selector + String.Format(":has(:contains({0}))", searchText))
         End If
+        selector = selector.Replace("'", "\'")
         Dim partLower As String = part.ToLower()
         Dim goodsTargetFieldsStr As String = String.Join(",", GOODS_TARGET_FIELDS)
         ' Every occurrence of the marker is expanded to itself plus GOODS_TARGET_FIELDS. For
