@@ -523,7 +523,7 @@ Partial Public Class CDPWebSocket
             "var base=document.querySelector(" & JsonConvert.ToString(formSel) & ");" &
             "if(!base)return '';" &
             "var f=" & JsonConvert.ToString(field) & ";" &
-            "var el=base.querySelector('#'+f)||base.querySelector('[name=""'+f+'""]');" &
+            "var el=base.querySelector('#'+CSS.escape(f))||base.querySelector('[name=""'+f+'""]');" &
             "if(!el)return '';" &
             "var t=" & JsonConvert.ToString(text) & ".toLowerCase();" &
             "var box=el.closest('.input-group')||el.parentElement;" &
@@ -558,7 +558,7 @@ Partial Public Class CDPWebSocket
             Dim getCodeScript As String = "(function(){try{" &
             "var base=document.querySelector(" & JsonConvert.ToString(formSel) & ");" &
             "if(!base)return '';" &
-            "var el=base.querySelector('#'+" & JsonConvert.ToString(field) & ");" &
+            "var el=base.querySelector('#'+CSS.escape(" & JsonConvert.ToString(field) & "));" &
             "if(!el){el=base.querySelector('[name=""'+" & JsonConvert.ToString(field) & "+'""]');}" &
             "if(!el)return '';" &
             "var box=el.closest('.input-group')||el.parentElement;" &
@@ -575,7 +575,7 @@ Partial Public Class CDPWebSocket
                 Dim triggerScript As String = "(function(){try{" &
                 "var base=document.querySelector(" & JsonConvert.ToString(formSel) & ");" &
                 "if(!base)return '';" &
-                "var el=base.querySelector('#'+" & JsonConvert.ToString(field) & ");" &
+                "var el=base.querySelector('#'+CSS.escape(" & JsonConvert.ToString(field) & "));" &
                 "if(!el){el=base.querySelector('[name=""'+" & JsonConvert.ToString(field) & "+'""]');}" &
                 "if(el){el.dispatchEvent(new Event('blur',{bubbles:true}));el.dispatchEvent(new Event('change',{bubbles:true}));}" &
                 "return '';}catch(e){return '';}})()"

@@ -136,7 +136,7 @@ Namespace CDPWebSocket
                 Dim script As String =
                     "(function(){try{" &
                     "var base=document.querySelector(" & JsonConvert.ToString(formSel) & ");if(!base)return '0';" &
-                    "var el=base.querySelector('#'+" & JsonConvert.ToString([field]) & ");" &
+                    "var el=base.querySelector('#'+CSS.escape(" & JsonConvert.ToString([field]) & "));" &
                     "if(!el){el=base.querySelector('[name=""'+" & JsonConvert.ToString([field]) & "+'""]');}" &
                     "if(!el)return '0';" &
                     "var sv=Object.getOwnPropertyDescriptor(window.HTMLInputElement.prototype,'value').set;" &
