@@ -237,7 +237,7 @@ Namespace CDPWebSocket
                     Dim confirmElement = If(isUnifiedNo, FE("#cusCiqNo", "", 0, 1, 2, "", 0F, 0, "and或or", "", ""), FE("#entryId", "", 0, 1, 2, "", 0F, 0, "and或or", "", ""))
                     If confirmElement IsNot Nothing Then
                         Dim confirmVal As String = Convert.ToString(confirmElement(False))
-                        If confirmVal = number Then hasEnter = True
+                        If confirmVal = If(isUnifiedNo, number, cusCiqNo) Then hasEnter = True
                     End If
                 Catch
                 End Try
