@@ -373,16 +373,17 @@ Public Class CloudTableSync
             ' col_count give the full block size, not the trimmed per-column lengths.
             Dim payload = New Dictionary(Of String, Object) From {{"version", DateTime.Now.ToString("yyyyMMdd_HHmmss")}, {"data_gzip", gzipBase64}, {"row_count", data.GetLength(0)}, {"col_count", data.GetLength(1)}, {"file_hash", hash}}
             Dim fullJson = JsonConvert.SerializeObject(payload)
-            Dim wc = New WebClient()
+            Using wc = New WebClient()
             wc.Encoding = Encoding.UTF8
             wc.Headers.Add("Content-Type", "application/json")
             ' This sets the TLS version for the whole process, not only for this client.
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-            Dim url = $"{_baseUrl}{_phpFile}?mode=2&table={_tableName}"
+            Dim url = $"{_baseUrl}{_phpFile}?mode=2&table={Uri.EscapeDataString(_tableName)}"
             Dim response As String = wc.UploadString(url, "POST", fullJson)
             ' Errors come back as text instead of an exception. PushFromExcel and PushData
             ' therefore still write the local cache and report that text as the cloud response.
             Return response
+            End Using
         Catch ex As Exception
             Dim errMsg As String = "推送失败: " & ex.Message
             If ex.InnerException IsNot Nothing Then errMsg &= " | " & ex.InnerException.Message
@@ -399,12 +400,13 @@ Public Class CloudTableSync
     Friend Sub StartBackgroundSync()
         If _syncing Then Return
         _syncing = True
+        Dim syncTable = _tableName
         Task.Run(Sub()
                      Try
                          Dim client = New WebApiClient(_baseUrl, 30000)
                          Dim parameters = New Global.VelreDex.DictionaryCOM.DictionaryCOM()
                          parameters.Add("mode", "3", False)
-                         parameters.Add("table", _tableName, False)
+                         parameters.Add("table", syncTable, False)
                          parameters.Add("version", _localVersion, False)
                          Dim result = client.GetJson(_phpFile, parameters)
                          If result IsNot Nothing Then
@@ -417,7 +419,7 @@ Public Class CloudTableSync
                                  If hasUpdate IsNot Nothing Then Boolean.TryParse(CStr(hasUpdate), updateAvailable)
                                  If updateAvailable Then
                                      Dim data = LoadFromCloud()
-                                     If data IsNot Nothing Then
+                                     If data IsNot Nothing AndAlso syncTable = _tableName Then
                                          ' The file is written before the in-memory array is
                                          ' replaced. A caller that already received the old array
                                          ' keeps it.
