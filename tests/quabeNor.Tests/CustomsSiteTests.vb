@@ -502,6 +502,14 @@ Public Class CustomsSiteTests
     End Sub
 
     <Fact>
+    Public Sub ParameterConverter_TakesTheTypeNamesItLists()
+        Dim data(,) As Object = {{"序号", "备注", "1计量单位", "", "2币制", "", "", "3国别（地区）", ""},
+                                 {"", "", "代码", "名称", "代码", "名称", "英文代码", "代码", "名称"},
+                                 {"1", "", "035", "千克", "502", "美元", "USD", "116", "日本"}}
+        Assert.Equal("日本", New CustomsParameterConverter().Convert("116", "国别（地区）", "名称", data:=data))
+    End Sub
+
+    <Fact>
     Public Sub Filters_GroupsAreAndedItemsOredAndRegexMatches()
         Dim fm = Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(quabeNor.FormMain))
         Dim m = GetType(quabeNor.FormMain).GetMethod("BizFilterCellHit", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)

@@ -199,6 +199,7 @@ Namespace CDPWebSocket
                 ' Every input adds exactly one result, either a match, an empty string or the
                 ' input, so the output stays aligned with the input.
                 For i = 0 To inputList.Count - 1
+                    Dim originalVal = inputList(i)
                     Dim inputVal = inputList(i).Trim()
                     ' 8a. 常用地名替换
                     If replaceCommonNames AndAlso _commonNames.ContainsKey(inputVal) Then
@@ -254,7 +255,7 @@ Namespace CDPWebSocket
                         results.Add(found)
                     Else
                         ' 模式: 1=返回空值, 2=返回原值
-                        results.Add(If(shouldReturnOriginal, inputVal, ""))
+                        results.Add(If(shouldReturnOriginal, originalVal, ""))
                     End If
                 Next
 
@@ -342,11 +343,14 @@ Namespace CDPWebSocket
                 _paramNameToId.Add("计量单位", 1) : _paramNameToId.Add("单位", 1)
                 _paramNameToId.Add("币制", 2) : _paramNameToId.Add("币种", 2) : _paramNameToId.Add("货币", 2)
                 _paramNameToId.Add("国别", 3) : _paramNameToId.Add("国别地区", 3) : _paramNameToId.Add("国家", 3)
+                _paramNameToId.Add("国别（地区）", 3) : _paramNameToId.Add("最终目的国", 3) : _paramNameToId.Add("原产国", 3)
                 _paramNameToId.Add("包装", 4) : _paramNameToId.Add("包装种类", 4)
                 _paramNameToId.Add("关区", 5)
-                _paramNameToId.Add("行政区划", 6) : _paramNameToId.Add("目的地代码", 6)
+                _paramNameToId.Add("行政区划", 6) : _paramNameToId.Add("目的地代码", 6) : _paramNameToId.Add("行政区划（目的地代码）", 6)
+                _paramNameToId.Add("国内地区（境内目的/货源地）", 7)
                 _paramNameToId.Add("国内地区", 7) : _paramNameToId.Add("国内地区（境内目的货源地）", 7) : _paramNameToId.Add("境内目的地", 7) : _paramNameToId.Add("境内货源地", 7)
                 _paramNameToId.Add("港口", 8) : _paramNameToId.Add("经停港", 8) : _paramNameToId.Add("指运港", 8) : _paramNameToId.Add("经停指运港", 8)
+                _paramNameToId.Add("经停/指运港", 8)
                 _paramNameToId.Add("CIQ口岸", 9) : _paramNameToId.Add("CIQ入离境口岸", 9) : _paramNameToId.Add("入离境口岸", 9)
                 _paramNameToId.Add("CIQ地区", 10) : _paramNameToId.Add("CIQ原产地区", 10) : _paramNameToId.Add("原产地区", 10)
                 _paramNameToId.Add("CIQ机关", 11) : _paramNameToId.Add("CIQ检验检疫机关", 11) : _paramNameToId.Add("检验检疫机关", 11)
@@ -369,8 +373,10 @@ Namespace CDPWebSocket
                 _paramNameToId.Add("减免税申请人种类", 28) : _paramNameToId.Add("申请人种类", 28)
                 _paramNameToId.Add("减免税项目主管部门", 29) : _paramNameToId.Add("项目主管部门", 29)
                 _paramNameToId.Add("减免税投资项目产业政策", 30) : _paramNameToId.Add("产业政策条目", 30) : _paramNameToId.Add("减免税投资项目自适用产业政策条目", 30)
+                _paramNameToId.Add("减免税投资项目产业政策条目", 30)
                 _paramNameToId.Add("报关随附单据", 31) : _paramNameToId.Add("随附单据文件类别", 31) : _paramNameToId.Add("报关随附单据文件类别", 31)
-                _paramNameToId.Add("机场名称代码", 32) : _paramNameToId.Add("机场", 32)
+                _paramNameToId.Add("随附单据", 31)
+                _paramNameToId.Add("机场名称代码", 32) : _paramNameToId.Add("机场", 32) : _paramNameToId.Add("机场名称", 32)
                 _paramNameToId.Add("关联理由", 33)
                 _paramNameToId.Add("报关单类型查询", 34) : _paramNameToId.Add("报关单类型（查询）", 34) : _paramNameToId.Add("报关单类型报关查询", 34)
                 _paramNameToId.Add("核扣标志", 35) : _paramNameToId.Add("核扣标志核注清单", 35)
@@ -1003,6 +1009,11 @@ Namespace CDPWebSocket
             Else
                 Dim singleResult = New ListCOM.ListCOM()
                 If TypeOf result Is String Then singleResult.Add(CStr(result))
+                If TypeOf result Is Array Then
+                    For Each v In NormalizeInput(result)
+                        singleResult.Add(v)
+                    Next
+                End If
                 Return singleResult
             End If
         End Function
