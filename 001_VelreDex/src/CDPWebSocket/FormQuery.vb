@@ -74,8 +74,8 @@ Namespace CDPWebSocket
                 If _fieldCache.ContainsKey(field) Then Return _fieldCache(field)
             End SyncLock
 
-            Dim escBase = _baseSelector.Replace("'", "\\'")
-            Dim escField = field.Replace("'", "\\'")
+            Dim escBase = _baseSelector.Replace("'", "\'")
+            Dim escField = field.Replace("'", "\'")
             Dim resultSelector = ""
             Dim js As String
             Dim result As String
@@ -326,8 +326,8 @@ Namespace CDPWebSocket
         Public Function SetFieldIndex(field As String, index As Integer, value As String, Optional isSendKeys As Boolean = False) As Boolean Implements IFormQuery.SetFieldIndex
             Try
                 ' 用 JS 动态定位到目标表单元素，返回其相对于 base 的选择器
-                Dim escBase = _baseSelector.Replace("'", "\\'")
-                Dim escField = field.Replace("'", "\\'")
+                Dim escBase = _baseSelector.Replace("'", "\'")
+                Dim escField = field.Replace("'", "\'")
                 ' Same label-to-itswInput walk as ResolveFieldSelector, but the result is not
                 ' cached and every call runs the lookup again.
                 Dim jsLocate = $"(function(){{ 
@@ -576,7 +576,7 @@ Namespace CDPWebSocket
                             try{{
                                 var base = document.querySelector('{escBase}');
                                 if(!base) return '[]';
-                                var sel = base.querySelector('select[name=""{escField}""],#{escField}');
+                                var sel = document.querySelector('{el.GetIdOrPath().Replace("'", "\'")}');
                                 if(!sel) return '[]';
                                 var opts = sel.querySelectorAll('option');
                                 var arr = [];
@@ -821,6 +821,10 @@ Namespace CDPWebSocket
                         For Each kvp As KeyValuePair(Of String, Object) In DirectCast(fieldMapping, Dictionary(Of String, Object))
                             realFieldMap(kvp.Key) = CStr(kvp.Value)
                         Next
+                    ElseIf TypeOf fieldMapping Is Dictionary(Of String, String) Then
+                        For Each kvp As KeyValuePair(Of String, String) In DirectCast(fieldMapping, Dictionary(Of String, String))
+                            realFieldMap(kvp.Key) = kvp.Value
+                        Next
                     End If
                 End If
 
@@ -1022,7 +1026,7 @@ Namespace CDPWebSocket
                     ' The names are passed as a JSON array so quotes in them stay inside JS
                     ' strings. A field with no matching element is reported as empty, and names
                     ' come back as given, not as label text.
-                    js = $"(function(){{ try{{ var base = document.querySelector('{escBase}'); if(!base) return '[]'; var checkFields = {JsonConvert.SerializeObject(fields.Select(Function(f) f.Trim()).ToArray())}; var empty = []; for(var i=0;i<checkFields.length;i++){{ var el = base.querySelector('[name=""' + checkFields[i] + '""],#' + checkFields[i]); if(!el || !(el.value || '').trim()){{ empty.push(checkFields[i]); }} }} return JSON.stringify(empty); }}catch(e){{ return '[]'; }} }})()"
+                    js = $"(function(){{ try{{ var base = document.querySelector('{escBase}'); if(!base) return '[]'; var checkFields = {JsonConvert.SerializeObject(fields.Select(Function(f) f.Trim()).ToArray())}; var empty = []; for(var i=0;i<checkFields.length;i++){{ var el = base.querySelector('[name=""' + checkFields[i] + '""],[id=""' + checkFields[i] + '""]'); if(!el || !(el.value || '').trim()){{ empty.push(checkFields[i]); }} }} return JSON.stringify(empty); }}catch(e){{ return '[]'; }} }})()"
                 End If
 
                 Dim json As String = _cdp.ExecuteScript(js, Nothing, 15000, False)
