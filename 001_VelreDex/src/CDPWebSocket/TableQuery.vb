@@ -34,6 +34,11 @@ Namespace CDPWebSocket
 		Private _checkboxColumnIndex As Integer = -1
 		Private ReadOnly _containerSelector As String
 		''' <summary>
+		''' JS expression (needs $table): getData index of the first rendered row. With client-side
+		''' paging getData holds every page, so visible row n is getData index offset + n - 1.
+		''' </summary>
+		Private Const BS_PAGE_OFFSET_JS As String = "(function(o){return (o&&o.pagination&&o.sidePagination!=='server'&&o.pageNumber>1)?(o.pageNumber-1)*(parseInt(o.pageSize,10)||0):0;})($table.bootstrapTable('getOptions'))"
+		''' <summary>
 		''' 构造函数
 		''' </summary>
 		Friend Sub New(cdp As CDPWebSocket, tableSelector As String, Optional containerSelector As String = "")
@@ -188,10 +193,9 @@ Namespace CDPWebSocket
 				End If
 				' 构建二维数组：第0行为表头，第1行开始为数据
 				m = lHeader.Count
-				' VB array bounds are inclusive, so this allocates rows 0..Count and columns 0..m.
-				' For example, 3 data rows and 2 fields give a 4 x 3 array whose column 2 is never
-				' written and stays Nothing.
-				ReDim values(collection.Count, m)  ' 行数+1（表头），列数
+				' VB array bounds are inclusive, so this allocates rows 0..Count and columns 0..m-1.
+				' For example, 3 data rows and 2 fields give a 4 x 2 array.
+				ReDim values(collection.Count, m - 1)  ' 行数+1（表头），列数
 				' 写入表头到第0行
 				For j = 1 To m
 					values(0, j - 1) = lHeader(j - 1)
@@ -359,10 +363,11 @@ Namespace CDPWebSocket
 										try {{
 											var $table = $('{EscapeJsString(_tableSelector)}').first();
 											var allData = $table.bootstrapTable('getData') || [];
+											var offset = {BS_PAGE_OFFSET_JS};
 											var idxArr = {JsonConvert.SerializeObject(dataIndices)};
 											var rows = [];
 											for (var i = 0; i < idxArr.length; i++) {{
-												var idx = idxArr[i];
+												var idx = idxArr[i] + offset;
 												if (idx >= 0 && idx < allData.length) {{
 													rows.push(allData[idx]);
 												}}
@@ -1041,7 +1046,7 @@ Namespace CDPWebSocket
                                                 try {{
                                                     // 压缩连续多个 * 为单个，避免 ** 导致 Nothing to repeat
                                                     var cleanPat = pat.replace(/\*{{2,}}/g, '*');
-                                                    var regex = cleanPat.replace(/[.+^${{}}()|[\]\\]/g, '\\$&').replace(/\*/g, '.*');
+                                                    var regex = cleanPat.replace(/[.+?^${{}}()|[\]\\]/g, '\\$&').replace(/\*/g, '.*');
                                                     return new RegExp('^' + regex + '$', 'i').test(str);
                                                 }} catch(e) {{
                                                     // 正则编译失败，回退到简单包含匹配（去掉 * 后查找子串）
@@ -1261,6 +1266,7 @@ Namespace CDPWebSocket
 			' ''] and only needs '华' somewhere. 'a*a' against 'a' passes both anchor tests but
 			' fails the scan, because the second 'a' must start after the first.
 			Dim parts = patternStr.Split("*"c)
+			If parts.Length = 1 Then Return inputStr = patternStr
 			If Not patternStr.StartsWith("*") Then
 				If Not inputStr.StartsWith(parts(0)) Then Return False
 			End If
@@ -1492,8 +1498,8 @@ Namespace CDPWebSocket
 			Try
 				If rowData Is Nothing OrElse rowData.Count = 0 Then Return False
 				' Properties not named in rowData keep their values: the row is copied from
-				' getData first and only the given keys are overwritten. rowIndex is 0-based, and
-				' an index outside getData returns False.
+				' getData first and only the given keys are overwritten. rowIndex is the 0-based
+				' visible row, and an index outside getData returns False.
 				Dim jsonStr As String = JsonConvert.SerializeObject(rowData)
 				' The JSON text is escaped again because it sits inside a single-quoted JS
 				' literal. For example, the value a"b serializes to "a\"b". EscapeJsString doubles
@@ -1503,10 +1509,11 @@ Namespace CDPWebSocket
             try {{
                 var $table = $('{EscapeJsString(_tableSelector)}').first();
                 var allData = $table.bootstrapTable('getData');
-                if (!allData || {rowIndex} < 0 || {rowIndex} >= allData.length) return false;
+                var idx = {rowIndex} + {BS_PAGE_OFFSET_JS};
+                if (!allData || idx < 0 || idx >= allData.length) return false;
                 
                 // 【修复】ES5 兼容浅拷贝，替代 Object.assign
-                var oldRow = allData[{rowIndex}];
+                var oldRow = allData[idx];
                 var fullRow = {{}};
                 for (var key in oldRow) {{
                     if (oldRow.hasOwnProperty(key)) {{
@@ -1524,7 +1531,7 @@ Namespace CDPWebSocket
                 
                 // 【修复】使用标准 updateRow API，移除非标准 replace 参数
                 $table.bootstrapTable('updateRow', {{
-                    index: {rowIndex},
+                    index: idx,
                     row: fullRow
                 }});
                 return true;
@@ -1899,6 +1906,7 @@ Namespace CDPWebSocket
 				End If
 				' 两个均存在，逐对删除范围
 				Dim totalDeleted As Integer = 0
+				Dim ranges As New List(Of Tuple(Of Integer, Integer))
 				For k1 = 0 To rowsBeginning.Count - 1
 					Dim r1 = rowsBeginning(k1)
 					' Starts and ends are paired by position, and extra starts reuse the last end.
@@ -1907,7 +1915,10 @@ Namespace CDPWebSocket
 					Dim r2 = If(k1 < rowsEnding.Count, rowsEnding(k1), rowsEnding(rowsEnding.Count - 1))
 					Dim s = Math.Min(r1, r2)
 					Dim e = Math.Max(r1, r2)
-					totalDeleted += _cdp.DeleteTableRow(_tableSelector, s, e + 1)
+					ranges.Add(Tuple.Create(s, e))
+				Next
+				For Each rg In ranges.OrderByDescending(Function(t) t.Item1)
+					totalDeleted += _cdp.DeleteTableRow(_tableSelector, rg.Item1, rg.Item2 + 1)
 				Next
 				Return totalDeleted
 			Catch ex As Exception
@@ -2320,7 +2331,7 @@ Namespace CDPWebSocket
                                 var idx = allData.findIndex(function(item) {{
                                     return JSON.stringify(item) === JSON.stringify(selections[i]);
                                 }});
-                                if (idx !== -1) rows.push(idx + 1);
+                                if (idx !== -1) rows.push(idx + 1 - {BS_PAGE_OFFSET_JS});
                             }}
                             return JSON.stringify(rows);
                         }} catch(e) {{ return '[]'; }}
@@ -2650,12 +2661,12 @@ Namespace CDPWebSocket
 			Try
 				If String.IsNullOrEmpty(fieldName) Then Return False
 				' The value is always sent as a JS string, so numbers and booleans arrive as text.
-				' rowIndex is 0-based in getData.
+				' rowIndex is the 0-based visible row.
 				Dim js As String = $"(function(){{
                                     try {{
                                         var $table = $('{EscapeJsString(_tableSelector)}').first();
                                         $table.bootstrapTable('updateCell', {{
-                                            index: {rowIndex},
+                                            index: {rowIndex} + {BS_PAGE_OFFSET_JS},
                                             field: '{EscapeJsString(fieldName)}',
                                             value: '{EscapeJsString(value)}',
                                             reinit: false
@@ -2712,15 +2723,15 @@ Namespace CDPWebSocket
             for (var i = 0; i < columns.length; i++) {{
                 var col = columns[i];
                 if (col.columns && col.columns.length) {{
-                    collectColumns(col.columns, map, offset);
-                    offset += col.columns.length;
+                    offset = collectColumns(col.columns, map, offset);
                 }} else {{
                     if (col.field && col.field !== 'bs-checkbox' && col.field !== '0') {{
-                        map[col.field] = offset + i + 1;
+                        map[col.field] = offset + 1;
                     }}
+                    offset++;
                 }}
             }}
-            return offset + columns.length;
+            return offset;
         }}
         var $table = $('{EscapeJsString(_tableSelector)}').first();
         var opts = $table.bootstrapTable('getOptions');
