@@ -1282,7 +1282,7 @@ Namespace CDPWebSocket
             ' an example of the arrow form, "(e) => e.checked" becomes "function(e) { return
             ' e.checked; }".
             If funcStr.StartsWith("function") Then
-                processedFunc = funcStr.Replace("element", "ele").Replace("index", "ind")
+                processedFunc = funcStr
             ElseIf funcStr.StartsWith("(") AndAlso funcStr.Contains("=>") Then
                 processedFunc = "function" & funcStr.Replace("=>", "{ return") & "; }"
                 If Not processedFunc.EndsWith("; }") Then processedFunc &= "; }"
