@@ -207,8 +207,7 @@ Partial Public Class CDPWebSocket
             If Not IsConnected("") Then
                 Return Nothing
             End If
-            ' Port 9222 is fixed here, whatever port EnsureChromeRunning was given.
-            Dim pageList As Object = GetList(7, Nothing, "page", False, 9222, 0, Nothing)
+            Dim pageList As Object = GetList(7, Nothing, "page", False, If(Port = 0, 9222, Port), 0, Nothing)
             If pageList Is Nothing Then
                 Return Nothing
             End If

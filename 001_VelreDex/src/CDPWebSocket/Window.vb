@@ -28,7 +28,7 @@ Namespace CDPWebSocket
         ''' </summary>
         Private Function GetMyTargetInfo() As JObject
             Try
-                Dim targetsJson = _cdp.GetList(1, Nothing, "page", False, 9222, 0, Nothing)
+                Dim targetsJson = _cdp.GetList(1, Nothing, "page", False, _cdp.Port, 0, Nothing)
                 If targetsJson Is Nothing Then Return Nothing
                 Dim targetsArray = JArray.Parse(targetsJson.ToString())
                 For Each t As JToken In targetsArray
