@@ -648,4 +648,24 @@ Public Class ChromeTests
         Assert.Equal(0, down.CardAlive())
         Assert.StartsWith("error|", down.CardOpen())
     End Sub
+
+    <Fact>
+    Public Sub NewWindowGivesTheOpenedTabOnThePortInUse()
+        Dim c = Open()
+        ' the fixture's browser is not on 9222, and the new tab's title does not sort last
+        Dim w = c.Windows.NewWindow(_fx.BaseUrl & "keys")
+        Assert.NotNull(w)
+        Assert.Equal(_fx.BaseUrl & "keys", w.Url)
+        Assert.True(c.Windows.Close(w.Id))
+    End Sub
+
+    <Fact>
+    Public Sub TableQueryReadsTheShownPageOfAPagedTableAndQuotedFormSelectors()
+        Dim c = Open()
+        c.ExecuteScript("$('#tb1').bootstrapTable('refreshOptions',{pagination:true,pageSize:1}).bootstrapTable('selectPage',2);1", Nothing, 5000, False)
+        Dim rows = CType(c.QT("#tb1").ToArray("visible", "1"), Object(,))
+        Assert.Equal(2, rows.GetLength(1))
+        Assert.Equal("pear", CStr(rows(1, 0)))
+        Assert.True(c.QF("form[id='f1']").PickOption("city", "成都"))
+    End Sub
 End Class

@@ -33,7 +33,7 @@ Public Class Windows
         Try
             ' A missing or empty reply gives an empty list. Any parse error is caught below and
             ' also gives an empty list, so callers cannot tell "no tabs" from "failed".
-            Dim listJson As Object = _cdp.GetList(1, Nothing, "page", False, 9222, 0, Nothing)
+            Dim listJson As Object = _cdp.GetList(1, Nothing, "page", False, If(_cdp.Port = 0, 9222, _cdp.Port), 0, Nothing)
             Dim json As String = If(listJson Is Nothing, "", CStr(listJson))
             If String.IsNullOrEmpty(json) Then Return New JArray()
             Dim arr As JArray = JArray.Parse(json)
@@ -101,7 +101,7 @@ Public Class Windows
     ''' </summary>
     Public ReadOnly Property CurrentHandle As String Implements IWindows.CurrentHandle
         Get
-            Dim tid As Object = _cdp.GetList(7, Nothing, "page", False, 9222, 0, Nothing)
+            Dim tid As Object = _cdp.GetList(7, Nothing, "page", False, If(_cdp.Port = 0, 9222, _cdp.Port), 0, Nothing)
             If tid Is Nothing Then Return ""
             Return CStr(tid)
         End Get
@@ -301,6 +301,8 @@ Public Class Windows
             Catch
             End Try
 
+            If port = 0 Then port = _cdp.Port
+            If port = 0 Then port = 9222
             ' HTTP GET /json/activate/{targetId} — Chrome 会激活对应标签页
             Dim activateUrl As String = $"http://127.0.0.1:{port}/json/activate/{targetId}"
             Using hc As New HttpClient()
@@ -311,8 +313,6 @@ Public Class Windows
                 If resp.IsSuccessStatusCode Then
                     ' 设置待连接 targetId
                     _cdp._pendingTargetId = targetId
-                    If port = 0 Then port = _cdp.Port
-                    If port = 0 Then port = 9222
                     ' 使用 Connect() 传递正确的 port（发现的或配置的）
                     _cdp.Connect(True, port, 0)
                     Return True
@@ -362,6 +362,11 @@ Public Class Windows
         Try
             ' JsonConvert.ToString quotes and escapes the address, so quotes inside it cannot end
             ' the string literal. An empty address opens a blank tab.
+            Dim knownIds As New HashSet(Of String)
+            For Each kt In GetAllTargets(True)
+                Dim kid As String = kt("id")?.ToString()
+                If kid IsNot Nothing Then knownIds.Add(kid)
+            Next
             Dim script As String = String.Format("window.open({0}, '_blank');", JsonConvert.ToString(url))
             _cdp.ExecuteScript(script, Nothing, 15000, False)
 
@@ -370,6 +375,12 @@ Public Class Windows
 
             ' 刷新列表，找到刚打开的新 target
             Dim targets As JArray = GetAllTargets(True)
+            For Each nt In targets
+                Dim nid As String = nt("id")?.ToString()
+                If Not String.IsNullOrEmpty(nid) AndAlso Not knownIds.Contains(nid) Then
+                    Return New Window(_cdp, nid)
+                End If
+            Next
             If targets.Count > 0 Then
                 Dim newTarget As JToken = targets(targets.Count - 1) ' 取最后一个
                 Dim tid As String = newTarget("id")?.ToString()
