@@ -212,11 +212,13 @@ Partial Public Class DataEditorForm
                 If _dictStorage.ContainsKey(originalKey) Then
                     _dictStorage.Remove(originalKey)
                 End If
+                Dim existed As Boolean = _dictStorage.ContainsKey(newKey)
                 _dictStorage(newKey) = newValue
                 Dim idx As Integer = _lstItems.SelectedIndex
-                _lstItems.Items(idx) = newKey
+                ' Renaming onto another row's key merges into that row instead of repeating it.
+                If existed Then _lstItems.Items.RemoveAt(idx) Else _lstItems.Items(idx) = newKey
                 ' This reselects the renamed row so the editor stays on it.
-                _lstItems.SelectedIndex = idx
+                _lstItems.SelectedIndex = _lstItems.Items.IndexOf(newKey)
             Else
                 _dictStorage(originalKey) = newValue
             End If
@@ -236,9 +238,10 @@ Partial Public Class DataEditorForm
                 Return
             End If
             ' The indexer assignment overwrites an existing key's value instead of throwing.
+            Dim existed As Boolean = _dictStorage.ContainsKey(newKey)
             _dictStorage(newKey) = _txtValue.Text
-            _lstItems.Items.Add(newKey)
-            _lstItems.SelectedIndex = _lstItems.Items.Count - 1
+            If Not existed Then _lstItems.Items.Add(newKey)
+            _lstItems.SelectedIndex = _lstItems.Items.IndexOf(newKey)
             _lblStatus.Text = $"已添加键 [{newKey}]，共 {_lstItems.Items.Count} 行"
         Else
             _lstItems.Items.Add(_txtValue.Text)
@@ -271,5 +274,9 @@ Partial Public Class DataEditorForm
         ' This runs for the close button, the title bar and CloseForm alike, so IsClosed covers
         ' every closing path.
         _isClosed = True
+        If e.CloseReason = System.Windows.Forms.CloseReason.UserClosing Then
+            e.Cancel = True
+            Me.Hide()
+        End If
     End Sub
 End Class

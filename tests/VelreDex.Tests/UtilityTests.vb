@@ -492,4 +492,30 @@ Public Class UtilityTests
         Assert.True(signer.VerifyPin(If(Environment.GetEnvironmentVariable("UKEY_PIN"), "12345678")))
     End Sub
 
+
+    ' ---------- issue 29 ----------
+
+    <SkippableFact>
+    Public Sub DataEditor_ReopensAfterCloseAndARepeatedKeyKeepsOneRow()
+        Skip.If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")), "WinForms controls need a display: run under xvfb-run")
+        RunSta(Sub()
+                   Using f As New DataEditorForm()
+                       Dim d As New DictionaryCOM.DictionaryCOM()
+                       d.Add("城市", "上海", False)
+                       f.LoadDictionaryCOM(d)
+                       f.ShowModeless()
+                       Dim click = Sub(t As String) f.Controls.OfType(Of System.Windows.Forms.Button)().First(Function(b) b.Text = t).PerformClick()
+                       click("关闭窗体")
+                       f.ShowModeless()
+                       Assert.True(f.Visible)
+                       Dim boxes = f.Controls.OfType(Of System.Windows.Forms.TextBox)().ToArray()
+                       boxes(0).Text = "城市" : boxes(1).Text = "北京" : click("添加新项")
+                       boxes(0).Text = "区" : click("添加新项")
+                       boxes(0).Text = "城市" : boxes(1).Text = "广州" : click("修改当前项")
+                       Assert.Equal(1, CType(f.GetResultListCOM(), ListCOM.ListCOM).Count)
+                       Assert.Equal("广州", CStr(CType(f.GetResultDictionaryCOM(), DictionaryCOM.DictionaryCOM)("城市")))
+                   End Using
+               End Sub)
+    End Sub
+
 End Class

@@ -937,6 +937,10 @@ Partial Public Class CustomsFilterForm
     Private Sub HandleFormClosing(sender As Object, e As FormClosingEventArgs)
         _isClosed = True
         SaveConfig()
+        If e.CloseReason = System.Windows.Forms.CloseReason.UserClosing Then
+            e.Cancel = True
+            Me.Hide()
+        End If
     End Sub
 
 End Class
