@@ -38,6 +38,9 @@ Namespace DataFrameCOM
             ' Every column is checked up front. An unknown name raises an error here instead of
             ' making EvaluateSingleCondition quietly return False for every row.
             For Each cond As Dictionary(Of String, Object) In condList
+                If cond("column") Is Nothing Then
+                    Throw New ArgumentException("FilterBy: 条件缺少列名")
+                End If
                 Dim colName As String = cond("column").ToString()
                 If ResolveColToken(colName, -1) < 0 Then
                     Throw New ArgumentException($"FilterBy: 列不存在: {colName}")
@@ -255,12 +258,14 @@ Namespace DataFrameCOM
 
 
             Dim colIndexes As New List(Of Integer)()
+            Dim colAscFlags As New List(Of Boolean)()
             For i As Integer = 0 To colTokens.Count - 1
                 Dim token As String = colTokens(i).ToString().Trim()
                 If String.IsNullOrEmpty(token) Then Continue For
                 Dim colIdx As Integer = GetColumnIndex(token)
                 If colIdx < 0 Then Throw New ArgumentException($"SortBy: 列不存在: {token}")
                 colIndexes.Add(colIdx)
+                colAscFlags.Add(ascFlags(i))
             Next
 
             If colIndexes.Count = 0 Then Throw New ArgumentException("SortBy: 未找到有效列")
@@ -285,7 +290,7 @@ Namespace DataFrameCOM
             ' only break ties.
             For i As Integer = colIndexes.Count - 1 To 0 Step -1
                 Dim ci As Integer = i
-                Dim asc As Boolean = ascFlags(ci)
+                Dim asc As Boolean = colAscFlags(ci)
 
                 If asc Then
                     ' Keys are compared as the text CellToTextShared returns, using the default
