@@ -46,6 +46,14 @@ Public Class DataTests
     End Sub
 
     <Fact>
+    Public Sub DataFrame_WildcardMatchesBracketsLiterally()
+        Dim data As Object(,) = T2({New Object() {"品名", "单价(元)", "总价(元)"}, New Object() {"螺丝", 2, 20}})
+        Dim df = New Global.VelreDex.DataFrameCOM.DataFrameCOM().LoadFromArray(data, "*(元)", True)
+        Assert.Equal(2, df.ColumnCount)
+        Assert.Equal(2, df.Cols("单价(*").Col("单价(元)")(0))
+    End Sub
+
+    <Fact>
     Public Sub Array_Slicing_RowsColumnsByNumberLetterAndTitle()
         Dim ac As New Global.VelreDex.ArrayCOM.ArrayCOM()
         Dim data As Object = Sales

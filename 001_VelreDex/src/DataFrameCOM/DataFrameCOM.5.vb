@@ -264,9 +264,9 @@ Partial Public Class DataFrameCOM
     ''' <returns>匹配的列名列表</returns>
     Private Function MatchColumnsByPattern(pattern As String) As Global.VelreDex.ListCOM.ListCOM
         Dim result As New Global.VelreDex.ListCOM.ListCOM()
-        ' Only * and ? are translated. Other characters pass into the regex unchanged. The match
+        ' Only * and ? are translated. Other characters are matched literally. The match
         ' is anchored and ignores case, so "col*" matches "Column1" but not "MyColumn".
-        Dim regexPattern As String = "^" & pattern.Replace("*", ".*").Replace("?", ".") & "$"
+        Dim regexPattern As String = "^" & Text.RegularExpressions.Regex.Escape(pattern).Replace("\*", ".*").Replace("\?", ".") & "$"
         Dim regex As New Text.RegularExpressions.Regex(regexPattern, Text.RegularExpressions.RegexOptions.IgnoreCase)
         For i As Integer = 0 To _columns.Count - 1
             Dim columnName As String = _columns(i).ToString()
