@@ -301,7 +301,7 @@ Partial Public Class DataFrameCOM
         For r As Integer = 0 To RowCount - 1
             Dim rv = CellStr(r, rIdx)
             Dim cv = CellStr(r, cIdx)
-            Dim key = rv & "|" & cv
+            Dim key = rv.Length.ToString() & "|" & rv & "|" & cv
             If Not pivotCells.ContainsKey(key) Then pivotCells(key) = New List(Of Object)
             pivotCells(key).Add(_data(r, vIdx))
         Next
@@ -312,7 +312,7 @@ Partial Public Class DataFrameCOM
 
         For ri As Integer = 0 To nr - 1
             For ci As Integer = 0 To nc - 1
-                Dim key = uniqueRows(ri) & "|" & uniqueCols(ci)
+                Dim key = uniqueRows(ri).Length.ToString() & "|" & uniqueRows(ri) & "|" & uniqueCols(ci)
                 ' Combinations that never occur stay empty; several values in one cell are reduced
                 ' by aggFunc.
                 If pivotCells.ContainsKey(key) Then newData(ri, ci) = AggregateList(pivotCells(key), fn) Else newData(ri, ci) = Nothing
@@ -364,7 +364,7 @@ Partial Public Class DataFrameCOM
             ElseIf tok.Contains("*") OrElse tok.Contains("?") Then
                 ' Wildcards are anchored and case-insensitive: "*" matches any run of characters
                 ' and "?" matches exactly one.
-                Dim pattern = "^" & tok.Replace("*", ".*").Replace("?", ".") & "$"
+                Dim pattern = "^" & Regex.Escape(tok).Replace("\*", ".*").Replace("\?", ".") & "$"
                 Dim rgx = New Text.RegularExpressions.Regex(
                     pattern, RegularExpressions.RegexOptions.IgnoreCase)
                 For i = 0 To headerNames.Length - 1
