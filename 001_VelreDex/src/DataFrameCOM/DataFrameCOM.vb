@@ -38,7 +38,7 @@ Partial Public Class DataFrameCOM
     ' 2.4: 通过 SetSharedApp 注入共享的 Application 实例
     Private Shared _sharedApp As Object = Nothing
     Public Shared Sub SetSharedApp(ByVal app As Object)
-        If _sharedApp IsNot Nothing Then
+        If _sharedApp IsNot Nothing AndAlso Not ReferenceEquals(_sharedApp, app) Then
             Try
                 ' The previous shared instance is released before it is replaced so its COM
                 ' reference doesn't linger. Release errors are ignored.
@@ -207,7 +207,7 @@ Partial Public Class DataFrameCOM
             Next
             Dim expandedCols As Object = ExpandColumnsExpr(columns, headers)
             Dim colIdx As List(Of Integer) = ResolveTargetColumns(headers, expandedCols, newColumns)
-            If colIdx.Count = 0 Then Return Me
+            If colIdx.Count = 0 Then Return New DataFrameCOM()
             newData = New Object(nRows - 1, colIdx.Count - 1) {}
             For i As Integer = 0 To nRows - 1
                 For j As Integer = 0 To colIdx.Count - 1
