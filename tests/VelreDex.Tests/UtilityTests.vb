@@ -312,15 +312,20 @@ Public Class UtilityTests
     Private Shared ReadOnly MySqlSocket As String =
         If(Environment.GetEnvironmentVariable("VELREDEX_TEST_MYSQL"), "Server=/run/mysqld/mysqld.sock;Protocol=unix;Uid=root;SslMode=None")
 
+    ' The library's write policy refuses CREATE, so the test database and its log table are made directly.
+    Private Shared Function LogTableDatabase() As String
+        Dim cs = MySqlSocket & ";Database=velredex_util_test"
+        MySql.Data.MySqlClient.MySqlHelper.ExecuteNonQuery(MySqlSocket, "CREATE DATABASE IF NOT EXISTS velredex_util_test")
+        MySql.Data.MySqlClient.MySqlHelper.ExecuteNonQuery(cs, "CREATE TABLE IF NOT EXISTS accesslog (id INT AUTO_INCREMENT PRIMARY KEY, 网卡地址 VARCHAR(64), 备注 VARCHAR(200))")
+        Return cs
+    End Function
+
     <SkippableFact>
     Public Sub Database_WritesAccessLogAndReadsItBack()
         Dim db As New DatebaseCOM.DatabaseCOM()
         Skip.IfNot(db.ConnectToDB(MySqlSocket), "MariaDB not reachable (" & MySqlSocket & "): " & db.LastError)
-        Assert.True(db.ExecuteNonQuery("CREATE DATABASE IF NOT EXISTS velredex_util_test") >= 0, db.LastError)
-        db.Disconnect()
-        Dim cs = MySqlSocket & ";Database=velredex_util_test"
+        Dim cs = LogTableDatabase()
         Assert.True(db.ConnectToDB(cs), db.LastError)
-        db.ExecuteNonQuery("CREATE TABLE IF NOT EXISTS accesslog (id INT AUTO_INCREMENT PRIMARY KEY, 网卡地址 VARCHAR(64), 备注 VARCHAR(200))")
         Dim mark = Guid.NewGuid().ToString("N")
         Assert.Equal(1, db.ExecuteNonQuery("INSERT INTO accesslog (网卡地址, 备注) VALUES ('AA', '" & mark & "')"))
         Dim rows = db.ExecuteQueryAsList("SELECT 网卡地址, 备注 FROM accesslog WHERE 备注 = '" & mark & "'")
@@ -516,6 +521,23 @@ Public Class UtilityTests
                        Assert.Equal("广州", CStr(CType(f.GetResultDictionaryCOM(), DictionaryCOM.DictionaryCOM)("城市")))
                    End Using
                End Sub)
+    End Sub
+
+    <SkippableFact>
+    Public Sub Database_QueryInsideATransactionKeepsItAndDropIsRefused()
+        Dim db As New DatebaseCOM.DatabaseCOM()
+        Skip.IfNot(db.ConnectToDB(MySqlSocket), "MariaDB not reachable (" & MySqlSocket & "): " & db.LastError)
+        Dim cs = LogTableDatabase()
+        Assert.True(db.ConnectToDB(cs), db.LastError)
+        Dim mark = Guid.NewGuid().ToString("N")
+        db.BeginTransaction()
+        Assert.Equal(1, db.ExecuteNonQuery("INSERT INTO accesslog (备注) VALUES ('" & mark & "')"))
+        Assert.Equal(1, db.ExecuteQueryAsList("SELECT 备注 FROM accesslog WHERE 备注 = '" & mark & "'").Count)
+        Assert.Equal(1, db.ExecuteNonQuery("INSERT INTO accesslog (备注) VALUES ('" & mark & "')"))
+        db.RollbackTransaction()
+        Assert.Equal(0, db.ExecuteQueryAsList("SELECT 备注 FROM accesslog WHERE 备注 = '" & mark & "'").Count)
+        Assert.False(db.CheckNetworkAndConditions("DROP TABLE param"))
+        Assert.False(db.CheckNetworkAndConditions("UPDATE param SET 备注 = 'accesslog'"))
     End Sub
 
 End Class

@@ -1,4 +1,5 @@
 Imports System.Net.NetworkInformation
+Imports System.Text.RegularExpressions
 Imports MySql.Data.MySqlClient
 Imports System.Runtime.InteropServices
 Imports VelreDex.ApiHelper
@@ -114,7 +115,7 @@ Public Class DatabaseCOM
                     arr(i, j) = rowSource(j)
                 Next
             Next
-            Disconnect()
+            If transaction Is Nothing Then Disconnect()
 
             Return arr
         Catch ex As Exception
@@ -180,7 +181,7 @@ Public Class DatabaseCOM
                     End While
                 End Using
             End Using
-            Disconnect()
+            If transaction Is Nothing Then Disconnect()
             Return result
         Catch ex As Exception
             _lastError = $"QueryAsList error: {ex.Message}"
@@ -277,9 +278,9 @@ Public Class DatabaseCOM
 
         Next
 
-        Dim upperSql = sql.ToUpper().Trim()
-        If upperSql.StartsWith("INSERT") OrElse upperSql.StartsWith("UPDATE") OrElse upperSql.StartsWith("DELETE") Then
-            If upperSql.Contains("ACCESSLOG") OrElse upperSql.Contains("WRITE_CHECKING") Then
+        Dim upperSql = Regex.Replace(sql.ToUpper(), "^(\s|/\*(?!!)[\s\S]*?\*/|(--\s|#)[^\n]*(\n|$))+", "").Trim()
+        If Regex.IsMatch(upperSql, "^(/\*!\d*\s*)?(INSERT|UPDATE|DELETE|DROP|TRUNCATE|ALTER|REPLACE|CREATE)\b") Then
+            If Regex.IsMatch(upperSql, "^((INSERT|REPLACE)(\s+(LOW_PRIORITY|DELAYED|HIGH_PRIORITY|IGNORE))*(\s+INTO)?|UPDATE(\s+(LOW_PRIORITY|IGNORE))*|DELETE(\s+(LOW_PRIORITY|QUICK|IGNORE))*\s+FROM)\s+(`?\w+`?\.)?`?\w*(ACCESSLOG|WRITE_CHECKING)\w*`?(\s|\(|$)") Then
                 Return True
             Else
                 ' 禁止写操作
