@@ -73,8 +73,8 @@ Public Class DecMessageCOM
             ' empty cell (Nothing) throws on ToString.
             For i As Integer = arr.GetLowerBound(0) To arr.GetUpperBound(0)
                 If arr.GetLength(1) >= 2 Then
-                    Dim fieldName As String = arr.GetValue(i, 0).ToString().ToUpper()
-                    Dim value As String = arr.GetValue(i, 1).ToString()
+                    Dim fieldName As String = arr.GetValue(i, arr.GetLowerBound(1)).ToString().ToUpper()
+                    Dim value As String = arr.GetValue(i, arr.GetLowerBound(1) + 1).ToString()
                     SetHeadField(fieldName, value)
                 End If
             Next
@@ -149,9 +149,10 @@ Public Class DecMessageCOM
             ' 格式1：单行数组
             If arr.Rank = 1 OrElse arr.GetLength(0) = 1 Then
                 Dim item As New DecList()
-                For j As Integer = arr.GetLowerBound(0) To arr.GetUpperBound(0)
-                    Dim fieldName As String = "COL" & (j + 1)
-                    Dim value As String = arr.GetValue(j).ToString()
+                Dim d As Integer = arr.Rank - 1
+                For j As Integer = arr.GetLowerBound(d) To arr.GetUpperBound(d)
+                    Dim fieldName As String = "COL" & (j - arr.GetLowerBound(d) + 1)
+                    Dim value As String = If(arr.Rank = 1, arr.GetValue(j), arr.GetValue(arr.GetLowerBound(0), j)).ToString()
                     SetListField(item, fieldName, value)
                 Next
                 _decLists.Add(item)
@@ -161,18 +162,20 @@ Public Class DecMessageCOM
                 Dim colCount As Integer = arr.GetLength(1)
                 Dim rowCount As Integer = arr.GetLength(0)
 
-                ' Indexes are read from 0 here, whatever bounds the array has. Row 0 holds the
+                ' Indexes are counted from the array's lower bounds. The first row holds the
                 ' field names and every later row is one goods item, so a 3x4 array adds 2 items
                 ' of 4 fields each.
+                Dim r0 As Integer = arr.GetLowerBound(0)
+                Dim c0 As Integer = arr.GetLowerBound(1)
                 Dim fieldNames(colCount - 1) As String
                 For j As Integer = 0 To colCount - 1
-                    fieldNames(j) = arr.GetValue(0, j).ToString().ToUpper()
+                    fieldNames(j) = arr.GetValue(r0, c0 + j).ToString().ToUpper()
                 Next
 
                 For i As Integer = 1 To rowCount - 1
                     Dim item As New DecList()
                     For j As Integer = 0 To colCount - 1
-                        SetListField(item, fieldNames(j), arr.GetValue(i, j).ToString())
+                        SetListField(item, fieldNames(j), arr.GetValue(r0 + i, c0 + j).ToString())
                     Next
                     _decLists.Add(item)
                     addedCount += 1
@@ -289,12 +292,13 @@ Public Class DecMessageCOM
 
             For i As Integer = arr.GetLowerBound(0) To arr.GetUpperBound(0)
                 If arr.GetLength(1) >= 2 Then
-                    Dim containerId As String = arr.GetValue(i, 0).ToString()
-                    Dim containerMd As String = arr.GetValue(i, 1).ToString()
+                    Dim c0 As Integer = arr.GetLowerBound(1)
+                    Dim containerId As String = arr.GetValue(i, c0).ToString()
+                    Dim containerMd As String = arr.GetValue(i, c0 + 1).ToString()
                     ' The third and fourth columns are optional and default to an empty string.
                     ' Rows with fewer than two columns are not counted.
-                    Dim goodsNo As String = If(arr.GetLength(1) > 2, arr.GetValue(i, 2).ToString(), "")
-                    Dim lclFlag As String = If(arr.GetLength(1) > 3, arr.GetValue(i, 3).ToString(), "")
+                    Dim goodsNo As String = If(arr.GetLength(1) > 2, arr.GetValue(i, c0 + 2).ToString(), "")
+                    Dim lclFlag As String = If(arr.GetLength(1) > 3, arr.GetValue(i, c0 + 3).ToString(), "")
                     AddContainer(containerId, containerMd, goodsNo, lclFlag)
                     addedCount += 1
                 End If
@@ -358,7 +362,7 @@ Public Class DecMessageCOM
             settings.Indent = True
             settings.OmitXmlDeclaration = False
 
-            Using writer As New StringWriter()
+            Using writer As New Utf8StringWriter()
                 Using xmlWriter As System.Xml.XmlWriter = System.Xml.XmlWriter.Create(writer, settings)
                     Dim ns As New XmlSerializerNamespaces()
                     ' The prefixes are fixed to dec and xsi, so receivers that match on the prefix
@@ -496,6 +500,7 @@ Public Class DecMessageCOM
             End If
 
             Dim xmlContent As String = GenerateImportXml(preSign:=True)
+            If String.IsNullOrEmpty(xmlContent) Then Return ""
             ' The signer is late-bound. VerifyPin, SignDecXml and LastError are resolved at run
             ' time, and a missing member throws into the Catch below.
             If Not CBool(ukeySigner.VerifyPin(pinCode)) Then
@@ -552,5 +557,14 @@ Public Class DecMessageCOM
             Return False
         End Try
     End Function
+
+    Private Class Utf8StringWriter
+        Inherits StringWriter
+        Public Overrides ReadOnly Property Encoding As System.Text.Encoding
+            Get
+                Return System.Text.Encoding.UTF8
+            End Get
+        End Property
+    End Class
 
 End Class

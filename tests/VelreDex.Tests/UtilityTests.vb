@@ -540,4 +540,19 @@ Public Class UtilityTests
         Assert.False(db.CheckNetworkAndConditions("UPDATE param SET 备注 = 'accesslog'"))
     End Sub
 
+    <Fact>
+    Public Sub DecMessage_ReadsOneBasedSheetArraysAndDeclaresUtf8()
+        Dim m As New DecMessageCOM()
+        Dim head = Array.CreateInstance(GetType(Object), {2, 2}, {1, 1})
+        head.SetValue("I_E_FLAG", 1, 1) : head.SetValue("I", 1, 2) : head.SetValue("TRADE_MODE", 2, 1) : head.SetValue("0110", 2, 2)
+        Assert.True(m.SetHeadFromArray(head), m.LastError)
+        Dim goods = Array.CreateInstance(GetType(Object), {2, 2}, {1, 1})
+        goods.SetValue("G_NO", 1, 1) : goods.SetValue("CODE_TS", 1, 2) : goods.SetValue("1", 2, 1) : goods.SetValue("8471300000", 2, 2)
+        Assert.Equal(1, m.AddListsFromArray(goods))
+        Dim xml = m.GenerateImportXml()
+        Assert.StartsWith("<?xml version=""1.0"" encoding=""utf-8""?>", xml)
+        Assert.Contains(">0110<", xml)
+        Assert.Contains(">8471300000<", xml)
+    End Sub
+
 End Class
