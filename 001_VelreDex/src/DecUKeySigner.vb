@@ -54,6 +54,7 @@ Public Class DecUKeySigner
     ''' Gates SignDecXml. It is set only by VerifyPin and cleared by Close.
     ''' </summary>
     Private _pinVerified As Boolean = False
+    Private _signDate As String = ""
 
     ''' <summary>
     ''' 初始化UKey，自动识别厂商并连接
@@ -156,6 +157,10 @@ Public Class DecUKeySigner
                 ' Only HaiKey and EPASS load a certificate here. For HengBao, _cert stays Nothing,
                 ' so ICCode is written as "".
                 LoadCertificate()
+                If _cert Is Nothing AndAlso _vendor <> UKeyVendor.HengBao Then
+                    _pinVerified = False
+                    Return False
+                End If
                 Return True
             Else
                 ' The retry count is read after the failed attempt, so it reflects the count left
@@ -354,6 +359,12 @@ Public Class DecUKeySigner
 
             If certs.Count > 0 Then
                 _cert = certs(0)
+                For Each c As X509Certificate2 In certs
+                    If c.HasPrivateKey AndAlso c.NotBefore <= DateTime.Now AndAlso DateTime.Now <= c.NotAfter Then
+                        _cert = c
+                        Exit For
+                    End If
+                Next
                 Return True
             Else
                 _lastError = "未在系统证书存储中找到海关UKey证书，请确认UKey已插入且驱动正常"
@@ -376,8 +387,8 @@ Public Class DecUKeySigner
                     _cert = New X509Certificate2(certData)
             End Select
         Catch ex As Exception
-            ' Failure is recorded only in _lastError. VerifyPin still returns True, and _cert
-            ' keeps its previous value.
+            ' Failure is recorded in _lastError and _cert is cleared, so VerifyPin returns False.
+            _cert = Nothing
             _lastError = "加载证书失败: " & ex.Message
         End Try
     End Sub
@@ -413,7 +424,8 @@ Public Class DecUKeySigner
             sb.Append("|")
             ' The time segment makes the sign source, and so the signature, differ on every call
             ' even for identical XML.
-            sb.Append(DateTime.Now.ToString("yyyyMMddHHmmss"))
+            _signDate = DateTime.Now.ToString("yyyyMMddHHmmss")
+            sb.Append(_signDate)
 
             ' 返回拼接的源数据
             Return sb.ToString()
@@ -532,6 +544,9 @@ Public Class DecUKeySigner
 
             ' 查找或创建 DecSign 节点
             Dim signNode As XmlNode = doc.SelectSingleNode("//dec:DecSign", nsMgr)
+            If signNode Is Nothing Then
+                signNode = doc.SelectSingleNode("//DecSign")
+            End If
 
             If signNode Is Nothing Then
                 ' 在根节点下创建DecSign
@@ -544,6 +559,9 @@ Public Class DecUKeySigner
             ' 查找或创建 Sign 节点
             Dim signValueNode As XmlNode = signNode.SelectSingleNode("dec:Sign", nsMgr)
             If signValueNode Is Nothing Then
+                signValueNode = signNode.SelectSingleNode("Sign")
+            End If
+            If signValueNode Is Nothing Then
                 signValueNode = doc.CreateElement("Sign", "http://www.chinaport.gov.cn/dec")
                 signNode.AppendChild(signValueNode)
             End If
@@ -555,7 +573,7 @@ Public Class DecUKeySigner
             UpdateOrCreateNode(doc, signNode, nsMgr, "ICCode", GetICCodeFromCert())
 
             ' 写入SignDate（非签收模式使用当前时间）
-            UpdateOrCreateNode(doc, signNode, nsMgr, "SignDate", DateTime.Now.ToString("yyyyMMddHHmmss"))
+            UpdateOrCreateNode(doc, signNode, nsMgr, "SignDate", If(String.IsNullOrEmpty(_signDate), DateTime.Now.ToString("yyyyMMddHHmmss"), _signDate))
 
             ' 写入OperType（非签收模式 = "C"）
             UpdateOrCreateNode(doc, signNode, nsMgr, "OperType", "C")
@@ -571,6 +589,9 @@ Public Class DecUKeySigner
 
     Private Sub UpdateOrCreateNode(doc As XmlDocument, parent As XmlNode, ns As XmlNamespaceManager, nodeName As String, value As String)
         Dim node As XmlNode = parent.SelectSingleNode("dec:" & nodeName, ns)
+        If node Is Nothing Then
+            node = parent.SelectSingleNode(nodeName)
+        End If
         If node Is Nothing Then
             node = doc.CreateElement(nodeName, "http://www.chinaport.gov.cn/dec")
             parent.AppendChild(node)
