@@ -555,4 +555,37 @@ Public Class UtilityTests
         Assert.Contains(">8471300000<", xml)
     End Sub
 
+    <Fact>
+    Public Sub Files_RenameSizeAndMoveKeepTheRightFilesAndBytes()
+        Dim d = TempDir()
+        File.WriteAllText(Path.Combine(d, "a.txt"), "A")
+        File.WriteAllText(Path.Combine(d, "b_a.txt"), "B")
+        File.SetLastWriteTime(Path.Combine(d, "b_a.txt"), Date.Now.AddMinutes(1))
+        Dim fso As New FileSystemCOM.FileSystemCOM()
+        fso.FsoOp(Path.Combine(d, "a.txt"), "rename", "c.txt")
+        Assert.Equal("A", File.ReadAllText(Path.Combine(d, "c.txt")))
+        Assert.Equal("B", File.ReadAllText(Path.Combine(d, "b_a.txt")))
+
+        Directory.CreateDirectory(Path.Combine(d, "x", "y"))
+        File.WriteAllBytes(Path.Combine(d, "x", "1.bin"), New Byte(9) {})
+        File.WriteAllBytes(Path.Combine(d, "x", "y", "2.bin"), New Byte(4) {})
+        Assert.Equal(15L, CLng(fso.FsoOp(d, "size:folders,recursive")))
+
+        Assert.ThrowsAny(Of Exception)(Sub() fso.MoveFilesToFolder(New String() {"c.txt"}, d, d))
+        Assert.Equal("A", File.ReadAllText(Path.Combine(d, "c.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub DeepSeek_ChatWithFileKeepsOnlyTheQuestionInHistory()
+        Using server As New HostStubs.DeepSeek.ChatApiServer()
+            Dim ai As New DeepSeekHelper.DeepSeekHelper()
+            Assert.True(ai.Init("", "test-key", server.BaseUrl))
+            Dim txt = Path.Combine(TempDir(), "a.txt")
+            File.WriteAllText(txt, "文件正文")
+            Assert.Equal("ok", CStr(ai.ChatWithFile(txt, "总结")("status")))
+            ai.Chat("再见")
+            Assert.Equal("[已提供文件：a.txt] 总结", CStr(server.LastRequest("messages")(0)("content")))
+        End Using
+    End Sub
+
 End Class

@@ -353,11 +353,14 @@ Namespace DeepSeekHelper
         ''' </summary>
         Private Sub ReplaceLastUserMessage(newText As String)
             If _history.Count < 1 Then Return
-            Dim lastMsg As DictionaryCOM.DictionaryCOM = CType(_history(_history.Count - 1), DictionaryCOM.DictionaryCOM)
-            If GetRole(lastMsg) = "user" Then
-                lastMsg.Remove("content")
-                lastMsg.Add("content", newText, False)
-            End If
+            For i As Integer = _history.Count - 1 To 0 Step -1
+                Dim lastMsg As DictionaryCOM.DictionaryCOM = CType(_history(i), DictionaryCOM.DictionaryCOM)
+                If GetRole(lastMsg) = "user" Then
+                    lastMsg.Remove("content")
+                    lastMsg.Add("content", newText, False)
+                    Return
+                End If
+            Next
         End Sub
 
         ''' <summary>
