@@ -172,4 +172,23 @@ Public Class NucleusTests
         SelfCheck.AssertNoFail(SelfCheck.RunMain(AddressOf VelreDex.TestMode.TestRegexData.Main))
     End Sub
 
+    ' ---------- issue 29 ----------
+
+    <Fact>
+    Public Sub DictionaryCOM_AddJsonKeepsDateTextAndReplaceKeysLosesNoValue()
+        Dim d As New DC.DictionaryCOM()
+        d.AddJSON("{""t"":""2024-01-02T03:04:05""}")
+        Assert.Equal("2024-01-02T03:04:05", d("t"))
+        d.Add("a1", 1).Add("a2", 2)
+        d.ReplaceKeys("\d", "")
+        Assert.Equal(3, d.Count)
+    End Sub
+
+    <Fact>
+    Public Sub JsonCOM_CopyArrayItemsCopiesNamedItemsInOrder()
+        Dim j As New JC.JsonCOM()
+        Assert.Equal("[""c"",""a"",""a"",""b"",""c""]", j.CopyArrayItems("[""a"",""b"",""c""]", "$", "0,2", "1,0"))
+        Assert.Equal("[""a"",""b"",""c"",""a"",""b"",""c""]", j.CopyArrayItems("[""a"",""b"",""c""]", "$", "0,1,2", -1))
+    End Sub
+
 End Class

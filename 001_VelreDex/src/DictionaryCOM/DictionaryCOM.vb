@@ -591,7 +591,13 @@ Namespace DictionaryCOM
 
             Try
                 ' 解析 JSON 字符串为 JToken
-                Dim token As Newtonsoft.Json.Linq.JToken = Newtonsoft.Json.Linq.JToken.Parse(jsonString)
+                Dim token As Newtonsoft.Json.Linq.JToken
+                Using reader As New Newtonsoft.Json.JsonTextReader(New System.IO.StringReader(jsonString))
+                    reader.DateParseHandling = Newtonsoft.Json.DateParseHandling.None
+                    token = Newtonsoft.Json.Linq.JToken.Load(reader)
+                    ' Reading on, as JToken.Parse does, still rejects text after the object.
+                    Do While reader.Read() : Loop
+                End Using
 
                 ' 验证根节点必须是对象
                 If Not TypeOf token Is Newtonsoft.Json.Linq.JObject Then
@@ -667,8 +673,8 @@ Namespace DictionaryCOM
                     Return token.ToObject(Of Boolean)()
 
                 Case Newtonsoft.Json.Linq.JTokenType.Date
-                    ' Newtonsoft.Json by default turns date-like strings into Date tokens, so such
-                    ' strings arrive here as DateTime rather than String.
+                    ' AddJSON reads with date parsing turned off, so date-like strings stay
+                    ' String tokens; a Date token that does arrive here becomes DateTime.
                     Return token.ToObject(Of DateTime)()
 
                 Case Newtonsoft.Json.Linq.JTokenType.Null
@@ -1527,10 +1533,10 @@ Namespace DictionaryCOM
             ' Empty text never matches. Entries whose value is Nothing or "" therefore never pass
             ' FilterByValueMulti and always pass FilterNotByValueMulti.
             If String.IsNullOrEmpty(input) Then Return False
-            ' An empty condition tree matches every non-empty input. FilterNotByKeyMulti and
+            ' An empty condition tree matches nothing. FilterNotByKeyMulti and
             ' FilterNotByValueMulti can reach this with criteria made only of delimiters, such as
-            ' ";;". Every entry with non-empty text then counts as matched and is left out.
-            If conditionTree Is Nothing OrElse conditionTree.Count = 0 Then Return True
+            ' ";;". No entry then counts as matched, so every entry is kept.
+            If conditionTree Is Nothing OrElse conditionTree.Count = 0 Then Return False
 
             For Each andGroup As List(Of String) In conditionTree
                 Dim allMatch As Boolean = True
@@ -2479,6 +2485,7 @@ Namespace DictionaryCOM
             If String.IsNullOrEmpty(pattern) Then Return 0
 
             Dim keysToReplace As New List(Of KeyValuePair(Of String, String))
+            Dim pendingKeys As New HashSet(Of String)(_dict.Comparer)
             ' An invalid pattern makes the Regex constructor throw. That exception is caught
             ' below, and the method returns 0 with no key changed.
             Try
@@ -2492,7 +2499,7 @@ Namespace DictionaryCOM
                         Dim newKey As String = rgx.Replace(key, replacement)
 
                         ' 确保新键名有效且不与已有的键冲突
-                        If Not String.IsNullOrEmpty(newKey) AndAlso Not _dict.ContainsKey(newKey) Then
+                        If Not String.IsNullOrEmpty(newKey) AndAlso Not _dict.ContainsKey(newKey) AndAlso pendingKeys.Add(newKey) Then
                             ' A rename is skipped when the target key already exists under this
                             ' dictionary's comparer. With IgnoreCase True, renaming "abc" to "ABC"
                             ' clashes with itself and is skipped. Regex.Replace rewrites every
@@ -2660,7 +2667,7 @@ Namespace DictionaryCOM
                 Case TypeOf obj Is Double OrElse TypeOf obj Is Single OrElse TypeOf obj Is Integer OrElse TypeOf obj Is Long OrElse TypeOf obj Is Short OrElse TypeOf obj Is Decimal
                     ' Numbers are written unquoted. Types not listed in these cases, such as Date
                     ' or DBNull, fall to the last case and are written as quoted ToString text.
-                    Return CStr(obj)
+                    Return Convert.ToString(obj, System.Globalization.CultureInfo.InvariantCulture)
 
                 Case TypeOf obj Is Boolean
                     Return If(CBool(obj), "true", "false")
