@@ -178,8 +178,8 @@ Namespace ExcelHelper
             Catch ex As Exception
                 Return String.Empty
             Finally
-                ' This releases the resolved anchor range as well as a sheet's A1 range.
-                ReleaseComObject(r)
+                ' This releases a sheet's A1 range, or the resolved anchor unless it is the caller's.
+                ReleaseResolvedAnchor(r, anchorRange)
             End Try
         End Function
 
@@ -359,12 +359,15 @@ Namespace ExcelHelper
                     System.IO.Directory.CreateDirectory(dir)
                 End If
 
-                ' An existing file is deleted first so SaveAs does not stop on an overwrite
-                ' prompt. If the delete fails, SaveAs is still attempted.
+                ' An existing file is moved aside first so SaveAs does not stop on an overwrite
+                ' prompt, and put back if the save fails. If the move fails, SaveAs is still attempted.
+                Dim backupPath As String = ""
                 If System.IO.File.Exists(filePath) Then
                     Try
-                        System.IO.File.Delete(filePath)
+                        backupPath = filePath & "." & Guid.NewGuid().ToString("N") & ".bak"
+                        System.IO.File.Move(filePath, backupPath)
                     Catch ex As Exception
+                        backupPath = ""
                     End Try
                 End If
 
@@ -375,20 +378,41 @@ Namespace ExcelHelper
                         workbook.SaveAs(filePath)
                     End If
                 Catch ex As Exception
-                    ' A format that fails, including one CInt cannot convert, falls back to SaveAs
-                    ' with the application's default format, and True is still returned.
+                    ' A format that fails, including one CInt cannot convert, returns False. With
+                    ' no format requested, SaveAs is tried once more.
+                    If fileFormat IsNot Nothing AndAlso Not (TypeOf fileFormat Is Missing) Then
+                        RestoreReplacedFile(backupPath, filePath)
+                        Return False
+                    End If
                     Try
                         workbook.SaveAs(filePath)
                     Catch ex2 As Exception
+                        RestoreReplacedFile(backupPath, filePath)
                         Return False
                     End Try
                 End Try
+
+                If Not String.IsNullOrEmpty(backupPath) Then
+                    Try
+                        System.IO.File.Delete(backupPath)
+                    Catch ex As Exception
+                    End Try
+                End If
 
                 Return True
             Catch ex As Exception
                 Return False
             End Try
         End Function
+
+        Private Sub RestoreReplacedFile(ByVal backupPath As String, ByVal filePath As String)
+            If String.IsNullOrEmpty(backupPath) Then Return
+            Try
+                If System.IO.File.Exists(filePath) Then System.IO.File.Delete(filePath)
+                System.IO.File.Move(backupPath, filePath)
+            Catch
+            End Try
+        End Sub
 
         Public Function GetWorkbookPath(ByVal workbook As Object) As String Implements IExcelHelper.GetWorkbookPath
             If workbook Is Nothing Then Return String.Empty

@@ -504,6 +504,12 @@ Partial Public Class ExcelHelper
             If anchorR IsNot Nothing Then ReleaseComObject(anchorR)
         End Try
     End Function
+    ''' <summary>
+    ''' 释放 ResolveAnchorRange 解析出的锚点；它就是调用方传入的 Range（或其 RangeCOM 内部的 Range）时不释放。
+    ''' </summary>
+    Private Sub ReleaseResolvedAnchor(resolved As Object, anchorRange As Object)
+        If resolved IsNot ExtractRange(anchorRange) Then ReleaseComObject(resolved)
+    End Sub
     Private Shared Sub WriteLog(msg As String)
         Try
             ' The log is written to the desktop; any error is swallowed, so logging never throws.
