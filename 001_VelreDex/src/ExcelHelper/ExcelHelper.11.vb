@@ -158,6 +158,13 @@ Namespace ExcelHelper
                     Try : openedWb.Activate() : Catch : End Try
                 End If
 
+                ' 新建的实例没能打开文件时，退出并释放，不留空进程
+                If openedWb Is Nothing AndAlso isNewInstance Then
+                    Try : app.Quit() : Catch : End Try
+                    ReleaseComObject(app)
+                    app = Nothing
+                End If
+
                 OWB_Log("出口：openedWb=" & If(openedWb IsNot Nothing, "已取得工作簿", "Nothing"))
                 Return openedWb
 
@@ -295,7 +302,7 @@ Namespace ExcelHelper
             Catch ex As Exception
                 Return False
             Finally
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
             End Try
         End Function
 
@@ -351,7 +358,7 @@ Namespace ExcelHelper
                 Return ""
 
             Finally
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
 
             End Try
 
@@ -386,7 +393,7 @@ Namespace ExcelHelper
             Catch ex As Exception
                 Return False
             Finally
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
             End Try
         End Function
 
@@ -423,7 +430,7 @@ Namespace ExcelHelper
                 Return False
 
             Finally
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
 
             End Try
 
@@ -472,7 +479,7 @@ Namespace ExcelHelper
                 Return False
 
             Finally
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
 
             End Try
 
@@ -540,7 +547,7 @@ Namespace ExcelHelper
                 Return 0
 
             Finally
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
 
             End Try
 
