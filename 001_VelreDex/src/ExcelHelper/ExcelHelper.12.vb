@@ -67,7 +67,7 @@ Namespace ExcelHelper
             Catch ex As Exception
                 Return 0
             Finally
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
             End Try
 
         End Function
@@ -96,7 +96,7 @@ Namespace ExcelHelper
             Catch ex As Exception
                 Return 1
             Finally
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
             End Try
 
         End Function
@@ -152,7 +152,7 @@ Namespace ExcelHelper
                 ReleaseComObject(areas)
                 ' Only the per-area objects are returned, so the parent range is released here and
                 ' cleared to avoid a second release in the Finally.
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
                 targetRange = Nothing
 
                 Return lst
@@ -163,7 +163,7 @@ Namespace ExcelHelper
                 targetRange = Nothing
                 Return lst
             Finally
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
             End Try
 
         End Function
@@ -181,8 +181,9 @@ Namespace ExcelHelper
             Dim targetRange = ResolveAnchorRange(anchorRange)
             If targetRange Is Nothing Then Return ""
 
+            Dim ws As Object = Nothing
             Try
-                Dim ws = GetParentSheet(targetRange)
+                ws = GetParentSheet(targetRange)
                 If ws Is Nothing Then Return ""
 
                 Dim sheetName As String = ""
@@ -212,6 +213,7 @@ Namespace ExcelHelper
 
                 ' The sheet is released only after its name and the address have been read.
                 ReleaseComObject(ws)
+                ws = Nothing
 
                 ' Parts that could not be read are left out. The full form is
                 ' "[Book1.xlsx]Sheet1!$A$1:$C$4", and with no workbook name it becomes
@@ -223,6 +225,9 @@ Namespace ExcelHelper
                 Return result.ToString()
             Catch ex As Exception
                 Return ""
+            Finally
+                If ws IsNot Nothing Then ReleaseComObject(ws)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
             End Try
 
         End Function
@@ -266,7 +271,7 @@ Namespace ExcelHelper
                     Return False
                 End Try
             Finally
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
             End Try
 
         End Function
@@ -308,7 +313,7 @@ Namespace ExcelHelper
                     Return False
                 End Try
             Finally
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
             End Try
 
         End Function
@@ -348,7 +353,7 @@ Namespace ExcelHelper
             Catch ex As Exception
                 Return False
             Finally
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
             End Try
 
 
@@ -395,7 +400,7 @@ Namespace ExcelHelper
             Catch ex As Exception
                 Return False
             Finally
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
             End Try
 
         End Function
@@ -436,7 +441,7 @@ Namespace ExcelHelper
             Catch ex As Exception
                 Return False
             Finally
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
             End Try
 
         End Function
@@ -535,7 +540,7 @@ Namespace ExcelHelper
                 Try
                     If rg IsNot Nothing Then Return GetParentSheet(rg)
                 Finally
-                    If rg IsNot Nothing Then ReleaseComObject(rg)
+                    ReleaseResolvedAnchor(rg, anchorRange)
                 End Try
                 Return Nothing
             Else
