@@ -18,9 +18,10 @@ Partial Public Class ExcelHelper
                                      Optional startRow As Object = 1,
                                      Optional includeHeader As Boolean = False,
                                      Optional preserveOrder As Boolean = True) As RangeCOM.RangeCOM
+        Dim targetSheet As Object = Nothing
         Try
             ' anchorRange=excel → 活动Sheet，否则按 wb/sht → anchorRange
-            Dim targetSheet = ResolveTargetSheet(wb, sht, anchorRange)
+            targetSheet = ResolveTargetSheet(wb, sht, anchorRange)
             ' Every failure path returns a RangeCOM wrapping Nothing, never Nothing itself.
             If targetSheet Is Nothing Then Return New RangeCOM.RangeCOM(Nothing)
 
@@ -244,6 +245,7 @@ Partial Public Class ExcelHelper
             Return New RangeCOM.RangeCOM(unionRangeRaw)
 
         Catch ex As Exception
+            If targetSheet IsNot Nothing Then ReleaseComObject(targetSheet)
             Return New RangeCOM.RangeCOM(Nothing)
         End Try
     End Function
