@@ -10,8 +10,9 @@ Namespace ExcelHelper
                                           Optional startRow As Object = 1,
                                           Optional includeHeader As Boolean = False,
                                           Optional anchorRange As Object = "excel") As Object Implements IExcelHelper.RngDataArray
+            Dim sheet As Object = Nothing
             Try
-                Dim sheet = ResolveTargetSheet(wb, sht, anchorRange)
+                sheet = ResolveTargetSheet(wb, sht, anchorRange)
                 If sheet Is Nothing Then
                     WriteLog($"[EH取数] sheet=Nothing（wb='{wb}' sht='{sht}' 解析失败，含未命中回退后无活动簿表）")
                     Return Nothing
@@ -95,9 +96,13 @@ Namespace ExcelHelper
                     ' ===== 指定列模式：按表头行解析列参数 =====
                     Dim ht As String = ColumnIndexToLetter(c1) & CStr(r1) & ":" & ColumnIndexToLetter(c2) & CStr(r1)
                     Dim headerRng As Object = sheet.Range(ht)
-                    Dim headerCom As New Global.VelreDex.RangeCOM.RangeCOM(headerRng)
-                    Dim colList As Global.VelreDex.ListCOM.ListCOM = DirectCast(headerCom.ResolveColumnsPublic(columns, True), Global.VelreDex.ListCOM.ListCOM)
-                    ReleaseComObject(headerRng)
+                    Dim colList As Global.VelreDex.ListCOM.ListCOM = Nothing
+                    Try
+                        Dim headerCom As New Global.VelreDex.RangeCOM.RangeCOM(headerRng)
+                        colList = DirectCast(headerCom.ResolveColumnsPublic(columns, True), Global.VelreDex.ListCOM.ListCOM)
+                    Finally
+                        ReleaseComObject(headerRng)
+                    End Try
                     If colList Is Nothing OrElse colList.Count = 0 Then
                         ReleaseComObject(sheet)
                         Return Nothing
@@ -242,16 +247,19 @@ Namespace ExcelHelper
             Catch ex As Exception
                 ' Any failure returns Nothing without a log entry, the same result as an empty or
                 ' unresolved sheet.
+                If sheet IsNot Nothing Then ReleaseComObject(sheet)
                 Return Nothing
             End Try
         End Function
 
-        ' 逐段读取 Value2（日期转为数字），按行数分组：组内横向拼接，组间纵向叠放
+        ' 逐段读取 Value2（日期转为数字），按起始行分组：组内横向拼接，组间纵向叠放
         Private Function ReadAndMergeParts(sheet As Object, parts As List(Of String)) As Object
             Dim arrays As New List(Of Array)
+            Dim startRows As New List(Of Integer)
             Dim logCount As Integer = 0
             For Each part In parts
                 Dim rng As Object = sheet.Range(part)
+                startRows.Add(CInt(rng.Row))
                 Dim v As Object = rng.Value2
                 If TypeOf v Is DateTime Then
                     Dim oaValue As Double = CDate(v).ToOADate()
@@ -291,11 +299,12 @@ Namespace ExcelHelper
             ' A single part is returned as Excel gave it, without copying.
             If arrays.Count = 1 Then Return arrays(0)
 
-            ' 分组：按行数分组，行数相同的段横向拼接
+            ' 分组：按起始行分组，起始行相同的段横向拼接
             Dim groups As New Dictionary(Of Integer, List(Of Array))
             Dim groupKeys As New List(Of Integer)
-            For Each arr In arrays
-                Dim gr = arr.GetLength(0)
+            For idx As Integer = 0 To arrays.Count - 1
+                Dim arr = arrays(idx)
+                Dim gr = startRows(idx)
                 If Not groups.ContainsKey(gr) Then
                     groups(gr) = New List(Of Array)()
                     groupKeys.Add(gr)
@@ -303,14 +312,14 @@ Namespace ExcelHelper
                 groups(gr).Add(arr)
             Next
 
-            ' 按行数升序排序
+            ' 按起始行升序排序
             groupKeys.Sort()
 
             ' 总行数为各组行数之和，列数取各组列数之和的最大值
             Dim result2Rows As Integer = 0
             Dim maxCols As Integer = 0
             For Each k In groupKeys
-                result2Rows += k
+                result2Rows += groups(k)(0).GetLength(0)
                 Dim kColSum As Integer = 0
                 For Each arr In groups(k)
                     kColSum += arr.GetLength(1)
@@ -338,7 +347,7 @@ Namespace ExcelHelper
                     Next
                     colOffset += w
                 Next
-                rowOffset += k
+                rowOffset += groupArrays(0).GetLength(0)
             Next
 
             Return result2
