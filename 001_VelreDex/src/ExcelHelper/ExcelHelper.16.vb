@@ -138,8 +138,12 @@ Namespace ExcelHelper
 
                 ' ---- 拼接地址并取回 ----
                 Dim address As String = String.Join(",", addressParts.ToArray())
-                Dim result As Object = target.Range(address)
-                ReleaseComObject(target)
+                Dim result As Object = Nothing
+                Try
+                    result = target.Range(address)
+                Finally
+                    ReleaseComObject(target)
+                End Try
                 Return New RangeCOM.RangeCOM(result)
 
             Catch ex As Exception
@@ -312,7 +316,7 @@ Namespace ExcelHelper
 
         Private Function ResolveRowToken(ByVal s As String, ByVal maxRel As Integer) As Integer
             Dim val As Integer
-            If Not Int32.TryParse(s, val) Then Return 1
+            If Not Int32.TryParse(s, val) Then Return 0
             ' A negative token counts back from the last data row. With 10 data rows, -1 gives 10
             ' and -3 gives 8.
             If val < 0 Then val = maxRel + val + 1
