@@ -143,9 +143,9 @@ Namespace ExcelHelper
                             wb.Close(False)
                         Catch
                         End Try
-                        ReleaseComObject(wb)
                     End If
                 End If
+                ReleaseComObject(wb)
                 ' 恢复应用状态
                 If app IsNot Nothing Then
                     Try
