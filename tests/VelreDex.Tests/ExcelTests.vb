@@ -367,6 +367,16 @@ Public Class ExcelTests
         Assert.Equal("螺丝,垫圈", Flat(bgd.GetBgdDataByKey("^A1$,^A3$", "海关编号", 3, "商品名称", S)(0)))
         Assert.Equal("螺母", Flat(bgd.GetBgdDataMulti(S, "商品名称", "数量", "1", 13, False, "OR")(0)))
     End Sub
+
+    <Fact>
+    Public Sub RngDataArray_TopRowOutsideFirstColumnAndHeaderOverOneRow()
+        Dim ws = Book("边界.xlsx", "数据", People).Worksheets(1)
+        Dim eh As New Global.VelreDex.ExcelHelper.ExcelHelper()
+        Dim hdr = CType(eh.RngDataArray("", "", Nothing, -1, True), Array)
+        Assert.Equal(2, hdr.GetLength(0))
+        ws.Range("A1:A2").ClearContents()
+        Assert.Equal(4, CType(eh.RngDataArray("", "", Nothing, 1, False), Array).GetLength(0))
+    End Sub
 End Class
 
 <CollectionDefinition("Excel host", DisableParallelization:=True)>

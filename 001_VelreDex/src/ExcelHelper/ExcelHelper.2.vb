@@ -17,6 +17,8 @@ Partial Public Class ExcelHelper
         Dim cells As Object = Nothing
         Dim startCell As Object = Nothing
         Dim firstValueCell As Object = Nothing
+        Dim firstRowValueCell As Object = Nothing
+        Dim firstRowFormulaCell As Object = Nothing
         Dim lastRowValueCell As Object = Nothing
         Dim lastColValueCell As Object = Nothing
         Dim firstFormulaCell As Object = Nothing
@@ -36,6 +38,9 @@ Partial Public Class ExcelHelper
             ' in column order.
             firstValueCell = cells.Find("*", startCell, -4163, 2, 2, 1, False, False, False)
             firstFormulaCell = cells.Find("*", startCell, -4123, 2, 2, 1, False, False, False)
+            ' The same search by rows gives the first row with content.
+            firstRowValueCell = cells.Find("*", startCell, -4163, 2, 1, 1, False, False, False)
+            firstRowFormulaCell = cells.Find("*", startCell, -4123, 2, 1, 1, False, False, False)
 
             ' 从 A1 开始向前查找（按行），得到最后一行
             startCell = sheet.Cells(1, 1)
@@ -50,10 +55,10 @@ Partial Public Class ExcelHelper
             lastColValueCell = cells.Find("*", startCell, -4163, 2, 2, 2, False, False, False)
             lastColFormulaCell = cells.Find("*", startCell, -4123, 2, 2, 2, False, False, False)
 
-            ' A LookIn mode counts only if all three of its searches hit. One miss drops that
+            ' A LookIn mode counts only if all four of its searches hit. One miss drops that
             ' whole mode.
-            Dim foundByValues As Boolean = firstValueCell IsNot Nothing AndAlso lastRowValueCell IsNot Nothing AndAlso lastColValueCell IsNot Nothing
-            Dim foundByFormulas As Boolean = firstFormulaCell IsNot Nothing AndAlso lastRowFormulaCell IsNot Nothing AndAlso lastColFormulaCell IsNot Nothing
+            Dim foundByValues As Boolean = firstValueCell IsNot Nothing AndAlso firstRowValueCell IsNot Nothing AndAlso lastRowValueCell IsNot Nothing AndAlso lastColValueCell IsNot Nothing
+            Dim foundByFormulas As Boolean = firstFormulaCell IsNot Nothing AndAlso firstRowFormulaCell IsNot Nothing AndAlso lastRowFormulaCell IsNot Nothing AndAlso lastColFormulaCell IsNot Nothing
 
             ' 没有任何内容
             If Not foundByValues AndAlso Not foundByFormulas Then Return False
@@ -61,17 +66,17 @@ Partial Public Class ExcelHelper
             ' Values and formulas can disagree, so the union of both is taken: the smaller start
             ' and the larger end.
             If foundByValues AndAlso foundByFormulas Then
-                firstRow = Math.Min(CInt(firstValueCell.Row), CInt(firstFormulaCell.Row))
+                firstRow = Math.Min(CInt(firstRowValueCell.Row), CInt(firstRowFormulaCell.Row))
                 firstCol = Math.Min(CInt(firstValueCell.Column), CInt(firstFormulaCell.Column))
                 lastRow = Math.Max(CInt(lastRowValueCell.Row), CInt(lastRowFormulaCell.Row))
                 lastCol = Math.Max(CInt(lastColValueCell.Column), CInt(lastColFormulaCell.Column))
             ElseIf foundByValues Then
-                firstRow = CInt(firstValueCell.Row)
+                firstRow = CInt(firstRowValueCell.Row)
                 firstCol = CInt(firstValueCell.Column)
                 lastRow = CInt(lastRowValueCell.Row)
                 lastCol = CInt(lastColValueCell.Column)
             Else
-                firstRow = CInt(firstFormulaCell.Row)
+                firstRow = CInt(firstRowFormulaCell.Row)
                 firstCol = CInt(firstFormulaCell.Column)
                 lastRow = CInt(lastRowFormulaCell.Row)
                 lastCol = CInt(lastColFormulaCell.Column)
@@ -144,6 +149,8 @@ Partial Public Class ExcelHelper
         Finally
 
             ReleaseComObject(firstValueCell)
+            ReleaseComObject(firstRowValueCell)
+            ReleaseComObject(firstRowFormulaCell)
             ReleaseComObject(lastRowValueCell)
             ReleaseComObject(lastColValueCell)
             ReleaseComObject(firstFormulaCell)
@@ -180,7 +187,7 @@ Partial Public Class ExcelHelper
                 Dim anchorCell As Object = ResolveAnchorRange(ExtractRange(anchorRange))
                 If anchorCell IsNot Nothing Then
                     sheet = GetParentSheet(anchorCell)
-                    ReleaseComObject(anchorCell)
+                    ReleaseResolvedAnchor(anchorCell, anchorRange)
                 End If
             End If
 
@@ -235,8 +242,8 @@ Partial Public Class ExcelHelper
             Return New RangeCOM.RangeCOM(Nothing)
         End If
 
+        Dim sheet As Object = Nothing
         Try
-            Dim sheet As Object
 
             If wb = "" AndAlso sht = "" Then
                 ' 获取工作表，锚点在工作簿、工作表上下文中
@@ -292,7 +299,10 @@ Partial Public Class ExcelHelper
             Return New RangeCOM.RangeCOM(realRange)
 
         Catch ex As Exception
+            ReleaseComObject(sheet)
             Return New RangeCOM.RangeCOM(Nothing)
+        Finally
+            ReleaseResolvedAnchor(anchorCell, anchorRange)
         End Try
 
     End Function
