@@ -662,8 +662,9 @@ Partial Public Class ExcelHelper
     Private Shared Function SD_ProbeWbCount(obj As Object, Optional ByRef names As String = "") As Integer
         ' A late-bound Workbooks read on an object without that member throws, which yields -1.
         ' That is how non-Excel objects are filtered out.
+        Dim ws As Object = Nothing
         Try
-            Dim ws = obj.Workbooks
+            ws = obj.Workbooks
             If ws Is Nothing Then
                 Return -1
             End If
@@ -672,24 +673,46 @@ Partial Public Class ExcelHelper
             Dim c As Integer = ws.Count
             Dim sb As New System.Text.StringBuilder()
             For i As Integer = 1 To c
+                Dim item As Object = Nothing
                 Try
-                    Dim item As Object = ws.Item(i)
+                    item = ws.Item(i)
                     Dim tag As String = ""
+                    Dim wins As Object = Nothing
+                    Dim win As Object = Nothing
                     Try
-                        If CInt(item.Visible) = 0 Then tag = "(隐)"
+                        ' A hidden book is one whose window is hidden.
+                        wins = item.Windows
+                        win = wins.Item(1)
+                        If Not CBool(win.Visible) Then tag = "(隐)"
                     Catch
+                    Finally
+                        SD_ReleaseCom(win)
+                        SD_ReleaseCom(wins)
                     End Try
                     sb.Append("[" & CStr(item.Name) & tag & "]")
                 Catch
                     sb.Append("[?]")
+                Finally
+                    SD_ReleaseCom(item)
                 End Try
             Next
             names = "=" & c & " " & sb.ToString()
             Return c
         Catch
             Return -1
+        Finally
+            SD_ReleaseCom(ws)
         End Try
     End Function
+
+    Private Shared Sub SD_ReleaseCom(o As Object)
+        Try
+            If o IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(o) Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(o)
+            End If
+        Catch
+        End Try
+    End Sub
 
     ''' <summary>
     ''' 把所有可达的 Excel.Application 实例汇总到 List(Of Object) 中返回给调用方。
@@ -712,10 +735,16 @@ Partial Public Class ExcelHelper
                     ' Only S_OK (0) with a non-null object counts. Windows that are not Excel
                     ' workbook windows fail here or at the probe.
                     If hr = 0 AndAlso disp IsNot Nothing Then
+                        ' A workbook window yields a Window object; its Application is the instance.
+                        Dim xl As Object = Nothing
+                        Try
+                            xl = disp.Application
+                        Catch
+                        End Try
                         Dim nm As String = ""
-                        If SD_ProbeWbCount(disp, nm) >= 0 Then
+                        If xl IsNot Nothing AndAlso SD_ProbeWbCount(xl, nm) >= 0 Then
                             OWB_Log("OM 命中实例：簿" & nm)
-                            apps.Add(disp)
+                            apps.Add(xl)
                         End If
                     End If
                 Catch
@@ -811,6 +840,9 @@ Partial Public Class ExcelHelper
                             End Try
                             If ok Then
                                 kept = True
+                                For k As Integer = i + 1 To apps.Count - 1
+                                    ReleaseComObject(apps(k))
+                                Next
                                 ' Returning here still runs the Finally blocks. The Workbooks
                                 ' collection is released, but kept = True stops this app from
                                 ' being released.
