@@ -22,8 +22,9 @@ Namespace ExcelHelper
             OWB_Log("找簿收集：真实例=" & apps.Count)
             For Ai As Integer = 0 To apps.Count - 1
                 Dim app As Object = apps(Ai)
+                Dim wbs As Object = Nothing
                 Try
-                    Dim wbs As Object = app.Workbooks
+                    wbs = app.Workbooks
                     ' This counts every instance whose Workbooks collection could be reached,
                     ' including ones whose Count later fails.
                     instCount += 1
@@ -48,6 +49,7 @@ Namespace ExcelHelper
                                 End If
                             End If
                         Finally
+                            If Not hit Then ReleaseComObject(wbTest)
                         End Try
                         ' Stop at the first writable match. A read-only match keeps the search
                         ' going through the other instances in case a writable copy is open
@@ -56,6 +58,8 @@ Namespace ExcelHelper
                     Next
                 Catch
                     ' 单实例 Workbooks.Count 或 COM 调用异常，跳过、试下一位
+                Finally
+                    ReleaseComObject(wbs)
                 End Try
                 If readOnly_match IsNot Nothing Then Exit For
             Next

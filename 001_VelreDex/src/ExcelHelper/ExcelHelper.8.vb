@@ -162,7 +162,7 @@ Partial Public Class ExcelHelper
     ''' <summary>
     ''' 安全释放COM对象
     ''' </summary>
-    Private Sub ReleaseComObject(obj As Object)
+    Private Shared Sub ReleaseComObject(obj As Object)
         If obj Is Nothing Then Return
         Try
             ' After this call the object must not be used again by the caller.
