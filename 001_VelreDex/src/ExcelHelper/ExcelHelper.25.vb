@@ -198,8 +198,8 @@ Namespace ExcelHelper
                 For i As Integer = 1 To cnt
                     Dim wb As Object = allWbs.Item(i)
                     Try
-                        ' Case-insensitive match on the date-stamped name, without any extension.
-                        If String.Equals(CStr(wb.Name), archName, StringComparison.OrdinalIgnoreCase) Then
+                        ' Case-insensitive match on the date-stamped name, with or without the .xlsx extension.
+                        If String.Equals(CStr(wb.Name), archName, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(CStr(wb.Name), archName & ".xlsx", StringComparison.OrdinalIgnoreCase) Then
                             existing = wb
                             Exit For
                         End If
