@@ -314,17 +314,17 @@ Namespace ExcelHelper
                 Return New RangeCOM.RangeCOM(Nothing)
             End If
 
+            Dim targetSheet As Object = Nothing
             Try
-                Dim targetSheet As Object = Nothing
                 If (Not String.IsNullOrEmpty(wb)) OrElse (Not String.IsNullOrEmpty(sht)) Then
                     targetSheet = ResolveSheetByName(anchorRange, wb, sht)
                 Else
                     ' Without a workbook or sheet name the sheet comes from the anchor, and the
-                    ' anchor is released once its parent sheet is held.
+                    ' anchor, unless it is the caller's own, is released once its parent sheet is held.
                     Dim anchorObj As Object = ResolveAnchorRange(ExtractRange(anchorRange))
                     If anchorObj IsNot Nothing Then
                         targetSheet = GetParentSheet(anchorObj)
-                        ReleaseComObject(anchorObj)
+                        ReleaseResolvedAnchor(anchorObj, anchorRange)
                     End If
                 End If
                 If targetSheet Is Nothing Then Return New RangeCOM.RangeCOM(Nothing)
@@ -362,6 +362,9 @@ Namespace ExcelHelper
                 ReleaseComObject(targetSheet)
                 Return New RangeCOM.RangeCOM(m_Range)
             Catch
+                If targetSheet IsNot Nothing Then
+                    Try : ReleaseComObject(targetSheet) : Catch : End Try
+                End If
                 Return New RangeCOM.RangeCOM(Nothing)
             End Try
         End Function
@@ -424,9 +427,9 @@ Namespace ExcelHelper
                 Dim result As Object
 
                 ' Value is an Integer, so its default Nothing is 0 and this test means value is
-                ' nonzero. The second argument is passed only when type is 2 or 3; for any other
+                ' nonzero. The second argument is passed only when type is 2 or -4123; for any other
                 ' type a given value is ignored.
-                If (type = 2 OrElse type = 3) AndAlso value <> Nothing Then
+                If (type = 2 OrElse type = -4123) AndAlso value <> Nothing Then
                     result = targetRange.SpecialCells(type, value)
                 Else
                     result = targetRange.SpecialCells(type)
