@@ -44,7 +44,7 @@ Namespace ExcelHelper
                 End If
                 resultRange = targetRange.EntireColumn()
                 If resultRange Is Nothing Then
-                    ReleaseComObject(targetRange)
+                    ReleaseResolvedAnchor(targetRange, anchorRange)
                     targetRange = Nothing
                     Return New RangeCOM.RangeCOM(Nothing)
                 End If
@@ -82,7 +82,7 @@ Namespace ExcelHelper
                             ' the returned RangeCOM holds it.
                             ReleaseComObject(targetSheet)
                             targetSheet = Nothing
-                            ReleaseComObject(targetRange)
+                            ReleaseResolvedAnchor(targetRange, anchorRange)
                             targetRange = Nothing
                             ReleaseComObject(resultRange)
                             resultRange = Nothing
@@ -102,7 +102,7 @@ Namespace ExcelHelper
                     End Try
                 End If
 
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
                 targetRange = Nothing
                 ' 手动释放中间COM对象
                 Dim rslt = resultRange
@@ -120,7 +120,7 @@ Namespace ExcelHelper
                 ' 手动释放中间COM对象
                 ReleaseComObject(targetSheet)
                 ReleaseComObject(resultRange)
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
             End Try
         End Function
 
@@ -155,7 +155,7 @@ Namespace ExcelHelper
                 End If
                 resultRange = targetRange.EntireRow()
                 If resultRange Is Nothing Then
-                    ReleaseComObject(targetRange)
+                    ReleaseResolvedAnchor(targetRange, anchorRange)
                     targetRange = Nothing
                     Return New RangeCOM.RangeCOM(Nothing)
                 End If
@@ -188,7 +188,7 @@ Namespace ExcelHelper
                             ReleaseComObject(lastCell)
                             ReleaseComObject(targetSheet)
                             targetSheet = Nothing
-                            ReleaseComObject(targetRange)
+                            ReleaseResolvedAnchor(targetRange, anchorRange)
                             targetRange = Nothing
                             ReleaseComObject(resultRange)
                             resultRange = Nothing
@@ -205,7 +205,7 @@ Namespace ExcelHelper
                     End Try
                 End If
 
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
                 targetRange = Nothing
                 Dim rslt = resultRange
                 ' Cleared so that the outer Finally does not release the object the returned
@@ -218,7 +218,7 @@ Namespace ExcelHelper
             Finally
                 ReleaseComObject(targetSheet)
                 ReleaseComObject(resultRange)
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
             End Try
         End Function
 
@@ -245,6 +245,8 @@ Namespace ExcelHelper
 
                 Catch ex As Exception
                     Return New RangeCOM.RangeCOM(Nothing)
+                Finally
+                    ReleaseResolvedAnchor(targetRange, anchorRange)
                 End Try
             End If
         End Function
@@ -275,7 +277,7 @@ Namespace ExcelHelper
                 Return New RangeCOM.RangeCOM(Nothing)
             Finally
                 ' Only the anchor is released. The resized range belongs to the returned RangeCOM.
-                ReleaseComObject(targetRange)
+                ReleaseResolvedAnchor(targetRange, anchorRange)
             End Try
         End Function
 
@@ -410,7 +412,7 @@ Namespace ExcelHelper
                 ReleaseComObject(targetBook)
                 ReleaseComObject(usedRng)
                 ReleaseComObject(targetSheet)
-                ReleaseComObject(anchorRangeObj)
+                ReleaseResolvedAnchor(anchorRangeObj, anchorRange)
             End Try
 
             Return dict
