@@ -377,6 +377,14 @@ Public Class ExcelTests
         ws.Range("A1:A2").ClearContents()
         Assert.Equal(4, CType(eh.RngDataArray("", "", Nothing, 1, False), Array).GetLength(0))
     End Sub
+
+    <Fact>
+    Public Sub PathAnchor_NamedWorkbookNotTheActiveOne()
+        Book("甲.xlsx", "数据", People)
+        Book("乙.xlsx", "数据", Goods)
+        Dim eh As New Global.VelreDex.ExcelHelper.ExcelHelper()
+        Assert.Equal("张三", CStr(eh.GetValue("[甲]数据!A2")))
+    End Sub
 End Class
 
 <CollectionDefinition("Excel host", DisableParallelization:=True)>

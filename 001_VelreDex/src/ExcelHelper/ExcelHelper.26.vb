@@ -237,7 +237,7 @@ Partial Public Class ExcelHelper
             If txtbCellFirst IsNot Nothing Then txtbCellFirst.Dispose()
             If txtbCell IsNot Nothing Then txtbCell.Dispose()
             ' Runs on every exit path, including the early Return False branches.
-            ReleaseComObject(writeRange)
+            ReleaseResolvedAnchor(writeRange, startCell)
         End Try
     End Function
 

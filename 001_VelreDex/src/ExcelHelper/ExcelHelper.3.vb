@@ -20,7 +20,7 @@ Partial Public Class ExcelHelper
                 Dim realRange = ResolveAnchorRange(ExtractRange(anchorRange))
                 If realRange IsNot Nothing Then
                     ws = GetParentSheet(realRange)
-                    ReleaseComObject(realRange)
+                    ReleaseResolvedAnchor(realRange, anchorRange)
                 End If
             End If
 
@@ -111,7 +111,7 @@ Partial Public Class ExcelHelper
                 Dim realRange = ResolveAnchorRange(ExtractRange(anchorRange))
                 If realRange IsNot Nothing Then
                     ws = GetParentSheet(realRange)
-                    ReleaseComObject(realRange)
+                    ReleaseResolvedAnchor(realRange, anchorRange)
                 End If
             End If
 
@@ -151,7 +151,7 @@ Partial Public Class ExcelHelper
                 Dim realRange = ResolveAnchorRange(ExtractRange(anchorRange))
                 If realRange IsNot Nothing Then
                     ws = GetParentSheet(realRange)
-                    ReleaseComObject(realRange)
+                    ReleaseResolvedAnchor(realRange, anchorRange)
                 End If
             End If
 

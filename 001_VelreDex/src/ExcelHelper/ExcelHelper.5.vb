@@ -183,7 +183,7 @@ Namespace ExcelHelper
                 Dim anchorSheet = GetParentSheet(anchorCell)
                 ' The cell is no longer needed once its sheet is known, so it is released before
                 ' the sheet is checked.
-                ReleaseComObject(anchorCell)
+                ReleaseResolvedAnchor(anchorCell, anchorRange)
                 If anchorSheet Is Nothing Then Return Nothing
 
                 Dim wbApp = anchorSheet.Parent

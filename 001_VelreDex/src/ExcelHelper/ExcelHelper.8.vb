@@ -407,8 +407,8 @@ Partial Public Class ExcelHelper
                         If bk IsNot Nothing Then
                             Dim nm As String = bk.Name
                             ' The second pass uses VB Like, so wbName can carry wildcards such as
-                            ' "Book*"; case handling follows Option Compare.
-                            If nm Like wbName Then
+                            ' "Book*" or leave out the extension; case handling follows Option Compare.
+                            If nm Like wbName OrElse nm Like wbName & ".*" Then
                                 tgtWb = bk
                                 Exit For
                             Else
@@ -419,9 +419,9 @@ Partial Public Class ExcelHelper
                 End If
             End If
 
-            If tgtWb Is Nothing Then
-                ' An empty or unmatched workbook name quietly falls back to the active workbook,
-                ' so a mistyped name never fails here.
+            If tgtWb Is Nothing AndAlso wbName = "" Then
+                ' An empty workbook name falls back to the active workbook; an unmatched name
+                ' returns Nothing so other instances can be searched.
                 tgtWb = app.ActiveWorkbook
             End If
             If tgtWb Is Nothing Then Return Nothing
@@ -500,8 +500,9 @@ Partial Public Class ExcelHelper
         Try
             Return ResolveSheetFromAnchor(anchorR, anchorRange, wb, sht)
         Finally
-            ' The resolved anchor is released whether or not the sheet lookup succeeds.
-            If anchorR IsNot Nothing Then ReleaseComObject(anchorR)
+            ' The resolved anchor is released whether or not the sheet lookup succeeds, unless it
+            ' is the caller's own object.
+            ReleaseResolvedAnchor(anchorR, anchorRange)
         End Try
     End Function
     ''' <summary>

@@ -428,8 +428,6 @@ Namespace ExcelHelper
                     Catch
                     End Try
 
-                    ReleaseComObject(rgRaw)
-
                     If v2 IsNot Nothing Then Return SD_NormalizeIds(v2, warns)
 
                     Return result
