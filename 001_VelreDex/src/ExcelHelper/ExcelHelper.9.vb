@@ -355,18 +355,26 @@ Partial Public Class ExcelHelper
         Dim wsObj As Object = wbObj.Worksheets
         If wsObj Is Nothing Then Return Nothing
         Dim count As Integer = wsObj.Count
-        If count <= 0 Then Return Nothing
+        If count <= 0 Then
+            ReleaseComObject(wsObj)
+            Return Nothing
+        End If
 
         ' sht 是纯数字, 直接按索引取表
         Dim idx As Integer
         ' An index from 1 to 29 checks only that one sheet.
         If Integer.TryParse(sht, idx) AndAlso idx > 0 AndAlso idx < 30 Then
-            If idx > count Then Return Nothing
+            If idx > count Then
+                ReleaseComObject(wsObj)
+                Return Nothing
+            End If
             Dim shtObj As Object = wsObj.Item(idx)
             Dim cText As String = GetCellTextForRule(shtObj, cellAddr)
+            ReleaseComObject(wsObj)
             If CellRuleHit(cText, expected, notMatch) Then
                 Return shtObj
             End If
+            ReleaseComObject(shtObj)
             Return Nothing
         End If
 
@@ -377,14 +385,18 @@ Partial Public Class ExcelHelper
                 Dim shtObj As Object = wsObj.Item(i)
                 Dim name As String = shtObj.Name
                 If Not String.IsNullOrEmpty(sht) AndAlso Not NamePassMatch(name, sht, pass) Then
+                    ReleaseComObject(shtObj)
                     Continue For
                 End If
                 Dim cText As String = GetCellTextForRule(shtObj, cellAddr)
                 If CellRuleHit(cText, expected, notMatch) Then
+                    ReleaseComObject(wsObj)
                     Return shtObj
                 End If
+                ReleaseComObject(shtObj)
             Next
         Next
+        ReleaseComObject(wsObj)
         Return Nothing
     End Function
 
