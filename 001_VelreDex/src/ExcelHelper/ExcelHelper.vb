@@ -31,7 +31,7 @@ Namespace ExcelHelper
                     If anchorCell IsNot Nothing Then
                         sheet = GetParentSheet(anchorCell)
                         ' Only the sheet is kept. The Finally block releases it.
-                        ReleaseComObject(anchorCell)
+                        ReleaseResolvedAnchor(anchorCell, anchorRange)
                     End If
                 End If
 
@@ -65,6 +65,7 @@ Namespace ExcelHelper
                 If firstCell IsNot Nothing AndAlso lastCell IsNot Nothing Then
                     If lastCell.Column > firstCell.Column Then
                         ReleaseComObject(firstCell)
+                        firstCell = Nothing
                         result = lastCell
                         lastCell = Nothing
                     Else
@@ -158,6 +159,7 @@ Namespace ExcelHelper
 
             ' With no names given, anchorRange is passed on unchanged.
             Dim currentSheet As Object = anchorRange
+            Dim resolvedSheet As Object = Nothing
 
             '检查锚点指向的sht页面是否存在，存在并返回sht，不存在则返回空
             If Not String.IsNullOrEmpty(wb) OrElse Not String.IsNullOrEmpty(sht) Then
@@ -165,20 +167,25 @@ Namespace ExcelHelper
                 If currentSheet Is Nothing Then
                     Return New RangeCOM.RangeCOM(Nothing)
                 End If
+                resolvedSheet = currentSheet
             End If
 
-            ' wb and sht are passed empty because currentSheet is already resolved and must not be
-            ' looked up by name again.
-            Dim lastRowCell As RangeCOM.RangeCOM = GetLastRowCell(currentSheet, columnRef, "", "", "")
+            Try
+                ' wb and sht are passed empty because currentSheet is already resolved and must not be
+                ' looked up by name again.
+                Dim lastRowCell As RangeCOM.RangeCOM = GetLastRowCell(currentSheet, columnRef, "", "", "")
 
-            ' If the last filled cell is A10, the result is A11.
-            If lastRowCell.IsEmptyRange() Then
-                '为空，说明currentSheet中没有该列最后有效单元格，则返回第1行和columnRef交叉的单元格
-                Return GetCell(currentSheet, 1, columnRef, "", "", "")
-            Else
-                '返回lastRowCell的下一个单元格（lastRowCell的Offset(1,0)）
-                Return Offset(lastRowCell, 1, 0)
-            End If
+                ' If the last filled cell is A10, the result is A11.
+                If lastRowCell.IsEmptyRange() Then
+                    '为空，说明currentSheet中没有该列最后有效单元格，则返回第1行和columnRef交叉的单元格
+                    Return GetCell(currentSheet, 1, columnRef, "", "", "")
+                Else
+                    '返回lastRowCell的下一个单元格（lastRowCell的Offset(1,0)）
+                    Return Offset(lastRowCell, 1, 0)
+                End If
+            Finally
+                ReleaseComObject(resolvedSheet)
+            End Try
 
         End Function
         ''' <summary>
@@ -192,6 +199,7 @@ Namespace ExcelHelper
                     Optional ByVal sht As String = "") As RangeCOM.RangeCOM Implements IExcelHelper.GetLastColCell_Right
 
             Dim currentSheet As Object = anchorRange
+            Dim resolvedSheet As Object = Nothing
 
             '检查锚点指向的sht页面是否存在，存在并返回sht，不存在则返回空
             If Not String.IsNullOrEmpty(wb) OrElse Not String.IsNullOrEmpty(sht) Then
@@ -199,21 +207,26 @@ Namespace ExcelHelper
                 If currentSheet Is Nothing Then
                     Return New RangeCOM.RangeCOM(Nothing)
                 End If
+                resolvedSheet = currentSheet
             End If
 
-            ' wb and sht are passed empty, so GetLastColCell takes its sheet from currentSheet as
-            ' the anchor.
-            Dim lastColCell As RangeCOM.RangeCOM = GetLastColCell(currentSheet, rowIndex, "", "", "")
+            Try
+                ' wb and sht are passed empty, so GetLastColCell takes its sheet from currentSheet as
+                ' the anchor.
+                Dim lastColCell As RangeCOM.RangeCOM = GetLastColCell(currentSheet, rowIndex, "", "", "")
 
-            ' An empty result also covers rowIndex < 1 and an unresolved sheet. If the last filled
-            ' cell is D5, the result is E5.
-            If lastColCell.IsEmptyRange() Then
-                '为空，说明currentSheet中没有该行最后有效单元格，则返回rowIndex和第1列交叉的单元格
-                Return GetCell(currentSheet, rowIndex, 1, "", "", "")
-            Else
-                '返回lastColCell的下一个单元格（lastColCell的Offset(0,1)）
-                Return Offset(lastColCell, 0, 1)
-            End If
+                ' An empty result also covers rowIndex < 1 and an unresolved sheet. If the last filled
+                ' cell is D5, the result is E5.
+                If lastColCell.IsEmptyRange() Then
+                    '为空，说明currentSheet中没有该行最后有效单元格，则返回rowIndex和第1列交叉的单元格
+                    Return GetCell(currentSheet, rowIndex, 1, "", "", "")
+                Else
+                    '返回lastColCell的下一个单元格（lastColCell的Offset(0,1)）
+                    Return Offset(lastColCell, 0, 1)
+                End If
+            Finally
+                ReleaseComObject(resolvedSheet)
+            End Try
 
         End Function
         ''' <summary>
@@ -235,7 +248,7 @@ Namespace ExcelHelper
                     Dim anchorCell As Object = ResolveAnchorRange(ExtractRange(anchorRange))
                     If anchorCell IsNot Nothing Then
                         currentSheet = GetParentSheet(anchorCell)
-                        ReleaseComObject(anchorCell)
+                        ReleaseResolvedAnchor(anchorCell, anchorRange)
                     End If
                 End If
 
