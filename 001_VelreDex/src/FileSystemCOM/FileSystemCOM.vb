@@ -212,7 +212,7 @@ Namespace FileSystemCOM
                     Case "list"
                         Dim itemKind As String = NormalizeItemKind(subParams, "files")
                         Dim recursive As Boolean = IsRecursive(subParams)
-                        Dim nameMode As Boolean = hasSub("name") OrElse hasSub("basename")
+                        Dim nameMode As Boolean = hasSub("name") AndAlso Not hasSub("basename")
 
                         Dim pattern As String = "*.*"
                         ' args is used as the pattern only if it contains * or ?. A plain name in
@@ -232,14 +232,14 @@ Namespace FileSystemCOM
                         Dim result As ListCOM.ListCOM = ListItemsCore( _
                             path, pattern, itemKind, recursive, nameMode)
 
-                        ' basename implies nameMode above, so the entries are already bare names.
-                        ' Entries that exist as folders are kept as listed, and file names lose
+                        ' With basename the entries are listed as full paths, so folders can be
+                        ' recognised. Folders are reduced to their bare name, and file names lose
                         ' their extension, e.g. "Report.xlsx" becomes "Report".
                         If hasSub("basename") Then
                             Dim baseResult As New ListCOM.ListCOM()
                             For Each itemPath As String In result
                                 If IO.Directory.Exists(itemPath) Then
-                                    baseResult.Add(itemPath)
+                                    baseResult.Add(IO.Path.GetFileName(itemPath))
                                 Else
                                     baseResult.Add(IO.Path.GetFileNameWithoutExtension(itemPath))
                                 End If
@@ -251,10 +251,12 @@ Namespace FileSystemCOM
 
                     Case "search"
                         Dim searchKind As String = NormalizeItemKind(subParams, "files")
-                        ' A wildcard args wins. Otherwise the first sub-parameter is the search
-                        ' text, and with none everything is searched.
+                        ' A wildcard args wins. Otherwise the first wildcard sub-parameter, or else
+                        ' the first one other than "top", is the search text, and with none
+                        ' everything is searched.
                         Dim searchPattern As String = If((argsStr = "" OrElse argsStr.IndexOfAny(New Char() {"*"c, "?"c}) < 0),
-                                                         If(subParams.Length > 0, subParams(0), "*.*"), argsStr)
+                                                         If(subParams.FirstOrDefault(Function(p) p.IndexOfAny(New Char() {"*"c, "?"c}) >= 0),
+                                                            If(subParams.FirstOrDefault(Function(p) Not p.Equals("top", StringComparison.OrdinalIgnoreCase)), "*.*")), argsStr)
                         ' Text without wildcards becomes a contains-match: "report" is searched as
                         ' "*report*".
                         If searchPattern.IndexOfAny(New Char() {"*"c, "?"c}) < 0 Then
@@ -342,11 +344,12 @@ Namespace FileSystemCOM
 
                     Case "size"
                         Dim sizeKind As String = NormalizeItemKind(subParams, "files")
-                        ' With "folders" the total is the sum of GetFolderSize over every listed
-                        ' subfolder; files directly in path are not counted.
+                        ' With "folders" the total is the sum of GetFolderSize over every subfolder
+                        ' directly in path (each size already includes its nested folders); files
+                        ' directly in path are not counted.
                         If sizeKind = "folders" Then
                             Dim total As Long = 0
-                            For Each folderPath As String In ListItemsCore(path, Nothing, "folders", IsRecursive(subParams), False)
+                            For Each folderPath As String In ListItemsCore(path, Nothing, "folders", False, False)
                                 total += GetFolderSize(folderPath)
                             Next
                             Return total
@@ -1250,9 +1253,20 @@ Namespace FileSystemCOM
             If Not String.IsNullOrEmpty(destDir) AndAlso Not Directory.Exists(destDir) Then
                 Directory.CreateDirectory(destDir)
             End If
-            ' Any existing destination file is deleted first, so a move always replaces it. The
-            ' delete and the move are two separate steps.
-            If File.Exists(destination) Then File.Delete(destination)
+            ' Any existing destination file is set aside first and restored if the move fails, so
+            ' a move always replaces it.
+            If File.Exists(destination) Then
+                Dim backupPath As String = destination & "." & Guid.NewGuid().ToString("N") & ".bak"
+                File.Move(destination, backupPath)
+                Try
+                    File.Move(source, destination)
+                Catch
+                    File.Move(backupPath, destination)
+                    Throw
+                End Try
+                File.Delete(backupPath)
+                Return
+            End If
             File.Move(source, destination)
         End Sub
 
@@ -1267,9 +1281,15 @@ Namespace FileSystemCOM
             If TypeOf obj Is Array Then
                 Dim arr As Array = CType(obj, Array)
                 ' Starts at the array's own lower bound because COM arrays need not start at 0.
-                For i As Integer = arr.GetLowerBound(0) To arr.GetUpperBound(0)
-                    result.Add(Convert.ToString(arr.GetValue(i)))
-                Next
+                If arr.Rank = 1 Then
+                    For i As Integer = arr.GetLowerBound(0) To arr.GetUpperBound(0)
+                        result.Add(Convert.ToString(arr.GetValue(i)))
+                    Next
+                Else
+                    For Each item As Object In arr
+                        result.Add(Convert.ToString(item))
+                    Next
+                End If
             ElseIf TypeOf obj Is IEnumerable AndAlso Not (TypeOf obj Is String) Then
                 For Each item As Object In CType(obj, IEnumerable)
                     result.Add(Convert.ToString(item))
@@ -1322,7 +1342,7 @@ Namespace FileSystemCOM
                 ' UseShellExecute is needed so a document path starts its associated program
                 ' rather than being run as an executable.
                 psi.UseShellExecute = True
-                psi.WindowStyle = CType(windowStyle, ProcessWindowStyle)
+                psi.WindowStyle = GetWindowStyle(windowStyle)
 
                 Dim proc As Process = Process.Start(psi)
                 ' Process.Start returns Nothing when no new process is started, for instance when
@@ -1404,6 +1424,8 @@ Namespace FileSystemCOM
                                          fuzzyMatch As Boolean) As String
 
             Try
+                ' A file that exists under the exact name is taken before any fuzzy match.
+                If IO.File.Exists(filePath) Then Return filePath
                 Dim hasWildcard As Boolean =
                     fuzzyMatch OrElse
                     filePath.Contains("*") OrElse
@@ -2083,7 +2105,7 @@ Namespace FileSystemCOM
 
                 Else
                     Dim arr As Array = TryCast(value, Array)
-                    If arr IsNot Nothing AndAlso arr.Rank = 1 Then
+                    If arr IsNot Nothing Then
                         replacements = New List(Of String)()
                         For Each item As Object In arr
                             replacements.Add(If(item Is Nothing, String.Empty, item.ToString()))
@@ -2105,14 +2127,27 @@ Namespace FileSystemCOM
 
                         If cnt >= 0 Then
                             replacements = New List(Of String)()
+                            Dim baseIndex As Integer = 0
+                            If cnt > 0 Then
+                                Try
+                                    CallByName(comObj, "Item", CallType.Get, 0)
+                                Catch
+                                    Try
+                                        Dim probe As Object = comObj(0)
+                                    Catch
+                                        baseIndex = 1
+                                    End Try
+                                End Try
+                            End If
                             For i As Integer = 0 To cnt - 1
                                 Dim item As Object = Nothing
                                 Try
-                                    ' Item is called with indexes from 0 to cnt - 1.
-                                    item = CallByName(comObj, "Item", CallType.Get, i)
+                                    ' Item is called from index 0, or from 1 when index 0 cannot
+                                    ' be read.
+                                    item = CallByName(comObj, "Item", CallType.Get, i + baseIndex)
                                 Catch
                                     Try
-                                        item = comObj(i)
+                                        item = comObj(i + baseIndex)
                                     Catch
                                         item = Nothing
                                     End Try
