@@ -53,10 +53,10 @@ Namespace FormControlCache
                         SetHeadText(ctrl, "·" & pageCaption)
                         If useBold AndAlso ctrlTypeName = "Label" Then ctrl.Font.Bold = True
                     Else
-                        SetHeadText(ctrl, StripDot(headText))
+                        If StripDot(headText) <> headText Then SetHeadText(ctrl, StripDot(headText))
                         If useBold AndAlso ctrlTypeName = "Label" Then ctrl.Font.Bold = False
                     End If
-                    ' Counts every header rewritten, both marked and unmarked. A control whose
+                    ' Counts every header handled, both marked and unmarked. A control whose
                     ' property access throws is not counted.
                     n += 1
                 Catch
@@ -235,9 +235,9 @@ Namespace FormControlCache
                 Return 36
             End If
 
-            ' Each character past the third adds 8. For example, five characters with a dot give
-            ' 42 + 16 = 58, and four characters without a dot give 44 + 8 = 52.
-            Dim extra As Integer = (sk.Length - 3) * 8
+            ' Each character past the fourth adds 8. For example, five characters with a dot give
+            ' 42 + 8 = 50, and four characters without a dot give 44.
+            Dim extra As Integer = (sk.Length - 4) * 8
             Return If(hasDot, 42 + extra, 44 + extra)
         End Function
 
