@@ -308,8 +308,8 @@ Namespace FormControlCache
             Dim containerIdSet As HashSet(Of Integer) = Nothing
             ' Collects the CtrlId of every control whose ParentName matches containerName, using
             ' the same matchMode as the other conditions. The main loop then keeps a control only
-            ' if its CtrlId is in this set, so any entry sharing a CtrlId with a matching control
-            ' also passes.
+            ' if its CtrlId is in this set, so any entry sharing a non-zero CtrlId with a matching
+            ' control also passes. An entry with CtrlId 0 must match the container by itself.
             If Not String.IsNullOrEmpty(containerName) Then
                 containerIdSet = New HashSet(Of Integer)()
                 For Each cci As ControlInfo In _flatList
@@ -327,7 +327,7 @@ Namespace FormControlCache
             ' Every non-empty condition must match, so the conditions combine as AND. The first
             ' control in list order that passes all of them is returned.
             For Each info As ControlInfo In _flatList
-                If containerIdSet IsNot Nothing AndAlso Not containerIdSet.Contains(info.CtrlId) Then
+                If containerIdSet IsNot Nothing AndAlso Not If(info.CtrlId = 0, MatchMultiPattern(info.ParentName, containerName, matchMode), containerIdSet.Contains(info.CtrlId)) Then
                     Continue For
                 End If
                 If Not String.IsNullOrEmpty(typeName) AndAlso Not MatchMultiPattern(info.TypeName, typeName, matchMode) Then
