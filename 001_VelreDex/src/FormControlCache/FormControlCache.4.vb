@@ -184,18 +184,21 @@ Partial Public Class FormControlCache
                     Dim value = GetControlValue(ctrl, ctrlTypeName)
 
                     ' 过滤
+                    Dim matched As Boolean = True
                     If hasFilter Then
-                        If Not String.IsNullOrEmpty(typeName) AndAlso Not MatchMultiPattern(ctrlTypeName, typeName, matchMode) Then Continue For
-                        If Not String.IsNullOrEmpty(captionPattern) AndAlso Not MatchMultiPattern(caption, captionPattern, matchMode) Then Continue For
-                        If Not String.IsNullOrEmpty(valuePattern) AndAlso Not MatchMultiPattern(value, valuePattern, matchMode) Then Continue For
-                        If Not String.IsNullOrEmpty(tagPattern) AndAlso Not MatchMultiPattern(tag, tagPattern, matchMode) Then Continue For
-                        If Not String.IsNullOrEmpty(namePattern) AndAlso Not MatchMultiPattern(ctrlName, namePattern, matchMode) Then Continue For
+                        If Not String.IsNullOrEmpty(typeName) AndAlso Not MatchMultiPattern(ctrlTypeName, typeName, matchMode) Then matched = False
+                        If Not String.IsNullOrEmpty(captionPattern) AndAlso Not MatchMultiPattern(caption, captionPattern, matchMode) Then matched = False
+                        If Not String.IsNullOrEmpty(valuePattern) AndAlso Not MatchMultiPattern(value, valuePattern, matchMode) Then matched = False
+                        If Not String.IsNullOrEmpty(tagPattern) AndAlso Not MatchMultiPattern(tag, tagPattern, matchMode) Then matched = False
+                        If Not String.IsNullOrEmpty(namePattern) AndAlso Not MatchMultiPattern(ctrlName, namePattern, matchMode) Then matched = False
                     End If
 
-                    result.Add(ctrl)
-                    ' With returnFirst the method returns as soon as one control passes, and
-                    ' anything still on the stack is dropped.
-                    If returnFirst Then Return result
+                    If matched Then
+                        result.Add(ctrl)
+                        ' With returnFirst the method returns as soon as one control passes, and
+                        ' anything still on the stack is dropped.
+                        If returnFirst Then Return result
+                    End If
 
                     If recursive Then
                         ' Only Frame, Page, MultiPage and TabStrip are descended into. Other
