@@ -72,6 +72,7 @@ Partial Public Class FormControlCache
         If formTypeName = "MultiPage" Then
             Dim pages = actualForm.Pages
             If pages IsNot Nothing Then
+                pendingScan.Push(pages)
                 For Each pg In pages
                     If pg IsNot Nothing Then
                         Dim pgCtrls = pg.Controls
@@ -152,6 +153,7 @@ Partial Public Class FormControlCache
                 ElseIf ctrlTypeName = "MultiPage" Then
                     Dim pages = ctrl.Pages
                     If pages IsNot Nothing Then
+                        pendingScan.Push(pages)
                         For Each pg In pages
                             If pg IsNot Nothing Then
                                 Dim pgCtrls = pg.Controls
