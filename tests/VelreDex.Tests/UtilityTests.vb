@@ -588,4 +588,16 @@ Public Class UtilityTests
         End Using
     End Sub
 
+    <SkippableFact>
+    Public Sub FormsCache_ToggleWithoutTagOrMarkerKeepsTheText()
+        Skip.If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")), "WinForms controls need a display: run under xvfb-run")
+        RunSta(Sub()
+                   Dim cache As New FormControlCache.FormControlCache()
+                   Assert.False(cache.GetToggleState(New System.Windows.Forms.Label() With {.Text = "同意"}))
+                   Dim lbl As New System.Windows.Forms.Label() With {.Text = "同意", .Tag = "复选"}
+                   Assert.True(cache.ToggleControl(lbl, True))
+                   Assert.Equal("√同意", lbl.Text)
+               End Sub)
+    End Sub
+
 End Class

@@ -114,6 +114,7 @@ Partial Public Class FormControlCache
         ' 3. 按 Tag 中的关键字判断
         Dim tagLower As String = ""
         Try : tagLower = ctrl.Tag : Catch : End Try
+        If tagLower Is Nothing Then tagLower = ""
         ' Tag keywords are matched case-insensitively in Chinese or English. "check" is tested
         ' before "option", so a tag containing both counts as a checkbox.
         If tagLower.IndexOf("复选", StringComparison.OrdinalIgnoreCase) >= 0 _
@@ -192,9 +193,9 @@ Partial Public Class FormControlCache
             Case Else : Return
         End Select
         Dim txt As String = GetToggleText(ctrl)
-        ' The first character is replaced whatever it is. For example, "□ Agree" becomes "√
+        ' A leading marker is replaced, otherwise the marker is put in front. For example, "□ Agree" becomes "√
         ' Agree", and empty text becomes the bare marker.
-        Dim newTxt As String = If(txt.Length > 0, newChar & txt.Substring(1), newChar.ToString())
+        Dim newTxt As String = If(txt.Length > 0 AndAlso "√□●○".IndexOf(txt(0)) >= 0, newChar & txt.Substring(1), newChar & txt)
         ' 尝试 Caption → Value → Text
         Try
             ctrl.Caption = newTxt
