@@ -600,4 +600,17 @@ Public Class UtilityTests
                End Sub)
     End Sub
 
+    <SkippableFact>
+    Public Sub CustomsFilter_ListViewFillsOnlyTheSpaceBetweenThePanels()
+        Skip.If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")), "WinForms controls need a display: run under xvfb-run")
+        RunSta(Sub()
+                   Using f As New Global.VelreDex.Forms.Customs.CustomsFilterForm()
+                       f.ShowModeless()
+                       Dim lv = f.Controls.OfType(Of System.Windows.Forms.ListView)().Single()
+                       Assert.Equal(New System.Drawing.Point(320, 72), lv.Location)
+                       f.CloseForm()
+                   End Using
+               End Sub)
+    End Sub
+
 End Class

@@ -188,6 +188,7 @@ Partial Class CustomsFilterForm
         AddHandler _lv.RetrieveVirtualItem, AddressOf HandleRetrieveVirtualItem
         AddHandler _lv.ColumnWidthChanged, AddressOf HandleColumnWidthChanged
         Me.Controls.Add(_lv)
+        _lv.BringToFront()
         SetListViewRowHeight(28)
 
         AddHandler Me.Load, Sub(s, e)
