@@ -51,7 +51,7 @@ Partial Public Class JsonCOM
             ElseIf targetIndices.Count = 1 AndAlso targetIndices(0) = -1 AndAlso sourceIndices.Count >= 1 Then
                 For i As Integer = 0 To sourceIndices.Count - 1
                     copyTasks.Add(sourceIndices(i))
-                    targetTasks.Add(arr.Count + i)
+                    targetTasks.Add(arr.Count)
                 Next
                 ' 情况3：多个源 → 多个目标（一对一对应，数量必须一致）
             ElseIf sourceIndices.Count = targetIndices.Count Then
@@ -71,18 +71,19 @@ Partial Public Class JsonCOM
             Next
 
             ' 排序：目标索引从大到小，避免插入时索引偏移影响后续操作
-            Dim sortedPairs = copyTasks.Zip(targetTasks, Function(s, t) New With {.Source = s, .Target = t}).OrderByDescending(Function(x) x.Target).ToList()
+            ' Targets past the end are clamped to the count before any insert. OrderBy on the
+            ' negated target is stable, so these appends keep source order.
+            Dim endIndex As Integer = arr.Count
+            Dim sortedPairs = copyTasks.Zip(targetTasks, Function(s, t) New With {.Source = s, .Target = Math.Min(t, endIndex), .Item = arr(s).DeepClone()}).OrderBy(Function(x) -x.Target).ToList()
 
             ' 执行复制
             For Each pair In sortedPairs
-                Dim itemToCopy As JToken = arr(pair.Source).DeepClone()
-                ' Targets past the end are clamped and appended. The multi-source case relies on
-                ' this, since its targets start at the count and go upward.
-                Dim insertAt As Integer = Math.Min(pair.Target, arr.Count)
-                If insertAt >= arr.Count Then
+                Dim itemToCopy As JToken = pair.Item
+                ' A target at the old end is appended after the copies appended before it.
+                If pair.Target >= endIndex Then
                     arr.Add(itemToCopy)
                 Else
-                    arr.Insert(insertAt, itemToCopy)
+                    arr.Insert(pair.Target, itemToCopy)
                 End If
             Next
 
@@ -491,8 +492,8 @@ Partial Public Class JsonCOM
             End If
 
             ' 边界检查和调整
-            effectiveStart = Math.Max(0, Math.Min(effectiveStart, count - 1))
-            effectiveEnd = Math.Max(0, Math.Min(effectiveEnd, count))
+            effectiveStart = Math.Max(0, Math.Min(effectiveStart, If(step_ < 0, count - 1, count)))
+            effectiveEnd = Math.Max(If(step_ < 0, -1, 0), Math.Min(effectiveEnd, count))
 
             Dim result As JArray = New JArray()
 
