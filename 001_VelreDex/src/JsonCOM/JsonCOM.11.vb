@@ -321,7 +321,7 @@ Partial Public Class JsonCOM
             End If
         Next
         Dim newObj As New JObject()
-        For Each orderName As String In orderList
+        For Each orderName As String In orderList.Distinct()
             If matchedProps.ContainsKey(orderName) Then newObj.Add(matchedProps(orderName))
         Next
         ' Values 0 and 3, and any value without a case here, return only the listed properties, so
@@ -334,7 +334,7 @@ Partial Public Class JsonCOM
                 For Each prop As JProperty In unmatchedProps
                     bottomObj.Add(prop)
                 Next
-                For Each orderName As String In orderList
+                For Each orderName As String In orderList.Distinct()
                     If matchedProps.ContainsKey(orderName) Then bottomObj.Add(matchedProps(orderName))
                 Next
                 Return bottomObj
@@ -426,7 +426,7 @@ Partial Public Class JsonCOM
         Dim newObj As New JObject()
         ' Groups are written in prefixList order, each sorted by name. An empty group adds
         ' nothing.
-        For Each prefix As String In prefixList
+        For Each prefix As String In prefixList.Distinct()
             Dim props As List(Of JProperty) = groups(prefix)
             Dim stringComparer As IComparer(Of String) = CreateStringComparer(stringComparison)
             If ascending Then
