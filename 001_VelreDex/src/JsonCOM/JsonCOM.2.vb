@@ -163,10 +163,10 @@ Namespace JsonCOM
                                             Dim item = enumerator.InvokeMember("Current", BindingFlags.GetProperty, Nothing, enumType, Nothing)
                                             If item IsNot Nothing Then result.Add(ConvertVBAObject(item))
                                         Loop
+                                        ' The enumerated list is returned at once. If enumeration
+                                        ' gives nothing, the loop moves on to the next index.
+                                        If result.Count > 0 Then Return result
                                     End If
-                                    ' The enumerated list is returned at once. If enumeration
-                                    ' gives nothing, the loop moves on to the next index.
-                                    If result.Count > 0 Then Return result
                                 Catch exC1 As Exception
                                     ' Nothing is added only when the enumerator fallback itself
                                     ' throws. The slot for index i still exists, so later items
