@@ -191,4 +191,18 @@ Public Class NucleusTests
         Assert.Equal("[""a"",""b"",""c"",""a"",""b"",""c""]", j.CopyArrayItems("[""a"",""b"",""c""]", "$", "0,1,2", -1))
     End Sub
 
+    <Fact>
+    Public Sub JsonCOM_ExtractAndRemoveNestedField()
+        Dim r = New JC.JsonCOM().CMExtractAndRemoveFields("[{""user"":""u"",""data"":{""user"":""a"",""pw"":1}}]", "data.user")
+        Assert.Equal("[{""user"":""u"",""data"":{""pw"":1}}]", r("ModifiedJson"))
+    End Sub
+
+    <Fact>
+    Public Sub JsonCOM_ReadsSingleValueLargeIntegerAndQuotedText()
+        Dim j As New JC.JsonCOM()
+        Assert.Equal(5.0, CDbl(j.GetJsonValuePure("{""a"":5}", "a")(0)))
+        Assert.Equal(3000000000.0, CDbl(j.GetJsonValueAny("{""n"":3000000000}", "n")))
+        Assert.Equal("{""s"":""5\""""}", j.FlattenObjectString("{""s"":""{\""a\"":\""5\\\""\""}""}", "s"))
+    End Sub
+
 End Class

@@ -56,7 +56,7 @@ Partial Public Class JsonCOM
         If TypeOf baseObj Is Scripting.Dictionary Then
             Dim dict As Scripting.Dictionary = DirectCast(baseObj, Scripting.Dictionary)
             For j As Integer = 1 To n
-                arr.SetValue(dict.Item(f(j - 1)), 1, j)
+                If dict.Exists(f(j - 1)) Then arr.SetValue(dict.Item(f(j - 1)), 1, j)
             Next
         ElseIf TypeOf baseObj Is Collection Then
             Dim col As Collection = DirectCast(baseObj, Collection)
@@ -65,7 +65,7 @@ Partial Public Class JsonCOM
                 If TypeOf col(i) Is Scripting.Dictionary Then
                     Dim d2 As Scripting.Dictionary = DirectCast(col(i), Scripting.Dictionary)
                     For j As Integer = 1 To n
-                        arr.SetValue(d2.Item(f(j - 1)), i, j)
+                        If d2.Exists(f(j - 1)) Then arr.SetValue(d2.Item(f(j - 1)), i, j)
                     Next
                 End If
             Next
@@ -206,7 +206,7 @@ Partial Public Class JsonCOM
                     For Each col In headers
                         ' Nested values are converted without table mode, so inner arrays become
                         ' Collections.
-                        arr2D(r, c) = ConvertJTokenToVba(row(col))
+                        arr2D(r, c) = If(row(col) Is Nothing, Nothing, ConvertJTokenToVba(row(col)))
                         c += 1
                     Next
                     r += 1
@@ -360,7 +360,10 @@ Partial Public Class JsonCOM
                 If distinct AndAlso TypeOf result Is ListCOM.ListCOM Then
                     Return DistinctListCOM(DirectCast(result, ListCOM.ListCOM))
                 End If
-                Return DirectCast(result, ListCOM.ListCOM)
+                If result Is Nothing OrElse TypeOf result Is ListCOM.ListCOM Then Return DirectCast(result, ListCOM.ListCOM)
+                Dim singleList As New ListCOM.ListCOM()
+                singleList.Add(result)
+                Return singleList
             End If
 
             ' 如果有多个结果，组合成 ListCOM
@@ -500,6 +503,12 @@ Partial Public Class JsonCOM
     End Function
 
 
+    Private Function ConvertIntegerToken(token As JToken) As Object
+        Dim dv As Double = token.ToObject(Of Double)()
+        If dv >= Integer.MinValue AndAlso dv <= Integer.MaxValue Then Return token.ToObject(Of Integer)()
+        Return dv
+    End Function
+
     Public Function GetJsonValueAny(json As String, path As String) As Object Implements IJsonCOM.GetJsonValueAny
         Try
             Dim finalPath As String = path
@@ -511,7 +520,7 @@ Partial Public Class JsonCOM
             Dim jToken As JToken = JToken.Parse(json)
 
             ' SelectToken throws when the path matches more than one token. The catch turns that
-            ' into Nothing, as it does for integers outside the Int32 range in ToObject below.
+            ' into Nothing.
             Dim vResult As JToken = jToken.SelectToken(finalPath)
 
             If vResult Is Nothing Then Return Nothing
@@ -521,7 +530,7 @@ Partial Public Class JsonCOM
                 Case JTokenType.String
                     Return vResult.ToString()
                 Case JTokenType.Integer
-                    Return vResult.ToObject(Of Integer)()
+                    Return ConvertIntegerToken(vResult)
                 Case JTokenType.Float
                     Return vResult.ToObject(Of Double)()
                 Case JTokenType.Boolean
@@ -613,7 +622,12 @@ Partial Public Class JsonCOM
                     finalPath = "$." & trimmedPath
                 End If
 
-                Dim vResult As JToken = jToken.SelectToken(finalPath)
+                Dim vResult As JToken = Nothing
+                Try
+                    vResult = jToken.SelectToken(finalPath)
+                Catch
+                    vResult = Nothing
+                End Try
 
                 If vResult Is Nothing Then
                     vList.Add(Nothing, Nothing, Nothing, Nothing)
@@ -623,7 +637,7 @@ Partial Public Class JsonCOM
                         Case JTokenType.String
                             vList.Add(vResult.ToString())
                         Case JTokenType.Integer
-                            vList.Add(vResult.ToObject(Of Integer)())
+                            vList.Add(ConvertIntegerToken(vResult))
                         Case JTokenType.Float
                             vList.Add(vResult.ToObject(Of Double)())
                         Case JTokenType.Boolean
@@ -638,9 +652,8 @@ Partial Public Class JsonCOM
 
             Return vList
         Catch ex As Exception
-            ' An exception from any path, such as SelectToken matching several tokens or an
-            ' integer outside the Int32 range, ends the loop. Only the items added so far are
-            ' returned, so later paths lose their slots.
+            ' An exception, such as a parse failure, ends processing. Only the items added so far
+            ' are returned.
             Return vList
         End Try
     End Function

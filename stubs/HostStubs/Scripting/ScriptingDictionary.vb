@@ -33,6 +33,10 @@ Namespace Scripting
             End Set
         End Property
 
+        Public Function Exists(key As Object) As Boolean
+            Return _items.ContainsKey(key)
+        End Function
+
         Public Function Keys() As Object
             Return _keys.ToArray()
         End Function
