@@ -29,7 +29,7 @@ Partial Public Class JsonCOM
     ''' - profile：{"level": 5, "vip": true}
     ''' </remarks>
     Public Function Set_(json As String, path As String, value As String, Optional createIfMissing As Boolean = True, Optional forceString As Boolean = True, Optional modifyMode As Integer = 0) As String Implements IJsonCOM.Set_
-        Return SetJsonValue(json, path, value, createIfMissing, forceString, modifyMode:=0)
+        Return SetJsonValue(json, path, value, createIfMissing, forceString, modifyMode:=modifyMode)
     End Function
     Public Function GetJsonValueTyped(json As String, path As String, typeName As String) As Object Implements IJsonCOM.GetJsonValueTyped
         Dim strValue As String = GetJsonValue(json, path) ' 原有方法
@@ -366,6 +366,9 @@ Partial Public Class JsonCOM
             ' valueArray has at least one entry here, because the empty case threw above.
             If modifyMode = 3 Then isIncrementMode = Double.TryParse(If(valueArray.Count > 0, valueArray(0), ""), counter)
 
+            ' 记录最后一个节点所在的数组，用于添加超出的值
+            Dim lastParentArray As JArray = TryCast(nodes(nodes.Count - 1).Parent, JArray)
+
             ' 按顺序设置值
             For i As Integer = 0 To Math.Min(nodes.Count, valueArray.Count) - 1
                 Dim node As JToken = nodes(i)
@@ -387,6 +390,18 @@ Partial Public Class JsonCOM
 
                 node.Replace(newToken)
             Next
+
+            ' 超出节点数量的值按顺序添加为新节点
+            If valueArray.Count > nodes.Count AndAlso lastParentArray IsNot Nothing Then
+                For i As Integer = nodes.Count To valueArray.Count - 1
+                    If isIncrementMode Then
+                        lastParentArray.Add(ParseValueToJToken(counter.ToString(), False))
+                        counter += 1
+                    Else
+                        lastParentArray.Add(ParseValueToJToken(valueArray(i), False))
+                    End If
+                Next
+            End If
 
             Return jsonObject.ToString(Formatting.None)
         Catch ex As Exception
@@ -614,7 +629,7 @@ Partial Public Class JsonCOM
                 jsonPath = "$." & jsonPath
             End If
 
-            nodes = jsonObject.SelectTokens(jsonPath)
+            nodes = jsonObject.SelectTokens(jsonPath).ToList()
 
             For Each node As JToken In nodes
                 ClearTokenValues(node)
@@ -631,7 +646,7 @@ Partial Public Class JsonCOM
             ' 清空对象的所有属性值
             For Each prop As JProperty In CType(token, JObject).Properties().ToList()
                 ' Nested objects and arrays are recursed into, so the structure is kept and only
-                ' leaf values in objects become "".
+                ' leaf values become "".
                 If prop.Value.Type = JTokenType.Object OrElse prop.Value.Type = JTokenType.Array Then
                     ClearTokenValues(prop.Value)
                 Else
@@ -643,6 +658,8 @@ Partial Public Class JsonCOM
             For Each item As JToken In CType(token, JArray).ToList()
                 ClearTokenValues(item)
             Next
+        ElseIf TypeOf token Is JValue AndAlso token.Parent IsNot Nothing Then
+            token.Replace(New JValue(""))
         End If
     End Sub
 
