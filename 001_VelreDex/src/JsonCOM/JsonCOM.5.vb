@@ -217,7 +217,7 @@ Partial Public Class JsonCOM
     ''' 1. 数组处理：自动识别根元素是数组还是单对象
     ''' 2. 对象数组模式（0）：返回 JSON 字符串，ModifiedJson 保持数组结构
     ''' 3. 逗号/上级数组模式（1/2）：每个元素返回单个值，ModifiedJson 保持数组结构
-    ''' 4. 删除逻辑：按字段名从对象第一层删除，倒序处理（从最后一个元素开始）
+    ''' 4. 删除逻辑：按字段路径删除，倒序处理（从最后一个元素开始）
     ''' </remarks>
     Public Function CMExtractAndRemoveFields(json As String, fields As String, Optional extractMode As Integer = 0, Optional valueSeparator As String = ",") As DictionaryCOM.IDictionaryCOM Implements IJsonCOM.CMExtractAndRemoveFields
         Dim result As New DictionaryCOM.DictionaryCOM()
@@ -331,28 +331,20 @@ Partial Public Class JsonCOM
 
                     ' 在该数组元素内删除字段
                     For Each path In group
-                        ' Only the text after the last dot is used as the property name, and it is
-                        ' removed from the element's top level. For example, "$[1].data.user"
-                        ' removes a top-level "user" from element 1 and leaves the nested
-                        ' data.user in place.
-                        Dim fieldName As String = path.Substring(path.LastIndexOf(".") + 1)
+                        ' The full path is resolved from the root, so "$[1].data.user" removes
+                        ' the nested data.user from element 1.
                         ' Removing properties leaves the array length unchanged, so the index
                         ' still addresses the same element.
-                        Dim targetToken As JToken = jsonToken.SelectToken($"$[{arrayIndex}]")
-                        If targetToken IsNot Nothing AndAlso targetToken.Type = JTokenType.Object Then
-                            Dim targetObj As JObject = DirectCast(targetToken, JObject)
-                            targetObj.Remove(fieldName)
-                        End If
+                        RemoveTokenByPath(jsonToken, path)
                     Next
                 Next
             ElseIf Not isArray AndAlso fieldPaths.Length > 0 Then
                 ' 单对象模式：直接删除
                 Dim jsonObj As JObject = DirectCast(jsonToken, JObject)
                 For Each fieldPath In fieldPaths
-                    ' The whole path string is used as the property name. "user" removes that key,
-                    ' while "data.user" only removes a top-level key literally named "data.user".
-                    ' An absent key is ignored.
-                    jsonObj.Remove(fieldPath)
+                    ' The path is resolved inside the object, so "data.user" removes the nested
+                    ' user field. An absent path is ignored.
+                    RemoveTokenByPath(jsonObj, fieldPath)
                 Next
             End If
 
@@ -528,10 +520,9 @@ Partial Public Class JsonCOM
                             Dim targetObj As JObject = TryCast(originalArray(index), JObject)
                             If targetObj IsNot Nothing Then
                                 For Each path In pathsToRemove(index)
-                                    ' The full path string is removed as a top-level key. A dotted
-                                    ' path removes nothing unless a key with that literal name
-                                    ' exists.
-                                    targetObj.Remove(path)
+                                    ' The path is resolved inside the element, so a dotted path
+                                    ' removes the nested field.
+                                    RemoveTokenByPath(targetObj, path)
                                 Next
                             End If
                         End If
@@ -543,7 +534,7 @@ Partial Public Class JsonCOM
                     ' the result matches removing only the recorded paths. This branch runs only
                     ' when at least one field was found.
                     For Each fieldPath In fieldPaths
-                        jsonObj.Remove(fieldPath)
+                        RemoveTokenByPath(jsonObj, fieldPath)
                     Next
                 End If
             End If
@@ -687,7 +678,7 @@ Partial Public Class JsonCOM
                             Dim targetObj As JObject = TryCast(originalArray(index), JObject)
                             If targetObj IsNot Nothing Then
                                 For Each path In pathsToRemove(index)
-                                    targetObj.Remove(path)
+                                    RemoveTokenByPath(targetObj, path)
                                 Next
                             End If
                         End If
@@ -695,7 +686,7 @@ Partial Public Class JsonCOM
                 Else
                     Dim jsonObj As JObject = DirectCast(jsonToken, JObject)
                     For Each fieldPath In fieldPaths
-                        jsonObj.Remove(fieldPath)
+                        RemoveTokenByPath(jsonObj, fieldPath)
                     Next
                 End If
             End If
@@ -707,6 +698,13 @@ Partial Public Class JsonCOM
             Throw New ArgumentException($"对象注入失败: {ex.Message}")
         End Try
     End Function
+
+    Private Sub RemoveTokenByPath(root As JToken, path As String)
+        Dim token As JToken = root.SelectToken(path)
+        If token IsNot Nothing AndAlso TypeOf token.Parent Is JProperty Then
+            token.Parent.Remove()
+        End If
+    End Sub
 
     ''' <summary>解析字段列表字符串为数组</summary>
     ''' <param name="fields">字段列表字符串</param>
