@@ -2153,9 +2153,11 @@ Namespace DictionaryCOM
             ElseIf TypeOf val Is Short Then
                 result = DirectCast(val, Short) : Return True
             End If
-            ' Other types are judged by their text, using Double.TryParse under the current
-            ' culture. A Boolean's text "True" does not parse, so Booleans never count as numbers.
-            Return Double.TryParse(val.ToString(), result)
+            ' Other types are judged by their text, using Double.TryParse under the invariant
+            ' culture, then the current one. A Boolean's text "True" does not parse, so Booleans
+            ' never count as numbers.
+            Return Double.TryParse(val.ToString(), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, result) _
+                OrElse Double.TryParse(val.ToString(), result)
         End Function
 
         ''' <summary>

@@ -116,7 +116,7 @@ Namespace JsonCOM
                                             ' the text null, so ignoreEmpty does not drop it.
                                             Dim value As String = [property].Value.ToString(Newtonsoft.Json.Formatting.None)
                                             If [property].Value.Type = JTokenType.String Then
-                                                value = value.Trim(""""c)
+                                                value = [property].Value.ToString()
                                             End If
 
                                             If ignoreEmpty AndAlso String.IsNullOrWhiteSpace(value) Then Continue For
@@ -156,7 +156,7 @@ Namespace JsonCOM
 
                                     Dim value As String = pair.Value.ToString(Newtonsoft.Json.Formatting.None)
                                     If pair.Value.Type = JTokenType.String Then
-                                        value = value.Trim(""""c)
+                                        value = pair.Value.ToString()
                                     End If
 
                                     If ignoreEmpty AndAlso String.IsNullOrWhiteSpace(value) Then Continue For
@@ -652,9 +652,10 @@ Namespace JsonCOM
                     result = token.ToObject(Of Double)()
                     Return True
                 Case JTokenType.String
-                    ' No culture is passed, so the parse follows the current thread culture.
-                    ' Whether "1,5" or "1.5" is accepted depends on the caller's locale.
-                    Return Double.TryParse(token.ToString(), result)
+                    ' The invariant culture is tried first, so "1.5" is read the same in every
+                    ' locale; the current thread culture is the fallback.
+                    Return Double.TryParse(token.ToString(), NumberStyles.Float, CultureInfo.InvariantCulture, result) _
+                        OrElse Double.TryParse(token.ToString(), result)
                 Case JTokenType.Boolean
                     result = If(token.ToObject(Of Boolean)(), 1.0, 0.0)
                     Return True
@@ -725,9 +726,10 @@ Namespace JsonCOM
                         End If
 
                         Dim qty As Double
-                        ' The parse uses the current thread culture, and quantities that fail to
-                        ' parse move on to the next field pair.
-                        If Not Double.TryParse(qtyStr, qty) Then
+                        ' The parse tries the invariant culture, then the current thread culture,
+                        ' and quantities that fail to parse move on to the next field pair.
+                        If Not Double.TryParse(qtyStr, NumberStyles.Float, CultureInfo.InvariantCulture, qty) _
+                            AndAlso Not Double.TryParse(qtyStr, qty) Then
                             Continue For
                         End If
 
