@@ -227,7 +227,7 @@ Partial Public Class JsonCOM
 
                         ' Each element is either replaced outright or has the remaining path
                         ' applied to it.
-                        For Each elem As JToken In rootArray
+                        For Each elem As JToken In rootArray.ToList()
                             If String.IsNullOrEmpty(remainingPath) Then
                                 ' 如果没有剩余路径，直接设置元素值
                                 elem.Replace(ParseValueToJToken(value, forceString))
@@ -372,7 +372,7 @@ Partial Public Class JsonCOM
                 Dim remainingPath As String = String.Join(".", remainingParts)
 
                 ' If the array was just created it is empty, so nothing is written for this path.
-                For Each elem As JToken In arr
+                For Each elem As JToken In arr.ToList()
                     CreatePathOnToken(elem, remainingPath, value, forceString)
                 Next
                 Return
