@@ -493,13 +493,13 @@ Partial Public Class JsonCOM
                 ' 检查第一个元素
                 Dim firstItem As JToken = arr(0)
 
-                ' Only the first element decides whether the array is treated as records or as
-                ' plain values.
+                ' The first element decides whether the array is treated as records or as plain
+                ' values; in the record branch, non-object elements are written as plain values.
                 If firstItem.Type = JTokenType.Object Then
                     ' 对象数组
                     Dim rows As New List(Of String)(arr.Count)
                     For Each item As JToken In arr
-                        rows.Add(JoinObjectFields(DirectCast(item, JObject), fields, colDelimiter))
+                        rows.Add(If(item.Type = JTokenType.Object, JoinObjectFields(DirectCast(item, JObject), fields, colDelimiter), ConvertJTokenToString(item)))
                     Next
                     Return String.Join(rowDelimiter, rows)
                 Else
