@@ -276,7 +276,8 @@ Namespace JsonCOM
                     ' and "1" therefore collapse into one property holding the later value.
                     Dim keys() As Object = CType(dict.Keys(), Object())
                     For Each key As Object In keys
-                        jObj(CStr(key)) = JToken.FromObject(dict.Item(key))
+                        Dim value As Object = dict.Item(key)
+                        jObj(CStr(key)) = If(value Is Nothing, CType(JValue.CreateNull(), JToken), JToken.FromObject(value))
                     Next
                     Return New JsonObject(jObj)
                 End If
@@ -287,7 +288,7 @@ Namespace JsonCOM
                     Dim jArr As New JArray()
                     ' VBA Collection indexes run from 1 to Count.
                     For i As Integer = 1 To coll.Count
-                        jArr.Add(JToken.FromObject(coll(i)))
+                        jArr.Add(If(coll(i) Is Nothing, CType(JValue.CreateNull(), JToken), JToken.FromObject(coll(i))))
                     Next
                     Return New JsonArray(jArr)
                 End If
@@ -300,7 +301,7 @@ Namespace JsonCOM
                     ' 2D array comes out flat: a(1,1), a(1,2), a(2,1), a(2,2) becomes
                     ' [a11,a12,a21,a22].
                     For Each item As Object In arr
-                        jArr.Add(JToken.FromObject(item))
+                        jArr.Add(If(item Is Nothing, CType(JValue.CreateNull(), JToken), JToken.FromObject(item)))
                     Next
                     Return New JsonArray(jArr)
                 End If
