@@ -261,7 +261,7 @@ Namespace JsonCOM
         Public Function GetValueStringByPath(path As String) As String Implements IJsonObject.GetValueStringByPath
             Dim s = GetValueByPath(path)
             Try
-                Dim tmp = JToken.Parse(s)
+                Dim tmp = JToken.ReadFrom(New JsonTextReader(New System.IO.StringReader(s)) With {.DateParseHandling = DateParseHandling.None})
                 ' Only a result that is a single JSON string is unquoted: "\"Tom\"" gives Tom,
                 ' while 12, true and multi-match arrays stay as JSON text. An empty result fails
                 ' to parse and is returned as "".
