@@ -17,7 +17,7 @@ Namespace JsonCOM
         Private _jvalue As Newtonsoft.Json.Linq.JValue
 
         Public Sub New()
-            _jvalue = New JValue(CStr(Nothing))
+            _jvalue = JValue.CreateNull()
         End Sub
 
         ''' <summary>
