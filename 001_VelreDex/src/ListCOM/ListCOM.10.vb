@@ -305,7 +305,7 @@ Partial Public Class ListCOM
                         Else
                             Return ""
                         End If
-                    Catch ex As Exception
+                    Catch ex As System.Text.RegularExpressions.RegexMatchTimeoutException
                         Return ""
                     End Try
 
