@@ -274,13 +274,18 @@ Namespace ListCOM
                     ElseIf legacyDict IsNot Nothing Then
                         ' 檢查並從 IDictionary 介面獲取值
                         If legacyDict.Contains(targetKey) Then
-                            ' The lookup uses the key's string form, so a cell is filled only when
-                            ' the dictionary finds the entry under that string. Otherwise it stays
-                            ' Nothing.
+                            ' The lookup uses the key's string form first. Otherwise the keys are
+                            ' matched by their string form, and the cell stays Nothing if none match.
                             cellValue = legacyDict(targetKey)
                         Else
                             ' 如果鍵不存在，填充 Nothing
                             cellValue = Nothing
+                            For Each rawKey As Object In legacyDict.Keys
+                                If rawKey IsNot Nothing AndAlso rawKey.ToString() = targetKey Then
+                                    cellValue = legacyDict(rawKey)
+                                    Exit For
+                                End If
+                            Next
                         End If
                     End If
 
