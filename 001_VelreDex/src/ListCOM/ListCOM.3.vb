@@ -501,7 +501,7 @@ Namespace ListCOM
                         If area Is Nothing Then Continue For
                         Dim areaRng As New RangeCOM.RangeCOM(area)
                         If areaRng.IsEmptyRange() Then Continue For
-                        Dim areaList = areaRng.ToListCOM()
+                        Dim areaList = If(colIndex > 0, areaRng.ToListCOMByRows().GetColumn(colIndex), areaRng.ToListCOM())
                         If areaList IsNot Nothing Then
                             For i As Integer = 0 To areaList.Count - 1
                                 allItems.Add(areaList(i))
