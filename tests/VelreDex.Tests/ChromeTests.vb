@@ -231,6 +231,48 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
+    Public Sub FindsAChildOfAnElementAndCssPseudoClassesWithoutJQuery()
+        Dim c = Open()
+        Assert.Equal("old", c.FindElementOnElement(CType(c.FE("#f1"), Cdp.WebElement), "#uname").GetValue())
+        c = Open("plain")
+        Assert.NotNull(c.FE("input:not([type=checkbox])"))
+    End Sub
+
+    <Fact>
+    Public Sub UpdatesAPlainTableRowWithZeroAndFalse()
+        Dim c = Open()
+        c.ExecuteScript("document.body.insertAdjacentHTML('beforeend', '<table id=""nt""><tbody><tr><td>a</td><td>b</td></tr></tbody></table>')", Nothing, 5000, False)
+        Assert.Equal(1, c.UpdateTableRow("[{""q"":0,""ok"":false}]", "#nt"))
+        Assert.Equal("0|false", c.ExecuteScript("[].map.call(document.querySelectorAll('#nt td'), function(d){ return d.textContent }).join('|')", Nothing, 5000, False))
+    End Sub
+
+    <Fact>
+    Public Sub FindsTheElementsOfATopLayerFromInsideAFrame()
+        Dim c = Open()
+        c.ExecuteScript("document.body.insertAdjacentHTML('beforeend', '<div class=""layui-layer"" times=""1""><div class=""layui-layer-content""><input></div></div>')", Nothing, 5000, False)
+        Assert.True(c.SwitchToFrame(False, "iframe[name=inner]", Nothing))
+        Assert.Equal(1, c.FindElementsInLayer("input").Count)
+        Assert.Equal("frame text", c.GetElementText("#fs"))
+    End Sub
+
+    <Fact>
+    Public Sub GivesTheSelectorPathAndTheFormIdOfMatchedElements()
+        Dim c = Open()
+        Dim sel = c.FindSelectorBaseByText("a", "next page")
+        Assert.Equal("next page", c.ExecuteScript("document.querySelector(" & Newtonsoft.Json.JsonConvert.ToString(sel) & ").textContent", Nothing, 5000, False))
+        Assert.Equal("#fq", c.CurrentFormId("form[id='fq']"))
+    End Sub
+
+    <Fact>
+    Public Sub RunsAFunctionEndingInASemicolonOneValueArgumentAndTextResults()
+        Dim c = Open()
+        Assert.Equal("5", c.ExecuteScript("(function(){ return 5; })();", Nothing, 5000, False))
+        Assert.Equal("42", c.ExecuteScript("return arguments[0] + 1", 41, 5000, False))
+        Assert.Equal("CDP Test", c.ExecToObject("document.title"))
+        Assert.Equal("string", c.GetScriptType("document.title;"))
+    End Sub
+
+    <Fact>
     Public Sub RunsScripts()
         Dim c = Open()
         Assert.Equal("3", c.ExecuteScript("1 + 2", Nothing, 5000, False))
@@ -345,6 +387,61 @@ Public Class ChromeTests
         Assert.Equal("page-yes", c.GetElementText("#out"))
         Assert.True(c.DismissAlert())
         Assert.Equal("page-no", c.GetElementText("#out"))
+    End Sub
+
+    <Fact>
+    Public Sub AFailedDownloadKeepsTheFileItWouldReplace()
+        Dim c = Open()
+        Dim pdf = Path.Combine(Path.GetTempPath(), "cdp_keep_" & Guid.NewGuid().ToString("N") & ".pdf")
+        Assert.True(c.DownloadFileByHttp(_fx.BaseUrl & "doc.pdf", pdf, "", True, 10000))
+        Dim good = File.ReadAllBytes(pdf)
+        ' an error page for the same path fails, directly and as a background task, and the earlier file stays
+        Assert.False(c.DownloadFileByHttp(_fx.BaseUrl & "b", pdf, "", True, 10000))
+        Assert.Equal(good, File.ReadAllBytes(pdf))
+        Dim id = c.DownloadFileByHttpAsync(_fx.BaseUrl & "b", pdf, "", True, 10000)
+        For i = 1 To 100
+            If c.GetDownloadStatus(id) = "failed" Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Equal("failed", c.GetDownloadStatus(id))
+        Assert.Equal(good, File.ReadAllBytes(pdf))
+        File.Delete(pdf)
+    End Sub
+
+    <Fact>
+    Public Sub AFieldByItsLabelSkipsEmptyLabelsAndIgnoresCase()
+        Dim c = Open("plain")
+        c.ExecuteScript("document.body.insertAdjacentHTML('beforeend','<form id=""lf""><div class=""itswLable""><label></label></div><div class=""itswInput""><input name=""other""></div>" &
+                        "<div class=""itswLable""><label>Box Count</label></div><div class=""itswInput""><input name=""boxes""></div></form>');1", Nothing, 5000, False)
+        Assert.True(c.swFormField("Box Count", "7", False, "#lf"))
+        Assert.Equal("|7", c.ExecuteScript("document.querySelector('[name=other]').value+'|'+document.querySelector('[name=boxes]').value", Nothing, 5000, False))
+    End Sub
+
+    <Fact>
+    Public Sub TheTransitTemplateOpensInTheUsersExcelWithoutHidingIt()
+        Dim dir = Path.Combine(Path.GetTempPath(), "cdp_tr_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Dim tpl = Path.Combine(dir, "转关模板.xlsx")
+        Dim app As Object = HostStubs.Excel.Application.Running
+        Dim wb As Object = app.Workbooks.Add()
+        wb.Worksheets(1).Name = "转关单表头信息"
+        For Each n In {"提运单信息", "集装箱信息", "商品信息", "集装箱商品关联信息"}
+            wb.Worksheets.Add(Nothing, wb.Worksheets(wb.Worksheets.Count)).Name = n
+        Next
+        wb.SaveAs(tpl)
+        wb.Close(False)
+        Try
+            ' the template is not open: it opens in the running Excel, which stays as the user has it
+            Dim env = CType(New Cdp.CDPWebSocket().SwTransitWriteTemplate(New VelreDex.DictionaryCOM.DictionaryCOM(), Nothing, Nothing, Nothing, Nothing, tpl, ""), VelreDex.DictionaryCOM.DictionaryCOM)
+            Assert.Equal("ok", CStr(env("status")))
+            Assert.True(CBool(app.Visible) AndAlso CBool(app.DisplayAlerts))
+        Finally
+            app.Visible = True : app.DisplayAlerts = True
+            For Each w In app.Workbooks
+                If String.Equals(CStr(w.FullName), tpl) Then w.Close(False) : Exit For
+            Next
+            Directory.Delete(dir, True)
+        End Try
     End Sub
 
     <Fact>
@@ -550,5 +647,25 @@ Public Class ChromeTests
         Dim down As VelreDex.SwFunctionCOM.ISwFunctionCOM = New VelreDex.SwFunctionCOM.SwFunctionCOM()
         Assert.Equal(0, down.CardAlive())
         Assert.StartsWith("error|", down.CardOpen())
+    End Sub
+
+    <Fact>
+    Public Sub NewWindowGivesTheOpenedTabOnThePortInUse()
+        Dim c = Open()
+        ' the fixture's browser is not on 9222, and the new tab's title does not sort last
+        Dim w = c.Windows.NewWindow(_fx.BaseUrl & "keys")
+        Assert.NotNull(w)
+        Assert.Equal(_fx.BaseUrl & "keys", w.Url)
+        Assert.True(c.Windows.Close(w.Id))
+    End Sub
+
+    <Fact>
+    Public Sub TableQueryReadsTheShownPageOfAPagedTableAndQuotedFormSelectors()
+        Dim c = Open()
+        c.ExecuteScript("$('#tb1').bootstrapTable('refreshOptions',{pagination:true,pageSize:1}).bootstrapTable('selectPage',2);1", Nothing, 5000, False)
+        Dim rows = CType(c.QT("#tb1").ToArray("visible", "1"), Object(,))
+        Assert.Equal(2, rows.GetLength(1))
+        Assert.Equal("pear", CStr(rows(1, 0)))
+        Assert.True(c.QF("form[id='f1']").PickOption("city", "成都"))
     End Sub
 End Class

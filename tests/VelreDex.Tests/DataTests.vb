@@ -25,6 +25,35 @@ Public Class DataTests
     End Sub
 
     <Fact>
+    Public Sub Array_PickTailAndChainInsertFromEnd()
+        ' Asking for more rows or columns than the table has numbers the rows 1 to 5.
+        Dim ac As New Global.VelreDex.ArrayCOM.ArrayCOM()
+        Dim tail As Array = CType(ac.Pick(Sales, "后", 10, False, True), Array)
+        Assert.Equal(5, tail.GetValue(5, 4))
+        Assert.Equal(Flat(Sales), Flat(ac.Pick(Sales, "后列", 10)))
+        ' Index -2 inserts before the last row; a Double table is exported, not an error.
+        Dim ch = New Global.VelreDex.ArrayCOM.ArrayChain().From(Sales).AddRow(New Object() {"南", "C", 2}, -2)
+        Assert.EndsWith("南,C,2,西,A,1", Flat(ch.Value))
+        Assert.Equal("1.5,2", Flat(New Global.VelreDex.ArrayCOM.ArrayChain().From(New Double(,) {{1.5, 2}}).To2D()))
+    End Sub
+
+    <Fact>
+    Public Sub GroupAndPivot_KeepValuesHoldingTheSeparatorApart()
+        Dim data As Object(,) = T2({New Object() {"r", "c", "v"}, New Object() {"a|b", "c", 1}, New Object() {"a", "b|c", 2}})
+        Assert.Equal(2, New Global.VelreDex.ArrayAggregator.ArrayAggregator().GroupByAdvanced(data, {0, 1}, {2}, {0}, False).GroupCount)
+        Dim p = New Global.VelreDex.DataFrameCOM.DataFrameCOM().LoadFromArray(data, Nothing, True).Pivot("r", "c", "v", "sum")
+        Assert.Equal("1,", Flat(p.Col("c").ToArray()))
+    End Sub
+
+    <Fact>
+    Public Sub DataFrame_WildcardMatchesBracketsLiterally()
+        Dim data As Object(,) = T2({New Object() {"品名", "单价(元)", "总价(元)"}, New Object() {"螺丝", 2, 20}})
+        Dim df = New Global.VelreDex.DataFrameCOM.DataFrameCOM().LoadFromArray(data, "*(元)", True)
+        Assert.Equal(2, df.ColumnCount)
+        Assert.Equal(2, df.Cols("单价(*").Col("单价(元)")(0))
+    End Sub
+
+    <Fact>
     Public Sub Array_Slicing_RowsColumnsByNumberLetterAndTitle()
         Dim ac As New Global.VelreDex.ArrayCOM.ArrayCOM()
         Dim data As Object = Sales
@@ -335,6 +364,49 @@ Public Class DataTests
         Dim output = SelfCheck.RunMain(AddressOf Global.VelreDex.TestMode.TestSwUrlOp.Main)
         SelfCheck.AssertNoFail(output)
         Assert.Contains("/ FAIL 0 =====", output)
+    End Sub
+
+    ' ---------- ArrayCOM: sheet ranges (1-based), list rows, blank cells ----------
+
+    <Fact>
+    Public Sub Array_JoinsOneBasedRangesAndListRows()
+        Dim ac As New Global.VelreDex.ArrayCOM.ArrayCOM()
+        Dim a As Object(,) = ac.ToVBA2DArray(T2({New Object() {"a", "b"}, New Object() {"c", "d"}}))
+        Assert.Equal("a,b,c,d,a,b,c,d", Flat(ac.Concat2DArrayVertical(a, a)))
+        Assert.Equal("a,b,a,b,c,d,c,d", Flat(ac.Concat2DArrayHorizontal(a, a)))
+        Dim blocks As New Global.VelreDex.ListCOM.ListCOM()
+        blocks.Add(a).Add(a)
+        Assert.Equal("a,b,a,b,c,d,c,d", Flat(ac.ConcatList2DArrayHorizontal(blocks)))
+        Assert.Equal("a,b,c,d,a,b,c,d", Flat(ac.ConcatList2DArrayVertical(blocks)))
+        Dim rows As New Global.VelreDex.ListCOM.ListCOM()
+        rows.Add(New Global.VelreDex.ListCOM.ListCOM().Add(1).Add(2)).Add(New Global.VelreDex.ListCOM.ListCOM().Add(3).Add(4))
+        Assert.Equal("1,2,3,4", Flat(ac.ConvertJaggedArrayTo2D(rows, True)))
+    End Sub
+
+    <Fact>
+    Public Sub Array_OneDimensionalColumnOpsAndBlankCells()
+        Dim ac As New Global.VelreDex.ArrayCOM.ArrayCOM()
+        Assert.Equal("xa,xb", Flat(ac.ArrayColumnOperation(New Object() {"a", "b"}, 1, "x", 71)))
+        Assert.Equal("ax,x", Flat(ac.Map(New Object() {"a", Nothing}, 3, "x")))
+        Dim d = ac.ToDictFromAdjacent(T2({New Object() {"名称", "钢", "数量", 2}}))
+        Assert.Equal(2, d.Count)
+    End Sub
+
+    <Fact>
+    Public Sub Array_SetOpUnionValuesTakeWithKeys()
+        Dim ac As New Global.VelreDex.ArrayCOM.ArrayCOM()
+        Dim data As Object = T2({New Object() {"a", 1}, New Object() {"b", 2}})
+        Assert.Equal("a,b,c", Flat(ac.SetOp(data, "union", New Object() {"b", "c"}, 1, "values")))
+        Assert.Equal("a,b,z", Flat(ac.SetOp(data, "union", T2({New Object() {9, "z"}}), "1|2", "values")))
+    End Sub
+
+    <Fact>
+    Public Sub Array_GroupByNumericGridAndRangeOfAggTypes()
+        Dim ac As New Global.VelreDex.ArrayCOM.ArrayCOM()
+        Dim nums As Double(,) = {{0, 0}, {1, 10}, {2, 5}, {1, 7}}
+        Assert.Contains("1,17", Flat(ac.GroupBySimple(nums, 1, 2, 0)))
+        Dim types As Object(,) = ac.ToVBA2DArray(T2({New Object() {"sum", "max"}}))
+        Assert.Equal(2, CInt(ac.GroupByAdvanced(Sales, 1, 3, types)("分组数")))
     End Sub
 
 End Class

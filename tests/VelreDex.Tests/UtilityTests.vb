@@ -312,15 +312,20 @@ Public Class UtilityTests
     Private Shared ReadOnly MySqlSocket As String =
         If(Environment.GetEnvironmentVariable("VELREDEX_TEST_MYSQL"), "Server=/run/mysqld/mysqld.sock;Protocol=unix;Uid=root;SslMode=None")
 
+    ' The library's write policy refuses CREATE, so the test database and its log table are made directly.
+    Private Shared Function LogTableDatabase() As String
+        Dim cs = MySqlSocket & ";Database=velredex_util_test"
+        MySql.Data.MySqlClient.MySqlHelper.ExecuteNonQuery(MySqlSocket, "CREATE DATABASE IF NOT EXISTS velredex_util_test")
+        MySql.Data.MySqlClient.MySqlHelper.ExecuteNonQuery(cs, "CREATE TABLE IF NOT EXISTS accesslog (id INT AUTO_INCREMENT PRIMARY KEY, 网卡地址 VARCHAR(64), 备注 VARCHAR(200))")
+        Return cs
+    End Function
+
     <SkippableFact>
     Public Sub Database_WritesAccessLogAndReadsItBack()
         Dim db As New DatebaseCOM.DatabaseCOM()
         Skip.IfNot(db.ConnectToDB(MySqlSocket), "MariaDB not reachable (" & MySqlSocket & "): " & db.LastError)
-        Assert.True(db.ExecuteNonQuery("CREATE DATABASE IF NOT EXISTS velredex_util_test") >= 0, db.LastError)
-        db.Disconnect()
-        Dim cs = MySqlSocket & ";Database=velredex_util_test"
+        Dim cs = LogTableDatabase()
         Assert.True(db.ConnectToDB(cs), db.LastError)
-        db.ExecuteNonQuery("CREATE TABLE IF NOT EXISTS accesslog (id INT AUTO_INCREMENT PRIMARY KEY, 网卡地址 VARCHAR(64), 备注 VARCHAR(200))")
         Dim mark = Guid.NewGuid().ToString("N")
         Assert.Equal(1, db.ExecuteNonQuery("INSERT INTO accesslog (网卡地址, 备注) VALUES ('AA', '" & mark & "')"))
         Dim rows = db.ExecuteQueryAsList("SELECT 网卡地址, 备注 FROM accesslog WHERE 备注 = '" & mark & "'")
@@ -490,6 +495,122 @@ Public Class UtilityTests
         Assert.Contains("PIN码验证失败", signer.LastError)
         Assert.Equal("", signer.SignDecXml("<a/>"))
         Assert.True(signer.VerifyPin(If(Environment.GetEnvironmentVariable("UKEY_PIN"), "12345678")))
+    End Sub
+
+
+    ' ---------- issue 29 ----------
+
+    <SkippableFact>
+    Public Sub DataEditor_ReopensAfterCloseAndARepeatedKeyKeepsOneRow()
+        Skip.If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")), "WinForms controls need a display: run under xvfb-run")
+        RunSta(Sub()
+                   Using f As New DataEditorForm()
+                       Dim d As New DictionaryCOM.DictionaryCOM()
+                       d.Add("城市", "上海", False)
+                       f.LoadDictionaryCOM(d)
+                       f.ShowModeless()
+                       Dim click = Sub(t As String) f.Controls.OfType(Of System.Windows.Forms.Button)().First(Function(b) b.Text = t).PerformClick()
+                       click("关闭窗体")
+                       f.ShowModeless()
+                       Assert.True(f.Visible)
+                       Dim boxes = f.Controls.OfType(Of System.Windows.Forms.TextBox)().ToArray()
+                       boxes(0).Text = "城市" : boxes(1).Text = "北京" : click("添加新项")
+                       boxes(0).Text = "区" : click("添加新项")
+                       boxes(0).Text = "城市" : boxes(1).Text = "广州" : click("修改当前项")
+                       Assert.Equal(1, CType(f.GetResultListCOM(), ListCOM.ListCOM).Count)
+                       Assert.Equal("广州", CStr(CType(f.GetResultDictionaryCOM(), DictionaryCOM.DictionaryCOM)("城市")))
+                   End Using
+               End Sub)
+    End Sub
+
+    <SkippableFact>
+    Public Sub Database_QueryInsideATransactionKeepsItAndDropIsRefused()
+        Dim db As New DatebaseCOM.DatabaseCOM()
+        Skip.IfNot(db.ConnectToDB(MySqlSocket), "MariaDB not reachable (" & MySqlSocket & "): " & db.LastError)
+        Dim cs = LogTableDatabase()
+        Assert.True(db.ConnectToDB(cs), db.LastError)
+        Dim mark = Guid.NewGuid().ToString("N")
+        db.BeginTransaction()
+        Assert.Equal(1, db.ExecuteNonQuery("INSERT INTO accesslog (备注) VALUES ('" & mark & "')"))
+        Assert.Equal(1, db.ExecuteQueryAsList("SELECT 备注 FROM accesslog WHERE 备注 = '" & mark & "'").Count)
+        Assert.Equal(1, db.ExecuteNonQuery("INSERT INTO accesslog (备注) VALUES ('" & mark & "')"))
+        db.RollbackTransaction()
+        Assert.Equal(0, db.ExecuteQueryAsList("SELECT 备注 FROM accesslog WHERE 备注 = '" & mark & "'").Count)
+        Assert.False(db.CheckNetworkAndConditions("DROP TABLE param"))
+        Assert.False(db.CheckNetworkAndConditions("UPDATE param SET 备注 = 'accesslog'"))
+    End Sub
+
+    <Fact>
+    Public Sub DecMessage_ReadsOneBasedSheetArraysAndDeclaresUtf8()
+        Dim m As New DecMessageCOM()
+        Dim head = Array.CreateInstance(GetType(Object), {2, 2}, {1, 1})
+        head.SetValue("I_E_FLAG", 1, 1) : head.SetValue("I", 1, 2) : head.SetValue("TRADE_MODE", 2, 1) : head.SetValue("0110", 2, 2)
+        Assert.True(m.SetHeadFromArray(head), m.LastError)
+        Dim goods = Array.CreateInstance(GetType(Object), {2, 2}, {1, 1})
+        goods.SetValue("G_NO", 1, 1) : goods.SetValue("CODE_TS", 1, 2) : goods.SetValue("1", 2, 1) : goods.SetValue("8471300000", 2, 2)
+        Assert.Equal(1, m.AddListsFromArray(goods))
+        Dim xml = m.GenerateImportXml()
+        Assert.StartsWith("<?xml version=""1.0"" encoding=""utf-8""?>", xml)
+        Assert.Contains(">0110<", xml)
+        Assert.Contains(">8471300000<", xml)
+    End Sub
+
+    <Fact>
+    Public Sub Files_RenameSizeAndMoveKeepTheRightFilesAndBytes()
+        Dim d = TempDir()
+        File.WriteAllText(Path.Combine(d, "a.txt"), "A")
+        File.WriteAllText(Path.Combine(d, "b_a.txt"), "B")
+        File.SetLastWriteTime(Path.Combine(d, "b_a.txt"), Date.Now.AddMinutes(1))
+        Dim fso As New FileSystemCOM.FileSystemCOM()
+        fso.FsoOp(Path.Combine(d, "a.txt"), "rename", "c.txt")
+        Assert.Equal("A", File.ReadAllText(Path.Combine(d, "c.txt")))
+        Assert.Equal("B", File.ReadAllText(Path.Combine(d, "b_a.txt")))
+
+        Directory.CreateDirectory(Path.Combine(d, "x", "y"))
+        File.WriteAllBytes(Path.Combine(d, "x", "1.bin"), New Byte(9) {})
+        File.WriteAllBytes(Path.Combine(d, "x", "y", "2.bin"), New Byte(4) {})
+        Assert.Equal(15L, CLng(fso.FsoOp(d, "size:folders,recursive")))
+
+        Assert.ThrowsAny(Of Exception)(Sub() fso.MoveFilesToFolder(New String() {"c.txt"}, d, d))
+        Assert.Equal("A", File.ReadAllText(Path.Combine(d, "c.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub DeepSeek_ChatWithFileKeepsOnlyTheQuestionInHistory()
+        Using server As New HostStubs.DeepSeek.ChatApiServer()
+            Dim ai As New DeepSeekHelper.DeepSeekHelper()
+            Assert.True(ai.Init("", "test-key", server.BaseUrl))
+            Dim txt = Path.Combine(TempDir(), "a.txt")
+            File.WriteAllText(txt, "文件正文")
+            Assert.Equal("ok", CStr(ai.ChatWithFile(txt, "总结")("status")))
+            ai.Chat("再见")
+            Assert.Equal("[已提供文件：a.txt] 总结", CStr(server.LastRequest("messages")(0)("content")))
+        End Using
+    End Sub
+
+    <SkippableFact>
+    Public Sub FormsCache_ToggleWithoutTagOrMarkerKeepsTheText()
+        Skip.If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")), "WinForms controls need a display: run under xvfb-run")
+        RunSta(Sub()
+                   Dim cache As New FormControlCache.FormControlCache()
+                   Assert.False(cache.GetToggleState(New System.Windows.Forms.Label() With {.Text = "同意"}))
+                   Dim lbl As New System.Windows.Forms.Label() With {.Text = "同意", .Tag = "复选"}
+                   Assert.True(cache.ToggleControl(lbl, True))
+                   Assert.Equal("√同意", lbl.Text)
+               End Sub)
+    End Sub
+
+    <SkippableFact>
+    Public Sub CustomsFilter_ListViewFillsOnlyTheSpaceBetweenThePanels()
+        Skip.If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")), "WinForms controls need a display: run under xvfb-run")
+        RunSta(Sub()
+                   Using f As New Global.VelreDex.Forms.Customs.CustomsFilterForm()
+                       f.ShowModeless()
+                       Dim lv = f.Controls.OfType(Of System.Windows.Forms.ListView)().Single()
+                       Assert.Equal(New System.Drawing.Point(320, 72), lv.Location)
+                       f.CloseForm()
+                   End Using
+               End Sub)
     End Sub
 
 End Class

@@ -502,6 +502,14 @@ Public Class CustomsSiteTests
     End Sub
 
     <Fact>
+    Public Sub ParameterConverter_TakesTheTypeNamesItLists()
+        Dim data(,) As Object = {{"序号", "备注", "1计量单位", "", "2币制", "", "", "3国别（地区）", ""},
+                                 {"", "", "代码", "名称", "代码", "名称", "英文代码", "代码", "名称"},
+                                 {"1", "", "035", "千克", "502", "美元", "USD", "116", "日本"}}
+        Assert.Equal("日本", New CustomsParameterConverter().Convert("116", "国别（地区）", "名称", data:=data))
+    End Sub
+
+    <Fact>
     Public Sub Filters_GroupsAreAndedItemsOredAndRegexMatches()
         Dim fm = Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(quabeNor.FormMain))
         Dim m = GetType(quabeNor.FormMain).GetMethod("BizFilterCellHit", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
@@ -518,6 +526,14 @@ Public Class CustomsSiteTests
         Assert.Equal("B1", CStr(jo("billNo")))
         Assert.Equal("C1", CStr(jo("contrNo")))
         Assert.Equal("水路运输", CStr(jo("cusTrafModeName")))
+    End Sub
+
+    <Fact>
+    Public Sub InvtBodyBuild_TakesTheSecondLegalUnitUnderItsOtherTitle()
+        Dim src(,) As Object = {{"商品编码", "商品名称", "规格型号", "申报数量", "申报计量单位", "第二法定计量单位"},
+                                {"3901100090", "聚乙烯", "初级形状", "100", "千克", "个"}}
+        Dim built = CType(F.CallPriv("InvtBodyBuildCore", src, "MT-", "101", False, "", "I"), VelreDex.DictionaryCOM.DictionaryCOM)
+        Assert.Equal("个", CStr(Newtonsoft.Json.Linq.JArray.Parse(CStr(built("json")))(0)("secdLawfUnitcdName")))
     End Sub
 End Class
 

@@ -162,7 +162,7 @@ Partial Public Class ExcelHelper
     ''' <summary>
     ''' 安全释放COM对象
     ''' </summary>
-    Private Sub ReleaseComObject(obj As Object)
+    Private Shared Sub ReleaseComObject(obj As Object)
         If obj Is Nothing Then Return
         Try
             ' After this call the object must not be used again by the caller.
@@ -407,8 +407,8 @@ Partial Public Class ExcelHelper
                         If bk IsNot Nothing Then
                             Dim nm As String = bk.Name
                             ' The second pass uses VB Like, so wbName can carry wildcards such as
-                            ' "Book*"; case handling follows Option Compare.
-                            If nm Like wbName Then
+                            ' "Book*" or leave out the extension; case handling follows Option Compare.
+                            If nm Like wbName OrElse nm Like wbName & ".*" Then
                                 tgtWb = bk
                                 Exit For
                             Else
@@ -419,9 +419,9 @@ Partial Public Class ExcelHelper
                 End If
             End If
 
-            If tgtWb Is Nothing Then
-                ' An empty or unmatched workbook name quietly falls back to the active workbook,
-                ' so a mistyped name never fails here.
+            If tgtWb Is Nothing AndAlso wbName = "" Then
+                ' An empty workbook name falls back to the active workbook; an unmatched name
+                ' returns Nothing so other instances can be searched.
                 tgtWb = app.ActiveWorkbook
             End If
             If tgtWb Is Nothing Then Return Nothing
@@ -500,10 +500,17 @@ Partial Public Class ExcelHelper
         Try
             Return ResolveSheetFromAnchor(anchorR, anchorRange, wb, sht)
         Finally
-            ' The resolved anchor is released whether or not the sheet lookup succeeds.
-            If anchorR IsNot Nothing Then ReleaseComObject(anchorR)
+            ' The resolved anchor is released whether or not the sheet lookup succeeds, unless it
+            ' is the caller's own object.
+            ReleaseResolvedAnchor(anchorR, anchorRange)
         End Try
     End Function
+    ''' <summary>
+    ''' 释放 ResolveAnchorRange 解析出的锚点；它就是调用方传入的 Range（或其 RangeCOM 内部的 Range）时不释放。
+    ''' </summary>
+    Private Sub ReleaseResolvedAnchor(resolved As Object, anchorRange As Object)
+        If resolved IsNot ExtractRange(anchorRange) Then ReleaseComObject(resolved)
+    End Sub
     Private Shared Sub WriteLog(msg As String)
         Try
             ' The log is written to the desktop; any error is swallowed, so logging never throws.
