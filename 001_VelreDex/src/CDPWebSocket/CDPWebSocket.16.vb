@@ -520,34 +520,28 @@ Partial Public Class CDPWebSocket
             Try
                 ' For an iframe layer, the selector runs unprefixed against the whole iframe
                 ' document, because the switch already limits the search to that layer.
+                Dim cssSelector As String = selector
                 If hasIframe Then
                     Dim iframeSelector As String = $".layui-layer[times='{timesIndex}'] .layui-layer-content iframe"
                     If Not SwitchToFrameByContext(layerContext, iframeSelector) Then Return New WebElementCollection(New IWebElement() {}, "")
-                    Dim result As IWebElementCollection = FindElementsByCss(selector, "", -1, 1, 2, "", 0F, 0, "and或or", "", "")
-                    If String.IsNullOrEmpty(savedSelector) Then
-                        SwitchToDocument()
-                    Else
-                        SwitchToFrame(False, savedSelector, Nothing)
-                    End If
-                    Return result
                 Else
                     ' Only the first selector of a comma list gets the layer prefix. With times 2,
                     ' "a, b" becomes ".layui-layer[times='2'] .layui-layer-content a, b", so b
                     ' matches anywhere in the current document.
-                    Dim layerContentSelector As String = $".layui-layer[times='{timesIndex}'] .layui-layer-content {selector}"
+                    cssSelector = $".layui-layer[times='{timesIndex}'] .layui-layer-content {selector}"
                     If layerContext = "top" Then
                         SwitchToDocument()
                     Else
                         SwitchToFrameByContext(layerContext, "")
                     End If
-                    Dim result As IWebElementCollection = FindElementsByCss(layerContentSelector, "", -1, 1, 2, "", 0F, 0, "and或or", "", "")
-                    If String.IsNullOrEmpty(savedSelector) Then
-                        SwitchToDocument()
-                    Else
-                        SwitchToFrame(False, savedSelector, Nothing)
-                    End If
-                    Return result
                 End If
+                Dim result As IWebElementCollection = FindElementsByCss(cssSelector, "", -1, 1, 2, "", 0F, 0, "and或or", "", "")
+                If String.IsNullOrEmpty(savedSelector) Then
+                    SwitchToDocument()
+                Else
+                    SwitchToFrame(False, savedSelector, Nothing)
+                End If
+                Return result
             Catch
                 If String.IsNullOrEmpty(savedSelector) Then
                     SwitchToDocument()

@@ -2327,11 +2327,12 @@ Namespace CDPWebSocket
                             var selections = $table.bootstrapTable('getSelections');
                             var rows = [];
                             var allData = $table.bootstrapTable('getData');
+                            var offset = {BS_PAGE_OFFSET_JS};
                             for (var i = 0; i < selections.length; i++) {{
                                 var idx = allData.findIndex(function(item) {{
                                     return JSON.stringify(item) === JSON.stringify(selections[i]);
                                 }});
-                                if (idx !== -1) rows.push(idx + 1 - {BS_PAGE_OFFSET_JS});
+                                if (idx !== -1) rows.push(idx + 1 - offset);
                             }}
                             return JSON.stringify(rows);
                         }} catch(e) {{ return '[]'; }}

@@ -686,14 +686,14 @@ Partial Public Class ExcelHelper
                         If Not CBool(win.Visible) Then tag = "(隐)"
                     Catch
                     Finally
-                        SD_ReleaseCom(win)
-                        SD_ReleaseCom(wins)
+                        ReleaseComObject(win)
+                        ReleaseComObject(wins)
                     End Try
                     sb.Append("[" & CStr(item.Name) & tag & "]")
                 Catch
                     sb.Append("[?]")
                 Finally
-                    SD_ReleaseCom(item)
+                    ReleaseComObject(item)
                 End Try
             Next
             names = "=" & c & " " & sb.ToString()
@@ -701,18 +701,9 @@ Partial Public Class ExcelHelper
         Catch
             Return -1
         Finally
-            SD_ReleaseCom(ws)
+            ReleaseComObject(ws)
         End Try
     End Function
-
-    Private Shared Sub SD_ReleaseCom(o As Object)
-        Try
-            If o IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(o) Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(o)
-            End If
-        Catch
-        End Try
-    End Sub
 
     ''' <summary>
     ''' 把所有可达的 Excel.Application 实例汇总到 List(Of Object) 中返回给调用方。

@@ -1278,19 +1278,8 @@ Namespace FileSystemCOM
         Private Function ConvertToStringList(obj As Object) As List(Of String)
             Dim result As New List(Of String)
             If obj Is Nothing Then Return result
-            If TypeOf obj Is Array Then
-                Dim arr As Array = CType(obj, Array)
-                ' Starts at the array's own lower bound because COM arrays need not start at 0.
-                If arr.Rank = 1 Then
-                    For i As Integer = arr.GetLowerBound(0) To arr.GetUpperBound(0)
-                        result.Add(Convert.ToString(arr.GetValue(i)))
-                    Next
-                Else
-                    For Each item As Object In arr
-                        result.Add(Convert.ToString(item))
-                    Next
-                End If
-            ElseIf TypeOf obj Is IEnumerable AndAlso Not (TypeOf obj Is String) Then
+            ' An array of any rank and lower bound (as COM arrays are) is read in order as an enumerable.
+            If TypeOf obj Is IEnumerable AndAlso Not (TypeOf obj Is String) Then
                 For Each item As Object In CType(obj, IEnumerable)
                     result.Add(Convert.ToString(item))
                 Next
