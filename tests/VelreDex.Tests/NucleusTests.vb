@@ -205,4 +205,15 @@ Public Class NucleusTests
         Assert.Equal("{""s"":""5\""""}", j.FlattenObjectString("{""s"":""{\""a\"":\""5\\\""\""}""}", "s"))
     End Sub
 
+    ' ---------- issue 31 ----------
+
+    <Fact>
+    Public Sub ListCOM_InsertColumnsKeepsShortRowsInPlace()
+        Dim table As New LC.ListCOM()
+        table.Add(New LC.ListCOM().Add("a").Add("b").Add("c")).Add(New LC.ListCOM().Add("d"))
+        table.InsertColumns(2, 1, "x")
+        Assert.Equal(New String() {"a", "x", "b", "c"}, CType(table(0), LC.ListCOM).ToArrayOfStrings())
+        Assert.Equal(New String() {"d", "x", "", ""}, CType(table(1), LC.ListCOM).ToArrayOfStrings())
+    End Sub
+
 End Class

@@ -768,11 +768,14 @@ Partial Public Class ListCOM
             ' 逐行插入列
             For rowIdx As Integer = 0 To totalRows - 1
                 Dim row As ListCOM = TryCast(Me.GetValue(rowIdx), ListCOM)
+                While row.Count < insertIndex
+                    row.Add(Nothing)
+                End While
                 Dim rowColCount As Integer = row.Count
-                ' A row shorter than the insert point gets the new columns at its own end, and the
-                ' padding loop below then fills it. Example: maxColCount 3, colIndex 3, count 1,
-                ' row {a}: insertPos is 1, the row becomes {a, fill}, then two Nothing go in
-                ' front, giving {Nothing, Nothing, a, fill}.
+                ' A row shorter than the insert point is first padded with Nothing up to it, and
+                ' the padding loop below then fills its end. Example: maxColCount 3, colIndex 3,
+                ' count 1, row {a}: it becomes {a, Nothing}, then {a, Nothing, fill}, then one
+                ' Nothing goes at the end, giving {a, Nothing, fill, Nothing}.
                 Dim insertPos As Integer = Math.Min(insertIndex, rowColCount)
 
                 ' 插入多个列
@@ -786,11 +789,7 @@ Partial Public Class ListCOM
 
                 ' 补全列数到预期长度
                 While row.Count < (maxColCount + count)
-                    If insertPos > 0 Then
-                        row.Insert(0, Nothing)
-                    Else
-                        row.Add(Nothing)
-                    End If
+                    row.Add(Nothing)
                 End While
             Next
 
