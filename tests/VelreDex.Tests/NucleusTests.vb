@@ -216,4 +216,23 @@ Public Class NucleusTests
         Assert.Equal(New String() {"d", "x", "", ""}, CType(table(1), LC.ListCOM).ToArrayOfStrings())
     End Sub
 
+    <Fact>
+    Public Sub ListCOM_ForEachCallsBackForEveryItem()
+        Dim list As New LC.ListCOM()
+        list.Add("a").Add("b")
+        Dim seen As New List(Of Object)
+        list._ForEach(New Action(Of Object)(AddressOf seen.Add))
+        Assert.Equal(New Object() {"a", "b"}, seen.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ListCOM_UnionAndExceptGiveDistinctValuesWithoutEmpties()
+        Dim list As New LC.ListCOM()
+        list.Add("a").Add("A").Add("").Add("a")
+        Dim other As New LC.ListCOM()
+        other.Add("b")
+        Assert.Equal(New String() {"a", "b"}, list.Union(other, True, False, True).ToArrayOfStrings())
+        Assert.Equal(New String() {"a"}, list.Except(other, True, False, True).ToArrayOfStrings())
+    End Sub
+
 End Class

@@ -170,7 +170,7 @@ Namespace ListCOM
                 ' public one-argument Invoke method can act as the callback.
                 For Each item As Object In _list
                     action.GetType().InvokeMember("Invoke",
-                        Reflection.BindingFlags.Public Or Reflection.BindingFlags.InvokeMethod,
+                        Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.InvokeMethod,
                         Nothing, action, New Object() {item})
                 Next
 
@@ -460,7 +460,7 @@ Namespace ListCOM
                 For Each item As Object In _list
 
                     Dim processedItem As Object = ProcessItem(item, trimItems, removeEmpty)
-                    If processedItem IsNot Nothing OrElse Not removeEmpty Then
+                    If (processedItem IsNot Nothing OrElse Not removeEmpty) AndAlso Not result2.Contains(processedItem, ignoreCase) Then
                         result2.Add(processedItem)
                     End If
                 Next
@@ -614,7 +614,7 @@ Namespace ListCOM
                     Next
 
                     ' 只有当元素不在目标集合中时才添加
-                    If Not existsInOther Then
+                    If Not existsInOther AndAlso (processedItem IsNot Nothing OrElse Not removeEmpty) Then
                         ' 避免重复添加
                         Dim alreadyAdded As Boolean = False
                         ' As in Intersect, each value is kept once, in order of first appearance
@@ -853,7 +853,7 @@ Namespace ListCOM
 
                 ' 允许 ValueType（数字、布尔、日期、枚举等）
                 ' 但排除 DBNull 和复合类型
-                If TypeOf item Is ValueType Then
+                If TypeOf item Is ValueType OrElse TypeOf item Is DBNull Then
                     If TypeOf item Is DBNull Then
                         Throw New InvalidOperationException(
                         $"ListCOM 前置校验失败：索引 {i} 处的元素为 DBNull，不属于可文本化的单值类型。")
