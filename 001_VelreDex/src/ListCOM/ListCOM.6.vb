@@ -758,7 +758,7 @@ Partial Public Class ListCOM
         If filterMatrix.Count = 0 Then Return resultList
 
         ' 构建列匹配器二维列表
-        If columnInds Is Nothing OrElse columnInds.Length > filterMatrix.Count Then
+        If columnInds Is Nothing OrElse columnInds.Length <> filterMatrix.Count Then
             Throw New ArgumentException("columnInds数组长度必须与filterValuesList的元素个数一致")
         End If
         Dim matchers As New List(Of ColumnMatcher)()
@@ -790,7 +790,7 @@ Partial Public Class ListCOM
     Private Shared Sub FilterArrayInternal(arr As Array, matchers As List(Of ColumnMatcher),
                                            logic As ColumnLogic, exclude As Boolean,
                                            result As ListCOM)
-        If arr.Rank > 2 Then Throw New ArgumentException("数组必须是二维数组")
+        If arr.Rank <> 2 Then Throw New ArgumentException("数组必须是二维数组")
 
         ' totalRows holds the first row index and totalRowCount the last. Both are bounds, not
         ' counts, so 1-based arrays from VBA work.
