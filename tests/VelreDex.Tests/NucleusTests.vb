@@ -235,4 +235,11 @@ Public Class NucleusTests
         Assert.Equal(New String() {"a"}, list.Except(other, True, False, True).ToArrayOfStrings())
     End Sub
 
+    <Fact>
+    Public Sub ListCOM_TextReplaceIgnoringCaseInsertsDollarTextAsGiven()
+        Dim list As New LC.ListCOM()
+        list.Add("Shipping: free")
+        Assert.Equal("Shipping: $0.50", list.TextReplace("FREE", "$0.50", True)(0))
+    End Sub
+
 End Class

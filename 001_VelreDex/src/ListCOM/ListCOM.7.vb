@@ -106,7 +106,7 @@ Partial Public Class ListCOM
             For i As Integer = 0 To arr.Length - 1
                 ' CInt rounds halves to even, so 2.5 becomes 2, and text that is not numeric
                 ' throws.
-                result(i) = CInt(arr.GetValue(i))
+                result(i) = CInt(arr.GetValue(arr.GetLowerBound(0) + i))
             Next
             Return result
         ElseIf TypeOf obj Is ListCOM Then
@@ -665,14 +665,13 @@ Partial Public Class ListCOM
                     Dim text As String = DirectCast(obj, String)
 
                     If text IsNot Nothing Then
-                        ' With ignoreCase, Regex.Escape makes oldValue match literally, but
-                        ' newValue is still read as a regex replacement pattern, so "$1" or "$$"
-                        ' in it is expanded here and copied as-is by the case-sensitive branch.
+                        ' With ignoreCase, Regex.Escape makes oldValue match literally, and
+                        ' newValue is inserted as-is, the same as in the case-sensitive branch.
                         If ignoreCase Then
                             'Regex进行不区分大小写的替换
                             _list(i) = Regex.Replace(text,
                                               Regex.Escape(oldValue),
-                                              newValue,
+                                              Function(m As Match) newValue,
                                               RegexOptions.IgnoreCase)
                         Else
                             ' This replacement is ordinal and case-sensitive. Only String elements
