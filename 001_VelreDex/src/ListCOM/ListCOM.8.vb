@@ -568,8 +568,10 @@ Partial Public Class ListCOM
         ' The new list is built first and only then swapped in. An empty delimiter or an empty
         ' list therefore leaves this object with an empty list, and every remaining element
         ' becomes a String. The method returns Me so calls can be chained.
-        Dim temp As ListCOM = Me.Split(delimiter, fieldIndex)
-        Me._list = temp._list
+        SyncLock _sync
+            Dim temp As ListCOM = Me.Split(delimiter, fieldIndex)
+            Me._list = temp._list
+        End SyncLock
         Return Me
     End Function
 #End Region
