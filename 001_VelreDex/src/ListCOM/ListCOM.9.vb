@@ -18,6 +18,10 @@ Namespace ListCOM
             Dim resultList As New List(Of Object)
 
             For i As Integer = 0 To _list.Count - 1
+                If _list(i) IsNot Nothing AndAlso Not TypeOf _list(i) Is IConvertible AndAlso Not TypeOf _list(i) Is Char() Then
+                    resultList.Add(_list(i))
+                    Continue For
+                End If
                 Dim original As String = CType(_list(i), String)
                 Dim result As String = original  ' 先理解为默认无操作
                 Select Case key
