@@ -153,4 +153,11 @@ Public Class FirefoxTests
         Assert.False(f.SetField("uname", "x"))
         Assert.Contains("表单未找到", f.LastError())
     End Sub
+
+    <Fact>
+    Public Sub FillsFormFromJsonWithKeyThatIsNoCssIdentifier()
+        Dim f = Start().QF()
+        Assert.Equal(1, f.FillFromJson("{""uname"":""bob"",""2nd"":""x""}"))
+        Assert.Equal("bob", f.GetField("uname"))
+    End Sub
 End Class

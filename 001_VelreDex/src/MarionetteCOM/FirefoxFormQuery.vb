@@ -266,6 +266,7 @@ Namespace MarionetteCOM
                 "  if (t === arguments[1]) { return btns[i]; }" & vbCrLf &
                 "}" & vbCrLf &
                 "return null;"
+            If _owner Is Nothing Then Return False
             Dim eid As String = EvalElementId(st, New String() {buttonText})
             If eid.Length = 0 Then
                 _owner.NoteError("按钮未找到：" & buttonText)
@@ -382,7 +383,7 @@ Namespace MarionetteCOM
                 "for (var key in data) {" & vbCrLf &
                 "  if (!data.hasOwnProperty(key)) { continue; }" & vbCrLf &
                 "  var v = data[key];" & vbCrLf &
-                "  var el = scope.querySelector('#' + key) || scope.querySelector('[name=""' + key + '""]') || scope.querySelector('input[placeholder=""' + key + '""]') || scope.querySelector('input[data-field=""' + key + '""]');" & vbCrLf &
+                "  var el = scope.querySelector('#' + CSS.escape(key)) || scope.querySelector('[name=""' + key + '""]') || scope.querySelector('input[placeholder=""' + key + '""]') || scope.querySelector('input[data-field=""' + key + '""]');" & vbCrLf &
                 "  if (!el) { continue; }" & vbCrLf &
                 "  if (el.tagName === 'INPUT' && (el.type === 'checkbox' || el.type === 'radio')) {" & vbCrLf &
                 "    el.checked = (v === true || v === 'true' || v === '1' || v === 1);" & vbCrLf &
