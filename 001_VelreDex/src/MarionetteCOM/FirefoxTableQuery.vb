@@ -237,7 +237,7 @@ Namespace MarionetteCOM
         "if (tb === null) { return -1; }" & vbCrLf &
         "return tb.querySelectorAll('tr').length;"
             Dim result As String = EvalStr(js, Nothing)
-            If result.Length = 0 Then
+            If result.Length = 0 OrElse result = "-1" Then
                 If _owner IsNot Nothing Then _owner.NoteError("表格未找到：" + _selector)
                 Return 0
             End If
