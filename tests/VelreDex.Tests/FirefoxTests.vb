@@ -160,4 +160,12 @@ Public Class FirefoxTests
         Assert.Equal(1, f.FillFromJson("{""uname"":""bob"",""2nd"":""x""}"))
         Assert.Equal("bob", f.GetField("uname"))
     End Sub
+
+    <Fact>
+    Public Sub ChecksJQueryAgainAfterNavigating()
+        Dim ff = Start()
+        Assert.Equal(3, ff.QT().RowCount())
+        Assert.Contains("""ok"":true", ff.Navigate(BaseUrl() & "b.html"))
+        Assert.True(ff.ElementExists("head:has(title)"), ff.GetLastError())
+    End Sub
 End Class

@@ -189,7 +189,8 @@ Namespace MarionetteCOM
                     End If
                     Return resultField.ToString(Newtonsoft.Json.Formatting.None)
                 Catch ex As Exception
-                    ' 通信异常时只记错，不关连接
+                    ' 通信异常时记错并关闭连接，避免后续应答错位
+                    CloseTransport()
                     _lastError = "通信异常：" & ex.Message : Return ""
                 End Try
             End SyncLock
@@ -297,7 +298,7 @@ Namespace MarionetteCOM
 
         ''' <summary>新建并切到一个全新标签页（用于附着模式）。
         ''' 降级路径：1. WebDriver:NewWindow 带 type="tab"；2. 失败或无 handle 时，
-        ''' 执行 window.open('about:blank', '_blank') 再记录当前 handle。</summary>
+        ''' 执行 window.open('about:blank', '_blank') 再记录新出现的 handle 并切过去。</summary>
         Private Sub OpenFreshTab()
             _lastError = ""
             _openedTabHandle = ""
@@ -322,9 +323,22 @@ Namespace MarionetteCOM
             End Try
             ' 降级：window.open 新开 tab；_openedTabHandle 是唯一关闭依据
             Try
+                Dim hb = RawCommand("WebDriver:GetWindowHandles", "{}")
                 ExecuteScript("window.open('about:blank', '_blank'); return 'ok';")
-                Dim hj = RawCommand("WebDriver:GetWindowHandle", "{}")
-                If hj.Length > 0 Then _openedTabHandle = PlainJsonString(hj)
+                Dim ha = RawCommand("WebDriver:GetWindowHandles", "{}")
+                If hb.Length > 0 AndAlso ha.Length > 0 Then
+                    Dim oldList As New List(Of String)
+                    For Each h In JArray.Parse(hb)
+                        oldList.Add(h.ToString())
+                    Next
+                    For Each h In JArray.Parse(ha)
+                        If Not oldList.Contains(h.ToString()) Then
+                            _openedTabHandle = h.ToString()
+                            SwitchToWindow(_openedTabHandle)
+                            Exit For
+                        End If
+                    Next
+                End If
             Catch
             End Try
         End Sub
@@ -411,7 +425,7 @@ Namespace MarionetteCOM
             ctx = ctx & "|" & frameKey
             ' The cache key is sessionId plus the innermost frame selector, for example
             ' "abc|iframe[name]". A new session or a different innermost frame forces a fresh
-            ' check. Navigation alone does not change the key.
+            ' check. Navigation alone does not change the key, so Navigate, GoBack and Reload clear it.
             If ctx = _jqueryOkKey Then Return True
             ' 已可用直接确认并缓存
             If EvalCore("return (typeof jQuery === 'function');", Nothing) = "true" Then _jqueryOkKey = ctx : Return True
@@ -681,7 +695,7 @@ Namespace MarionetteCOM
                     CloseTransport()
                 End If
             End If
-            If forceReconnect Then CloseTransport()
+            If forceReconnect OrElse _stream IsNot Nothing Then CloseTransport()
 
             ' 诊断端口占用方：本进程残留的死连接占用时，先强制 GC 回收旧 TcpClient 再连；外部进程占用则不动。
             Dim holderInfo As String = ProbePortHolders(port)
@@ -702,10 +716,11 @@ Namespace MarionetteCOM
             ' one.
             Dim deadline As DateTime = DateTime.Now.AddSeconds(timeoutSec)
             Do While Not connected AndAlso DateTime.Now <= deadline
+                Dim tc As TcpClient = Nothing
                 Try
                     ' A fresh TcpClient is used for each attempt, because a client that failed to
                     ' connect is not reused.
-                    Dim tc As New TcpClient()
+                    tc = New TcpClient()
                     ' 关闭 Nagle 降低延迟；设定收发超时，避免读写永久阻塞
                     tc.NoDelay = True
                     tc.SendTimeout = 60000
@@ -714,6 +729,7 @@ Namespace MarionetteCOM
                     _tcp = tc : _stream = tc.GetStream()
                     connected = True
                 Catch ex As Exception
+                    If tc IsNot Nothing Then tc.Close()
                     lastErr = ex.Message : System.Threading.Thread.Sleep(300)
                 End Try
             Loop
@@ -842,7 +858,7 @@ Namespace MarionetteCOM
             If r.Length = 0 Then Return MkFail(_lastError)
             ' After a successful navigation, the saved frame chain is entered again. A replay
             ' failure is left in _lastError, but the method still returns ok.
-            RestoreFrameContext() : Return MkOk()
+            _jqueryOkKey = "" : RestoreFrameContext() : Return MkOk()
         End Function
 
         ''' <summary>取当前页面 URL（WebDriver:GetCurrentURL）</summary>
@@ -1360,7 +1376,7 @@ Namespace MarionetteCOM
             _lastError = ""
             Dim r As String = SendCommand("WebDriver:Back", "{}")
             If r.Length = 0 Then Return False
-            RestoreFrameContext() : Return True
+            _jqueryOkKey = "" : RestoreFrameContext() : Return True
         End Function
 
         ''' <summary>
@@ -1371,7 +1387,7 @@ Namespace MarionetteCOM
             _lastError = ""
             Dim r As String = SendCommand("WebDriver:Refresh", "{}")
             If r.Length = 0 Then Return False
-            RestoreFrameContext() : Return True
+            _jqueryOkKey = "" : RestoreFrameContext() : Return True
         End Function
 
         ''' <summary>
