@@ -409,6 +409,35 @@ Public Class DataTests
         Assert.Equal(2, CInt(ac.GroupByAdvanced(Sales, 1, 3, types)("分组数")))
     End Sub
 
+    ' ---------- issue 31 ----------
+
+    <Fact>
+    Public Sub MatchTexts_RegexInvertCaseSensitiveLikeAndOneBasedTexts()
+        Dim m As New Global.VelreDex.MethodCOM.MethodCOM()
+        Assert.False(CBool(m.MatchTexts("abc", "b", 2, Nothing, Nothing, 1, 2, ",", True)))
+        Assert.False(CBool(m.MatchTexts("ABC", "a*", 15, Nothing, 1, 1)))
+        Dim texts = Array.CreateInstance(GetType(Object), New Integer() {2}, New Integer() {1})
+        texts.SetValue("x1", 1)
+        texts.SetValue("y", 2)
+        Assert.Equal("True,False", Flat(m.MatchTexts(texts, "x", 2)))
+    End Sub
+
+    <Fact>
+    Public Sub ExtractString_EscapedCommaMarkerAndWholeMatchModes()
+        Dim m As New Global.VelreDex.MethodCOM.MethodCOM()
+        Assert.Equal("b", m.ExtractString("a,b", "\,", "1", "2"))
+        Assert.Equal("k=", m.ExtractString("k=v", "=", "1", "82"))
+        Assert.Equal("=v", m.ExtractString("k=v", "=", "1", "84"))
+    End Sub
+
+    <Fact>
+    Public Sub MyEvaluate_NowIsNotFrozenByTheCache()
+        Dim m As New Global.VelreDex.MethodCOM.MethodCOM()
+        Dim first = m.MyEvaluate("now()", "", "")
+        Threading.Thread.Sleep(1100)
+        Assert.NotEqual(first, m.MyEvaluate("now()", "", ""))
+    End Sub
+
 End Class
 
 ''' <summary>TestMethodData times its evaluator (10000 calls within a limit): run alone, not beside other tests.</summary>

@@ -38,7 +38,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
                                  Optional arraySep As String = DEFAULT_ARRAY_SEP,
                                  Optional horizontal As Boolean = False) As String Implements IMethodCOM.PrintVba
 
-            Return FormatCore(data, data2, data3, innerSep, secondarySep, lineSep, arraySep, False)
+            Return FormatCore(data, data2, data3, innerSep, secondarySep, lineSep, arraySep, horizontal)
         End Function
 
         Public Function PrintNet(data As Object, Optional data2 As Object = Nothing, Optional data3 As Object = Nothing,
@@ -48,7 +48,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
                                      Optional horizontal As Boolean = False) As String Implements IMethodCOM.PrintNet
 
             Dim lineBreak = System.Environment.NewLine
-            Dim str = FormatCore(data, data2, data3, innerSep, secondarySep, lineBreak, arraySep, False)
+            Dim str = FormatCore(data, data2, data3, innerSep, secondarySep, lineBreak, arraySep, horizontal)
 
             ' Console output is lost when the host process has no console; the returned string is
             ' the actual result.
@@ -171,7 +171,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
                                         Return SerializeJaggedAs2D(arr, m1, line)
                                     End If
                                 End If
-                                Return Serialize1DNested(arr, m1, m2, line, False)
+                                Return Serialize1DNested(arr, m1, m2, line, horizontal)
                             Case Else
                                 ' Arrays of rank 3 or more are shown only as a rank placeholder.
                                 Return $"[数组{arr.Rank.ToString()}维]"
@@ -686,7 +686,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
                                                                     ' or whose path cannot be read, keep the executable
                                                                     ' name as Path. The 260-character buffer caps the
                                                                     ' path length.
-                                                                    Dim hProc = OpenProcess(&H1000, False, e.PID) ' PROCESS_QUERY_LIMITED_INFORMATION
+                                                                    Dim hProc = OpenProcess(&H410, False, e.PID) ' PROCESS_QUERY_INFORMATION Or PROCESS_VM_READ
                                                                     If hProc <> IntPtr.Zero Then
                                                                         Dim sb As New System.Text.StringBuilder(260)
                                                                         If GetModuleFileNameEx(hProc, IntPtr.Zero, sb, 260) > 0 Then
@@ -984,7 +984,9 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
                     Dim mt = regx.Match(arrT(idx))
                     ' In condition return mode a hit returns the matched text. A zero-length hit,
                     ' such as "^.{0,2}$" on "", returns the pattern instead of an empty string.
-                    regxRes(idx) = If(rMode = 1, mt.Success, If(mt.Success, If(mt.Value = "", strPattern, mt.Value), Nothing))
+                    Dim hit As Boolean = mt.Success
+                    If invert Then hit = Not hit
+                    regxRes(idx) = If(rMode = 1, hit, If(hit, If(mt.Success, If(mt.Value = "", strPattern, mt.Value), arrT(idx)), Nothing))
                 Next
 
                 Return If(upT = 0, regxRes(0), regxRes)
@@ -1108,7 +1110,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
                             Dim aggr As Boolean = False
                             Dim pat = DataFrameCOM.DataFrameCOM.ParseNegationPrefix(p, aggr)
                             Dim a As String = If(ignoreCase, pat.ToLower(), pat)
-                            matched = t Like a
+                            matched = Microsoft.VisualBasic.CompilerServices.LikeOperator.LikeString(t, a, If(ignoreCase, CompareMethod.Text, CompareMethod.Binary))
                             If aggr Then matched = Not matched
                             mPass = arrC(0)
                         Case Else
@@ -1289,7 +1291,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
             If TypeOf o Is Array Then
                 ' GetValue with one index works only for one-dimensional arrays.
                 Dim a = CType(o, Array), r(a.Length - 1) As String
-                For i = 0 To a.Length - 1 : r(i) = If(a.GetValue(i)?.ToString(), "") : Next
+                For i = 0 To a.Length - 1 : r(i) = If(a.GetValue(a.GetLowerBound(0) + i)?.ToString(), "") : Next
                 Return r
             End If
             Return New String() {o.ToString()}
@@ -1788,7 +1790,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
                     result.Add(p.Replace(vbNullChar, ","))
                 Next
             Else
-                result.Add(marker.Replace(vbNullChar, ","))
+                result.Add(tempStr.Replace(vbNullChar, ","))
             End If
             Return result
         End Function
@@ -1861,9 +1863,9 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
             Try
                 Select Case mode
                     Case 81 : pattern = "(.+?)" & pattern
-                    Case 82 : pattern = ".+?" & pattern
+                    Case 82 : pattern = "(.+?" & pattern & ")"
                     Case 83 : pattern = pattern & "(.+)"
-                    Case 84 : pattern = pattern & ".+"
+                    Case 84 : pattern = "(" & pattern & ".+)"
                 End Select
 
                 If mode = 8 Then
@@ -2029,7 +2031,9 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
             Dim cached As String = Nothing
             ' The key is the space-stripped, lowercased text after parameter substitution. The
             ' cache is Shared by every instance in the process, and entries are never removed.
-            If _evCacheExpr.TryGetValue(originalExpr, cached) Then Return cached
+            ' Expressions calling now or today are not cached.
+            Dim cacheable As Boolean = originalExpr.IndexOf("now(", StringComparison.Ordinal) < 0 AndAlso originalExpr.IndexOf("today(", StringComparison.Ordinal) < 0
+            If cacheable AndAlso _evCacheExpr.TryGetValue(originalExpr, cached) Then Return cached
 
             ' Spaces are stripped and the text is lowercased before any parsing. Function names
             ' therefore match the lowercase labels below, and text literals reach the functions in
@@ -2074,7 +2078,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
             ' them for syntax.
             If expr.IndexOf("|~") >= 0 Then expr = EvPostProcess(expr)
 
-            _evCacheExpr(originalExpr) = expr
+            If cacheable Then _evCacheExpr(originalExpr) = expr
             Return expr
         End Function
 
@@ -2098,7 +2102,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
                 Dim condResult = EvCompare(leftResult, operatorStr, right)
                 ' Results are cached by the matched text. With these anchored patterns, that text
                 ' is the whole expression.
-                _evCacheCond(cacheKey) = condResult
+                If funcName <> "now" AndAlso funcName <> "today" Then _evCacheCond(cacheKey) = condResult
                 Return expr.Replace(cacheKey, condResult)
             End If
 
@@ -2136,7 +2140,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
                 Dim funcName = m.Groups(1).Value
                 Dim funcArg = m.Groups(2).Value
                 Dim funcResult = EvCalcSingleFunc(funcName, funcArg)
-                _evCacheFunc(cacheKey) = funcResult
+                If funcName <> "now" AndAlso funcName <> "today" Then _evCacheFunc(cacheKey) = funcResult
                 ' String.Replace swaps every occurrence of the same call text, so repeated
                 ' identical calls are all reduced in one pass.
                 Return expr.Replace(cacheKey, funcResult)
@@ -2895,10 +2899,12 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
                         resultDict.Add("倾斜", selectedFont.Italic, False)
                         resultDict.Add("下划线", selectedFont.Underline, False)
                         resultDict.Add("删除线", selectedFont.Strikeout, False)
+                        If initialFont IsNot Nothing Then initialFont.Dispose()
 
                         Return resultDict
                     Else
                         ' 用户点击了"取消"
+                        If initialFont IsNot Nothing Then initialFont.Dispose()
                         Return Nothing
                     End If
                 End Using
