@@ -613,4 +613,54 @@ Public Class UtilityTests
                End Sub)
     End Sub
 
+    <Fact>
+    Public Sub Pdf_WatermarksLandCentredAndOnALandscapePage()
+        Dim d = TempDir()
+        Dim pdf As New PdfHelper.PdfHelper()
+        ' a centred text watermark: the middle of its turned baseline is the middle of the page
+        Dim a = MakePdf(Path.Combine(d, "a.pdf"), "x")
+        Assert.True(pdf.AddTextWatermarkSimple(a, "WMARK"))
+        Using doc = UglyToad.PdfPig.PdfDocument.Open(a)
+            Dim pg = doc.GetPage(1)
+            Dim wm = pg.Letters.Where(Function(l) l.EndBaseLine.Y > l.StartBaseLine.Y).ToList()
+            Assert.Equal("WMARK", String.Concat(wm.Select(Function(l) l.Value)))
+            Assert.InRange((wm.First().StartBaseLine.X + wm.Last().EndBaseLine.X) / 2, pg.Width / 2 - 2, pg.Width / 2 + 2)
+            Assert.InRange((wm.First().StartBaseLine.Y + wm.Last().EndBaseLine.Y) / 2, pg.Height / 2 - 2, pg.Height / 2 + 2)
+        End Using
+        ' a logo on a landscape page, turned by 90 degrees when no options are given, stays on the page
+        Dim land = Path.Combine(d, "land.pdf")
+        Using fs As New FileStream(land, FileMode.Create)
+            Dim doc As New iTextSharp.text.Document(New iTextSharp.text.Rectangle(842, 595))
+            iTextSharp.text.pdf.PdfWriter.GetInstance(doc, fs)
+            doc.Open()
+            doc.Add(New iTextSharp.text.Paragraph("x"))
+            doc.Close()
+        End Using
+        Assert.True(pdf.AddPdfWatermark(land, MakePdf(Path.Combine(d, "logo.pdf"), "LOGO")))
+        Using doc = UglyToad.PdfPig.PdfDocument.Open(land)
+            Dim pg = doc.GetPage(1)
+            Dim logo = pg.Letters.Where(Function(l) "LOG".Contains(l.Value)).ToList()
+            Assert.Equal(4, logo.Count)
+            Assert.All(logo, Sub(l) Assert.InRange(l.StartBaseLine.X, 0, pg.Width))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Pdf_BatchWatermarkStampsEachSourceOfAWildcardChain()
+        Dim d = TempDir()
+        Dim pdf As New PdfHelper.PdfHelper()
+        Dim a = MakePdf(Path.Combine(d, "a.pdf"), "Alpha")
+        MakePdf(Path.Combine(d, "b1.pdf"), "Bravo")
+        MakePdf(Path.Combine(d, "b2.pdf"), "Charlie")
+        Dim opts As New DictionaryCOM.DictionaryCOM()
+        opts.Add("OutputPath", Path.Combine(d, "out.pdf"), False)
+        ' "*.pdf" follows a's folder and adds a no second time; with no output folder every source is stamped in place
+        Dim done = pdf.AddPdfWatermarkBatch(a & ",*.pdf", MakePdf(Path.Combine(TempDir(), "logo.pdf"), "LOGO"), opts)
+        Assert.Equal(3, done.Count)
+        For Each f In {"a.pdf", "b1.pdf", "b2.pdf"}
+            Assert.Contains("LOGO", CStr(pdf.ExtractText(Path.Combine(d, f))(0)))
+        Next
+        Assert.False(File.Exists(Path.Combine(d, "out.pdf")))
+    End Sub
+
 End Class

@@ -920,9 +920,9 @@ Namespace PdfHelper
                                 ' BeginText → SetTextMatrix → ShowText → EndText
                                 cb.BeginText()
                                 ' Example: on a page 612 wide, with text 200 wide and X = -1,
-                                ' anchorX is 306. The text starts at 306 - 100 = 206 before
-                                ' rotation.
-                                cb.SetTextMatrix(cosA, sinA, -sinA, cosA, anchorX + centerOffsetX, anchorY)
+                                ' anchorX is 306. The text starts 100 back from 306 along its
+                                ' rotated baseline, so its midpoint lands on the anchor.
+                                cb.SetTextMatrix(cosA, sinA, -sinA, cosA, anchorX + centerOffsetX * cosA, anchorY + centerOffsetX * sinA)
                                 cb.ShowText(text)
                                 cb.EndText()
 
@@ -1117,7 +1117,8 @@ Namespace PdfHelper
                                     Dim cosA As Single = CSng(Math.Cos(radians) * Scale)
                                     Dim sinA As Single = CSng(Math.Sin(radians) * Scale)
                                     ' PDF CTM: [cosA, sinA, -sinA, cosA, x_offset, y_offset]
-                                    cb.AddTemplate(wmTemplate, cosA, sinA, -sinA, cosA, X, Y)
+                                    ' The automatic 90 degree turn also shifts right by the template top so it stays on the page.
+                                    cb.AddTemplate(wmTemplate, cosA, sinA, -sinA, cosA, X + If(compensate <> 0.0F, wmTemplate.BoundingBox.Top * Scale, 0.0F), Y)
                                 Else
                                     ' 零旋转零缩放：iTextSharp 自动对齐到模板原始坐标
                                     cb.AddTemplate(wmTemplate, X, Y)
@@ -1235,11 +1236,11 @@ Namespace PdfHelper
                     Dim perFileOutputTarget As String = ""
 
                     ' 输出文件夹处理：自动设置 OutputPath（顺带保留用户其他选项）
-                    If Not String.IsNullOrEmpty(outputFolder) Then
+                    If Not String.IsNullOrEmpty(outputFolder) OrElse (opt IsNot Nothing AndAlso opt.Exists("OutputPath")) Then
                         ' Every source maps to outputFolder plus its bare file name. Sources with
                         ' the same name in different folders therefore share one output path, and
                         ' the later one replaces the earlier.
-                        perFileOutputTarget = System.IO.Path.Combine(outputFolder, System.IO.Path.GetFileName(singlePath))
+                        If Not String.IsNullOrEmpty(outputFolder) Then perFileOutputTarget = System.IO.Path.Combine(outputFolder, System.IO.Path.GetFileName(singlePath))
                         ' 创建带 OutputPath 的临时 DictionaryCOM，复制用户选项
                         Dim perFileDict As New DictionaryCOM.DictionaryCOM()
                         If opt IsNot Nothing Then
@@ -1264,7 +1265,7 @@ Namespace PdfHelper
                                 ' 静默忽略
                             End Try
                         End If
-                        perFileDict.Add("OutputPath", perFileOutputTarget, False)
+                        If Not String.IsNullOrEmpty(perFileOutputTarget) Then perFileDict.Add("OutputPath", perFileOutputTarget, False)
                         perFileOptions = perFileDict
                     End If
 
@@ -1487,19 +1488,29 @@ Namespace PdfHelper
                 ' Rooted entries are kept as written. Relative ones resolve against the previous
                 ' resolved entry, so a subfolder carries forward. Example: "C:\a\1.pdf",
                 ' "sub\2.pdf", "3.pdf" become C:\a\1.pdf, C:\a\sub\2.pdf, C:\a\sub\3.pdf.
+                Dim entryName As String = System.IO.Path.GetFileName(currentPath)
+                Dim isWildcard As Boolean = entryName.Contains("*") OrElse entryName.Contains("?")
                 If System.IO.Path.IsPathRooted(currentPath) Then
-                    resolved.Add(currentPath)
+                    If isWildcard Then
+                        resolved.AddRange(ExpandWildcardEntry(currentPath, resolved))
+                    Else
+                        resolved.Add(currentPath)
+                    End If
                 Else
                     ' 相对路径：基于前一个已解析的路径目录拼接（支持相对子目录链）
-                    Dim prevPath As String = resolved(i - 1)
+                    Dim prevPath As String = resolved(resolved.Count - 1)
                     Dim baseDir As String = System.IO.Path.GetDirectoryName(prevPath)
                     If String.IsNullOrEmpty(baseDir) Then
                         baseDir = firstDir
                     End If
                     Try
                         Dim combinedPath As String = System.IO.Path.Combine(baseDir, currentPath)
-                        Dim normalizedPath As String = System.IO.Path.GetFullPath(combinedPath)
-                        resolved.Add(normalizedPath)
+                        If isWildcard Then
+                            resolved.AddRange(ExpandWildcardEntry(combinedPath, resolved))
+                        Else
+                            Dim normalizedPath As String = System.IO.Path.GetFullPath(combinedPath)
+                            resolved.Add(normalizedPath)
+                        End If
                     Catch ex As Exception
                         Throw New ArgumentException($"路径链解析失败：无法将第 {i + 1} 项 '{currentPath}' 基于 '{baseDir}' 解析", ex)
                     End Try
@@ -1507,6 +1518,21 @@ Namespace PdfHelper
             Next
 
             Return resolved
+        End Function
+
+        ''' <summary>展开文件名含 * 或 ? 的路径项为匹配的文件（按文件名排序），已在 known 中的文件不再加入，不匹配则不返回任何项</summary>
+        Private Function ExpandWildcardEntry(fullPattern As String, known As List(Of String)) As List(Of String)
+            Dim matches As New List(Of String)()
+            Dim dir As String = System.IO.Path.GetDirectoryName(fullPattern)
+            Dim namePattern As String = System.IO.Path.GetFileName(fullPattern)
+            If String.IsNullOrEmpty(dir) Then Return matches
+            dir = System.IO.Path.GetFullPath(dir)
+            If Not Directory.Exists(dir) Then Return matches
+            For Each f In Directory.GetFiles(dir, "*.*", SearchOption.TopDirectoryOnly)
+                If MatchFilePattern(System.IO.Path.GetFileName(f), namePattern) AndAlso Not known.Contains(f, StringComparer.OrdinalIgnoreCase) Then matches.Add(f)
+            Next
+            matches.Sort(StringComparer.OrdinalIgnoreCase)
+            Return matches
         End Function
 
         ' ==================================================================================
