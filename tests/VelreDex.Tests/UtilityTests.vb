@@ -298,6 +298,8 @@ Public Class UtilityTests
         Dim push As New PushCOM.PushCOM()
         push.SavePushConfig(profile, "http://127.0.0.1:" & port & "/in", "{}")
         Dim json = "{""entryId"":""" & Guid.NewGuid().ToString("N") & """}"
+        ' receiver down: a document number holding a path separator can't be written to the queue, so it is not reported queued
+        Assert.False(CBool(Newtonsoft.Json.Linq.JObject.Parse(push.PushJson("{""entryId"":""HG/" & Guid.NewGuid().ToString("N") & """}", profile))("queued")))
         push.PushJson(json, profile)
         Using rcv As New Receiver(port)
             push.RetryAllPending()
@@ -662,5 +664,4 @@ Public Class UtilityTests
         Next
         Assert.False(File.Exists(Path.Combine(d, "out.pdf")))
     End Sub
-
 End Class

@@ -249,7 +249,11 @@ Public Class PushCOM
             ' The url and auth are copied into the queue entry, so retries use the endpoint and
             ' credentials as they were at this failure, even if the profile is later edited or
             ' deleted.
-            Enqueue(pushId, declId, profileName, url, authObj, json, sendResult.ErrorMessage, currentRetryCount)
+            Try
+                Enqueue(pushId, declId, profileName, url, authObj, json, sendResult.ErrorMessage, currentRetryCount)
+            Catch ex As Exception
+                Return MakeResult(False, sendResult.ErrorMessage & "; queue: " & ex.Message, False, pushId)
+            End Try
             Return MakeResult(False, sendResult.ErrorMessage, True, pushId)
         End If
     End Function
@@ -818,7 +822,8 @@ Public Class PushCOM
             )
             File.WriteAllText(metaPath, meta.ToString(Formatting.Indented), Encoding.UTF8)
         Catch ex As Exception
-            ' 队列存储失败也不应影响推送流程
+            ' 队列存储失败交由调用方处理
+            Throw
         End Try
     End Sub
 
