@@ -163,9 +163,12 @@ Namespace RangeCOM
             Dim savedDeferred As List(Of Integer) = _deferredRows
             _deferredRows = Nothing
 
-            Dim fullResult As Object = GetValue2(Nothing, False)
-
-            _deferredRows = savedDeferred
+            Dim fullResult As Object
+            Try
+                fullResult = GetValue2(Nothing, False)
+            Finally
+                _deferredRows = savedDeferred
+            End Try
 
             If TypeOf fullResult IsNot Array Then Return Nothing
 
