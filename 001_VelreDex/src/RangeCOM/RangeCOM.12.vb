@@ -576,7 +576,7 @@ Partial Public Class RangeCOM
 
         ' 4. 其他字符串 spec 统一通过 PickRange，再按需裁剪、插入标题与行号
         Dim rngResult = PickRange(spec, arg, wb, sht, includeHeader, returnFirst, expandJudge, expandMode, returnMode, False)
-        If rngResult.IsEmptyRange() Then Return Nothing
+        If rngResult Is Nothing OrElse rngResult.IsEmptyRange() Then Return Nothing
         Dim cleanResult = rngResult.GetValue2(Nothing, False)
         ' A scalar result is returned as is, without a header or row number even when they are
         ' requested.
