@@ -108,7 +108,7 @@ Namespace RangeCOM
                         Dim dt As Date
                         ' In the date modes a value that is not a date comes back as text, unlike
                         ' the number mode.
-                        If TryParseDateCell(val, dt) Then Return dt.ToString("yyyy/M/d")
+                        If TryParseDateCell(val, dt) Then Return dt.ToString("yyyy/M/d", CultureInfo.InvariantCulture)
                         Return CellToText(val)
                     Case "date_dash"
                         Dim dt As Date
@@ -214,9 +214,9 @@ Namespace RangeCOM
         Public Function SpecialCells(Optional ByVal type As Integer = 2, Optional ByVal value As Integer = 0) As RangeCOM Implements IRangeCOM.SpecialCells
             If Not EnsureRange() Then Return New RangeCOM(Nothing)
             Try
-                ' The second argument is forwarded only for types 2 and 3 with a nonzero value.
+                ' The second argument is forwarded only for types 2 and -4123 with a nonzero value.
                 ' Other types take no value.
-                If (type = 2 OrElse type = 3) AndAlso value <> 0 Then
+                If (type = 2 OrElse type = -4123) AndAlso value <> 0 Then
                     Return New RangeCOM(_range.SpecialCells(type, value))
                 End If
                 ' Excel raises an error when no cells match, so "none found" also ends in the
@@ -380,7 +380,7 @@ Namespace RangeCOM
         ''' 将 Range 数据（包含合并单元格值，可按指定列）转换为二维数据。
         ''' </summary>
         Public Function To2DArray(Optional ByVal columns As Object = Nothing) As Object Implements IRangeCOM.To2DArray
-            If Not EnsureRange() Then Return Me
+            If Not EnsureRange() Then Return Nothing
             Try
                 If columns IsNot Nothing Then
                     Dim colIndices As List(Of Integer) = ResolveColumns(columns, False)

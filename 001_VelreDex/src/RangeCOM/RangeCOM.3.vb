@@ -316,7 +316,7 @@ Namespace RangeCOM
             End If
 
             ' ── 原有路径 ──
-            If Not EnsureRange() Then Return Me
+            If Not EnsureRange() Then Return Nothing
 
             Try
                 Dim val As Object
