@@ -385,6 +385,27 @@ Public Class ExcelTests
         Dim eh As New Global.VelreDex.ExcelHelper.ExcelHelper()
         Assert.Equal("张三", CStr(eh.GetValue("[甲]数据!A2")))
     End Sub
+
+    ' ---------- issue 31 ----------
+
+    <Fact>
+    Public Sub EndDataUpAndLeft_FromInsideData_ReachTopRowAndFirstColumn()
+        Book("边缘.xlsx", "数据", People)
+        Assert.Equal("$B$1", Rc("B3", "excel", "", "").EndDataUp().GetAddress())
+        Assert.Equal("$A$3", Rc("C3", "excel", "", "").EndDataLeft().GetAddress())
+    End Sub
+
+    <Fact>
+    Public Sub Filter_IsEmptyAndIsNotEmptyWithoutValue_KeepOnlyThoseRows()
+        Book("空值.xlsx", "数据", T2({New Object() {"姓名", "城市"}, New Object() {"张三", "上海"}, New Object() {"李四", Nothing}, New Object() {"王五", "广州"}}))
+        Dim r = Rc("A1:B4", "excel", "", "")
+        Assert.Equal("李四,", Flat(r.Filter("城市", "IsEmpty")))
+        Dim cond As New Global.VelreDex.DictionaryCOM.DictionaryCOM()
+        cond("column") = "城市" : cond("op") = "IsNotEmpty"
+        Dim conds As New Global.VelreDex.ListCOM.ListCOM()
+        conds.Add(cond)
+        Assert.Equal("姓名,城市,张三,上海,王五,广州", Flat(r.Filter(conds, "=", Nothing, False, True)))
+    End Sub
 End Class
 
 <CollectionDefinition("Excel host", DisableParallelization:=True)>

@@ -253,7 +253,7 @@ Namespace RangeCOM
         ''' 解析筛选条件列表
         ''' colSpec 为 ListCOM：每项 DictionaryCOM{column, op, value, takeNot} 为一个条件（value 含换行则每行一个条件）
         ''' 非ListCOM colSpec（op 可用逗号分隔多个运算符）：
-        '''   1. 单运算符：value 为空则无条件；value 含换行 → 每行一个条件；否则单条件
+        '''   1. 单运算符：value 为空则无条件（IsEmpty/IsNotEmpty 除外）；value 含换行 → 每行一个条件；否则单条件
         '''   2. 多运算符：value 按换行拆分，与运算符逐项配对
         ''' </summary>
         Private Function ParseFilterConditions(colSpec As Object, op As String, value As Object, _
@@ -284,10 +284,10 @@ Namespace RangeCOM
                             Continue For
                         End Try
                         If dictCol < 0 Then Continue For
-                        ' An item with no value, or only blanks, adds no condition whatever its op
-                        ' is.
+                        ' An item with no value, or only blanks, adds no condition unless its op
+                        ' is IsEmpty or IsNotEmpty.
                         Dim isEmptyVal = (dictVal Is Nothing OrElse (TypeOf dictVal Is String AndAlso CStr(dictVal).Trim() = ""))
-                        If isEmptyVal Then Continue For
+                        If isEmptyVal AndAlso Not IsEmptinessOp(dictOp) Then Continue For
                         ' Each non-blank line becomes its own condition with the same op. All
                         ' conditions must hold, so "a" & vbLf & "b" with "=" needs both to match.
                         If TypeOf dictVal Is String AndAlso ContainsNewline(CStr(dictVal)) Then
@@ -329,8 +329,9 @@ Namespace RangeCOM
                 If opList.Count = 0 Then opList.Add("=")
                 If opList.Count = 1 Then
                     Dim isEmptyVal = (value Is Nothing OrElse (TypeOf value Is String AndAlso CStr(value).Trim() = ""))
-                    ' A single op with an empty value adds no condition, so all rows pass.
-                    If isEmptyVal Then Return conditions
+                    ' A single op with an empty value adds no condition, so all rows pass,
+                    ' unless the op is IsEmpty or IsNotEmpty.
+                    If isEmptyVal AndAlso Not IsEmptinessOp(opList(0)) Then Return conditions
                     If TypeOf value Is String AndAlso ContainsNewline(CStr(value)) Then
                         Dim segs = CStr(value).Split(New String() {vbCrLf, vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
                         For Each seg In segs
@@ -389,6 +390,12 @@ Namespace RangeCOM
 
         Private Shared Function ContainsNewline(s As String) As Boolean
             Return s.IndexOf(ControlChars.Lf) >= 0 OrElse s.IndexOf(ControlChars.Cr) >= 0
+        End Function
+
+        Private Shared Function IsEmptinessOp(op As String) As Boolean
+            If op Is Nothing Then Return False
+            Dim nop As String = DataFrameCOM.DataFrameCOM.NormalizeOp(op).Trim().ToLower()
+            Return nop = "isempty" OrElse nop = "isnotempty"
         End Function
 
         Private Function ResolveColToIndex(colSpec As Object, data As System.Array, _
