@@ -444,11 +444,11 @@ Partial Public Class RangeCOM
             ' 如果endRow/endCol大于dataEndRow/dataEndCol，进行性能优化
             If Not isEndRowExplicit Then
                 ' 未明确指定endRow，使用dataEndRow作为上限
-                If actualEndRow > dataEndRow Then actualEndRow = dataEndRow
+                actualEndRow = dataEndRow
             End If
             If Not isEndColExplicit Then
                 ' 未明确指定endCol，使用dataEndCol作为上限
-                If actualEndCol > dataEndCol Then actualEndCol = dataEndCol
+                actualEndCol = dataEndCol
             End If
 
             ' 使用自定义比较确保 startRow <= endRow 和 startCol <= endCol
