@@ -44,7 +44,7 @@ Partial Public Class RangeCOM
             Try
                 ' Item throws when the name does not exist. The empty Catch then skips the delete,
                 ' so Add still runs.
-                names.Item(name)
+                ReleaseComObjectInternal(names.Item(name))
                 Dim old = names.Item(name)
                 If old IsNot Nothing Then
                     old.Delete()
