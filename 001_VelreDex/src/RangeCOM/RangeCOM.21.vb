@@ -53,7 +53,7 @@ Namespace RangeCOM
                 Dim progIds As String()
                 ' Any value other than "wps", ignoring case and spaces, tries Excel first. Nothing
                 ' becomes "" here.
-                If CStr(anchorRange).Trim().ToLower() = "wps" Then
+                If If(TryCast(anchorRange, String), "").Trim().ToLower() = "wps" Then
                     progIds = {"ET.Application", "Ket.Application", "KWPS.Application", "Excel.Application"}
                 Else
                     progIds = {"Excel.Application", "ET.Application", "Ket.Application", "KWPS.Application"}
