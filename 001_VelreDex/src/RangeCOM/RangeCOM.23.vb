@@ -360,6 +360,12 @@ Namespace RangeCOM
                 End Try
             End If
 
+            Dim refWorksheet As Object = Nothing
+            Try
+                refWorksheet = baseRange.Worksheet
+            Catch
+            End Try
+
             For Each pos As Integer() In matchPositions
                 Dim item As New DictionaryCOM.DictionaryCOM()
                 ' For a base range at row 5, column 3, a match at {7, 4} is reported as Row 3,
@@ -373,7 +379,7 @@ Namespace RangeCOM
                 Try
                     ' The value is read back from the worksheet at the absolute position, not from
                     ' the array used for matching.
-                    Dim rng As Object = baseRange.Worksheet.Cells(pos(0), pos(1))
+                    Dim rng As Object = refWorksheet.Cells(pos(0), pos(1))
                     cellVal = rng.Value
                     ReleaseComObjectInternal(rng)
                 Catch
@@ -384,6 +390,11 @@ Namespace RangeCOM
                 item.Add("Address", ColumnIndexToLetter(pos(1)) & pos(0).ToString(), False)
                 resultList.Add(item)
             Next
+
+            Try
+                If refWorksheet IsNot Nothing Then Marshal.ReleaseComObject(refWorksheet)
+            Catch
+            End Try
 
             ' 返回 ListCOM 对象
             Return resultList
