@@ -406,6 +406,23 @@ Public Class ExcelTests
         conds.Add(cond)
         Assert.Equal("姓名,城市,张三,上海,王五,广州", Flat(r.Filter(conds, "=", Nothing, False, True)))
     End Sub
+
+    <Fact>
+    Public Sub PickRange_TailBeyondRowsOrColumns_GivesAll()
+        Book("尾部.xlsx", "数据", People)
+        Assert.Equal("$A$1:$C$3", Rc("A1:C3", "excel", "", "").PickRange("后").GetAddress())
+        Assert.Equal("$A$1:$C$4", Rc("A1:C4", "excel", "", "").PickRange("后列").GetAddress())
+    End Sub
+
+    <Fact>
+    Public Sub PickRange_DeferredRows_RowNumberColumnOnlyWhenAsked()
+        Book("报关自动化助手.xlsx", "合并导出数据", ExportRows(40))
+        Dim d = Rc("A1:L81", "excel", "", "").PickRange("隔1")
+        Assert.Equal(13, CType(d.GetValue2(Nothing, True), Array).GetLength(1))
+        Assert.Equal(12, CType(d.GetValue(Nothing, False), Array).GetLength(1))
+        Assert.Equal(13, CType(d.GetValue2(Nothing, True), Array).GetLength(1))
+        Assert.Equal(12, CType(d.GetValue2(Nothing, False), Array).GetLength(1))
+    End Sub
 End Class
 
 <CollectionDefinition("Excel host", DisableParallelization:=True)>

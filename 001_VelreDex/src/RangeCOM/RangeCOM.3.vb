@@ -295,7 +295,7 @@ Namespace RangeCOM
             ' ── 延迟行路径 ──
             If _deferredRows IsNot Nothing AndAlso _deferredRows.Count > 0 Then
                 ' ① 缓存命中 → 直接返回
-                If _deferredCache IsNot Nothing AndAlso (_deferredCacheHasIdx OrElse Not addRowIndex) Then
+                If _deferredCache IsNot Nothing AndAlso _deferredCacheHasIdx = addRowIndex Then
                     Return _deferredCache
                 End If
                 ' ② 确保 _range 已初始化

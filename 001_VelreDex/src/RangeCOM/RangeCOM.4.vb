@@ -44,8 +44,8 @@ Partial Public Class RangeCOM
     Public Function GetValue2(Optional columns As Object = Nothing, Optional addRowIndex As Boolean = False) As Object Implements IRangeCOM.GetValue2
         ' ---- 延迟路径：直接返回已读取的缓存（仅读1次COM） ----
         If _deferredRows IsNot Nothing AndAlso _deferredRows.Count > 0 Then
-            ' 缓存可用且包含所需行号列则直接返回
-            If _deferredCache IsNot Nothing AndAlso (_deferredCacheHasIdx OrElse Not addRowIndex) Then
+            ' 缓存可用且行号列与请求一致则直接返回
+            If _deferredCache IsNot Nothing AndAlso _deferredCacheHasIdx = addRowIndex Then
                 Return _deferredCache
             End If
             If Not EnsureRange(_deferredWb, _deferredSht) Then Return Nothing
