@@ -168,7 +168,7 @@ Namespace RangeCOM
                         ' Moves only when the current column lies within the data columns.
                         ' Otherwise the current cell is returned unchanged.
                         If curCol >= minCol AndAlso curCol <= maxCol Then
-                            targetRow = Math.Max(minRow, Math.Min(curRow, maxRow))
+                            targetRow = minRow
                         End If
                     Case "down"
                         If curCol >= minCol AndAlso curCol <= maxCol Then
@@ -178,7 +178,7 @@ Namespace RangeCOM
                     Case "left"
                         ' Moves only when the current row lies within the data rows.
                         If curRow >= minRow AndAlso curRow <= maxRow Then
-                            targetCol = Math.Max(minCol, Math.Min(curCol, maxCol))
+                            targetCol = minCol
                         End If
                     Case "right"
                         If curRow >= minRow AndAlso curRow <= maxRow Then
