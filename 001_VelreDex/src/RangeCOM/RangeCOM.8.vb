@@ -509,6 +509,7 @@ Partial Public Class RangeCOM
             If lowerSpec.StartsWith("查") AndAlso (lowerSpec.Contains("@") OrElse lowerSpec.StartsWith("查行")) Then
                 Console.WriteLine(String.Format("[PickRange] 查系模式({0})与 expandJudge 互斥，expandJudge 被忽略", If(lowerSpec.Contains("@"), "单格@", "查行")))
                 expandJudge = Nothing
+                effectiveIncludeHeader = includeHeader
             End If
         End If
 
