@@ -292,7 +292,7 @@ Partial Public Class RangeCOM
                     If num <= 0 Then num = 5
                     Dim total As Integer = GetRowCount()
                     ' Example: 20 rows with num 5 gives the spec "16:20".
-                    Return ApplyIncludeHeaderIfNeeded(GetRows((total - num + 1) & ":" & total, "", ""), includeHeader)
+                    Return ApplyIncludeHeaderIfNeeded(GetRows(Math.Max(total - num + 1, 1) & ":" & total, "", ""), includeHeader)
                 End If
                 If keyWord = "隔" OrElse keyWord = "stride" Then
                     If num <= 0 Then Return New RangeCOM(Nothing)
@@ -329,7 +329,7 @@ Partial Public Class RangeCOM
                 If keyWord = "后列" OrElse keyWord = "tailcol" Then
                     If num <= 0 Then num = 5
                     Dim totalCols As Integer = GetColumnCount()
-                    Return GetColumns((totalCols - num + 1) & ":" & totalCols, "", "")
+                    Return GetColumns(Math.Max(totalCols - num + 1, 1) & ":" & totalCols, "", "")
                 End If
 
                 If keyWord = "首格" OrElse keyWord = "firstcell" Then Return GetFirstCell()
