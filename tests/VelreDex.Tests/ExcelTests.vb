@@ -423,6 +423,13 @@ Public Class ExcelTests
         Assert.Equal(13, CType(d.GetValue2(Nothing, True), Array).GetLength(1))
         Assert.Equal(12, CType(d.GetValue2(Nothing, False), Array).GetLength(1))
     End Sub
+
+    <Fact>
+    Public Sub FromCell_WorksheetAnchor_GivesCellOnThatSheet()
+        Dim wb = Book("锚表.xlsx", "甲", People, "乙", Goods)
+        Dim cell = New Global.VelreDex.RangeCOM.RangeCOM().FromCell(2, 3, wb.Worksheets("乙"))
+        Assert.Equal("螺丝", CStr(cell.GetValue2(Nothing, False)))
+    End Sub
 End Class
 
 <CollectionDefinition("Excel host", DisableParallelization:=True)>

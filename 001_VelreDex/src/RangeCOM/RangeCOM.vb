@@ -153,7 +153,7 @@ Partial Public Class RangeCOM
             ElseIf n < 0 Then
                 ' Negative numbers count back from the last column: with 10 columns, -1 gives 10
                 ' and -2 gives 9. Positive numbers are not checked against totalCols.
-                result.Add(totalCols + n + 1)
+                If totalCols + n + 1 > 0 Then result.Add(totalCols + n + 1)
             End If
             Return result
         End If
@@ -470,9 +470,9 @@ Partial Public Class RangeCOM
         If anchor IsNot Nothing AndAlso TypeOf anchor Is RangeCOM Then anchor = DirectCast(anchor, RangeCOM).GetInternalRange()
 
         If anchor IsNot Nothing AndAlso Not TypeOf anchor Is String Then
-            Dim sheet As Object = anchor.Worksheet
+            Dim sheet As Object = InvokeGetProperty(anchor, "Worksheet")
             If sheet IsNot Nothing Then Return sheet
-            Dim sheets As Object = anchor.Worksheets
+            Dim sheets As Object = InvokeGetProperty(anchor, "Worksheets")
             If sheets IsNot Nothing Then
                 ReleaseComObjectInternal(sheets)
                 Return Nothing
