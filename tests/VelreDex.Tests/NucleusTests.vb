@@ -242,4 +242,10 @@ Public Class NucleusTests
         Assert.Equal("Shipping: $0.50", list.TextReplace("FREE", "$0.50", True)(0))
     End Sub
 
+    <Fact>
+    Public Sub RegexCOM_ReplaceCountNegativeWithFilterReplacesEveryPassingMatch()
+        Dim r As New RC.RegexCOM()
+        Assert.Equal("50 X 30 X", r.ReplaceCount("50 200 30 500", "X", -1, "数字+大于100", True))
+    End Sub
+
 End Class

@@ -55,7 +55,7 @@ Partial Public Class RegexCOM
                 ' Copies the text between the previous match end and this match. This relies on
                 ' matches arriving in ascending Index order.
                 sb.Append(input, lastEnd, m.Index - lastEnd)
-                If replaced < count AndAlso PassFilter(m.Value) Then
+                If (count < 0 OrElse replaced < count) AndAlso PassFilter(m.Value) Then
                     ' The replacement is appended literally, so $1-style substitutions are
                     ' expanded only on the unfiltered path below.
                     sb.Append(replacement)
