@@ -19,6 +19,7 @@ Partial Public Class RegexCOM
 
         ' GetPatt is called with False so it only converts the text and sets _pendingFilter. The
         ' compile happens below with the flags passed to this call.
+        Dim prevFilter As PattFilter = _pendingFilter
         If useKeywords AndAlso Not String.IsNullOrEmpty(pattern) Then
             Dim converted As String = GetPatt(pattern, False)
             pattern = converted
@@ -28,6 +29,14 @@ Partial Public Class RegexCOM
             _pendingFilter = Nothing
         End If
 
+        Dim prevIgnoreCase As Boolean = _ignoreCase
+        Dim prevMultiline As Boolean = _multiline
+        Dim prevGlobal As Boolean = _global
+        Dim prevIgnorePatternWhitespace As Boolean = _ignorePatternWhitespace
+        Dim prevSingleline As Boolean = _singleline
+        Dim prevRightToLeft As Boolean = _rightToLeft
+        Dim prevPattern As String = _pattern
+        Dim prevOptions As RegexOptions = _options
         _ignoreCase = ignoreCase
         _multiline = multiline
         _global = globalMatch
@@ -35,9 +44,22 @@ Partial Public Class RegexCOM
         _singleline = singleline
         _rightToLeft = rightToLeft
         _pattern = pattern
-        ' CompileRegex throws on an empty pattern, so Compile("") fails rather than keeping the
-        ' previous regex.
-        CompileRegex()
+        ' CompileRegex throws on an empty pattern, so Compile("") fails; the previous regex and
+        ' its pattern, flags and filter are kept.
+        Try
+            CompileRegex()
+        Catch
+            _ignoreCase = prevIgnoreCase
+            _multiline = prevMultiline
+            _global = prevGlobal
+            _ignorePatternWhitespace = prevIgnorePatternWhitespace
+            _singleline = prevSingleline
+            _rightToLeft = prevRightToLeft
+            _pattern = prevPattern
+            _options = prevOptions
+            _pendingFilter = prevFilter
+            Throw
+        End Try
         Return Me
     End Function
 
