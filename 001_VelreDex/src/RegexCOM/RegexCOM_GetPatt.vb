@@ -24,7 +24,7 @@ Partial Public Class RegexCOM
     ''' One-time fill of the shared tables, locked on _pattCache.
     ''' </summary>
     Private Shared Sub InitKeyMap()
-        If _keyPatterns IsNot Nothing Then Return
+        If _escapePlaceholders IsNot Nothing Then Return
         SyncLock _pattCache
             If _keyPatterns IsNot Nothing Then Return
 
