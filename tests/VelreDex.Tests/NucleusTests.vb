@@ -248,4 +248,25 @@ Public Class NucleusTests
         Assert.Equal("50 X 30 X", r.ReplaceCount("50 200 30 500", "X", -1, "数字+大于100", True))
     End Sub
 
+    <Fact>
+    Public Sub RegexCOM_FailedCompileOrExtractLeavesEarlierStateInPlace()
+        Dim r As New RC.RegexCOM()
+        r.Compile("数字+大于10", useKeywords:=True)
+        Assert.ThrowsAny(Of ArgumentException)(Function() r.Compile("("))
+        Assert.Equal("[0-9]+", r.Pattern)
+        Assert.False(r.IsMatch("qty 5"))
+        r.Compile("\d+")
+        Assert.Equal("", r.ExtractMatches("qty 5", "(\d+大于10"))
+        Assert.True(r.IsMatch("qty 5"))
+    End Sub
+
+    <Fact>
+    Public Sub RegexCOM_RegexOpReadsOneBasedSheetColumn()
+        Dim cells = Array.CreateInstance(GetType(Object), New Integer() {2, 1}, New Integer() {1, 1})
+        cells.SetValue("a1", 1, 1)
+        cells.SetValue("b22", 2, 1)
+        Dim res = CType(New RC.RegexCOM().RegexOp(cells, "\d+"), LC.ListCOM)
+        Assert.Equal(New String() {"1", "22"}, res.ToArrayOfStrings())
+    End Sub
+
 End Class

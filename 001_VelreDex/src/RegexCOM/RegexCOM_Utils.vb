@@ -25,6 +25,7 @@ Partial Public Class RegexCOM
 
         ' Any exception, including an invalid regex, lands in the final Catch and yields the input
         ' or "" per returnOriginalIfEmpty.
+        Dim oldFilter = _pendingFilter
         Try
             If input Is Nothing Then input = ""
             If String.IsNullOrEmpty(pattern) Then
@@ -35,7 +36,6 @@ Partial Public Class RegexCOM
             Dim workPattern As String = pattern
 
             ' 1. 保存当前 pendingFilter，临时处理本次提取的过滤
-            Dim oldFilter = _pendingFilter
             Dim tempFilter As PattFilter = Nothing
 
             If useKeywords Then
@@ -175,6 +175,7 @@ Partial Public Class RegexCOM
             Return finalResult
 
         Catch ex As Exception
+            _pendingFilter = oldFilter
             Return If(returnOriginalIfEmpty, input, "")
         End Try
 
@@ -599,7 +600,7 @@ Partial Public Class RegexCOM
                 If d0 = 1 Then
                     Dim resultList As New List(Of String)(d1)
                     For j As Integer = 0 To d1 - 1
-                        Dim item As Object = arr.GetValue(0, j)
+                        Dim item As Object = arr.GetValue(arr.GetLowerBound(0), arr.GetLowerBound(1) + j)
                         If item Is Nothing Then
                             resultList.Add("")
                         Else
@@ -610,7 +611,7 @@ Partial Public Class RegexCOM
                 ElseIf d1 = 1 Then
                     Dim resultList As New List(Of String)(d0)
                     For i As Integer = 0 To d0 - 1
-                        Dim item As Object = arr.GetValue(i, 0)
+                        Dim item As Object = arr.GetValue(arr.GetLowerBound(0) + i, arr.GetLowerBound(1))
                         If item Is Nothing Then
                             resultList.Add("")
                         Else
