@@ -168,4 +168,10 @@ Public Class EmbeddedBrowserTests
             Assert.Equal(name & "_Click", C.UI.PollEventWait(3000))
         Next
     End Sub
+
+    <Fact>
+    Public Sub TypedTextEndingInPunctuationKeepsItsOrder()
+        C.SetElementValue("input[name=uname]", "50%", True)
+        Assert.Equal("50%", C.GetElementValue("input[name=uname]"))
+    End Sub
 End Class

@@ -215,12 +215,12 @@ try{{ {jsCode.Replace("this.", "el.")} }}catch(e){{ return ''; }}
         Public Sub EnsureFocus() Implements ISWWebElement.EnsureFocus
             ' The caret is moved to the end of INPUT and TEXTAREA values so typing appends instead
             ' of replacing a selection.
-            ExecuteOnElement("(function(){ this.focus(); this.scrollIntoViewIfNeeded(); if(this.tagName==='INPUT'||this.tagName==='TEXTAREA'){this.setSelectionRange(this.value.length,this.value.length);} return 'focused'; }).call(this);")
+            ExecuteOnElement("return (function(){ this.focus(); this.scrollIntoViewIfNeeded(); if(this.tagName==='INPUT'||this.tagName==='TEXTAREA'){this.setSelectionRange(this.value.length,this.value.length);} return 'focused'; }).call(this);")
             Thread.Sleep(20)
         End Sub
 
         Public Sub Blur() Implements ISWWebElement.Blur
-            ExecuteOnElement("this.blur();")
+            ExecuteOnElement("this.blur(); return true;")
             Thread.Sleep(20)
         End Sub
 
@@ -233,7 +233,7 @@ try{{ {jsCode.Replace("this.", "el.")} }}catch(e){{ return ''; }}
             If IsSendkeys Then
                 SendKeys(value, 5, True, True)
             Else
-                ExecuteOnElement($"this.value = {Newtonsoft.Json.JsonConvert.ToString(value)}; this.dispatchEvent(new Event('input',{{bubbles:true}}));")
+                ExecuteOnElement($"this.value = {Newtonsoft.Json.JsonConvert.ToString(value)}; this.dispatchEvent(new Event('input',{{bubbles:true}})); return true;")
             End If
         End Sub
 
@@ -527,7 +527,7 @@ try{{ {jsCode.Replace("this.", "el.")} }}catch(e){{ return ''; }}
 
                 '  根据 clearBeforeInput 参数决定是否清空
                 If clearBeforeInput Then
-                    ExecuteOnElement("this.value = '';")
+                    ExecuteOnElement("this.value = ''; return true;")
                 End If
                 EnsureFocus()
 
@@ -689,7 +689,7 @@ try{{ {jsCode.Replace("this.", "el.")} }}catch(e){{ return ''; }}
             ' 清空输入框 + 触发 focus + blur 事件（用于验证失焦触发的 onblur 事件）
             '  - 模拟失焦确保 onblur 事件触发
             Dim js As New StringBuilder()
-            js.AppendLine("(function() { var el = this; if (!el) return false; var hadValue = el.value && el.value.length > 0; el.value = '';")
+            js.AppendLine("return (function() { var el = this; if (!el) return false; var hadValue = el.value && el.value.length > 0; el.value = '';")
             js.AppendLine("el.dispatchEvent(new Event('focus', {bubbles: true}));")
             ' 发送 Delete 键事件（代替 Backspace）
             js.AppendLine("var keyEventInit = { bubbles: true, cancelable: true, key: 'Delete', code: 'Delete', keyCode: 46, which: 46, charCode: 0 };")
@@ -722,8 +722,10 @@ try{{ {jsCode.Replace("this.", "el.")} }}catch(e){{ return ''; }}
         Private Sub SendCharViaCDP(charStr As String, delayMs As Integer)
             ' 以字符编码作为键码
             Dim charCode As Integer = AscW(charStr(0))
-            ' The UTF-16 code unit of the first character doubles as the virtual key code. Only
-            ' charStr(0) feeds the codes, while key and text carry the whole string.
+            If Not Char.IsLetterOrDigit(charStr(0)) AndAlso Not Char.IsWhiteSpace(charStr(0)) Then charCode = 0
+            ' The UTF-16 code unit of a letter, digit or whitespace first character doubles as the
+            ' virtual key code; other characters send 0 so they are not read as navigation keys.
+            ' Only charStr(0) feeds the codes, while key and text carry the whole string.
             Dim code As String = _host.GetCodeForChar(charStr(0))
 
             ' 发送keyDown
@@ -811,7 +813,7 @@ try{{ {jsCode.Replace("this.", "el.")} }}catch(e){{ return ''; }}
             Dim charText As String = If(keyName.Length = 1 AndAlso Char.IsLetterOrDigit(keyName(0)), keyName, "")
 
             ' 先设置焦点，确保特殊键直接发送到当前元素
-            ExecuteOnElement("this.focus(); this.scrollIntoViewIfNeeded();")
+            ExecuteOnElement("this.focus(); this.scrollIntoViewIfNeeded(); return true;")
             ' Focus is applied again before every special key so the key lands on this element
             ' even if an earlier TAB moved focus. The pause lets focus settle first.
             Thread.Sleep(10)
@@ -869,10 +871,10 @@ try{{ {jsCode.Replace("this.", "el.")} }}catch(e){{ return ''; }}
                 Dim callJs As String
                 If hasDollar Then
                     ' jQuery 选择器：调用者脚本已包含 $()，直接执行
-                    callJs = $"try{{ if(typeof $==='undefined') return null; var result={script}; if(result&&result.jquery&&result.length>0) return result[0]; if(result&&result.length>0) return result[0]; return result; }}catch(e){{ return null; }}"
+                    callJs = $"try{{ if(typeof $==='undefined') return null; var result={script}; if(result&&result.jquery&&result.length>0) return result[0]; if(result&&!result.nodeType&&result.length>0) return result[0]; return result; }}catch(e){{ return null; }}"
                 Else
                     ' 普通 JS 表达式：直接执行
-                    callJs = $"try{{ var result={script}; if(result&&result.length>0) return result[0]; return result; }}catch(e){{ return null; }}"
+                    callJs = $"try{{ var result={script}; if(result&&!result.nodeType&&result.length>0) return result[0]; return result; }}catch(e){{ return null; }}"
                 End If
 
                 ' The new element keeps script as its selector. A later refresh passes that string
@@ -1326,9 +1328,9 @@ try{{ {jsCode.Replace("this.", "el.")} }}catch(e){{ return ''; }}
                 If RefreshElement() Then
                     If Not IsDisplayed() Then Return True
                 Else
-                    ' A failed refresh means the node is gone and counts as hidden, so an element
-                    ' without a selector returns True at once.
-                    Return True
+                    ' A failed refresh checks the cached node; a node that is gone reads as
+                    ' hidden.
+                    If Not IsDisplayed() Then Return True
                 End If
                 Thread.Sleep(pollIntervalMs)
             End While
@@ -1433,10 +1435,10 @@ try{{ {jsCode.Replace("this.", "el.")} }}catch(e){{ return ''; }}
         Function asFormToJSON(Optional fieldList As String = "",
                            Optional includeHidden As Boolean = True,
                            Optional includeDisabled As Boolean = True) As String Implements ISWWebElement.asFormToJSON
-            ' The form is located again by "#" plus its id attribute, so the element needs an id
-            ' for the host to find it.
+            ' The form is located again by "#" plus its id attribute, or by the GetIdOrPath
+            ' selector when it has no id.
             Dim formId As String = ExecuteOnElement("return this.id || '';").ToString()
-            Return _host.SerializeForm("#" & formId, "", fieldList, includeHidden, includeDisabled, 0.0F, "")
+            Return _host.SerializeForm(If(String.IsNullOrEmpty(formId), GetIdOrPath(), "#" & formId), "", fieldList, includeHidden, includeDisabled, 0.0F, "")
         End Function
 
         ''' <summary>
@@ -1451,7 +1453,7 @@ try{{ {jsCode.Replace("this.", "el.")} }}catch(e){{ return ''; }}
                             Optional includeDisabled As Boolean = True) As Object Implements ISWWebElement.asFormToDict
 
             Dim formId As String = ExecuteOnElement("return this.id || '';").ToString()
-            Dim jsonData As String = _host.SerializeForm("#" & formId, "", fieldList, includeHidden, includeDisabled, 0.0F, "")
+            Dim jsonData As String = _host.SerializeForm(If(String.IsNullOrEmpty(formId), GetIdOrPath(), "#" & formId), "", fieldList, includeHidden, includeDisabled, 0.0F, "")
             Return _host.JsonParseToVba(jsonData)
 
         End Function
@@ -1464,7 +1466,7 @@ try{{ {jsCode.Replace("this.", "el.")} }}catch(e){{ return ''; }}
             ' In the output, element 0 is the row count, each row starts with its column count,
             ' and every row uses the cell count of the first row. Example: 2 rows of 3 cells give
             ' [2,[3,"a","b","c"],[3,"d","e","f"]].
-            Dim resultJson = ExecuteOnElement("(function(t){ var R=t.rows, C=R[0]?R[0].cells.length:0, arr=new Array(R.length+1); arr[0]=R.length; for(var i=0;i<R.length;i++){ arr[i+1]=new Array(C+1); arr[i+1][0]=C; for(var j=0;j<C;j++){ arr[i+1][j+1]=R[i].cells[j].innerText.trim(); } } return JSON.stringify(arr); })(arguments[0]);")
+            Dim resultJson = ExecuteOnElement("return (function(t){ var R=t.rows, C=R[0]?R[0].cells.length:0, arr=new Array(R.length+1); arr[0]=R.length; for(var i=0;i<R.length;i++){ arr[i+1]=new Array(C+1); arr[i+1][0]=C; for(var j=0;j<C;j++){ arr[i+1][j+1]=R[i].cells[j].innerText.trim(); } } return JSON.stringify(arr); })(this);")
 
             Return resultJson
         End Function
