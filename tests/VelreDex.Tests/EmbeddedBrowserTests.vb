@@ -174,4 +174,15 @@ Public Class EmbeddedBrowserTests
         C.SetElementValue("input[name=uname]", "50%", True)
         Assert.Equal("50%", C.GetElementValue("input[name=uname]"))
     End Sub
+
+    <Fact>
+    Public Sub ElementWrapperSetsCheckboxAndWalksToParentAndChildren()
+        Dim box = C.FE("input[name=agree]")
+        Assert.True(box.SetBool("true"))
+        Assert.True(C.IsCheckboxChecked("input[name=agree]"))
+        Assert.True(box.SetBool(Nothing))
+        Assert.False(C.IsCheckboxChecked("input[name=agree]"))
+        Assert.Contains("pear", C.FE("#tb1 tbody td", "", 2).Parent().Text)
+        Assert.Equal(3, C.FE("input[name=uname]").Parent().Children().Count)
+    End Sub
 End Class

@@ -126,7 +126,7 @@ Namespace SWWebView2
         Private Function ExecuteOnElement(script As String) As String
             ' A missing element and a thrown error both yield '', so callers cannot tell them
             ' apart.
-            Dim js As String = "(function(){ var el=" & QueryExpr() & "; if(!el) return ''; try{ " & script & " }catch(e){ return ''; } }).call(el)"
+            Dim js As String = "(function(el){ if(!el) return ''; try{ return (function(){ " & script & " }).call(el); }catch(e){ return ''; } })(" & QueryExpr() & ")"
             Return _ctrl.ExecuteJS(js)
         End Function
 
@@ -301,7 +301,7 @@ Namespace SWWebView2
             "
             Dim result As String = _ctrl.ExecuteJS(js)
             If String.IsNullOrEmpty(result) Then Return Nothing
-            Return New SWWebElementJSWrapper(_ctrl, result)
+            Return New SWWebElementJSWrapper(_ctrl, result, 0, "[" & QueryExpr() & ".parentElement]")
         End Function
 
         Public Function PrevElement() As IJSWebElement Implements IJSWebElement.PrevElement
@@ -341,8 +341,8 @@ Namespace SWWebView2
         Public Function Children() As IJSWebElementCollection Implements IJSWebElement.Children
             Dim cnt As Integer = 0
             If _jsExpr <> "" Then
-                Dim jsExpr2 As String = BuildSubFindExpr("*")
-                Integer.TryParse(_ctrl.ExecuteJS("(" & jsExpr2 & ").length.toString()"), cnt)
+                Dim jsExpr2 As String = BuildSubFindExpr(":scope > *")
+                Integer.TryParse(_ctrl.ExecuteJS("return (" & jsExpr2 & ").length.toString()"), cnt)
                 Return New SWWebElementJSWrapperCollection(_ctrl, _selector, cnt, jsExpr2)
             Else
                 Dim result As String = _ctrl.ExecuteJS(QueryExpr() & ".children.length.toString()")
@@ -598,7 +598,7 @@ Namespace SWWebView2
         Public Function SetBool(Optional value As String = "true", Optional timeoutMs As Integer = 0) As Boolean Implements IJSWebElement.SetBool
             ' Only "false" (any case), "0" or an empty string mean unchecked. Any other text, such
             ' as "no", means checked.
-            Dim target As Boolean = (value.ToLower() <> "false" AndAlso value <> "0" AndAlso Not String.IsNullOrEmpty(value))
+            Dim target As Boolean = (Not String.IsNullOrEmpty(value) AndAlso value.ToLower() <> "false" AndAlso value <> "0")
             Dim setScript As String = "this.checked=" & If(target, "true", "false") & "; this.dispatchEvent(new Event('change',{bubbles:true})); return 'ok';"
             Dim readScript As String = "return String(this.checked);"
 
@@ -680,6 +680,7 @@ Namespace SWWebView2
                 } catch(e) { return '__ERR__'+e.message; }
             "
             _ctrl.ExecuteJS(js)
+            If wait Then _ctrl.WaitForNetworkIdle(30.0, 300, 200)
             Return Me
         End Function
 
