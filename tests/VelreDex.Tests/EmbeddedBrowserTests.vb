@@ -185,4 +185,12 @@ Public Class EmbeddedBrowserTests
         Assert.Contains("pear", C.FE("#tb1 tbody td", "", 2).Parent().Text)
         Assert.Equal(3, C.FE("input[name=uname]").Parent().Children().Count)
     End Sub
+
+    <Fact>
+    Public Sub FilteredCollectionKeepsItsCountAfterWaiting()
+        Dim cells = C.FEs("#tb1 td").FilterByText("apple")
+        Assert.True(cells.WaitForCountGE(1, 5))
+        Assert.Equal(1, cells.Count)
+        Assert.Equal("apple", cells.Last.Text)
+    End Sub
 End Class

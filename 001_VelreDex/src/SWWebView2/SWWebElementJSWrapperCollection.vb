@@ -301,7 +301,7 @@ Namespace SWWebView2
                 If cnt >= expectedCount Then
                     ' _count changes only on success. On timeout the collection keeps its old
                     ' size.
-                    _count = cnt
+                    If _indices Is Nothing Then _count = cnt
                     Return True
                 End If
                 Thread.Sleep(pollIntervalMs)
