@@ -193,4 +193,21 @@ Public Class EmbeddedBrowserTests
         Assert.Equal(1, cells.Count)
         Assert.Equal("apple", cells.Last.Text)
     End Sub
+
+    <Fact>
+    Public Sub FastDownloadToBareFileNameAndWithTimeout()
+        Dim name = "embed_dl_" & Guid.NewGuid().ToString("N") & ".html"
+        Dim silent As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        silent.Start()
+        Try
+            Assert.Equal("", C.FastDownload(F.BaseUrl & "b", name))
+            Assert.Contains("Page B", File.ReadAllText(name))
+            Dim sw = Stopwatch.StartNew()
+            Assert.NotEqual("", C.FastDownload("http://127.0.0.1:" & CType(silent.LocalEndpoint, IPEndPoint).Port & "/slow", name, 2))
+            Assert.True(sw.Elapsed.TotalSeconds < 20, "waited " & sw.Elapsed.TotalSeconds & " s")
+        Finally
+            silent.Stop()
+            File.Delete(name)
+        End Try
+    End Sub
 End Class

@@ -235,9 +235,10 @@ Partial Public Class SWWebView2Core
     Private Sub SwEmbedDecQueryTypeText(text As String)
         Try
             For Each ch As Char In text
-                ' The UTF-16 code of the character is sent unchanged as the virtual key code, e.g.
-                ' 97 for 'a'. Characters outside A–Z, 0–9 and space get an empty code.
-                Dim vk As Integer = AscW(ch)
+                ' The UTF-16 code of the character is sent as the virtual key code, with a–z mapped
+                ' to their uppercase key codes, e.g. 65 for 'a'. Characters outside A–Z, 0–9 and
+                ' space get an empty code.
+                Dim vk As Integer = If(ch >= "a"c AndAlso ch <= "z"c, AscW(ch) - 32, AscW(ch))
                 Dim kc As String = SwEmbedDecQueryCodeForChar(ch)
                 Dim kp As New JObject From {
                     {"type", "keyDown"},
@@ -388,13 +389,13 @@ Partial Public Class SWWebView2Core
         ' string as success.
         Try
             If autoCreateDir Then
-                ' A bare file name gives an empty directory string, and CreateDirectory then
-                ' throws, which is returned as the error. localPath needs a directory part when
-                ' autoCreateDir is set.
+                ' A bare file name gives an empty directory string, and no directory is created
+                ' in that case.
                 Dim dir = Path.GetDirectoryName(localPath)
-                If Not Directory.Exists(dir) Then Directory.CreateDirectory(dir)
+                If Not String.IsNullOrEmpty(dir) AndAlso Not Directory.Exists(dir) Then Directory.CreateDirectory(dir)
             End If
-            Using wc As New WebClient()
+            Using wc As New TimeoutWebClient()
+                wc.TimeoutS = timeoutS
                 wc.DownloadFile(url, localPath)
             End Using
             Return ""  '成功返回空串
@@ -402,6 +403,16 @@ Partial Public Class SWWebView2Core
             Return ex.Message
         End Try
     End Function
+
+    Private Class TimeoutWebClient
+        Inherits WebClient
+        Public TimeoutS As Integer
+        Protected Overrides Function GetWebRequest(address As Uri) As WebRequest
+            Dim req As WebRequest = MyBase.GetWebRequest(address)
+            If req IsNot Nothing AndAlso TimeoutS > 0 Then req.Timeout = TimeoutS * 1000
+            Return req
+        End Function
+    End Class
 
     ''' <summary>
     ''' 批量HTTP下载
