@@ -92,9 +92,8 @@ Partial Public Class SWWebView2Controller
     Public Function AutoRelogin(Optional cardPassword As String = "88888888", Optional timeoutSec As Integer = 60, Optional url As String = "") As Boolean Implements ISWWebView2Controller.AutoRelogin
         Try
             Dim js = "(function(){ var u=location.href.toLowerCase(); if(u.indexOf('login')>-1||u.indexOf('cas')>-1||u.indexOf('auth')>-1) return 'login'; var body=document.body?document.body.innerText:''; var ks=['重新登录','会话过期','请登录','未登录']; for(var i=0;i<ks.length;i++){ if(body.indexOf(ks[i])>-1) return 'expired'; } return 'ok'; })()"
-            ' If the probe cannot run, the default "ok" makes this return True without any login
-            ' attempt.
-            Dim check = SafeInvoke(Of String)(Function(core) core.ExecuteScriptAsync(js).Result, "ok")
+            ' If the probe cannot run, the empty default falls through to the login attempt.
+            Dim check = SafeInvoke(Of String)(Function(core) core.ExecuteScriptAsync(js).Result, "")
             If check = "ok" Then Return True
             ' The login page is loaded first only when a URL is given. Otherwise relogin works on
             ' whatever page is shown.
@@ -553,6 +552,7 @@ Partial Public Class SWWebView2Controller
                     done.Wait(30)
                 End While
             End If
+            If _zombieDone IsNot done Then done.Dispose()
         Catch ex As Exception
             exMsg = "Invoke 调度失败: " & ex.Message
             Try : _zombieDone = Nothing : Catch : End Try
