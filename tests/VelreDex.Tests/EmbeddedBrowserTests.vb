@@ -38,7 +38,7 @@ Public Class EmbeddedBrowserFixture
                     Do
                         Dim ctx = _http.GetContext()
                         Dim p = ctx.Request.Url.AbsolutePath
-                        Dim body = Text.Encoding.UTF8.GetBytes(If(p = "/b", "<html><head><title>Page B</title></head><body>B</body></html>", If(p = "/f", FRAME, PAGE)))
+                        Dim body = Text.Encoding.UTF8.GetBytes(If(p = "/r", ctx.Request.Headers("Referer") & "|" & New StreamReader(ctx.Request.InputStream).ReadToEnd(), If(p = "/b", "<html><head><title>Page B</title></head><body>B</body></html>", If(p = "/f", FRAME, PAGE))))
                         ctx.Response.ContentType = "text/html; charset=utf-8"
                         ctx.Response.OutputStream.Write(body, 0, body.Length)
                         ctx.Response.Close()
@@ -209,5 +209,8 @@ Public Class EmbeddedBrowserTests
             silent.Stop()
             File.Delete(name)
         End Try
+    Public Sub FetchByXHRSendsTheRefererAndTheBodyFields()
+        Dim fields As New Dictionary(Of String, String) From {{"t", "2024"}}
+        Assert.Equal(F.BaseUrl & "list|a=1&t=2024", C.FetchByXHR(F.BaseUrl & "r", "POST", "a=1", F.BaseUrl & "list", fields))
     End Sub
 End Class

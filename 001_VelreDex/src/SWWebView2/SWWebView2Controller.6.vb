@@ -202,8 +202,24 @@ Namespace SWWebView2
                     Optional referer As String = "", Optional kwargs As Object = Nothing,
                     Optional expectResponseType As String = "html", Optional waitTime As Integer = Nothing) As String Implements ISWWebView2Controller.FetchByXHR
             ' waitTime is declared with a default of Nothing, which for an Integer in Visual Basic
-            ' is 0.
-            Return SafeInvoke(Function(b) b.FetchByXHR(url, method, data, kwargs, expectResponseType, waitTime))
+            ' is 0. Neither it nor expectResponseType has a place in the core's request, which
+            ' returns the response text.
+            ' kwargs are body fields (方式3/4 above): they follow data as key=value pairs in key order.
+            If kwargs IsNot Nothing Then
+                For Each p In Newtonsoft.Json.Linq.JObject.Parse(JsonConvert.SerializeObject(kwargs)).Properties().OrderBy(Function(x) x.Name, StringComparer.Ordinal)
+                    data &= If(String.IsNullOrEmpty(data), "", "&") & Uri.EscapeDataString(p.Name) & "=" & Uri.EscapeDataString(p.Value.ToString())
+                Next
+            End If
+            Return SafeInvoke(Function(b)
+                                  ' The browser drops a Referer set on the XHR itself, so it goes out as an
+                                  ' extra header of the page for this one request.
+                                  If Not String.IsNullOrEmpty(referer) Then b.SendCommandSync("Network.setExtraHTTPHeaders", New Newtonsoft.Json.Linq.JObject From {{"headers", New Newtonsoft.Json.Linq.JObject From {{"Referer", referer}}}}, 3000)
+                                  Try
+                                      Return b.FetchByXHR(url, method, data)
+                                  Finally
+                                      If Not String.IsNullOrEmpty(referer) Then b.SendCommandSync("Network.setExtraHTTPHeaders", New Newtonsoft.Json.Linq.JObject From {{"headers", New Newtonsoft.Json.Linq.JObject()}}, 3000)
+                                  End Try
+                              End Function)
         End Function
 #End Region
 #Region "COM可见公共方法——滚动浏览器"
