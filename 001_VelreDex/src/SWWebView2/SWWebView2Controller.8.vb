@@ -21,13 +21,13 @@ Namespace SWWebView2
         Public Function FindXPathFirst(xpath As String) As IJSWebElement
             Return SafeInvoke(Function(core As SWWebView2Core) As IJSWebElement
                               ' Converts the first XPath match into a CSS-style path. It walks up
-                              ' at most 8 element ancestors and stops early at the first one with
+                              ' element ancestors up to body and stops early at the first one with
                               ' an id, which becomes the path root. ':nth-of-type(n)' is added
                               ' only when n > 1 among same-tag siblings. Example: the second li
-                              ' under ul under div id "main" gives "#main ul li:nth-of-type(2)".
+                              ' under ul under div id "main" gives "#main > ul > li:nth-of-type(2)".
                               ' An invalid XPath is caught and gives '', as does a match that is
                               ' not an element.
-                              Dim pathStr = core.ExecuteJS($"(function(){{ try{{ var r=document.evaluate({JsonConvert.ToString(xpath)}, document, null, XPathResult.FIRST_ORDERED_NODE_TYPE, null); var el=r.singleNodeValue; if(!el||el.nodeType!==1) return ''; var path=[]; var cur=el,n=0; while(cur&&cur.nodeType===1&&n<8){{ n++; var sel=cur.tagName.toLowerCase(); if(cur.id&&cur.id.length>0){{ path.unshift('#'+cur.id); break; }} var p=cur.parentElement; if(p){{ var same=0; for(var i=0;i<p.children.length;i++){{ if(p.children[i].tagName===cur.tagName){{ same++; if(p.children[i]===cur){{ if(same>1) sel+=':nth-of-type('+same+')'; break; }} }} }} }} path.unshift(sel); cur=cur.parentElement; }} return path.join(' '); }}catch(e){{ return ''; }} }})()")
+                              Dim pathStr = core.ExecuteJS($"(function(){{ try{{ var r=document.evaluate({JsonConvert.ToString(xpath)}, document, null, XPathResult.FIRST_ORDERED_NODE_TYPE, null); var el=r.singleNodeValue; if(!el||el.nodeType!==1) return ''; var path=[]; var cur=el; while(cur&&cur.nodeType===1&&cur!==document.documentElement){{ var sel=cur.tagName.toLowerCase(); if(cur.id&&cur.id.length>0){{ path.unshift('#'+CSS.escape(cur.id)); break; }} var p=cur.parentElement; if(p){{ var same=0; for(var i=0;i<p.children.length;i++){{ if(p.children[i].tagName===cur.tagName){{ same++; if(p.children[i]===cur){{ if(same>1) sel+=':nth-of-type('+same+')'; break; }} }} }} }} path.unshift(sel); cur=cur.parentElement; }} return path.join(' > '); }}catch(e){{ return ''; }} }})()")
                               If String.IsNullOrEmpty(pathStr) Then
                                   Return Nothing
                               Else
@@ -182,16 +182,15 @@ Namespace SWWebView2
                                   ' runs N + 2 scripts in this branch. text must not be Nothing
                                   ' here, because For Each over Nothing throws.
                                   For Each c As Char In text
-                                      ' Escapes backslash first, then the single quote, so the
-                                      ' character can sit inside the single-quoted JS literal
-                                      ' below.
-                                      Dim s As String = c.ToString().Replace("\", "\\").Replace("'", "\'")
+                                      ' Encodes the character as a complete JS string literal,
+                                      ' quotes and line breaks included, for use below.
+                                      Dim s As String = JsonConvert.ToString(c.ToString())
                                       ' Characters are appended to value directly, so key handlers
                                       ' cannot cancel them. The KeyboardEvents are built without
                                       ' options, so they carry no key and do not bubble; only
                                       ' listeners on the element itself see them. The order is
                                       ' keydown, keypress, input, keyup.
-                                      core.ExecuteJS($"(function(){{ var el={GetElementJs(selector)}; if(!el) return; el.value+='{s}'; el.dispatchEvent(new KeyboardEvent('keydown')); el.dispatchEvent(new KeyboardEvent('keypress')); el.dispatchEvent(new Event('input',{{bubbles:true}})); el.dispatchEvent(new KeyboardEvent('keyup')); }})()")
+                                      core.ExecuteJS($"(function(){{ var el={GetElementJs(selector)}; if(!el) return; el.value+={s}; el.dispatchEvent(new KeyboardEvent('keydown')); el.dispatchEvent(new KeyboardEvent('keypress')); el.dispatchEvent(new Event('input',{{bubbles:true}})); el.dispatchEvent(new KeyboardEvent('keyup')); }})()")
                                   Next
 
                                   ' change is fired once after all characters, after the
