@@ -213,4 +213,10 @@ Public Class EmbeddedBrowserTests
         Dim fields As New Dictionary(Of String, String) From {{"t", "2024"}}
         Assert.Equal(F.BaseUrl & "list|a=1&t=2024", C.FetchByXHR(F.BaseUrl & "r", "POST", "a=1", F.BaseUrl & "list", fields))
     End Sub
+
+    <Fact>
+    Public Sub AutoLoginThatStaysOnTheLoginPageFails()
+        Assert.False(C.AutoLogin(F.BaseUrl & "login", "88888888", 5))
+        Assert.True(C.Navigate(F.BaseUrl), C.GetLastError())
+    End Sub
 End Class

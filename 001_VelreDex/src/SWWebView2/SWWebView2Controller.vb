@@ -304,9 +304,7 @@ Namespace SWWebView2
       End Function
 
       Public Function AutoLogin(Optional url As String = "", Optional cardPwd As String = "88888888", Optional timeoutSec As Integer = 60) As Boolean Implements ISWWebView2Controller.AutoLogin
-         ' The result of the login attempt is not checked, so this always reports True.
-         SafeInvokeSub(Sub(core As SWWebView2Core) core.AutoLogin(url, cardPwd, timeoutSec))
-         Return True
+         Return SafeInvoke(Of Boolean)(Function(core As SWWebView2Core) core.AutoLogin(url, cardPwd, timeoutSec), False)
       End Function
 
       Public Function StartGetTable() As Boolean Implements ISWWebView2Controller.StartGetTable
