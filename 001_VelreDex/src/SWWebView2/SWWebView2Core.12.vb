@@ -106,7 +106,7 @@ Partial Public Class SWWebView2Core
             If remaining <= 0 Then Exit While
             If Environment.OSVersion.Platform = PlatformID.Unix Then Application.DoEvents() : Thread.Sleep(Math.Min(remaining, 10)) : Continue While
             Dim rc = MsgWaitForMultipleObjectsEx(0, Nothing, CUInt(remaining), QS_ALLINPUT_MASK, 4)
-            If rc = 258UI Then Return ' 超时到期
+            If rc = 258UI Then Continue While ' 本片超时，继续等待
             ' 有消息到达 → 处理后继续泵
             Application.DoEvents()
         End While
@@ -279,7 +279,7 @@ Partial Public Class SWWebView2Core
     Public Async Function ProbeFramesAsync() As Task(Of String)
         ' Reading contentWindow.document throws for cross-origin frames. That message is reported
         ' instead of failing the probe.
-        Return Await ExecuteJSAsync("(function(){ var fs=document.querySelectorAll('iframe'); if(fs.length===0) return '无 iframe'; var out=[]; for(var i=0;i<fs.length;i++){ var f=fs[i]; var info='['+i+'] id='+(f.id||'')+' name='+(f.name||'')+' src='+(f.src||'').substring(0,80); out.push(info); try{ var d=f.contentWindow.document; out.push(' -> 同域可访问, title='+d.title+' forms='+d.forms.length); }catch(e){ out.push(' -> 跨域/不可访问: '+e.message); } } return out.join('\\n'); })()")
+        Return Await ExecuteJSAsync("(function(){ var fs=document.querySelectorAll('iframe'); if(fs.length===0) return '无 iframe'; var out=[]; for(var i=0;i<fs.length;i++){ var f=fs[i]; var info='['+i+'] id='+(f.id||'')+' name='+(f.name||'')+' src='+(f.src||'').substring(0,80); out.push(info); try{ var d=f.contentWindow.document; out.push(' -> 同域可访问, title='+d.title+' forms='+d.forms.length); }catch(e){ out.push(' -> 跨域/不可访问: '+e.message); } } return out.join('\n'); })()")
     End Function
 
 #End Region
