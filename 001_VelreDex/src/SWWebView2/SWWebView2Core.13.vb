@@ -12,8 +12,9 @@ Namespace SWWebView2
 Partial Public Class SWWebView2Core
 
     ''' <summary>
-    ''' Tries the cached frame first, then the first known frame, then the main page. A frame found
-    ''' by the second step is not cached.
+    ''' Runs in the frame for the given selector unless it is already cached, then tries the
+    ''' cached frame, then the first known frame, then the main page. No frame found here is
+    ''' cached.
     ''' </summary>
     <ComVisible(False)>
     Public Async Function GetBootstrapTableJsonAsync(Optional ByVal frameSelector As String = "iframe[name]:not([style*=""display: none""])") As Task(Of String)
@@ -65,6 +66,23 @@ Partial Public Class SWWebView2Core
             "return JSON.stringify({error:e.message,stack:e.stack}); " & _
             "} " & _
             "})()"
+
+        ' The selector's frame serves this read only: the caller's frame state comes back after it.
+        If Not String.IsNullOrEmpty(frameSelector) AndAlso (_currentFrame Is Nothing OrElse frameSelector <> _currentFrameSelector) Then
+            Dim prevFrame = _currentFrame, prevSelector = _currentFrameSelector, prevContextId = _frameExecutionContextId, prevInternalId = _currentFrameInternalId
+            Try
+                If Await SwitchToFrameAsync(False, frameSelector) Then Return UnwrapWebView2Result(Await _currentFrame.ExecuteScriptAsync(jsCode))
+            Catch ex As Exception
+                Log($"[GetBootstrapTableJsonAsync] 选择器 frame 执行失败: {ex.Message}")
+            Finally
+                SyncLock _frameStateLock
+                    _currentFrame = prevFrame
+                    _currentFrameSelector = prevSelector
+                    _frameExecutionContextId = prevContextId
+                    _currentFrameInternalId = prevInternalId
+                End SyncLock
+            End Try
+        End If
 
         ' 优先在缓存的 frame 上下文执行
         If _currentFrame IsNot Nothing Then
