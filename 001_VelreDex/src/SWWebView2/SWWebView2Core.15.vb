@@ -170,7 +170,7 @@ Partial Public Class SWWebView2Core
         sb.AppendLine("")
         sb.AppendLine(" // ========= Bootstrap-Table 内存数据 ==========")
         ' The in-memory path runs only for alldata or objects with jQuery present. With no rows,
-        ' the code falls through to DOM parsing.
+        ' the code falls through to DOM parsing, except that an empty selection returns no rows.
         sb.AppendLine(" if ((mode === 'alldata' || mode === 'objects') && typeof jQuery !== 'undefined') {")
         sb.AppendLine(" var $tbl = jQuery(tbl);")
         sb.AppendLine(" var bt = $tbl.data('bootstrap.table');")
@@ -178,8 +178,9 @@ Partial Public Class SWWebView2Core
         sb.AppendLine(" if (bt && typeof $tbl.bootstrapTable === 'function') {")
         sb.AppendLine(" data = $tbl.bootstrapTable(getDataType);")
         sb.AppendLine(" }")
-        ' When the table API returns nothing, including an empty getSelections, this falls back to
-        ' the rows held in options.data.
+        ' An empty selection gives no rows. Otherwise, when the table API returns nothing, this
+        ' falls back to the rows held in options.data.
+        sb.AppendLine(" if (getDataType === 'getSelections' && bt && data && data.length === 0 && part !== 'header') return JSON.stringify(part === 'body' ? result.data : result);")
         sb.AppendLine(" if ((!data || data.length === 0) && bt && bt.options && bt.options.data) {")
         sb.AppendLine(" data = bt.options.data;")
         sb.AppendLine(" }")
