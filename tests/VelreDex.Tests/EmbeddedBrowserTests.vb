@@ -209,6 +209,9 @@ Public Class EmbeddedBrowserTests
             silent.Stop()
             File.Delete(name)
         End Try
+    End Sub
+
+    <Fact>
     Public Sub FetchByXHRSendsTheRefererAndTheBodyFields()
         Dim fields As New Dictionary(Of String, String) From {{"t", "2024"}}
         Assert.Equal(F.BaseUrl & "list|a=1&t=2024", C.FetchByXHR(F.BaseUrl & "r", "POST", "a=1", F.BaseUrl & "list", fields))
@@ -218,5 +221,10 @@ Public Class EmbeddedBrowserTests
     Public Sub AutoLoginThatStaysOnTheLoginPageFails()
         Assert.False(C.AutoLogin(F.BaseUrl & "login", "88888888", 5))
         Assert.True(C.Navigate(F.BaseUrl), C.GetLastError())
+    End Sub
+
+    <Fact>
+    Public Sub HttpRequestGivesTheBytesOfTheResponse()
+        Assert.Equal(Text.Encoding.UTF8.GetBytes(EmbeddedBrowserFixture.PAGE), CType(C.HttpRequest(F.BaseUrl, "GET", "", "", Nothing, 30000, True), Byte()))
     End Sub
 End Class

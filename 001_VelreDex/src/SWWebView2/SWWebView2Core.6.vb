@@ -409,7 +409,6 @@ Partial Public Class SWWebView2Core
         Else
             ' _currentFrameSelector 存在但 _currentFrame 为 Nothing，用字符串拼接兜底
             ' 跨域 iframe 的写操作（setSelectValue/setInputValue）不会成功
-            Dim escapedScript = script.Replace("\", "\\").Replace("`", "\`").Replace("${", "\\${")
             ' Fallback path: the script becomes the body of "return ...", so it must be a single
             ' expression. It runs with this bound to the iframe's window. Plain document inside it
             ' still refers to the top document. The result is null when the iframe, its document
@@ -418,7 +417,7 @@ Partial Public Class SWWebView2Core
             Return $"(function(){{ var frame=document.querySelector('{_currentFrameSelector.Replace("'", "\'")}'); " &
                    $"if(frame&&frame.contentWindow){{ var cw=frame.contentWindow; var doc=cw.document; " &
                    $"if(!doc) return null; if(!doc.body) return null; " &
-                   $"var __f=function(){{ return {escapedScript}; }}; " &
+                   $"var __f=function(){{ return {script}; }}; " &
                    $"return __f.call(cw); }} return null; }})()"
         End If
     End Function
@@ -632,8 +631,15 @@ Partial Public Class SWWebView2Core
         Try
             Dim url As String = _core.Source
             Dim params As New JObject() From {
-                {"name", name}, {"url", url}
+                {"name", name}
             }
+            If String.IsNullOrEmpty(domain) AndAlso (String.IsNullOrEmpty(path) OrElse path = "/") Then
+                params("url") = url
+            Else
+                If String.IsNullOrEmpty(domain) Then domain = New Uri(url).Host
+                params("domain") = domain
+                If Not String.IsNullOrEmpty(path) Then params("path") = path
+            End If
             SendCommandSync("Network.deleteCookies", params, 3000)
             ' Returns True whenever no exception occurs. The command's response is not checked.
             Return True
@@ -679,9 +685,10 @@ Partial Public Class SWWebView2Core
             ' same-origin rules.
             Dim js As String = $"(function(){{ var xhr=new XMLHttpRequest(); xhr.open({JsonConvert.ToString(method)},{JsonConvert.ToString(url)},false); " &
                                $"if({JsonConvert.ToString(contentType)}) xhr.setRequestHeader('Content-Type',{JsonConvert.ToString(contentType)}); " &
+                               $"if({returnBinary.ToString().ToLower()}) xhr.overrideMimeType('text/plain; charset=x-user-defined'); " &
                                $"xhr.send({JsonConvert.ToString(postData)}); " &
                                $"if(xhr.status>=200&&xhr.status<300){{ " &
-                               $"return {returnBinary.ToString().ToLower()}?btoa(xhr.responseText):xhr.responseText; }} " &
+                               $"if({returnBinary.ToString().ToLower()}){{ var s=xhr.responseText,b=''; for(var i=0;i<s.length;i++) b+=String.fromCharCode(s.charCodeAt(i)&255); return btoa(b); }} return xhr.responseText; }} " &
                                $"return '__ERROR__:'+xhr.status+' '+xhr.statusText; }})()"
             Dim result As String = ExecuteJS(js)
             ' The return type is Object: a Byte array on binary success, otherwise a String.
