@@ -108,7 +108,7 @@ Partial Public Class SWWebView2Core
                 "if(!e||e.length===0)return '';var n=(e.length!==undefined)?e[0]:e;if(!n)return '';" &
                 "var tag=(n.tagName||'').toLowerCase();" &
                 "if(tag==='input'||tag==='textarea'||tag==='select'){var v=(n.value!==undefined&&n.value!==null)?String(n.value):'';" &
-                "if(v===''&&tag==='input'){var tp=((n.getAttribute&&n.getAttribute('type'))||'').toLowerCase();" &
+                "if(tag==='input'){var tp=((n.getAttribute&&n.getAttribute('type'))||'').toLowerCase();" &
                 "if(tp==='checkbox'||tp==='radio'){return n.checked?'是':'';}}" &
                 "return v;}return String(n.textContent||n.innerText||'');}catch(e3){return '';}})()"
             Return ExecuteJS(js)
