@@ -175,8 +175,8 @@ Namespace SWWebView2
                         Else
                             _filledCount += 1
                         End If
+                        _totalCount += 1
                     End If
-                    _totalCount += 1
                 Else
                     If nClosed <> "" Then
                         If Not SwEmbedDecQueryFillAuto("是否结关", nClosed, _statusId, _statusName) Then
@@ -184,8 +184,8 @@ Namespace SWWebView2
                         Else
                             _filledCount += 1
                         End If
+                        _totalCount += 1
                     End If
-                    _totalCount += 1
                 End If
                 ' Unconfirmed fields only raise a warning, and the query still runs.
                 If _filledCount < _totalCount Then
