@@ -44,6 +44,7 @@ Namespace SWWebView2
         ''' Combo name to display/value separator, guarded by _eventLock rather than _mapLock.
         ''' </summary>
         Private _comboBoxSeparatorMap As Dictionary(Of String, String) = New Dictionary(Of String, String)()
+        Private _toolTip As ToolTip
 
         ''' <summary>
         ''' All control access goes through _ctrl.SafeInvokeOnForm. This class keeps no reference to
@@ -277,10 +278,10 @@ Namespace SWWebView2
 
                                               AddHandler cmb.SelectedIndexChanged, Sub(s As Object, ev As EventArgs)
                                                                                        ' hasPrompt is captured when the combo is created.
-                                                                                       ' Selecting index 0 never queues an event, even
-                                                                                       ' after SetControlItems or SetControlData replace
-                                                                                       ' the items and index 0 holds a real item.
-                                                                                       If hasPrompt AndAlso cmb.SelectedIndex = 0 Then
+                                                                                       ' Selecting index 0 queues no event while index 0
+                                                                                       ' still holds the prompt text, so real items put
+                                                                                       ' there by SetControlItems or SetControlData do.
+                                                                                       If hasPrompt AndAlso cmb.SelectedIndex = 0 AndAlso cmb.Items(0).ToString() = promptText Then
                                                                                            Return
                                                                                        End If
                                                                                        EnqueueEvent(name & "_SelectedIndexChanged")
@@ -324,7 +325,7 @@ Namespace SWWebView2
                                               End If
 
                                               SyncLock _eventLock
-                                                  _comboBoxSeparatorMap(name) = separator
+                                                  _comboBoxSeparatorMap(target.Name) = separator
                                               End SyncLock
 
                                               Return True
@@ -355,8 +356,8 @@ Namespace SWWebView2
                                                           ' Changing SelectedIndex raises
                                                           ' SelectedIndexChanged. Refilling a list therefore
                                                           ' queues a "_SelectedIndexChanged" event and may run
-                                                          ' its macro, unless the combo was created with a
-                                                          ' prompt.
+                                                          ' its macro, unless the new first item has the same
+                                                          ' text as the combo's prompt.
                                                           cb.SelectedIndex = 0
                                                       End If
                                                   End If
@@ -367,11 +368,11 @@ Namespace SWWebView2
                                                   ' separator in place.
                                                   If Not String.IsNullOrEmpty(displayValueSeparator) Then
                                                       SyncLock _eventLock
-                                                          _comboBoxSeparatorMap(name) = displayValueSeparator
+                                                          _comboBoxSeparatorMap(target.Name) = displayValueSeparator
                                                       End SyncLock
                                                   Else
                                                       SyncLock _eventLock
-                                                          _comboBoxSeparatorMap.Remove(name)
+                                                          _comboBoxSeparatorMap.Remove(target.Name)
                                                       End SyncLock
                                                   End If
 
@@ -751,12 +752,11 @@ Namespace SWWebView2
                                                       values.Add(If(item Is Nothing, "", item.ToString()))
                                                   Next
                                               ElseIf TypeOf value Is Array Then
-                                                  ' GetValue with one index starting at 0 requires a
-                                                  ' one-dimensional, zero-based array. Nothing
+                                                  ' For Each visits every element whatever the rank
+                                                  ' and lower bounds of the array. Nothing
                                                   ' elements become empty strings.
                                                   Dim arr = DirectCast(value, Array)
-                                                  For i As Integer = 0 To arr.Length - 1
-                                                      Dim item As Object = arr.GetValue(i)
+                                                  For Each item As Object In arr
                                                       values.Add(If(item Is Nothing, "", item.ToString()))
                                                   Next
                                               Else
@@ -898,8 +898,17 @@ Namespace SWWebView2
                                               Dim c = f.Controls.Find(name, True).FirstOrDefault()
                                               If c Is Nothing Then Return False
 
-                                              Dim tip As New ToolTip()
-                                              tip.SetToolTip(c, tipText)
+                                              If _toolTip Is Nothing Then
+                                                  ' One tip component serves the form's controls and
+                                                  ' goes with the form.
+                                                  Dim tip As New ToolTip()
+                                                  _toolTip = tip
+                                                  AddHandler f.Disposed, Sub()
+                                                                             tip.Dispose()
+                                                                             If _toolTip Is tip Then _toolTip = Nothing
+                                                                         End Sub
+                                              End If
+                                              _toolTip.SetToolTip(c, tipText)
                                               Return True
                                           End Function, False)
         End Function
