@@ -269,4 +269,11 @@ Public Class NucleusTests
         Assert.Equal(New String() {"1", "22"}, res.ToArrayOfStrings())
     End Sub
 
+    <Fact>
+    Public Sub StringCOM_SliceBackwardFromPastTheEndAndRemovePastTheEnd()
+        Dim s As New SC.StringCOM()
+        Assert.Equal("olle", s.Slice("hello", 99, 0, -1))
+        Assert.Equal("hel", s.Remove("hello", 3, 10))
+    End Sub
+
 End Class

@@ -304,6 +304,7 @@ Namespace StringCOM
 
             ' 确保不超出范围
             If actualStart > len Then actualStart = len
+            If stepValue < 0 AndAlso actualStart >= len Then actualStart = len - 1
             If actualEnd > len Then actualEnd = len
 
             ' 处理步长并构建字符
@@ -727,7 +728,7 @@ Namespace StringCOM
             If count < 0 Then
                 Return text.Remove(startIndex)
             Else
-                Return text.Remove(startIndex, count)
+                Return text.Remove(startIndex, Math.Min(count, text.Length - startIndex))
             End If
         End Function
 
