@@ -438,7 +438,7 @@ Public Class SwFunctionCOM
         Try
             ' The handshake is limited to 3 s, matching the timeout text below.
             Dim cts As New CancellationTokenSource(3000)
-            c.ConnectAsync(New Uri(WS_URL), cts.Token).Wait()
+            c.ConnectAsync(New Uri(WS_URL), cts.Token).GetAwaiter().GetResult()
             If c.State <> WebSocketState.Open Then
                 DisposeWs(c)
                 Return "连接客户端控件失败：握手未完成（端口 61232）"
@@ -481,7 +481,7 @@ Public Class SwFunctionCOM
                 Dim cts As New CancellationTokenSource(RECV_TIMEOUT_MS)
                 Dim res As WebSocketReceiveResult
                 Do
-                    res = cws.ReceiveAsync(New ArraySegment(Of Byte)(recvBuf), cts.Token).Result
+                    res = cws.ReceiveAsync(New ArraySegment(Of Byte)(recvBuf), cts.Token).GetAwaiter().GetResult()
                     If res.Count > 0 Then sb.Append(Encoding.UTF8.GetString(recvBuf, 0, res.Count))
                     If res.EndOfMessage Then Exit Do
                 Loop
