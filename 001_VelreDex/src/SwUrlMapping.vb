@@ -387,7 +387,7 @@ Public Class SwUrlMapping
         ' The first key found inside the URL wins. A URL containing two keys gets whichever the
         ' dictionary enumerates first.
         For Each kvp In UrlReverseMap
-            If trimmed.Contains(kvp.Key.Replace("https://", "http://")) Then
+            If trimmed.Contains(kvp.Key.TrimEnd("/"c).Replace("https://", "http://")) Then
                 Return kvp.Value
             End If
         Next

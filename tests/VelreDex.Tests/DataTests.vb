@@ -438,6 +438,12 @@ Public Class DataTests
         Assert.NotEqual(first, m.MyEvaluate("now()", "", ""))
     End Sub
 
+    <Fact>
+    Public Sub SwUrlMapping_ReverseOfATemplateEndingInASlash()
+        Dim op As New Global.VelreDex.SwUrlMapping()
+        Assert.Equal(Global.VelreDex.UrlCategory.ImportDec, op.GetCategoryByUrl(op.GetUrl(Global.VelreDex.UrlCategory.ImportDec)))
+    End Sub
+
 End Class
 
 ''' <summary>TestMethodData times its evaluator (10000 calls within a limit): run alone, not beside other tests.</summary>
