@@ -814,7 +814,7 @@ Namespace TestMode
                 End If
             Next
 
-            runB8B = True
+            runB8B = runB8B OrElse RUN_B8B
             Console.WriteLine()
             If Not runB8B Then
                 Console.WriteLine("--- 测试B8b：大表基准（跳过；文件顶部 RUN_B8B=True 或命令行参数 b8b 启用）---")
