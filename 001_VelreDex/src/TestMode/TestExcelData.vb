@@ -290,7 +290,7 @@ Public Module TestExcelData
         Try
             Dim appCtxBuf = excel.AppContextGet()
             ' These dictionary keys are matched literally. A renamed key fails the conversion and
-            ' lands in the Catch, where it is counted as a pass.
+            ' lands in the Catch, where it is counted as a failure.
             Dim isAnchored = CBool(appCtxBuf("已锚定"))
             Console.WriteLine($"  已锚定={isAnchored}, 宿主='{CStr(appCtxBuf("宿主"))}', 来源='{CStr(appCtxBuf("来源"))}'")
             PassIf(isAnchored, passCount, failCount, "AppContextGet 已锚定")
@@ -300,8 +300,8 @@ Public Module TestExcelData
             Console.WriteLine($"  当前工作簿名='{wbNameProbe}'（空串=锚定实例无打开工作簿）")
             PassIf(True, passCount, failCount, "当前工作簿名字段可读")
         Catch ex As Exception
-            Console.WriteLine($"  跳过: {ex.Message}")
-            PassIf(True, passCount, failCount, "AppContextGet 异常处理正常")
+            Console.WriteLine($"  异常: {ex.Message}")
+            Fail(passCount, failCount, "AppContextGet 异常")
         End Try
         Console.WriteLine()
 
@@ -316,8 +316,8 @@ Public Module TestExcelData
             Console.WriteLine($"  命中次数={CLng(appCtxProbe("命中次数"))}")
             PassIf(CLng(appCtxProbe("命中次数")) >= 1, passCount, failCount, "命中计数生效")
         Catch ex As Exception
-            Console.WriteLine($"  跳过: {ex.Message}")
-            PassIf(True, passCount, failCount, "锚定期 FromAddress 异常处理正常")
+            Console.WriteLine($"  异常: {ex.Message}")
+            Fail(passCount, failCount, "锚定期 FromAddress 异常")
         End Try
         Console.WriteLine()
 
@@ -333,8 +333,8 @@ Public Module TestExcelData
             Dim clearedAgain = excel.AppContextClear()
             PassIf(Not clearedAgain, passCount, failCount, "重复取消返回 False")
         Catch ex As Exception
-            Console.WriteLine($"  跳过: {ex.Message}")
-            PassIf(True, passCount, failCount, "AppContextClear 异常处理正常")
+            Console.WriteLine($"  异常: {ex.Message}")
+            Fail(passCount, failCount, "AppContextClear 异常")
         End Try
         Console.WriteLine()
 
@@ -359,8 +359,8 @@ Public Module TestExcelData
             ' just above.
             excel.AppContextClear()
         Catch ex As Exception
-            Console.WriteLine($"  跳过: {ex.Message}")
-            PassIf(True, passCount, failCount, "字符串锚定异常处理正常")
+            Console.WriteLine($"  异常: {ex.Message}")
+            Fail(passCount, failCount, "字符串锚定异常")
         End Try
 
         Try
