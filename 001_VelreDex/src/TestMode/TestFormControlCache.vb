@@ -354,6 +354,7 @@ Public Module TestFormControlCache
             setLabelCount = CInt(cache.CtrlOp("form", "Tag", "test_tag", False, MatchMode.VBLike, False, "Label", "", "", "", "", "", False))
         Catch ex As Exception
             Console.WriteLine($"  [ERROR] {ex.Message}")
+            setLabelCount = -1
         End Try
         Console.WriteLine($"  [INFO] 设置了 {setLabelCount} 个 Label.Tag")
         PassIf(setLabelCount >= 0, passCount, failCount, $"set 执行无异常")
