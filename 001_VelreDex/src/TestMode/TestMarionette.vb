@@ -400,7 +400,7 @@ Public Module TestMarionette
         Console.WriteLine("  新对象 Connect 返回：" & sConn2)
         ' ff2 is a new instance on the same port 2828. Success is shown by "mode":"reused" in the
         ' reply, not by "ok":true.
-        Check(sConn2.IndexOf("""mode"":""reused""") >= 0, "新对象 Connect 复用活连接", "实际=" & sConn2 & " LastError=" & ff.GetLastError())
+        Check(sConn2.IndexOf("""mode"":""reused""") >= 0, "新对象 Connect 复用活连接", "实际=" & sConn2 & " LastError=" & ff2.GetLastError())
         Dim sInfo2 As String = ff2.ConnectionInfo()
         Console.WriteLine("  ConnectionInfo：" & sInfo2)
         Check(sInfo2.IndexOf("""connected"":true") >= 0 AndAlso sInfo2.IndexOf("""session"":true") >= 0, "ConnectionInfo 状态", "实际=" & sInfo2)
