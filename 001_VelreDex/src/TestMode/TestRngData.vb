@@ -807,7 +807,7 @@ Partial Public Module TestRngData
         If TypeOf arr28b Is Array Then
             Dim d28b = CType(arr28b, Array).GetLength(0) - 1
             Console.WriteLine($"  匹配行数={d28b}")
-            PassIf(d28b >= 0, passCount, failCount, "多组条件有结果")
+            PassIf(d28b > 0, passCount, failCount, "多组条件有结果")
         End If
 
         ' --- 28c: op=2个 + value=1个 → 条件复制 ---
