@@ -334,7 +334,7 @@ Partial Public Class ThemeManager
                 Else
                     ' A text starting with 尾 is appended to the Tag's tip after two spaces. For
                     ' example, a tip of 输入编码 and text 尾(必填) give 输入编码  (必填).
-                    If text.StartsWith("尾") Then
+                    If text IsNot Nothing AndAlso text.StartsWith("尾") Then
                         Dim prefix As String = ""
                         If ParPart.Contains("提示语：") Then
                             Dim parts = ParPart.Split(New String() {"提示语："}, StringSplitOptions.None)
