@@ -17,7 +17,8 @@ Partial Public Class ThemeManager
     ''' <summary>
     ''' Splits a list of control-type abbreviations and expands the short ones. "//", ";",
     ''' full-width ";" and "、" all count as commas. Blank entries are dropped. Entries of 6 or more
-    ''' characters are kept as-is in lower case. For example, "CH; la" gives "checkbox" and "label".
+    ''' characters, and the full names label and frame, are kept as-is in lower case. For
+    ''' example, "CH; la" gives "checkbox" and "label".
     ''' </summary>
     Private Function HoverParseControlAbbreviations(strInput As String) As List(Of String)
         Dim lstOut As New List(Of String)
@@ -31,7 +32,7 @@ Partial Public Class ThemeManager
                 If ab = "" Then Continue For
                 ' The order of tests matters: "ch" and "co" must be tried before "c", and "la"
                 ' before "l". Otherwise "ch" would become "comboboxh".
-                If ab.Length < 6 Then
+                If ab.Length < 6 AndAlso ab <> "label" AndAlso ab <> "frame" Then
                     If ab.Contains("ch") Then
                         ab = ab.Replace("ch", "checkbox")
                     ElseIf ab.Contains("co") Then
