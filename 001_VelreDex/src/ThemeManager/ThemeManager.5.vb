@@ -150,9 +150,8 @@ Partial Public Class ThemeManager
 
                     If bl1 Then ctrl.BackColor = sysBack ' 系统背景
                     If bl2 Then ctrl.BorderColor = borderLighten ' 边框色4
-                    ' This is a substring test against the comma-joined list, so it matches any
-                    ' caption found inside that string.
-                    If "顶部,底部,左部,右部,标签,按钮,扁平".Contains(caption) Then
+                    ' The caption must equal one of the items in the comma-separated list.
+                    If Array.IndexOf("顶部,底部,左部,右部,标签,按钮,扁平".Split(","c), caption) >= 0 Then
                         ' 位置/风格选项的字体色
                         If bl3 Then ctrl.ForeColor = 11707498
                     End If
@@ -416,7 +415,7 @@ Partial Public Class ThemeManager
         colors(6) = AdjustColor(backColor, -15)
         colors(7) = AdjustColor(backColor, -5)
         colors(8) = AdjustColor(backColor, -2)
-        colors(9) = AdjustColor(backColor, -5)
+        colors(9) = AdjustColor(borderColor, -2)
         colors(10) = AdjustColor(backColor, 5)
         colors(11) = AdjustColor(backColor, -10)
         colors(12) = "数组元素说明：系统背景色0边框色1_自制按钮背景色2字体色3" & vbLf & "_系统背景色减淡三4加深二5加深三十6加深一十7加深四8_边框色加深二9_系统背景色减淡八10_加深二十11_帮助12"
