@@ -664,4 +664,45 @@ Public Class UtilityTests
         Next
         Assert.False(File.Exists(Path.Combine(d, "out.pdf")))
     End Sub
+
+    <Fact>
+    Public Sub WebApi_ATopLevelArrayAnswerGivesItsRecords()
+        Using rcv As New Receiver()
+            rcv.Answer = "[{""id"":""1""},{""id"":""2""}]"
+            Dim client As New VelreDex.WebApiClient(rcv.Url & "lw")
+            Dim rows = client.GetRecords("param", Nothing)
+            Assert.Equal(2, rows.Count)
+            Assert.Equal("2", CStr(CType(rows(1), DictionaryCOM.DictionaryCOM)("id")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WebApi_AServerThatNeverAnswersFailsAfterTheGivenTimeout()
+        ' connections are taken but never answered
+        Dim silent As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        silent.Start()
+        Try
+            Dim client As New VelreDex.WebApiClient("http://127.0.0.1:" & CType(silent.LocalEndpoint, IPEndPoint).Port & "/lw", 1000)
+            Dim t0 = Date.Now
+            Assert.Equal("error", CStr(client.GetRecord("param", Nothing)("status")))
+            Assert.InRange((Date.Now - t0).TotalSeconds, 0, 20)
+        Finally
+            silent.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Themes_StorageOnASheetTheWorkbookLacksWritesNothingOnTheAnchorSheet()
+        Dim wb As Object = New HostStubs.Excel.Application().Workbooks.Add()
+        Try
+            Dim sheet As Object = wb.Worksheets(1)
+            Dim tm As New ThemeManager.ThemeManager()
+            tm.Init(Nothing, "", sheet.Range("A1"))
+            Assert.False(tm.InitStorage("数据源", "主题设置"))
+            Assert.Null(sheet.Range("A3").Value)
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
 End Class

@@ -105,6 +105,7 @@ Partial Public Class ThemeManager
                 Try : actualName = worksheet.Name : Catch : End Try
                 ' Excel sheet names are case-insensitive, so the comparison ignores case too.
                 If Not String.Equals(actualName, sheetName, StringComparison.OrdinalIgnoreCase) Then
+                    worksheet = Nothing
                     Try
                         worksheet = workbook.Worksheets(sheetName)
                     Catch
