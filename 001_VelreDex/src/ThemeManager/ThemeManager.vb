@@ -140,19 +140,22 @@ Partial Public Class ThemeManager
             If GetSwitch("关闭动效") Then
                 _hoverDiagnostic = "关闭动效已勾选，仅显示提示语"
 
-                ' With effects off, calls alternate. A call with _hoverItem 0 shows the tooltip
-                ' for ele, and the next call clears the one on _hoverPrevCtrl. This branch never
-                ' assigns _hoverPrevCtrl, so it clears whatever control was last stored there.
-                If _hoverItem = 0 Then
-                    '可能是关闭动效后首次鼠标移入控件：鼠标移入的控件显示浅黄提示
+                ' With effects off, moving onto a different control clears the tooltip on
+                ' _hoverPrevCtrl and shows the one for ele, which is then stored in
+                ' _hoverPrevCtrl. Further moves over the same control change nothing.
+                Dim offPrevName As String = HoverSafeGetName(_hoverPrevCtrl)
+                Dim offEleName As String = HoverSafeGetName(ele)
+                If _hoverItem = 0 OrElse offPrevName <> offEleName Then
+                    '此时鼠标移入新的控件，_hoverPrevCtrl指向上一个控件，这时之前显示的控件提示清除
+                    If _hoverItem <> 0 AndAlso _hoverPrevCtrl IsNot Nothing Then
+                        HoverHighlightRelated(_hoverPrevCtrl, 2)
+                        HoverShowTooltip(_hoverPrevCtrl, 2, "")
+                    End If
+                    '鼠标移入的控件显示浅黄提示
                     HoverHighlightRelated(ele, 1)
                     HoverShowTooltip(ele, 1, "")
+                    _hoverPrevCtrl = ele
                     _hoverItem = 1 ' 可以选择是否保存当前选中标记
-                Else
-                    '可能是关闭动效后第二次鼠标移入控件：此时鼠标移入新的控件，_hoverPrevCtrl指向上一个控件，这时之前显示的控件提示清除
-                    HoverHighlightRelated(_hoverPrevCtrl, 2)
-                    HoverShowTooltip(_hoverPrevCtrl, 2, "")
-                    _hoverItem = 0
                 End If
                 Return True
             End If
