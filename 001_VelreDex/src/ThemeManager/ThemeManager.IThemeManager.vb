@@ -334,7 +334,7 @@ Partial Public Class ThemeManager
                 ' "随窗体" takes its colors from the main frame, so it never gets an entry.
                 If Not itemName.Equals("随窗体", StringComparison.OrdinalIgnoreCase) Then
                     If Not _colors.ContainsKey(itemName) AndAlso CardColorPresets.ContainsKey(itemName) Then
-                        _colors(itemName) = CardColorPresets(itemName)
+                        _colors(itemName) = CType(CardColorPresets(itemName).Clone(), Long())
                     End If
                 End If
             Next

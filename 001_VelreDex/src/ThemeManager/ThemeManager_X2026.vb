@@ -44,7 +44,7 @@ Partial Public Class ThemeManager
     Public Function ApplyPresetColors() As Boolean Implements IThemeManager.ApplyPresetColors
         Try
             For Each kv As KeyValuePair(Of String, Long()) In CardColorPresets
-                _colors(kv.Key) = kv.Value
+                _colors(kv.Key) = CType(kv.Value.Clone(), Long())
                 Dim ctrl As Object = Nothing
                 If _ctrlMap.TryGetValue(kv.Key, ctrl) AndAlso ctrl IsNot Nothing Then
                     Try
