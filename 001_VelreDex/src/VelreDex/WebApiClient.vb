@@ -680,23 +680,35 @@ Namespace Global.VelreDex
         ''' 底层发送HTTP GET请求，返回响应文本
         ''' </summary>
         Public Function HttpGet(ByVal url As String) As String
-            Dim wc As New WebClient
-            wc.Encoding = Encoding.UTF8
-            wc.Headers.Add("User-Agent", "VB.NET WebApiClient/1.0")
-            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-            Return wc.DownloadString(url)
+            Using wc As New TimeoutWebClient With {.Timeout = _timeout}
+                wc.Encoding = Encoding.UTF8
+                wc.Headers.Add("User-Agent", "VB.NET WebApiClient/1.0")
+                ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+                Return wc.DownloadString(url)
+            End Using
         End Function
 
         ''' <summary>
         ''' 底层发送HTTP POST请求（application/x-www-form-urlencoded），返回响应文本
         ''' </summary>
         Public Function HttpPost(ByVal url As String, ByVal postData As String) As String
-            Dim wc As New WebClient
-            wc.Encoding = Encoding.UTF8
-            wc.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
-            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-            Return wc.UploadString(url, "POST", postData)
+            Using wc As New TimeoutWebClient With {.Timeout = _timeout}
+                wc.Encoding = Encoding.UTF8
+                wc.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+                ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+                Return wc.UploadString(url, "POST", postData)
+            End Using
         End Function
+
+        Private Class TimeoutWebClient
+            Inherits WebClient
+            Public Timeout As Integer
+            Protected Overrides Function GetWebRequest(ByVal address As Uri) As WebRequest
+                Dim req = MyBase.GetWebRequest(address)
+                If req IsNot Nothing AndAlso Timeout > 0 Then req.Timeout = Timeout
+                Return req
+            End Function
+        End Class
 
         ''' <summary>
         ''' 底层发送自定义请求头 POST JSON 请求，返回响应文本
@@ -706,7 +718,7 @@ Namespace Global.VelreDex
         ''' <param name="headers">自定义请求头（可选，如 "Authorization" = "Bearer token"）</param>
         Public Function HttpPostJson(ByVal url As String, ByVal jsonBody As String, Optional ByVal headers As Global.VelreDex.DictionaryCOM.DictionaryCOM = Nothing) As String
             Try
-                Dim wc As New WebClient()
+                Dim wc As New TimeoutWebClient With {.Timeout = _timeout}
                 wc.Encoding = Encoding.UTF8
                 wc.Headers.Add("Content-Type", "application/json")
                 wc.Headers.Add("User-Agent", "VB.NET WebApiClient/1.0")
@@ -744,7 +756,7 @@ Namespace Global.VelreDex
         ''' <param name="headers">自定义请求头（可选，如 "Authorization" = "Bearer token"）</param>
         Public Function HttpGetWithHeaders(ByVal url As String, Optional ByVal headers As Global.VelreDex.DictionaryCOM.DictionaryCOM = Nothing) As String
             Try
-                Dim wc As New WebClient()
+                Dim wc As New TimeoutWebClient With {.Timeout = _timeout}
                 wc.Encoding = Encoding.UTF8
                 wc.Headers.Add("User-Agent", "VB.NET WebApiClient/1.0")
                 If headers IsNot Nothing Then
@@ -816,6 +828,11 @@ Namespace Global.VelreDex
                     ElseIf jsonString.Contains(" 异常") Then
                         result.Add("status", "error", False)
                     End If
+                    Return result
+                End If
+
+                If jsonString.StartsWith("[") Then
+                    result.Add("data", ConvertJArrayToList(JArray.Parse(jsonString)), False)
                     Return result
                 End If
 
