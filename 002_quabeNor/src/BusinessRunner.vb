@@ -233,7 +233,7 @@ Module BusinessRunner
         Dim arr(rows.Count - 1, maxC - 1) As Object
         For i As Integer = 0 To rows.Count - 1
             For j As Integer = 0 To maxC - 1
-                arr(i, j) = If(j < rows(i).Length, rows(i)(j), "")
+                arr(i, j) = If(rows(i) IsNot Nothing AndAlso j < rows(i).Length, rows(i)(j), "")
             Next
         Next
         '止列 = 起列 + (maxC-1)，止行 = 起行 + rows.Count-1
@@ -312,8 +312,8 @@ Module BusinessRunner
     '窗口法取活 Excel 进程：返原生 Application IDispatch，否则 Nothing（reason 给出原因）。
     Public Function GetExcelAppViaWindowEx(ByRef reason As String) As Object
         reason = ""
-        ' This is the IDispatch interface ID, so the object returned is the host's automation
-        ' Application.
+        ' This is the IDispatch interface ID. The native object comes from the workbook child
+        ' window, and its Application is what is returned.
         Dim iid As Guid = New Guid("{00020400-0000-0000-C000-000000000046}")
         Dim hwnd As IntPtr = FindWindowEx(IntPtr.Zero, IntPtr.Zero, "XLMAIN", Nothing)
         If hwnd = IntPtr.Zero Then
@@ -325,9 +325,17 @@ Module BusinessRunner
         ' reason keeps only the HRESULT of the last failure.
         Do While hwnd <> IntPtr.Zero
             Dim idispObj As Object = Nothing
-            Dim hr = AccessibleObjectFromWindow(hwnd, OBJID_NATIVEOM, iid, idispObj)
+            Dim hDesk = FindWindowEx(hwnd, IntPtr.Zero, "XLDESK", Nothing)
+            Dim hBook = If(hDesk = IntPtr.Zero, IntPtr.Zero, FindWindowEx(hDesk, IntPtr.Zero, "EXCEL7", Nothing))
+            Dim hr = AccessibleObjectFromWindow(hBook, OBJID_NATIVEOM, iid, idispObj)
             If hr = 0 AndAlso idispObj IsNot Nothing Then
-                Return idispObj
+                Try
+                    Return idispObj.GetType().InvokeMember("Application", BindingFlags.GetProperty, Nothing, idispObj, Nothing)
+                Catch exApp As Exception
+                    lastHr = Marshal.GetHRForException(exApp)
+                Finally
+                    Try : Marshal.ReleaseComObject(idispObj) : Catch : End Try
+                End Try
             Else
                 lastHr = hr
             End If
@@ -404,7 +412,10 @@ Module BusinessRunner
                             Else
                                 ' The new selection grows one cell at a time through
                                 ' Application.Union, so every matched cell costs one COM call.
+                                Dim prevSel = toSelect
                                 toSelect = ty.InvokeMember("Union", BindingFlags.InvokeMethod, Nothing, excelApp, New Object() {toSelect, ce})
+                                Try : Marshal.ReleaseComObject(prevSel) : Catch : End Try
+                                Try : Marshal.ReleaseComObject(ce) : Catch : End Try
                             End If
                             matched += 1
                         End If
@@ -664,26 +675,27 @@ Module BusinessRunner
                 Return Nothing
             End If
         End If
-        ' Runs on every successful call; the polling thread itself starts only once.
+        ' Runs on every successful call; the polling thread itself starts once per controller.
         EnsureEmbedLogicCheckButton()  '引擎就绪即幂等挂载宿主按钮事件轮询
         Return _swCtrl
     End Function
 
     '为内嵌浏览器窗体的宿主按钮启动事件轮询线程（幂等）。
     Public Sub EnsureEmbedLogicCheckButton()
-        If _embedUiPollOn Then Return
+        If _embedUiPollOn AndAlso _swLastCtrl Is _swCtrl Then Return
         Try
-            ' The thread captures this controller; a later replacement of _swCtrl is not seen by
-            ' it.
+            ' The thread captures this controller and ends once _swCtrl is replaced by a new
+            ' controller.
             Dim c = _swCtrl
             If c Is Nothing OrElse Not c.IsReady() OrElse c.UI Is Nothing Then Return
-            ' Set before the thread starts, so a second caller returns at once. Nothing in this
-            ' module clears it, so polling lasts for the life of the process.
+            ' Set before the thread starts, so a second caller for the same controller returns at
+            ' once. Nothing in this module clears it; a new controller gets its own thread.
             _embedUiPollOn = True
+            _swLastCtrl = c
             SwLog("内嵌窗体：宿主快捷按钮已就绪（统排第三钮逻辑检查+第四钮下载报关单+第五钮导出报关单，2026-11-12）")
             Dim th As New Threading.Thread(
                 Sub()
-                    Do While _embedUiPollOn
+                    Do While _embedUiPollOn AndAlso _swLastCtrl Is c
                         Try
                             Dim ev = c.UI.PollEventWait(2000)
                             If ev <> "" AndAlso ev <> "btnLogicCheck_Click" AndAlso ev <> "swWin_VisibilityChanged" AndAlso ev <> "btnDownloadDoc_Click" AndAlso ev <> "btnExportDec_Click" Then SwLog("内嵌窗体事件：收到未知事件 [" & ev & "]，已忽略")
@@ -910,7 +922,7 @@ Module BusinessRunner
             Dim kj As String = ""
             ' For a refused connection Response is Nothing; the Try swallows that and the
             ' exception message is used instead.
-            Try : kj = CStr(CInt(exWeb.Response.Headers(0))) : Catch : End Try
+            Try : kj = CStr(CInt(CType(exWeb.Response, HttpWebResponse).StatusCode)) : Catch : End Try
             Return "非CDP服务（HTTP " & If(kj <> "", kj, exWeb.Message) & "）"
         Catch ex As Exception
             Return "非CDP服务（" & ex.Message & "）"
@@ -1336,7 +1348,7 @@ Module BusinessRunner
                     ' beside the other logs, so it can be compared with what was filled.
                     Try : IO.File.AppendAllText(LogFilePath("quabeNor_内嵌JSON.txt"), "===== " & ci & " =====" & vbCrLf & "headerJson: " & CStr(sr("headerJson")) & vbCrLf & "bodyJson: " & CStr(sr("bodyJson")) & vbCrLf & vbCrLf) : Catch : End Try
                     '分段存档：每满 batchFillEveryN 票写入一次
-                    If batchFill AndAlso batchFillEveryN > 0 AndAlso (okList.Count - lastWrite) >= batchFillEveryN Then
+                    If batchFill AndAlso Not noFill AndAlso batchFillEveryN > 0 AndAlso (okList.Count - lastWrite) >= batchFillEveryN Then
                         ' Segments close on the count of extracted tickets, not on loop position.
                         ' With batchFillEveryN=5 the first write covers okList(0..4) and the next
                         ' covers okList(5..9); failed tickets in between do not count.
@@ -1463,7 +1475,7 @@ Module BusinessRunner
             Next
             ' Writes whatever the segment writes left over. With 12 extracted tickets and
             ' batchFillEveryN=5, lastWrite is 10 and this writes okList(10..11).
-            If batchFill AndAlso okList.Count > lastWrite Then
+            If batchFill AndAlso Not noFill AndAlso okList.Count > lastWrite Then
                 Dim segList As List(Of DictionaryCOM) = okList.GetRange(lastWrite, okList.Count - lastWrite)
                 Dim segNos As List(Of String) = okNos.GetRange(lastWrite, okNos.Count - lastWrite)
                 If fillEh Is Nothing Then
@@ -1504,7 +1516,7 @@ Module BusinessRunner
                         FillCacheAdd("dec", segNos(j), segList(j))
                     Next
                 End If
-            ElseIf batchFill AndAlso lastWrite = 0 Then
+            ElseIf batchFill AndAlso Not noFill AndAlso lastWrite = 0 Then
                 ' Reached only when batchFill is on, nothing is pending and no segment was written
                 ' earlier, which means zero tickets were extracted.
                 SwLog("内嵌批量导出：无成功票可填（批量填表跳过）")
