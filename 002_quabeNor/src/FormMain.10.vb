@@ -219,11 +219,10 @@ Partial Public Class FormMain
                     Dim rm As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(t, "^(\d+)-(\d+)$")
                     ' "3-5" expands to "3","4","5"; an escaped dash such as 3[-]5 is taken as
                     ' plain text.
-                    If rm.Success Then
-                        Dim rs As Int32 = CInt(rm.Groups(1).Value)
-                        Dim re As Int32 = CInt(rm.Groups(2).Value)
+                    Dim rs As Int64 = 0, re As Int64 = 0
+                    If rm.Success AndAlso Int64.TryParse(rm.Groups(1).Value, rs) AndAlso Int64.TryParse(rm.Groups(2).Value, re) Then
                         If rs > re Then errOut = "筛选文本横杠区间需从小到大：" & t : Return
-                        For rk As Int32 = rs To re
+                        For rk As Int64 = rs To re
                             items.Add(rk.ToString())
                         Next
                     Else

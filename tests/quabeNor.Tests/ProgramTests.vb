@@ -353,4 +353,39 @@ Public Class ProgramTests
         Assert.StartsWith("通道：内嵌浏览器", r2)
         Assert.Equal("编号清单：A", CStr(UiCall("BizSetChannelLine", "编号清单：A", "内嵌浏览器", False)))
     End Sub
+
+    <Fact>
+    Public Sub OutputMenu_MoveToTopAndBottomTakeSelectedRowsFromBothEnds()
+        Dim order = Function() String.Join(",", CType(F.Field("_outRows"), List(Of String())).Select(Function(r) r(0)))
+        Dim pick = Sub(idx As Integer())
+                       F.CallPriv("OutClearSelection")
+                       For Each i In idx : F.CallPriv("OutSetRowSelected", i, True) : Next
+                   End Sub
+        F.Ui(Function()
+                 Dim rows = CType(F.Field("_outRows"), List(Of String()))
+                 rows.Clear()
+                 rows.AddRange({New String() {"a"}, New String() {"b"}, New String() {"c"}, New String() {"d"}})
+                 F.CallPriv("OutSetColumns", New String() {"列"}, Nothing)
+                 F.CallPriv("OutSyncCount", True)
+                 pick({0, 2})
+                 F.CallPriv("OutMenu_ToTop", Nothing, EventArgs.Empty)
+                 Return Nothing
+             End Function)
+        Assert.Equal("a,c,b,d", CStr(F.Ui(Function() order())))
+        F.Ui(Function()
+                 pick({0, 3})
+                 F.CallPriv("OutMenu_ToBottom", Nothing, EventArgs.Empty)
+                 Return Nothing
+             End Function)
+        Assert.Equal("c,b,a,d", CStr(F.Ui(Function() order())))
+    End Sub
+
+    <Fact>
+    Public Sub QueryListFilter_ARangeOfLongNumbersKeepsTheRowsInIt()
+        UiDo(Sub() CType(F.Field("txtBizIn"), System.Windows.Forms.TextBox).Text = "筛选方式：保留" & vbCrLf & "筛选栏目：海关编号" & vbCrLf & "筛选文本：500020261000000001-500020261000000002")
+        Dim dic As New VelreDex.DictionaryCOM.DictionaryCOM()
+        dic("rows") = New Object(,) {{"1", "I1", "500020261000000001"}, {"2", "I2", "500020261000000009"}, {"3", "I3", "500020261000000002"}}
+        UiCall("OutQueryListFill", dic)
+        Assert.Equal("I1,I3", String.Join(",", CType(F.Field("_outRows"), List(Of String())).Select(Function(r) r(1))))
+    End Sub
 End Class
