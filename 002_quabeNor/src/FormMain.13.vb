@@ -155,7 +155,13 @@ Partial Public Class FormMain
                 Dim raw = BizParamGet(p, "裸值")
                 ' A bare value ending in .pdf fills the watermark when none is given;
                 ' otherwise it fills the document type if that is still empty.
-                If raw <> "" Then If raw.ToLower().EndsWith(".pdf") AndAlso barNo = "" Then barNo = raw Else If dlType = "" Then dlType = raw
+                If raw <> "" Then
+                    If raw.ToLower().EndsWith(".pdf") Then
+                        If barNo = "" Then barNo = raw
+                    ElseIf dlType = "" Then
+                        dlType = raw
+                    End If
+                End If
             Catch : End Try
         End If
         If dlType = "" Then dlType = "报关单" ' 默认单据类型=报关单
