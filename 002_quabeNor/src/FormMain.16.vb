@@ -397,7 +397,7 @@ Partial Public Class FormMain
         Dim colW(colCount - 1) As Integer
         For row As Integer = 0 To rowCount - 1
             For col As Integer = 0 To colCount - 1
-                Dim cell = arr.GetValue(row, col)
+                Dim cell = arr.GetValue(row + arr.GetLowerBound(0), col + arr.GetLowerBound(1))
                 Dim v As String = If(cell Is Nothing, "", cell.ToString())
                 ' Cells are capped at 60 characters plus "…", so no column is wider than 61.
                 If v.Length > 60 Then v = v.Substring(0, 60) & "…"
