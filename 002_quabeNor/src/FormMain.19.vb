@@ -393,7 +393,7 @@ Partial Public Class FormMain
                 Log("[提示] 当前安装包版本较新，点击安装将自动先卸载旧版", True)
                 lblStatus.Text = "可更新"
                 lblStatus.ForeColor = primaryColor
-                lblStatus.Visible = False
+                lblStatus.Visible = True
             ElseIf verInfo.BuildDate > appBuildDate Then
                 Log("[警告] DLL版本比当前安装包新", True)
                 lblStatus.Text = "版本异常"
