@@ -108,7 +108,9 @@ Partial Public Class FormMain
                                        ' Draws a 1px rule along y = 0 across the full panel
                                        ' width. It is the only separator between the button
                                        ' bar and the log area.
-                                       eB.Graphics.DrawLine(New Pen(Color.FromArgb(240, 222, 198), 1), 0, 0, btnPanel.Width, 0)
+                                       Using sepPen As New Pen(Color.FromArgb(240, 222, 198), 1)
+                                           eB.Graphics.DrawLine(sepPen, 0, 0, btnPanel.Width, 0)
+                                       End Using
                                    End Sub
 
         ' The hover handlers capture bg and hoverBg per button, so each button restores its
@@ -141,10 +143,12 @@ Partial Public Class FormMain
         ' 配置Chrome按钮
         Dim btnConfigChrome As New Button()
         AddBtn(btnConfigChrome, "配置Chrome", buttonBackColor, buttonHoverColor, 20 + 120 * 2 + 30, 120)
+        btnConfigChrome.ForeColor = textColor
 
         ' 访问官网按钮
         Dim btnOfficial As New Button()
         AddBtn(btnOfficial, "访问官网", buttonBackColor, buttonHoverColor, 20 + 120 * 3 + 45, 100)
+        btnOfficial.ForeColor = textColor
 
         Dim lblStatus As New Label() With {
             .Text = "就绪",
