@@ -1,4 +1,5 @@
 Imports Microsoft.Win32
+Imports System.Globalization
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports System.Threading
@@ -122,11 +123,11 @@ Partial Public Class FormMain
                     End If
 
                     ' 按版本号降序排序，保留最高版本，删除其余所有版本
-                    Dim sortedVersions = versions.OrderByDescending(Function(v) v).ToList()
+                    Dim sortedVersions = versions.OrderByDescending(Function(v) ParseTypeLibVersionPart(v, 0)).ThenByDescending(Function(v) ParseTypeLibVersionPart(v, 1)).ThenByDescending(Function(v) v).ToList()
 
-                    ' Index 0 is the key that sorts highest as text and is always kept. For
-                    ' example, from "1.0", "1.1" and "2.0", only "2.0" survives. The comparison is
-                    ' on the key names as strings, not parsed numbers.
+                    ' Index 0 is the highest version and is always kept. For example, from
+                    ' "1.0", "1.1" and "2.0", only "2.0" survives. The key names are compared as
+                    ' hexadecimal major and minor numbers, as the registry writes them.
                     For i = 1 To sortedVersions.Count - 1
                         Dim oldVer = sortedVersions(i)
                         Try
@@ -151,6 +152,20 @@ Partial Public Class FormMain
         Return totalCleaned
     End Function
 
+    Private Shared Function ParseTypeLibVersionPart(name As String, index As Integer) As Long
+        Dim parts = name.Split("."c)
+        Dim value As Long
+        If index < parts.Length AndAlso Long.TryParse(parts(index), NumberStyles.HexNumber, CultureInfo.InvariantCulture, value) Then Return value
+        Return -1
+    End Function
+
+    Private Shared Sub DisposeProcesses(list As List(Of Process))
+        For Each p In list
+            p.Dispose()
+        Next
+        list.Clear()
+    End Sub
+
     ' ================================================================
     '  检测并关闭占用COM组件的Office进程
     ' ================================================================
@@ -165,6 +180,7 @@ Partial Public Class FormMain
         }
 
         Dim attemptCount = 0
+        Dim processes As New List(Of Process)
 
         ' Return value: False means no watched process is left. True means the user cancelled, and
         ' callers treat that as abort.
@@ -172,7 +188,7 @@ Partial Public Class FormMain
             attemptCount += 1
 
             ' 检测占用进程
-            Dim processes As New List(Of Process)
+            DisposeProcesses(processes)
             Dim processNames As New List(Of String)
 
             For Each kvp In officeProcesses
@@ -201,6 +217,7 @@ Partial Public Class FormMain
                     attemptCount = 0 ' 重置计数，重新开始
                     Continue While
                 Else
+                    DisposeProcesses(processes)
                     Return True ' 用户取消，退出函数
                 End If
             End If
@@ -282,6 +299,7 @@ Partial Public Class FormMain
                             If retryResult = DialogResult.Retry Then
                                 Continue While
                             Else
+                                DisposeProcesses(processes)
                                 Return True ' 用户取消，退出函数
                             End If
                         End If
@@ -298,6 +316,7 @@ Partial Public Class FormMain
 
                 Case DialogResult.Cancel
                     Log("[检测] 用户取消安装", True)
+                    DisposeProcesses(processes)
                     Return True
             End Select
         End While
@@ -584,6 +603,7 @@ Partial Public Class FormMain
                     }
 
                     Using unregProc = Process.Start(unregInfo)
+                        unregProc.StandardOutput.ReadToEnd()
                         unregProc.WaitForExit()
                         Log($"  注销COM完成 (退出码: {unregProc.ExitCode})", True)
                     End Using
@@ -666,9 +686,10 @@ Partial Public Class FormMain
         End If
 
         ' 使用 "/codebase /tlb:" 注册 VelreDex 并导出类型库
+        Dim tlbPath = Path.Combine(TargetDir, "VelreDex.tlb")
         Dim regAsmInfo As New ProcessStartInfo With {
             .FileName = regAsmPath,
-            .Arguments = $"/codebase ""{dllPath}"" /tlb:VelreDex.tlb",
+            .Arguments = $"/codebase ""{dllPath}"" /tlb:""{tlbPath}""",
             .CreateNoWindow = True,
             .UseShellExecute = False,
             .RedirectStandardOutput = True,
@@ -676,11 +697,11 @@ Partial Public Class FormMain
         }
 
         Using regAsmProc = Process.Start(regAsmInfo)
-            regAsmProc.WaitForExit()
-
             ' 读取输出
+            Dim errorTask = regAsmProc.StandardError.ReadToEndAsync()
             Dim output = regAsmProc.StandardOutput.ReadToEnd()
-            Dim errorOutput = regAsmProc.StandardError.ReadToEnd()
+            regAsmProc.WaitForExit()
+            Dim errorOutput = errorTask.Result
 
             Log($" 退出码: {regAsmProc.ExitCode}", True)
             If Not String.IsNullOrWhiteSpace(output) Then

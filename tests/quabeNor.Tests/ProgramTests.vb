@@ -387,5 +387,21 @@ Public Class ProgramTests
         dic("rows") = New Object(,) {{"1", "I1", "500020261000000001"}, {"2", "I2", "500020261000000009"}, {"3", "I3", "500020261000000002"}}
         UiCall("OutQueryListFill", dic)
         Assert.Equal("I1,I3", String.Join(",", CType(F.Field("_outRows"), List(Of String())).Select(Function(r) r(1))))
+    ' ---- install tab: type library cleanup ----
+
+    <Fact>
+    Public Sub TypeLibCleanup_KeepsTheHighestVersionAcrossADigitBoundary()
+        Const key As String = "TypeLib\{E1A2B3C4-D5E6-7F80-9A1B-2C3D4E5F6071}"   ' one of the program's own type libraries
+        Dim hkcr = Microsoft.Win32.Registry.ClassesRoot
+        Try
+            hkcr.CreateSubKey(key & "\9.0").Close()
+            hkcr.CreateSubKey(key & "\10.0").Close()
+            Assert.Equal(1, CInt(UiCall("CleanupTypeLibCache")))
+            Using k = hkcr.OpenSubKey(key)
+                Assert.Equal({"10.0"}, k.GetSubKeyNames())
+            End Using
+        Finally
+            hkcr.DeleteSubKeyTree(key, False)
+        End Try
     End Sub
 End Class
