@@ -88,6 +88,7 @@ Partial Public Class FormMain
 
             ' 用Task代替BackgroundWorker处理异步操作
             Task.Run(Sub()
+                         Dim written As Boolean = False
                          Try
                              ' 直接在子线程中执行（Task.Run自动使用线程池）
 
@@ -102,6 +103,7 @@ Partial Public Class FormMain
                                          PLUGIN_SAVE_PATH,
                                          System.IO.FileMode.Create,
                                          System.IO.FileAccess.Write)
+                                         written = True
 
                                          Dim buffer(8191) As Byte
                                          Dim bytesRead As Integer
@@ -124,13 +126,17 @@ Partial Public Class FormMain
 
 
                          Catch ex As Exception
-
+                             Log("[WPS] 插件下载失败: " & ex.Message)
+                             Try
+                                 If written Then System.IO.File.Delete(PLUGIN_SAVE_PATH)
+                             Catch
+                             End Try
                          End Try
                      End Sub)
 
 
             ' True only means the background download was queued. Failures inside the task are
-            ' swallowed and never reach this return.
+            ' only logged and never reach this return.
             Return True
 
         Catch ex As Exception
@@ -244,6 +250,7 @@ Partial Public Class FormMain
                     Using p As Process = Process.Start(psi)
                         ' This blocks the load handler until RegAsm exits. A nonzero exit code is
                         ' only logged, and the replaced DLL stays in place.
+                        p.StandardOutput.ReadToEnd()
                         p.WaitForExit()
                         Log("[DLL] RegAsm 重注册完成（退出码 " & p.ExitCode & "）")
                     End Using
@@ -325,9 +332,9 @@ Partial Public Class FormMain
             End If
             txtLog.SelectionStart = txtLog.Text.Length
             txtLog.ScrollToCaret()
-            ' Pending messages, including clicks, are processed here. Handlers can therefore run
-            ' re-entrantly during any UI-thread Log call.
-            Application.DoEvents()
+            ' The log box is repainted here without processing pending input, so other handlers
+            ' do not run during a UI-thread Log call.
+            txtLog.Refresh()
         End If
     End Sub
 

@@ -387,7 +387,9 @@ Public Class ProgramTests
         dic("rows") = New Object(,) {{"1", "I1", "500020261000000001"}, {"2", "I2", "500020261000000009"}, {"3", "I3", "500020261000000002"}}
         UiCall("OutQueryListFill", dic)
         Assert.Equal("I1,I3", String.Join(",", CType(F.Field("_outRows"), List(Of String())).Select(Function(r) r(1))))
-    ' ---- install tab: type library cleanup ----
+    End Sub
+
+    ' ---- install tab: type library cleanup and the log ----
 
     <Fact>
     Public Sub TypeLibCleanup_KeepsTheHighestVersionAcrossADigitBoundary()
@@ -403,5 +405,17 @@ Public Class ProgramTests
         Finally
             hkcr.DeleteSubKeyTree(key, False)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub Log_DoesNotRunPendingMessagesInsideTheCall()
+        Dim ranInside As Boolean = True
+        UiDo(Sub()
+                 Dim ran As Boolean = False
+                 F.Form.BeginInvoke(New Action(Sub() ran = True))
+                 F.CallPriv("Log", "重入测试", True)
+                 ranInside = ran
+             End Sub)
+        Assert.False(ranInside)
     End Sub
 End Class
