@@ -83,7 +83,7 @@ Partial Public Class FormMain
             Try
                 SetMaintStatus("正在启动 WPS 安装程序…", False)
                 Dim psi As New ProcessStartInfo() With {.FileName = localPath, .WorkingDirectory = Path.GetDirectoryName(localPath), .UseShellExecute = True}
-                Dim p As Process = Process.Start(psi)
+                Using p As Process = Process.Start(psi)
                 LogUi("[WPS15374] 安装程序已启动 PID=" & CStr(p.Id))
                 Dim windowShown As Boolean = False
                 For i As Integer = 1 To 16
@@ -114,6 +114,7 @@ Partial Public Class FormMain
                 Else
                     LogUi("[WPS15374] ✔ 安装程序运行中（界面即将出现），请等待并完成安装")
                 End If
+                End Using
             Catch ex As Exception
                 LogUi("[WPS15374] ✘ 启动安装程序失败：" & ex.Message)
                 LogUi("[WPS15374] 可手动运行：" & localPath)
