@@ -12,8 +12,8 @@ Partial Public Class FormMain
     ' 置顶
     Private Sub OutMenu_ToTop(ByVal sender As Object, ByVal e As EventArgs)
         Dim sel As List(Of Integer) = OutSelectedRowsAsc()
-        ' Does nothing when the topmost selected row is already row 0.
-        If sel.Count = 0 OrElse sel(0) = 0 Then Return
+        ' Does nothing when the selected rows already form the top block.
+        If sel.Count = 0 OrElse sel(sel.Count - 1) = sel.Count - 1 Then Return
         Dim selSet As New HashSet(Of Integer)(sel)
         Dim outRows As New List(Of String())
         Dim restRows As New List(Of String())
@@ -34,8 +34,8 @@ Partial Public Class FormMain
     ' 置底
     Private Sub OutMenu_ToBottom(ByVal sender As Object, ByVal e As EventArgs)
         Dim sel As List(Of Integer) = OutSelectedRowsAsc()
-        ' Does nothing when the bottom selected row is already the last row.
-        If sel.Count = 0 OrElse sel(sel.Count - 1) = _outRows.Count - 1 Then Return
+        ' Does nothing when the selected rows already form the bottom block.
+        If sel.Count = 0 OrElse sel(0) = _outRows.Count - sel.Count Then Return
         Dim selSet As New HashSet(Of Integer)(sel)
         Dim outRows As New List(Of String())
         Dim restRows As New List(Of String())
