@@ -240,7 +240,7 @@ Partial Public Class FormMain
     End Sub
 
     ''' <summary> 向前/向后翻页：读取页面查询日期，按查询语的周期跨度求新区间 nd1/nd2。
-    ''' 向后翻：页面止日次日 ~ 止日+跨度；向前翻：起日-跨度 ~ 页面起日前一天。
+    ''' 向后翻：页面止日次日 ~ 次日+跨度的前一天；向前翻：起日-跨度 ~ 页面起日前一天。
     ''' 返回 ok 或 error:消息。 </summary>
     Private Function DecQueryResolveNav(useEmbed As Boolean, cycleWord As String, nav As String,
                                         ByRef nd1 As Date, ByRef nd2 As Date, ByRef baseDesc As String) As String
@@ -259,7 +259,7 @@ Partial Public Class FormMain
             nd1 = pe.AddDays(1)
             ' Next: exactly `days` days, or up to `months` months, after the page end. Previous
             ' (below) mirrors this and ends the day before the page start.
-            nd2 = If(months > 0, pe.AddMonths(months), pe.AddDays(days))
+            nd2 = If(months > 0, nd1.AddMonths(months).AddDays(-1), pe.AddDays(days))
         Else                       ' 向前翻：到页面起日前一天止
             nd2 = ps.AddDays(-1)
             nd1 = If(months > 0, ps.AddMonths(-months), ps.AddDays(-days))

@@ -107,4 +107,11 @@ Partial Public Class ProgramTests
             Assert.All(CType(d("rows"), Array).Cast(Of Object)(), Sub(v) Assert.Equal("", CStr(v)))
         Next
     End Sub
+
+    <Fact>
+    Public Sub EmbeddedDecQuery_NextAfterAMonthQueriesTheWholeNextMonth()
+        Assert.Contains("成功", Biz("Biz_SwLogin", "版块序号/网址：1"))
+        Assert.StartsWith("查询已执行", Biz("Biz_DecQueryExecute", "日期区间：20260401-20260430", True))
+        Assert.Contains("next → 20260501-20260531；", Biz("Biz_DecQueryExecute", "日期区间：上月 next", True))
+    End Sub
 End Class
