@@ -161,12 +161,20 @@ Module XxMaintain
 
         '步骤5：确认主目录已生成
         main = FindXxMainDir()
-        If main IsNot Nothing Then
+        Dim repaired As Boolean = partialDir Is Nothing
+        If main IsNot Nothing AndAlso Not repaired Then
+            Try
+                Dim cq2 = IO.Path.Combine(main, "program\.torvevel")
+                repaired = IO.Directory.Exists(cq2) AndAlso IO.Directory.GetFiles(cq2, "*.xls*").Length > 3
+            Catch
+            End Try
+        End If
+        If main IsNot Nothing AndAlso repaired Then
             XxLog.Invoke("[主目录] 已生成: " & main)
             EnsureSubDirs(main)
             Return True
         Else
-            XxLog.Invoke("[主目录] 解压后未检测到主目录，请确认压缩包内容后手动处理")
+            XxLog.Invoke("[主目录] 解压后未检测到完整主目录，请确认压缩包内容后手动处理")
             XxLog.Invoke("[主目录] 安装包已保留在 " & zipPath & "，排除问题后再次点击【首次完整配置】将直接使用本地包，无需重新下载")
             Return False
         End If
