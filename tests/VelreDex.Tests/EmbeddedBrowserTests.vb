@@ -38,7 +38,7 @@ Public Class EmbeddedBrowserFixture
                     Do
                         Dim ctx = _http.GetContext()
                         Dim p = ctx.Request.Url.AbsolutePath
-                        Dim body = Text.Encoding.UTF8.GetBytes(If(p = "/b", "<html><head><title>Page B</title></head><body>B</body></html>", If(p = "/f", FRAME, PAGE)))
+                        Dim body = Text.Encoding.UTF8.GetBytes(If(p = "/r", ctx.Request.Headers("Referer") & "|" & New StreamReader(ctx.Request.InputStream).ReadToEnd(), If(p = "/b", "<html><head><title>Page B</title></head><body>B</body></html>", If(p = "/f", FRAME, PAGE))))
                         ctx.Response.ContentType = "text/html; charset=utf-8"
                         ctx.Response.OutputStream.Write(body, 0, body.Length)
                         ctx.Response.Close()
@@ -167,5 +167,64 @@ Public Class EmbeddedBrowserTests
             Assert.True(C.UI.ClickButton(name))
             Assert.Equal(name & "_Click", C.UI.PollEventWait(3000))
         Next
+    End Sub
+
+    <Fact>
+    Public Sub TypedTextEndingInPunctuationKeepsItsOrder()
+        C.SetElementValue("input[name=uname]", "50%", True)
+        Assert.Equal("50%", C.GetElementValue("input[name=uname]"))
+    End Sub
+
+    <Fact>
+    Public Sub ElementWrapperSetsCheckboxAndWalksToParentAndChildren()
+        Dim box = C.FE("input[name=agree]")
+        Assert.True(box.SetBool("true"))
+        Assert.True(C.IsCheckboxChecked("input[name=agree]"))
+        Assert.True(box.SetBool(Nothing))
+        Assert.False(C.IsCheckboxChecked("input[name=agree]"))
+        Assert.Contains("pear", C.FE("#tb1 tbody td", "", 2).Parent().Text)
+        Assert.Equal(3, C.FE("input[name=uname]").Parent().Children().Count)
+    End Sub
+
+    <Fact>
+    Public Sub FilteredCollectionKeepsItsCountAfterWaiting()
+        Dim cells = C.FEs("#tb1 td").FilterByText("apple")
+        Assert.True(cells.WaitForCountGE(1, 5))
+        Assert.Equal(1, cells.Count)
+        Assert.Equal("apple", cells.Last.Text)
+    End Sub
+
+    <Fact>
+    Public Sub FastDownloadToBareFileNameAndWithTimeout()
+        Dim name = "embed_dl_" & Guid.NewGuid().ToString("N") & ".html"
+        Dim silent As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        silent.Start()
+        Try
+            Assert.Equal("", C.FastDownload(F.BaseUrl & "b", name))
+            Assert.Contains("Page B", File.ReadAllText(name))
+            Dim sw = Stopwatch.StartNew()
+            Assert.NotEqual("", C.FastDownload("http://127.0.0.1:" & CType(silent.LocalEndpoint, IPEndPoint).Port & "/slow", name, 2))
+            Assert.True(sw.Elapsed.TotalSeconds < 20, "waited " & sw.Elapsed.TotalSeconds & " s")
+        Finally
+            silent.Stop()
+            File.Delete(name)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub FetchByXHRSendsTheRefererAndTheBodyFields()
+        Dim fields As New Dictionary(Of String, String) From {{"t", "2024"}}
+        Assert.Equal(F.BaseUrl & "list|a=1&t=2024", C.FetchByXHR(F.BaseUrl & "r", "POST", "a=1", F.BaseUrl & "list", fields))
+    End Sub
+
+    <Fact>
+    Public Sub AutoLoginThatStaysOnTheLoginPageFails()
+        Assert.False(C.AutoLogin(F.BaseUrl & "login", "88888888", 5))
+        Assert.True(C.Navigate(F.BaseUrl), C.GetLastError())
+    End Sub
+
+    <Fact>
+    Public Sub HttpRequestGivesTheBytesOfTheResponse()
+        Assert.Equal(Text.Encoding.UTF8.GetBytes(EmbeddedBrowserFixture.PAGE), CType(C.HttpRequest(F.BaseUrl, "GET", "", "", Nothing, 30000, True), Byte()))
     End Sub
 End Class

@@ -153,4 +153,19 @@ Public Class FirefoxTests
         Assert.False(f.SetField("uname", "x"))
         Assert.Contains("表单未找到", f.LastError())
     End Sub
+
+    <Fact>
+    Public Sub FillsFormFromJsonWithKeyThatIsNoCssIdentifier()
+        Dim f = Start().QF()
+        Assert.Equal(1, f.FillFromJson("{""uname"":""bob"",""2nd"":""x""}"))
+        Assert.Equal("bob", f.GetField("uname"))
+    End Sub
+
+    <Fact>
+    Public Sub ChecksJQueryAgainAfterNavigating()
+        Dim ff = Start()
+        Assert.Equal(3, ff.QT().RowCount())
+        Assert.Contains("""ok"":true", ff.Navigate(BaseUrl() & "b.html"))
+        Assert.True(ff.ElementExists("head:has(title)"), ff.GetLastError())
+    End Sub
 End Class

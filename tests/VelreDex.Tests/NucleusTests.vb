@@ -205,4 +205,75 @@ Public Class NucleusTests
         Assert.Equal("{""s"":""5\""""}", j.FlattenObjectString("{""s"":""{\""a\"":\""5\\\""\""}""}", "s"))
     End Sub
 
+    ' ---------- issue 31 ----------
+
+    <Fact>
+    Public Sub ListCOM_InsertColumnsKeepsShortRowsInPlace()
+        Dim table As New LC.ListCOM()
+        table.Add(New LC.ListCOM().Add("a").Add("b").Add("c")).Add(New LC.ListCOM().Add("d"))
+        table.InsertColumns(2, 1, "x")
+        Assert.Equal(New String() {"a", "x", "b", "c"}, CType(table(0), LC.ListCOM).ToArrayOfStrings())
+        Assert.Equal(New String() {"d", "x", "", ""}, CType(table(1), LC.ListCOM).ToArrayOfStrings())
+    End Sub
+
+    <Fact>
+    Public Sub ListCOM_ForEachCallsBackForEveryItem()
+        Dim list As New LC.ListCOM()
+        list.Add("a").Add("b")
+        Dim seen As New List(Of Object)
+        list._ForEach(New Action(Of Object)(AddressOf seen.Add))
+        Assert.Equal(New Object() {"a", "b"}, seen.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ListCOM_UnionAndExceptGiveDistinctValuesWithoutEmpties()
+        Dim list As New LC.ListCOM()
+        list.Add("a").Add("A").Add("").Add("a")
+        Dim other As New LC.ListCOM()
+        other.Add("b")
+        Assert.Equal(New String() {"a", "b"}, list.Union(other, True, False, True).ToArrayOfStrings())
+        Assert.Equal(New String() {"a"}, list.Except(other, True, False, True).ToArrayOfStrings())
+    End Sub
+
+    <Fact>
+    Public Sub ListCOM_TextReplaceIgnoringCaseInsertsDollarTextAsGiven()
+        Dim list As New LC.ListCOM()
+        list.Add("Shipping: free")
+        Assert.Equal("Shipping: $0.50", list.TextReplace("FREE", "$0.50", True)(0))
+    End Sub
+
+    <Fact>
+    Public Sub RegexCOM_ReplaceCountNegativeWithFilterReplacesEveryPassingMatch()
+        Dim r As New RC.RegexCOM()
+        Assert.Equal("50 X 30 X", r.ReplaceCount("50 200 30 500", "X", -1, "数字+大于100", True))
+    End Sub
+
+    <Fact>
+    Public Sub RegexCOM_FailedCompileOrExtractLeavesEarlierStateInPlace()
+        Dim r As New RC.RegexCOM()
+        r.Compile("数字+大于10", useKeywords:=True)
+        Assert.ThrowsAny(Of ArgumentException)(Function() r.Compile("("))
+        Assert.Equal("[0-9]+", r.Pattern)
+        Assert.False(r.IsMatch("qty 5"))
+        r.Compile("\d+")
+        Assert.Equal("", r.ExtractMatches("qty 5", "(\d+大于10"))
+        Assert.True(r.IsMatch("qty 5"))
+    End Sub
+
+    <Fact>
+    Public Sub RegexCOM_RegexOpReadsOneBasedSheetColumn()
+        Dim cells = Array.CreateInstance(GetType(Object), New Integer() {2, 1}, New Integer() {1, 1})
+        cells.SetValue("a1", 1, 1)
+        cells.SetValue("b22", 2, 1)
+        Dim res = CType(New RC.RegexCOM().RegexOp(cells, "\d+"), LC.ListCOM)
+        Assert.Equal(New String() {"1", "22"}, res.ToArrayOfStrings())
+    End Sub
+
+    <Fact>
+    Public Sub StringCOM_SliceBackwardFromPastTheEndAndRemovePastTheEnd()
+        Dim s As New SC.StringCOM()
+        Assert.Equal("olle", s.Slice("hello", 99, 0, -1))
+        Assert.Equal("hel", s.Remove("hello", 3, 10))
+    End Sub
+
 End Class

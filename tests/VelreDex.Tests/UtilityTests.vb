@@ -298,6 +298,8 @@ Public Class UtilityTests
         Dim push As New PushCOM.PushCOM()
         push.SavePushConfig(profile, "http://127.0.0.1:" & port & "/in", "{}")
         Dim json = "{""entryId"":""" & Guid.NewGuid().ToString("N") & """}"
+        ' receiver down: a document number holding a path separator can't be written to the queue, so it is not reported queued
+        Assert.False(CBool(Newtonsoft.Json.Linq.JObject.Parse(push.PushJson("{""entryId"":""HG/" & Guid.NewGuid().ToString("N") & """}", profile))("queued")))
         push.PushJson(json, profile)
         Using rcv As New Receiver(port)
             push.RetryAllPending()
@@ -611,6 +613,96 @@ Public Class UtilityTests
                        f.CloseForm()
                    End Using
                End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Pdf_WatermarksLandCentredAndOnALandscapePage()
+        Dim d = TempDir()
+        Dim pdf As New PdfHelper.PdfHelper()
+        ' a centred text watermark: the middle of its turned baseline is the middle of the page
+        Dim a = MakePdf(Path.Combine(d, "a.pdf"), "x")
+        Assert.True(pdf.AddTextWatermarkSimple(a, "WMARK"))
+        Using doc = UglyToad.PdfPig.PdfDocument.Open(a)
+            Dim pg = doc.GetPage(1)
+            Dim wm = pg.Letters.Where(Function(l) l.EndBaseLine.Y > l.StartBaseLine.Y).ToList()
+            Assert.Equal("WMARK", String.Concat(wm.Select(Function(l) l.Value)))
+            Assert.InRange((wm.First().StartBaseLine.X + wm.Last().EndBaseLine.X) / 2, pg.Width / 2 - 2, pg.Width / 2 + 2)
+            Assert.InRange((wm.First().StartBaseLine.Y + wm.Last().EndBaseLine.Y) / 2, pg.Height / 2 - 2, pg.Height / 2 + 2)
+        End Using
+        ' a logo on a landscape page, turned by 90 degrees when no options are given, stays on the page
+        Dim land = Path.Combine(d, "land.pdf")
+        Using fs As New FileStream(land, FileMode.Create)
+            Dim doc As New iTextSharp.text.Document(New iTextSharp.text.Rectangle(842, 595))
+            iTextSharp.text.pdf.PdfWriter.GetInstance(doc, fs)
+            doc.Open()
+            doc.Add(New iTextSharp.text.Paragraph("x"))
+            doc.Close()
+        End Using
+        Assert.True(pdf.AddPdfWatermark(land, MakePdf(Path.Combine(d, "logo.pdf"), "LOGO")))
+        Using doc = UglyToad.PdfPig.PdfDocument.Open(land)
+            Dim pg = doc.GetPage(1)
+            Dim logo = pg.Letters.Where(Function(l) "LOG".Contains(l.Value)).ToList()
+            Assert.Equal(4, logo.Count)
+            Assert.All(logo, Sub(l) Assert.InRange(l.StartBaseLine.X, 0, pg.Width))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Pdf_BatchWatermarkStampsEachSourceOfAWildcardChain()
+        Dim d = TempDir()
+        Dim pdf As New PdfHelper.PdfHelper()
+        Dim a = MakePdf(Path.Combine(d, "a.pdf"), "Alpha")
+        MakePdf(Path.Combine(d, "b1.pdf"), "Bravo")
+        MakePdf(Path.Combine(d, "b2.pdf"), "Charlie")
+        Dim opts As New DictionaryCOM.DictionaryCOM()
+        opts.Add("OutputPath", Path.Combine(d, "out.pdf"), False)
+        ' "*.pdf" follows a's folder and adds a no second time; with no output folder every source is stamped in place
+        Dim done = pdf.AddPdfWatermarkBatch(a & ",*.pdf", MakePdf(Path.Combine(TempDir(), "logo.pdf"), "LOGO"), opts)
+        Assert.Equal(3, done.Count)
+        For Each f In {"a.pdf", "b1.pdf", "b2.pdf"}
+            Assert.Contains("LOGO", CStr(pdf.ExtractText(Path.Combine(d, f))(0)))
+        Next
+        Assert.False(File.Exists(Path.Combine(d, "out.pdf")))
+    End Sub
+
+    <Fact>
+    Public Sub WebApi_ATopLevelArrayAnswerGivesItsRecords()
+        Using rcv As New Receiver()
+            rcv.Answer = "[{""id"":""1""},{""id"":""2""}]"
+            Dim client As New VelreDex.WebApiClient(rcv.Url & "lw")
+            Dim rows = client.GetRecords("param", Nothing)
+            Assert.Equal(2, rows.Count)
+            Assert.Equal("2", CStr(CType(rows(1), DictionaryCOM.DictionaryCOM)("id")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WebApi_AServerThatNeverAnswersFailsAfterTheGivenTimeout()
+        ' connections are taken but never answered
+        Dim silent As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        silent.Start()
+        Try
+            Dim client As New VelreDex.WebApiClient("http://127.0.0.1:" & CType(silent.LocalEndpoint, IPEndPoint).Port & "/lw", 1000)
+            Dim t0 = Date.Now
+            Assert.Equal("error", CStr(client.GetRecord("param", Nothing)("status")))
+            Assert.InRange((Date.Now - t0).TotalSeconds, 0, 20)
+        Finally
+            silent.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Themes_StorageOnASheetTheWorkbookLacksWritesNothingOnTheAnchorSheet()
+        Dim wb As Object = New HostStubs.Excel.Application().Workbooks.Add()
+        Try
+            Dim sheet As Object = wb.Worksheets(1)
+            Dim tm As New ThemeManager.ThemeManager()
+            tm.Init(Nothing, "", sheet.Range("A1"))
+            Assert.False(tm.InitStorage("数据源", "主题设置"))
+            Assert.Null(sheet.Range("A3").Value)
+        Finally
+            wb.Close(False)
+        End Try
     End Sub
 
 End Class
