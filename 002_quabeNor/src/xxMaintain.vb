@@ -52,12 +52,7 @@ Module XxMaintain
         Dim partialDir As String = Nothing
         Dim main = FindXxMainDir()
         If main IsNot Nothing Then
-            Dim innerWb As Integer = 0
-            Try
-                Dim cq = IO.Path.Combine(main, "program\.torvevel")
-                If IO.Directory.Exists(cq) Then innerWb = IO.Directory.GetFiles(cq, "*.xls*").Length
-            Catch
-            End Try
+            Dim innerWb As Integer = XxMainWorkbookCount(main)
             If innerWb > 3 Then
                 XxLog.Invoke("[主目录] 已存在且完好: " & main)
                 Return True
@@ -161,14 +156,7 @@ Module XxMaintain
 
         '步骤5：确认主目录已生成
         main = FindXxMainDir()
-        Dim repaired As Boolean = partialDir Is Nothing
-        If main IsNot Nothing AndAlso Not repaired Then
-            Try
-                Dim cq2 = IO.Path.Combine(main, "program\.torvevel")
-                repaired = IO.Directory.Exists(cq2) AndAlso IO.Directory.GetFiles(cq2, "*.xls*").Length > 3
-            Catch
-            End Try
-        End If
+        Dim repaired As Boolean = partialDir Is Nothing OrElse (main IsNot Nothing AndAlso XxMainWorkbookCount(main) > 3)
         If main IsNot Nothing AndAlso repaired Then
             XxLog.Invoke("[主目录] 已生成: " & main)
             EnsureSubDirs(main)
@@ -178,6 +166,16 @@ Module XxMaintain
             XxLog.Invoke("[主目录] 安装包已保留在 " & zipPath & "，排除问题后再次点击【首次完整配置】将直接使用本地包，无需重新下载")
             Return False
         End If
+    End Function
+
+    ''' <summary>主目录 program\.torvevel 下的工作簿数量（目录不存在或读取失败为 0）</summary>
+    Private Function XxMainWorkbookCount(main As String) As Integer
+        Try
+            Dim cq = IO.Path.Combine(main, "program\.torvevel")
+            If IO.Directory.Exists(cq) Then Return IO.Directory.GetFiles(cq, "*.xls*").Length
+        Catch
+        End Try
+        Return 0
     End Function
 
     '确保program、program\workbooks和program\.cqxx存在，不存在则新建

@@ -44,7 +44,6 @@ Partial Public Class RangeCOM
             Try
                 ' Item throws when the name does not exist. The empty Catch then skips the delete,
                 ' so Add still runs.
-                ReleaseComObjectInternal(names.Item(name))
                 Dim old = names.Item(name)
                 If old IsNot Nothing Then
                     old.Delete()

@@ -391,10 +391,7 @@ Namespace RangeCOM
                 resultList.Add(item)
             Next
 
-            Try
-                If refWorksheet IsNot Nothing Then Marshal.ReleaseComObject(refWorksheet)
-            Catch
-            End Try
+            ReleaseComObjectInternal(refWorksheet)
 
             ' 返回 ListCOM 对象
             Return resultList

@@ -394,8 +394,7 @@ Partial Public Class SWWebView2Core
                 Dim dir = Path.GetDirectoryName(localPath)
                 If Not String.IsNullOrEmpty(dir) AndAlso Not Directory.Exists(dir) Then Directory.CreateDirectory(dir)
             End If
-            Using wc As New TimeoutWebClient()
-                wc.TimeoutS = timeoutS
+            Using wc As New WebApiClient.TimeoutWebClient With {.Timeout = timeoutS * 1000}
                 wc.DownloadFile(url, localPath)
             End Using
             Return ""  '成功返回空串
@@ -403,16 +402,6 @@ Partial Public Class SWWebView2Core
             Return ex.Message
         End Try
     End Function
-
-    Private Class TimeoutWebClient
-        Inherits WebClient
-        Public TimeoutS As Integer
-        Protected Overrides Function GetWebRequest(address As Uri) As WebRequest
-            Dim req As WebRequest = MyBase.GetWebRequest(address)
-            If req IsNot Nothing AndAlso TimeoutS > 0 Then req.Timeout = TimeoutS * 1000
-            Return req
-        End Function
-    End Class
 
     ''' <summary>
     ''' 批量HTTP下载

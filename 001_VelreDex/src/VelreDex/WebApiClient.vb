@@ -700,7 +700,8 @@ Namespace Global.VelreDex
             End Using
         End Function
 
-        Private Class TimeoutWebClient
+        ''' <summary>WebClient whose requests time out after Timeout milliseconds (0 keeps the default)</summary>
+        Friend Class TimeoutWebClient
             Inherits WebClient
             Public Timeout As Integer
             Protected Overrides Function GetWebRequest(ByVal address As Uri) As WebRequest
