@@ -264,19 +264,15 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
-    Public Sub RunsAFunctionEndingInASemicolonOneValueArgumentAndTextResults()
-        Dim c = Open()
-        Assert.Equal("5", c.ExecuteScript("(function(){ return 5; })();", Nothing, 5000, False))
-        Assert.Equal("42", c.ExecuteScript("return arguments[0] + 1", 41, 5000, False))
-        Assert.Equal("CDP Test", c.ExecToObject("document.title"))
-        Assert.Equal("string", c.GetScriptType("document.title;"))
-    End Sub
-
-    <Fact>
     Public Sub RunsScripts()
         Dim c = Open()
         Assert.Equal("3", c.ExecuteScript("1 + 2", Nothing, 5000, False))
         Assert.Equal("Hello", c.ExecuteScript("document.getElementById('t1').textContent", Nothing, 5000, False))
+        ' a function ending in a semicolon, one value argument, and text results
+        Assert.Equal("5", c.ExecuteScript("(function(){ return 5; })();", Nothing, 5000, False))
+        Assert.Equal("42", c.ExecuteScript("return arguments[0] + 1", 41, 5000, False))
+        Assert.Equal("CDP Test", c.ExecToObject("document.title"))
+        Assert.Equal("string", c.GetScriptType("document.title;"))
     End Sub
 
     <Fact>
@@ -417,17 +413,23 @@ Public Class ChromeTests
         Assert.Equal("|7", c.ExecuteScript("document.querySelector('[name=other]').value+'|'+document.querySelector('[name=boxes]').value", Nothing, 5000, False))
     End Sub
 
+    ''' <summary>A new workbook in the (stand-in) Excel host with the transit template's five sheets.</summary>
+    Private Shared Function NewTransitWorkbook() As Object
+        Dim wb As Object = HostStubs.Excel.Application.Running.Workbooks.Add()
+        wb.Worksheets(1).Name = "转关单表头信息"
+        For Each n In {"提运单信息", "集装箱信息", "商品信息", "集装箱商品关联信息"}
+            wb.Worksheets.Add(Nothing, wb.Worksheets(wb.Worksheets.Count)).Name = n
+        Next
+        Return wb
+    End Function
+
     <Fact>
     Public Sub TheTransitTemplateOpensInTheUsersExcelWithoutHidingIt()
         Dim dir = Path.Combine(Path.GetTempPath(), "cdp_tr_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
         Dim tpl = Path.Combine(dir, "转关模板.xlsx")
         Dim app As Object = HostStubs.Excel.Application.Running
-        Dim wb As Object = app.Workbooks.Add()
-        wb.Worksheets(1).Name = "转关单表头信息"
-        For Each n In {"提运单信息", "集装箱信息", "商品信息", "集装箱商品关联信息"}
-            wb.Worksheets.Add(Nothing, wb.Worksheets(wb.Worksheets.Count)).Name = n
-        Next
+        Dim wb As Object = NewTransitWorkbook()
         wb.SaveAs(tpl)
         wb.Close(False)
         Try
@@ -556,12 +558,7 @@ Public Class ChromeTests
         Directory.CreateDirectory(dir)
         Dim tpl = Path.Combine(dir, "转关模板.xlsx")
         File.WriteAllText(tpl, "")
-        Dim app As Object = HostStubs.Excel.Application.Running
-        Dim wb As Object = app.Workbooks.Add()
-        wb.Worksheets(1).Name = "转关单表头信息"
-        For Each n In {"提运单信息", "集装箱信息", "商品信息", "集装箱商品关联信息"}
-            wb.Worksheets.Add(Nothing, wb.Worksheets(wb.Worksheets.Count)).Name = n
-        Next
+        Dim wb As Object = NewTransitWorkbook()
         Dim hs As Object = wb.Worksheets("转关单表头信息")
         hs.Range("A3").Value = "*进出口标识" : hs.Range("C3").Value = "申报地海关" : hs.Range("E4").Value = "申报单位编码："
         wb.Worksheets("商品信息").Range("A3").Value = "旧数据"

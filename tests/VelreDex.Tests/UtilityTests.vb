@@ -314,20 +314,21 @@ Public Class UtilityTests
     Private Shared ReadOnly MySqlSocket As String =
         If(Environment.GetEnvironmentVariable("VELREDEX_TEST_MYSQL"), "Server=/run/mysqld/mysqld.sock;Protocol=unix;Uid=root;SslMode=None")
 
-    ' The library's write policy refuses CREATE, so the test database and its log table are made directly.
-    Private Shared Function LogTableDatabase() As String
+    ' The library's write policy refuses CREATE, so the test database and its log table are made directly;
+    ' db is then connected to it, and the connection string is returned.
+    Private Shared Function LogTableDatabase(db As DatebaseCOM.DatabaseCOM) As String
+        Skip.IfNot(db.ConnectToDB(MySqlSocket), "MariaDB not reachable (" & MySqlSocket & "): " & db.LastError)
         Dim cs = MySqlSocket & ";Database=velredex_util_test"
         MySql.Data.MySqlClient.MySqlHelper.ExecuteNonQuery(MySqlSocket, "CREATE DATABASE IF NOT EXISTS velredex_util_test")
         MySql.Data.MySqlClient.MySqlHelper.ExecuteNonQuery(cs, "CREATE TABLE IF NOT EXISTS accesslog (id INT AUTO_INCREMENT PRIMARY KEY, 网卡地址 VARCHAR(64), 备注 VARCHAR(200))")
+        Assert.True(db.ConnectToDB(cs), db.LastError)
         Return cs
     End Function
 
     <SkippableFact>
     Public Sub Database_WritesAccessLogAndReadsItBack()
         Dim db As New DatebaseCOM.DatabaseCOM()
-        Skip.IfNot(db.ConnectToDB(MySqlSocket), "MariaDB not reachable (" & MySqlSocket & "): " & db.LastError)
-        Dim cs = LogTableDatabase()
-        Assert.True(db.ConnectToDB(cs), db.LastError)
+        Dim cs = LogTableDatabase(db)
         Dim mark = Guid.NewGuid().ToString("N")
         Assert.Equal(1, db.ExecuteNonQuery("INSERT INTO accesslog (网卡地址, 备注) VALUES ('AA', '" & mark & "')"))
         Dim rows = db.ExecuteQueryAsList("SELECT 网卡地址, 备注 FROM accesslog WHERE 备注 = '" & mark & "'")
@@ -528,9 +529,7 @@ Public Class UtilityTests
     <SkippableFact>
     Public Sub Database_QueryInsideATransactionKeepsItAndDropIsRefused()
         Dim db As New DatebaseCOM.DatabaseCOM()
-        Skip.IfNot(db.ConnectToDB(MySqlSocket), "MariaDB not reachable (" & MySqlSocket & "): " & db.LastError)
-        Dim cs = LogTableDatabase()
-        Assert.True(db.ConnectToDB(cs), db.LastError)
+        LogTableDatabase(db)
         Dim mark = Guid.NewGuid().ToString("N")
         db.BeginTransaction()
         Assert.Equal(1, db.ExecuteNonQuery("INSERT INTO accesslog (备注) VALUES ('" & mark & "')"))
