@@ -107,6 +107,16 @@ Public Class ChromeFixture
         End Using
     End Function
 
+    ''' <summary>Waits until a closed tab has left the target list: while it is listed first, the next test's Connect picks it and fails.</summary>
+    Public Shared Sub WaitForOnePage()
+        Dim deadline = DateTime.Now.AddSeconds(5)
+        Using wc As New WebClient()
+            Do While Newtonsoft.Json.Linq.JArray.Parse(wc.DownloadString("http://127.0.0.1:" & Port & "/json/list")).Where(Function(t) CStr(t("type")) = "page").Count() > 1 AndAlso DateTime.Now < deadline
+                Threading.Thread.Sleep(100)
+            Loop
+        End Using
+    End Sub
+
     Public Shared Function FreePort() As Integer
         Dim probe As New TcpListener(IPAddress.Loopback, 0)
         probe.Start()
@@ -455,6 +465,7 @@ Public Class ChromeTests
         Assert.True(c.SwitchToWindow(_fx.BaseUrl & "b", 20, 1, True, ""))
         Assert.Equal("Page B", c.Title())
         Assert.True(c.CloseCurrentTab())
+        ChromeFixture.WaitForOnePage()
     End Sub
 
     <Fact>
@@ -654,6 +665,7 @@ Public Class ChromeTests
         Assert.NotNull(w)
         Assert.Equal(_fx.BaseUrl & "keys", w.Url)
         Assert.True(c.Windows.Close(w.Id))
+        ChromeFixture.WaitForOnePage()
     End Sub
 
     <Fact>
