@@ -90,12 +90,7 @@ Public Class ChromeFixture
 
     ''' <summary>Evaluates an expression in the first page target over a separate DevTools socket.</summary>
     Private Shared Function PageEval(expr As String) As String
-        Dim wsUrl As String = ""
-        Using wc As New WebClient()
-            For Each t As Newtonsoft.Json.Linq.JToken In Newtonsoft.Json.Linq.JArray.Parse(wc.DownloadString("http://127.0.0.1:" & Port & "/json/list"))
-                If CStr(t("type")) = "page" Then wsUrl = CStr(t("webSocketDebuggerUrl")) : Exit For
-            Next
-        End Using
+        Dim wsUrl As String = CStr(PageTargets().First()("webSocketDebuggerUrl"))
         Using ws As New WebSockets.ClientWebSocket()
             ws.ConnectAsync(New Uri(wsUrl), Threading.CancellationToken.None).Wait(3000)
             Dim msg = Text.Encoding.UTF8.GetBytes("{""id"":1,""method"":""Runtime.evaluate"",""params"":{""expression"":" & Newtonsoft.Json.JsonConvert.ToString(expr) & ",""returnByValue"":true}}")
@@ -107,14 +102,19 @@ Public Class ChromeFixture
         End Using
     End Function
 
+    ''' <summary>The page targets that the browser lists, in its order.</summary>
+    Private Shared Function PageTargets() As List(Of Newtonsoft.Json.Linq.JToken)
+        Using wc As New WebClient()
+            Return Newtonsoft.Json.Linq.JArray.Parse(wc.DownloadString("http://127.0.0.1:" & Port & "/json/list")).Where(Function(t) CStr(t("type")) = "page").ToList()
+        End Using
+    End Function
+
     ''' <summary>Waits until a closed tab has left the target list: while it is listed first, the next test's Connect picks it and fails.</summary>
     Public Shared Sub WaitForOnePage()
         Dim deadline = DateTime.Now.AddSeconds(5)
-        Using wc As New WebClient()
-            Do While Newtonsoft.Json.Linq.JArray.Parse(wc.DownloadString("http://127.0.0.1:" & Port & "/json/list")).Where(Function(t) CStr(t("type")) = "page").Count() > 1 AndAlso DateTime.Now < deadline
-                Threading.Thread.Sleep(100)
-            Loop
-        End Using
+        Do While PageTargets().Count > 1 AndAlso DateTime.Now < deadline
+            Threading.Thread.Sleep(100)
+        Loop
     End Sub
 
     Public Shared Function FreePort() As Integer
