@@ -2,7 +2,7 @@
 # Starts the customs single-window site stand-in and a Chromium (DevTools port 9222) that reaches it.
 #   stubs/CustomsSite/start.sh                 start both, print the environment, keep running until Ctrl-C
 #   stubs/CustomsSite/start.sh CMD ARGS...     start both, run CMD with the environment set, then stop both
-#   MONO_IOMAP=all stubs/CustomsSite/start.sh xvfb-run -a mono 002_quabeNor/src/bin/Debug/net48/quabeNor.exe
+#   MONO_IOMAP=all stubs/CustomsSite/start.sh xvfb-run -a mono quabeNor/bin/Debug/net48/quabeNor.exe
 #                                              the program (MONO_IOMAP=all: its paths built with \ name folders)
 # Settings (environment): CUSTOMS_HTTPS_PORT (443), CUSTOMS_HTTP_PORT (80), CUSTOMS_CDP_PORT (9222), CUSTOMS_RUN (/tmp/customs-site)
 set -euo pipefail
