@@ -92,17 +92,17 @@ Partial Public Class ExcelHelper
 
                 sheetRange = sheet.Range(sheet.Cells(firstRow, lastCol), sheet.Cells(lastRow, lastCol))
 
-                Dim cuurentRange As Object = sheetRange
+                Dim currentRange As Object = sheetRange
                 Dim foundCell As Object = Nothing
                 Try
                     ' A Find that throws counts as no content, so that column is trimmed.
-                    foundCell = cuurentRange.Find("*", , -4123, 2, 1, 1, False, False, False)
-                    If foundCell Is Nothing Then foundCell = cuurentRange.Find("*", , -4163, 2, 1, 1, False, False, False)
+                    foundCell = currentRange.Find("*", , -4123, 2, 1, 1, False, False, False)
+                    If foundCell Is Nothing Then foundCell = currentRange.Find("*", , -4163, 2, 1, 1, False, False, False)
                 Catch findError As Exception
                 End Try
                 ' This releases the range each pass, so the COM references do not pile up over
                 ' many columns.
-                ReleaseComObject(cuurentRange)
+                ReleaseComObject(currentRange)
                 If foundCell IsNot Nothing Then
 
                     ReleaseComObject(foundCell)
@@ -121,14 +121,14 @@ Partial Public Class ExcelHelper
 
                 sheetRange = sheet.Range(sheet.Cells(lastRow, firstCol), sheet.Cells(lastRow, lastCol))
 
-                Dim cuurentRange As Object = sheetRange
+                Dim currentRange As Object = sheetRange
                 Dim foundCell As Object = Nothing
                 Try
-                    foundCell = cuurentRange.Find("*", , -4123, 2, 1, 1, False, False, False)
-                    If foundCell Is Nothing Then foundCell = cuurentRange.Find("*", , -4163, 2, 1, 1, False, False, False)
+                    foundCell = currentRange.Find("*", , -4123, 2, 1, 1, False, False, False)
+                    If foundCell Is Nothing Then foundCell = currentRange.Find("*", , -4163, 2, 1, 1, False, False, False)
                 Catch findError As Exception
                 End Try
-                ReleaseComObject(cuurentRange)
+                ReleaseComObject(currentRange)
                 If foundCell IsNot Nothing Then
 
                     ReleaseComObject(foundCell)

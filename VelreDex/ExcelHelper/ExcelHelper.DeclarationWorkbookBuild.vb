@@ -20,8 +20,8 @@ Namespace ExcelHelper
             Dim writable_fallback As Object = Nothing
             Dim apps As List(Of Object) = SD_CollectApps()
             OWB_Log("找簿收集：真实例=" & apps.Count)
-            For Ai As Integer = 0 To apps.Count - 1
-                Dim app As Object = apps(Ai)
+            For ai As Integer = 0 To apps.Count - 1
+                Dim app As Object = apps(ai)
                 Dim wbs As Object = Nothing
                 Try
                     wbs = app.Workbooks
@@ -75,27 +75,27 @@ Namespace ExcelHelper
         Public Shared Function FindBestAppViaWindows() As Object
             Dim apps As List(Of Object) = SD_CollectApps()
             Dim vis As New List(Of Boolean) : Dim wbc As New List(Of Integer)
-            For Bi As Integer = 0 To apps.Count - 1
-                Dim bvis As Boolean = False : Dim bnw As Integer = 0
+            For ai As Integer = 0 To apps.Count - 1
+                Dim visible As Boolean = False : Dim wbCount As Integer = 0
                 ' An instance whose Visible or Workbooks.Count cannot be read counts as invisible
                 ' with zero workbooks, so it only qualifies for lower tiers or none.
-                Try : bvis = apps(Bi).Visible : Catch : End Try
-                Try : bnw = apps(Bi).Workbooks.Count : Catch : End Try
-                vis.Add(bvis) : wbc.Add(bnw)
+                Try : visible = apps(ai).Visible : Catch : End Try
+                Try : wbCount = apps(ai).Workbooks.Count : Catch : End Try
+                vis.Add(visible) : wbc.Add(wbCount)
             Next
             OWB_Log("三档梯收集：真实例=" & apps.Count & " 明细=" & String.Join("/", Array.ConvertAll(wbc.ToArray(), Function(Z As Integer) Z.ToString())))
             ' Within each tier, the first instance in SD_CollectApps order wins.
-            For Cth As Integer = 1 To 3
-                For Dsl As Integer = 0 To apps.Count - 1
+            For tier As Integer = 1 To 3
+                For ai As Integer = 0 To apps.Count - 1
                     Dim ok As Boolean = False
-                    If Cth = 1 Then
-                        ok = vis(Dsl) AndAlso wbc(Dsl) > 0
-                    ElseIf Cth = 2 Then
-                        ok = vis(Dsl)
+                    If tier = 1 Then
+                        ok = vis(ai) AndAlso wbc(ai) > 0
+                    ElseIf tier = 2 Then
+                        ok = vis(ai)
                     Else
-                        ok = wbc(Dsl) > 0
+                        ok = wbc(ai) > 0
                     End If
-                    If ok Then Return apps(Dsl)
+                    If ok Then Return apps(ai)
                 Next
             Next
             Return Nothing

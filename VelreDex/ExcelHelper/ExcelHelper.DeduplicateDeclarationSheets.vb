@@ -165,9 +165,9 @@ Partial Public Class ExcelHelper
                     Dim hSegN As Integer = orkv.Value
                     ' first keeps segment 1 and last keeps segment hSegN. Example: 3 occurrences
                     ' with last keeps segment 3.
-                    Dim kSeg1 As Integer = If(keepMode = "first", 1, hSegN)
-                    Dim planX As New SD_DedupPlan With {.SegCount = hSegN, .KeepSeg = kSeg1}
-                    plans.Add(codeK, planX)
+                    Dim keepSeg As Integer = If(keepMode = "first", 1, hSegN)
+                    Dim plan As New SD_DedupPlan With {.SegCount = hSegN, .KeepSeg = keepSeg}
+                    plans.Add(codeK, plan)
                     ' Without verification a plan is never downgraded, so every non-kept segment
                     ' is deleted.
                     If Not verifyContent Then Continue For
@@ -175,9 +175,9 @@ Partial Public Class ExcelHelper
                     ' 表头：各段与保留段比对
                     Dim hdrRowsOK As List(Of Integer) = orderRows(codeK)
                     ' A header segment is a single row, so the start and end rows are the same.
-                    Dim hdrKeepArrOK As Array = SD_ReadSegArray(wsHdr, startRowH, hdrRowsOK(planX.KeepSeg - 1), hdrRowsOK(planX.KeepSeg - 1), ch, kh)
+                    Dim hdrKeepArrOK As Array = SD_ReadSegArray(wsHdr, startRowH, hdrRowsOK(plan.KeepSeg - 1), hdrRowsOK(plan.KeepSeg - 1), ch, kh)
                     For ki0 As Integer = 0 To hdrRowsOK.Count - 1
-                        If ki0 = planX.KeepSeg - 1 Then Continue For
+                        If ki0 = plan.KeepSeg - 1 Then Continue For
                         If Not SD_CompareSegArrays(hdrKeepArrOK, SD_ReadSegArray(wsHdr, startRowH, hdrRowsOK(ki0), hdrRowsOK(ki0), ch, kh), exclSetH) Then diffs.Add($"表头第{ki0 + 1}段与保留段不一致")
                     Next
                     ' 表体：段数须与表头一致，各段与首段一致
@@ -185,8 +185,8 @@ Partial Public Class ExcelHelper
                     If detailSegs IsNot Nothing Then detailSegs.TryGetValue(codeK, detCode)
                     If detCode Is Nothing Then
                         diffs.Add("表体无此票")
-                    ElseIf detCode.Count <> planX.SegCount Then
-                        diffs.Add($"表体{detCode.Count}段 ≠ 表头{planX.SegCount}段")
+                    ElseIf detCode.Count <> plan.SegCount Then
+                        diffs.Add($"表体{detCode.Count}段 ≠ 表头{plan.SegCount}段")
                     Else
                         ' Body segments are compared with the first segment, not the kept one. If
                         ' all of them equal the first, any one can be kept.
@@ -200,8 +200,8 @@ Partial Public Class ExcelHelper
                     If mergedSegs IsNot Nothing Then mergedSegs.TryGetValue(codeK, mrgCode)
                     If mrgCode Is Nothing Then
                         diffs.Add("合并无此票")
-                    ElseIf mrgCode.Count <> planX.SegCount Then
-                        diffs.Add($"合并{mrgCode.Count}段 ≠ 表头{planX.SegCount}段")
+                    ElseIf mrgCode.Count <> plan.SegCount Then
+                        diffs.Add($"合并{mrgCode.Count}段 ≠ 表头{plan.SegCount}段")
                     Else
                         Dim mBase As Array = SD_ReadSegArray(wsMrg, s2, mrgCode(0)(0), mrgCode(0)(1), cb2, kb2)
                         For bi As Integer = 1 To mrgCode.Count - 1
@@ -217,9 +217,9 @@ Partial Public Class ExcelHelper
                         If forceDel Then
                             diffTickets.Add($"[{codeK}] 段内容存在差异（{String.Join("；", diffs.ToArray())}）| 处理：forceDel=True 强制删除非保留段")
                         Else
-                            planX.Downgraded = True
+                            plan.Downgraded = True
                             dgCodes.Add(codeK)
-                            diffTickets.Add($"[{codeK}] 表头{planX.SegCount}段 保留第{planX.KeepSeg}段 | {String.Join("；", diffs.ToArray())} | 处理：降级保留全部段（仅标色）")
+                            diffTickets.Add($"[{codeK}] 表头{plan.SegCount}段 保留第{plan.KeepSeg}段 | {String.Join("；", diffs.ToArray())} | 处理：降级保留全部段（仅标色）")
                         End If
                     End If
                 Next
@@ -242,9 +242,9 @@ Partial Public Class ExcelHelper
                     End If
                     Dim dOk As Boolean = True
                     If verifyContent Then
-                        Dim dBd3 As Array = SD_ReadSegArray(wsDtl, s1, kvd.Value(0)(0), kvd.Value(0)(1), cb1, kb1)
+                        Dim dBase3 As Array = SD_ReadSegArray(wsDtl, s1, kvd.Value(0)(0), kvd.Value(0)(1), cb1, kb1)
                         For bi As Integer = 1 To kvd.Value.Count - 1
-                            If Not SD_CompareSegArrays(dBd3, SD_ReadSegArray(wsDtl, s1, kvd.Value(bi)(0), kvd.Value(bi)(1), cb1, kb1), exclSetD) Then dOk = False : Exit For
+                            If Not SD_CompareSegArrays(dBase3, SD_ReadSegArray(wsDtl, s1, kvd.Value(bi)(0), kvd.Value(bi)(1), cb1, kb1), exclSetD) Then dOk = False : Exit For
                         Next
                         If dOk AndAlso mCnt > 1 Then
                             Dim mBase3 As Array = SD_ReadSegArray(wsMrg, s2, mergedSegs(kvd.Key)(0)(0), mergedSegs(kvd.Key)(0)(1), cb2, kb2)
@@ -372,15 +372,15 @@ Partial Public Class ExcelHelper
                     ' which is its new ticket number. Later rows with the same code, such as
                     ' downgraded ones, keep the first position.
                     Dim arrHdrSeq As Array = SD_ReadColumn(wsHdr, colOrderH, startRowH, startRowH + arrMoveEnd - 1)
-                    For routz As Integer = 1 To arrMoveEnd
-                        Dim kzz As String = SD_NormId(SD_ArrGet(arrHdrSeq, routz, 1))
-                        If kzz <> "" AndAlso Not keepMap.ContainsKey(kzz) Then keepMap.Add(kzz, routz)
+                    For row As Integer = 1 To arrMoveEnd
+                        Dim code As String = SD_NormId(SD_ArrGet(arrHdrSeq, row, 1))
+                        If code <> "" AndAlso Not keepMap.ContainsKey(code) Then keepMap.Add(code, row)
                     Next
                 Else
                     ' 表头无重复：按表头原顺序建映射
-                    For rowz As Integer = 1 To dataCount
-                        Dim kzv As String = hdrOrderStr(rowz - 1)
-                        If kzv <> "" AndAlso Not keepMap.ContainsKey(kzv) Then keepMap.Add(kzv, rowz)
+                    For row As Integer = 1 To dataCount
+                        Dim code As String = hdrOrderStr(row - 1)
+                        If code <> "" AndAlso Not keepMap.ContainsKey(code) Then keepMap.Add(code, row)
                     Next
                 End If
 

@@ -225,30 +225,30 @@ Partial Public Class RangeCOM
             Return rn
         End If
         ' 多区域 UNION
-        Dim arowToGroup As New Dictionary(Of String, Integer)
+        Dim groupStartRow As New Dictionary(Of String, Integer)
         Dim groupKeys As New List(Of String)
-        Dim groupFirstRow As New Dictionary(Of String, Integer)
-        Dim tempCrm As New Dictionary(Of String, Integer)
+        Dim groupRowCount As New Dictionary(Of String, Integer)
+        Dim groupSortRow As New Dictionary(Of String, Integer)
         For i As Integer = 0 To startRows.Count - 1
             Dim rc As Integer = rowCounts(i)
             Dim sr As Integer = startRows(i)
             ' The key joins row count and start row, so areas over the same rows (for example
             ' A1:A5 and C1:C5, both "5|1") fall into one group and their rows are numbered once.
             Dim key As String = CStr(rc) & "|" & CStr(sr)
-            If Not arowToGroup.ContainsKey(key) Then
-                arowToGroup(key) = sr
+            If Not groupStartRow.ContainsKey(key) Then
+                groupStartRow(key) = sr
                 groupKeys.Add(key)
-                groupFirstRow(key) = rc
-                tempCrm(key) = sr
+                groupRowCount(key) = rc
+                groupSortRow(key) = sr
             End If
         Next
         ' Groups are sorted by start row, so numbering follows sheet order rather than Areas
         ' order. For example, areas A10:B12 then A2:B3 give 2, 3, 10, 11, 12.
-        groupKeys.Sort(Function(ka, kb) tempCrm(ka).CompareTo(tempCrm(kb)))
+        groupKeys.Sort(Function(ka, kb) groupSortRow(ka).CompareTo(groupSortRow(kb)))
         Dim pos As Integer = 0
         For Each gk As String In groupKeys
-            Dim fr As Integer = groupFirstRow(gk)
-            Dim sr As Integer = arowToGroup(gk)
+            Dim fr As Integer = groupRowCount(gk)
+            Dim sr As Integer = groupStartRow(gk)
             For i As Integer = 0 To fr - 1
                 ' The bound check keeps writes inside the array when the areas hold more rows than
                 ' rowCount. Rows past the areas' total stay 0.
@@ -309,28 +309,28 @@ Partial Public Class RangeCOM
             For i As Integer = 0 To rc - 1 : rowNums(i) = baseRow + i : Next
         Else
             ' 按起始行排序，使行号在底层数组中递增
-            Dim arowToGroup As New Dictionary(Of String, Integer)
+            Dim groupStartRow As New Dictionary(Of String, Integer)
             Dim groupKeys As New List(Of String)
-            Dim groupFirstRow As New Dictionary(Of String, Integer)
-            Dim tempCrm As New Dictionary(Of String, Integer)   ' 用于排序 key
+            Dim groupRowCount As New Dictionary(Of String, Integer)
+            Dim groupSortRow As New Dictionary(Of String, Integer)   ' 用于排序 key
             For i As Integer = 0 To startRows.Count - 1
                 Dim sr As Integer = startRows(i)
                 Dim rWidth As Integer = rowCounts(i)
                 ' Same grouping key as BuildExcelRowNumbers: row count and start row. Areas
                 ' sharing the same rows count once.
                 Dim key As String = CStr(rWidth) & "|" & CStr(sr)
-                If Not arowToGroup.ContainsKey(key) Then
-                    arowToGroup(key) = sr
+                If Not groupStartRow.ContainsKey(key) Then
+                    groupStartRow(key) = sr
                     groupKeys.Add(key)
-                    groupFirstRow(key) = rWidth
-                    tempCrm(key) = sr
+                    groupRowCount(key) = rWidth
+                    groupSortRow(key) = sr
                 End If
             Next
-            groupKeys.Sort(Function(ka, kb) tempCrm(ka).CompareTo(tempCrm(kb)))
+            groupKeys.Sort(Function(ka, kb) groupSortRow(ka).CompareTo(groupSortRow(kb)))
             Dim pos As Integer = 0
             For Each gk As String In groupKeys
-                Dim fr As Integer = groupFirstRow(gk)
-                Dim sr As Integer = arowToGroup(gk)
+                Dim fr As Integer = groupRowCount(gk)
+                Dim sr As Integer = groupStartRow(gk)
                 For i As Integer = 0 To fr - 1
                     If pos + i < rc Then rowNums(pos + i) = sr + i
                 Next

@@ -441,18 +441,18 @@ Partial Public Class RangeCOM
                 If Regex.IsMatch(s, "^[A-Za-z]+$") Then Return GetColumns(s, "", "")
                 ' "A-1" becomes rows "-1" in column A. "A-2:B-1" becomes rows "-2:-1" in columns
                 ' A:B. Rows are picked first, then columns within that row result.
-                Dim shortbacktuishen = Regex.Match(s, "^([A-Za-z]+)(-\d+)$")
-                Dim longbacktuishen = Regex.Match(s, "^([A-Za-z]+)(-\d+):([A-Za-z]+)(-\d+)$")
-                If shortbacktuishen.Success OrElse longbacktuishen.Success Then
+                Dim shortNegativeRowMatch = Regex.Match(s, "^([A-Za-z]+)(-\d+)$")
+                Dim longNegativeRowMatch = Regex.Match(s, "^([A-Za-z]+)(-\d+):([A-Za-z]+)(-\d+)$")
+                If shortNegativeRowMatch.Success OrElse longNegativeRowMatch.Success Then
                     Try
                         Dim rowSpecPart As String
                         Dim colSpecPart As String
-                        If shortbacktuishen.Success Then
-                            rowSpecPart = shortbacktuishen.Groups(2).Value  ' 完整的 "-1"
-                            colSpecPart = shortbacktuishen.Groups(1).Value
+                        If shortNegativeRowMatch.Success Then
+                            rowSpecPart = shortNegativeRowMatch.Groups(2).Value  ' 完整的 "-1"
+                            colSpecPart = shortNegativeRowMatch.Groups(1).Value
                         Else
-                            rowSpecPart = longbacktuishen.Groups(2).Value & ":" & longbacktuishen.Groups(4).Value  ' "-2:-1"
-                            colSpecPart = longbacktuishen.Groups(1).Value & ":" & longbacktuishen.Groups(3).Value
+                            rowSpecPart = longNegativeRowMatch.Groups(2).Value & ":" & longNegativeRowMatch.Groups(4).Value  ' "-2:-1"
+                            colSpecPart = longNegativeRowMatch.Groups(1).Value & ":" & longNegativeRowMatch.Groups(3).Value
                         End If
                         Dim rowRng = GetRows(rowSpecPart, "", "")
                         If rowRng IsNot Nothing AndAlso Not rowRng.IsEmptyRange() Then
