@@ -16,8 +16,8 @@ Namespace ExcelHelper
         Public Shared Function FindOpenWorkbookByPath(ByVal fullPath As String, Optional ByRef instCount As Integer = 0) As Object
             ' 返回 fullPath 已在某个打开的 Excel 实例内的 Workbook 对象。instCount 回传可访问的实例数，便于上游诊断。
             instCount = 0 : If String.IsNullOrEmpty(fullPath) Then Return Nothing
-            Dim readOnly_match As Object = Nothing
-            Dim writable_fallback As Object = Nothing
+            Dim writableMatch As Object = Nothing
+            Dim readOnlyFallback As Object = Nothing
             Dim apps As List(Of Object) = SD_CollectApps()
             OWB_Log("找簿收集：真实例=" & apps.Count)
             For ai As Integer = 0 To apps.Count - 1
@@ -40,12 +40,12 @@ Namespace ExcelHelper
                                 Dim isRO As Boolean = False
                                 ' If ReadOnly cannot be read, the workbook is treated as writable.
                                 Try : isRO = wbTest.ReadOnly : Catch : End Try
-                                ' Despite the names, readOnly_match holds the first writable match
-                                ' and writable_fallback holds the first read-only match.
-                                If Not isRO AndAlso readOnly_match Is Nothing Then
-                                    readOnly_match = wbTest : hit = True
-                                ElseIf writable_fallback Is Nothing Then
-                                    writable_fallback = wbTest : hit = True
+                                ' writableMatch holds the first writable match and readOnlyFallback
+                                ' the first read-only match.
+                                If Not isRO AndAlso writableMatch Is Nothing Then
+                                    writableMatch = wbTest : hit = True
+                                ElseIf readOnlyFallback Is Nothing Then
+                                    readOnlyFallback = wbTest : hit = True
                                 End If
                             End If
                         Finally
@@ -54,17 +54,17 @@ Namespace ExcelHelper
                         ' Stop at the first writable match. A read-only match keeps the search
                         ' going through the other instances in case a writable copy is open
                         ' elsewhere.
-                        If readOnly_match IsNot Nothing Then Exit For
+                        If writableMatch IsNot Nothing Then Exit For
                     Next
                 Catch
                     ' 单实例 Workbooks.Count 或 COM 调用异常，跳过、试下一位
                 Finally
                     ReleaseComObject(wbs)
                 End Try
-                If readOnly_match IsNot Nothing Then Exit For
+                If writableMatch IsNot Nothing Then Exit For
             Next
             ' The writable copy wins, then a read-only copy, otherwise Nothing.
-            Return If(readOnly_match IsNot Nothing, readOnly_match, writable_fallback)
+            Return If(writableMatch IsNot Nothing, writableMatch, readOnlyFallback)
         End Function
 
         ''' <summary>分三档挑出最合适的 Excel 实例：

@@ -37,8 +37,8 @@ Partial Public Class ExcelHelper
     Public Function WriteDataToCell(data As Object, startCell As Object, Optional clearRange As Boolean = False, Optional transpose As Boolean = False, Optional 填充序号 As Object = Nothing) As Boolean _
         Implements IExcelHelper.WriteDataToCell
         Dim writeRange As Object = Nothing
-        Dim txtbCell As RangeCOM.RangeCOM = Nothing
-        Dim txtbCellFirst As RangeCOM.RangeCOM = Nothing
+        Dim pickedRange As RangeCOM.RangeCOM = Nothing
+        Dim pickedFirstCell As RangeCOM.RangeCOM = Nothing
 
         Try
             Dim app As Object = Nothing
@@ -74,21 +74,21 @@ Partial Public Class ExcelHelper
                 Try
                     ' Any PickRange failure is treated as no match, and the string falls through
                     ' to the path or address rules below.
-                    txtbCell = (New RangeCOM.RangeCOM).PickRange(cellStr, Nothing, "", "", False, False, Nothing, "same", "", Nothing)
+                    pickedRange = (New RangeCOM.RangeCOM).PickRange(cellStr, Nothing, "", "", False, False, Nothing, "same", "", Nothing)
                 Catch ex As Exception
-                    txtbCell = Nothing
+                    pickedRange = Nothing
                 End Try
 
-                If txtbCell IsNot Nothing AndAlso Not txtbCell.IsEmptyRange Then
-                    minRCForPickRange = txtbCell.GetInternalRange()
+                If pickedRange IsNot Nothing AndAlso Not pickedRange.IsEmptyRange Then
+                    minRCForPickRange = pickedRange.GetInternalRange()
                 End If
 
                 If minRCForPickRange IsNot Nothing Then
                     ' Only the first cell is kept as the anchor. The data size, not the picked
                     ' area, decides how far the write extends.
-                    txtbCellFirst = txtbCell.GetFirstCell() '取区域的第一个单元格作为起点
-                    If txtbCellFirst IsNot Nothing AndAlso Not txtbCellFirst.IsEmptyRange Then
-                        writeRange = txtbCellFirst.GetInternalRange()
+                    pickedFirstCell = pickedRange.GetFirstCell() '取区域的第一个单元格作为起点
+                    If pickedFirstCell IsNot Nothing AndAlso Not pickedFirstCell.IsEmptyRange Then
+                        writeRange = pickedFirstCell.GetInternalRange()
                     End If
                 End If
 
@@ -234,8 +234,8 @@ Partial Public Class ExcelHelper
         Catch ex As Exception
             Return False
         Finally
-            If txtbCellFirst IsNot Nothing Then txtbCellFirst.Dispose()
-            If txtbCell IsNot Nothing Then txtbCell.Dispose()
+            If pickedFirstCell IsNot Nothing Then pickedFirstCell.Dispose()
+            If pickedRange IsNot Nothing Then pickedRange.Dispose()
             ' Runs on every exit path, including the early Return False branches.
             ReleaseResolvedAnchor(writeRange, startCell)
         End Try
