@@ -518,8 +518,7 @@ Namespace ExcelHelper
         Private Function SD_ReadColumn(sheet As Object, colIdx As Integer, row1 As Integer, row2 As Integer) As Array
             ' An inverted row range returns a single blank cell instead of throwing.
             If row2 < row1 Then
-                Dim empty As Array = Array.CreateInstance(GetType(Object), {1, 1}, {1, 1})
-                Return empty
+                Return Array.CreateInstance(GetType(Object), {1, 1}, {1, 1})
             End If
 
             Dim rng As Object = Nothing

@@ -72,8 +72,7 @@ Namespace RangeCOM
         Private Shared Function IsCellMatch(cellValue As Object, what As String, matchMode As String, ignoreCase As Boolean) As Boolean
             ' The shared comparer takes the operator before the value, unlike this method's
             ' parameter order.
-            Dim op = DataFrameCOM.DataFrameCOM.CompareValuesShared(cellValue, matchMode, what, ignoreCase)
-            Return op
+            Return DataFrameCOM.DataFrameCOM.CompareValuesShared(cellValue, matchMode, what, ignoreCase)
         End Function
 
         ' 快速匹配：运算符已预先规范化
