@@ -13,7 +13,7 @@ Partial Public Class RangeCOM
     ''' <summary>
     ''' 设置边框（按索引）
     ''' </summary>
-    Public Function SetBorder(borderIndex As Integer, lineStyle As Integer, Optional weight As Integer = 2, Optional color As Integer = 0) As RangeCOM Implements IRangeCOM.SetBorder
+    Public Function SetBorder(borderIndex As Integer, lineStyle As Integer, Optional weight As Integer = xlThin, Optional color As Integer = 0) As RangeCOM Implements IRangeCOM.SetBorder
         ' Returns Me unchanged when no range is available, so chained calls keep going without
         ' throwing.
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me

@@ -172,7 +172,7 @@ Partial Public Class RangeCOM
     ''' The shift value is passed unchanged as the Delete shift argument, and the default -4162 is
     ''' used as is.
     ''' </summary>
-    Public Function Delete(Optional ByVal shift As Integer = -4162) As RangeCOM Implements IRangeCOM.Delete
+    Public Function Delete(Optional ByVal shift As Integer = xlShiftUp) As RangeCOM Implements IRangeCOM.Delete
         If Not EnsureUsableRange() Then Return Me
         Try
             _range.Delete(shift)
@@ -216,7 +216,7 @@ Partial Public Class RangeCOM
     ''' Arguments are passed positionally in the order Paste, Operation, SkipBlanks, Transpose, so
     ''' this parameter order must be kept.
     ''' </summary>
-    Public Function PasteSpecial(Optional ByVal paste As Integer = -4104, Optional ByVal operation As Integer = -4142, Optional ByVal skipBlanks As Boolean = False, Optional ByVal transpose As Boolean = False) As RangeCOM Implements IRangeCOM.PasteSpecial
+    Public Function PasteSpecial(Optional ByVal paste As Integer = xlPasteAll, Optional ByVal operation As Integer = xlPasteSpecialOperationNone, Optional ByVal skipBlanks As Boolean = False, Optional ByVal transpose As Boolean = False) As RangeCOM Implements IRangeCOM.PasteSpecial
         If Not EnsureUsableRange() Then Return Me
         Try
             _range.PasteSpecial(paste, operation, skipBlanks, transpose)
@@ -226,7 +226,7 @@ Partial Public Class RangeCOM
         Return Me
     End Function
 
-    Public Function Insert(Optional ByVal shift As Integer = -4121) As RangeCOM Implements IRangeCOM.Insert
+    Public Function Insert(Optional ByVal shift As Integer = xlShiftDown) As RangeCOM Implements IRangeCOM.Insert
         If Not EnsureUsableRange() Then Return Me
         Try
             _range.Insert(shift)
@@ -445,7 +445,7 @@ Partial Public Class RangeCOM
     ''' LineStyle and Weight are applied to the whole Borders collection, so every edge gets the
     ''' same style.
     ''' </summary>
-    Public Function SetBorders(ByVal lineStyle As Integer, Optional ByVal weight As Integer = 2, Optional ByVal color As Integer = 0) As RangeCOM Implements IRangeCOM.SetBorders
+    Public Function SetBorders(ByVal lineStyle As Integer, Optional ByVal weight As Integer = xlThin, Optional ByVal color As Integer = 0) As RangeCOM Implements IRangeCOM.SetBorders
         If _range Is Nothing AndAlso Not EnsureRange() Then Return Me
         Try
             Dim borders As Object = _range.Borders

@@ -157,8 +157,8 @@ Namespace RangeCOM
         ' ==================== 查找 ====================
 
         Public Function Find(ByVal what As String, Optional ByVal after As Object = Nothing,
-                             Optional ByVal lookIn As Integer = -4163, Optional ByVal lookAt As Integer = 2,
-                             Optional ByVal searchOrder As Integer = 1, Optional ByVal searchDirection As Integer = 1) As RangeCOM Implements IRangeCOM.Find
+                             Optional ByVal lookIn As Integer = xlValues, Optional ByVal lookAt As Integer = xlPart,
+                             Optional ByVal searchOrder As Integer = xlByRows, Optional ByVal searchDirection As Integer = xlNext) As RangeCOM Implements IRangeCOM.Find
             ' EnsureRange is consulted only when no range is held yet.
             If _range Is Nothing AndAlso Not EnsureRange() Then Return New RangeCOM(Nothing)
             Try
@@ -288,8 +288,8 @@ Namespace RangeCOM
         ''' <param name="matchCase">是否区分大小写，默认 False</param>
         ''' <returns>自身 RangeCOM 对象，支持链式调用</returns>
         Public Function Replace(ByVal what As String, ByVal replacement As String,
-                                Optional ByVal lookAt As Integer = 2,
-                                Optional ByVal searchOrder As Integer = 1,
+                                Optional ByVal lookAt As Integer = xlPart,
+                                Optional ByVal searchOrder As Integer = xlByRows,
                                 Optional ByVal matchCase As Boolean = False) As RangeCOM Implements IRangeCOM.Replace
             If Not EnsureRange() Then Return Me
             Try
