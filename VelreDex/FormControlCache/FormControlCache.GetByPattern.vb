@@ -219,7 +219,7 @@ Namespace FormControlCache
         End Function
 
 
-        ' ========== 阶段二：一级查询 ==========
+        ' ========== 一级查询 ==========
 
         ''' <summary>
         ''' 按控件类型名查询
@@ -421,7 +421,7 @@ Namespace FormControlCache
             Return results
         End Function
 
-        ' ========== 阶段二：二级属性提取补充 ==========
+        ' ========== 二级属性提取补充 ==========
 
         ''' <summary>
         ''' 按类型查询控件，并返回指定属性值
