@@ -107,48 +107,48 @@ Namespace FormControlCache
         ''' </summary>
         Public Sub SetBackColor(typeName As String, colorValue As Object) Implements IFormControlCache.SetBackColor
             ' matchMode 0 here, so only controls whose type matches typeName exactly are colored.
-            Dim list2 = GetByType(typeName, 0, False)
-            SetBackColorToList(list2, colorValue)
+            Dim matched = GetByType(typeName, 0, False)
+            SetBackColorToList(matched, colorValue)
         End Sub
 
         ''' <summary>
         '''  Caption パターンマッチしたコントロールにプロパティ値をセット（ List ）
         ''' </summary>
         Public Sub SetPropertyByCaption(captionPattern As String, propertyName As String, value As Object, Optional matchMode As Integer = 5) Implements IFormControlCache.SetPropertyByCaption
-            Dim list2 = GetByCaption(captionPattern, matchMode, False)
-            SetPropertyToList(list2, propertyName, value)
+            Dim matched = GetByCaption(captionPattern, matchMode, False)
+            SetPropertyToList(matched, propertyName, value)
         End Sub
 
         ''' <summary>
         '''  TypeName パターンマッチにプロパティ値をセット（ List ）
         ''' </summary>
         Public Sub SetPropertyByType(typeName As String, propertyName As String, value As Object, Optional matchMode As Integer = 0) Implements IFormControlCache.SetPropertyByType
-            Dim list2 = GetByType(typeName, matchMode, False)
-            SetPropertyToList(list2, propertyName, value)
+            Dim matched = GetByType(typeName, matchMode, False)
+            SetPropertyToList(matched, propertyName, value)
         End Sub
 
         ''' <summary>
         ''' Name パターンマッチにプロパティ値をセット（ List ）
         ''' </summary>
         Public Sub SetPropertyByName(namePattern As String, propertyName As String, value As Object, Optional matchMode As Integer = 0) Implements IFormControlCache.SetPropertyByName
-            Dim list2 = GetByName(namePattern, matchMode, False)
-            SetPropertyToList(list2, propertyName, value)
+            Dim matched = GetByName(namePattern, matchMode, False)
+            SetPropertyToList(matched, propertyName, value)
         End Sub
 
         ''' <summary>
         ''' Tag パターンマッチにプロパティ値をセット（ List ）
         ''' </summary>
         Public Sub SetPropertyByTag(tagPattern As String, propertyName As String, value As Object, Optional matchMode As Integer = 5) Implements IFormControlCache.SetPropertyByTag
-            Dim list2 = GetByTag(tagPattern, matchMode, False)
-            SetPropertyToList(list2, propertyName, value)
+            Dim matched = GetByTag(tagPattern, matchMode, False)
+            SetPropertyToList(matched, propertyName, value)
         End Sub
 
         ''' <summary>
         ''' Value パターンマッチにプロパティ値をセット（ List ）
         ''' </summary>
         Public Sub SetPropertyByValue(valuePattern As String, propertyName As String, value As Object, Optional matchMode As Integer = 5) Implements IFormControlCache.SetPropertyByValue
-            Dim list2 = GetByValue(valuePattern, matchMode, False)
-            SetPropertyToList(list2, propertyName, value)
+            Dim matched = GetByValue(valuePattern, matchMode, False)
+            SetPropertyToList(matched, propertyName, value)
         End Sub
 
         '============================================================================

@@ -269,17 +269,17 @@ Namespace MenuCOM
             End If
             Select Case ot
                 Case "项数统计"               '1
-                    Dim s0 = StatsText(ad)
-                    If showUI Then System.Windows.Forms.MessageBox.Show(s0, "【项数统计】")
-                    Return s0
+                    Dim statsMsg = StatsText(ad)
+                    If showUI Then System.Windows.Forms.MessageBox.Show(statsMsg, "【项数统计】")
+                    Return statsMsg
                 Case "快捷键说明"             '30
-                    Dim s9 = ShortcutText()
-                    If showUI Then System.Windows.Forms.MessageBox.Show(s9, "【快捷键说明】")
-                    Return s9
+                    Dim shortcutMsg = ShortcutText()
+                    If showUI Then System.Windows.Forms.MessageBox.Show(shortcutMsg, "【快捷键说明】")
+                    Return shortcutMsg
                 Case "切换多选模式"           '2
-                    Dim s2 = OpToggleMulti(ad)
-                    If showUI AndAlso s2.StartsWith("切换失败") Then System.Windows.Forms.MessageBox.Show(s2, "【列表菜单】")
-                    Return s2
+                    Dim toggleMsg = OpToggleMulti(ad)
+                    If showUI AndAlso toggleMsg.StartsWith("切换失败") Then System.Windows.Forms.MessageBox.Show(toggleMsg, "【列表菜单】")
+                    Return toggleMsg
                 Case "选中状态切换" : Return OpToggleCurrent(ad)                 '3
                 Case "所有项选中状态切换" : Return OpInvertAll(ad)              '4
                 Case "至首行" : Return OpJump(ad, True)                         '6

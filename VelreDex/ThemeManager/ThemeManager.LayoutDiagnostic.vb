@@ -177,18 +177,18 @@ Namespace ThemeManager
                 Try : leftVal = CallByName(ctrl, "Left", CallType.Get) : Catch : End Try
 
                 ' 计算各算法的建议宽度
-                Dim cur1 As String = "?"
+                Dim suggestedWidth As String = "?"
                 Try
                     If isSubHeader Then
-                        cur1 = CalcSubHeaderWidth(ctrl)
+                        suggestedWidth = CalcSubHeaderWidth(ctrl)
                     Else
-                        cur1 = CalcHeaderWidth(ctrl)
+                        suggestedWidth = CalcHeaderWidth(ctrl)
                     End If
                 Catch : End Try
 
                 ' The character count here includes the middle dot, unlike CalcSubHeaderWidth. If
                 ' capStr is Nothing, Length throws, and this control's line is dropped silently.
-                sb.Append(nameStr & "|" & typeStr & "|[" & capStr & "]|" & fontName & "/" & fontSize & "/" & fontBold & "|字数" & capStr.Length & "|建议宽" & cur1 & "|当前W" & widthVal & "|L" & leftVal & vbCr)
+                sb.Append(nameStr & "|" & typeStr & "|[" & capStr & "]|" & fontName & "/" & fontSize & "/" & fontBold & "|字数" & capStr.Length & "|建议宽" & suggestedWidth & "|当前W" & widthVal & "|L" & leftVal & vbCr)
             Catch
             End Try
         End Sub
