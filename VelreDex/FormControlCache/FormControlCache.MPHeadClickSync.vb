@@ -309,14 +309,14 @@ Partial Public Class FormControlCache
         If colonPos > 0 Then
             ' The prefix acts as a type filter and the text after the colon as the pattern. ctrl
             ' changes only on a match.
-            If Not FindHeadCtrlBySpec(fm, CStr(hdPrefix), CStr(fmSpec.Substring(colonPos + 1).Trim()), ctrl) Then
+            If Not FindHeadCtrlBySpec(fm, hdPrefix, fmSpec.Substring(colonPos + 1).Trim(), ctrl) Then
                 _lastHeadFailReason = "ctrlSpecNotMatched"
                 Return False
             End If
             Return True
         End If
-        If CStr(fmSpec) <> "" Then
-            If Not FindHeadCtrlBySpec(fm, "", CStr(fmSpec), ctrl) Then
+        If fmSpec <> "" Then
+            If Not FindHeadCtrlBySpec(fm, "", fmSpec, ctrl) Then
                 _lastHeadFailReason = "ctrlSpecNotMatched"
                 Return False
             End If
