@@ -540,7 +540,7 @@ Public Class PushCOM
         End If
     End Function
 
-    Public Function CleanupSentLog(Optional retentionDays As Integer = 30) As Integer Implements IPushCOM.CleanupSentLog
+    Public Function CleanupSentLog(Optional retentionDays As Integer = SENT_LOG_RETENTION_DAYS) As Integer Implements IPushCOM.CleanupSentLog
         Try
             Dim log = LoadSentLog()
             Dim records = TryCast(log("records"), JObject)
