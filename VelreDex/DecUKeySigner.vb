@@ -100,19 +100,19 @@ Public Class DecUKeySigner
     Public Function InitializeWithVendor(vendorType As Integer) As Boolean
         Try
             Select Case vendorType
-                Case 1
+                Case UKeyVendor.HaiKey
                     _vendor = UKeyVendor.HaiKey
                     _ukeyObj = CreateObject("HaiKeyCOM.HaiKey")
                     Return VerifyHaiKey()
-                Case 2
+                Case UKeyVendor.EPASS
                     _vendor = UKeyVendor.EPASS
                     _ukeyObj = CreateObject("ePass1000COM.ePass")
                     Return True
-                Case 3
+                Case UKeyVendor.HengBao
                     _vendor = UKeyVendor.HengBao
                     _ukeyObj = CreateObject("HBCIE.HBCIECom")
                     Return True
-                Case 99
+                Case UKeyVendor.GenericCSP
                     _vendor = UKeyVendor.GenericCSP
                     Return FindUKeyCertificate()
                 Case Else
