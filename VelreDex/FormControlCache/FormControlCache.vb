@@ -115,7 +115,7 @@ Namespace FormControlCache
             Dim stack As New Stack(Of Tuple(Of Object, ControlInfo))()
             ' The root collection has no parent info, so top-level controls take their parent from
             ' their own Parent property (see the Else branch below).
-            stack.Push(Tuple.Create(CType(cc, Object), CType(Nothing, ControlInfo)))
+            stack.Push(Tuple.Create(cc, CType(Nothing, ControlInfo)))
             ' The stack is last-in first-out, so a container's children are walked only after its
             ' whole collection is done, and later containers first. For example, a form with
             ' Frame1 and Frame2 gives Frame1, Frame2, Frame2's children, then Frame1's children.
