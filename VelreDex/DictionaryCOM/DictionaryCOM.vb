@@ -135,20 +135,20 @@ Namespace DictionaryCOM
         ''' </remarks>
         Default Public Property Item(Key As Object) As Object Implements IDictionaryCOM.Item
             Get
-                Dim IsKeyidstr As String = NormalizeKey(Key)
+                Dim normalizedKey As String = NormalizeKey(Key)
                 ' Keys are trimmed before lookup, so Item(" a ") reads "a". A key that normalizes
                 ' to Nothing reads as Nothing, the same result as a missing key.
-                If IsKeyidstr Is Nothing Then Return Nothing
+                If normalizedKey Is Nothing Then Return Nothing
                 Dim v As Object = Nothing
-                _dict.TryGetValue(IsKeyidstr, v)
+                _dict.TryGetValue(normalizedKey, v)
                 Return v
             End Get
             Set(value As Object)
-                Dim IsKeyidstr As String = NormalizeKey(Key)
+                Dim normalizedKey As String = NormalizeKey(Key)
                 ' A write with a key that is empty or cannot be converted is dropped without
                 ' error.
-                If IsKeyidstr Is Nothing Then Return
-                _dict(IsKeyidstr) = value
+                If normalizedKey Is Nothing Then Return
+                _dict(normalizedKey) = value
             End Set
         End Property
         ''' <summary>

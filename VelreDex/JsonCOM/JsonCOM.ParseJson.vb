@@ -527,15 +527,15 @@ Namespace JsonCOM
                         ' Collection indexes are 1-based, so row i of the result reads item i+1.
                         Dim dict = CType(col(i + 1), Scripting.Dictionary)
                         '【修复点4】：为每个JSON对象创建对应字段的值数组
-                        Dim yin As Array = Array.CreateInstance(GetType(Object), New Integer() {allKeys.Length}, New Integer() {0})
+                        Dim rowValues As Array = Array.CreateInstance(GetType(Object), New Integer() {allKeys.Length}, New Integer() {0})
                         ' 【修复点5】：按fields定义的顺序提取值（缺失的键设为Empty）
                         For j As Integer = 0 To allKeys.Length - 1
                             ' Reading a key that a Scripting.Dictionary lacks adds that key with
                             ' Empty. A missing field therefore yields Empty here, and the key is
                             ' also left behind in that row's dictionary.
-                            yin.SetValue(dict(allKeys(j)), j)
+                            rowValues.SetValue(dict(allKeys(j)), j)
                         Next
-                        result.SetValue(yin, i)
+                        result.SetValue(rowValues, i)
                     Next
                     Return result
                 Else

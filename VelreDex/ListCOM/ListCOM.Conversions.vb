@@ -112,7 +112,7 @@ Namespace ListCOM
 
             ' 3. 創建和填充列名
             Dim newColumnNames As New ListCOM()
-            Dim arraData(,) As Object
+            Dim arrayData(,) As Object
 
             If hasHeader Then
                 ' 從第一行獲取列頭
@@ -130,7 +130,7 @@ Namespace ListCOM
                 Next
 
                 ' 4. 創建 2D 數據陣列
-                ReDim arraData(actualDataRowCount - 1, maxColCount - 1)
+                ReDim arrayData(actualDataRowCount - 1, maxColCount - 1)
 
                 ' 數據從第二行開始 (index 1)
                 For r As Integer = 1 To rowCount - 1
@@ -139,9 +139,9 @@ Namespace ListCOM
 
                     For c As Integer = 0 To maxColCount - 1
                         If c < dataRow.Count Then
-                            arraData(r - 1, c) = dataRow(c)
+                            arrayData(r - 1, c) = dataRow(c)
                         Else
-                            arraData(r - 1, c) = Nothing ' 填充 Nothing，對應 VB.NET 的 Nothing
+                            arrayData(r - 1, c) = Nothing ' 填充 Nothing，對應 VB.NET 的 Nothing
                         End If
                     Next
                 Next
@@ -152,16 +152,16 @@ Namespace ListCOM
                 Next
 
                 ' 4. 創建 2D 數據陣列 (所有行作為數據)
-                ReDim arraData(rowCount - 1, maxColCount - 1)
+                ReDim arrayData(rowCount - 1, maxColCount - 1)
 
                 For r As Integer = 0 To rowCount - 1
                     Dim dataRow As ListCOM = allRows(r)
 
                     For c As Integer = 0 To maxColCount - 1
                         If c < dataRow.Count Then
-                            arraData(r, c) = dataRow(c)
+                            arrayData(r, c) = dataRow(c)
                         Else
-                            arraData(r, c) = Nothing
+                            arrayData(r, c) = Nothing
                         End If
                     Next
                 Next
@@ -177,7 +177,7 @@ Namespace ListCOM
             Next
 
             ' 6. 創建 DataFrame (使用 2D 陣列和 ListCOM 建構函式，效率高)
-            Return New DataFrameCOM.DataFrameCOM(arraData, newColumnNames, newRowIndex, Nothing)
+            Return New DataFrameCOM.DataFrameCOM(arrayData, newColumnNames, newRowIndex, Nothing)
 
         End Function
 

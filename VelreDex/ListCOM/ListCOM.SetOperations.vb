@@ -69,16 +69,16 @@ Namespace ListCOM
             ' Every column is rebuilt in the same index order, so row k stays aligned across
             ' columns. For example, master [B, A, C] ascending gives indices [1, 0, 2], and every
             ' column is emitted in the order of rows 1, 0, 2.
-            For Each item3 As Object In unpacked
+            For Each item As Object In unpacked
 
-                Dim col As ListCOM = CType(item3, ListCOM)
-                Dim newList2 As New ListCOM()
+                Dim col As ListCOM = CType(item, ListCOM)
+                Dim newColumn As New ListCOM()
 
-                For Each _ide As Integer In indices
-                    newList2.Add(col(_ide))
+                For Each index As Integer In indices
+                    newColumn.Add(col(index))
                 Next
 
-                result_inner.Add(newList2)
+                result_inner.Add(newColumn)
             Next
 
             ' pack
@@ -144,15 +144,15 @@ Namespace ListCOM
             For Each item As Object In unpacked
 
                 Dim col As ListCOM = CType(item, ListCOM)
-                Dim newList2 As New ListCOM()
+                Dim newColumn As New ListCOM()
 
                 ' keepIndices comes from the master column alone, so every column must have at
                 ' least master.Count items.
-                For Each idx5 In keepIndices
-                    newList2.Add(col(idx5))
+                For Each keepIndex In keepIndices
+                    newColumn.Add(col(keepIndex))
                 Next
 
-                result.Add(newList2)
+                result.Add(newColumn)
             Next
 
             ' pack
@@ -180,12 +180,12 @@ Namespace ListCOM
 
         Public Function _TrueForAll(ByVal match As Object) As Boolean Implements IListCOM._TrueForAll
             SyncLock _sync
-                For Each item2 As Object In _list
+                For Each item As Object In _list
                     ' The callback result goes through CBool, so it must return something
                     ' convertible to Boolean.
                     Dim result As Boolean = CBool(match.GetType().InvokeMember("Invoke",
                         Reflection.BindingFlags.InvokeMethod,
-                        Nothing, match, New Object() {item2}))
+                        Nothing, match, New Object() {item}))
 
                     ' The loop stops at the first False. An empty list gives True.
                     If Not result Then Return False
@@ -313,21 +313,21 @@ Namespace ListCOM
             SyncLock _sync
                 If _list.Count = 0 Then Return String.Empty
                 Dim sb As New Text.StringBuilder()
-                Dim displayCount2 As Integer = _list.Count
+                Dim displayCount As Integer = _list.Count
 
                 ' A maxDisplay of 0 or less means no limit. For example, [1, 2, 3, 4] with "," and
                 ' 2 gives "1,2等".
                 If maxDisplay > 0 AndAlso _list.Count > maxDisplay Then
-                    displayCount2 = maxDisplay
+                    displayCount = maxDisplay
                 End If
 
-                For i As Integer = 0 To displayCount2 - 1
+                For i As Integer = 0 To displayCount - 1
                     If i > 0 Then sb.Append(separator)
                     ' A Nothing item adds no text, so [a, Nothing, b] gives "a,,b".
                     If _list(i) IsNot Nothing Then sb.Append(_list(i).ToString())
                 Next
 
-                If displayCount2 < _list.Count Then
+                If displayCount < _list.Count Then
                     sb.Append("等")
                 End If
 
@@ -350,8 +350,8 @@ Namespace ListCOM
             SyncLock _sync
                 Dim arr As New Newtonsoft.Json.Linq.JArray()
 
-                For Each item2 As Object In _list
-                    arr.Add(ConvertItemToJToken(item2))
+                For Each item As Object In _list
+                    arr.Add(ConvertItemToJToken(item))
                 Next
 
                 ' Nothing items are written as JSON null. Dictionaries, lists and arrays nest as
@@ -363,13 +363,13 @@ Namespace ListCOM
         ''' <summary>
         ''' 将项转换为JToken支持DictionaryCOM、ListCOM和数组
         ''' </summary>
-        Private Function ConvertItemToJToken(ByVal obj2 As Object) As Newtonsoft.Json.Linq.JToken
-            If obj2 Is Nothing Then
+        Private Function ConvertItemToJToken(ByVal item As Object) As Newtonsoft.Json.Linq.JToken
+            If item Is Nothing Then
                 Return Newtonsoft.Json.Linq.JValue.CreateNull()
                 ' 处理 DictionaryCOM：转为 JObject key-value
-            ElseIf TypeOf obj2 Is VelreDex.DictionaryCOM.DictionaryCOM Then
+            ElseIf TypeOf item Is VelreDex.DictionaryCOM.DictionaryCOM Then
 
-                Dim obj As VelreDex.DictionaryCOM.DictionaryCOM = CType(obj2, VelreDex.DictionaryCOM.DictionaryCOM)
+                Dim obj As VelreDex.DictionaryCOM.DictionaryCOM = CType(item, VelreDex.DictionaryCOM.DictionaryCOM)
                 Dim jobj As New Newtonsoft.Json.Linq.JObject()
                 Dim keys As Object() = CType(obj.Keys(False), Object())
 
@@ -386,22 +386,22 @@ Namespace ListCOM
                 Return jobj
 
                 ' 处理 ListCOM：递归转为 JArray
-            ElseIf TypeOf obj2 Is ListCOM Then
+            ElseIf TypeOf item Is ListCOM Then
                 ' A nested ListCOM converts itself under its own _sync.
-                Return CType(obj2, ListCOM).ToJsonAsJArray()
+                Return CType(item, ListCOM).ToJsonAsJArray()
 
                 ' 处理普通数组：递归处理每个元素
-            ElseIf TypeOf obj2 Is Array Then
+            ElseIf TypeOf item Is Array Then
                 Dim arr As New Newtonsoft.Json.Linq.JArray()
 
-                For Each i As Object In CType(obj2, Array)
+                For Each i As Object In CType(item, Array)
                     arr.Add(ConvertItemToJToken(i))
                 Next
 
                 Return arr
             Else
                 ' 其他类型：由 JToken.FromObject 转换
-                Return Newtonsoft.Json.Linq.JToken.FromObject(obj2)
+                Return Newtonsoft.Json.Linq.JToken.FromObject(item)
             End If
         End Function
 
@@ -412,8 +412,8 @@ Namespace ListCOM
             SyncLock _sync
                 Dim arr As New Newtonsoft.Json.Linq.JArray()
 
-                For Each item2 As Object In _list
-                    arr.Add(ConvertItemToJToken(item2))
+                For Each item As Object In _list
+                    arr.Add(ConvertItemToJToken(item))
                 Next
 
                 Return arr
@@ -453,38 +453,38 @@ Namespace ListCOM
         Public Function Union(ByVal other As ListCOM, Optional ByVal ignoreCase As Boolean = False, Optional ByVal trimItems As Boolean = False, Optional ByVal removeEmpty As Boolean = False) As ListCOM Implements IListCOM.Union
             If other Is Nothing Then Throw New ArgumentNullException("other")
 
-            Dim result2 As New ListCOM()
+            Dim result As New ListCOM()
 
             ' 1. 添加当前集合的元素
             SyncLock _sync
                 For Each item As Object In _list
 
                     Dim processedItem As Object = ProcessItem(item, trimItems, removeEmpty)
-                    If (processedItem IsNot Nothing OrElse Not removeEmpty) AndAlso Not result2.Contains(processedItem, ignoreCase) Then
-                        result2.Add(processedItem)
+                    If (processedItem IsNot Nothing OrElse Not removeEmpty) AndAlso Not result.Contains(processedItem, ignoreCase) Then
+                        result.Add(processedItem)
                     End If
                 Next
             End SyncLock
             ' 2. 添加目标集合的元素
-            Dim otherItems2 As Object() = CType(other.Values(0), Object())
+            Dim otherItems As Object() = CType(other.Values(0), Object())
 
-            For Each item As Object In otherItems2
+            For Each item As Object In otherItems
                 Dim processedItem As Object = ProcessItem(item, trimItems, removeEmpty)
                 If processedItem IsNot Nothing Then
-                    If Not result2.Contains(processedItem, ignoreCase) Then
-                        result2.Add(processedItem)
+                    If Not result.Contains(processedItem, ignoreCase) Then
+                        result.Add(processedItem)
                     End If
 
                 ElseIf Not removeEmpty Then
                     ' 允许添加 Nothing（如果removeEmpty=False）
-                    If Not result2.Contains(Nothing, False) Then
-                        result2.Add(Nothing)
+                    If Not result.Contains(Nothing, False) Then
+                        result.Add(Nothing)
                     End If
                 End If
 
             Next
 
-            Return result2
+            Return result
         End Function
 
         ''' <summary>
@@ -498,15 +498,15 @@ Namespace ListCOM
         Public Function Intersect(ByVal other As ListCOM, Optional ByVal ignoreCase As Boolean = False, Optional ByVal trimItems As Boolean = False, Optional ByVal removeEmpty As Boolean = False) As ListCOM Implements IListCOM.Intersect
             If other Is Nothing Then Throw New ArgumentNullException("other")
 
-            Dim result2 As New ListCOM()
+            Dim result As New ListCOM()
 
             ' 获取目标集合的所有元素用于快速查找
-            Dim otherItems2 As Object() = CType(other.Values(0), Object())
+            Dim otherItems As Object() = CType(other.Values(0), Object())
             ' otherSet holds each processed value of other once, compared by ObjectsEqual, so the
             ' later scan does not test duplicates twice.
             Dim otherSet As New List(Of Object)()
 
-            For Each item As Object In otherItems2
+            For Each item As Object In otherItems
                 Dim processedItem As Object = ProcessItem(item, trimItems, removeEmpty)
                 If processedItem IsNot Nothing OrElse Not removeEmpty Then
                     ' 对于字符串，需要考虑忽略大小写的情况
@@ -549,11 +549,11 @@ Namespace ListCOM
                         Dim alreadyAdded As Boolean = False
                         ' The result holds each value once, in order of first appearance in this
                         ' list, compared with the same ignoreCase rule.
-                        Dim resultItems As Object() = CType(result2.Values(0), Object())
+                        Dim resultItems As Object() = CType(result.Values(0), Object())
 
-                        For Each resultItems1 As Object In resultItems
+                        For Each resultItem As Object In resultItems
 
-                            If ObjectsEqual(resultItems1, processedItem, ignoreCase) Then
+                            If ObjectsEqual(resultItem, processedItem, ignoreCase) Then
                                 alreadyAdded = True
                                 Exit For
                             End If
@@ -561,7 +561,7 @@ Namespace ListCOM
 
                         If Not alreadyAdded Then
 
-                            result2.Add(processedItem)
+                            result.Add(processedItem)
                         End If
 
                     End If
@@ -569,7 +569,7 @@ Namespace ListCOM
                 Next
             End SyncLock
 
-            Return result2
+            Return result
         End Function
 
         ''' <summary>
@@ -583,18 +583,18 @@ Namespace ListCOM
         Public Function Except(ByVal other As ListCOM, Optional ByVal ignoreCase As Boolean = False, Optional ByVal trimItems As Boolean = False, Optional ByVal removeEmpty As Boolean = False) As ListCOM Implements IListCOM.Except
             If other Is Nothing Then Throw New ArgumentNullException("other")
 
-            Dim result2 As New ListCOM()
+            Dim result As New ListCOM()
 
             ' 获取目标集合的所有元素用于快速查找
-            Dim otherItems2 As Object() = CType(other.Values(0), Object())
-            Dim otherSet3 As New List(Of Object)()
+            Dim otherItems As Object() = CType(other.Values(0), Object())
+            Dim otherSet As New List(Of Object)()
 
-            For Each item As Object In otherItems2
+            For Each item As Object In otherItems
                 Dim processedItem As Object = ProcessItem(item, trimItems, removeEmpty)
 
                 ' Processed values are kept here even when they are Nothing, and duplicates are
                 ' not removed.
-                otherSet3.Add(processedItem)
+                otherSet.Add(processedItem)
             Next
 
             SyncLock _sync
@@ -604,7 +604,7 @@ Namespace ListCOM
                     Dim processedItem As Object = ProcessItem(item, trimItems, removeEmpty)
                     Dim existsInOther As Boolean = False
 
-                    For Each other_item As Object In otherSet3
+                    For Each other_item As Object In otherSet
 
                         If ObjectsEqual(processedItem, other_item, ignoreCase) Then
 
@@ -619,11 +619,11 @@ Namespace ListCOM
                         Dim alreadyAdded As Boolean = False
                         ' As in Intersect, each value is kept once, in order of first appearance
                         ' in this list.
-                        Dim resultItems As Object() = CType(result2.Values(0), Object())
+                        Dim resultItems As Object() = CType(result.Values(0), Object())
 
-                        For Each value2 As Object In resultItems
+                        For Each resultItem As Object In resultItems
 
-                            If ObjectsEqual(value2, processedItem, ignoreCase) Then
+                            If ObjectsEqual(resultItem, processedItem, ignoreCase) Then
                                 alreadyAdded = True
                                 Exit For
                             End If
@@ -631,14 +631,14 @@ Namespace ListCOM
 
                         If Not alreadyAdded Then
 
-                            result2.Add(processedItem)
+                            result.Add(processedItem)
                         End If
 
                     End If
                 Next
             End SyncLock
 
-            Return result2
+            Return result
         End Function
 
         ''' <summary>
@@ -772,23 +772,23 @@ Namespace ListCOM
         ''' <summary>
         ''' 处理元素去除空白、移除空元素等
         ''' </summary>
-        Private Function ProcessItem(ByVal Item2 As Object, ByVal trim As Boolean, ByVal removeEmpty As Boolean) As Object
-            If Item2 Is Nothing Then
-                Return If(removeEmpty, Nothing, Item2)
+        Private Function ProcessItem(ByVal item As Object, ByVal trim As Boolean, ByVal removeEmpty As Boolean) As Object
+            If item Is Nothing Then
+                Return If(removeEmpty, Nothing, item)
             End If
 
-            If TypeOf Item2 Is String Then
-                Dim strItem2 As String = DirectCast(Item2, String)
+            If TypeOf item Is String Then
+                Dim strItem As String = DirectCast(item, String)
 
-                If trim Then strItem2 = strItem2.Trim()
+                If trim Then strItem = strItem.Trim()
                 ' With removeEmpty set, an empty string becomes Nothing, and so does whitespace
                 ' when trim is set. For example, "  " with trim and removeEmpty becomes Nothing,
                 ' while without trim it stays "  ". Only strings are trimmed.
-                If removeEmpty AndAlso String.IsNullOrEmpty(strItem2) Then Return Nothing
-                Return strItem2
+                If removeEmpty AndAlso String.IsNullOrEmpty(strItem) Then Return Nothing
+                Return strItem
             End If
 
-            Return Item2
+            Return item
         End Function
 
         ''' <summary>

@@ -66,18 +66,18 @@ Partial Public Class RegexCOM
             If extractMode = 4 Then
                 ' Mode 4 deletes every match with no filter applied, then runs the strReplace text
                 ' swap.
-                Dim str5 As String = _regex.Replace(input, "")
+                Dim replaced As String = _regex.Replace(input, "")
                 _pendingFilter = oldFilter
                 If Not String.IsNullOrEmpty(strReplace) Then
-                    str5 = str5.Replace(strReplace, strTarget)
+                    replaced = replaced.Replace(strReplace, strTarget)
                 End If
-                Return str5
+                Return replaced
             End If
 
             ' 普通提取模式（mode 1/2/3/5）：先拿到所有匹配
-            Dim collMatches2 As MatchCollection = _regex.Matches(input)
+            Dim allMatches As MatchCollection = _regex.Matches(input)
 
-            If collMatches2.Count = 0 Then
+            If allMatches.Count = 0 Then
                 _pendingFilter = oldFilter
                 Return If(returnOriginalIfEmpty, input, "")
             End If
@@ -89,17 +89,17 @@ Partial Public Class RegexCOM
             Select Case extractMode
                 Case 2
                     ' 只取第一个匹配
-                    targetMatches.Add(collMatches2(0))
+                    targetMatches.Add(allMatches(0))
                 Case 3
                     ' 只取最后一个匹配
-                    targetMatches.Add(collMatches2(collMatches2.Count - 1))
+                    targetMatches.Add(allMatches(allMatches.Count - 1))
                 Case 1, 5
                     ' 1 = 所有匹配；5 = 所有匹配（含索引/长度）
-                    For i As Integer = 0 To collMatches2.Count - 1
-                        targetMatches.Add(collMatches2(i))
+                    For i As Integer = 0 To allMatches.Count - 1
+                        targetMatches.Add(allMatches(i))
                     Next
                 Case Else
-                    targetMatches.Add(collMatches2(0))
+                    targetMatches.Add(allMatches(0))
             End Select
 
             ' 在循环外创建集合，避免每次循环重新创建
