@@ -695,7 +695,7 @@ Namespace DictionaryCOM
             If String.IsNullOrEmpty(key) Then Return Me
             ' The key is not trimmed here either, so Remove(" a ") leaves "a" in place. A missing
             ' key is ignored.
-            _dict.Remove(CStr(key))
+            _dict.Remove(key)
             Return Me
         End Function
 

@@ -614,9 +614,9 @@ Partial Public Class JsonCOM
             If ascending Then
                 ' OrderBy and OrderByDescending are stable, so items with equal keys keep their
                 ' original order.
-                sortedList = arr.OrderBy(Function(x) x, CType(comparer, System.Collections.Generic.IComparer(Of JToken))).ToList()
+                sortedList = arr.OrderBy(Function(x) x, comparer).ToList()
             Else
-                sortedList = arr.OrderByDescending(Function(x) x, CType(comparer, System.Collections.Generic.IComparer(Of JToken))).ToList()
+                sortedList = arr.OrderByDescending(Function(x) x, comparer).ToList()
             End If
 
             ' 构建排序后的新数组

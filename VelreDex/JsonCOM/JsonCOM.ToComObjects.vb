@@ -294,8 +294,7 @@ Partial Public Class JsonCOM
         If String.IsNullOrEmpty(json) Then Return New DataFrameCOM.DataFrameCOM
         ' 使用DataframeCOM.DataframeCOM自动检测（内部支持多种结构）
         Try
-            Dim duickResult As IDataFrameCOM = New DataFrameCOM.DataFrameCOM().LoadFromJson(json, Nothing, hasHeader)
-            Return duickResult
+            Return New DataFrameCOM.DataFrameCOM().LoadFromJson(json, Nothing, hasHeader)
         Catch ex As Exception
             ' 自动检测失败，返回空 DataFrame
         End Try
