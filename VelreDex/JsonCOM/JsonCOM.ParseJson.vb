@@ -493,7 +493,7 @@ Namespace JsonCOM
             ElseIf TypeOf baseObj Is Collection Then
                 Dim col = CType(baseObj, Collection)
 
-                ' 【修复点1】：空集合处理 - 必须返回空一维数组
+                ' 空集合处理 - 必须返回空一维数组
                 If col.Count = 0 Then
                     Return Array.CreateInstance(GetType(Object), New Integer() {0}, New Integer() {0})
                 End If
@@ -513,10 +513,10 @@ Namespace JsonCOM
                     Dim firstDict As Scripting.Dictionary = CType(col(1), Scripting.Dictionary)
                     Dim allKeys As String() = Nothing
                     If fields.Length > 0 Then
-                        ' 【修复点2】：使用传入的fields作为键名（JSON中存在的字段）
+                        ' 使用传入的fields作为键名（JSON中存在的字段）
                         allKeys = fields
                     Else
-                        ' 【修复点3】：从第一个对象提取所有键
+                        ' 从第一个对象提取所有键
                         Dim keyObjs As Object() = CType(firstDict.Keys(), Object())
                         allKeys = Array.ConvertAll(keyObjs, Function(x) CStr(x))
                     End If
@@ -526,9 +526,9 @@ Namespace JsonCOM
                     For i As Integer = 0 To col.Count - 1
                         ' Collection indexes are 1-based, so row i of the result reads item i+1.
                         Dim dict = CType(col(i + 1), Scripting.Dictionary)
-                        '【修复点4】：为每个JSON对象创建对应字段的值数组
+                        '为每个JSON对象创建对应字段的值数组
                         Dim rowValues As Array = Array.CreateInstance(GetType(Object), New Integer() {allKeys.Length}, New Integer() {0})
-                        ' 【修复点5】：按fields定义的顺序提取值（缺失的键设为Empty）
+                        ' 按fields定义的顺序提取值（缺失的键设为Empty）
                         For j As Integer = 0 To allKeys.Length - 1
                             ' Reading a key that a Scripting.Dictionary lacks adds that key with
                             ' Empty. A missing field therefore yields Empty here, and the key is
