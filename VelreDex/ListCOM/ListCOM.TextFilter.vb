@@ -706,14 +706,13 @@ Partial Public Class ListCOM
         Dim filterValuesList As ListCOM = NormalizeToListCOM(filterValues)
 
         ' 构建filterValues给FilterAdvanced，处理Object类型转换(匹配ListCOM类型定义)
-        Dim data_ As Object = data
         ' The single filter list becomes a one-entry matrix. With one column, MatchAny and
         ' MatchAll behave the same.
         Dim filterMatrix As New ListCOM()
         filterMatrix.Add(filterValuesList)
 
         ' 调用单条件筛选，单列+精确匹配
-        Return FilterAdvanced(data_, filterMatrix, New Integer() {columnInd},
+        Return FilterAdvanced(data, filterMatrix, New Integer() {columnInd},
                             ColumnLogic.MatchAny, MatchMode.Exact, excludeMode)
     End Function
 
@@ -722,11 +721,10 @@ Partial Public Class ListCOM
                                  Optional matchMode As MatchMode = MatchMode.Contains,
                                  Optional excludeMode As Boolean = False) As ListCOM Implements IListCOM.FilterByColumnFuzzy
         Dim filterValuesList As ListCOM = NormalizeToListCOM(filterValues)
-        Dim data_ As Object = data
         Dim filterMatrix As New ListCOM()
         filterMatrix.Add(filterValuesList)
 
-        Return FilterAdvanced(data_, filterMatrix, {columnInd},
+        Return FilterAdvanced(data, filterMatrix, {columnInd},
                                   ColumnLogic.MatchAny, matchMode, excludeMode)
     End Function
 
