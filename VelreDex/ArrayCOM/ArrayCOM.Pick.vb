@@ -53,7 +53,7 @@ Partial Public Class ArrayCOM
         Dim returnCode As Integer = NormalizeReturnMode(returnFirst, returnMode)
         ' All spec positions are 1-based relative to the array's lower bounds, so arrays based at
         ' 0 and at 1 are addressed the same way.
-        Dim fri As Integer = m.GetUpperBound(0), totalRows As Integer = fri - m.GetLowerBound(0) + 1, totalCols As Integer = m.GetLength(1)
+        Dim rowUpper As Integer = m.GetUpperBound(0), totalRows As Integer = rowUpper - m.GetLowerBound(0) + 1, totalCols As Integer = m.GetLength(1)
         ' A value of 0 means no quantity was given, and the count keywords below then fall back to
         ' 5.
         Dim labelQty As Integer = 0
@@ -110,9 +110,9 @@ Partial Public Class ArrayCOM
         Dim p_spec As String = CStr(spec).Trim()
         If p_spec = "" Then
             ' 空字符串 → 返回全量（不含标题）
-            Dim e2 As New List(Of Integer)()
-            For i = 1 To totalRows : e2.Add(i) : Next
-            Return BuildPickResult(m, m, e2.ToArray(), False, addRowIndex, returnCode, Nothing)
+            Dim allRows As New List(Of Integer)()
+            For i = 1 To totalRows : allRows.Add(i) : Next
+            Return BuildPickResult(m, m, allRows.ToArray(), False, addRowIndex, returnCode, Nothing)
         End If
 
         ' ── 已知关键字映射 ──
@@ -180,57 +180,57 @@ Partial Public Class ArrayCOM
                 If newCols.Count = 0 Then
                     Dim rowList As List(Of Integer) = ParseIndexString(p_spec, totalRows)
                     If rowList.Count = 0 Then Return Nothing
-                    Dim p5psl = Slice2DByIndices(data, p_spec, "")
-                    Return BuildPickResult(p5psl, m, rowList.ToArray(), includeHeader, addRowIndex, returnCode, Nothing)
+                    Dim rowsSlice = Slice2DByIndices(data, p_spec, "")
+                    Return BuildPickResult(rowsSlice, m, rowList.ToArray(), includeHeader, addRowIndex, returnCode, Nothing)
                 End If
 
                 ' ── p5-1: 前置行 + 后加列（newRows 非空, newCols 非空）──
                 If newRows.Count > 0 AndAlso newCols.Count > 0 Then
-                    Dim p5rowsStr As String = String.Join(",", newRows.ToArray())
-                    Dim p5colsStr As String = String.Join(",", newCols.ToArray())
-                    Dim rangeRows As List(Of Integer) = ParseIndexString(p5rowsStr, totalRows)
+                    Dim rowsStr As String = String.Join(",", newRows.ToArray())
+                    Dim colsStr As String = String.Join(",", newCols.ToArray())
+                    Dim rangeRows As List(Of Integer) = ParseIndexString(rowsStr, totalRows)
                     If rangeRows.Count = 0 Then Return Nothing
 
-                    Dim p5colIndices As New List(Of Integer)()
-                    Dim p5addStr As String
+                    Dim colIndices As New List(Of Integer)()
+                    Dim colIndicesStr As String
 
-                    Dim colStrs As String() = p5colsStr.Split(","c)
+                    Dim colStrs As String() = colsStr.Split(","c)
                     ' ★ 列段用 ResolveColumnRef 解析为绝对列索引
                     For Each colSeg As String In colStrs
                         Dim resolved As Integer = ResolveColumnRef(data, colSeg.Trim())
                         ' Column references that resolve outside 1 to totalCols are dropped
                         ' silently. Nothing is returned only if none remain.
                         If resolved >= 1 AndAlso resolved <= totalCols Then
-                            p5colIndices.Add(resolved)
+                            colIndices.Add(resolved)
                         End If
                     Next
-                    If p5colIndices.Count = 0 Then Return Nothing
+                    If colIndices.Count = 0 Then Return Nothing
                     ' Expansion is applied after the columns are resolved, and the return mode is
                     ' forced to 0 so the expanded rows are not reduced.
                     If expandJudge IsNot Nothing Then
                         rangeRows = ExpandArrayRowListIfNeeded(m, data, rangeRows, expandJudge, expandMode, returnCode)
                     End If
-                    p5addStr = String.Join(",", p5colIndices)
-                    Dim p5pp = Slice2DByIndices(data, String.Join(",", rangeRows), p5addStr)
-                    Return BuildPickResult(p5pp, m, rangeRows.ToArray(), includeHeader, addRowIndex, 0, p5colIndices.ToArray())
+                    colIndicesStr = String.Join(",", colIndices)
+                    Dim rowColSlice = Slice2DByIndices(data, String.Join(",", rangeRows), colIndicesStr)
+                    Return BuildPickResult(rowColSlice, m, rangeRows.ToArray(), includeHeader, addRowIndex, 0, colIndices.ToArray())
                 End If
 
                 ' ── p5-3: 无前置行 + 纯列（newRows 为空, newCols 非空）→ 列索引模式，全行取 ──
                 If newRows.Count = 0 AndAlso newCols.Count > 0 Then
-                    Dim p5colsStr As String = String.Join(",", newCols.ToArray())
-                    Dim p5colIndices As New List(Of Integer)()
-                    For Each colSeg As String In p5colsStr.Split(","c)
-                        Dim p5Resolved As Integer = ResolveColumnRef(data, colSeg.Trim())
-                        If p5Resolved >= 1 AndAlso p5Resolved <= totalCols Then
-                            p5colIndices.Add(p5Resolved)
+                    Dim colsStr As String = String.Join(",", newCols.ToArray())
+                    Dim colIndices As New List(Of Integer)()
+                    For Each colSeg As String In colsStr.Split(","c)
+                        Dim resolved As Integer = ResolveColumnRef(data, colSeg.Trim())
+                        If resolved >= 1 AndAlso resolved <= totalCols Then
+                            colIndices.Add(resolved)
                         End If
                     Next
-                    If p5colIndices.Count = 0 Then Return Nothing
-                    Dim p5addStr As String = String.Join(",", p5colIndices)
+                    If colIndices.Count = 0 Then Return Nothing
+                    Dim colIndicesStr As String = String.Join(",", colIndices)
                     ' The empty row part is paired with the full row-number list for
                     ' BuildPickResult.
-                    Dim p5psl3 = Slice2DByIndices(data, "", p5addStr)
-                    Return BuildPickResult(p5psl3, m, BuildAllRowNumbers(totalRows), includeHeader, addRowIndex, returnCode, p5colIndices.ToArray())
+                    Dim colsSlice = Slice2DByIndices(data, "", colIndicesStr)
+                    Return BuildPickResult(colsSlice, m, BuildAllRowNumbers(totalRows), includeHeader, addRowIndex, returnCode, colIndices.ToArray())
                 End If
             End If
 
@@ -303,9 +303,9 @@ Partial Public Class ArrayCOM
                 Dim numMatches = Regex.Matches(p_spec, "\d+")
                 entireAreaRowList = New List(Of Integer)()
                 If numMatches.Count > 0 Then
-                    Dim first1 As Integer = CInt(numMatches(0).Value)
-                    Dim last1 As Integer = If(numMatches.Count > 1, CInt(numMatches(numMatches.Count - 1).Value), first1)
-                    For rr As Integer = first1 To last1
+                    Dim firstRow As Integer = CInt(numMatches(0).Value)
+                    Dim lastRow As Integer = If(numMatches.Count > 1, CInt(numMatches(numMatches.Count - 1).Value), firstRow)
+                    For rr As Integer = firstRow To lastRow
                         If rr >= 1 AndAlso rr <= totalRows Then entireAreaRowList.Add(rr)
                     Next
                 Else
@@ -372,10 +372,10 @@ Partial Public Class ArrayCOM
             If arg Is Nothing Then Return Nothing
             Dim searchText As String = CStr(arg)
             ' 查模式：构建一次正则用于匹配
-            Dim allMode0Re As Regex = Nothing
+            Dim searchRegex As Regex = Nothing
             ' The pattern is compiled once and matched case-insensitively against each cell's
             ' ToString. An invalid pattern is logged and yields Nothing.
-            Try : allMode0Re = New Regex(searchText,
+            Try : searchRegex = New Regex(searchText,
             RegexOptions.IgnoreCase) : Catch ex As Exception
                 Console.WriteLine($"[ArrayCOM.Pick] 查 正则表达式无效: '{searchText}' - {ex.Message}") : Return Nothing
             End Try
@@ -383,8 +383,8 @@ Partial Public Class ArrayCOM
             ' In a row search this list holds the column position of each hit, and the companion
             ' list holds the searched row. In a column search it holds the 1-based row position,
             ' and the companion list holds the 1-based column.
-            Dim allMode0HitRows2 As New List(Of Integer)()   ' 命中的扫描位置（1基）
-            Dim allMode0HitCols2 As New List(Of Integer)()   ' 命中所在的搜索轴（1基）
+            Dim hitPositions As New List(Of Integer)()   ' 命中的扫描位置（1基）
+            Dim hitAxisPositions As New List(Of Integer)()   ' 命中所在的搜索轴（1基）
             If qSpec.IsRowSearch Then
                 ' ── 行搜索: 将 AxisSpec 解析为要扫描的行 ──
                 Dim axisRowsLst As List(Of Integer) = Nothing
@@ -394,9 +394,9 @@ Partial Public Class ArrayCOM
                     axisRowsLst = New List(Of Integer)()
                 End Try
                 If axisRowsLst.Count = 0 Then Return Nothing
-                For Each axisRowItm4 As Integer In axisRowsLst
-                    allMode0HitRows2.Clear()
-                    allMode0HitCols2.Clear()
+                For Each axisRow As Integer In axisRowsLst
+                    hitPositions.Clear()
+                    hitAxisPositions.Clear()
                     ' When returnCode is 2 the row is scanned right to left, so the hit kept is
                     ' the rightmost match. Any non-zero returnCode stops at the first hit, while 0
                     ' collects every hit in the row.
@@ -404,16 +404,16 @@ Partial Public Class ArrayCOM
                     Dim rowScanStart As Integer = If(returnCode = 2, totalCols, 1)
                     Dim rowScanEnd As Integer = If(returnCode = 2, 1, totalCols)
                     For sci As Integer = rowScanStart To rowScanEnd Step rowDirStep
-                        Dim sv As Object = m.GetValue(dataLb_p + axisRowItm4 - 1, colLb_p + sci - 1)
+                        Dim sv As Object = m.GetValue(dataLb_p + axisRow - 1, colLb_p + sci - 1)
                         ' Empty and DBNull cells never count as hits.
                         If sv Is Nothing OrElse IsDBNull(sv) Then Continue For
-                        If allMode0Re.IsMatch(sv.ToString()) Then
-                            allMode0HitCols2.Add(axisRowItm4) : allMode0HitRows2.Add(sci) : If returnCode <> 0 Then Exit For
+                        If searchRegex.IsMatch(sv.ToString()) Then
+                            hitAxisPositions.Add(axisRow) : hitPositions.Add(sci) : If returnCode <> 0 Then Exit For
                         End If
                     Next
                     ' Scanning stops at the first axis row that produced hits, so later axis rows
                     ' are never searched.
-                    If allMode0HitRows2.Count > 0 Then Exit For
+                    If hitPositions.Count > 0 Then Exit For
                 Next
             Else
                 ' ── 列搜索: 将 AxisSpec 解析为要扫描的列 ──
@@ -421,55 +421,55 @@ Partial Public Class ArrayCOM
                 Dim axisColSegs As String() = qSpec.AxisSpec.Split(","c)
                 Dim targetCols As New List(Of Integer)
                 Dim tLb As Integer, tUb As Integer
-                For Each colSegment4 As String In axisColSegs
+                For Each colSegment As String In axisColSegs
                     ' AdvResolveColToIndex gives a 0-based offset from colLb_p, so 0 is valid. The
                     ' offset is stored plus one to keep hits 1-based.
-                    Dim colIdx4 As Integer = AdvResolveColToIndex(colSegment4.Trim(), m, rowLbForCols, colLb_p, totalCols)
-                    If colIdx4 >= 0 Then targetCols.Add(colIdx4)
+                    Dim colIdx As Integer = AdvResolveColToIndex(colSegment.Trim(), m, rowLbForCols, colLb_p, totalCols)
+                    If colIdx >= 0 Then targetCols.Add(colIdx)
                 Next
                 If targetCols.Count = 0 Then Return Nothing
                 tLb = m.GetLowerBound(0)
                 tUb = m.GetUpperBound(0)
                 For Each targetCol As Integer In targetCols
-                    allMode0HitRows2.Clear()
-                    allMode0HitCols2.Clear()
+                    hitPositions.Clear()
+                    hitAxisPositions.Clear()
                     Dim colDirStep As Integer = If(returnCode = 2, -1, 1)
                     ' The forward scan starts at tLb + 1, so the first row is never searched in a
                     ' column search. When returnCode is 2 the scan runs from the bottom row
                     ' upward, so the first hit is the last match.
                     Dim colScanStart As Integer = If(returnCode = 2, tUb, tLb + 1)
                     Dim colScanEnd As Integer = If(returnCode = 2, tLb + 1, tUb)
-                    For scr As Integer = colScanStart To colScanEnd Step colDirStep
-                        Dim sv As Object = m.GetValue(scr, colLb_p + targetCol)
+                    For scanRow As Integer = colScanStart To colScanEnd Step colDirStep
+                        Dim sv As Object = m.GetValue(scanRow, colLb_p + targetCol)
                         If sv Is Nothing OrElse IsDBNull(sv) Then Continue For
-                        If allMode0Re.IsMatch(sv.ToString()) Then
-                            ' scr is an absolute array index and is turned into a 1-based
-                            ' position. For example, with tLb = 0 and scr = 4, the stored row is
+                        If searchRegex.IsMatch(sv.ToString()) Then
+                            ' scanRow is an absolute array index and is turned into a 1-based
+                            ' position. For example, with tLb = 0 and scanRow = 4, the stored row is
                             ' 5.
-                            allMode0HitCols2.Add(targetCol + 1) : allMode0HitRows2.Add(scr - tLb + 1) : If returnCode <> 0 Then Exit For
+                            hitAxisPositions.Add(targetCol + 1) : hitPositions.Add(scanRow - tLb + 1) : If returnCode <> 0 Then Exit For
                         End If
                     Next
                     ' Only the first target column that produced hits is used.
-                    If allMode0HitRows2.Count > 0 Then Exit For
+                    If hitPositions.Count > 0 Then Exit For
                 Next
             End If
-            If allMode0HitRows2.Count = 0 Then Return Nothing
+            If hitPositions.Count = 0 Then Return Nothing
             ' ── 单格模式(@)：直接偏移+取值 ──
             If qSpec.SingleMode Then
                 If includeHeader Then Console.WriteLine("[ArrayCOM.Pick] 查单格模式(@)忽略 includeHeader")
                 If expandJudge IsNot Nothing Then Console.WriteLine("[ArrayCOM.Pick] 查单格模式(@)与 expandJudge 互斥，expandJudge 被忽略")
                 Dim sv_results As New List(Of Object)()
                 Dim sv_rowIdxList As New List(Of Integer)()
-                For sv_i As Integer = 0 To allMode0HitRows2.Count - 1
+                For sv_i As Integer = 0 To hitPositions.Count - 1
                     Dim sv_baseR As Integer, sv_baseC As Integer
                     If qSpec.IsRowSearch Then
                         ' 行搜索：命中列 + 整体偏移 + 单格列偏移；搜索行 + 单格行偏移
-                        sv_baseC = allMode0HitRows2(sv_i) + qSpec.WholeShift + qSpec.SingleDC
-                        sv_baseR = allMode0HitCols2(sv_i) + qSpec.SingleDR
+                        sv_baseC = hitPositions(sv_i) + qSpec.WholeShift + qSpec.SingleDC
+                        sv_baseR = hitAxisPositions(sv_i) + qSpec.SingleDR
                     Else
                         ' 列搜索：命中行 + 整体偏移 + 单格行偏移；搜索列 + 单格列偏移
-                        sv_baseR = allMode0HitRows2(sv_i) + qSpec.WholeShift + qSpec.SingleDR
-                        sv_baseC = allMode0HitCols2(sv_i) + qSpec.SingleDC
+                        sv_baseR = hitPositions(sv_i) + qSpec.WholeShift + qSpec.SingleDR
+                        sv_baseC = hitAxisPositions(sv_i) + qSpec.SingleDC
                     End If
                     ' Offsets that land outside the table are skipped without error, and only the
                     ' remaining hits produce values.
@@ -499,20 +499,20 @@ Partial Public Class ArrayCOM
                 Return sv_results.ToArray()
             End If
             ' ── 普通查模式(无@)：整体偏移后按命中索引切片 ──
-            Dim modeResultsLst_p As List(Of Integer) = allMode0HitRows2   ' 1基
+            Dim hitIndices As List(Of Integer) = hitPositions   ' 1基
             ' The whole shift moves hits along the scanned axis, so in a row search it is bounded
             ' by the column count.
             Dim totalRowsCount As Integer = If(qSpec.IsRowSearch, totalCols, totalRows)
             If qSpec.WholeShift <> 0 Then
-                modeResultsLst_p = VelreDex.RangeCOM.RangeCOM.ShiftHitIndices(modeResultsLst_p, qSpec.WholeShift, totalRowsCount)
-                If modeResultsLst_p.Count = 0 Then Return Nothing
+                hitIndices = VelreDex.RangeCOM.RangeCOM.ShiftHitIndices(hitIndices, qSpec.WholeShift, totalRowsCount)
+                If hitIndices.Count = 0 Then Return Nothing
             End If
             If qSpec.IsRowSearch Then
                 If includeHeader Then Console.WriteLine("[ArrayCOM.Pick] 查行模式忽略 includeHeader（整列天然含首行）")
                 If expandJudge IsNot Nothing Then Console.WriteLine("[ArrayCOM.Pick] 查行模式与 expandJudge 互斥，expandJudge 被忽略")
                 ' A row search returns whole columns, so the header row is always part of the
                 ' slice.
-                Dim rowSliced As Object = Slice2DByIndices(data, "", String.Join(",", modeResultsLst_p))
+                Dim rowSliced As Object = Slice2DByIndices(data, "", String.Join(",", hitIndices))
                 If rowSliced Is Nothing Then Return Nothing
                 Dim rowArr As Array = TryCast(rowSliced, Array)
                 If rowArr Is Nothing OrElse rowArr.Rank <> 2 Then Return Nothing
@@ -529,20 +529,20 @@ Partial Public Class ArrayCOM
                 Next
                 If addRowIndex Then
                     For rj As Integer = 0 To subColCnt - 1
-                        rowResultArr.SetValue(CObj(modeResultsLst_p(rj)), subRowCnt + 1, rj + 1)
+                        rowResultArr.SetValue(CObj(hitIndices(rj)), subRowCnt + 1, rj + 1)
                     Next
                 End If
                 Return rowResultArr
             Else
-                modeResultsLst_p = ExpandArrayRowListIfNeeded(m, data, modeResultsLst_p, expandJudge, expandMode, returnCode)
-                Dim rowIdxSpec_q As New StringBuilder
-                For modeResIdx As Integer = 0 To modeResultsLst_p.Count - 1
-                    If modeResIdx > 0 Then rowIdxSpec_q.Append(",")
-                    rowIdxSpec_q.Append(modeResultsLst_p(modeResIdx))
+                hitIndices = ExpandArrayRowListIfNeeded(m, data, hitIndices, expandJudge, expandMode, returnCode)
+                Dim rowIdxSpec As New StringBuilder
+                For modeResIdx As Integer = 0 To hitIndices.Count - 1
+                    If modeResIdx > 0 Then rowIdxSpec.Append(",")
+                    rowIdxSpec.Append(hitIndices(modeResIdx))
                 Next
-                Dim slicedCellResult As Object = Slice2DByIndices(data, rowIdxSpec_q.ToString(), "")
+                Dim slicedCellResult As Object = Slice2DByIndices(data, rowIdxSpec.ToString(), "")
                 If slicedCellResult Is Nothing Then Return Nothing
-                Return BuildPickResult(slicedCellResult, m, modeResultsLst_p.ToArray(), includeHeader, addRowIndex, If(expandJudge IsNot Nothing, 0, returnCode), Nothing)
+                Return BuildPickResult(slicedCellResult, m, hitIndices.ToArray(), includeHeader, addRowIndex, If(expandJudge IsNot Nothing, 0, returnCode), Nothing)
             End If
         End If
 
@@ -573,66 +573,66 @@ Partial Public Class ArrayCOM
 
         ' ── 检查关键字是否匹配已知区域 ──
         Dim v_key1 As String = labelKey
-        Dim h_piece As Object = Nothing
+        Dim piece As Object = Nothing
 
         ' 命中的行索引收集到 v_resIdx 中，由 BuildPickResult 统一处理
         Dim v_resIdx As New List(Of Integer)
 
         If v_key1 = "首行" OrElse v_key1 = "firstrow" Then
-            h_piece = Slice2DByIndices(data, "1", "")
+            piece = Slice2DByIndices(data, "1", "")
             v_resIdx.Add(1)
-            Return BuildPickResult(h_piece, m, v_resIdx.ToArray(), includeHeader, addRowIndex, returnCode, Nothing)
+            Return BuildPickResult(piece, m, v_resIdx.ToArray(), includeHeader, addRowIndex, returnCode, Nothing)
 
         ElseIf v_key1 = "尾行" OrElse v_key1 = "lastrow" Then
-            h_piece = Slice2DByIndices(data, CStr(totalRows), "")
+            piece = Slice2DByIndices(data, CStr(totalRows), "")
             v_resIdx.Add(totalRows)
-            Return BuildPickResult(h_piece, m, v_resIdx.ToArray(), includeHeader, addRowIndex, returnCode, Nothing)
+            Return BuildPickResult(piece, m, v_resIdx.ToArray(), includeHeader, addRowIndex, returnCode, Nothing)
 
         ElseIf v_key1 = "前" OrElse v_key1 = "head" Then
             If labelQty <= 0 Then labelQty = 5
-            h_piece = Head(data, labelQty)
+            piece = Head(data, labelQty)
             For rIdx As Integer = 1 To labelQty : v_resIdx.Add(rIdx) : Next
-            Return BuildPickResult(h_piece, m, v_resIdx.ToArray(), includeHeader, addRowIndex, returnCode, Nothing)
+            Return BuildPickResult(piece, m, v_resIdx.ToArray(), includeHeader, addRowIndex, returnCode, Nothing)
 
         ElseIf v_key1 = "后" OrElse v_key1 = "tail" Then
             If labelQty <= 0 Then labelQty = 5
-            h_piece = Tail(data, labelQty)
+            piece = Tail(data, labelQty)
             ' For example, with 10 rows and a quantity of 3, the start row is 8 and the rows are
             ' 8, 9 and 10.
             Dim tailStartRow As Integer = Math.Max(totalRows - labelQty + 1, 1)
             For rIdx As Integer = tailStartRow To totalRows : v_resIdx.Add(rIdx) : Next
-            Return BuildPickResult(h_piece, m, v_resIdx.ToArray(), includeHeader, addRowIndex, returnCode, Nothing)
+            Return BuildPickResult(piece, m, v_resIdx.ToArray(), includeHeader, addRowIndex, returnCode, Nothing)
 
         ElseIf v_key1 = "隔" OrElse v_key1 = "stride" Then
             Dim stepN As Integer = labelQty
             If stepN <= 0 Then Return Nothing
-            Dim sp3 As New List(Of String)
+            Dim rowSpecParts As New List(Of String)
             ' For example, a step of 3 over 10 rows takes rows 1, 4, 7 and 10.
             For ri = 1 To totalRows Step stepN
                 v_resIdx.Add(ri)
-                sp3.Add(CStr(ri))
+                rowSpecParts.Add(CStr(ri))
             Next
-            h_piece = Slice2DByIndices(data, String.Join(",", sp3.ToArray), "")
-            Return BuildPickResult(h_piece, m, v_resIdx.ToArray(), includeHeader, addRowIndex, returnCode, Nothing)
+            piece = Slice2DByIndices(data, String.Join(",", rowSpecParts.ToArray), "")
+            Return BuildPickResult(piece, m, v_resIdx.ToArray(), includeHeader, addRowIndex, returnCode, Nothing)
 
         ElseIf v_key1 = "首列" OrElse v_key1 = "firstcol" Then
-            h_piece = Slice2DByIndices(data, "", "1")
-            Return BuildPickResult(h_piece, m, BuildAllRowNumbers(totalRows), False, addRowIndex, 0, Nothing)
+            piece = Slice2DByIndices(data, "", "1")
+            Return BuildPickResult(piece, m, BuildAllRowNumbers(totalRows), False, addRowIndex, 0, Nothing)
 
         ElseIf v_key1 = "尾列" OrElse v_key1 = "lastcol" Then
-            h_piece = Slice2DByIndices(data, "", CStr(totalCols))
-            Return BuildPickResult(h_piece, m, BuildAllRowNumbers(totalRows), False, addRowIndex, 0, Nothing)
+            piece = Slice2DByIndices(data, "", CStr(totalCols))
+            Return BuildPickResult(piece, m, BuildAllRowNumbers(totalRows), False, addRowIndex, 0, Nothing)
 
         ElseIf v_key1 = "前列" OrElse v_key1 = "headcol" Then
             If labelQty <= 0 Then labelQty = 5
-            h_piece = Slice2DByIndices(data, "", "1:" & CStr(labelQty))
-            Return BuildPickResult(h_piece, m, BuildAllRowNumbers(totalRows), False, addRowIndex, 0, Nothing)
+            piece = Slice2DByIndices(data, "", "1:" & CStr(labelQty))
+            Return BuildPickResult(piece, m, BuildAllRowNumbers(totalRows), False, addRowIndex, 0, Nothing)
 
         ElseIf v_key1 = "后列" OrElse v_key1 = "tailcol" Then
             If labelQty <= 0 Then labelQty = 5
             ' For example, with 8 columns and a quantity of 2, the column spec becomes "7:8".
-            h_piece = Slice2DByIndices(data, "", CStr(Math.Max(totalCols - labelQty + 1, 1)) & ":" & CStr(totalCols))
-            Return BuildPickResult(h_piece, m, BuildAllRowNumbers(totalRows), False, addRowIndex, 0, Nothing)
+            piece = Slice2DByIndices(data, "", CStr(Math.Max(totalCols - labelQty + 1, 1)) & ":" & CStr(totalCols))
+            Return BuildPickResult(piece, m, BuildAllRowNumbers(totalRows), False, addRowIndex, 0, Nothing)
 
         ElseIf v_key1 = "首格" OrElse v_key1 = "firstcell" Then
             ' Single-cell keywords bypass BuildPickResult, so addRowIndex and the return mode have
