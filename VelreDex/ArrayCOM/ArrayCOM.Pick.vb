@@ -155,7 +155,7 @@ Partial Public Class ArrayCOM
 
             ' ── 逗号串：前置数字段为行，之后的段为列 ──
             If p_spec.Contains(",") Then
-                ' ── p5: 解析逗号串，逐个判断 ──
+                ' ── 解析逗号串，逐个判断 ──
                 Dim specItems As String() = p_spec.Split(","c)
                 Dim newRows As New List(Of String)()   ' 数字/区间/冒号段 → 行
                 Dim newCols As New List(Of String)()   ' 其余段 → 列
@@ -176,7 +176,7 @@ Partial Public Class ArrayCOM
                     End If
                 Next
 
-                ' ── p5-5: 全数字（新列为空），按行索引取 ──
+                ' ── 全数字（新列为空），按行索引取 ──
                 If newCols.Count = 0 Then
                     Dim rowList As List(Of Integer) = ParseIndexString(p_spec, totalRows)
                     If rowList.Count = 0 Then Return Nothing
@@ -184,7 +184,7 @@ Partial Public Class ArrayCOM
                     Return BuildPickResult(rowsSlice, m, rowList.ToArray(), includeHeader, addRowIndex, returnCode, Nothing)
                 End If
 
-                ' ── p5-1: 前置行 + 后加列（newRows 非空, newCols 非空）──
+                ' ── 前置行 + 后加列（newRows 非空, newCols 非空）──
                 If newRows.Count > 0 AndAlso newCols.Count > 0 Then
                     Dim rowsStr As String = String.Join(",", newRows.ToArray())
                     Dim colsStr As String = String.Join(",", newCols.ToArray())
@@ -215,7 +215,7 @@ Partial Public Class ArrayCOM
                     Return BuildPickResult(rowColSlice, m, rangeRows.ToArray(), includeHeader, addRowIndex, 0, colIndices.ToArray())
                 End If
 
-                ' ── p5-3: 无前置行 + 纯列（newRows 为空, newCols 非空）→ 列索引模式，全行取 ──
+                ' ── 无前置行 + 纯列（newRows 为空, newCols 非空）→ 列索引模式，全行取 ──
                 If newRows.Count = 0 AndAlso newCols.Count > 0 Then
                     Dim colsStr As String = String.Join(",", newCols.ToArray())
                     Dim colIndices As New List(Of Integer)()
