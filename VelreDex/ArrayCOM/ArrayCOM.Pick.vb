@@ -572,29 +572,28 @@ Partial Public Class ArrayCOM
         End If
 
         ' ── 检查关键字是否匹配已知区域 ──
-        Dim v_key1 As String = labelKey
         Dim piece As Object = Nothing
 
         ' 命中的行索引收集到 v_resIdx 中，由 BuildPickResult 统一处理
         Dim v_resIdx As New List(Of Integer)
 
-        If v_key1 = "首行" OrElse v_key1 = "firstrow" Then
+        If labelKey = "首行" OrElse labelKey = "firstrow" Then
             piece = Slice2DByIndices(data, "1", "")
             v_resIdx.Add(1)
             Return BuildPickResult(piece, m, v_resIdx.ToArray(), includeHeader, addRowIndex, returnCode, Nothing)
 
-        ElseIf v_key1 = "尾行" OrElse v_key1 = "lastrow" Then
+        ElseIf labelKey = "尾行" OrElse labelKey = "lastrow" Then
             piece = Slice2DByIndices(data, CStr(totalRows), "")
             v_resIdx.Add(totalRows)
             Return BuildPickResult(piece, m, v_resIdx.ToArray(), includeHeader, addRowIndex, returnCode, Nothing)
 
-        ElseIf v_key1 = "前" OrElse v_key1 = "head" Then
+        ElseIf labelKey = "前" OrElse labelKey = "head" Then
             If labelQty <= 0 Then labelQty = 5
             piece = Head(data, labelQty)
             For rIdx As Integer = 1 To labelQty : v_resIdx.Add(rIdx) : Next
             Return BuildPickResult(piece, m, v_resIdx.ToArray(), includeHeader, addRowIndex, returnCode, Nothing)
 
-        ElseIf v_key1 = "后" OrElse v_key1 = "tail" Then
+        ElseIf labelKey = "后" OrElse labelKey = "tail" Then
             If labelQty <= 0 Then labelQty = 5
             piece = Tail(data, labelQty)
             ' For example, with 10 rows and a quantity of 3, the start row is 8 and the rows are
@@ -603,7 +602,7 @@ Partial Public Class ArrayCOM
             For rIdx As Integer = tailStartRow To totalRows : v_resIdx.Add(rIdx) : Next
             Return BuildPickResult(piece, m, v_resIdx.ToArray(), includeHeader, addRowIndex, returnCode, Nothing)
 
-        ElseIf v_key1 = "隔" OrElse v_key1 = "stride" Then
+        ElseIf labelKey = "隔" OrElse labelKey = "stride" Then
             Dim stepN As Integer = labelQty
             If stepN <= 0 Then Return Nothing
             Dim rowSpecParts As New List(Of String)
@@ -615,31 +614,31 @@ Partial Public Class ArrayCOM
             piece = Slice2DByIndices(data, String.Join(",", rowSpecParts.ToArray), "")
             Return BuildPickResult(piece, m, v_resIdx.ToArray(), includeHeader, addRowIndex, returnCode, Nothing)
 
-        ElseIf v_key1 = "首列" OrElse v_key1 = "firstcol" Then
+        ElseIf labelKey = "首列" OrElse labelKey = "firstcol" Then
             piece = Slice2DByIndices(data, "", "1")
             Return BuildPickResult(piece, m, BuildAllRowNumbers(totalRows), False, addRowIndex, 0, Nothing)
 
-        ElseIf v_key1 = "尾列" OrElse v_key1 = "lastcol" Then
+        ElseIf labelKey = "尾列" OrElse labelKey = "lastcol" Then
             piece = Slice2DByIndices(data, "", CStr(totalCols))
             Return BuildPickResult(piece, m, BuildAllRowNumbers(totalRows), False, addRowIndex, 0, Nothing)
 
-        ElseIf v_key1 = "前列" OrElse v_key1 = "headcol" Then
+        ElseIf labelKey = "前列" OrElse labelKey = "headcol" Then
             If labelQty <= 0 Then labelQty = 5
             piece = Slice2DByIndices(data, "", "1:" & CStr(labelQty))
             Return BuildPickResult(piece, m, BuildAllRowNumbers(totalRows), False, addRowIndex, 0, Nothing)
 
-        ElseIf v_key1 = "后列" OrElse v_key1 = "tailcol" Then
+        ElseIf labelKey = "后列" OrElse labelKey = "tailcol" Then
             If labelQty <= 0 Then labelQty = 5
             ' For example, with 8 columns and a quantity of 2, the column spec becomes "7:8".
             piece = Slice2DByIndices(data, "", CStr(Math.Max(totalCols - labelQty + 1, 1)) & ":" & CStr(totalCols))
             Return BuildPickResult(piece, m, BuildAllRowNumbers(totalRows), False, addRowIndex, 0, Nothing)
 
-        ElseIf v_key1 = "首格" OrElse v_key1 = "firstcell" Then
+        ElseIf labelKey = "首格" OrElse labelKey = "firstcell" Then
             ' Single-cell keywords bypass BuildPickResult, so addRowIndex and the return mode have
             ' no effect on them.
             Return Slice2DByIndices(data, "1", "1")
 
-        ElseIf v_key1 = "尾格" OrElse v_key1 = "lastcell" Then
+        ElseIf labelKey = "尾格" OrElse labelKey = "lastcell" Then
             Return Slice2DByIndices(data, CStr(totalRows), CStr(totalCols))
 
         End If
