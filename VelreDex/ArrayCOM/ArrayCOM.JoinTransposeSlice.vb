@@ -467,8 +467,8 @@ Partial Public Class ArrayCOM
 
         ' 如果索引为空，返回所有索引
         If String.IsNullOrWhiteSpace(indexStr) Then
-            Dim ukn_i As Integer
-            For ukn_i = 1 To maxIndex : indices.Add(ukn_i) :Next
+            Dim position As Integer
+            For position = 1 To maxIndex : indices.Add(position) :Next
             Return indices
         End If
 
@@ -476,8 +476,8 @@ Partial Public Class ArrayCOM
 
         ' 整行给个冒号，确定取所有行
         If trimmed = ":" Then
-            Dim ukn_i As Integer
-            For ukn_i = 1 To maxIndex : indices.Add(ukn_i) :Next
+            Dim position As Integer
+            For position = 1 To maxIndex : indices.Add(position) :Next
             Return indices
         End If
 
@@ -679,8 +679,8 @@ Partial Public Class ArrayCOM
             Dim rowIndexList As New List(Of Integer)
             If isEmptyRowIdx Then
                 ' 未指定行筛选条件：选择所有行
-                Dim ky_i As Integer
-                For ky_i = 1 To sourceRowCount : rowIndexList.Add(ky_i) : Next
+                Dim rowNo As Integer
+                For rowNo = 1 To sourceRowCount : rowIndexList.Add(rowNo) : Next
             Else
                 rowIndexList = ParseIndexString(rowIndices, sourceRowCount)
             End If
@@ -689,8 +689,8 @@ Partial Public Class ArrayCOM
             Dim colIndexList As New List(Of Integer)
             If isEmptyColIdx Then
                 ' 未指定列筛选条件：选择所有列
-                Dim uki_i As Integer
-                For uki_i = 1 To sourceColCount : colIndexList.Add(uki_i) : Next
+                Dim colNo As Integer
+                For colNo = 1 To sourceColCount : colIndexList.Add(colNo) : Next
             Else
                 ' The copy loop below treats these column positions as 1-based, like the row
                 ' positions.

@@ -168,9 +168,9 @@ Partial Public Class ArrayCOM
                         End If
                     End If
                 ElseIf TypeOf headers Is ListCOM.ListCOM Then
-                    Dim lolp As ListCOM.ListCOM = CType(headers, ListCOM.ListCOM)
-                    For i As Integer = 0 To lolp.Count - 1
-                        hs.Add(lolp(i))
+                    Dim headerList As ListCOM.ListCOM = CType(headers, ListCOM.ListCOM)
+                    For i As Integer = 0 To headerList.Count - 1
+                        hs.Add(headerList(i))
                     Next
                 Else
                     hs.Add(headers)
@@ -409,10 +409,10 @@ Partial Public Class ArrayCOM
             If TypeOf resultColNames Is Array Then
                 colNames = CType(resultColNames, Array)
             ElseIf TypeOf resultColNames Is ListCOM.ListCOM Then
-                Dim llp As ListCOM.ListCOM = CType(resultColNames, ListCOM.ListCOM)
-                Dim tempArr(llp.Count - 1) As Object
+                Dim nameList As ListCOM.ListCOM = CType(resultColNames, ListCOM.ListCOM)
+                Dim tempArr(nameList.Count - 1) As Object
                 For i As Integer = 0 To tempArr.Length - 1
-                    tempArr(i) = llp(i)
+                    tempArr(i) = nameList(i)
                 Next
                 colNames = tempArr
             Else
@@ -428,10 +428,10 @@ Partial Public Class ArrayCOM
                 If TypeOf cnValues Is Array Then
                     cnValuesArr = CType(cnValues, Array)
                 ElseIf TypeOf cnValues Is ListCOM.ListCOM Then
-                    Dim llp As ListCOM.ListCOM = CType(cnValues, ListCOM.ListCOM)
-                    Dim tempArr(llp.Count - 1) As Object
+                    Dim nameList As ListCOM.ListCOM = CType(cnValues, ListCOM.ListCOM)
+                    Dim tempArr(nameList.Count - 1) As Object
                     For i As Integer = 0 To tempArr.Length - 1
-                        tempArr(i) = llp(i)
+                        tempArr(i) = nameList(i)
                     Next
                     cnValuesArr = tempArr
                 End If
@@ -470,12 +470,12 @@ Partial Public Class ArrayCOM
             End If
 
             '  核心流程 
-            Dim edh1 As New ExcelHelper.ExcelHelper()
+            Dim excelHelper As New ExcelHelper.ExcelHelper()
             WriteLog(String.Format("[LBF] 取数 wb='{0}' sh='{1}' op='{2}' startRow={3} 字段=[{4}]", wb, sh, filterMode, If(startRow Is Nothing, "Nothing", startRow.ToString()), JoinArray(colNames, ",")))
 
             ' colNames is joined with commas, so a field entry that itself contains commas
             ' requests several columns.
-            Dim dataS As Object = edh1.RngDataArray(wb, sh, JoinArray(colNames, ","), startRow, True, "excel")
+            Dim dataS As Object = excelHelper.RngDataArray(wb, sh, JoinArray(colNames, ","), startRow, True, "excel")
 
             If dataS Is Nothing Then
                 WriteLog("[LBF] dataS=Nothing（解析/边界/列名失败）→ 清空列表框返回 False")

@@ -459,7 +459,7 @@ Namespace ArrayCOM
             Dim dataLb1 As Integer = dataArr.GetLowerBound(1)
             ' This is the column count, not a column index. Every result row has this many
             ' columns.
-            Dim dataCols1st0 As Integer = dataArr.GetLength(1)
+            Dim dataColCount As Integer = dataArr.GetLength(1)
 
             Dim dataKeys As New List(Of String)()       ' 每行的 key 字符串列表（与数据行同序）
             Dim dataIdxAll As New List(Of Integer)()    ' 每行的 1-based 索引
@@ -483,8 +483,8 @@ Namespace ArrayCOM
                 dataIdxAll.Add(r - dataLb0 + 1) ' 1-based 索引
 
                 ' 构建整行值
-                Dim rowVals(dataCols1st0 - 1) As Object
-                For c As Integer = 0 To dataCols1st0 - 1
+                Dim rowVals(dataColCount - 1) As Object
+                For c As Integer = 0 To dataColCount - 1
                     rowVals(c) = GetArrayValueSafely(dataArr, r, dataLb1 + c)
                 Next
                 dataRowsVals.Add(rowVals)
@@ -526,8 +526,8 @@ Namespace ArrayCOM
                     ' with_ rows are cut or padded to data's column count. With data of 3 columns,
                     ' a 5-column with_ keeps columns 1–3, and a 2-column with_ gets Nothing in
                     ' column 3.
-                    Dim rowVals(dataCols1st0 - 1) As Object
-                    For c As Integer = 0 To dataCols1st0 - 1
+                    Dim rowVals(dataColCount - 1) As Object
+                    For c As Integer = 0 To dataColCount - 1
                         If c < withNumCols Then
                             rowVals(c) = GetArrayValueSafely(withArr, r, wLb1 + c)
                         Else
@@ -626,11 +626,11 @@ Namespace ArrayCOM
                     End If
 
                     ' 构建 1-based 2D 输出
-                    If selectedRows.Count = 0 Then Return Create1Based2DArray(0, dataCols1st0, False)
-                    Dim result As Array = Create1Based2DArray(selectedRows.Count, dataCols1st0, False)
+                    If selectedRows.Count = 0 Then Return Create1Based2DArray(0, dataColCount, False)
+                    Dim result As Array = Create1Based2DArray(selectedRows.Count, dataColCount, False)
                     For rr As Integer = 1 To selectedRows.Count
                         Dim rowVals = selectedRows(rr - 1)
-                        For c As Integer = 1 To dataCols1st0
+                        For c As Integer = 1 To dataColCount
                             result.SetValue(rowVals(c - 1), rr, c)
                         Next
                     Next

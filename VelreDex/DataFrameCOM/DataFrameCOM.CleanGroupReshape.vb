@@ -75,13 +75,13 @@ Partial Public Class DataFrameCOM
             End If
         Next
 
-        Dim keep2 = New List(Of Integer)
+        Dim keptRows = New List(Of Integer)
         For r As Integer = 0 To RowCount - 1
-            If Not removeSet.Contains(r) Then keep2.Add(r)
+            If Not removeSet.Contains(r) Then keptRows.Add(r)
         Next
 
-        ' keep2 is built in ascending order, so surviving rows keep their original order.
-        Return SubSetByRows(keep2)
+        ' keptRows is built in ascending order, so surviving rows keep their original order.
+        Return SubSetByRows(keptRows)
 
     End Function
 
@@ -219,9 +219,9 @@ Partial Public Class DataFrameCOM
             Next
         Next
 
-        Dim hcl = New ListCOM.ListCOM() : For Each cn In resultCols : hcl.Add(cn) : Next
-        hcl.Add(aggColName)
-        Return New DataFrameCOM(newData, hcl, New ListCOM.ListCOM(), Nothing)
+        Dim columnList = New ListCOM.ListCOM() : For Each cn In resultCols : columnList.Add(cn) : Next
+        columnList.Add(aggColName)
+        Return New DataFrameCOM(newData, columnList, New ListCOM.ListCOM(), Nothing)
 
     End Function
 
@@ -268,13 +268,13 @@ Partial Public Class DataFrameCOM
             End If
         Next
 
-        Dim hcl As New ListCOM.ListCOM()
-        For Each s As String In statNames : hcl.Add(s) : Next
-        Dim icl As New ListCOM.ListCOM()
-        For Each i As Integer In colIdxs : icl.Add(_columns(i).ToString()) : Next
+        Dim indexList As New ListCOM.ListCOM()
+        For Each s As String In statNames : indexList.Add(s) : Next
+        Dim columnList As New ListCOM.ListCOM()
+        For Each i As Integer In colIdxs : columnList.Add(_columns(i).ToString()) : Next
 
         ' Rows are the statistic names and columns are the source columns.
-        Return New DataFrameCOM(newData, icl, hcl, Nothing)
+        Return New DataFrameCOM(newData, columnList, indexList, Nothing)
 
     End Function
 
@@ -319,12 +319,12 @@ Partial Public Class DataFrameCOM
             Next
         Next
 
-        Dim hcl As New ListCOM.ListCOM()
-        For Each cn In uniqueCols : hcl.Add(cn) : Next
-        Dim icl As New ListCOM.ListCOM()
-        For Each rn In uniqueRows : icl.Add(rn) : Next
+        Dim columnList As New ListCOM.ListCOM()
+        For Each cn In uniqueCols : columnList.Add(cn) : Next
+        Dim indexList As New ListCOM.ListCOM()
+        For Each rn In uniqueRows : indexList.Add(rn) : Next
 
-        Return New DataFrameCOM(newData, hcl, icl, Nothing)
+        Return New DataFrameCOM(newData, columnList, indexList, Nothing)
 
     End Function
 
@@ -524,10 +524,10 @@ Partial Public Class DataFrameCOM
             Next
         Next
 
-        Dim hcl As New ListCOM.ListCOM()
-        For Each i In idIdxs : hcl.Add(_columns(i).ToString()) : Next
-        hcl.Add(varName) : hcl.Add(valName)
-        Return New DataFrameCOM(newData, hcl, New ListCOM.ListCOM(), Nothing)
+        Dim columnList As New ListCOM.ListCOM()
+        For Each i In idIdxs : columnList.Add(_columns(i).ToString()) : Next
+        columnList.Add(varName) : columnList.Add(valName)
+        Return New DataFrameCOM(newData, columnList, New ListCOM.ListCOM(), Nothing)
 
     End Function
 

@@ -2087,7 +2087,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
         ''' </summary>
         Private Function EvParseCondition(expr As String) As String
             ' 先匹配函数结果和右侧（最常见的形式）
-            Dim m0 = _evReg0.Match(expr)
+            Dim m0 = _evFuncCompareRegex.Match(expr)
             If m0.Success Then
                 Dim cacheKey = m0.Value
                 Dim cached As String = Nothing
@@ -2106,7 +2106,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
                 Return expr.Replace(cacheKey, condResult)
             End If
 
-            Dim m1 = _evReg1.Match(expr)
+            Dim m1 = _evSimpleCompareRegex.Match(expr)
             If m1.Success Then
                 Dim cacheKey = m1.Value
                 Dim cached As String = Nothing
@@ -2130,7 +2130,7 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
         ''' 解析函数调用
         ''' </summary>
         Private Function EvParseFunction(expr As String) As String
-            Dim m = _evReg2.Match(expr)
+            Dim m = _evFuncCallRegex.Match(expr)
             If m.Success Then
                 Dim cacheKey = m.Value
                 Dim cached As String = Nothing
@@ -2246,20 +2246,20 @@ System.Runtime.InteropServices.ProgId("VelreDex.MethodCOM")>
         ''' followed by one comparison, as in "len(abc)&gt;=3". Two-character operators are listed
         ''' first so "&gt;=" is not split into "&gt;" and a right side starting with "=".
         ''' </summary>
-        Private Shared _evReg0 As New Regex("^(\w+)\(([^()]*)\)\s*(>=|<=|<>|>|<|=)(.+)$",
+        Private Shared _evFuncCompareRegex As New Regex("^(\w+)\(([^()]*)\)\s*(>=|<=|<>|>|<|=)(.+)$",
             RegexOptions.Compiled)
         ''' <summary>
         ''' Operands may not contain spaces or comparison characters, so only a single flat
         ''' comparison such as "3&gt;2" or "abc&lt;&gt;abd" qualifies.
         ''' </summary>
-        Private Shared _evReg1 As New Regex("^([^\s=<>]+)\s*(>=|<=|<>|>|<|=)\s*([^\s=<>]+)$",
+        Private Shared _evSimpleCompareRegex As New Regex("^([^\s=<>]+)\s*(>=|<=|<>|>|<|=)\s*([^\s=<>]+)$",
             RegexOptions.Compiled)
         ''' <summary>
         ''' The pattern is unanchored, and the argument may not contain parentheses. The first match
         ''' is therefore always the leftmost call with no call nested inside it, which lets nested
         ''' calls resolve from the inside out.
         ''' </summary>
-        Private Shared _evReg2 As New Regex("(\w+)\(([^()]*)\)",
+        Private Shared _evFuncCallRegex As New Regex("(\w+)\(([^()]*)\)",
             RegexOptions.Compiled)
         Private Shared _evCacheExpr As New Dictionary(Of String, String)(1024, StringComparer.OrdinalIgnoreCase)
         Private Shared _evCacheCond As New Dictionary(Of String, String)(1024, StringComparer.OrdinalIgnoreCase)
