@@ -323,7 +323,7 @@ Partial Public Class ArrayCOM
         If pLow.StartsWith("行") OrElse pLow.StartsWith("row") Then
             ' The prefix "行" is one character and "row" is three. Because pLow is lower-cased,
             ' "Row2:4" is also accepted.
-            Dim rowSpec As String = CStr(If(pLow.StartsWith("行"), pLow.Substring(1), pLow.Substring(3))).Trim()
+            Dim rowSpec As String = If(pLow.StartsWith("行"), pLow.Substring(1), pLow.Substring(3)).Trim()
             ' With a bare keyword, arg supplies the index string, so Pick("行", "2:4") takes rows 2
             ' to 4.
             If String.IsNullOrEmpty(rowSpec) AndAlso arg IsNot Nothing Then rowSpec = CStr(arg).Trim()
@@ -350,7 +350,7 @@ Partial Public Class ArrayCOM
 
         ' ── 列类关键字 ──
         If pLow.StartsWith("列") OrElse pLow.StartsWith("col") Then
-            Dim colSpec As String = CStr(If(pLow.StartsWith("列"), pLow.Substring(1), pLow.Substring(3))).Trim()
+            Dim colSpec As String = If(pLow.StartsWith("列"), pLow.Substring(1), pLow.Substring(3)).Trim()
             If String.IsNullOrEmpty(colSpec) AndAlso arg IsNot Nothing Then colSpec = CStr(arg).Trim()
             If String.IsNullOrEmpty(colSpec) Then Return Nothing
             Dim kc = Slice2DByIndices(data, "", colSpec)

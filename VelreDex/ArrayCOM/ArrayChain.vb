@@ -1057,10 +1057,10 @@ Namespace ArrayCOM
                 ' Join2D to choose the row separator.
                 If _hasError Then Return ""
                 If _rank = 1 Then
-                    Return CStr(_arrayCom.Join1DArray(_data, separator))
+                    Return _arrayCom.Join1DArray(_data, separator)
                 End If
                 If _rank = 2 Then
-                    Return CStr(_arrayCom.Join2DArray(_data, separator, vbCrLf))
+                    Return _arrayCom.Join2DArray(_data, separator, vbCrLf)
                 End If
             Catch ex As Exception
                 Return ""
@@ -1073,7 +1073,7 @@ Namespace ArrayCOM
             Try
                 If _hasError Then Return ""
                 If _rank = 2 Then
-                    Return CStr(_arrayCom.Join2DArray(_data, colSep, rowSep))
+                    Return _arrayCom.Join2DArray(_data, colSep, rowSep)
                 End If
             Catch ex As Exception
                 Return ""
@@ -1989,7 +1989,7 @@ Namespace ArrayCOM
                     sec = DirectCast(section, FieldMapping.DataSection)
                 End If
 
-                Return CStr(_arrayCom.Convert2DToJson(_data, sec, titles, keyMapping, isImport, extend))
+                Return _arrayCom.Convert2DToJson(_data, sec, titles, keyMapping, isImport, extend)
             Catch ex As Exception
                 Return "[]"
             End Try
