@@ -89,8 +89,7 @@ Namespace DataFrameCOM
                 Return -1
             End If
 
-            Dim colIdx = GetColumnIndex(token)
-            Return colIdx
+            Return GetColumnIndex(token)
         End Function
 
         Private Function LetterToColIndex(letter As String) As Integer
@@ -396,14 +395,13 @@ Namespace DataFrameCOM
         Public Function Append(other As DataFrameCOM) As DataFrameCOM Implements IDataFrameCOM.Append
             If other Is Nothing Then Return Me.Clone()
 
-            Dim odf As DataFrameCOM = other
-            If odf Is Nothing Then
+            If other Is Nothing Then
                 Throw New ArgumentException("Append仅支持DataFrameCOM实例间的合并")
             End If
 
-            If odf.RowCount = 0 Then Return Me.Clone()
+            If other.RowCount = 0 Then Return Me.Clone()
 
-            Dim newRowCount As Integer = Me.RowCount + odf.RowCount
+            Dim newRowCount As Integer = Me.RowCount + other.RowCount
             Dim newData(newRowCount - 1, Me.ColumnCount - 1) As Object
 
             For r As Integer = 0 To Me.RowCount - 1
@@ -413,17 +411,17 @@ Namespace DataFrameCOM
             Next
 
             Dim otherColMap As New Dictionary(Of String, Integer)()
-            For c As Integer = 0 To odf.ColumnCount - 1
+            For c As Integer = 0 To other.ColumnCount - 1
                 ' If the other table repeats a column name, the last such column wins. Its columns
                 ' that are not in this table are dropped, and columns it lacks become Nothing.
-                otherColMap(odf._columns(c).ToString()) = c
+                otherColMap(other._columns(c).ToString()) = c
             Next
 
-            For r As Integer = 0 To odf.RowCount - 1
+            For r As Integer = 0 To other.RowCount - 1
                 For c As Integer = 0 To Me.ColumnCount - 1
                     Dim colName As String = Me._columns(c).ToString()
                     If otherColMap.ContainsKey(colName) Then
-                        newData(Me.RowCount + r, c) = odf._data(r, otherColMap(colName))
+                        newData(Me.RowCount + r, c) = other._data(r, otherColMap(colName))
                     Else
                         newData(Me.RowCount + r, c) = Nothing
                     End If
@@ -431,14 +429,14 @@ Namespace DataFrameCOM
             Next
 
             Dim newIndex As ListCOM.ListCOM = Me._index.Clone()
-            For i As Integer = 0 To odf._index.Count - 1
+            For i As Integer = 0 To other._index.Count - 1
                 ' Index labels are copied from the other table as they are, so the result can hold
                 ' duplicate labels.
-                newIndex.Add(odf._index(i))
+                newIndex.Add(other._index(i))
             Next
 
             Dim newOrigin As List(Of Integer) = New List(Of Integer)(Me._originIndex)
-            For r As Integer = 0 To odf.RowCount - 1
+            For r As Integer = 0 To other.RowCount - 1
                 ' Appended rows record their position in the combined table (this.RowCount + r),
                 ' not their origin in the other table.
                 newOrigin.Add(Me.RowCount + r)
@@ -454,12 +452,11 @@ Namespace DataFrameCOM
         Public Function Join(other As DataFrameCOM, Optional how As String = "left", Optional suffix As String = "_2") As DataFrameCOM Implements IDataFrameCOM.Join
             If other Is Nothing Then Return Me.Clone()
 
-            Dim odf As DataFrameCOM = other
-            If odf Is Nothing Then
+            If other Is Nothing Then
                 Throw New ArgumentException("Join仅支持DataFrameCOM实例间的合并")
             End If
 
-            If odf.RowCount = 0 Then Return Me.Clone()
+            If other.RowCount = 0 Then Return Me.Clone()
 
             Dim joinType As String = how.Trim().ToLower()
             If joinType <> "left" AndAlso joinType <> "inner" Then
@@ -467,8 +464,8 @@ Namespace DataFrameCOM
             End If
 
             Dim otherIndexMap As New Dictionary(Of String, Integer)()
-            For r As Integer = 0 To odf.RowCount - 1
-                Dim idxKey As String = odf._index(r).ToString()
+            For r As Integer = 0 To other.RowCount - 1
+                Dim idxKey As String = other._index(r).ToString()
                 ' When several right rows share an index label, only the first one is joined.
                 ' Labels are compared by their ToString text, so 1 and "1" match.
                 If Not otherIndexMap.ContainsKey(idxKey) Then
@@ -513,8 +510,8 @@ Namespace DataFrameCOM
                 usedColNames.Add(colName, c)
             Next
 
-            For c As Integer = 0 To odf.ColumnCount - 1
-                Dim colName = odf._columns(c).ToString()
+            For c As Integer = 0 To other.ColumnCount - 1
+                Dim colName = other._columns(c).ToString()
                 Dim finalName = colName
                 ' The suffix is appended again until the name is free. If the left side has "A"
                 ' and "A_2", a right-side "A" becomes "A_2_2".
@@ -534,9 +531,9 @@ Namespace DataFrameCOM
                     newData(r, c) = Me._data(leftRowMap(r), c)
                 Next
                 Dim rightRow As Integer = rightRowMap(r)
-                For c As Integer = 0 To odf.ColumnCount - 1
+                For c As Integer = 0 To other.ColumnCount - 1
                     If rightRow >= 0 Then
-                        newData(r, Me.ColumnCount + c) = odf._data(rightRow, c)
+                        newData(r, Me.ColumnCount + c) = other._data(rightRow, c)
                     Else
                         newData(r, Me.ColumnCount + c) = Nothing
                     End If
