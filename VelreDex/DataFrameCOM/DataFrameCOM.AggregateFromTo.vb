@@ -216,7 +216,7 @@ Partial Public Class DataFrameCOM
 #Region "DFFrom 重载：统一创建方法"
 
     ''' <summary>
-    ''' v1.1: 统一从各种数据源创建 DataFrame
+    ''' 统一从各种数据源创建 DataFrame
     ''' type_ 可为: "2d" / "array", "json", "list" / "lc", "listbox" / "lb", "selection" / "sel"
     ''' 若未指定 type_, 将根据 data 类型自动推断
     ''' </summary>
@@ -269,7 +269,7 @@ Partial Public Class DataFrameCOM
 #Region "DFTo 重载：统一导出方法"
 
     ''' <summary>
-    ''' v1.1: 统一导出为各种格式
+    ''' 统一导出为各种格式
     ''' to_ 可为: "2d" / "array", "col" / "column", "list" / "lc",
     '''          "coll" / "collection", "str" / "string", "json"
     ''' </summary>
