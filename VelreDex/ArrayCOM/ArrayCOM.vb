@@ -88,13 +88,13 @@ Partial Public Class ArrayCOM
 
         s = s.ToLowerInvariant()
         Select Case s
-            Case "sum", "求和", "加和", "合计" : Return 0
-            Case "count", "计数", "个数", "数量" : Return 1
-            Case "avg", "average", "平均值", "均值", "平均" : Return 2
-            Case "max", "maximum", "最大值", "最大", "最高" : Return 3
-            Case "min", "minimum", "最小值", "最小", "最低" : Return 4
-            Case "first", "首个", "第一个", "首条", "第一条" : Return 5
-            Case "last", "末个", "最后一个", "末条", "最后一条" : Return 6
+            Case "sum", "求和", "加和", "合计" : Return ArrayAggregator.ArrayAggregator.AggregateType.Sum
+            Case "count", "计数", "个数", "数量" : Return ArrayAggregator.ArrayAggregator.AggregateType.Count
+            Case "avg", "average", "平均值", "均值", "平均" : Return ArrayAggregator.ArrayAggregator.AggregateType.Average
+            Case "max", "maximum", "最大值", "最大", "最高" : Return ArrayAggregator.ArrayAggregator.AggregateType.Max
+            Case "min", "minimum", "最小值", "最小", "最低" : Return ArrayAggregator.ArrayAggregator.AggregateType.Min
+            Case "first", "首个", "第一个", "首条", "第一条" : Return ArrayAggregator.ArrayAggregator.AggregateType.First
+            Case "last", "末个", "最后一个", "末条", "最后一条" : Return ArrayAggregator.ArrayAggregator.AggregateType.Last
             Case Else : Return 0
         End Select
     End Function
