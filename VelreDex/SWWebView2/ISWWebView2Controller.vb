@@ -418,7 +418,7 @@ Namespace SWWebView2
         ReadOnly Property LastListFingerprint As String
         Sub ShowWindowNoActivate()
         Function IsForegroundWindow() As Boolean
-        ' Members of the controller pieces SWWebView2Controller.6/.7/.8.vb, added at the end.
+        ' Members of the controller pieces SWWebView2Controller.PageScripts/.FormAndProperties/.WebElementActions.vb, added at the end.
         Function ReadTableRowCount(xpath As String) As Integer
         Function ReadCellText(tableXpath As String, rowIndex As Integer, colIndex As Integer) As String
         Function GetColumnName(tableXpath As String, colIndex As Integer) As String
