@@ -11,7 +11,7 @@ Namespace SWWebView2
 Partial Public Class SWWebView2Controller
     Implements ISWWebView2Controller
 
-#Region "Part 3 — 列表表格"
+#Region "列表表格"
 
     ''' <summary>
     ''' Every public member forwards to the core through SafeInvoke with a default of the declared
@@ -146,7 +146,7 @@ Partial Public Class SWWebView2Controller
 
 #End Region
 
-#Region "Part 4 — 工具属性"
+#Region "工具属性"
 
     Public Function CurrentFormId(Optional selector As String = "form[id]", Optional 前缀 As String = "#", Optional index As Integer = 0) As String Implements ISWWebView2Controller.CurrentFormId
         Return SafeInvoke(Of String)(Function(core) core.CurrentFormId(selector, 前缀, index), "", 180000)
@@ -359,7 +359,7 @@ Partial Public Class SWWebView2Controller
 
 #End Region
 
-#Region "Part 5 — 查询"
+#Region "查询"
 
     Private Sub EmbedSinkLog(msg As String)
         Try
@@ -409,7 +409,7 @@ Partial Public Class SWWebView2Controller
 
 #End Region
 
-#Region "Part 7a — HTTP下载"
+#Region "HTTP下载"
 
     Public Function FastDownloadBatch(urls As Object, localPaths As Object,
                                       Optional maxConcurrency As Integer = 3,

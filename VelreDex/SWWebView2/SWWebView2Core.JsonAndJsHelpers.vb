@@ -5,7 +5,7 @@ Namespace SWWebView2
 Partial Public Class SWWebView2Core
 
     ' ============================================================
-#Region "Phase 2a: JSON ↔ VBA型変換"
+#Region "JSON ↔ VBA型変換"
     ' ============================================================
 
     ''' <summary>
@@ -187,7 +187,7 @@ Partial Public Class SWWebView2Core
 #End Region
 
     ' ============================================================
-#Region "Phase 2b: JavaScriptヘルパー"
+#Region "JavaScriptヘルパー"
     ' ============================================================
 
     ''' <summary>JS実行用文字列のエスケープ</summary>

@@ -23,7 +23,7 @@ Partial Public Class SWWebView2Core
     Private _timers As Dictionary(Of String, System.Diagnostics.Stopwatch) ' 计时
 
     ' ═══════════════════════════════════════════════════════════════
-    ' 批 2a 新增：WebView2 等价实现
+    ' WebView2 等价实现
     ' ═══════════════════════════════════════════════════════════════
 
     ''' <summary>

@@ -17,7 +17,7 @@ Namespace SWWebView2
 Partial Public Class SWWebView2Core
 
     ''' <summary>
-    ''' 【Phase 2a 新增】查找表格中包含指定文本的 td 单元格
+    ''' 查找表格中包含指定文本的 td 单元格
     ''' 简化版：单一 CSS 选择器，特定于 td、id、table、style 的情况
     ''' </summary>
     Public Function FindTextForCells(Optional searchText As String = "", Optional R As Integer = -1, Optional C As Integer = -1, Optional index As Integer = -1, Optional baseSelector As String = "table[id][style]", Optional multi As String = "and或or") As ISWWebElementCollection

@@ -8,7 +8,7 @@ Namespace SWWebView2
 #Region "DOM性能优化 - 反锁死系统 - 2026-02-28"
 
         ''' <summary>
-        ''' Phase 3: 按文本查找选择器（支持如 box:text("1")）
+        ''' 按文本查找选择器（支持如 box:text("1")）
         ''' 根据 baseSelector 匹配元素后，按 searchText 过滤元素（匹配文本或 value），再生成稳定的选择器
         ''' </summary>
         ''' <param name="baseSelector">基础选择器（如 box 或 #idA）</param>

@@ -259,7 +259,7 @@ Namespace SWWebView2
         ''' <param name="layerIndex">指定弹窗索引, -1表示任意</param>
         ''' <param name="wait">True=若操作后页面发生跳转，执行等待页面加载完成，False=不等待</param>
         ''' <returns>成功返回True, 失败返回False</returns>
-        ''' <remarks>[Phase2a] 异常时记录日志并返回False</remarks>
+        ''' <remarks>异常时记录日志并返回False</remarks>
         Public Function CloseLayer(Optional buttonText As String = "关闭", Optional closeMode As String = "button", Optional context As String = "", Optional layerIndex As Integer = -1, Optional wait As Boolean = False) As Boolean
             Try
                 ' buttonText is escaped because it sits inside a single-quoted JS string. The
@@ -279,7 +279,7 @@ Namespace SWWebView2
         ''' </summary>
         ''' <param name="wait">True=若操作后页面发生跳转，执行等待页面加载完成，False=不等待</param>
         ''' <returns>成功返回True, 失败返回False</returns>
-        ''' <remarks>[Phase2a] 异常时记录日志并返回False</remarks>
+        ''' <remarks>异常时记录日志并返回False</remarks>
         Public Function CloseAllLayers(Optional wait As Boolean = False) As Boolean
             Try
                 ' Prefers layer.closeAll. Without it the dialog divs are removed from the DOM
@@ -384,7 +384,7 @@ Namespace SWWebView2
         ''' <param name="context">指定发生错误时的提示上下文，默认使用“获取Layer弹窗内的表格行数”</param>
         ''' <param name="layerIndex">指定弹窗索引, -1表示任意</param>
         ''' <returns>行数</returns>
-        ''' <remarks>[Phase2a] 异常时记录日志并返回0</remarks>
+        ''' <remarks>异常时记录日志并返回0</remarks>
         Public Function GetLayerTableRows(Optional tableSelector As String = "table", Optional context As String = "", Optional layerIndex As Integer = -1) As Integer
             Try
                 ' Only the first dialog on the page is searched, and only rows under tbody are
@@ -418,11 +418,11 @@ Namespace SWWebView2
 #Region "分页操作(初级 - 当前页面)"
 
         ''' <summary>
-        ''' [Phase2a] 获取分页信息
+        ''' 获取分页信息
         ''' </summary>
         ''' <param name="containerSelector">分页容器选择器, 默认".fixed-table-pagination"</param>
         ''' <param name="返数组_0总记录数1当前页码2每页条数3总页数">返回数组: [0]总记录数, [1]当前页码, [2]每页条数, [3]总页数</param>
-        ''' <remarks>[Phase2a] 通过单条JS读取分页信息；读取失败或异常时返回默认值 {0,1,10,1}</remarks>
+        ''' <remarks>通过单条JS读取分页信息；读取失败或异常时返回默认值 {0,1,10,1}</remarks>
         Public Function SubPageInfo(Optional containerSelector As String = ".fixed-table-pagination", Optional 返数组_0总记录数1当前页码2每页条数3总页数 As String = "") As Integer()
             ' Default result {0,1,10,1}: no records, page 1, 10 per page, one page.
             Dim result(3) As Integer : result(0) = 0 : result(1) = 1 : result(2) = 10 : result(3) = 1
@@ -472,7 +472,7 @@ Namespace SWWebView2
         End Function
 
         ''' <summary>
-        ''' [Phase2a] 设置每页条数
+        ''' 设置每页条数
         ''' </summary>
         ''' <param name="targetSize">目标每页条数</param>
         ''' <param name="selectionMode">选择模式</param>
@@ -496,7 +496,7 @@ Namespace SWWebView2
         End Function
 
         ''' <summary>
-        ''' [Phase2a] 通过选项索引设置每页条数
+        ''' 通过选项索引设置每页条数
         ''' </summary>
         ''' <param name="optionIndex">选项索引(0=第一个选项)</param>
         ''' <param name="containerSelector">分页容器选择器, 默认".fixed-table-pagination"</param>
@@ -517,7 +517,7 @@ Namespace SWWebView2
         End Function
 
         ''' <summary>
-        ''' [Phase2a] 跳转到指定页码
+        ''' 跳转到指定页码
         ''' </summary>
         ''' <param name="pageNum">目标页码(从1开始)</param>
         ''' <param name="containerSelector">分页容器选择器, 默认".fixed-table-pagination"</param>
@@ -568,12 +568,12 @@ Namespace SWWebView2
         End Function
 
         ''' <summary>
-        ''' [Phase2a] 下一页
+        ''' 下一页
         ''' </summary>
         ''' <param name="containerSelector">分页容器选择器, 默认".fixed-table-pagination"</param>
         ''' <param name="wait">True=若操作后页面发生跳转，执行等待页面加载完成，False=不等待</param>
         ''' <returns>成功返回True, 失败返回False</returns>
-        ''' <remarks>[Phase2a] 下一页按钮不存在或已禁用(已是最后一页)时返回False</remarks>
+        ''' <remarks>下一页按钮不存在或已禁用(已是最后一页)时返回False</remarks>
         Public Function SubPageNext(Optional containerSelector As String = ".fixed-table-pagination", Optional wait As Boolean = True) As Boolean
             Try
                 ' Returns '1' only after a click. '0' means no container or button, and '-2' means
@@ -599,7 +599,7 @@ Namespace SWWebView2
         End Function
 
         ''' <summary>
-        ''' [Phase2a] 上一页
+        ''' 上一页
         ''' </summary>
         ''' <param name="containerSelector">分页容器选择器, 默认".fixed-table-pagination"</param>
         ''' <param name="wait">True=若操作后页面发生跳转，执行等待页面加载完成，False=不等待</param>
@@ -617,7 +617,7 @@ Namespace SWWebView2
         End Function
 
         ''' <summary>
-        ''' [Phase2a] 第一页
+        ''' 第一页
         ''' </summary>
         ''' <param name="containerSelector">分页容器选择器, 默认".fixed-table-pagination"</param>
         ''' <param name="wait">True=若操作后页面发生跳转，执行等待页面加载完成，False=不等待</param>
@@ -633,7 +633,7 @@ Namespace SWWebView2
         End Function
 
         ''' <summary>
-        ''' [Phase2a] 最后一页
+        ''' 最后一页
         ''' </summary>
         ''' <param name="containerSelector">分页容器选择器, 默认".fixed-table-pagination"</param>
         ''' <param name="wait">True=若操作后页面发生跳转，执行等待页面加载完成，False=不等待</param>
@@ -653,7 +653,7 @@ Namespace SWWebView2
 #Region "分页遍历操作（中级-遍历分页）"
 
         ''' <summary>
-        ''' [Phase2a] 底层遍历：遍历所有分页,提取每一页的数据列表,返回一个json字符串
+        ''' 底层遍历：遍历所有分页,提取每一页的数据列表,返回一个json字符串
         ''' </summary>
         ''' <param name="No">序号，默认值1</param>
         ''' <param name="staySeconds">提取停留时间（秒），默认1秒</param>
@@ -661,7 +661,7 @@ Namespace SWWebView2
         ''' <param name="containerSelector">分页容器选择器</param>
         ''' <param name="No_遍历分页_提取列表json1">提取列表数据json，默认空字符串</param>
         ''' <returns>所有页的合并数据 JSON</returns>
-        ''' <remarks>[Phase2a] 单页数据解析失败时记录日志并继续；无下一页时结束</remarks>
+        ''' <remarks>单页数据解析失败时记录日志并继续；无下一页时结束</remarks>
         Public Function SubPageIterateAllPages(Optional No As Integer = 1, Optional staySeconds As Single = 1, Optional maxPages As Integer = 100, Optional containerSelector As String = ".fixed-table-pagination", Optional No_遍历分页_提取列表json1 As String = "") As String
             ' Each pass reads the current page and then tries to advance. The loop ends when there
             ' is no enabled next button or when pageCount reaches maxPages, so at most maxPages
@@ -697,17 +697,17 @@ Namespace SWWebView2
 
 #End Region
 
-#Region "基础功能（Phase 1-2a 收尾新增）"
+#Region "基础功能"
 
         ''' <summary>
-        ''' [Phase2a] 导航到指定URL, 检测导航是否成功
+        ''' 导航到指定URL, 检测导航是否成功
         ''' </summary>
         ''' <param name="url">目标URL</param>
         ''' <param name="timeoutSeconds">等待URL匹配的超时时间（秒），默认30秒</param>
         ''' <param name="No">序号，默认值1</param>
         ''' <param name="No仅完整网址_当前页面1新开页面2">配合No使用：1=当前页面，2=新开页面</param>
         ''' <returns>导航成功返回True（检测到CurrentUrl匹配）, 失败/超时返回False</returns>
-        ''' <remarks>[Phase2a] 异常时记录日志并返回False</remarks>
+        ''' <remarks>异常时记录日志并返回False</remarks>
         Public Function Navigate(url As String, Optional timeoutSeconds As Single = 30, Optional No As Integer = 1, Optional No仅完整网址_当前页面1新开页面2 As String = "") As Boolean
             Try
                 If _core Is Nothing Then Return False
@@ -734,20 +734,20 @@ Namespace SWWebView2
         End Function
 
         ''' <summary>
-        ''' [Phase2a] 底层：获取页面 Url - 当前页面完整网址，只返回一个字符串
+        ''' 底层：获取页面 Url - 当前页面完整网址，只返回一个字符串
         ''' </summary>
         ''' <returns>页面完整网址URL字符串</returns>
-        ''' <remarks>[Phase2a] 直接读取 _core.Source 属性，异常不发生</remarks>
+        ''' <remarks>直接读取 _core.Source 属性，异常不发生</remarks>
         Public Function Url() As String
             If _core Is Nothing Then Return ""
             Return _core.Source
         End Function
 
         ''' <summary>
-        ''' [Phase2a] 底层：获取所有页面 Urls - 当前页面完整网址，只返回一个数组
+        ''' 底层：获取所有页面 Urls - 当前页面完整网址，只返回一个数组
         ''' </summary>
         ''' <returns>所有页面完整网址URL数组</returns>
-        ''' <remarks>[Phase2a] 目前只有一个核心返回一个数组， 网址操作 _core.Source 属性，异常不发生</remarks>
+        ''' <remarks>目前只有一个核心返回一个数组， 网址操作 _core.Source 属性，异常不发生</remarks>
         Public Function Urls() As Object
             ' Always a one-element array; {""} when there is no core.
             If _core Is Nothing Then Return New String() {""}
@@ -755,20 +755,20 @@ Namespace SWWebView2
         End Function
 
         ''' <summary>
-        ''' [Phase2a] 底层：获取页面 Title - 当前页面标题，只返回一个字符串
+        ''' 底层：获取页面 Title - 当前页面标题，只返回一个字符串
         ''' </summary>
         ''' <returns>页面标题字符串</returns>
-        ''' <remarks>[Phase2a] 直接读取 _core.DocumentTitle 属性，异常不发生</remarks>
+        ''' <remarks>直接读取 _core.DocumentTitle 属性，异常不发生</remarks>
         Public Function Title() As String
             If _core Is Nothing Then Return ""
             Return _core.DocumentTitle
         End Function
 
         ''' <summary>
-        ''' [Phase2a] 底层：获取所有页面 Titles - 当前页面标题，只返回一个数组
+        ''' 底层：获取所有页面 Titles - 当前页面标题，只返回一个数组
         ''' </summary>
         ''' <returns>所有页面标题字符串数组</returns>
-        ''' <remarks>[Phase2a] 目前只有一个核心返回一个数组, 直接读取 _core.DocumentTitle 属性，异常不发生</remarks>
+        ''' <remarks>目前只有一个核心返回一个数组, 直接读取 _core.DocumentTitle 属性，异常不发生</remarks>
         Public Function Titles() As Object
             ' Always a one-element array; {""} when there is no core.
             If _core Is Nothing Then Return New String() {""}

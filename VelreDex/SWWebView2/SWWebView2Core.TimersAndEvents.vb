@@ -317,7 +317,7 @@ Partial Public Class SWWebView2Core
         End SyncLock
     End Function
 
-    ' Phase 2a 辅助方法
+    ' 辅助方法
     Private Function GetFrameSource(f As CoreWebView2Frame) As String
         If f Is Nothing Then Return ""
         Try
@@ -335,7 +335,7 @@ Partial Public Class SWWebView2Core
         Return ""
     End Function
 
-    ' ==================== Frame 事件处理（来自 Phase2a）====================
+    ' ==================== Frame 事件处理 ====================
 
     ''' <summary>子框架创建时调用，更新框架列表并记录日志</summary>
     Private Sub OnFrameCreated(sender As Object, e As CoreWebView2FrameCreatedEventArgs)
@@ -400,7 +400,7 @@ Partial Public Class SWWebView2Core
         End If
     End Sub
 
-    ' ==================== Phase 1ca: Execution Context Management（来自 Phase2a 补充）====================
+    ' ==================== Execution Context Management ====================
 
     ''' <summary>监听 Runtime.executionContextCreated，缓存 frameId → contextId 映射，并命中当前锁定框架时同步设置 _frameExecutionContextId</summary>
     Private Sub OnExecutionContextCreated(sender As Object, e As CoreWebView2DevToolsProtocolEventReceivedEventArgs)
@@ -636,7 +636,7 @@ Partial Public Class SWWebView2Core
         End Try
     End Sub
 
-    ' ==================== Phase 1d: JToken 安全取值辅助方法（来自 Phase2a 补充）====================
+    ' ==================== JToken 安全取值辅助方法 ====================
 
     ''' <summary>宽松提取 JToken 中的字符串值，自动处理 JValue 包装；非字符串返回空字符串</summary>
     Private Function JTokStr(tok As Newtonsoft.Json.Linq.JToken) As String
@@ -663,7 +663,7 @@ Partial Public Class SWWebView2Core
         End Try
     End Function
 
-    ' ==================== Phase 1d: frameTree 节点查找方法（来自 Phase2a 补充）====================
+    ' ==================== frameTree 节点查找方法 ====================
 
     ''' <summary>从 CDP Page.getFrameTree 返回的 JToken 树中，按 name 或 src 找到目标框架的 frameId；均为空时返回第一个有效 frameId</summary>
     Private Function FindFrameIdInTree(tree As Newtonsoft.Json.Linq.JToken, targetName As String, targetSrc As String) As String
@@ -719,7 +719,7 @@ Partial Public Class SWWebView2Core
     End Function
 
 
-    ' ==================== Phase 1cb: JS 参数传递与脚本执行（来自 Phase2a 补充）====================
+    ' ==================== JS 参数传递与脚本执行 ====================
 
     ''' <summary>将 args 数组序列化为 JS 变量注入前缀字符串，使脚本内可通过 arg0、arguments 访问</summary>
     Private Function BuildArgsPrefix(args As Object) As String
@@ -767,7 +767,7 @@ Partial Public Class SWWebView2Core
     End Function
 
 
-    ' ==================== Phase 1e: 脚本自动解压（元素脚本方法用）（来自 Phase2a 补充）====================
+    ' ==================== 脚本自动解压（元素脚本方法用）====================
 
     ''' <summary>为元素脚本方法准备脚本：保留复杂脚本原样；对简单脚本自动解包 return 关键字并移除末尾分号</summary>
     Private Function PrepareScriptForElementExecution(script As String) As String

@@ -16,15 +16,15 @@ Partial Public Class SWWebView2Core
 #Region "字段"
     Private _syncContext As SynchronizationContext  ' 同步上下文，用于跨线程调用
 
-    ' === XC4+XC7: 当前框架上下文（用于在 iframe/frame 中执行 JS） ===
-    ' XC7: 线程安全访问 —— 对 _currentFrameSelector / _currentFrame 的读写通过 _frameStateLock 保护
+    ' === 当前框架上下文（用于在 iframe/frame 中执行 JS） ===
+    ' 线程安全访问 —— 对 _currentFrameSelector / _currentFrame 的读写通过 _frameStateLock 保护
     Public _currentFrameSelector As String ' 当前目标框架的 CSS 选择器（空 = 主文档）
     Public _currentFrame As CoreWebView2Frame         ' 当前跨域框架引用（通过 SwitchToFrame 获取）
     ''' <summary>
     ''' 0 means not resolved; only values above 0 are used.
     ''' </summary>
     Public _frameExecutionContextId As Long   ' 缓存的 V8 上下文 id（用于 JS 执行上下文切换）
-    Public ReadOnly _frameStateLock As Object  ' Phase 4: _currentFrame/_currentFrameSelector 线程安全锁
+    Public ReadOnly _frameStateLock As Object  ' _currentFrame/_currentFrameSelector 线程安全锁
 
     ' === 元素搜索 ===
     Public LastFoundElement As ISWWebElement                              ' 最后查找的单个元素
@@ -36,9 +36,9 @@ Partial Public Class SWWebView2Core
 
 #End Region
 
-#Region "Phase4: 内部方法（XP2+XP4+XC4+XC7）"
+#Region "内部方法"
     ''' <summary>在指定 DOM 元素上执行 JS，返回该元素作为 objectId（用于元素缓存）。
-    ''' Phase 2a: 返回 String objectId 替代 JObject。</summary>
+    ''' 返回 String objectId 替代 JObject。</summary>
     Friend Function ExecuteScriptOnElementAndGetId(objectId As String, script As String) As String
         Try
             If String.IsNullOrEmpty(objectId) Then Return ""
@@ -63,8 +63,8 @@ Partial Public Class SWWebView2Core
         Return ""
     End Function
 
-    ''' <summary>[T3-1] 从 callFunctionOn 返回的 JSON 中提取 DOM 元素的 objectId。
-    ''' Phase 2a 返回 String（objectId 即 JSON 中的 objectId 字段值）。
+    ''' <summary>从 callFunctionOn 返回的 JSON 中提取 DOM 元素的 objectId。
+    ''' 返回 String（objectId 即 JSON 中的 objectId 字段值）。
     ''' 先查 result.result，没有时回退到 result。
     ''' 返回空字符串表示未找到 objectId。</summary>
     Friend Function ExtractObjectIdFromResult(resultJson As JObject) As String
@@ -94,14 +94,14 @@ Partial Public Class SWWebView2Core
         Return ""
     End Function
 
-    ''' <summary>[XC4] 将用户脚本包装在目标 frame 的 contentWindow 中执行。
+    ''' <summary>将用户脚本包装在目标 frame 的 contentWindow 中执行。
     ''' 主文档（_currentFrameSelector 为空）或已通过 SwitchToFrame 获取跨域 frame（_currentFrame 非空）
     ''' 时直接返回原始脚本。仅当 _currentFrameSelector 有值且 _currentFrame 为空时才做 contentWindow 包装。
     ''' 包装后的脚本在目标 frame 的 V8 上下文中执行，可访问该 frame 的 document。</summary>
     ''' <param name="isUserScript">保留参数（所有脚本已统一使用 contentWindow 包装，不再需要 isUserScript 区分）。</param>
     Friend Function BuildScriptWithFrameContext(script As String, Optional isUserScript As Boolean = True) As String
         If String.IsNullOrEmpty(_currentFrameSelector) Then Return script
-        ' [XC4] 跨域 frame (SwitchToFrame) 场景：_currentFrame 已设置。
+        ' 跨域 frame (SwitchToFrame) 场景：_currentFrame 已设置。
         ' 跳过 contentWindow 包装，调用方应使用 _currentFrame.ExecuteScriptAsync() 在目标 frame 上下文中执行。
         If _currentFrame IsNot Nothing Then
             Log("[BuildScriptWithFrameContext] 检测到跨域 frame，跳过 contentWindow 包装")
@@ -114,7 +114,7 @@ Partial Public Class SWWebView2Core
         Return $"(function(){{ try{{ var iframe=top.document.querySelector({selectorJson}); if(!iframe||!iframe.contentWindow){{ return null; }} var result=iframe.contentWindow.eval({JsonConvert.ToString(script)}); return result; }}catch(e){{ return null; }} }})()"
     End Function
 
-    ''' <summary>[XC4] Runtime.callFunctionOn 的场景下，注入 executionContextId 使操作作用于 iframe 上下文。
+    ''' <summary>Runtime.callFunctionOn 的场景下，注入 executionContextId 使操作作用于 iframe 上下文。
     ''' 未设置 _currentFrame 或 _currentFrameSelector 时不做任何处理。</summary>
     Friend Sub EnsureExecutionContextId(params As JObject)
         ' A frame context needs both a frame reference and a selector. The lock is held only while
@@ -149,7 +149,7 @@ Partial Public Class SWWebView2Core
 
 #Region "EnsureJQueryAndExecuteJS - 执行JS脚本"
 
-    ''' <summary>[P4-3] 确保 jQuery 已加载到页面。
+    ''' <summary>确保 jQuery 已加载到页面。
     ''' 脚本包含 typeof $ 时由 ExecuteJS/ExecuteScript/ExecuteScriptWithResult 调用。
     ''' 首次执行时通过 JS 注入 jQuery 脚本，注入后轮询等待加载完成。
     ''' 注入失败（离线环境无 CDN 访问）时不标记 _jqueryReady，下次调用会再次尝试。</summary>
@@ -244,7 +244,7 @@ Partial Public Class SWWebView2Core
                 End If
             End If
 
-            ' [P2-1] __arguments 作用域保护：传入参数时，
+            ' __arguments 作用域保护：传入参数时，
             ' 将裸 arguments[ 重定向到 __arguments[，防止用户脚本中的 arguments
             ' 被外层 IIFE 作用域遮蔽。检查 __arguments[ 避免重复替换 argsPrefix 生成的代码。
             If args IsNot Nothing AndAlso Not trimmed.Contains("__arguments[") AndAlso trimmed.Contains("arguments[") Then
@@ -262,7 +262,7 @@ Partial Public Class SWWebView2Core
 
             Dim jsResult As String
 
-            ' ★ Phase4: CoreWebView2Frame.ExecuteScriptAsync 直接在指定 frame 中执行
+            ' ★ CoreWebView2Frame.ExecuteScriptAsync 直接在指定 frame 中执行
             ' 不走 BuildScriptWithFrameContext 的 contentWindow 包装
             If _currentFrame IsNot Nothing AndAlso Not String.IsNullOrEmpty(_currentFrameSelector) Then
                 Dim frameTask As Task(Of String) = _currentFrame.ExecuteScriptAsync(wrappedScript)
@@ -283,7 +283,7 @@ Partial Public Class SWWebView2Core
                 If frameTask.IsFaulted Then Throw frameTask.Exception.InnerExceptions(0)
                 jsResult = frameTask.Result
             ElseIf Not String.IsNullOrEmpty(_currentFrameSelector) Then
-                ' XC7: 有选择器但尚无 frame 引用时，先用选择器重新 SwitchToFrame；
+                ' 有选择器但尚无 frame 引用时，先用选择器重新 SwitchToFrame；
                 ' 失败时在主文档中用 contentWindow.eval() 包装执行
                 If SwitchToFrame(False, _currentFrameSelector, Nothing) AndAlso _currentFrame IsNot Nothing Then
                     Dim frameTask2 As Task(Of String) = _currentFrame.ExecuteScriptAsync(wrappedScript)
