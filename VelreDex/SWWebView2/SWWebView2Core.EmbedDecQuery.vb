@@ -54,20 +54,20 @@ Namespace SWWebView2
                 If _qFound <> "1" Then
                     ' 在侧边栏做同口径查找+点击（文本 trim；优先精确等于"报关数据查询"，否则模糊匹配）。
                     ' 不区分后面的业务模块（报关/复式预核等）——点到哪个是哪个，够用即可。
-                    Dim _dqmJS As String = "(function(){try{var pat='报关数据查询';var re=new RegExp(pat,'i');var pl=pat.toLowerCase();var links=document.querySelectorAll('#menu_li a[data-href]');" & _
+                    Dim _menuClickJS As String = "(function(){try{var pat='报关数据查询';var re=new RegExp(pat,'i');var pl=pat.toLowerCase();var links=document.querySelectorAll('#menu_li a[data-href]');" & _
                         "var exact=[];var fuzzy=[];for(var i=0;i<links.length;i++){var a=links[i];var lbl=a.querySelector('span.nav-label');var nm=lbl?(lbl.textContent||'').trim():((a.title||a.textContent||'').trim());if(nm.toLowerCase()===pl){exact.push(a);}else if(re.test(nm)||(a.title&&re.test(a.title))){fuzzy.push(a);}}var hits=exact.length>0?exact:fuzzy;if(hits.length===0)return '0';hits[0].click();return '1|'+hits.length;}catch(e){return '-1';}})()"
                     ' The script returns "1|count" on a click, "0" when no link matches and "-1"
                     ' on a script error. Exact label matches win over fuzzy ones.
-                    Dim _dqmRes As String = ExecuteJS(_dqmJS) & ""
-                    Log("[swEmbedDecQueryExecute] 侧边栏点击: " & (If(_dqmRes = "", "(空)", _dqmRes)))
-                    If _dqmRes <> "1" AndAlso Not _dqmRes.StartsWith("1|") Then
+                    Dim _menuClickRes As String = ExecuteJS(_menuClickJS) & ""
+                    Log("[swEmbedDecQueryExecute] 侧边栏点击: " & (If(_menuClickRes = "", "(空)", _menuClickRes)))
+                    If _menuClickRes <> "1" AndAlso Not _menuClickRes.StartsWith("1|") Then
                         ' The sidebar click gets one retry after 1.2 s, in case the menu has not
                         ' rendered yet.
                         SwEmbedPumpSleep(1200)
-                        _dqmRes = ExecuteJS(_dqmJS) & ""
-                        Log("[swEmbedDecQueryExecute] 侧边栏重试: " & (If(_dqmRes = "", "(空)", _dqmRes)))
+                        _menuClickRes = ExecuteJS(_menuClickJS) & ""
+                        Log("[swEmbedDecQueryExecute] 侧边栏重试: " & (If(_menuClickRes = "", "(空)", _menuClickRes)))
                     End If
-                    If _dqmRes <> "1" AndAlso Not _dqmRes.StartsWith("1|") Then
+                    If _menuClickRes <> "1" AndAlso Not _menuClickRes.StartsWith("1|") Then
                         Log("[swEmbedDecQueryExecute] ✘ 未找到报关数据查询入口（未进入业务模块？）")
                         Return "error:未找到报关数据查询入口（请确认已登录单一窗口并进入通关业务页）"
                     End If
@@ -76,8 +76,8 @@ Namespace SWWebView2
                     SwEmbedPumpSleep(600)
                     ' 点完 menu 需要等报关数据查询 iframe 建立 contentDocument 才有 #cusBasicQuery。
                     ' 轮询 #cusBasicQuery 出现，超时 15 秒才放弃。
-                    Dim _qfSw0 As Stopwatch = Stopwatch.StartNew()
-                    While _qfSw0.ElapsedMilliseconds < 15000
+                    Dim _queryFormSw As Stopwatch = Stopwatch.StartNew()
+                    While _queryFormSw.ElapsedMilliseconds < 15000
                         ' This must stay identical to the probe at 43.
                         _qFound = ExecuteJS("(function(){ try{ var f=document.querySelector('#cusBasicQuery,#cusAdvancedQuery'); if(!f){ var fr=document.querySelectorAll('iframe[name]:not([style*=""display: none;""])'); for(var i=0;i<fr.length;i++){ try{ if(fr[i].contentDocument && fr[i].contentDocument.querySelector('#cusBasicQuery,#cusAdvancedQuery')) return '1'; }catch(e){} } return '0'; } return '1'; }catch(e){ return '0'; } })()") & ""
                         If _qFound = "1" Then Exit While
@@ -126,16 +126,16 @@ Namespace SWWebView2
                 Dim _stableJS As String = "(function(){ try{ var frs=document.querySelectorAll('iframe[name]:not([style*=""display: none;""])'); var docs=[document]; for(var i=0;i<frs.length;i++){ try{ if(frs[i].contentDocument) docs.push(frs[i].contentDocument); }catch(e){} } for(var d=0;d<docs.length;d++){ var doc=docs[d]; if(!doc.querySelector('#cusBasicQuery,#cusAdvancedQuery')) continue; var el=doc.querySelector('DISPID'); return (el&&el.offsetParent!==null)?'1':'0'; } return '0'; }catch(e){ return '0'; } })()"
                 ' DISPID is replaced with the full selector, including the "#".
                 _stableJS = _stableJS.Replace("DISPID", _typeId)
-                Dim _ssw As Stopwatch = Stopwatch.StartNew()
+                Dim _stableSw As Stopwatch = Stopwatch.StartNew()
                 Dim _stableRes As String = "0"
                 ' The wait ends after 6 s even if the field never shows. A timeout is only logged,
                 ' and filling goes ahead.
-                While _ssw.ElapsedMilliseconds < 6000
+                While _stableSw.ElapsedMilliseconds < 6000
                     _stableRes = ExecuteJS(_stableJS) & ""
                     If _stableRes = "1" Then Exit While
                     SwEmbedPumpSleep(400)
                 End While
-                Log("[swEmbedDecQueryExecute] 表单稳定门: " & (If(_stableRes = "1", "通过", "超时(继续)")) & " " & (_ssw.ElapsedMilliseconds \ 1000).ToString() & "s")
+                Log("[swEmbedDecQueryExecute] 表单稳定门: " & (If(_stableRes = "1", "通过", "超时(继续)")) & " " & (_stableSw.ElapsedMilliseconds \ 1000).ToString() & "s")
                 SwEmbedPumpSleep(600)
                 Dim _filledCount As Integer = 0, _totalCount As Integer = 0, _fillFails As String = ""
                 ' keepUnset（目标框查询）下三框只填有值的，未指定的保留原值。

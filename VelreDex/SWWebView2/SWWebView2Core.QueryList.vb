@@ -223,17 +223,17 @@ Partial Public Class SWWebView2Core
             Catch
             End Try
             '在顶层文档+可见子 iframe 中探测列表是否已加载（table[id][style]），最多 3 次。
-            Dim ldy As Integer = 1
-            Dim lstateS As String
+            Dim probeAttempt As Integer = 1
+            Dim listState As String
             Do
                 ' The probe searches the top document and each visible named iframe itself. Its
                 ' result only shortens the wait (at most about 2s); the method proceeds even if no
                 ' table was found.
-                lstateS = ExecuteJS("(function(){ try{ var frs=document.querySelectorAll('iframe[name]:not([style*=""display: none;""])'); var docs=[document]; for(var i=0;i<frs.length;i++){ try{ if(frs[i].contentDocument) docs.push(frs[i].contentDocument); }catch(e){} } for(var d=0;d<docs.length;d++){ if(docs[d].querySelector('table[id][style]')) return '1'; } return '0'; }catch(e){ return '0'; } })()")
-                If lstateS = "1" Then Exit Do
-                If ldy < 3 Then SwEmbedPumpSleep(1000) '预检间隔 1s
-                ldy = ldy + 1 '最多 3 次
-            Loop While ldy <= 3
+                listState = ExecuteJS("(function(){ try{ var frs=document.querySelectorAll('iframe[name]:not([style*=""display: none;""])'); var docs=[document]; for(var i=0;i<frs.length;i++){ try{ if(frs[i].contentDocument) docs.push(frs[i].contentDocument); }catch(e){} } for(var d=0;d<docs.length;d++){ if(docs[d].querySelector('table[id][style]')) return '1'; } return '0'; }catch(e){ return '0'; } })()")
+                If listState = "1" Then Exit Do
+                If probeAttempt < 3 Then SwEmbedPumpSleep(1000) '预检间隔 1s
+                probeAttempt = probeAttempt + 1 '最多 3 次
+            Loop While probeAttempt <= 3
             Try
                 SwitchToFrame(False, "iframe[name]:not([style*=""display: none""])", Nothing)
             Catch
@@ -246,7 +246,7 @@ Partial Public Class SWWebView2Core
             If full Then flatD = CoreSwQueryListFullExtract(fl, 100, 1.0F) '上限 100 页
             '全量模式已拼接 JSON，跳过下方序列化取数.
             '选定页模式：序列化当前列表，页面忙时重试
-            Dim seriN As Integer = 0
+            Dim serializeRetries As Integer = 0
             Dim stSer As Stopwatch = Stopwatch.StartNew()
             Dim serErr As String
             Dim jDoc As Newtonsoft.Json.Linq.JObject
@@ -267,12 +267,12 @@ Partial Public Class SWWebView2Core
                 End Try
                 If String.IsNullOrEmpty(flatD) Then serErr = "返回空"
                 If serErr = "" Then Exit While
-                seriN += 1
+                serializeRetries += 1
                 If stSer.ElapsedMilliseconds > 120000 Then Exit While '120s 内自动重试
-                Log("[内嵌查询] 序列化" & serErr & "（页面忙——大结果表渲染期脚本排队），5s 后自动重试 #" & seriN.ToString())
+                Log("[内嵌查询] 序列化" & serErr & "（页面忙——大结果表渲染期脚本排队），5s 后自动重试 #" & serializeRetries.ToString())
                 SwEmbedPumpSleep(5000)
             End While
-            If seriN > 0 Then Log("[内嵌查询] 序列化重试 " & seriN.ToString() & " 次，总耗时 " & stSer.ElapsedMilliseconds & "ms")
+            If serializeRetries > 0 Then Log("[内嵌查询] 序列化重试 " & serializeRetries.ToString() & " 次，总耗时 " & stSer.ElapsedMilliseconds & "ms")
             Log("[内嵌查询·计时] 序列化段: " & swCtInner.ElapsedMilliseconds & "ms（含 jQuery 加载超时路径）")
             If String.IsNullOrEmpty(flatD) Then
                 Dic("status") = "error:列表序列化返回空（请确认已在报关数据查询页面且列表已加载）"
@@ -314,26 +314,26 @@ Partial Public Class SWWebView2Core
             Dim rowsArr2R As Newtonsoft.Json.Linq.JArray = New Newtonsoft.Json.Linq.JArray
             ' The choice is made from the first field name only. Placeholders elsewhere still read
             ' the source row and usually yield "".
-            Dim swBNoCol As Boolean = (flArr(0).StartsWith("__placeholder_")) '字段表首列为占位：填行号，不读源 JSON
+            Dim firstColIsRowNo As Boolean = (flArr(0).StartsWith("__placeholder_")) '字段表首列为占位：填行号，不读源 JSON
             For i = 1 To rowsArr2nA
                 For j8 = 1 To flArr.Length
                     rowsArr2.SetValue("", i, j8)
                 Next
             Next
             For i = 1 To rowsArr2N
-                Dim rao As Newtonsoft.Json.Linq.JObject = TryCast(rowsArr(i - 1), Newtonsoft.Json.Linq.JObject)
+                Dim rowObj As Newtonsoft.Json.Linq.JObject = TryCast(rowsArr(i - 1), Newtonsoft.Json.Linq.JObject)
                 ' A non-object entry leaves its array row blank and adds nothing to json, so json
                 ' can hold fewer rows than count.
-                If rao Is Nothing Then Continue For
+                If rowObj Is Nothing Then Continue For
                 Dim rIdx As New Newtonsoft.Json.Linq.JObject
                 For jj = 1 To flArr.Length
                     Dim sCell As String = flArr(jj - 1)
-                    If (jj = 1 AndAlso swBNoCol) Then
+                    If (jj = 1 AndAlso firstColIsRowNo) Then
                         rowsArr2.SetValue(i.ToString(), i, jj)
                     Else
                         Dim sName As String = ""
                         Dim tkName As Newtonsoft.Json.Linq.JToken = Nothing
-                        If rao.TryGetValue(sCell, tkName) AndAlso tkName IsNot Nothing AndAlso tkName.Type <> Newtonsoft.Json.Linq.JTokenType.Null Then
+                        If rowObj.TryGetValue(sCell, tkName) AndAlso tkName IsNot Nothing AndAlso tkName.Type <> Newtonsoft.Json.Linq.JTokenType.Null Then
                             sName = tkName.ToString()
                         End If
                         sName = If(sName, "").Trim()
@@ -369,24 +369,24 @@ Partial Public Class SWWebView2Core
             ' numbers are kept.
             Dim lbs As String = ExecuteJS("(function(){try{var c=document.querySelector('.fixed-table-pagination');if(!c)return '';var items=c.querySelectorAll('.dropdown-menu li a,.dropdown-menu li span');var v=[];for(var i=0;i<items.length;i++){var n=parseInt((items[i].textContent||'').replace(/\D/g,''),10);if(!isNaN(n)&&n>0)v.push(n);}return v.join(',');}catch(e){return '';}})()")
             If String.IsNullOrEmpty(lbs) Then Return 0
-            Dim mxm As Integer = 0
+            Dim largestSize As Integer = 0
             For Each sm In lbs.Split(","c)
                 Dim nm As Integer
-                If Integer.TryParse(sm.Trim(), nm) AndAlso nm > mxm Then mxm = nm
+                If Integer.TryParse(sm.Trim(), nm) AndAlso nm > largestSize Then largestSize = nm
             Next
-            If mxm <= 0 Then Return 0
-            Dim curm() As Integer = SubPageInfo(".fixed-table-pagination", "")
+            If largestSize <= 0 Then Return 0
+            Dim pageInfo() As Integer = SubPageInfo(".fixed-table-pagination", "")
             ' No click is needed if element 2 of the page info already equals the largest option.
-            If curm IsNot Nothing AndAlso curm.Length > 2 AndAlso curm(2) = mxm Then Return mxm
+            If pageInfo IsNot Nothing AndAlso pageInfo.Length > 2 AndAlso pageInfo(2) = largestSize Then Return largestSize
             ' A hidden dropdown (offsetParent null) is opened before the option is clicked.
-            Dim jv As String = "(function(){try{var c=document.querySelector('.fixed-table-pagination');if(!c)return '0';var items=c.querySelectorAll('.dropdown-menu li a,.dropdown-menu li span');var found=null;for(var i=0;i<items.length;i++){var n=parseInt((items[i].textContent||'').replace(/\D/g,''),10);if(n===" & mxm.ToString() & "){found=items[i];break;}}if(!found)return '0';var menu=found.closest('.dropdown-menu');if(menu&&menu.offsetParent===null){var tg=c.querySelector('.btn-group .dropdown-toggle,.dropdown-toggle');if(tg)tg.click();}found.click();return '1';}catch(e){return '-1';}})()"
+            Dim jv As String = "(function(){try{var c=document.querySelector('.fixed-table-pagination');if(!c)return '0';var items=c.querySelectorAll('.dropdown-menu li a,.dropdown-menu li span');var found=null;for(var i=0;i<items.length;i++){var n=parseInt((items[i].textContent||'').replace(/\D/g,''),10);if(n===" & largestSize.ToString() & "){found=items[i];break;}}if(!found)return '0';var menu=found.closest('.dropdown-menu');if(menu&&menu.offsetParent===null){var tg=c.querySelector('.btn-group .dropdown-toggle,.dropdown-toggle');if(tg)tg.click();}found.click();return '1';}catch(e){return '-1';}})()"
             If ExecuteJS(jv) <> "1" Then Return 0
             ' The new size is confirmed by polling every 400ms for up to 8s. Without confirmation
             ' the result is 0, as when no options exist or the click fails.
             Dim dl As DateTime = DateTime.Now.AddSeconds(8)
             While DateTime.Now < dl
                 Dim nc() As Integer = SubPageInfo(".fixed-table-pagination", "")
-                If nc IsNot Nothing AndAlso nc.Length > 2 AndAlso nc(2) = mxm Then Return mxm
+                If nc IsNot Nothing AndAlso nc.Length > 2 AndAlso nc(2) = largestSize Then Return largestSize
                 SwEmbedPumpSleep(400)
             End While
             Return 0
@@ -451,8 +451,8 @@ Partial Public Class SWWebView2Core
                     ' Only array text is appended. Any other shape skips this page without
                     ' stopping the loop.
                     If Not String.IsNullOrEmpty(jsonD) AndAlso jsonD.TrimStart().StartsWith("[") Then
-                        Dim jaA As Newtonsoft.Json.Linq.JArray = Newtonsoft.Json.Linq.JArray.Parse(jsonD)
-                        For Each tkP In jaA
+                        Dim pageRows As Newtonsoft.Json.Linq.JArray = Newtonsoft.Json.Linq.JArray.Parse(jsonD)
+                        For Each tkP In pageRows
                             allArr.Add(tkP)
                         Next
                     Else
