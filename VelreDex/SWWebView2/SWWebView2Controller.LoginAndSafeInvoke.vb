@@ -469,7 +469,7 @@ Partial Public Class SWWebView2Controller
                 Dim [handles]() As IntPtr = {h}
                 ' Waits on the event or on any queued input, whichever comes first. The flag value
                 ' 4 asks the wait to return even for input that is already queued.
-                Dim ret As UInteger = MsgWaitForMultipleObjectsEx(1UI, [handles], CUInt(remaining), QS_ALLINPUT_MASK, 4UI)
+                Dim ret As UInteger = MsgWaitForMultipleObjectsEx(1UI, [handles], CUInt(remaining), QS_ALLINPUT_MASK, MWMO_INPUTAVAILABLE_FLAG)
                 ' 258 is WAIT_TIMEOUT. The loop goes back to check the overall deadline.
                 If ret = 258UI Then Continue While
                 ' A return equal to the handle count (1) means input is waiting, so it is pumped.

@@ -58,8 +58,7 @@ Partial Public Class SWWebView2Core
         Else
             js = $"(function(){{ return document.querySelector({JsonConvert.ToString(selector)}) !== null; }})()"
         End If
-        Dim result = Await ExecuteJSBoolAsync(js)
-        Return result
+        Return Await ExecuteJSBoolAsync(js)
     End Function
 
     Public Async Function WaitForElementAsync(baseSelector As String,

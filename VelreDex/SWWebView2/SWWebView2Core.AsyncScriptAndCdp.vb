@@ -22,8 +22,7 @@ Namespace SWWebView2
             ' Both the frame and its selector are required; a frame left without a selector falls
             ' through to the main document.
             If _currentFrame IsNot Nothing AndAlso Not String.IsNullOrEmpty(_currentFrameSelector) Then
-                Dim r As String = Await _currentFrame.ExecuteScriptAsync(script)
-                Return r
+                Return Await _currentFrame.ExecuteScriptAsync(script)
             End If
 
             ' frame 丢失时尝试重新获取
@@ -31,8 +30,7 @@ Namespace SWWebView2
                 Log("[ExecuteScriptInFrameContextAsync] 缓存丢失，尝试重新获取 frame")
                 Dim reacquired As Boolean = Await SwitchToFrameAsync(False, _currentFrameSelector, Nothing)
                 If reacquired AndAlso _currentFrame IsNot Nothing Then
-                    Dim res As String = Await _currentFrame.ExecuteScriptAsync(script)
-                    Return res
+                    Return Await _currentFrame.ExecuteScriptAsync(script)
                 End If
 
                 ' 清除残留 frame 引用
@@ -130,8 +128,7 @@ Namespace SWWebView2
         Public Async Function CallCdpAsync(methodName As String, paramsJson As String) As Task(Of String)
             ' Returns "" without a core; exceptions from the CDP call itself reach the caller.
             If _core Is Nothing Then Return ""
-            Dim result As String = Await _core.CallDevToolsProtocolMethodAsync(methodName, paramsJson)
-            Return result
+            Return Await _core.CallDevToolsProtocolMethodAsync(methodName, paramsJson)
         End Function
 
         ''' <summary>

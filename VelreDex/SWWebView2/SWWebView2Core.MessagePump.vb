@@ -270,8 +270,7 @@ Partial Public Class SWWebView2Core
         Await Task.Delay(2000)
 
         ' Success needs a frame or menu element, or more than 300 characters of body text.
-        Dim ok As Boolean = Await ExecuteJSBoolAsync("!!(document.querySelector('iframe, .nav-menu, .layui-side, .sidebar, #menu') || document.body.innerText.length>300)")
-        Return ok
+        Return Await ExecuteJSBoolAsync("!!(document.querySelector('iframe, .nav-menu, .layui-side, .sidebar, #menu') || document.body.innerText.length>300)")
     End Function
 
     ''' <summary>列出页面中的 iframe 及其可访问性</summary>

@@ -405,7 +405,7 @@ Partial Public Class SWWebView2Core
         Try
             WaitListReady(0, ".fixed-table-pagination", "table[id][style]", 20, "") '统一等待 20s
             Try
-                Dim setCount As Integer = CInt(CoreSwSetPageSizeMax())
+                Dim setCount As Integer = CoreSwSetPageSizeMax()
                 If setCount > 0 Then
                     WaitListReady(0, ".fixed-table-pagination", "table[id][style]", 20, "") '统一等待 20s
                     Log("[内嵌查询·全量] 每页条数已设最大档：" & setCount.ToString())
