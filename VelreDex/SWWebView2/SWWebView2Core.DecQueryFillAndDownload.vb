@@ -20,15 +20,8 @@ Namespace SWWebView2
 Partial Public Class SWWebView2Core
 
     Private _core As CoreWebView2
-    ''' <summary>
-    ''' Also used as the 300 ms wait between steps in SwEmbedDecQueryFillAuto, so changing it
-    ''' changes that timing too.
-    ''' </summary>
     Private Const _netMaxEntries As Integer = 300
 
-    ''' <summary>
-    ''' Also used as the 500 ms wait after the blur/change fallback in SwEmbedDecQueryFillAuto.
-    ''' </summary>
     Private Const _consoleMaxLines As Integer = 500
 
 #Region "swEmbedDecQuery 内嵌查询专用"
@@ -107,9 +100,9 @@ Partial Public Class SWWebView2Core
                 "}catch(e){ return '0'; } })()"
             reFocusSw = reFocusSw.Replace("DISPID", dispId)
             ExecuteJS(reFocusSw)
-            ' Waits 300 ms (the value of _netMaxEntries) after the refocus before the candidate
+            ' Waits 300 ms after the refocus before the candidate
             ' list is polled.
-            SwEmbedPumpSleep(_netMaxEntries)
+            SwEmbedPumpSleep(300)
             ' ④ 在弹窗候选列表匹配 value 并 click li
             Dim clickJs As String = "(function(){ try{ " &
                 "var frs=document.querySelectorAll('iframe[name]:not([style*=""display: none;""])');" &
@@ -140,7 +133,7 @@ Partial Public Class SWWebView2Core
                 ' with an empty data-value keeps retrying until the 4 s limit, and liHit then
                 ' stays "".
                 If clickRes.StartsWith("1|") AndAlso clickRes.Length > 2 Then Exit While
-                SwEmbedPumpSleep(_netMaxEntries)
+                SwEmbedPumpSleep(300)
             End While
             ' Strips the "1|" prefix. liHit holds the clicked li's data-value, or "" when nothing
             ' matched.
@@ -182,7 +175,7 @@ Partial Public Class SWWebView2Core
                     "  return '0'; }catch(e){ return '0'; } })()"
                 blurJs = blurJs.Replace("DISPID", dispId)
                 ExecuteJS(blurJs)
-                SwEmbedPumpSleep(_consoleMaxLines)
+                SwEmbedPumpSleep(500)
                 Dim hvSw2 As Stopwatch = Stopwatch.StartNew()
                 While hvSw2.ElapsedMilliseconds < 1500
                     hiddenValue = If(ExecuteJS(hvJs), "").Trim()

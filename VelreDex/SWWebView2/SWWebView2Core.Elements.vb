@@ -183,7 +183,7 @@ return 'clicked';
                     LastFoundElement = elem
                     ' The network-idle wait runs only after a confirmed click. Not-found and
                     ' timeout return before it.
-                    If wait Then WaitForNetworkIdle(30, _netMaxEntries, 200)  ' ClickElement 等待网络空闲
+                    If wait Then WaitForNetworkIdle(30, 300, 200)  ' ClickElement 等待网络空闲
                     Return elem
                 Else
                     Return Nothing

@@ -275,7 +275,7 @@ Namespace SWWebView2
                 Log("[swEmbedDecQueryExecute] 7 等待开始")
                 ' The page gets 500 ms after the click before network activity is watched.
                 SwEmbedPumpSleep(500)
-                WaitForNetworkIdle(10.0F, _netMaxEntries, 200)
+                WaitForNetworkIdle(10.0F, 300, 200)
                 Log("[swEmbedDecQueryExecute] 7 等待完成")
                 ' 9 回退到主窗口
                 Try : SwitchToDocument() : Catch : End Try

@@ -227,7 +227,7 @@ Partial Public Class SWWebView2Core
         End If
 
         ' Navigation is not awaited; readiness is detected only by polling readyState.
-        Dim loaded As Boolean = Await WaitForConditionAsync("document.readyState === 'complete'", 30, _consoleMaxLines)
+        Dim loaded As Boolean = Await WaitForConditionAsync("document.readyState === 'complete'", 30, 500)
         If Not loaded Then
             Log("页面加载超时")
             Return False

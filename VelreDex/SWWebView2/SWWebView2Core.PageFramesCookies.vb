@@ -174,8 +174,8 @@ Partial Public Class SWWebView2Core
             If _core Is Nothing Then Return False
             If _core.CanGoBack Then
                 _core.GoBack()
-                ' The second argument passes _consoleMaxLines.
-                If wait Then WaitForNetworkIdle(10.0F, _consoleMaxLines, 200)
+                ' The second argument is the idle window, 500 ms.
+                If wait Then WaitForNetworkIdle(10.0F, 500, 200)
             End If
             ' True means no exception. It is also returned when there was no history entry to go
             ' to.
@@ -195,7 +195,7 @@ Partial Public Class SWWebView2Core
             If _core Is Nothing Then Return False
             If _core.CanGoForward Then
                 _core.GoForward()
-                If wait Then WaitForNetworkIdle(10.0F, _consoleMaxLines, 200)
+                If wait Then WaitForNetworkIdle(10.0F, 500, 200)
             End If
             Return True
         Catch ex As Exception

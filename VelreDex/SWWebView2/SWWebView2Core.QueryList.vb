@@ -58,9 +58,9 @@ Partial Public Class SWWebView2Core
             Dim rowsList As New System.Collections.Generic.List(Of Newtonsoft.Json.Linq.JObject)
             Dim total As Integer = -1, offset As Integer = 0, pg As Integer = 0
             Dim stopNote As String = ""
-            ' _consoleMaxLines (500) serves here as the page cap, so at most 500 requests are
+            ' The page cap is 500, so at most 500 requests are
             ' made.
-            While pg < _consoleMaxLines
+            While pg < 500
                 ' The millisecond stamp makes every request URL distinct, so a cached response
                 ' cannot be reused for a later page.
                 Dim url As String = baseUrl & "&offset=" & offset.ToString() & "&_=" & System.DateTimeOffset.Now.ToUnixTimeMilliseconds()
@@ -97,11 +97,11 @@ Partial Public Class SWWebView2Core
                 offset += rowsArr.Count : pg += 1
                 ' With total unknown (0), this check never fires.
                 If total > 0 AndAlso rowsList.Count >= total Then Exit While
-                If pg < _consoleMaxLines Then System.Threading.Thread.Sleep(200)
+                If pg < 500 Then System.Threading.Thread.Sleep(200)
             End While
             ' The cap note is set only when rows may remain, meaning total is unknown or not yet
             ' reached.
-            If pg >= _consoleMaxLines AndAlso (total <= 0 OrElse rowsList.Count < total) Then stopNote = "（达 500 页上限止）"
+            If pg >= 500 AndAlso (total <= 0 OrElse rowsList.Count < total) Then stopNote = "（达 500 页上限止）"
             Dim rowsN As Integer = rowsList.Count
             ' The array always has at least one row. With zero results it holds one row of ""
             ' while count stays 0, so callers must go by count.

@@ -351,7 +351,7 @@ Namespace SWWebView2
                     Catch ex As Exception
                         Log($"[Phase2a-Catch] {ex.GetType().Name}: {ex.Message}")
                     End Try
-                    Thread.Sleep(_consoleMaxLines)
+                    Thread.Sleep(500)
                 End While
 
                 Return False

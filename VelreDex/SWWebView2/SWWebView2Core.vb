@@ -480,8 +480,8 @@ Partial Public Class SWWebView2Core
 
             Dim elem = New SWWebElement(Me, objId, script)
             LastFoundElement = elem
-            ' _netMaxEntries is passed as the idle window, so the page must stay idle for 300 ms.
-            If wait Then WaitForNetworkIdle(30, _netMaxEntries, 200)
+            ' The page must stay idle for 300 ms.
+            If wait Then WaitForNetworkIdle(30, 300, 200)
             Return elem
         Catch ex As Exception
             Log("[Phase2a-Catch] " & ex.GetType().Name & ": " & ex.Message)
@@ -554,7 +554,7 @@ Partial Public Class SWWebView2Core
 
             Dim collection = New SWWebElementCollection(list.ToArray())
             LastFoundElements = collection
-            If wait Then WaitForNetworkIdle(30, _netMaxEntries, 200)
+            If wait Then WaitForNetworkIdle(30, 300, 200)
             Return collection
         Catch ex As Exception
             Log("[Phase2a-Catch] " & ex.GetType().Name & ": " & ex.Message)
