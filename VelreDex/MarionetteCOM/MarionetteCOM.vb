@@ -140,7 +140,7 @@ Namespace MarionetteCOM
                     Dim cmdArr As New JArray From {0, id, cmdName, pToken}
                     ' Compact formatting keeps the frame short and has no effect on the byte count
                     ' rule in SendFrame.
-                    Dim payload = CType(cmdArr, JToken).ToString(Newtonsoft.Json.Formatting.None)
+                    Dim payload = cmdArr.ToString(Newtonsoft.Json.Formatting.None)
                     SendFrame(payload)
 
                     ' The reply is read straight after the send. Because of this, the unsolicited
@@ -1075,8 +1075,7 @@ Namespace MarionetteCOM
         End Function
 
         Public Function GetWindowHandles() As String Implements IMarionetteCOM.GetWindowHandles
-            Dim r As String = SendCommand("WebDriver:GetWindowHandles", "{}")
-            Return r
+            Return SendCommand("WebDriver:GetWindowHandles", "{}")
         End Function
 
 
