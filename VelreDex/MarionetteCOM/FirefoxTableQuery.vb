@@ -21,7 +21,7 @@ Namespace MarionetteCOM
         ''' <summary>
         ''' One parser instance is shared by all instances of this class.
         ''' </summary>
-        Private Shared ReadOnly tblJson As New JsonCOM.JsonCOM()
+        Private Shared ReadOnly jsonParser As New JsonCOM.JsonCOM()
 
         ''' <summary>
         ''' Parameterless constructor. With no owner, every query returns an empty result.
@@ -119,7 +119,7 @@ Namespace MarionetteCOM
                 Return Array.CreateInstance(GetType(Object), New Integer(1) {}, New Integer() {1, 1})
             End If
 
-            Return tblJson.ParseJson(json, "", 2, False, vbTab, vbCrLf, "")
+            Return jsonParser.ParseJson(json, "", 2, False, vbTab, vbCrLf, "")
         End Function
 
         Public Function ToJSON() As String Implements IFirefoxTableQuery.ToJSON
