@@ -257,7 +257,7 @@ Namespace MarionetteCOM
             ' Compares the trimmed innerText, or the value for input buttons, exactly and
             ' case-sensitively. The first match in document order wins, and links count as
             ' buttons.
-            Dim st As String =
+            Dim js As String =
                 "var scope = document.querySelector(arguments[0]);" & vbCrLf &
                 "if (scope === null) { return null; }" & vbCrLf &
                 "var btns = scope.querySelectorAll('button, input[type=button], input[type=submit], a');" & vbCrLf &
@@ -267,7 +267,7 @@ Namespace MarionetteCOM
                 "}" & vbCrLf &
                 "return null;"
             If _owner Is Nothing Then Return False
-            Dim eid As String = EvalElementId(st, New String() {buttonText})
+            Dim eid As String = EvalElementId(js, New String() {buttonText})
             If eid.Length = 0 Then
                 _owner.NoteError("按钮未找到：" & buttonText)
                 Return False

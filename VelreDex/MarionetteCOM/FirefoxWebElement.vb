@@ -90,11 +90,11 @@ Namespace MarionetteCOM
         Public Function GetAttribute(Optional name As String = "id") As String Implements IFirefoxWebElement.GetAttribute
             If _owner Is Nothing OrElse _elId.Length = 0 Then Return ""
             ' A null or blank name falls back to "id"; any other name is trimmed.
-            Dim an As String = "id"
-            If name IsNot Nothing AndAlso name.Trim().Length > 0 Then an = name.Trim()
+            Dim attrName As String = "id"
+            If name IsNot Nothing AndAlso name.Trim().Length > 0 Then attrName = name.Trim()
             Dim p As New JObject()
             p.Add("id", New JValue(_elId))
-            p.Add("name", New JValue(an))
+            p.Add("name", New JValue(attrName))
             Dim raw As String = _owner.RawCommand("WebDriver:GetElementAttribute",
                                                   p.ToString(Newtonsoft.Json.Formatting.None))
             If raw.Length = 0 Then Return ""

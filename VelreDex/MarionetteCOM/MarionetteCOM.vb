@@ -323,15 +323,15 @@ Namespace MarionetteCOM
             End Try
             ' 降级：window.open 新开 tab；_openedTabHandle 是唯一关闭依据
             Try
-                Dim hb = RawCommand("WebDriver:GetWindowHandles", "{}")
+                Dim handlesBefore = RawCommand("WebDriver:GetWindowHandles", "{}")
                 ExecuteScript("window.open('about:blank', '_blank'); return 'ok';")
-                Dim ha = RawCommand("WebDriver:GetWindowHandles", "{}")
-                If hb.Length > 0 AndAlso ha.Length > 0 Then
+                Dim handlesAfter = RawCommand("WebDriver:GetWindowHandles", "{}")
+                If handlesBefore.Length > 0 AndAlso handlesAfter.Length > 0 Then
                     Dim oldList As New List(Of String)
-                    For Each h In JArray.Parse(hb)
+                    For Each h In JArray.Parse(handlesBefore)
                         oldList.Add(h.ToString())
                     Next
-                    For Each h In JArray.Parse(ha)
+                    For Each h In JArray.Parse(handlesAfter)
                         If Not oldList.Contains(h.ToString()) Then
                             _openedTabHandle = h.ToString()
                             SwitchToWindow(_openedTabHandle)
@@ -557,8 +557,8 @@ Namespace MarionetteCOM
             If PortInUse(port) Then
                 ' Attaching allows only 2 seconds to connect. A listener that never completes the
                 ' handshake falls through to launching a new process.
-                Dim r0 = Connect("127.0.0.1", port, 2, False)
-                If r0.IndexOf("""ok"":true") >= 0 Then
+                Dim attachReply = Connect("127.0.0.1", port, 2, False)
+                If attachReply.IndexOf("""ok"":true") >= 0 Then
                     ' 附着模式：另开一个标签页，避免与已有页面内容冲突
                     OpenFreshTab()
                     Dim attached As New JObject
@@ -568,10 +568,10 @@ Namespace MarionetteCOM
                 End If
                 ' 端口已监听但握手/建会话失败：记下原因，随后改为拉起新进程
                 Try
-                    Dim jo As JObject = JObject.Parse(r0)
+                    Dim jo As JObject = JObject.Parse(attachReply)
                     If jo.Property("error") IsNot Nothing Then attachError = jo.Property("error").Value.ToString()
                 Catch
-                    attachError = r0
+                    attachError = attachReply
                 End Try
                 ' 清掉可能夹生的连接资源
                 Try
@@ -1084,13 +1084,13 @@ Namespace MarionetteCOM
             If urlOrHandle Is Nothing OrElse urlOrHandle.Trim().Length = 0 Then Return MkFail("urlOrHandle 为空")
             Dim sHandle As String = urlOrHandle.Trim()
             ' 先按 handle 直切：参数与某个窗口 handle 完全相同时直接切过去
-            Dim jOld As String = SendCommand("WebDriver:GetWindowHandles", "{}")
+            Dim handlesJson As String = SendCommand("WebDriver:GetWindowHandles", "{}")
             ' The full handle list is fetched once and reused for both the exact-handle pass and
             ' the URL pass.
-            If jOld.Length = 0 Then Return MkFail(_lastError)
+            If handlesJson.Length = 0 Then Return MkFail(_lastError)
             Dim arr As JArray = Nothing
             Try
-                arr = JArray.Parse(jOld)
+                arr = JArray.Parse(handlesJson)
             Catch ex As Exception
                 Return MkFail("句柄解析失败：" & ex.Message)
             End Try
@@ -1121,9 +1121,9 @@ Namespace MarionetteCOM
                 p.Add("handle", New JValue(it.ToString()))
                 Dim r As String = SendCommand("WebDriver:SwitchToWindow", p.ToString(Newtonsoft.Json.Formatting.None))
                 If r.Length = 0 Then Continue For
-                Dim udo = SendCommand("WebDriver:GetCurrentURL", "{}")
-                If udo.Length = 0 Then Continue For
-                Dim u As String = PlainJsonString(udo)
+                Dim urlReply = SendCommand("WebDriver:GetCurrentURL", "{}")
+                If urlReply.Length = 0 Then Continue For
+                Dim u As String = PlainJsonString(urlReply)
                 If u.ToLowerInvariant().IndexOf(key) >= 0 Then Return MkOk()
             Next
             ' 没找到，试切回
