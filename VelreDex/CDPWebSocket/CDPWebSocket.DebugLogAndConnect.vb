@@ -353,14 +353,14 @@ Namespace CDPWebSocket
                 ' reused without a ping.
                 If IsConnected() AndAlso Not forceReconnect AndAlso (DateTime.Now - _lastConnectTime).TotalSeconds < _connectionValidDuration Then
                     DebugLog("连接复用，跳过初始化")
-                    SyncToRegisteredHelpers() ' P3：连接态未变也要主动把活跃控件接给已注册助手，解耦后台与UI提交互锁
+                    SyncToRegisteredHelpers() ' 连接态未变也要主动把活跃控件接给已注册助手，解耦后台与UI提交互锁
                     Return True
                 End If
                 '配齐后 不需要判断是否active  第五，第六类时，必定真是假连接【后者是虚拟端口为0时仍能 IsConnected，备用的假链接】
                 If IsConnected() AndAlso Not forceReconnect Then
                     If PingSession() Then
                         _lastConnectTime = DateTime.Now
-                        SyncToRegisteredHelpers() ' P3：保活心跳成功时同样主动接管，不再只靠助手自己轮询find
+                        SyncToRegisteredHelpers() ' 保活心跳成功时同样主动接管，不再只靠助手自己轮询find
                         Return True
                     End If
                 End If
@@ -388,7 +388,7 @@ Namespace CDPWebSocket
                         ' A new session counts as fresh network activity, so idle waits start
                         ' their window from now.
                         _lastNetActivityMs = _netClock.ElapsedMilliseconds
-                        _lastListFingerprint = "" ' P2：重连=新会话，清列表指纹（指纹里含 sessionId/targetId，跨会话天然失效）
+                        _lastListFingerprint = "" ' 重连=新会话，清列表指纹（指纹里含 sessionId/targetId，跨会话天然失效）
                         EnsureNetworkMonitoring() '常驻事件监听
                         EnableDomain("Page") ' 原生 alert/confirm/prompt 须在 Page 域启用后弹出，HandleDialog 才能应答
                         DebugLog(String.Format("连接成功，端口：{0}", port))
@@ -412,7 +412,7 @@ Namespace CDPWebSocket
         End Function
 
         ''' <summary>
-        ''' P2：幂等确保 Network 域已启用（只发一次 Network.enable；_networkDomainEnabledForSession 做缓存，
+        ''' 幂等确保 Network 域已启用（只发一次 Network.enable；_networkDomainEnabledForSession 做缓存，
         ''' 新会话 _ws 置空即失效）。启用后 CDP 把匹配请求的事件**推**过来，_inFlightReqs/_lastNetActivityMs/
         ''' _lastListFingerprint 才会被 WaitNetworkIdle / FingerprintStable / WaitResponse 真正读到（堵住原"读必 0、
         ''' 指纹永空"的哑巴节奏 bug）。ConnectInternalAsync（connected:=True 之后）/ OpenChromeAsync（has=True 分支）

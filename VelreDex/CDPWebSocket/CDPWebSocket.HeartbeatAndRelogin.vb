@@ -90,7 +90,7 @@ Partial Public Class CDPWebSocket : Implements ICDPWebSocket
         End If
     End Sub
 
-    ' ──────────────────── Phase 1：网络感知（NetworkIdle / NetInFlight） ────────────────────
+    ' ──────────────────── 网络感知（NetworkIdle / NetInFlight） ────────────────────
 
     Public ReadOnly Property NetInFlightCount As Integer
         Get

@@ -404,7 +404,7 @@ Namespace CDPWebSocket
         Public Function SetFileInputFiles(ByVal selector As String, ByVal filePaths As String(), Optional ByVal postDelayMs As Integer = 100) As Boolean Implements ICDPWebSocket.SetFileInputFiles
             Dim operationName As String = "SetFileInputFiles"
             Try
-                ' 1. 获取 input 元素的 objectId（遵循 Phase 2.1 理念）
+                ' 1. 获取 input 元素的 objectId
                 Dim objectId As String = Nothing
 
                 ' 先通过 Runtime.evaluate 获取 objectId（必须通过 JS 注入，因为需要支持 iframe 场景）
