@@ -330,8 +330,7 @@ Namespace CDPWebSocket
             DebugLog("IsConnectedTrue: 连接失效，尝试自动重连...")
             ' The reconnect is forced on the last connected port. A zero port falls back inside
             ' Connect.
-            Dim ret = Connect(True, _currentPort)
-            Return ret
+            Return Connect(True, _currentPort)
         End Function
 
 

@@ -38,8 +38,7 @@ Namespace CDPWebSocket
                 ' or backslashes.
                 Dim fullData = String.Format("{{""cusCiqNo"":""{0}"",""cusIEFlag"":""{1}"",""operationType"":""cusEdit"",""encryptString"":""{2}"",""fromList"":""1""}}", cusCiqNo, cusIEFlag, encryptString)
                 Dim rawResponse = FetchByXHR("https://swapp.singlewindow.cn/decserver/sw/dec/merge/ddt_0ptxun", "POST", fullData, Nothing, "application/json;charset=UTF-8", 15000)
-                Dim decryptedJson = DecryptDeclarationJson(rawResponse)
-                Return decryptedJson
+                Return DecryptDeclarationJson(rawResponse)
             Catch ex As System.Exception
                 Throw New System.Exception($"获取报关单详情失败 [cusCiqNo={cusCiqNo}]: {ex.Message}", ex)
             End Try
@@ -75,8 +74,7 @@ Namespace CDPWebSocket
                     $"&cusRemark={cusRemark}" &
                     "&limit=10&offset=0&stName=noticeDate&stOrder=desc" &
                     $"&_={ts}"
-                Dim rawJson As String = FetchByXHR(xhrUrl, "GET", "", Nothing, "application/json;charset=UTF-8", 15000)
-                Return rawJson
+                Return FetchByXHR(xhrUrl, "GET", "", Nothing, "application/json;charset=UTF-8", 15000)
             Catch ex As System.Exception
                 Return "__ERROR__: " & ex.Message
             End Try
@@ -104,8 +102,7 @@ Namespace CDPWebSocket
             ' returned.
             If backJson Then Return res
 
-            Dim out As String = mJson.Get_(res, ".list[0]")
-            Return out
+            Return mJson.Get_(res, ".list[0]")
 
         End Function
 

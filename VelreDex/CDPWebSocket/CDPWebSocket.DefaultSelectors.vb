@@ -562,8 +562,7 @@ BaseCacheDone:
             Case "AND" ' 输出示例：div:contains('文本1'):contains('文本2')
                 Dim seprator As String = ""
                 Dim sContent As String = String.Join(seprator, textList.Select(Function(t) $":contains('{t}')"))
-                Dim resultX As String = RouteByTemplate(mode, base, b2, eq, sContent, tr, td, searchText)
-                Return resultX
+                Return RouteByTemplate(mode, base, b2, eq, sContent, tr, td, searchText)
             ' Each text yields a full selector, and :eq applies inside each one, not to the
             ' combined list.
             Case Else ' 输出示例：td:contains('AAA'), td:contains('BBB')

@@ -775,8 +775,7 @@ Partial Public Class CDPWebSocket
             ' example, "(function(){ return 1; })()" gives "return 1;". An IIFE ending any other
             ' way is returned unchanged.
             If startIdx > 0 AndAlso endIdx > startIdx Then
-                Dim inner As String = trimmed.Substring(startIdx + 1, endIdx - startIdx - 1).Trim()
-                Return inner
+                Return trimmed.Substring(startIdx + 1, endIdx - startIdx - 1).Trim()
             Else
                 Return trimmed
             End If
