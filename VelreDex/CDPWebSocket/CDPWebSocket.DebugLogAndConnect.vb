@@ -275,7 +275,7 @@ Namespace CDPWebSocket
                     {"returnByValue", True},
                     {"awaitPromise", False}
                 }
-                Dim response = SendCommandSync("Runtime.evaluate", params, 1000)
+                Dim response = SendCommandSync("Runtime.evaluate", params, EVALUATE_SHORT_TIMEOUT_MS)
                 If response Is Nothing Then
                     DebugLog("IsConnectedVerify: CDP命令无响应")
                     Return False

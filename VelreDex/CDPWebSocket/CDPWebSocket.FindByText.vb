@@ -311,7 +311,7 @@ Partial Public Class CDPWebSocket
             ' Only the array handle is released, right after getProperties and before its result
             ' is checked, so it is freed even when getProperties fails. The element objectIds read
             ' from propsResult are separate handles and stay with the WebElement instances.
-            SendCommandSync("Runtime.releaseObject", New JObject From {{"objectId", arrayObjectId}}, 1000)   ' 释放数组引用
+            SendCommandSync("Runtime.releaseObject", New JObject From {{"objectId", arrayObjectId}}, RELEASE_OBJECT_TIMEOUT_MS)   ' 释放数组引用
 
             If propsResult Is Nothing Then
                 DebugLog("[批量查找] Runtime.getProperties 返回空")

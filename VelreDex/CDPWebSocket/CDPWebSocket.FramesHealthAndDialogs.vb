@@ -132,7 +132,7 @@ Namespace CDPWebSocket
         }
 
                 ' 4. 发送命令（用同步方法）
-                Dim resp As JObject = SendCommandSync("Runtime.evaluate", params, 10000)
+                Dim resp As JObject = SendCommandSync("Runtime.evaluate", params, EVALUATE_LONG_TIMEOUT_MS)
 
                 If resp Is Nothing Then
                     DebugLog("获取iframe信息无响应")

@@ -130,7 +130,7 @@ Partial Public Class CDPWebSocket
         Dim lengthParams As New JObject From {{"objectId", arrayObjectId}, {"functionDeclaration", "function() { return this.length; }"}, {"returnByValue", True}}
         ' The length is read by value. A missing or unparsable value counts as 0, and the method
         ' then returns an empty list.
-        Dim lengthResult = SendCommandSync("Runtime.callFunctionOn", lengthParams, 3000)
+        Dim lengthResult = SendCommandSync("Runtime.callFunctionOn", lengthParams, CALLFUNCTION_TIMEOUT_MS)
         Dim length As Integer = 0
         If lengthResult IsNot Nothing Then
             Dim l = lengthResult.SelectToken("result.result.value")
@@ -139,7 +139,7 @@ Partial Public Class CDPWebSocket
         If length = 0 Then
             ' The array handle is released on this early exit too; otherwise it stays referenced
             ' in the page.
-            SendCommandSync("Runtime.releaseObject", New JObject() From {{"objectId", arrayObjectId}}, 1000)
+            SendCommandSync("Runtime.releaseObject", New JObject() From {{"objectId", arrayObjectId}}, RELEASE_OBJECT_TIMEOUT_MS)
             Return itemsList
         End If
 
@@ -148,14 +148,14 @@ Partial Public Class CDPWebSocket
             Try
                 ' 获取第 i 个元素 {text, element}
                 Dim getParams As New JObject From {{"objectId", arrayObjectId}, {"functionDeclaration", $"function() {{ return this[{i}]; }}"}, {"returnByValue", False}}
-                Dim itemObj = SendCommandSync("Runtime.callFunctionOn", getParams, 3000)
+                Dim itemObj = SendCommandSync("Runtime.callFunctionOn", getParams, CALLFUNCTION_TIMEOUT_MS)
                 If itemObj Is Nothing Then Continue For
                 Dim itemObjectId As String = ExtractObjectIdFromResult(itemObj)
                 If String.IsNullOrEmpty(itemObjectId) Then Continue For
 
                 ' 获取文本
                 Dim textParams As New JObject From {{"objectId", itemObjectId}, {"functionDeclaration", "function() { return this.text; }"}, {"returnByValue", True}}
-                Dim textResult = SendCommandSync("Runtime.callFunctionOn", textParams, 3000)
+                Dim textResult = SendCommandSync("Runtime.callFunctionOn", textParams, CALLFUNCTION_TIMEOUT_MS)
                 Dim text As String = ""
                 If textResult IsNot Nothing Then
                     Dim t = textResult.SelectToken("result.result.value")
@@ -164,7 +164,7 @@ Partial Public Class CDPWebSocket
 
                 ' 获取元素对象
                 Dim elemParams As New JObject From {{"objectId", itemObjectId}, {"functionDeclaration", "function() { return this.element; }"}, {"returnByValue", False}}
-                Dim elemResult = SendCommandSync("Runtime.callFunctionOn", elemParams, 3000)
+                Dim elemResult = SendCommandSync("Runtime.callFunctionOn", elemParams, CALLFUNCTION_TIMEOUT_MS)
                 Dim elemObjectId As String = ExtractObjectIdFromResult(elemResult)
                 ' An item whose element handle is missing is dropped even if its text was read.
                 ' The element's objectId is not released here because the WebElement keeps using
@@ -175,13 +175,13 @@ Partial Public Class CDPWebSocket
                 End If
 
                 ' 释放临时对象
-                SendCommandSync("Runtime.releaseObject", New JObject() From {{"objectId", itemObjectId}}, 1000)
+                SendCommandSync("Runtime.releaseObject", New JObject() From {{"objectId", itemObjectId}}, RELEASE_OBJECT_TIMEOUT_MS)
             Catch ex As Exception
                 DebugLog($"CollectVisibleTextsAndElements 处理元素[{i}]异常: {ex.Message}")
             End Try
         Next
 
-        SendCommandSync("Runtime.releaseObject", New JObject() From {{"objectId", arrayObjectId}}, 1000)
+        SendCommandSync("Runtime.releaseObject", New JObject() From {{"objectId", arrayObjectId}}, RELEASE_OBJECT_TIMEOUT_MS)
         Return itemsList
     End Function
 #End Region

@@ -507,7 +507,7 @@ Partial Public Class CDPWebSocket
         ' Returns the raw response, including exceptionDetails, for the caller to inspect. With
         ' returnByValue False, a found element carries result.result.objectId. The timeout is
         ' 10000 ms.
-        Return SendCommandSync("Runtime.evaluate", parameters, 10000)
+        Return SendCommandSync("Runtime.evaluate", parameters, EVALUATE_LONG_TIMEOUT_MS)
     End Function
 
     Public Function ExecuteScriptAsync(script As String) As Task(Of String) Implements ICDPWebSocket.ExecuteScriptAsync

@@ -738,7 +738,7 @@ Namespace CDPWebSocket
 
                 ' Each call waits at most 3000 ms. Every failure path here returns "" rather than
                 ' Nothing.
-                Dim result = SendCommandSync("Runtime.callFunctionOn", command, 3000)
+                Dim result = SendCommandSync("Runtime.callFunctionOn", command, CALLFUNCTION_TIMEOUT_MS)
                 If result Is Nothing Then
                     DebugLog("[WARN:ExecuteScriptOnElementAndGetId] 执行失败，返回空字符串")
                     Return ""

@@ -628,7 +628,7 @@ Namespace CDPWebSocket
                     {"functionDeclaration", "function() { return this.length; }"},
                     {"returnByValue", True}
                 }
-                Dim lengthResp = Me.SendCommandSync("Runtime.callFunctionOn", lengthCallParams, 3000)
+                Dim lengthResp = Me.SendCommandSync("Runtime.callFunctionOn", lengthCallParams, CALLFUNCTION_TIMEOUT_MS)
                 Dim count As Integer = 0
                 If lengthResp IsNot Nothing Then
                     Dim valToken = lengthResp.SelectToken("result.result.value")
@@ -641,7 +641,7 @@ Namespace CDPWebSocket
                 ' alive.
                 If count = 0 Then
                     Dim releaseParams = New JObject() From {{"objectId", arrayObjectId}}
-                    Me.SendCommandSync("Runtime.releaseObject", releaseParams, 1000)
+                    Me.SendCommandSync("Runtime.releaseObject", releaseParams, RELEASE_OBJECT_TIMEOUT_MS)
                     Return New WebElementCollection(New IWebElement() {}, "")
                 End If
 
@@ -659,7 +659,7 @@ Namespace CDPWebSocket
                         ' Items without one, such as primitives or null, are skipped, so the "[i]"
                         ' in names can skip numbers.
                         indexCallParams.Add("returnByValue", False)
-                        Dim elemResp = Me.SendCommandSync("Runtime.callFunctionOn", indexCallParams, 3000)
+                        Dim elemResp = Me.SendCommandSync("Runtime.callFunctionOn", indexCallParams, CALLFUNCTION_TIMEOUT_MS)
                         If elemResp IsNot Nothing Then
                             Dim elemObjectId As String = ExtractObjectIdFromResult(elemResp)
                             If Not String.IsNullOrEmpty(elemObjectId) Then
@@ -674,7 +674,7 @@ Namespace CDPWebSocket
                 ' Only the array handle is released. The element objectIds fetched above are
                 ' separate remote objects.
                 Dim releaseArrayParams = New JObject() From {{"objectId", arrayObjectId}}
-                Me.SendCommandSync("Runtime.releaseObject", releaseArrayParams, 1000)
+                Me.SendCommandSync("Runtime.releaseObject", releaseArrayParams, RELEASE_OBJECT_TIMEOUT_MS)
 
                 Dim collection As New WebElementCollection(elements.ToArray(), "")
                 ' Early empty returns leave LastFoundElements unchanged. Only success and
