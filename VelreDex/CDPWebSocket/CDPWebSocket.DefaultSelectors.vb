@@ -560,8 +560,8 @@ BaseCacheDone:
         Select Case logic.ToUpper()
             ' Chained :contains filters require every text in the same element.
             Case "AND" ' 输出示例：div:contains('文本1'):contains('文本2')
-                Dim seprator As String = ""
-                Dim sContent As String = String.Join(seprator, textList.Select(Function(t) $":contains('{t}')"))
+                Dim separator As String = ""
+                Dim sContent As String = String.Join(separator, textList.Select(Function(t) $":contains('{t}')"))
                 Return RouteByTemplate(mode, base, b2, eq, sContent, tr, td, searchText)
             ' Each text yields a full selector, and :eq applies inside each one, not to the
             ' combined list.

@@ -304,7 +304,7 @@ Namespace CDPWebSocket
         Public Function swFlattenHeaderJson(ByVal jsonHeaderS As String) As String Implements ICDPWebSocket.swFlattenHeaderJson
             Dim str_表头 As String = ""
             Dim value As String = ""
-            Dim fn_1 As Func(Of String, String)
+            Dim readInputValue As Func(Of String, String)
 
             Try
                 ' jsonHeaderS is expected to be the object from swGetHeaderJson. If 表头 cannot be
@@ -332,12 +332,12 @@ Namespace CDPWebSocket
             Catch
             End Try
 
-            ' INPUT_ reads the live page, not jsonHeaderS. The values set through fn_1 reflect the
+            ' INPUT_ reads the live page, not jsonHeaderS. The values set through readInputValue reflect the
             ' page at call time, even when jsonHeaderS came from a cached dictionary.
-            fn_1 = AddressOf INPUT_
+            readInputValue = AddressOf INPUT_
             Try
-                str_表头 = mJson.Set_(str_表头, ".税单无纸化", fn_1("input:has(~span:contains('税单无纸化'))"), True, True, 0)
-                str_表头 = mJson.Set_(str_表头, ".cusRemark4", fn_1("#cusRemark4"), True, True, 0)
+                str_表头 = mJson.Set_(str_表头, ".税单无纸化", readInputValue("input:has(~span:contains('税单无纸化'))"), True, True, 0)
+                str_表头 = mJson.Set_(str_表头, ".cusRemark4", readInputValue("#cusRemark4"), True, True, 0)
             Catch
             End Try
 
@@ -404,15 +404,15 @@ Namespace CDPWebSocket
                 ' An empty or missing container list leaves containerNo unset.
                 If Not String.IsNullOrEmpty(json_集装箱) AndAlso json_集装箱 <> "[]" Then
                     Dim sLength As Integer = 0
-                    Dim Lengtch As Integer = 0
+                    Dim lLength As Integer = 0
                     sLength = CInt(mJson.CalculateJson(json_集装箱, "$[*]", "", 6, "containerMdCodeName", "（S）", 2))
-                    Lengtch = CInt(mJson.CalculateJson(json_集装箱, "$[*]", "", 6, "containerMdCodeName", "（L）", 2))
+                    lLength = CInt(mJson.CalculateJson(json_集装箱, "$[*]", "", 6, "containerMdCodeName", "（L）", 2))
 
                     Dim str_集装箱 As String = mJson.JsonToString(json_集装箱, "containerNo,containerMdCodeName", ";", ",")
 
                     ' With 2 rows counted as large and 1 as small, this gives "2大1小 " followed by
                     ' the container list.
-                    Dim containerNoStr As String = $"{Lengtch}大{sLength}小 {str_集装箱}"
+                    Dim containerNoStr As String = $"{lLength}大{sLength}小 {str_集装箱}"
                     str_表头 = mJson.Set_(str_表头, ".containerNo", containerNoStr, True, True, 0)
                 End If
             Catch
@@ -421,9 +421,9 @@ Namespace CDPWebSocket
             Try
                 ' billTypeName is only refreshed from the page when the header already has that
                 ' key. Otherwise no such key is added.
-                If mJson.ExistsPath(str_表头, ".billTypeName") Then str_表头 = mJson.Set_(str_表头, ".billTypeName", fn_1("#billTypeName"), True, True, 0) '此行用于海关直购
-                str_表头 = mJson.Set_(str_表头, ".relmanNo", fn_1("#relmanNo"), True, True, 0)
-                str_表头 = mJson.Set_(str_表头, ".totalPrice", fn_1("#totalPrice"), True, True, 0)
+                If mJson.ExistsPath(str_表头, ".billTypeName") Then str_表头 = mJson.Set_(str_表头, ".billTypeName", readInputValue("#billTypeName"), True, True, 0) '此行用于海关直购
+                str_表头 = mJson.Set_(str_表头, ".relmanNo", readInputValue("#relmanNo"), True, True, 0)
+                str_表头 = mJson.Set_(str_表头, ".totalPrice", readInputValue("#totalPrice"), True, True, 0)
             Catch
             End Try
 

@@ -309,7 +309,7 @@ Partial Public Class CDPWebSocket
                                      Optional No_遍历分页_提取列表json1二维数组2 As String = ""
                                      ) As Object Implements ICDPWebSocket.SubPageIterateAllPages
         Dim walked As Integer = 0
-        Dim __json As String = ""
+        Dim mergedJson As String = ""
 
         ' The list must be ready before any page info is read; target page 0 and an empty
         ' fingerprint are passed because no particular page is expected yet.
@@ -388,7 +388,7 @@ Partial Public Class CDPWebSocket
                 walked += 1
                 ' Rows are merged page by page into the accumulated JSON, which starts as an empty
                 ' string.
-                __json = mJson.MergeJson(__json, SerializeTable(tableSelector, "", "body",
+                mergedJson = mJson.MergeJson(mergedJson, SerializeTable(tableSelector, "", "body",
                                                                             fieldList,
                                                                             False,
                                                                             "alldata", 1, 0.0F, "", "", "", ""
@@ -402,11 +402,11 @@ Partial Public Class CDPWebSocket
             ' Any value of No other than 2 returns the JSON string.
             Select Case No
                 Case 1
-                    Return __json
+                    Return mergedJson
                 Case 2
-                    Return mJson.JsonTo(__json, "2d", "")
+                    Return mJson.JsonTo(mergedJson, "2d", "")
             End Select
-            Return __json
+            Return mergedJson
 
         Catch ex As Exception
             DebugLog(String.Format("[SubPageIterateAllPages] 异常: {0}", ex.Message))

@@ -160,18 +160,18 @@ Partial Public Class CDPWebSocket
             Dim headerList As New ListCOM.ListCOM()
 
             '第一步：获取申报表头存储过程的字段定义
-            Dim postypeAtype10 As DictionaryCOM.DictionaryCOM = mApi.GetSwFields(10, ie, False, appName)
+            Dim headerFieldDefs As DictionaryCOM.DictionaryCOM = mApi.GetSwFields(10, ie, False, appName)
 
-            If postypeAtype10 IsNot Nothing AndAlso postypeAtype10.ContainsKey("fields") Then
+            If headerFieldDefs IsNot Nothing AndAlso headerFieldDefs.ContainsKey("fields") Then
                 ' The field list is passed as one comma-separated string.
-                Dim fieldsStr As String = String.Join(",", ConvertToStringList(postypeAtype10("fields")))
+                Dim fieldsStr As String = String.Join(",", ConvertToStringList(headerFieldDefs("fields")))
 
                 '第二步：获取表头数据
                 Dim swHeaderOnly As DictionaryCOM.DictionaryCOM = swGetHeader(appName, fieldsStr, False, False, "")
 
                 If swHeaderOnly IsNot Nothing AndAlso swHeaderOnly.ContainsKey("表头") Then
                     Dim jsonString As String = CStr(swHeaderOnly("表头"))
-                    headerList = ExtractFieldsFromJson(jsonString, postypeAtype10("fields"))
+                    headerList = ExtractFieldsFromJson(jsonString, headerFieldDefs("fields"))
                 End If
             End If
 
@@ -181,17 +181,17 @@ Partial Public Class CDPWebSocket
             Dim bodyList As New ListCOM.ListCOM()
 
             '第一步：获取申报表体存储过程的字段定义
-            Dim postypeAtype1 As DictionaryCOM.DictionaryCOM = mApi.GetSwFields(1, 1, False, appName)
+            Dim bodyFieldDefs As DictionaryCOM.DictionaryCOM = mApi.GetSwFields(1, 1, False, appName)
 
-            If postypeAtype1 IsNot Nothing AndAlso postypeAtype1.ContainsKey("fields") Then
-                Dim fieldsStr As String = String.Join(",", ConvertToStringList(postypeAtype1("fields")))
+            If bodyFieldDefs IsNot Nothing AndAlso bodyFieldDefs.ContainsKey("fields") Then
+                Dim fieldsStr As String = String.Join(",", ConvertToStringList(bodyFieldDefs("fields")))
 
                 '第二步：获取表体数据
                 Dim swBodyOnly As DictionaryCOM.DictionaryCOM = swGetBody(appName, fieldsStr, False, False, 1, "", "")
 
                 If swBodyOnly IsNot Nothing AndAlso swBodyOnly.ContainsKey("表体") Then
                     Dim jsonString As String = CStr(swBodyOnly("表体"))
-                    bodyList = ExtractTableFromJson(jsonString, postypeAtype1("fields"))
+                    bodyList = ExtractTableFromJson(jsonString, bodyFieldDefs("fields"))
                 End If
             End If
 
