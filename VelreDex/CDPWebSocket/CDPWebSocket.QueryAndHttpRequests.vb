@@ -16,9 +16,7 @@ Imports System.Text
 Imports System.Net.Http
 Imports System.IO
 Imports System.Xml
-Imports WshSDK = IWshRuntimeLibrary
 Imports Microsoft.Win32
-Imports BitmapSDK = System.Drawing
 
 Namespace CDPWebSocket
     Partial Public Class CDPWebSocket
@@ -235,8 +233,8 @@ Namespace CDPWebSocket
                 End If
                 DebugLog($"[CreateChromeShortcut] Chrome路径: {chromePath}")
 
-                Dim shell = New WshSDK.WshShell()
-                Dim shortcut As WshSDK.IWshShortcut = shell.CreateShortcut(shortcutPath)
+                Dim shell = New IWshRuntimeLibrary.WshShell()
+                Dim shortcut As IWshRuntimeLibrary.IWshShortcut = shell.CreateShortcut(shortcutPath)
 
                 shortcut.TargetPath = chromePath
                 ' --remote-allow-origins=* lets the browser accept DevTools WebSocket connections
