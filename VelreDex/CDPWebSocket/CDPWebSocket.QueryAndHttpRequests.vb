@@ -16,9 +16,7 @@ Imports System.Text
 Imports System.Net.Http
 Imports System.IO
 Imports System.Xml
-Imports WshSDK = IWshRuntimeLibrary
 Imports Microsoft.Win32
-Imports BitmapSDK = System.Drawing
 
 Namespace CDPWebSocket
     Partial Public Class CDPWebSocket
@@ -235,8 +233,8 @@ Namespace CDPWebSocket
                 End If
                 DebugLog($"[CreateChromeShortcut] Chrome路径: {chromePath}")
 
-                Dim shell = New WshSDK.WshShell()
-                Dim shortcut As WshSDK.IWshShortcut = shell.CreateShortcut(shortcutPath)
+                Dim shell = New IWshRuntimeLibrary.WshShell()
+                Dim shortcut As IWshRuntimeLibrary.IWshShortcut = shell.CreateShortcut(shortcutPath)
 
                 shortcut.TargetPath = chromePath
                 ' --remote-allow-origins=* lets the browser accept DevTools WebSocket connections
@@ -404,7 +402,7 @@ Namespace CDPWebSocket
         Public Function SetFileInputFiles(ByVal selector As String, ByVal filePaths As String(), Optional ByVal postDelayMs As Integer = 100) As Boolean Implements ICDPWebSocket.SetFileInputFiles
             Dim operationName As String = "SetFileInputFiles"
             Try
-                ' 1. 获取 input 元素的 objectId（遵循 Phase 2.1 理念）
+                ' 1. 获取 input 元素的 objectId
                 Dim objectId As String = Nothing
 
                 ' 先通过 Runtime.evaluate 获取 objectId（必须通过 JS 注入，因为需要支持 iframe 场景）

@@ -507,7 +507,7 @@ Partial Public Class CDPWebSocket
         ' Returns the raw response, including exceptionDetails, for the caller to inspect. With
         ' returnByValue False, a found element carries result.result.objectId. The timeout is
         ' 10000 ms.
-        Return SendCommandSync("Runtime.evaluate", parameters, 10000)
+        Return SendCommandSync("Runtime.evaluate", parameters, EVALUATE_LONG_TIMEOUT_MS)
     End Function
 
     Public Function ExecuteScriptAsync(script As String) As Task(Of String) Implements ICDPWebSocket.ExecuteScriptAsync
@@ -775,8 +775,7 @@ Partial Public Class CDPWebSocket
             ' example, "(function(){ return 1; })()" gives "return 1;". An IIFE ending any other
             ' way is returned unchanged.
             If startIdx > 0 AndAlso endIdx > startIdx Then
-                Dim inner As String = trimmed.Substring(startIdx + 1, endIdx - startIdx - 1).Trim()
-                Return inner
+                Return trimmed.Substring(startIdx + 1, endIdx - startIdx - 1).Trim()
             Else
                 Return trimmed
             End If
