@@ -18,7 +18,7 @@ Namespace CDPWebSocket
 Partial Public Class CDPWebSocket
 
     Implements ICDPWebSocket
-#Region "异步下载任务管理 (Phase 1)"
+#Region "异步下载任务管理"
 
 #End Region
 

@@ -28,7 +28,7 @@ Partial Public Class CDPWebSocket
 
     Implements ICDPWebSocket
 
-#Region "苏州关区全启动(阶段3-5)"
+#Region "苏州关区全启动"
 
     ''' <summary>
     ''' SW编号串解析(纯函数)：把「编号内容」清单串解析为扁平编号清单,

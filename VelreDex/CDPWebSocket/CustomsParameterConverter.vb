@@ -106,7 +106,7 @@ Namespace CDPWebSocket
                 ' after the last build. Interior edits that leave the corners alone are picked up
                 ' only by the timeout.
                 If NeedsRebuild(dataArray) Then
-                    '  需求2：仅 ClearCache + 重建映射，不触发远程拉取或后台同步
+                    '  仅 ClearCache + 重建映射，不触发远程拉取或后台同步
                     _columnMapping.Clear()
                     _paramTypeCache.Clear()
                     _lookupCache.Clear()

@@ -249,7 +249,7 @@ Namespace CDPWebSocket
         ' ========== 集合级属性 ==========
 
         ' ============================================
-        ' WebElementCollection 属性读写方法（阶段2a新增）
+        ' WebElementCollection 属性读写方法
         ' 复用单元素的临时DOM注入方案，实现批量操作
         ' ============================================
 
@@ -463,13 +463,13 @@ Namespace CDPWebSocket
 
         ''' <summary>
         ''' 获取所有元素的JSON表示
-        ''' 阶段2性能优化：集合5个及以上时使用批量JSON构建，避免逐个调用属性
+        ''' 性能优化：集合5个及以上时使用批量JSON构建，避免逐个调用属性
         ''' </summary>
         ''' <param name="keyName">键名：""=selector(默认), tag, id, name, class, selector，不填默认id</param>
         ''' <returns>JSON数组字符串：[{"selector":"text","tag":"text","id":"text",...}]</returns>
         Public Function ToJson(Optional keyName As String = "id", Optional 返回keyName与值的json字符串 As String = "") As String Implements IWebElementCollection.ToJson
             Try
-                ' 阶段2性能优化：集合5个及以上时使用批量JSON构建
+                ' 性能优化：集合5个及以上时使用批量JSON构建
                 If _elements Is Nothing OrElse _elements.Count = 0 Then Return "[]"
 
                 ' The session is taken from the first element. If it is not a WebElement or has no
@@ -690,7 +690,7 @@ Namespace CDPWebSocket
 
         ''' <summary>
         ''' 将元素集合转换为字典结构
-        ''' 阶段2性能优化：集合5个及以上时使用批量字典构建，避免逐个调用属性
+        ''' 性能优化：集合5个及以上时使用批量字典构建，避免逐个调用属性
         ''' </summary>
         Public Function ToDict(Optional keyName As String = "id", Optional No As Integer = 1, Optional No_返回keyName与值的字典1_与元素对象的字典2 As String = "") As Object Implements IWebElementCollection.ToDict
             Try
