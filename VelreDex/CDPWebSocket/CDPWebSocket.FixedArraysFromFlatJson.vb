@@ -383,7 +383,7 @@ Partial Public Class CDPWebSocket
                 Dim bLb0 As Integer = body.GetLowerBound(0)
                 Dim bLb1 As Integer = body.GetLowerBound(1)
                 For i As Integer = 0 To body.GetLength(0) - 1
-                    body.SetValue(CStr(CInt(detailStart) + i), bLb0 + i, bLb1)
+                    body.SetValue(CStr(detailStart + i), bLb0 + i, bLb1)
                 Next
             End If
             Dim merge As System.Array = TryCast(dic("merge2D"), System.Array)
@@ -393,7 +393,7 @@ Partial Public Class CDPWebSocket
                 ' Only a merge array at least 97 columns wide gets headerStart in column 96.
                 Dim mergeHasTargetMerge As Boolean = merge.GetLength(1) >= 97
                 For i As Integer = 0 To merge.GetLength(0) - 1
-                    merge.SetValue(CStr(CInt(detailStart) + i), mLb0 + i, mLb1)
+                    merge.SetValue(CStr(detailStart + i), mLb0 + i, mLb1)
                     If mergeHasTargetMerge Then
                         merge.SetValue(CStr(headerStart), mLb0 + i, mLb1 + 96)
                     End If

@@ -219,8 +219,7 @@ Partial Public Class CDPWebSocket
                 Return True
             End If
             ' 遍历 核扣申报 下的多个 Tab
-            Dim ok = SwTraverseEnterDetailWithRetry(SW_TRV_TABLE_SEL, SW_TRV_CONT_SEL, "seqNo", "a", "#invt_head_form", Math.Max(15, waitSeconds))
-            Return ok
+            Return SwTraverseEnterDetailWithRetry(SW_TRV_TABLE_SEL, SW_TRV_CONT_SEL, "seqNo", "a", "#invt_head_form", Math.Max(15, waitSeconds))
         Catch ex As Exception
             DebugLog($"[swExportEnterInvtDetail] 异常: {ex.Message}")
             Return False

@@ -356,8 +356,7 @@ Public Class CloudTableSync
             Dim expectedHash = CStr(dataObj("file_hash"))
             ' An empty hash from the server skips the check. A mismatch discards the download.
             If expectedHash <> "" AndAlso actualHash <> expectedHash Then Return Nothing
-            Dim data = DeserializeDataCompact(json)
-            Return data
+            Return DeserializeDataCompact(json)
         Catch
             Return Nothing
         End Try

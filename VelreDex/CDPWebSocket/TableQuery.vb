@@ -1185,8 +1185,7 @@ Namespace CDPWebSocket
 			Dim colIndex = ResolveColIndexByField(normalized)
 			If colIndex <= 0 Then colIndex = ResolveColIndexByName(normalized)
 			If colIndex > 0 Then
-				Dim resolvedField As String = GetBsFieldByColIndex(colIndex)
-				Return resolvedField
+				Return GetBsFieldByColIndex(colIndex)
 			End If
 			Return ""
 		End Function
@@ -1206,8 +1205,7 @@ Namespace CDPWebSocket
                 return th.getAttribute('data-field') || '';
             }} catch(e) {{ return ''; }}
         }})()"
-				Dim result As String = _cdp.ExecuteScript(js, Nothing, 15000, False)
-				Return result
+				Return _cdp.ExecuteScript(js, Nothing, 15000, False)
 			Catch ex As Exception
 				Return ""
 			End Try
@@ -2613,8 +2611,7 @@ Namespace CDPWebSocket
                                 }})()"
 				Dim result = _cdp.ExecuteScript(js, Nothing, 15000, False)
 				If String.IsNullOrEmpty(result) OrElse result = "[]" Then Return New String() {}
-				Dim arr = JsonConvert.DeserializeObject(Of String())(result)
-				Return arr
+				Return JsonConvert.DeserializeObject(Of String())(result)
 			Catch ex As Exception
 				Return New String() {}
 			End Try

@@ -1953,8 +1953,7 @@ Namespace CDPWebSocket
             If String.IsNullOrEmpty(id_1) Then
                 Return ParseTableViaDOMJSON()
             End If
-            Dim table_2 As String = _cdp.SerializeTable("#" & id_1, "", "body", fieldList, False, mode, 1, 0.0F, "", "", "", "")
-            Return table_2
+            Return _cdp.SerializeTable("#" & id_1, "", "body", fieldList, False, mode, 1, 0.0F, "", "", "", "")
         End Function
 
         ''' <summary>
@@ -1992,8 +1991,7 @@ Namespace CDPWebSocket
                                         Optional includeHidden As Boolean = True,
                                         Optional includeDisabled As Boolean = True) As String Implements IWebElement.asFormToJSON
             Dim id_1 As String = ExecuteOnElement("return this.id || '';").ToString
-            Dim form As String = _cdp.SerializeForm("#" & id_1, "", fieldList, includeHidden, includeDisabled, 0.0F, "")
-            Return form
+            Return _cdp.SerializeForm("#" & id_1, "", fieldList, includeHidden, includeDisabled, 0.0F, "")
         End Function
 
         ''' <summary>
