@@ -26,15 +26,15 @@ Namespace CDPWebSocket
         Public Function PopupFieldLegend(Optional fieldName As String = "goodsTargetInput") As String Implements ICDPWebSocket.PopupFieldLegend
             ' Null is treated like "". It and the default, after lower-casing, select the goods
             ' legend.
-            Dim L_f_f_f_name As String = If(fieldName, "").Trim().ToLower()
+            Dim fieldKey As String = If(fieldName, "").Trim().ToLower()
             'goodsTargetInput：|1=成分/原料/组分,2=产品有效期,3=产品保质期(天),4=境外生产企业,5=货物规格,6=货物型号,7=货物品牌,8=生产日期,9=生产批次,10=生产单位代码|
-            If L_f_f_f_name = "" OrElse L_f_f_f_name = "goods" OrElse L_f_f_f_name = "goodstargetinput" OrElse L_f_f_f_name.Contains("规格") Then
+            If fieldKey = "" OrElse fieldKey = "goods" OrElse fieldKey = "goodstargetinput" OrElse fieldKey.Contains("规格") Then
                 Return "1=成分/原料/组分,2=产品有效期,3=产品保质期(天),4=境外生产企业,5=货物规格,6=货物型号,7=货物品牌,8=生产日期,9=生产批次,10=生产单位代码"
                 'license/预减免：(国)全|1=序号,2=单证类别代码,3=单证类别名称,4=单证编号,5=核销货物序号,6=核销数量,7=核销计量单位代码,8=核销计量单位名称,9=生产日期,10=单证类别名称(显示键),11=tableFlag(内部),12=measUnitCode(内部)|
-            ElseIf L_f_f_f_name = "license" OrElse L_f_f_f_name.Contains("predec") OrElse L_f_f_f_name.Contains("资质") Then
+            ElseIf fieldKey = "license" OrElse fieldKey.Contains("predec") OrElse fieldKey.Contains("资质") Then
                 Return "1=序号,2=单证类别代码,3=单证类别名称,4=单证编号,5=核销货物序号,6=核销数量,7=核销计量单位代码,8=核销计量单位名称,9=生产日期,10=单证类别名称(显示键),11=tableFlag(内部),12=measUnitCode(内部)"
                 'xianghui/享惠：(国)全|1=优惠贸易协定名称,2=协定代码,3=原产地证据类型,4=原产地证据编号,5=RCEP原产地声明类型代码,6=RCEP原产地声明类型名称,7=原产地证明事项序号|
-            ElseIf L_f_f_f_name = "xianghui" OrElse L_f_f_f_name.Contains("xianghui") OrElse L_f_f_f_name.Contains("享惠") Then
+            ElseIf fieldKey = "xianghui" OrElse fieldKey.Contains("xianghui") OrElse fieldKey.Contains("享惠") Then
                 Return "1=优惠贸易协定名称,2=协定代码,3=原产地证据类型,4=原产地证据编号,5=RCEP原产地声明类型代码,6=RCEP原产地声明类型名称,7=原产地证明事项序号"
             Else
                 ' An unknown query type gives "" rather than an error.

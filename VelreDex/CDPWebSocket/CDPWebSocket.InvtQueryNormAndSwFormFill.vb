@@ -141,27 +141,27 @@ Partial Public Class CDPWebSocket
 
     ''' <summary>核注清单查询·状态 输入多样值 → 规范代码。成功返 True 并赋 oCode/oName，失败返 False。</summary>
     Private Function SwInvtQueryStatusNorm(ByVal val As String, ByRef oCode As String, ByRef oName As String) As Boolean
-        Dim sorc As String = (If(val, "")).Trim()
-        If sorc = "" Then Return False
+        Dim source As String = (If(val, "")).Trim()
+        If source = "" Then Return False
         ' 状态一般形式为"0-暂存"；若含"-"只取前段
-        If sorc.Contains("-") Then sorc = sorc.Split("-")(0).Trim()
+        If source.Contains("-") Then source = source.Split("-")(0).Trim()
         Dim codes As String() = { " -全部", "0-暂存", "1-申报成功", "4-成功发送海关", "5-海关接收成功", "6-海关接收失败", "B-海关终审通过", "C-海关退单", "E-删除", "P-预审批通过", "T-转人工" }
         For Each item As String In codes
             ' Matching is by substring in list order, so partial text takes the first entry that
             ' contains it. "0" or "暂存" gives "0". Text whose part before "-" is empty matches "
             ' -全部" and gives a single-space code. On False, oCode and oName are left unchanged.
-            If item.Contains(sorc) Then oCode = item.Split("-")(0) : oName = item.Split("-")(1) : Return True
+            If item.Contains(source) Then oCode = item.Split("-")(0) : oName = item.Split("-")(1) : Return True
         Next
         Return False
     End Function
 
     ''' <summary>核注清单查询·企业类别(交易主体) 输入多样值 → 规范缩写。成功返 True 并把 oCode/oName 赋值(缩写 / 中文)，失败返 False。</summary>
     Private Function SwInvtQueryEntTypeNorm(ByVal val As String, ByRef oCode As String, ByRef oName As String) As Boolean
-        Dim sorc As String = (If(val, "")).Trim()
-        If sorc = "" Then Return False
+        Dim source As String = (If(val, "")).Trim()
+        If source = "" Then Return False
         ' 如 "A-经营单位"
-        If sorc.Contains("-") Then sorc = sorc.Split("-")(0).Trim()
-        Select Case sorc
+        If source.Contains("-") Then source = source.Split("-")(0).Trim()
+        Select Case source
             Case "A", "a", "经营单位" : oCode = "A" : oName = "经营单位"
             Case "B", "b", "加工单位" : oCode = "B" : oName = "加工单位"
             Case "C", "c", "申报单位" : oCode = "C" : oName = "申报单位"
@@ -185,16 +185,16 @@ Partial Public Class CDPWebSocket
     '  failure: "?";  对于空白、"忽略"、"全部"的值，输出都是 ""
     ' ---------------------------------------------------------------
     Private Function SwDecQueryNorm(ByVal field As String, ByVal val As String) As String
-        Dim sorc As String = (If(val, "")).Trim()
+        Dim source As String = (If(val, "")).Trim()
         ' "" means no filter and stays distinct from "?", which marks an unrecognised value or
         ' field name.
-        If sorc = "" OrElse sorc = "忽略" OrElse sorc = "全部" Then Return ""
+        If source = "" OrElse source = "忽略" OrElse source = "全部" Then Return ""
         Select Case field
             '---- 报关单类型 ----
             ' 合法值仅：0一般报关单 1转关提前报关单 2备案清单 3转关提前备案清单 4出口二次转关 5内贸货物备案清单
             '   无论文本还是数字，均返规范文本；找不到返"?"
             Case "报关单类型"
-                Select Case sorc
+                Select Case source
                     Case "0" : Return "一般报关单"
                     Case "1" : Return "转关提前报关单"
                     Case "2" : Return "备案清单"
@@ -202,12 +202,12 @@ Partial Public Class CDPWebSocket
                     Case "4" : Return "出口二次转关"
                     Case "5" : Return "内贸货物备案清单"
                     Case "一般报关单", "转关提前报关单", "备案清单", "转关提前备案清单", "出口二次转关", "内贸货物备案清单"
-                        Return sorc
+                        Return source
                 End Select
                 Return "?"
             '---- 进出口标志 ----
             Case "进出口标志"
-                Dim s = sorc.ToUpper()
+                Dim s = source.ToUpper()
                 If s = "I" OrElse s = "进口" OrElse s = "IMPORT" OrElse s = "J" Then Return "进口"
                 If s = "E" OrElse s = "出口" OrElse s = "EXPORT" Then Return "出口"
                 ' This runs only when the whole value did not match. It takes the text after the
@@ -218,15 +218,15 @@ Partial Public Class CDPWebSocket
                 Return "?"
             ' 是否结关：0/否/N/No→否  ;  1/是/Y/Yes→是 ;  其他："?"
             Case "是否结关"
-                If sorc = "0" OrElse sorc = "否" OrElse sorc.ToUpper() = "N" OrElse sorc.ToUpper() = "NO" Then Return "否"
-                If sorc = "1" OrElse sorc = "是" OrElse sorc.ToUpper() = "Y" OrElse sorc.ToUpper() = "YES" Then Return "是"
+                If source = "0" OrElse source = "否" OrElse source.ToUpper() = "N" OrElse source.ToUpper() = "NO" Then Return "否"
+                If source = "1" OrElse source = "是" OrElse source.ToUpper() = "Y" OrElse source.ToUpper() = "YES" Then Return "是"
                 Return "?"
             '---- 企业类别(交易主体) ----
             ' 映射：A=报关申报单位 C=消费使用/生产销售单位 D=报关收发货人
             Case "企业类别"
                 ' These letter codes differ from those in SwInvtQueryEntTypeNorm, where A is 经营单位.
                 ' Letters here are case-sensitive, and 报关录入单位 has no letter.
-                Select Case sorc
+                Select Case source
                     Case "A", "报关申报单位" : Return "报关申报单位"
                     Case "C", "消费使用/生产销售单位", "消费使用单位", "生产销售单位" : Return "消费使用/生产销售单位"
                     Case "D", "报关收发货人" : Return "报关收发货人"

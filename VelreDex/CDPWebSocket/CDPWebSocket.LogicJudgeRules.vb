@@ -138,10 +138,10 @@ Namespace CDPWebSocket
                     Dim lowerExpr As String = LCase(expr)
                     Dim lcStr_ As String = ""
                     Dim rcStr_ As String = ""
-                    Dim int_ As Integer = InStr(lowerExpr, "like")
-                    If int_ > 0 Then
-                        lcStr_ = Left(lowerExpr, int_ - 1)
-                        rcStr_ = Mid(lowerExpr, int_ + Len("like"))
+                    Dim likePos As Integer = InStr(lowerExpr, "like")
+                    If likePos > 0 Then
+                        lcStr_ = Left(lowerExpr, likePos - 1)
+                        rcStr_ = Mid(lowerExpr, likePos + Len("like"))
                     Else
                         lcStr_ = lowerExpr
                     End If

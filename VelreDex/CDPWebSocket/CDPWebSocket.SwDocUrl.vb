@@ -156,28 +156,28 @@ Namespace CDPWebSocket
             ' Several keys can map to the same number, so hits are de-duplicated and keep their
             ' first-seen order.
             Dim hits As New List(Of String)
-            For Each kz In SwDocUserAlias.Keys
-                If kz.Contains(v) Then
-                    SwDocAddUniqueNo(hits, SwDocUserAlias(kz))
+            For Each nameKey In SwDocUserAlias.Keys
+                If nameKey.Contains(v) Then
+                    SwDocAddUniqueNo(hits, SwDocUserAlias(nameKey))
                 End If
             Next
-            For Each kz In SwDocNameToNo.Keys
-                If kz.Contains(v) Then
-                    SwDocAddUniqueNo(hits, SwDocNameToNo(kz))
+            For Each nameKey In SwDocNameToNo.Keys
+                If nameKey.Contains(v) Then
+                    SwDocAddUniqueNo(hits, SwDocNameToNo(nameKey))
                 End If
             Next
 
             ' The reverse test, where the input contains a key, runs only when no key contains the
             ' input. This handles input longer than any alias.
             If hits.Count = 0 Then
-                For Each kz In SwDocUserAlias.Keys
-                    If v.Contains(kz) Then
-                        SwDocAddUniqueNo(hits, SwDocUserAlias(kz))
+                For Each nameKey In SwDocUserAlias.Keys
+                    If v.Contains(nameKey) Then
+                        SwDocAddUniqueNo(hits, SwDocUserAlias(nameKey))
                     End If
                 Next
-                For Each kz In SwDocNameToNo.Keys
-                    If v.Contains(kz) Then
-                        SwDocAddUniqueNo(hits, SwDocNameToNo(kz))
+                For Each nameKey In SwDocNameToNo.Keys
+                    If v.Contains(nameKey) Then
+                        SwDocAddUniqueNo(hits, SwDocNameToNo(nameKey))
                     End If
                 Next
             End If

@@ -165,8 +165,8 @@ Namespace CDPWebSocket
                     For Each sK In selOrdered
                         Dim sP() As String = sK.Split("|"c), nmR As String = sP(0), colN As String = sP(1), prq As Boolean = sK.EndsWith("|预查")
                         ' 取该类型编号列在本行的值
-                        Dim ltor As Integer = c1 + noCol(colN)
-                        Dim val As String = SwPackCellStr(arr.GetValue(r, ltor))
+                        Dim noColIndex As Integer = c1 + noCol(colN)
+                        Dim val As String = SwPackCellStr(arr.GetValue(r, noColIndex))
                         ' 统一编号类型一律用本行转换后的编号 allNo1
                         If colN = "统一编号" Then
                             ' Failures are counted per type item, not per row. A row with two
@@ -177,11 +177,11 @@ Namespace CDPWebSocket
                             val = allNo1
                         ElseIf colN = "报关单号" AndAlso val <> "" AndAlso (val.StartsWith("I", StringComparison.OrdinalIgnoreCase) OrElse val.StartsWith("E", StringComparison.OrdinalIgnoreCase)) Then
                             ' 报关单号列填的是 I/E 形态编号 → 查询对应的纯数字报关单号，查不到则计转换失败
-                            Dim recZ As String = QueryDecNoByXHR(val, 2)
+                            Dim decNo As String = QueryDecNoByXHR(val, 2)
                             ' Replies starting with "__" or not numeric count as conversion
                             ' failures.
-                            If recZ <> "" AndAlso Not recZ.StartsWith("__") AndAlso IsNumeric(recZ) Then
-                                val = recZ.Trim : System.Threading.Thread.Sleep(100)
+                            If decNo <> "" AndAlso Not decNo.StartsWith("__") AndAlso IsNumeric(decNo) Then
+                                val = decNo.Trim : System.Threading.Thread.Sleep(100)
                             Else
                                 convFail += 1 : Continue For
                             End If

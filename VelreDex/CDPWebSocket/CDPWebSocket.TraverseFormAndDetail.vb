@@ -267,16 +267,16 @@ Partial Public Class CDPWebSocket
             Dim idleSeconds As Single = Math.Max(CSng(waitSelSeconds), 15.0F)
             If Not WaitForNetworkIdle(idleSeconds, 500, 100) Then DebugLog("[DetailReady] 网络空闲未达成(超时)，转 DOM 数据探针兜底")
             '(3) 数据探针
-            Dim dueq As DateTime = DateTime.Now.AddSeconds(15)
-            Dim lastst As String = ""
-            Dim empseen As Boolean = False
-            While DateTime.Now < dueq
+            Dim deadline As DateTime = DateTime.Now.AddSeconds(15)
+            Dim lastState As String = ""
+            Dim emptySeen As Boolean = False
+            While DateTime.Now < deadline
                 Dim st = ExecuteScript(SwDetailDataProbeJs(bodyTableSel), Nothing, 3000, False)
                 If st = "rows" Then Return True
                 '空表：复探一次确认,防半加载误判
                 If st = "empty" Then
-                    If empseen Then Return True
-                    empseen = True
+                    If emptySeen Then Return True
+                    emptySeen = True
                     DebugLog("[DetailReady] 探针empty，追加复探一次（防半加载误判）")
                     System.Threading.Thread.Sleep(1200)
                     Dim st2 = ExecuteScript(SwDetailDataProbeJs(bodyTableSel), Nothing, 3000, False)
@@ -285,10 +285,10 @@ Partial Public Class CDPWebSocket
                 End If
                 ' Logging happens only when the probe state changes, so the 250 ms loop does not
                 ' flood the log.
-                If st <> lastst Then lastst = st : DebugLog($"[DetailReady] 等待中 {st}")
+                If st <> lastState Then lastState = st : DebugLog($"[DetailReady] 等待中 {st}")
                 System.Threading.Thread.Sleep(250)
             End While
-            DebugLog($"[DetailReady] 数据探针超时，最后状态={lastst}")
+            DebugLog($"[DetailReady] 数据探针超时，最后状态={lastState}")
             Return False
         Catch ex As Exception
             DebugLog($"[DetailReady] 异常: {ex.Message}") : Return False
@@ -427,12 +427,12 @@ Partial Public Class CDPWebSocket
             If Not done Then
                 ' Single quotes are escaped because the selector is embedded in a single-quoted JS
                 ' literal.
-                Dim evaNavi As String = (If(String.IsNullOrEmpty(linkSel), "a", linkSel)).Replace("'", "\'")
+                Dim escLinkSel As String = (If(String.IsNullOrEmpty(linkSel), "a", linkSel)).Replace("'", "\'")
                 ' The script returns the clicked link or the row, so a null result only means no
                 ' enclosing tr was found.
                 Dim rowClickJs As String = "(function(){" &
                                            "var r=this.closest('tr');if(!r)return null;" &
-                                           "var a=r.querySelector('" & evaNavi & "');" &
+                                           "var a=r.querySelector('" & escLinkSel & "');" &
                                            "if(a){a.click();return a;}" &
                                            "r.dispatchEvent(new MouseEvent('dblclick',{bubbles:true}));return r;" &
                                            "}).call(this)"

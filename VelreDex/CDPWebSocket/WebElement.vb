@@ -1949,11 +1949,11 @@ Namespace CDPWebSocket
         Public Function asTableToJSON(Optional fieldList As String = "", Optional mode As Object = "visible", Optional mode_visible0_alldom1_alldata2 As String = "") As String Implements IWebElement.asTableToJSON
             ' A table with an id goes to SerializeTable as "#id". Without an id the DOM reader
             ' below is used, and fieldList and mode are not applied.
-            Dim id_1 As String = ExecuteOnElement("return this.id || '';").ToString
-            If String.IsNullOrEmpty(id_1) Then
+            Dim elementId As String = ExecuteOnElement("return this.id || '';").ToString
+            If String.IsNullOrEmpty(elementId) Then
                 Return ParseTableViaDOMJSON()
             End If
-            Return _cdp.SerializeTable("#" & id_1, "", "body", fieldList, False, mode, 1, 0.0F, "", "", "", "")
+            Return _cdp.SerializeTable("#" & elementId, "", "body", fieldList, False, mode, 1, 0.0F, "", "", "", "")
         End Function
 
         ''' <summary>
@@ -1990,8 +1990,8 @@ Namespace CDPWebSocket
         Public Function asFormToJSON(Optional fieldList As String = "",
                                         Optional includeHidden As Boolean = True,
                                         Optional includeDisabled As Boolean = True) As String Implements IWebElement.asFormToJSON
-            Dim id_1 As String = ExecuteOnElement("return this.id || '';").ToString
-            Return _cdp.SerializeForm("#" & id_1, "", fieldList, includeHidden, includeDisabled, 0.0F, "")
+            Dim elementId As String = ExecuteOnElement("return this.id || '';").ToString
+            Return _cdp.SerializeForm("#" & elementId, "", fieldList, includeHidden, includeDisabled, 0.0F, "")
         End Function
 
         ''' <summary>
@@ -2004,8 +2004,8 @@ Namespace CDPWebSocket
         Public Function asFormToDict(Optional fieldList As String = "",
                                          Optional includeHidden As Boolean = True,
                                          Optional includeDisabled As Boolean = True) As Object Implements IWebElement.asFormToDict
-            Dim id_1 As String = ExecuteOnElement("return this.id || '';").ToString
-            Dim str As String = _cdp.SerializeForm("#" & id_1, "", fieldList, includeHidden, includeDisabled, 0.0F, "")
+            Dim elementId As String = ExecuteOnElement("return this.id || '';").ToString
+            Dim str As String = _cdp.SerializeForm("#" & elementId, "", fieldList, includeHidden, includeDisabled, 0.0F, "")
             Return _cdp.mJson.ParseJson(str, "", 0, False, vbTab, vbCrLf, "")
         End Function
 
