@@ -215,7 +215,7 @@ Partial Public Class CDPWebSocket
                 cmd.Add("params", params)
                 Await SendToSessionAsync(cmd).ConfigureAwait(False)
             Else
-                SendCommandSync(domain & ".enable", params, 2000)
+                SendCommandSync(domain & ".enable", params, DOMAIN_ENABLE_TIMEOUT_MS)
             End If
 
             DebugLog($"已启用 {domain} 域")

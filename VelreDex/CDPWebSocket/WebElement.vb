@@ -216,7 +216,7 @@ Namespace CDPWebSocket
                     {"returnByValue", True}
                 }
 
-                Dim lenResp = _cdp.SendCommandSync("Runtime.callFunctionOn", lenParams, 3000)
+                Dim lenResp = _cdp.SendCommandSync("Runtime.callFunctionOn", lenParams, CALLFUNCTION_TIMEOUT_MS)
                 Dim length As Integer = 0
 
                 If lenResp IsNot Nothing Then
@@ -228,7 +228,7 @@ Namespace CDPWebSocket
 
                 ' A zero or unreadable length releases the array handle before returning.
                 If length = 0 Then
-                    _cdp.SendCommandSync("Runtime.releaseObject", New JObject From {{"objectId", collObjId}}, 1000)
+                    _cdp.SendCommandSync("Runtime.releaseObject", New JObject From {{"objectId", collObjId}}, RELEASE_OBJECT_TIMEOUT_MS)
                     Return New WebElementCollection(New IWebElement() {}, "")
                 End If
 
@@ -246,7 +246,7 @@ Namespace CDPWebSocket
                         getParams.Add("functionDeclaration", $"function() {{ return this[{i}]; }}")
                         getParams.Add("returnByValue", False)
 
-                        Dim getResp = _cdp.SendCommandSync("Runtime.callFunctionOn", getParams, 3000)
+                        Dim getResp = _cdp.SendCommandSync("Runtime.callFunctionOn", getParams, CALLFUNCTION_TIMEOUT_MS)
                         ' A missing reply skips only that index, so the collection can hold fewer
                         ' items than length, and its positions then no longer line up with the
                         ' page.
@@ -267,7 +267,7 @@ Namespace CDPWebSocket
 
                 ' Only the array handle is released here. The item handles were fetched as
                 ' separate objects.
-                _cdp.SendCommandSync("Runtime.releaseObject", New JObject From {{"objectId", collObjId}}, 1000)
+                _cdp.SendCommandSync("Runtime.releaseObject", New JObject From {{"objectId", collObjId}}, RELEASE_OBJECT_TIMEOUT_MS)
 
                 If wait Then
                     _cdp.WaitForNetworkIdle(30.0F, 300, 100)
@@ -346,7 +346,7 @@ Namespace CDPWebSocket
                 evalParams.Add("silent", False)
 
                 DebugLog($"ExecValue: 执行脚本，RemoteObjectId={_remoteObjId}")
-                Dim result As JObject = _cdp.SendCommandSync("Runtime.callFunctionOn", evalParams, 3000)
+                Dim result As JObject = _cdp.SendCommandSync("Runtime.callFunctionOn", evalParams, CALLFUNCTION_TIMEOUT_MS)
 
                 If result Is Nothing Then
                     DebugLog("ExecValue: SendCommandSync 返回 Nothing")
@@ -717,7 +717,7 @@ Namespace CDPWebSocket
                             Dim insertParams As New JObject From {
                                 {"text", bulkPart}
                             }
-                            _cdp.SendCommandSync("Input.insertText", insertParams, 2000)
+                            _cdp.SendCommandSync("Input.insertText", insertParams, INPUT_COMMAND_TIMEOUT_MS)
                             Dim finalPart As String = normalText.Substring(normalText.Length - 1)
                             SendCharViaCDP(finalPart, delayMs)
                             ' The delay is applied once inside SendCharViaCDP between keyDown and
@@ -835,7 +835,7 @@ Namespace CDPWebSocket
                 }
                 ' keyDown carries text, so this event is what inserts the character. The keyUp
                 ' below carries none.
-                _cdp.SendCommandSync("Input.dispatchKeyEvent", keyDownParams, 2000)
+                _cdp.SendCommandSync("Input.dispatchKeyEvent", keyDownParams, INPUT_COMMAND_TIMEOUT_MS)
 
                 If delayMs > 0 Then Thread.Sleep(delayMs)
 
@@ -848,7 +848,7 @@ Namespace CDPWebSocket
                     {"nativeVirtualKeyCode", charCode},
                     {"location", 0}
                 }
-                _cdp.SendCommandSync("Input.dispatchKeyEvent", keyUpParams, 2000)
+                _cdp.SendCommandSync("Input.dispatchKeyEvent", keyUpParams, INPUT_COMMAND_TIMEOUT_MS)
             Catch ex As Exception
                 DebugLog($"SendCharViaCDP 失败 '{charStr}': {ex.Message}")
             End Try
@@ -916,7 +916,7 @@ Namespace CDPWebSocket
                     {"location", 0}
                 }
                 ' A missing reply is only logged, and keyUp is still sent after a failed keyDown.
-                Dim downResult As JObject = _cdp.SendCommandSync("Input.dispatchKeyEvent", keyDownParams, 2000)
+                Dim downResult As JObject = _cdp.SendCommandSync("Input.dispatchKeyEvent", keyDownParams, INPUT_COMMAND_TIMEOUT_MS)
                 If downResult Is Nothing Then DebugLog("keyDown 发送失败")
 
                 ' 延迟
@@ -932,7 +932,7 @@ Namespace CDPWebSocket
                     {"code", GetCodeForChar(key(0))},
                     {"location", 0}
                 }
-                Dim upResult As JObject = _cdp.SendCommandSync("Input.dispatchKeyEvent", keyUpParams, 2000)
+                Dim upResult As JObject = _cdp.SendCommandSync("Input.dispatchKeyEvent", keyUpParams, INPUT_COMMAND_TIMEOUT_MS)
                 If upResult Is Nothing Then DebugLog("keyUp 发送失败")
 
                 DebugLog($"组合键 {token} 发送完成")
