@@ -16,7 +16,6 @@ Imports System.Net.WebSockets
 Imports System.Linq
 
 Imports WebSocket4Net
-Imports CWebSocketSharp = WebSocket4Net.WebSocket
 
 Imports Microsoft.Web.WebView2.Core
 Imports Microsoft.Web.WebView2.WinForms
