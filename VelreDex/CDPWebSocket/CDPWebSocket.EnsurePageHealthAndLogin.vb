@@ -515,7 +515,7 @@ Partial Public Class CDPWebSocket
         End Try
     End Function
 
-    Private Function qa(selector As String) As String
+    Private Function ReadElementText(selector As String) As String
         Dim embed As Func(Of String, String) = EmbedPageText
         ' The injected delegate takes precedence over element lookup. Both paths return "" on a
         ' missing element or an error, so callers can't tell the two apart.
