@@ -297,10 +297,10 @@ Partial Public Class FormMain
     End Sub
 
     Public Sub BizOutDiag(msg As String)
-        Dim state As New av()
-        state.kg = Me
-        state.kf = msg
-        SafeInvoke(New Action(AddressOf state.kh))
+        Dim state As New BizOutDiagClosure()
+        state.owner = Me
+        state.msg = msg
+        SafeInvoke(New Action(AddressOf state.Run))
     End Sub
 
     Private Function LooksLikeDecNo(s As String) As Boolean
@@ -531,15 +531,15 @@ Partial Public Class FormMain
     End Function
 
     Private Sub OutDecAfterFetch(dic As DictionaryCOM, dataKey As String, titles As String(), what As String, no As String)
-        Dim state As New aw()
-        state.km = Me
-        state.ki = dic
-        state.kj = dataKey
-        state.kk = titles
-        state.kl = what
+        Dim state As New OutDecAfterFetchClosure()
+        state.owner = Me
+        state.dic = dic
+        state.dataKey = dataKey
+        state.titles = titles
+        state.what = what
         ' A failed status check returns before any UI work is queued.
-        If Not CheckCdpDicStatus(state.ki, state.kl, True) Then Return
-        RunOnUi(New Action(AddressOf state.kn))
+        If Not CheckCdpDicStatus(state.dic, state.what, True) Then Return
+        RunOnUi(New Action(AddressOf state.Run))
     End Sub
 
     Private Sub RunOnUi(act As Action)

@@ -636,23 +636,23 @@ Partial Public Class FormMain
 #Region "后台回调的闭包状态（BizOutDiag / OutDecAfterFetch）"
 
     ''' <summary>BizOutDiag 的闭包：在界面线程把诊断文本写入数据输出区</summary>
-    Private NotInheritable Class av
-        Public kg As FormMain
-        Public kf As String
-        Public Sub kh()
-            kg.BizOut(kf)
+    Private NotInheritable Class BizOutDiagClosure
+        Public owner As FormMain
+        Public msg As String
+        Public Sub Run()
+            owner.BizOut(msg)
         End Sub
     End Class
 
     ''' <summary>OutDecAfterFetch 的闭包：在界面线程把取回的报关单数据写入数据输出区</summary>
-    Private NotInheritable Class aw
-        Public km As FormMain
-        Public ki As VelreDex.DictionaryCOM.DictionaryCOM
-        Public kj As String
-        Public kk As String()
-        Public kl As String
-        Public Sub kn()
-            km.OutDecSheet(ki, kj, kk, kl)
+    Private NotInheritable Class OutDecAfterFetchClosure
+        Public owner As FormMain
+        Public dic As VelreDex.DictionaryCOM.DictionaryCOM
+        Public dataKey As String
+        Public titles As String()
+        Public what As String
+        Public Sub Run()
+            owner.OutDecSheet(dic, dataKey, titles, what)
         End Sub
     End Class
 
