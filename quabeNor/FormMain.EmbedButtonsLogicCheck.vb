@@ -177,28 +177,28 @@ Partial Public Class FormMain
     ' 缓存填表：按 bizKind（invt=核注清单，其余=报关单）从缓存填表，成功后取消勾选已填的编号
     Private Sub BizFillFromCache(bizKind As String)
         Dim bizLabel As String = If(bizKind = "invt", "核注清单", "报关单")
-        Dim W_msg As String = ""
-        Dim W_outIdList As String = ""
-        Dim Wc As Integer = BusinessRunner.FillCacheFill(bizKind, W_msg, W_outIdList)
+        Dim msg As String = ""
+        Dim outIdList As String = ""
+        Dim filledCount As Integer = BusinessRunner.FillCacheFill(bizKind, msg, outIdList)
         ' A positive count means sheets were filled, zero means there was nothing to fill, and a
         ' negative value is reported as a failure.
-        If Wc > 0 Then
-            If W_outIdList <> "" Then
+        If filledCount > 0 Then
+            If outIdList <> "" Then
                 Try
-                    OutDeselectByNos(W_outIdList)
+                    OutDeselectByNos(outIdList)
                 Catch
                     ' 取消勾选失败不影响已完成的填表
                 End Try
             End If
-            Dim okMsg As String = "缓存填表完成：" & bizLabel & " " & Wc.ToString() & " 票已写入三表（缓存已清；不自动保存，请核对后自行保存工作簿）"
+            Dim okMsg As String = "缓存填表完成：" & bizLabel & " " & filledCount.ToString() & " 票已写入三表（缓存已清；不自动保存，请核对后自行保存工作簿）"
             Log("[业务] " & okMsg, True)
             SetBizStatus(okMsg, False)
-        ElseIf Wc = 0 Then
-            Log("[业务] 缓存填表：" & W_msg, True)
-            SetBizStatus("缓存填表：" & W_msg, True)
+        ElseIf filledCount = 0 Then
+            Log("[业务] 缓存填表：" & msg, True)
+            SetBizStatus("缓存填表：" & msg, True)
         Else
-            Log("[业务] 缓存填表失败：" & W_msg & "（缓存保留，可修正后重试）", True)
-            SetBizStatus("缓存填表失败：" & W_msg & "（缓存保留，可修正后重试）", True)
+            Log("[业务] 缓存填表失败：" & msg & "（缓存保留，可修正后重试）", True)
+            SetBizStatus("缓存填表失败：" & msg & "（缓存保留，可修正后重试）", True)
         End If
     End Sub
 

@@ -252,8 +252,8 @@ Partial Public Class FormMain
         If modeOut = "" OrElse colListOut Is Nothing Then Return arrRows   '无筛选/参数残缺→原样
         '列号越界校验
         Dim w As Int32 = arrRows.GetLength(1)
-        For Each cQ As Int32 In colListOut
-            If cQ < 0 OrElse cQ >= w Then SetBizStatus("列表筛选列号越界：" & (cQ + 1) & "（输出区仅 " & w & " 列）", True) : Log("[业务] 列表筛选列号越界：" & (cQ + 1), True) : Return Nothing
+        For Each col As Int32 In colListOut
+            If col < 0 OrElse col >= w Then SetBizStatus("列表筛选列号越界：" & (col + 1) & "（输出区仅 " & w & " 列）", True) : Log("[业务] 列表筛选列号越界：" & (col + 1), True) : Return Nothing
         Next
         ' Lower bounds are carried over so the filtered array indexes like the original.
         Dim lb0 As Int32 = arrRows.GetLowerBound(0), lb1 As Int32 = arrRows.GetLowerBound(1), h2 As Int32 = arrRows.GetLength(0)
@@ -261,11 +261,11 @@ Partial Public Class FormMain
         Dim hitRows As New List(Of Int32)()
         For r As Int32 = lb0 To arrRows.GetUpperBound(0)
             Dim andHit As Boolean = True, anyHit As Boolean = False
-            For eA As Int32 = 0 To colListOut.Count - 1
-                Dim cho As Object = arrRows.GetValue(r, lb1 + colListOut(eA))
-                Dim aH As Boolean = BizFilterCellHit(colArgsOut(eA), If(cho Is Nothing, "", cho.ToString()))
-                andHit = andHit AndAlso aH
-                anyHit = anyHit OrElse aH
+            For colIdx As Int32 = 0 To colListOut.Count - 1
+                Dim cellObj As Object = arrRows.GetValue(r, lb1 + colListOut(colIdx))
+                Dim cellHit As Boolean = BizFilterCellHit(colArgsOut(colIdx), If(cellObj Is Nothing, "", cellObj.ToString()))
+                andHit = andHit AndAlso cellHit
+                anyHit = anyHit OrElse cellHit
             Next
             ' Keep mode needs every column to hit; exclude mode keeps only rows where no column
             ' hits.
@@ -287,28 +287,28 @@ Partial Public Class FormMain
 
     Private Function BizFilterCellHit(groups As List(Of List(Of String)), cell As String) As Boolean
         '单元格筛选判定：组内任一条命中即该组命中，各组均命中才算命中；单条 reg开头=正则/fun开头=表达式/其余=包含（不分大小写）
-        For Each gp As List(Of String) In groups
-            Dim gh As Boolean = False
-            For Each it As String In gp
+        For Each group As List(Of String) In groups
+            Dim groupHit As Boolean = False
+            For Each it As String In group
                 ' Needs more than three characters, so an item of exactly "reg" or "fun" is a
                 ' plain substring test; the regex test is case-sensitive, unlike the plain test.
                 If it.Length > 3 AndAlso it.Substring(0, 3).Equals("reg", StringComparison.OrdinalIgnoreCase) Then
-                    Try : gh = System.Text.RegularExpressions.Regex.IsMatch(cell, it.Substring(3).Trim()) : Catch : gh = False : End Try
+                    Try : groupHit = System.Text.RegularExpressions.Regex.IsMatch(cell, it.Substring(3).Trim()) : Catch : groupHit = False : End Try
                 ElseIf it.Length > 3 AndAlso it.Substring(0, 3).Equals("fun", StringComparison.OrdinalIgnoreCase) Then
-                    Dim ee As String = it.Substring(3).Trim()
+                    Dim expr As String = it.Substring(3).Trim()
                     Try
                         ' Evaluator is created once on first use and reused for later cells.
                         If _bizEval Is Nothing Then _bizEval = New VelreDex.MethodCOM.MethodCOM()
-                        gh = BizEvalToBool(_bizEval.MyEvaluate(ee, If(cell, "").Trim(), ""))
-                    Catch : gh = False : End Try
+                        groupHit = BizEvalToBool(_bizEval.MyEvaluate(expr, If(cell, "").Trim(), ""))
+                    Catch : groupHit = False : End Try
                 Else
-                    gh = cell.IndexOf(it, StringComparison.OrdinalIgnoreCase) >= 0
+                    groupHit = cell.IndexOf(it, StringComparison.OrdinalIgnoreCase) >= 0
                 End If
                 ' Items in a group are OR-ed: the first hit ends the group.
-                If gh Then Exit For
+                If groupHit Then Exit For
             Next
             ' Groups are AND-ed: one group without a hit fails the cell.
-            If Not gh Then Return False
+            If Not groupHit Then Return False
         Next
         Return True
     End Function
@@ -362,9 +362,9 @@ Partial Public Class FormMain
         '报关查询列表结果→输出区（2D rows + 固定表头；先筛选、整列加密处理后填表）
         '累加模式：同类型累加，不同类型替换；未选累加=替换
 
-        Dim objectiveRows = dic("rows")
-        If Not TypeOf objectiveRows Is Array Then SetBizStatus("未取得列表数据", True) : Return   '非数组容错
-        Dim arrRows As Array = CType(objectiveRows, Array)
+        Dim rowsObj = dic("rows")
+        If Not TypeOf rowsObj Is Array Then SetBizStatus("未取得列表数据", True) : Return   '非数组容错
+        Dim arrRows As Array = CType(rowsObj, Array)
 
         Dim accm As Boolean = ParseBizAppendParam()   '累加模式
         Dim lfStat As String = ""   '列表筛选统计（仅筛选时有值）
@@ -485,25 +485,25 @@ Partial Public Class FormMain
         '单票提取+入表；返"ok"或失败原因
         Dim mCur As Int32 = If(_outBizType = what, _outRows.Count, 0)   '输出区同类型已有行数，否则 0
         Dim pre0 As Int32 = 0   '输出区同类型已有的不同业务号数（第2列去重计数）
-        Dim _hs05 As New HashSet(Of String)()
+        Dim seenNos As New HashSet(Of String)()
         If _outBizType = what Then
-            For Each ero In _outRows
-                If ero IsNot Nothing AndAlso ero.Length > 1 Then
+            For Each row In _outRows
+                If row IsNot Nothing AndAlso row.Length > 1 Then
                     ' Distinct non-empty values of the second column are counted, e.g. "A","A","B"
                     ' gives pre0 = 2.
-                    Dim ebh As String = If(CObj(ero(1)) Is Nothing, "", ero(1).ToString().Trim())
-                    If ebh <> "" Then _hs05.Add(ebh)
+                    Dim rowNo As String = If(CObj(row(1)) Is Nothing, "", row(1).ToString().Trim())
+                    If rowNo <> "" Then seenNos.Add(rowNo)
                 End If
             Next
-            pre0 = _hs05.Count
+            pre0 = seenNos.Count
         End If
-        Dim aq As VelreDex.DictionaryCOM.DictionaryCOM
+        Dim fetched As VelreDex.DictionaryCOM.DictionaryCOM
         Dim r As String = "ok"
         If useEmbed Then
             RunEmbedBackground(Sub() r = BizEmbedFetchSwDec(no, pre0, mCur, dataKey, titles, what, quiet))
         Else
-            aq = BusinessRunner.SwExportSingleDeclarationRenumbered(no, pre0, mCur, False, quiet)   '按票逐次入表
-            r = DecCheckAndFill(aq, dataKey, titles, what, quiet, False)   '校验结果后令牌填表/输出区累加
+            fetched = BusinessRunner.SwExportSingleDeclarationRenumbered(no, pre0, mCur, False, quiet)   '按票逐次入表
+            r = DecCheckAndFill(fetched, dataKey, titles, what, quiet, False)   '校验结果后令牌填表/输出区累加
         End If
         Return r
     End Function

@@ -17,55 +17,55 @@ Partial Public Class FormMain
     Private Sub Biz_DecQueryTraverse(Optional ByVal useEmbed As Boolean = False)
         If useEmbed AndAlso Not BizEmbedGate() Then Exit Sub
         ' 解析参数
-        Dim bt As String = ""
-        Dim ie As String = ""
-        Dim lqg As String = ""
-        Dim dt As String = ""
-        Dim te As String = ""
-        Dim ti As String = ""
-        Dim tc As String = ""
-        Dim tn As String = ""
-        If Not DecQueryParseParams(bt, ie, lqg, dt, te, ti, tc, tn) Then Exit Sub
+        Dim declType As String = ""
+        Dim ieFlag As String = ""
+        Dim closedFlag As String = ""
+        Dim etpsCategory As String = ""
+        Dim dateStart As String = ""
+        Dim dateEnd As String = ""
+        Dim dateWord As String = ""
+        Dim dateNav As String = ""
+        If Not DecQueryParseParams(declType, ieFlag, closedFlag, etpsCategory, dateStart, dateEnd, dateWord, dateNav) Then Exit Sub
         ' 解析末尾可选参数行：间隔月数/去重
         Dim segMonths As Integer = 6
         Dim dedup As Boolean = True
         If Not TraverseParseExtraParams(segMonths, dedup) Then Exit Sub
         ' 日期区间校验
-        If tn <> "" Then
-            ' tn holds a next/prev scroll request, which this mode rejects; the date range must be
+        If dateNav <> "" Then
+            ' dateNav holds a next/prev scroll request, which this mode rejects; the date range must be
             ' explicit.
             SetBizStatus("【遍历查询提取】不支持 next/prev 滚动——超级日期本身按段推进，请填具体区间或常用语", True) : Exit Sub
         End If
-        If te = "" OrElse ti = "" Then
+        If dateStart = "" OrElse dateEnd = "" Then
             SetBizStatus("【日期区间：】必填——填 8位起-8位止（如 20250305-20261114）或常用语（本月等）", True) : Exit Sub
         End If
         ' 日期切分（按 segMonths 月向后切段：段末=起点 AddMonths(segMonths)-1 天，止=d2）
         Dim d1, d2 As Date
         ' Parsing is strict 8-digit yyyyMMdd. Anything else, such as an unexpanded phrase, is
         ' rejected here.
-        If Not Date.TryParseExact(te, "yyyyMMdd", Nothing, Globalization.DateTimeStyles.None, d1) _
-            OrElse Not Date.TryParseExact(ti, "yyyyMMdd", Nothing, Globalization.DateTimeStyles.None, d2) _
-            Then SetBizStatus("日期区间无法识别：" & te & "-" & ti, True) : Exit Sub
-        If d2 < d1 Then SetBizStatus("终止日期早于起始日期：" & te & "-" & ti, True) : Exit Sub
+        If Not Date.TryParseExact(dateStart, "yyyyMMdd", Nothing, Globalization.DateTimeStyles.None, d1) _
+            OrElse Not Date.TryParseExact(dateEnd, "yyyyMMdd", Nothing, Globalization.DateTimeStyles.None, d2) _
+            Then SetBizStatus("日期区间无法识别：" & dateStart & "-" & dateEnd, True) : Exit Sub
+        If d2 < d1 Then SetBizStatus("终止日期早于起始日期：" & dateStart & "-" & dateEnd, True) : Exit Sub
         Dim dateSegs As New List(Of String())
         Dim dateSplitErr As String = TraverseSplitDateSegs(d1, d2, segMonths, dateSegs)
         If dateSplitErr <> "" Then SetBizStatus(dateSplitErr, True) : Exit Sub
-        Log("[业务] 遍历查询提取：日期区间 " & te & "-" & ti & " 切成 " & dateSegs.Count & " 段（间隔 " & segMonths & " 个月）", True)
+        Log("[业务] 遍历查询提取：日期区间 " & dateStart & "-" & dateEnd & " 切成 " & dateSegs.Count & " 段（间隔 " & segMonths & " 个月）", True)
 
 
         ' 展开条件组合（空行/缺省=默认值笛卡尔积）
-        Dim bts As New List(Of String)
+        Dim declTypes As New List(Of String)
         ' "空" is treated the same as blank. Blank fields expand to every default, so up to 2 × 2 ×
         ' 2 = 8 combinations.
-        If bt = "" OrElse bt = "空" Then bts.Add("一般报关单") : bts.Add("备案清单") Else bts.Add(bt)
-        Dim bms As New List(Of String)
-        If ie = "" Then bms.Add("进口") : bms.Add("出口") Else bms.Add(ie)
-        Dim lqgs As New List(Of String)
-        If lqg = "" Then lqgs.Add("是") : lqgs.Add("否") Else lqgs.Add(lqg)
+        If declType = "" OrElse declType = "空" Then declTypes.Add("一般报关单") : declTypes.Add("备案清单") Else declTypes.Add(declType)
+        Dim ieFlags As New List(Of String)
+        If ieFlag = "" Then ieFlags.Add("进口") : ieFlags.Add("出口") Else ieFlags.Add(ieFlag)
+        Dim closedFlags As New List(Of String)
+        If closedFlag = "" Then closedFlags.Add("是") : closedFlags.Add("否") Else closedFlags.Add(closedFlag)
         Dim combos As New List(Of String())
-        For Each b As String In bts
-            For Each i As String In bms
-                For Each l As String In lqgs
+        For Each b As String In declTypes
+            For Each i As String In ieFlags
+                For Each l As String In closedFlags
                     combos.Add({b, i, l})
                 Next
             Next
@@ -85,7 +85,7 @@ Partial Public Class FormMain
         Try
             ' The total number of queries is segments × combinations, at most 36 × 8 = 288. Each
             ' one except the last is followed by a 3.5–6 s wait.
-            stopErr = TraverseRunLoops(combos, dateSegs, dt, useEmbed, dedup, merged, seen, statLines)
+            stopErr = TraverseRunLoops(combos, dateSegs, etpsCategory, useEmbed, dedup, merged, seen, statLines)
         Finally
             _traverseRunning = False
             btnBizRun.Text = oldBtnText
