@@ -383,10 +383,10 @@ Partial Public Class FormMain
             Dim h As IntPtr = lvBizOut.Handle
             ' Starting at -1 searches from the first item, and flag 2 is LVNI_SELECTED, so only
             ' selected items come back, in ascending order.
-            Dim i As Integer = CInt(LvmGetNextItemRaw(h, LVM_GETNEXTITEM, New IntPtr(-1), New IntPtr(2)))
+            Dim i As Integer = CInt(LvmGetNextItemRaw(h, LVM_GETNEXTITEM, New IntPtr(-1), New IntPtr(LVNI_SELECTED)))
             While i <> -1
                 lst.Add(i)
-                i = CInt(LvmGetNextItemRaw(h, LVM_GETNEXTITEM, New IntPtr(i), New IntPtr(2)))
+                i = CInt(LvmGetNextItemRaw(h, LVM_GETNEXTITEM, New IntPtr(i), New IntPtr(LVNI_SELECTED)))
             End While
             ' An empty walk is trusted only when the selected count is also 0; otherwise the
             ' managed SelectedIndices is used.

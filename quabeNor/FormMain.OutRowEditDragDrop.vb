@@ -480,7 +480,7 @@ Partial Public Class FormMain
     Private Sub OutSelectAllFast()
         If _outRows.Count = 0 Then Return
         Try
-            Dim lvi As New LVITEM() : lvi.state = 2 : lvi.stateMask = 2
+            Dim lvi As New LVITEM() : lvi.state = LVIS_SELECTED : lvi.stateMask = LVIS_SELECTED
             ' Index -1 applies the state to every item. State bit 2 is the selected flag, and
             ' stateMask limits the change to that bit.
             LvmSetItemState(lvBizOut.Handle, LVM_SETITEMSTATE, -1, lvi)
@@ -495,7 +495,7 @@ Partial Public Class FormMain
 
     Private Sub OutSetRowSelected(ByVal i As Integer, ByVal on_ As Boolean)
         Try
-            Dim lvi As New LVITEM() : lvi.iItem = i : lvi.state = If(on_, 2, 0) : lvi.stateMask = 2
+            Dim lvi As New LVITEM() : lvi.iItem = i : lvi.state = If(on_, LVIS_SELECTED, 0) : lvi.stateMask = LVIS_SELECTED
             LvmSetItemState(lvBizOut.Handle, LVM_SETITEMSTATE, i, lvi)
         Catch ' 无 user32（Mono）：经托管选中集合
             If on_ Then lvBizOut.SelectedIndices.Add(i) Else lvBizOut.SelectedIndices.Remove(i)
@@ -506,7 +506,7 @@ Partial Public Class FormMain
     ' 全清
     Private Sub OutClearSelection()
         Try
-            Dim lvi As New LVITEM() : lvi.state = 0 : lvi.stateMask = 2
+            Dim lvi As New LVITEM() : lvi.state = 0 : lvi.stateMask = LVIS_SELECTED
             LvmSetItemState(lvBizOut.Handle, LVM_SETITEMSTATE, -1, lvi)
         Catch : End Try
         If lvBizOut.SelectedIndices.Count > 0 Then
