@@ -56,8 +56,8 @@ Partial Public Class FormMain
             For ri As Integer = 0 To cycleRing.Length - 1
                 ' Ring items may read "label=..."; only the label before '=' is compared, and the
                 ' label 空 stands for an empty value.
-                Dim rj As String = cycleRing(ri).Split("="c)(0).Trim()
-                If (If(rj = "空", "", rj)) = paramVal Then
+                Dim ringLabel As String = cycleRing(ri).Split("="c)(0).Trim()
+                If (If(ringLabel = "空", "", ringLabel)) = paramVal Then
                     curIndex = ri
                     Exit For
                 End If
@@ -132,7 +132,7 @@ Partial Public Class FormMain
             ' The array has shrunk, so lineIdx may no longer point at the 导入内容 line; it is
             ' searched for again below, keeping lineIdx only when no line starts with 导入内容.
             lines = keepList2.ToArray()
-            Dim fs As Integer = CInt(EmSendMessage(txtBizIn.Handle, EM_GETFIRSTVISIBLELINE, 0, 0))  ' 垂直滚动位置
+            Dim firstLine As Integer = CInt(EmSendMessage(txtBizIn.Handle, EM_GETFIRSTVISIBLELINE, 0, 0))  ' 垂直滚动位置
             Dim naIdx As Integer = lineIdx
             For du As Integer = 0 To lines.Length - 1
                 If lines(du).Trim().StartsWith("导入内容") Then naIdx = du : Exit For
@@ -140,7 +140,7 @@ Partial Public Class FormMain
             lines(naIdx) = paramName & "：" & paramVal & lineTail
             ' Assigning Lines scrolls the box back to the top; scrolling down by the saved first
             ' visible line restores the view.
-            txtBizIn.Lines = lines : EmSendMessage(txtBizIn.Handle, EM_LINESCROLL, 0, fs)
+            txtBizIn.Lines = lines : EmSendMessage(txtBizIn.Handle, EM_LINESCROLL, 0, firstLine)
             SetBizStatus("已切换：" & paramName & " → " & paramVal & If(paramVal = "核注表体", "（已列出核注表体参数）", "（已恢复报关单参数）"), False) : Exit Sub
         ElseIf paramName.Contains("导入模式") Then
             paramVal = If(paramVal.Contains("核注清单"), "报关单合并", "核注清单合并")
@@ -166,17 +166,17 @@ Partial Public Class FormMain
             paramVal = If(paramVal.Contains("申报"), "录入日期", "申报日期")
         ElseIf paramName.Contains("查询区间") Then
             ' 常用语循环：今天 → 昨天 → 本周 → 本月 → 默认区间，Ctrl 反向
-            Dim qws() As String = {"今天", "昨天", "本周", "本月", "默认"}
-            Dim qs As Integer = If((Control.ModifierKeys And Keys.Control) <> 0, -1, 1)
+            Dim rangeWords() As String = {"今天", "昨天", "本周", "本月", "默认"}
+            Dim rangeStep As Integer = If((Control.ModifierKeys And Keys.Control) <> 0, -1, 1)
             ' Only the first space-separated word is matched, so "默认 <start>-<end>" is recognised
             ' as 默认.
-            Dim qc As Integer = Array.IndexOf(qws, paramVal.Split(" "c)(0).Trim())
-            Dim qn As String = qws((If(qc < 0, (If(qs < 0, qws.Length - 1, 0)), (qc + qs + qws.Length) Mod qws.Length)))
-            If qn = "默认" Then
+            Dim rangeIdx As Integer = Array.IndexOf(rangeWords, paramVal.Split(" "c)(0).Trim())
+            Dim nextRange As String = rangeWords((If(rangeIdx < 0, (If(rangeStep < 0, rangeWords.Length - 1, 0)), (rangeIdx + rangeStep + rangeWords.Length) Mod rangeWords.Length)))
+            If nextRange = "默认" Then
                 ' 默认 is written with explicit digits covering today minus 90 days through today.
                 paramVal = "默认 " & Date.Today.AddDays(-90).ToString("yyyyMMdd") & "-" & Date.Today.ToString("yyyyMMdd")
             Else
-                paramVal = DecQueryDateWordNow(qn)
+                paramVal = DecQueryDateWordNow(nextRange)
             End If
         ElseIf paramName.Contains("通道") Then
             paramVal = If(paramVal.IndexOf("内嵌", StringComparison.Ordinal) >= 0, "Chrome", "内嵌浏览器")
@@ -207,7 +207,7 @@ Partial Public Class FormMain
             Next
             Dim stepSign As Integer = If((Control.ModifierKeys And Keys.Control) <> 0, -1, 1)
             Dim nextWord As String = dategroup(If(fi < 0, (If(stepSign < 0, dategroup.Length - 1, 0)), (fi + stepSign + dategroup.Length) Mod dategroup.Length))
-            Dim fs As Integer = CInt(EmSendMessage(txtBizIn.Handle, EM_GETFIRSTVISIBLELINE, 0, 0))  ' 垂直滚动位置
+            Dim firstLine As Integer = CInt(EmSendMessage(txtBizIn.Handle, EM_GETFIRSTVISIBLELINE, 0, 0))  ' 垂直滚动位置
             ' next is tested before prev, case-insensitively; the marker is written back
             ' lower-case after the new word.
             Dim nav2 As String = If(paramVal.ToLower().Contains("next"), " next", If(paramVal.ToLower().Contains("prev"), " prev", ""))  ' 保留 next/prev 滚动标记
@@ -215,7 +215,7 @@ Partial Public Class FormMain
             ' chosen word.
             lines(lineIdx) = paramName & "：" & DecQueryDateWordNow(nextWord) & nav2 & lineTail
             txtBizIn.Lines = lines
-            EmSendMessage(txtBizIn.Handle, EM_LINESCROLL, 0, fs)  ' 复位视图
+            EmSendMessage(txtBizIn.Handle, EM_LINESCROLL, 0, firstLine)  ' 复位视图
             Dim ds2, de2 As Date
             DecQueryExpandDateWord(nextWord, ds2, de2)
             SetBizStatus("已切换：" & paramName & " → " & nextWord & "（" & ds2.ToString("yyyy-MM-dd") & " 至 " & de2.ToString("yyyy-MM-dd") & "）", False)
