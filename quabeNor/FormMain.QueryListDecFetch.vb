@@ -394,13 +394,13 @@ Partial Public Class FormMain
         Dim pNo As String = ""
         Try
             Dim d0 As Dictionary(Of String, String) = BizParamDict(Nothing)
-            Dim vv As String = BizParamGet(d0, "获取内容", BizParamGet(d0, "导入内容", ""))   '兼容旧键"导入内容"
+            Dim content As String = BizParamGet(d0, "获取内容", BizParamGet(d0, "导入内容", ""))   '兼容旧键"导入内容"
             ' 表头 is tested first, so a value naming both header and body fetches the header.
-            If vv.Contains("表头") Then
+            If content.Contains("表头") Then
                 what = "表头"
-            ElseIf vv.Contains("表体") Then
+            ElseIf content.Contains("表体") Then
                 what = "表体"
-            ElseIf vv <> "" Then
+            ElseIf content <> "" Then
                 what = "合并数据"
             End If
             '编号清单入参：单编号/逗号分隔清单
@@ -421,22 +421,22 @@ Partial Public Class FormMain
         '获取报关单·表头/表体/合并：小批量逐票入表（上限100票，超出请改用批量导出）
         '入参优先用 paramOverride，否则取功能参数；单编号/无编号=按当前详情页提取；多编号=逐票提取，失败票跳过并在批末汇总
         Dim whatIn As String = If(paramOverride IsNot Nothing, paramOverride, GetBizInput())
-        Dim _strip As String = StripParamTitle(whatIn, "编号清单")
-        Dim lstSt As String = ""
-        Dim lstN As New List(Of String)()
-        If Not (_strip Is Nothing OrElse _strip.Trim() = "") Then
-            lstN = BusinessRunner.SwParseDecNoList(_strip, lstSt)
+        Dim noText As String = StripParamTitle(whatIn, "编号清单")
+        Dim parseStatus As String = ""
+        Dim nos As New List(Of String)()
+        If Not (noText Is Nothing OrElse noText.Trim() = "") Then
+            nos = BusinessRunner.SwParseDecNoList(noText, parseStatus)
             ' The 100-ticket cap is checked before the busy flag, so an oversized list is refused
             ' even while a fetch runs.
-            If lstN.Count > 100 Then
-                Dim bye As String = "编号展开 " & lstN.Count & " 票，超出小批量上限 100——请改用【批量导出报关单】（导出+填表一体的批量模式）"
+            If nos.Count > 100 Then
+                Dim bye As String = "编号展开 " & nos.Count & " 票，超出小批量上限 100——请改用【批量导出报关单】（导出+填表一体的批量模式）"
                 Log("[业务] " & bye, True)
                 SetBizStatus("编号超 100 票：本功能限小批量，请改用批量导出", True)
                 Return
             End If
             ' A non-empty value that yields no numbers falls through to a current-page fetch.
-            If lstN.Count = 0 Then   '填了非空值但无效：提示后按当前页面提取
-                Dim warn As String = If(lstSt <> "", "功能参数不是有效编号清单（" & lstSt & "），已按当前页面提取", "功能参数不是有效编号清单，已按当前页面提取")
+            If nos.Count = 0 Then   '填了非空值但无效：提示后按当前页面提取
+                Dim warn As String = If(parseStatus <> "", "功能参数不是有效编号清单（" & parseStatus & "），已按当前页面提取", "功能参数不是有效编号清单，已按当前页面提取")
                 Log("[业务] " & warn, True)
                 SetBizStatus(warn, False)
             End If
@@ -447,22 +447,22 @@ Partial Public Class FormMain
         Try
             ' Zero or one number takes the single path with messages shown; only lists of two or
             ' more run quietly.
-            If Not (lstN.Count > 1) Then
-                Dim only As String = If(lstN.Count = 1, lstN(0), "")
+            If Not (nos.Count > 1) Then
+                Dim only As String = If(nos.Count = 1, nos(0), "")
                 SetBizStatus(If(only = "", "正在提取当前详情页" & shortName & "…", "正在进入 [" & only & "] 详情页提取" & shortName & "…"), False)
                 DecFetchOne(only, dataKey, titles, what, useEmbed, False)
                 Return
             End If
             Dim bad As New List(Of String), okN As Int32 = 0   '多编号清单循环，逐票累加，失败票不拦继续，批完报失败全部票号
-            For bj As Int32 = 0 To lstN.Count - 1
-                Dim bno As String = lstN(bj)
-                SetBizStatus("正在提取" & shortName & "（" & (bj + 1) & "/" & lstN.Count & "）：[" & bno & "] 进详情提取中…", False)
-                Dim r As String = DecFetchOne(bno, dataKey, titles, what, useEmbed, True)   '批量静默
+            For idx As Int32 = 0 To nos.Count - 1
+                Dim no As String = nos(idx)
+                SetBizStatus("正在提取" & shortName & "（" & (idx + 1) & "/" & nos.Count & "）：[" & no & "] 进详情提取中…", False)
+                Dim r As String = DecFetchOne(no, dataKey, titles, what, useEmbed, True)   '批量静默
                 If r = "ok" Then
                     okN += 1
                 Else
-                    bad.Add(bno)
-                    Log("[业务] 提取失败（" & bno & "）：" & r & "——已跳过继续下一票", True)
+                    bad.Add(no)
+                    Log("[业务] 提取失败（" & no & "）：" & r & "——已跳过继续下一票", True)
                     ' An authorization failure ends the whole batch; the remaining tickets are
                     ' neither fetched nor listed in the summary.
                     If r.Contains("授权") Then SetBizStatus("授权未通过：本功能需授权使用，请联系软件提供方获取授权（整批终止）", True) : Return
