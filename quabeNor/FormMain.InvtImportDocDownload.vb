@@ -276,7 +276,7 @@ Partial Public Class FormMain
 
         ' ---- 完成票（成功+跳过，排除失败编号）取消选中 ----
         Try
-            Dim omap As New HashSet(Of String), dmap As New HashSet(Of String)
+            Dim failedNos As New HashSet(Of String), doneNos As New HashSet(Of String)
             Dim failD = "", succD = ""
             Try : failD = CType(dic("失败编号"), String) : Catch : End Try
             Try : succD = CType(dic("成功编号"), String) : Catch : End Try
@@ -284,11 +284,11 @@ Partial Public Class FormMain
             If succD Is Nothing Then succD = ""
             ' Splits on both ASCII and full-width commas.
             For Each f In failD.Split(","c, "，"c)
-                If f.Trim() <> "" Then omap.Add(f.Trim())
+                If f.Trim() <> "" Then failedNos.Add(f.Trim())
             Next
             For Each s In succD.Split(","c, "，"c)
                 ' A number listed as both failed and successful stays selected.
-                If s.Trim() <> "" AndAlso Not omap.Contains(s.Trim()) Then dmap.Add(s.Trim())
+                If s.Trim() <> "" AndAlso Not failedNos.Contains(s.Trim()) Then doneNos.Add(s.Trim())
             Next
             Try
                 Dim arr = dic("数据")
@@ -298,24 +298,24 @@ Partial Public Class FormMain
                         Dim num = Convert.ToString(a2.GetValue(r, 1)).Trim(), stat = Convert.ToString(a2.GetValue(r, 3)).Trim()
                         ' Skipped rows, which already exist, count as completed unless they
                         ' also failed.
-                        If num <> "" AndAlso stat.Contains("跳过") AndAlso Not omap.Contains(num) Then dmap.Add(num)
+                        If num <> "" AndAlso stat.Contains("跳过") AndAlso Not failedNos.Contains(num) Then doneNos.Add(num)
                     Next
                 End If
             Catch : End Try
 
-            If dmap.Count > 0 Then
-                Dim dn = OutDeselectByNos(String.Join(",", dmap.ToArray))
-                If dn > 0 Then
-                    Log("[业务] 已取消完成票选中 " & dn & " 行（成功+跳过；失败票保持选中，重跑即补）", True) : BusinessRunner.SwLog("[业务] 已取消完成票选中 " & dn & " 行（成功+跳过；失败票保持选中，重跑即补）")
+            If doneNos.Count > 0 Then
+                Dim deselected = OutDeselectByNos(String.Join(",", doneNos.ToArray))
+                If deselected > 0 Then
+                    Log("[业务] 已取消完成票选中 " & deselected & " 行（成功+跳过；失败票保持选中，重跑即补）", True) : BusinessRunner.SwLog("[业务] 已取消完成票选中 " & deselected & " 行（成功+跳过；失败票保持选中，重跑即补）")
                 Else
                     Dim sample = ""
-                    For Each x In dmap
+                    For Each x In doneNos
                         sample = x
                         Exit For
                     Next
                     Dim firstRow = ""
                     If _outRows.Count > 0 AndAlso _outRows(0) IsNot Nothing AndAlso _outRows(0).Length > 2 Then firstRow = _outRows(0)(1) & "｜" & If(_outRows(0)(2) IsNot Nothing, _outRows(0)(2).ToString(), "")
-                    Dim probe = "[业务] 选中态诊断：完成集 " & dmap.Count & " 个（样本[" & sample & "]）零命中；行数 " & _outRows.Count & "，选中 " & lvBizOut.SelectedIndices.Count & "，首行[统一编号|报关单号]=" & firstRow
+                    Dim probe = "[业务] 选中态诊断：完成集 " & doneNos.Count & " 个（样本[" & sample & "]）零命中；行数 " & _outRows.Count & "，选中 " & lvBizOut.SelectedIndices.Count & "，首行[统一编号|报关单号]=" & firstRow
                     Log(probe, True) : BusinessRunner.SwLog(probe)
                 End If
             ElseIf ok <> "0" Then
