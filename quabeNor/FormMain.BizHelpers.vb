@@ -213,11 +213,11 @@ Partial Public Class FormMain
         Dim count As Integer = 0
         For i As Integer = 0 To _outRows.Count - 1
             Dim row = _outRows(i) : If row Is Nothing Then Continue For
-            Dim unid As String = If(colIdx < row.Length AndAlso row(colIdx) IsNot Nothing, row(colIdx).ToString().Trim(), "")
+            Dim unifiedNo As String = If(colIdx < row.Length AndAlso row(colIdx) IsNot Nothing, row(colIdx).ToString().Trim(), "")
             Dim cus As String = If(cusColIdx < row.Length AndAlso row(cusColIdx) IsNot Nothing, row(cusColIdx).ToString().Trim(), "")
-            If unid = "" AndAlso cus = "" Then Continue For
+            If unifiedNo = "" AndAlso cus = "" Then Continue For
             ' 匹配其一：统一编号命中或海关编号命中即取消该行勾选
-            If targets.Contains(unid) OrElse targets.Contains(cus) Then OutSetRowSelected(i, False) : count += 1
+            If targets.Contains(unifiedNo) OrElse targets.Contains(cus) Then OutSetRowSelected(i, False) : count += 1
         Next : Return count
     End Function
     ''' <summary>
@@ -321,11 +321,11 @@ Partial Public Class FormMain
         For r As Integer = r0 To r1
             ' The row length is c1-c0+1. Bounds are offset so arrays with any lower bound (for
             ' example 1-based) map to 0-based rows.
-            Dim arILine(c1 - c0) As String
+            Dim rowCells(c1 - c0) As String
             For c As Integer = c0 To c1
-                Dim cell = arr.GetValue(r, c) : arILine(c - c0) = If(cell Is Nothing, "", cell.ToString())
+                Dim cell = arr.GetValue(r, c) : rowCells(c - c0) = If(cell Is Nothing, "", cell.ToString())
             Next
-            rows.Add(arILine)
+            rows.Add(rowCells)
         Next
         ' For example, 5 data columns with 3 headers pads the headers to 5 with "". Extra headers
         ' are kept as they are.

@@ -250,31 +250,31 @@ Partial Public Class FormMain
         ' In embedded mode the gate can stop the check before any parameter is read or any status
         ' is shown.
         If useEmbed AndAlso Not BizEmbedGate() Then Return
-        Dim LE As String = ""
+        Dim decNo As String = ""
         Try
-            Dim LD = BizParamDict(Nothing)
-            LE = BizParamGet(LD, "编号清单", "")
-            If LE = "" Then LE = BizParamGet(LD, "裸值", "")
+            Dim params = BizParamDict(Nothing)
+            decNo = BizParamGet(params, "编号清单", "")
+            If decNo = "" Then decNo = BizParamGet(params, "裸值", "")
         Catch : End Try
         ' An invalid parameter is cleared, and an empty number means the check runs on the current
         ' detail page.
-        If LE <> "" AndAlso Not LooksLikeDecNo(LE) Then
-            Dim LOut As String = "功能参数不是有效编号（统一编号 = I或E开头共18位，报关单号 = 18位数字），已按当前详情页逻辑检查：" & LE
-            BizOut(LOut)
-            Log("[业务] " & LOut, True)
-            LE = ""
+        If decNo <> "" AndAlso Not LooksLikeDecNo(decNo) Then
+            Dim note As String = "功能参数不是有效编号（统一编号 = I或E开头共18位，报关单号 = 18位数字），已按当前详情页逻辑检查：" & decNo
+            BizOut(note)
+            Log("[业务] " & note, True)
+            decNo = ""
         End If
-        SetBizStatus(If(LE = "", "正在校验当前详情页…", "正在进入 [" & LE & "] 详情页校验…"), False)
+        SetBizStatus(If(decNo = "", "正在校验当前详情页…", "正在进入 [" & decNo & "] 详情页校验…"), False)
         If useEmbed Then
             RunEmbedBackground(Sub()
-                                   Dim lgBg = BusinessRunner.SwLogicCheckDeclaration(LE, useEmbed)
+                                   Dim lgBg = BusinessRunner.SwLogicCheckDeclaration(decNo, useEmbed)
                                    ' The fill touches list controls, so the result is passed back
                                    ' to the UI thread.
-                                   RunOnUi(Sub() LogicCheckResultFill(lgBg, LE))
+                                   RunOnUi(Sub() LogicCheckResultFill(lgBg, decNo))
                                End Sub)
         Else
-            Dim lg = BusinessRunner.SwLogicCheckDeclaration(LE, False)
-            LogicCheckResultFill(lg, LE)
+            Dim lg = BusinessRunner.SwLogicCheckDeclaration(decNo, False)
+            LogicCheckResultFill(lg, decNo)
         End If
     End Sub
 
