@@ -133,27 +133,27 @@ Partial Public Class FormMain
     Private Function TraverseRunLoops(ByVal combos As List(Of String()), ByVal dateSegs As List(Of String()), ByVal etpsCategory As String, ByVal useEmbed As Boolean, ByVal dedup As Boolean, ByVal merged As List(Of String()), ByVal seen As HashSet(Of String), ByVal statLines As List(Of String)) As String
         Dim segCount As Integer = dateSegs.Count
         For s As Integer = 1 To segCount
-            Dim bd As String = dateSegs(s - 1)(0)
-            Dim ed As String = dateSegs(s - 1)(1)
+            Dim segStart As String = dateSegs(s - 1)(0)
+            Dim segEnd As String = dateSegs(s - 1)(1)
             Dim ncombo As Integer = combos.Count
             For gi As Integer = 1 To ncombo
                 ' Stop is checked before each combination and again after each wait, so a request
                 ' takes effect at those points and never in the middle of a query.
                 If _traverseStop Then Return "stop"
                 Dim combo As String() = combos(gi - 1)
-                Dim label As String = "段" & s & "/" & dateSegs.Count & " " & bd & "-" & ed & " 组" & gi & "/" & combos.Count & " " & String.Concat(combo(0), "/", combo(1), "/", combo(2))
+                Dim label As String = "段" & s & "/" & dateSegs.Count & " " & segStart & "-" & segEnd & " 组" & gi & "/" & combos.Count & " " & String.Concat(combo(0), "/", combo(1), "/", combo(2))
                 SetBizStatus("遍历查询提取 " & label & " 查询中…（已提取 " & merged.Count & " 票）", False)
                 ' 执行查询（useEmbed 区分内嵌）
-                Dim qr As String = BusinessRunner.SwDecQueryExecute(combo(0), combo(1), combo(2), etpsCategory, bd, ed, useEmbed, True)
+                Dim queryResult As String = BusinessRunner.SwDecQueryExecute(combo(0), combo(1), combo(2), etpsCategory, segStart, segEnd, useEmbed, True)
                 ' Any result not starting with "ok" ends the whole run. The text becomes stopErr,
                 ' and rows already merged are still written out.
-                If Not qr.StartsWith("ok") Then Log("[业务] ✘ 遍历中断：" & qr, True) : Return qr
+                If Not queryResult.StartsWith("ok") Then Log("[业务] ✘ 遍历中断：" & queryResult, True) : Return queryResult
                 SetBizStatus("遍历查询提取 " & label & " 提取中…（已提取 " & merged.Count & " 票）", False)
                 ' 取 rows 二维数组；取不到则按无数据处理
-                Dim dq As VelreDex.DictionaryCOM.DictionaryCOM = BusinessRunner.SwGetQueryList(useEmbed, True)
+                Dim listDic As VelreDex.DictionaryCOM.DictionaryCOM = BusinessRunner.SwGetQueryList(useEmbed, True)
                 Dim rowsV As Object = Nothing
-                Try : rowsV = dq("rows") : Catch : End Try
-                Dim hc As Integer = 0
+                Try : rowsV = listDic("rows") : Catch : End Try
+                Dim added As Integer = 0
                 Dim lostDup As Integer = 0
                 ' A missing "rows" entry, a lookup exception, or a value that is not a 2-D array
                 ' all count as 0 rows for this group rather than as an error.
@@ -182,16 +182,16 @@ Partial Public Class FormMain
                             ' appearing in a later segment or group is dropped as well. Rows with
                             ' fewer than two columns all share the key "", so only the first such
                             ' row is kept.
-                            Dim ck As String = If(ln.Count > 1, ln(1).Trim(), "")
-                            If seen.Contains(ck) Then lostDup += 1 : Continue For
-                            seen.Add(ck)
+                            Dim dedupKey As String = If(ln.Count > 1, ln(1).Trim(), "")
+                            If seen.Contains(dedupKey) Then lostDup += 1 : Continue For
+                            seen.Add(dedupKey)
                         End If
-                        merged.Add(ln.ToArray()) : hc += 1
+                        merged.Add(ln.ToArray()) : added += 1
                     Next
                 End If
-                statLines.Add(label & "：" & hc & " 票" & If(lostDup > 0, "（去重 " & lostDup & "）", ""))
-                Log("[业务] " & label & " → 本轮 " & hc & " 票" & If(lostDup > 0, "，去重 " & lostDup & " 票", "") & "，累计 " & merged.Count & " 票", True)
-                SetBizStatus("遍历查询提取 " & label & " 完成：" & hc & " 票（累计 " & merged.Count & " 票）" & vbCrLf & String.Join(vbCrLf, statLines.ToArray()), False)
+                statLines.Add(label & "：" & added & " 票" & If(lostDup > 0, "（去重 " & lostDup & "）", ""))
+                Log("[业务] " & label & " → 本轮 " & added & " 票" & If(lostDup > 0, "，去重 " & lostDup & " 票", "") & "，累计 " & merged.Count & " 票", True)
+                SetBizStatus("遍历查询提取 " & label & " 完成：" & added & " 票（累计 " & merged.Count & " 票）" & vbCrLf & String.Join(vbCrLf, statLines.ToArray()), False)
                 ' 段/组间限速：末段末组不插，等待后检查停止
                 If s <> segCount OrElse gi <> combos.Count Then TraverseSleepRandom(3500, 6000) : If _traverseStop Then Return "stop"
             Next
@@ -373,8 +373,8 @@ Partial Public Class FormMain
     End Sub
     Private Sub BtnTestStart_Click(ByVal sender As Object, ByVal e As EventArgs)
         If _testRunning Then Exit Sub
-        Dim ga As Boolean = _chkTestA.Checked, gb As Boolean = _chkTestB.Checked, gc As Boolean = _chkTestC.Checked
-        If Not ga AndAlso Not gb AndAlso Not gc Then SetTestState("请至少勾选一个测试组", True) : Exit Sub
+        Dim runA As Boolean = _chkTestA.Checked, runB As Boolean = _chkTestB.Checked, runC As Boolean = _chkTestC.Checked
+        If Not runA AndAlso Not runB AndAlso Not runC Then SetTestState("请至少勾选一个测试组", True) : Exit Sub
         Dim allItems As List(Of TestItem) = BizTestBuildItems()
         For Each it As TestItem In allItems
             ' Every listed function must be registered before any item runs. A single missing one
@@ -386,7 +386,7 @@ Partial Public Class FormMain
         If _lastOutcome.Count > 0 Then
             Dim prevFail As Integer = 0
             For Each it As TestItem In allItems
-                Dim inGrp As Boolean = (it.Grp = "A" AndAlso ga) OrElse (it.Grp = "B" AndAlso gb) OrElse (it.Grp = "C" AndAlso gc)
+                Dim inGrp As Boolean = (it.Grp = "A" AndAlso runA) OrElse (it.Grp = "B" AndAlso runB) OrElse (it.Grp = "C" AndAlso runC)
                 If inGrp Then
                     ' Items with no recorded outcome do not count as failures; only a recorded
                     ' non-PASS result does.
@@ -406,15 +406,15 @@ Partial Public Class FormMain
             Dim missList As New List(Of String) : Dim ok As Integer = 0, ng As Integer = 0, sk As Integer = 0
             TestAppendLog("") ' 先空一行再写文头
             If resumeRun Then TestAppendLog("════════ 续跑开始（上轮 PASS 项自动跳过） " & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & " ════════") Else TestAppendLog("════════ 测试开始 " & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & " ════════")
-            If ga Then RunTestGroup("A", allItems, ok, ng, sk, missList, resumeRun)
+            If runA Then RunTestGroup("A", allItems, ok, ng, sk, missList, resumeRun)
             ' Stop is also honoured between groups, so later groups are skipped once it is
             ' requested.
-            If gb AndAlso Not _testStop Then RunTestGroup("B", allItems, ok, ng, sk, missList, resumeRun)
-            If gc AndAlso Not _testStop Then RunTestGroup("C", allItems, ok, ng, sk, missList, resumeRun)
+            If runB AndAlso Not _testStop Then RunTestGroup("B", allItems, ok, ng, sk, missList, resumeRun)
+            If runC AndAlso Not _testStop Then RunTestGroup("C", allItems, ok, ng, sk, missList, resumeRun)
             Dim tail As String = String.Format("测试完成：PASS {0} / FAIL {1} / SKIP {2}", ok, ng, sk)
             If sk > 0 Then tail &= "（含人工跳过项，见报告）"
             TestAppendLog("════════ " & tail & " ════════") : SetTestState(tail, ng > 0)
-            TestSaveReport(missList, ok, ng, sk, ga, gb, gc)
+            TestSaveReport(missList, ok, ng, sk, runA, runB, runC)
         Catch ex As Exception
             TestAppendLog("✘ 套件异常终止：" & ex.Message) : SetTestState("套件异常：" & ex.Message, True)
         Finally
