@@ -31,13 +31,13 @@ Partial Public Class FormMain
                     ' 只处理本就含「通道」行的模板族
                     Dim tpl = BizParamTemplate(fam)
                     If Not tpl.Contains("通道：") AndAlso Not tpl.Contains("通道:") Then Continue For
-                    Dim bv = ConfigStore.GetString("参数框", fam, "")
+                    Dim saved = ConfigStore.GetString("参数框", fam, "")
                     ' A family with no archive starts from its template, so it gets an archive
                     ' even if the user never saved one.
-                    If bv = "" Then bv = tpl
-                    Dim bres = BizSetChannelLine(bv, chan, True)
-                    If bres <> bv Then
-                        ConfigStore.SetValue("参数框", fam, bres)
+                    If saved = "" Then saved = tpl
+                    Dim updated = BizSetChannelLine(saved, chan, True)
+                    If updated <> saved Then
+                        ConfigStore.SetValue("参数框", fam, updated)
                         affected += 1
                     End If
                 Next
