@@ -403,8 +403,8 @@ Module BusinessRunner
                         ' Matching is exact and case-sensitive on the .NET string form of the
                         ' value. Empty cells compare as "", so in unique mode they are selected
                         ' unless "" is in the list.
-                        Dim svv = If(cv Is Nothing, "", cv.ToString())
-                        Dim hit = vset.Contains(svv)
+                        Dim cellText = If(cv Is Nothing, "", cv.ToString())
+                        Dim hit = vset.Contains(cellText)
                         If (hit AndAlso Not cellUnique) OrElse (Not hit AndAlso cellUnique) Then
                             Dim ce = areaType.InvokeMember("Item", BindingFlags.GetProperty, Nothing, area, New Object() {rr, cc})
                             If toSelect Is Nothing Then
@@ -919,11 +919,11 @@ Module BusinessRunner
                 Return "CDP服务在:" & verShort & listProbe & "；" & wsTry
             End Using
         Catch exWeb As Net.WebException
-            Dim kj As String = ""
+            Dim httpStatus As String = ""
             ' For a refused connection Response is Nothing; the Try swallows that and the
             ' exception message is used instead.
-            Try : kj = CStr(CInt(CType(exWeb.Response, HttpWebResponse).StatusCode)) : Catch : End Try
-            Return "非CDP服务（HTTP " & If(kj <> "", kj, exWeb.Message) & "）"
+            Try : httpStatus = CStr(CInt(CType(exWeb.Response, HttpWebResponse).StatusCode)) : Catch : End Try
+            Return "非CDP服务（HTTP " & If(httpStatus <> "", httpStatus, exWeb.Message) & "）"
         Catch ex As Exception
             Return "非CDP服务（" & ex.Message & "）"
         End Try
@@ -1453,23 +1453,23 @@ Module BusinessRunner
                     ' 6, 9 and so on; failed tickets are swept in their own branches.
                     If ii Mod 3 = 0 Then
                         Try
-                            Dim iw2 = c.swEmbedTopbarCleanup("查询")
-                            If iw2 > 0 Then SwLog("内嵌批量导出：扫尾已关其他标签 " & iw2.ToString() & " 个")
+                            Dim closedTabs = c.swEmbedTopbarCleanup("查询")
+                            If closedTabs > 0 Then SwLog("内嵌批量导出：扫尾已关其他标签 " & closedTabs.ToString() & " 个")
                         Catch ex As Exception
                             SwLog("内嵌批量导出：扫尾异常 " & GetInner(ex).Message)
                         End Try
                     End If
                     '节奏控制：每票合计约 8 秒
-                    Dim slm As Integer = 8000 - CInt(tickSw.ElapsedMilliseconds)
+                    Dim sleepMs As Integer = 8000 - CInt(tickSw.ElapsedMilliseconds)
                     ' Pads each successful ticket to about 8000 ms, timed from tickSw. A ticket
                     ' that took 5200 ms sleeps 2800 ms. A ticket within 300 ms of the target, or
                     ' over it, is not padded, and failed tickets never wait.
-                    If slm > 300 Then
+                    If sleepMs > 300 Then
                         Try
-                            System.Threading.Thread.Sleep(slm)
+                            System.Threading.Thread.Sleep(sleepMs)
                         Catch
                         End Try
-                        SwLog("内嵌批量导出：节奏补足 " & slm.ToString() & "ms（本票合计 ~8s）")
+                        SwLog("内嵌批量导出：节奏补足 " & sleepMs.ToString() & "ms（本票合计 ~8s）")
                     End If
                 End If
             Next

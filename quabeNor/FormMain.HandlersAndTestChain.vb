@@ -136,8 +136,8 @@ Partial Public Class FormMain
     End Sub
 
     Private Function BizEmbedFetchSwDec(no As String, pre0 As Integer, mCur As Integer, dataKey As String, titles As String(), what As String, quiet As Boolean) As String
-        Dim aq As VelreDex.DictionaryCOM.DictionaryCOM = BusinessRunner.SwExportSingleDeclarationRenumbered(no, pre0, mCur, True, quiet)
-        Return DecCheckAndFill(aq, dataKey, titles, what, quiet, True)
+        Dim fetched As VelreDex.DictionaryCOM.DictionaryCOM = BusinessRunner.SwExportSingleDeclarationRenumbered(no, pre0, mCur, True, quiet)
+        Return DecCheckAndFill(fetched, dataKey, titles, what, quiet, True)
     End Function
 
     Private Sub DecQueryEmbedRun(declType As String, ieFlag As String, closedFlag As String, etpsCategory As String, dateStart As String, dateEnd As String, dateWord As String, dateNav As String)

@@ -365,11 +365,11 @@ Partial Public Class FormMain
         ' ========== 处理提权传入的启动指令：以管理员身份重开时自动继续安装/卸载 ==========
         ' 经 runas 重开时追加 --install-elevated / --uninstall-elevated，
         ' 自动复用原来的安装/卸载流程，不必让用户再点按钮。
-        Dim _cli = Environment.GetCommandLineArgs()
+        Dim cmdArgs = Environment.GetCommandLineArgs()
         ' Only the first argument is checked, and it must match exactly.
-        If _cli.Length > 1 AndAlso _cli(1) = "--install-elevated" Then
+        If cmdArgs.Length > 1 AndAlso cmdArgs(1) = "--install-elevated" Then
             AddHandler Me.Shown, AddressOf InstallAfterElevated
-        ElseIf _cli.Length > 1 AndAlso _cli(1) = "--uninstall-elevated" Then
+        ElseIf cmdArgs.Length > 1 AndAlso cmdArgs(1) = "--uninstall-elevated" Then
             AddHandler Me.Shown, AddressOf UninstallAfterElevated
         End If
 

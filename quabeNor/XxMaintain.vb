@@ -423,13 +423,13 @@ Module XxMaintain
         End Try
 
         '在UI线程弹窗
-        Dim form1 As Form = Nothing
+        Dim mainForm As Form = Nothing
         Try
-            If Application.OpenForms.Count > 0 Then form1 = Application.OpenForms(0)
+            If Application.OpenForms.Count > 0 Then mainForm = Application.OpenForms(0)
         Catch
         End Try
-        If form1 IsNot Nothing AndAlso form1.IsHandleCreated AndAlso form1.InvokeRequired Then
-            form1.Invoke(New Action(Sub() MessageBox.Show(form1, msg, "验证检测", MessageBoxButtons.OK, MessageBoxIcon.Asterisk)))
+        If mainForm IsNot Nothing AndAlso mainForm.IsHandleCreated AndAlso mainForm.InvokeRequired Then
+            mainForm.Invoke(New Action(Sub() MessageBox.Show(mainForm, msg, "验证检测", MessageBoxButtons.OK, MessageBoxIcon.Asterisk)))
         Else
             MessageBox.Show(msg, "验证检测", MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
         End If
