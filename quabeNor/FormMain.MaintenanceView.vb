@@ -352,7 +352,7 @@ Partial Public Class FormMain
         pnlPlacesBar = New Panel() : pnlPlacesBar.BackColor = pnlMaint.BackColor : pnlPlacesBar.Controls.Add(btnOpenPlace) : pnlMaint.Controls.Add(pnlPlacesBar)
 
         ' 底部：按钮栏 + 状态栏
-        pnlMaintBottom = New Panel() : pnlMaintBottom.BackColor = Color.FromArgb(TINT_BAR_G, 248, 247)
+        pnlMaintBottom = New Panel() : pnlMaintBottom.BackColor = Color.FromArgb(243, 248, 247)
         btnExecute = New Button() : btnExecute.Text = "执行操作"
         AddHandler btnExecute.Click, AddressOf BtnExecute_Click
         pnlMaintBottom.Controls.Add(btnExecute)

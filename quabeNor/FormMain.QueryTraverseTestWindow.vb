@@ -333,7 +333,7 @@ Partial Public Class FormMain
         pnlBot.Controls.Add(_btnTestStart) : pnlBot.Controls.Add(_btnTestStop) : pnlBot.Controls.Add(_lblTestState)
         frm.Controls.Add(pnlBot)
         ' 顶部条：填写说明+测试组多选+测试项清单
-        Dim pnlTop As New Panel() With {.Dock = DockStyle.Top, .Height = TINT_BAR, .BackColor = Color.FromArgb(&HF0, &HF6, &HF7)}
+        Dim pnlTop As New Panel() With {.Dock = DockStyle.Top, .Height = 236, .BackColor = Color.FromArgb(&HF0, &HF6, &HF7)}
         Dim lblHint As New Label() With {.Text = "串链自动测试：前一项输出=后一项输入；需人工的节点弹提示，完成后点继续。" & vbCrLf & "整轮跑=勾选组后点【开始测试】；只跑一项=在下方列表双击该项；上轮已过的项可续跑免重跑。", .Dock = DockStyle.Top, .Height = 56, .Padding = New Padding(6, 6, 6, 0), .ForeColor = Color.FromArgb(&H5A, &H64, &H6E)}
         Dim pnlChk As New FlowLayoutPanel() With {.Dock = DockStyle.Top, .Height = 32, .Padding = New Padding(2)}
         _chkTestA = New CheckBox() With {.Text = "组A Chrome全链", .Checked = True, .AutoSize = True}
