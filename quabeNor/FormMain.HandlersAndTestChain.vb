@@ -469,9 +469,9 @@ Partial Public Class FormMain
 
     ''' <summary>测试项清单：组A Chrome 全链 / 组B 内嵌全链 / 组C 核注清单（Chrome）</summary>
     Private Function BizTestBuildItems() As List(Of TestItem)
-        Dim L As New List(Of TestItem)
+        Dim items As New List(Of TestItem)
         Dim add = Sub(no As String, name As String, func As String, kind As String, hint As String, minRows As Integer, limitRows As Integer, fillAssert As Boolean, slotReplace As Boolean)
-                      L.Add(New TestItem With {.No = no, .Grp = no.Substring(0, 1), .Name = name, .FuncName = func, .Kind = kind,
+                      items.Add(New TestItem With {.No = no, .Grp = no.Substring(0, 1), .Name = name, .FuncName = func, .Kind = kind,
                             .Cat = If(no.StartsWith("A"), "Chrome", If(no.StartsWith("B"), "内嵌浏览器", "核注清单")), .Hint = hint,
                             .MinRows = minRows, .LimitRows = limitRows, .FillAssert = fillAssert, .SlotReplace = slotReplace})
                   End Sub
@@ -504,7 +504,7 @@ Partial Public Class FormMain
         add("C4", "批量导出核注清单（输出区表体）", "批量导出核注清单", "自动", "", 1, 2, False, True)
         add("C5", "批量导出核注清单（批量填表）", "批量导出核注清单", "自动", "", -1, 2, True, False)
         add("C6", "导入核注清单数据", "导入核注清单数据", "自动", "先在 Chrome 打开一票核注清单录入页", -1, 1, False, False)
-        Return L
+        Return items
     End Function
 
     ''' <summary>测试项清单填入测试窗体列表（附上轮结果）</summary>
