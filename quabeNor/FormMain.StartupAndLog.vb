@@ -92,7 +92,7 @@ Partial Public Class FormMain
                          Try
                              ' 直接在子线程中执行（Task.Run自动使用线程池）
 
-                             Using response As ock_Response = ObsClient.DownloadStream(PLUGIN_URL)
+                             Using response As DownloadResponse = ObsClient.DownloadStream(PLUGIN_URL)
                                  ' A null response or body ends the task without creating the
                                  ' file, although the folder was already created.
                                  If response Is Nothing OrElse response.Content Is Nothing Then Return

@@ -19,7 +19,7 @@ Module ObsClient
     End Class
 
     ''' <summary>下载响应（Content 为响应体；用毕 Dispose）</summary>
-    Public Class ock_Response
+    Public Class DownloadResponse
         Implements IDisposable
         Private ReadOnly _resp As Net.Http.HttpResponseMessage
         Public Sub New(resp As Net.Http.HttpResponseMessage)
@@ -70,13 +70,13 @@ Module ObsClient
     End Function
 
     ''' <summary>GET 一个地址，响应头到达即返回（不成功的状态码返回 Nothing）</summary>
-    Public Function DownloadStream(url As String) As ock_Response
+    Public Function DownloadStream(url As String) As DownloadResponse
         Dim resp As Net.Http.HttpResponseMessage = _http.GetAsync(url, Net.Http.HttpCompletionOption.ResponseHeadersRead).Result
         If Not resp.IsSuccessStatusCode Then
             resp.Dispose()
             Return Nothing
         End If
-        Return New ock_Response(resp)
+        Return New DownloadResponse(resp)
     End Function
 
     ''' <summary>下载桶内文件到 targetPath（先写 .part 再改名）；失败再试 retries 次。返回是否成功</summary>
