@@ -157,7 +157,7 @@ Private Sub LayoutBusiness()
     ' left for the status area. For h = 700: leftBlock = 560, and with tbh = 316 the status area
     ' gets 244.
     Dim bizLb As Integer = Math.Min(tbh, Math.Max(316, leftBlock - 60))
-    Dim bizListH As Integer = Math.Max(60, leftBlock - bizLb)   ' 状态区高度
+    Dim statusH As Integer = Math.Max(60, leftBlock - bizLb)   ' 状态区高度
     lbBiz.SetBounds(20, 48, bizListW, bizLb)
     btnBizRun.SetBounds(20, 48 + bizLb + 8, 110, 32)
 
@@ -173,7 +173,7 @@ Private Sub LayoutBusiness()
     ' 6) 左下状态栏：位于运行按钮下方
     Dim statY As Integer = 48 + bizLb + 8 + 32 + 28
     lblBizStatusTitle.SetBounds(20, statY - 20, bizListW, 20)
-    pnlBizStatusBorder.SetBounds(20, statY, bizListW, bizListH)
+    pnlBizStatusBorder.SetBounds(20, statY, bizListW, statusH)
 End Sub
 
 #End Region
