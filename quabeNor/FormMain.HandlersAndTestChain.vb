@@ -136,8 +136,8 @@ Partial Public Class FormMain
     End Sub
 
     Private Function BizEmbedFetchSwDec(no As String, pre0 As Integer, mCur As Integer, dataKey As String, titles As String(), what As String, quiet As Boolean) As String
-        Dim aq As VelreDex.DictionaryCOM.DictionaryCOM = BusinessRunner.SwExportSingleDeclarationRenumbered(no, pre0, mCur, True, quiet)
-        Return DecCheckAndFill(aq, dataKey, titles, what, quiet, True)
+        Dim fetched As VelreDex.DictionaryCOM.DictionaryCOM = BusinessRunner.SwExportSingleDeclarationRenumbered(no, pre0, mCur, True, quiet)
+        Return DecCheckAndFill(fetched, dataKey, titles, what, quiet, True)
     End Function
 
     Private Sub DecQueryEmbedRun(declType As String, ieFlag As String, closedFlag As String, etpsCategory As String, dateStart As String, dateEnd As String, dateWord As String, dateNav As String)
@@ -469,9 +469,9 @@ Partial Public Class FormMain
 
     ''' <summary>测试项清单：组A Chrome 全链 / 组B 内嵌全链 / 组C 核注清单（Chrome）</summary>
     Private Function BizTestBuildItems() As List(Of TestItem)
-        Dim L As New List(Of TestItem)
+        Dim items As New List(Of TestItem)
         Dim add = Sub(no As String, name As String, func As String, kind As String, hint As String, minRows As Integer, limitRows As Integer, fillAssert As Boolean, slotReplace As Boolean)
-                      L.Add(New TestItem With {.No = no, .Grp = no.Substring(0, 1), .Name = name, .FuncName = func, .Kind = kind,
+                      items.Add(New TestItem With {.No = no, .Grp = no.Substring(0, 1), .Name = name, .FuncName = func, .Kind = kind,
                             .Cat = If(no.StartsWith("A"), "Chrome", If(no.StartsWith("B"), "内嵌浏览器", "核注清单")), .Hint = hint,
                             .MinRows = minRows, .LimitRows = limitRows, .FillAssert = fillAssert, .SlotReplace = slotReplace})
                   End Sub
@@ -504,7 +504,7 @@ Partial Public Class FormMain
         add("C4", "批量导出核注清单（输出区表体）", "批量导出核注清单", "自动", "", 1, 2, False, True)
         add("C5", "批量导出核注清单（批量填表）", "批量导出核注清单", "自动", "", -1, 2, True, False)
         add("C6", "导入核注清单数据", "导入核注清单数据", "自动", "先在 Chrome 打开一票核注清单录入页", -1, 1, False, False)
-        Return L
+        Return items
     End Function
 
     ''' <summary>测试项清单填入测试窗体列表（附上轮结果）</summary>
@@ -636,23 +636,23 @@ Partial Public Class FormMain
 #Region "后台回调的闭包状态（BizOutDiag / OutDecAfterFetch）"
 
     ''' <summary>BizOutDiag 的闭包：在界面线程把诊断文本写入数据输出区</summary>
-    Private NotInheritable Class av
-        Public kg As FormMain
-        Public kf As String
-        Public Sub kh()
-            kg.BizOut(kf)
+    Private NotInheritable Class BizOutDiagClosure
+        Public owner As FormMain
+        Public msg As String
+        Public Sub Run()
+            owner.BizOut(msg)
         End Sub
     End Class
 
     ''' <summary>OutDecAfterFetch 的闭包：在界面线程把取回的报关单数据写入数据输出区</summary>
-    Private NotInheritable Class aw
-        Public km As FormMain
-        Public ki As VelreDex.DictionaryCOM.DictionaryCOM
-        Public kj As String
-        Public kk As String()
-        Public kl As String
-        Public Sub kn()
-            km.OutDecSheet(ki, kj, kk, kl)
+    Private NotInheritable Class OutDecAfterFetchClosure
+        Public owner As FormMain
+        Public dic As VelreDex.DictionaryCOM.DictionaryCOM
+        Public dataKey As String
+        Public titles As String()
+        Public what As String
+        Public Sub Run()
+            owner.OutDecSheet(dic, dataKey, titles, what)
         End Sub
     End Class
 

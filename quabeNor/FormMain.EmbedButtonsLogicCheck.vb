@@ -177,28 +177,28 @@ Partial Public Class FormMain
     ' 缓存填表：按 bizKind（invt=核注清单，其余=报关单）从缓存填表，成功后取消勾选已填的编号
     Private Sub BizFillFromCache(bizKind As String)
         Dim bizLabel As String = If(bizKind = "invt", "核注清单", "报关单")
-        Dim W_msg As String = ""
-        Dim W_outIdList As String = ""
-        Dim Wc As Integer = BusinessRunner.FillCacheFill(bizKind, W_msg, W_outIdList)
+        Dim msg As String = ""
+        Dim outIdList As String = ""
+        Dim filledCount As Integer = BusinessRunner.FillCacheFill(bizKind, msg, outIdList)
         ' A positive count means sheets were filled, zero means there was nothing to fill, and a
         ' negative value is reported as a failure.
-        If Wc > 0 Then
-            If W_outIdList <> "" Then
+        If filledCount > 0 Then
+            If outIdList <> "" Then
                 Try
-                    OutDeselectByNos(W_outIdList)
+                    OutDeselectByNos(outIdList)
                 Catch
                     ' 取消勾选失败不影响已完成的填表
                 End Try
             End If
-            Dim okMsg As String = "缓存填表完成：" & bizLabel & " " & Wc.ToString() & " 票已写入三表（缓存已清；不自动保存，请核对后自行保存工作簿）"
+            Dim okMsg As String = "缓存填表完成：" & bizLabel & " " & filledCount.ToString() & " 票已写入三表（缓存已清；不自动保存，请核对后自行保存工作簿）"
             Log("[业务] " & okMsg, True)
             SetBizStatus(okMsg, False)
-        ElseIf Wc = 0 Then
-            Log("[业务] 缓存填表：" & W_msg, True)
-            SetBizStatus("缓存填表：" & W_msg, True)
+        ElseIf filledCount = 0 Then
+            Log("[业务] 缓存填表：" & msg, True)
+            SetBizStatus("缓存填表：" & msg, True)
         Else
-            Log("[业务] 缓存填表失败：" & W_msg & "（缓存保留，可修正后重试）", True)
-            SetBizStatus("缓存填表失败：" & W_msg & "（缓存保留，可修正后重试）", True)
+            Log("[业务] 缓存填表失败：" & msg & "（缓存保留，可修正后重试）", True)
+            SetBizStatus("缓存填表失败：" & msg & "（缓存保留，可修正后重试）", True)
         End If
     End Sub
 
@@ -250,31 +250,31 @@ Partial Public Class FormMain
         ' In embedded mode the gate can stop the check before any parameter is read or any status
         ' is shown.
         If useEmbed AndAlso Not BizEmbedGate() Then Return
-        Dim LE As String = ""
+        Dim decNo As String = ""
         Try
-            Dim LD = BizParamDict(Nothing)
-            LE = BizParamGet(LD, "编号清单", "")
-            If LE = "" Then LE = BizParamGet(LD, "裸值", "")
+            Dim params = BizParamDict(Nothing)
+            decNo = BizParamGet(params, "编号清单", "")
+            If decNo = "" Then decNo = BizParamGet(params, "裸值", "")
         Catch : End Try
         ' An invalid parameter is cleared, and an empty number means the check runs on the current
         ' detail page.
-        If LE <> "" AndAlso Not LooksLikeDecNo(LE) Then
-            Dim LOut As String = "功能参数不是有效编号（统一编号 = I或E开头共18位，报关单号 = 18位数字），已按当前详情页逻辑检查：" & LE
-            BizOut(LOut)
-            Log("[业务] " & LOut, True)
-            LE = ""
+        If decNo <> "" AndAlso Not LooksLikeDecNo(decNo) Then
+            Dim note As String = "功能参数不是有效编号（统一编号 = I或E开头共18位，报关单号 = 18位数字），已按当前详情页逻辑检查：" & decNo
+            BizOut(note)
+            Log("[业务] " & note, True)
+            decNo = ""
         End If
-        SetBizStatus(If(LE = "", "正在校验当前详情页…", "正在进入 [" & LE & "] 详情页校验…"), False)
+        SetBizStatus(If(decNo = "", "正在校验当前详情页…", "正在进入 [" & decNo & "] 详情页校验…"), False)
         If useEmbed Then
             RunEmbedBackground(Sub()
-                                   Dim lgBg = BusinessRunner.SwLogicCheckDeclaration(LE, useEmbed)
+                                   Dim lgBg = BusinessRunner.SwLogicCheckDeclaration(decNo, useEmbed)
                                    ' The fill touches list controls, so the result is passed back
                                    ' to the UI thread.
-                                   RunOnUi(Sub() LogicCheckResultFill(lgBg, LE))
+                                   RunOnUi(Sub() LogicCheckResultFill(lgBg, decNo))
                                End Sub)
         Else
-            Dim lg = BusinessRunner.SwLogicCheckDeclaration(LE, False)
-            LogicCheckResultFill(lg, LE)
+            Dim lg = BusinessRunner.SwLogicCheckDeclaration(decNo, False)
+            LogicCheckResultFill(lg, decNo)
         End If
     End Sub
 

@@ -17,55 +17,55 @@ Partial Public Class FormMain
     Private Sub Biz_DecQueryTraverse(Optional ByVal useEmbed As Boolean = False)
         If useEmbed AndAlso Not BizEmbedGate() Then Exit Sub
         ' 解析参数
-        Dim bt As String = ""
-        Dim ie As String = ""
-        Dim lqg As String = ""
-        Dim dt As String = ""
-        Dim te As String = ""
-        Dim ti As String = ""
-        Dim tc As String = ""
-        Dim tn As String = ""
-        If Not DecQueryParseParams(bt, ie, lqg, dt, te, ti, tc, tn) Then Exit Sub
+        Dim declType As String = ""
+        Dim ieFlag As String = ""
+        Dim closedFlag As String = ""
+        Dim etpsCategory As String = ""
+        Dim dateStart As String = ""
+        Dim dateEnd As String = ""
+        Dim dateWord As String = ""
+        Dim dateNav As String = ""
+        If Not DecQueryParseParams(declType, ieFlag, closedFlag, etpsCategory, dateStart, dateEnd, dateWord, dateNav) Then Exit Sub
         ' 解析末尾可选参数行：间隔月数/去重
         Dim segMonths As Integer = 6
         Dim dedup As Boolean = True
         If Not TraverseParseExtraParams(segMonths, dedup) Then Exit Sub
         ' 日期区间校验
-        If tn <> "" Then
-            ' tn holds a next/prev scroll request, which this mode rejects; the date range must be
+        If dateNav <> "" Then
+            ' dateNav holds a next/prev scroll request, which this mode rejects; the date range must be
             ' explicit.
             SetBizStatus("【遍历查询提取】不支持 next/prev 滚动——超级日期本身按段推进，请填具体区间或常用语", True) : Exit Sub
         End If
-        If te = "" OrElse ti = "" Then
+        If dateStart = "" OrElse dateEnd = "" Then
             SetBizStatus("【日期区间：】必填——填 8位起-8位止（如 20250305-20261114）或常用语（本月等）", True) : Exit Sub
         End If
         ' 日期切分（按 segMonths 月向后切段：段末=起点 AddMonths(segMonths)-1 天，止=d2）
         Dim d1, d2 As Date
         ' Parsing is strict 8-digit yyyyMMdd. Anything else, such as an unexpanded phrase, is
         ' rejected here.
-        If Not Date.TryParseExact(te, "yyyyMMdd", Nothing, Globalization.DateTimeStyles.None, d1) _
-            OrElse Not Date.TryParseExact(ti, "yyyyMMdd", Nothing, Globalization.DateTimeStyles.None, d2) _
-            Then SetBizStatus("日期区间无法识别：" & te & "-" & ti, True) : Exit Sub
-        If d2 < d1 Then SetBizStatus("终止日期早于起始日期：" & te & "-" & ti, True) : Exit Sub
+        If Not Date.TryParseExact(dateStart, "yyyyMMdd", Nothing, Globalization.DateTimeStyles.None, d1) _
+            OrElse Not Date.TryParseExact(dateEnd, "yyyyMMdd", Nothing, Globalization.DateTimeStyles.None, d2) _
+            Then SetBizStatus("日期区间无法识别：" & dateStart & "-" & dateEnd, True) : Exit Sub
+        If d2 < d1 Then SetBizStatus("终止日期早于起始日期：" & dateStart & "-" & dateEnd, True) : Exit Sub
         Dim dateSegs As New List(Of String())
         Dim dateSplitErr As String = TraverseSplitDateSegs(d1, d2, segMonths, dateSegs)
         If dateSplitErr <> "" Then SetBizStatus(dateSplitErr, True) : Exit Sub
-        Log("[业务] 遍历查询提取：日期区间 " & te & "-" & ti & " 切成 " & dateSegs.Count & " 段（间隔 " & segMonths & " 个月）", True)
+        Log("[业务] 遍历查询提取：日期区间 " & dateStart & "-" & dateEnd & " 切成 " & dateSegs.Count & " 段（间隔 " & segMonths & " 个月）", True)
 
 
         ' 展开条件组合（空行/缺省=默认值笛卡尔积）
-        Dim bts As New List(Of String)
+        Dim declTypes As New List(Of String)
         ' "空" is treated the same as blank. Blank fields expand to every default, so up to 2 × 2 ×
         ' 2 = 8 combinations.
-        If bt = "" OrElse bt = "空" Then bts.Add("一般报关单") : bts.Add("备案清单") Else bts.Add(bt)
-        Dim bms As New List(Of String)
-        If ie = "" Then bms.Add("进口") : bms.Add("出口") Else bms.Add(ie)
-        Dim lqgs As New List(Of String)
-        If lqg = "" Then lqgs.Add("是") : lqgs.Add("否") Else lqgs.Add(lqg)
+        If declType = "" OrElse declType = "空" Then declTypes.Add("一般报关单") : declTypes.Add("备案清单") Else declTypes.Add(declType)
+        Dim ieFlags As New List(Of String)
+        If ieFlag = "" Then ieFlags.Add("进口") : ieFlags.Add("出口") Else ieFlags.Add(ieFlag)
+        Dim closedFlags As New List(Of String)
+        If closedFlag = "" Then closedFlags.Add("是") : closedFlags.Add("否") Else closedFlags.Add(closedFlag)
         Dim combos As New List(Of String())
-        For Each b As String In bts
-            For Each i As String In bms
-                For Each l As String In lqgs
+        For Each b As String In declTypes
+            For Each i As String In ieFlags
+                For Each l As String In closedFlags
                     combos.Add({b, i, l})
                 Next
             Next
@@ -85,7 +85,7 @@ Partial Public Class FormMain
         Try
             ' The total number of queries is segments × combinations, at most 36 × 8 = 288. Each
             ' one except the last is followed by a 3.5–6 s wait.
-            stopErr = TraverseRunLoops(combos, dateSegs, dt, useEmbed, dedup, merged, seen, statLines)
+            stopErr = TraverseRunLoops(combos, dateSegs, etpsCategory, useEmbed, dedup, merged, seen, statLines)
         Finally
             _traverseRunning = False
             btnBizRun.Text = oldBtnText
@@ -133,27 +133,27 @@ Partial Public Class FormMain
     Private Function TraverseRunLoops(ByVal combos As List(Of String()), ByVal dateSegs As List(Of String()), ByVal etpsCategory As String, ByVal useEmbed As Boolean, ByVal dedup As Boolean, ByVal merged As List(Of String()), ByVal seen As HashSet(Of String), ByVal statLines As List(Of String)) As String
         Dim segCount As Integer = dateSegs.Count
         For s As Integer = 1 To segCount
-            Dim bd As String = dateSegs(s - 1)(0)
-            Dim ed As String = dateSegs(s - 1)(1)
+            Dim segStart As String = dateSegs(s - 1)(0)
+            Dim segEnd As String = dateSegs(s - 1)(1)
             Dim ncombo As Integer = combos.Count
             For gi As Integer = 1 To ncombo
                 ' Stop is checked before each combination and again after each wait, so a request
                 ' takes effect at those points and never in the middle of a query.
                 If _traverseStop Then Return "stop"
                 Dim combo As String() = combos(gi - 1)
-                Dim label As String = "段" & s & "/" & dateSegs.Count & " " & bd & "-" & ed & " 组" & gi & "/" & combos.Count & " " & String.Concat(combo(0), "/", combo(1), "/", combo(2))
+                Dim label As String = "段" & s & "/" & dateSegs.Count & " " & segStart & "-" & segEnd & " 组" & gi & "/" & combos.Count & " " & String.Concat(combo(0), "/", combo(1), "/", combo(2))
                 SetBizStatus("遍历查询提取 " & label & " 查询中…（已提取 " & merged.Count & " 票）", False)
                 ' 执行查询（useEmbed 区分内嵌）
-                Dim qr As String = BusinessRunner.SwDecQueryExecute(combo(0), combo(1), combo(2), etpsCategory, bd, ed, useEmbed, True)
+                Dim queryResult As String = BusinessRunner.SwDecQueryExecute(combo(0), combo(1), combo(2), etpsCategory, segStart, segEnd, useEmbed, True)
                 ' Any result not starting with "ok" ends the whole run. The text becomes stopErr,
                 ' and rows already merged are still written out.
-                If Not qr.StartsWith("ok") Then Log("[业务] ✘ 遍历中断：" & qr, True) : Return qr
+                If Not queryResult.StartsWith("ok") Then Log("[业务] ✘ 遍历中断：" & queryResult, True) : Return queryResult
                 SetBizStatus("遍历查询提取 " & label & " 提取中…（已提取 " & merged.Count & " 票）", False)
                 ' 取 rows 二维数组；取不到则按无数据处理
-                Dim dq As VelreDex.DictionaryCOM.DictionaryCOM = BusinessRunner.SwGetQueryList(useEmbed, True)
+                Dim listDic As VelreDex.DictionaryCOM.DictionaryCOM = BusinessRunner.SwGetQueryList(useEmbed, True)
                 Dim rowsV As Object = Nothing
-                Try : rowsV = dq("rows") : Catch : End Try
-                Dim hc As Integer = 0
+                Try : rowsV = listDic("rows") : Catch : End Try
+                Dim added As Integer = 0
                 Dim lostDup As Integer = 0
                 ' A missing "rows" entry, a lookup exception, or a value that is not a 2-D array
                 ' all count as 0 rows for this group rather than as an error.
@@ -182,16 +182,16 @@ Partial Public Class FormMain
                             ' appearing in a later segment or group is dropped as well. Rows with
                             ' fewer than two columns all share the key "", so only the first such
                             ' row is kept.
-                            Dim ck As String = If(ln.Count > 1, ln(1).Trim(), "")
-                            If seen.Contains(ck) Then lostDup += 1 : Continue For
-                            seen.Add(ck)
+                            Dim dedupKey As String = If(ln.Count > 1, ln(1).Trim(), "")
+                            If seen.Contains(dedupKey) Then lostDup += 1 : Continue For
+                            seen.Add(dedupKey)
                         End If
-                        merged.Add(ln.ToArray()) : hc += 1
+                        merged.Add(ln.ToArray()) : added += 1
                     Next
                 End If
-                statLines.Add(label & "：" & hc & " 票" & If(lostDup > 0, "（去重 " & lostDup & "）", ""))
-                Log("[业务] " & label & " → 本轮 " & hc & " 票" & If(lostDup > 0, "，去重 " & lostDup & " 票", "") & "，累计 " & merged.Count & " 票", True)
-                SetBizStatus("遍历查询提取 " & label & " 完成：" & hc & " 票（累计 " & merged.Count & " 票）" & vbCrLf & String.Join(vbCrLf, statLines.ToArray()), False)
+                statLines.Add(label & "：" & added & " 票" & If(lostDup > 0, "（去重 " & lostDup & "）", ""))
+                Log("[业务] " & label & " → 本轮 " & added & " 票" & If(lostDup > 0, "，去重 " & lostDup & " 票", "") & "，累计 " & merged.Count & " 票", True)
+                SetBizStatus("遍历查询提取 " & label & " 完成：" & added & " 票（累计 " & merged.Count & " 票）" & vbCrLf & String.Join(vbCrLf, statLines.ToArray()), False)
                 ' 段/组间限速：末段末组不插，等待后检查停止
                 If s <> segCount OrElse gi <> combos.Count Then TraverseSleepRandom(3500, 6000) : If _traverseStop Then Return "stop"
             Next
@@ -333,7 +333,7 @@ Partial Public Class FormMain
         pnlBot.Controls.Add(_btnTestStart) : pnlBot.Controls.Add(_btnTestStop) : pnlBot.Controls.Add(_lblTestState)
         frm.Controls.Add(pnlBot)
         ' 顶部条：填写说明+测试组多选+测试项清单
-        Dim pnlTop As New Panel() With {.Dock = DockStyle.Top, .Height = TINT_BAR, .BackColor = Color.FromArgb(&HF0, &HF6, &HF7)}
+        Dim pnlTop As New Panel() With {.Dock = DockStyle.Top, .Height = 236, .BackColor = Color.FromArgb(&HF0, &HF6, &HF7)}
         Dim lblHint As New Label() With {.Text = "串链自动测试：前一项输出=后一项输入；需人工的节点弹提示，完成后点继续。" & vbCrLf & "整轮跑=勾选组后点【开始测试】；只跑一项=在下方列表双击该项；上轮已过的项可续跑免重跑。", .Dock = DockStyle.Top, .Height = 56, .Padding = New Padding(6, 6, 6, 0), .ForeColor = Color.FromArgb(&H5A, &H64, &H6E)}
         Dim pnlChk As New FlowLayoutPanel() With {.Dock = DockStyle.Top, .Height = 32, .Padding = New Padding(2)}
         _chkTestA = New CheckBox() With {.Text = "组A Chrome全链", .Checked = True, .AutoSize = True}
@@ -373,8 +373,8 @@ Partial Public Class FormMain
     End Sub
     Private Sub BtnTestStart_Click(ByVal sender As Object, ByVal e As EventArgs)
         If _testRunning Then Exit Sub
-        Dim ga As Boolean = _chkTestA.Checked, gb As Boolean = _chkTestB.Checked, gc As Boolean = _chkTestC.Checked
-        If Not ga AndAlso Not gb AndAlso Not gc Then SetTestState("请至少勾选一个测试组", True) : Exit Sub
+        Dim runA As Boolean = _chkTestA.Checked, runB As Boolean = _chkTestB.Checked, runC As Boolean = _chkTestC.Checked
+        If Not runA AndAlso Not runB AndAlso Not runC Then SetTestState("请至少勾选一个测试组", True) : Exit Sub
         Dim allItems As List(Of TestItem) = BizTestBuildItems()
         For Each it As TestItem In allItems
             ' Every listed function must be registered before any item runs. A single missing one
@@ -386,7 +386,7 @@ Partial Public Class FormMain
         If _lastOutcome.Count > 0 Then
             Dim prevFail As Integer = 0
             For Each it As TestItem In allItems
-                Dim inGrp As Boolean = (it.Grp = "A" AndAlso ga) OrElse (it.Grp = "B" AndAlso gb) OrElse (it.Grp = "C" AndAlso gc)
+                Dim inGrp As Boolean = (it.Grp = "A" AndAlso runA) OrElse (it.Grp = "B" AndAlso runB) OrElse (it.Grp = "C" AndAlso runC)
                 If inGrp Then
                     ' Items with no recorded outcome do not count as failures; only a recorded
                     ' non-PASS result does.
@@ -406,15 +406,15 @@ Partial Public Class FormMain
             Dim missList As New List(Of String) : Dim ok As Integer = 0, ng As Integer = 0, sk As Integer = 0
             TestAppendLog("") ' 先空一行再写文头
             If resumeRun Then TestAppendLog("════════ 续跑开始（上轮 PASS 项自动跳过） " & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & " ════════") Else TestAppendLog("════════ 测试开始 " & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & " ════════")
-            If ga Then RunTestGroup("A", allItems, ok, ng, sk, missList, resumeRun)
+            If runA Then RunTestGroup("A", allItems, ok, ng, sk, missList, resumeRun)
             ' Stop is also honoured between groups, so later groups are skipped once it is
             ' requested.
-            If gb AndAlso Not _testStop Then RunTestGroup("B", allItems, ok, ng, sk, missList, resumeRun)
-            If gc AndAlso Not _testStop Then RunTestGroup("C", allItems, ok, ng, sk, missList, resumeRun)
+            If runB AndAlso Not _testStop Then RunTestGroup("B", allItems, ok, ng, sk, missList, resumeRun)
+            If runC AndAlso Not _testStop Then RunTestGroup("C", allItems, ok, ng, sk, missList, resumeRun)
             Dim tail As String = String.Format("测试完成：PASS {0} / FAIL {1} / SKIP {2}", ok, ng, sk)
             If sk > 0 Then tail &= "（含人工跳过项，见报告）"
             TestAppendLog("════════ " & tail & " ════════") : SetTestState(tail, ng > 0)
-            TestSaveReport(missList, ok, ng, sk, ga, gb, gc)
+            TestSaveReport(missList, ok, ng, sk, runA, runB, runC)
         Catch ex As Exception
             TestAppendLog("✘ 套件异常终止：" & ex.Message) : SetTestState("套件异常：" & ex.Message, True)
         Finally
