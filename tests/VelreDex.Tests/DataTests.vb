@@ -409,7 +409,7 @@ Public Class DataTests
         Assert.Equal(2, CInt(ac.GroupByAdvanced(Sales, 1, 3, types)("分组数")))
     End Sub
 
-    ' ---------- issue 31 ----------
+    ' ---------- MethodCOM, SwUrlMapping: rules and error paths ----------
 
     <Fact>
     Public Sub MatchTexts_RegexInvertCaseSensitiveLikeAndOneBasedTexts()

@@ -340,7 +340,7 @@ Public Class ExcelTests
         SelfCheck.AssertNoFail(SelfCheck.RunMain(AddressOf Global.VelreDex.TestMode.TestRngData.Main))
     End Sub
 
-    ' ---------- issue 29 ----------
+    ' ---------- BgdDataCOM, ExcelHelper: rows, sheets and anchors ----------
 
     Private Shared ReadOnly Goods As Object(,) = T2({
         New Object() {"序号", "海关编号", "商品名称", "数量"},
@@ -386,7 +386,7 @@ Public Class ExcelTests
         Assert.Equal("张三", CStr(eh.GetValue("[甲]数据!A2")))
     End Sub
 
-    ' ---------- issue 31 ----------
+    ' ---------- RangeCOM: ends, filters and picks ----------
 
     <Fact>
     Public Sub EndDataUpAndLeft_FromInsideData_ReachTopRowAndFirstColumn()

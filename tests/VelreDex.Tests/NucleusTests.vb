@@ -172,7 +172,7 @@ Public Class NucleusTests
         SelfCheck.AssertNoFail(SelfCheck.RunMain(AddressOf VelreDex.TestMode.TestRegexData.Main))
     End Sub
 
-    ' ---------- issue 29 ----------
+    ' ---------- DictionaryCOM, JsonCOM: rules and error paths ----------
 
     <Fact>
     Public Sub DictionaryCOM_AddJsonKeepsDateTextAndReplaceKeysLosesNoValue()
@@ -205,7 +205,7 @@ Public Class NucleusTests
         Assert.Equal("{""s"":""5\""""}", j.FlattenObjectString("{""s"":""{\""a\"":\""5\\\""\""}""}", "s"))
     End Sub
 
-    ' ---------- issue 31 ----------
+    ' ---------- ListCOM, RegexCOM, StringCOM: rules and error paths ----------
 
     <Fact>
     Public Sub ListCOM_InsertColumnsKeepsShortRowsInPlace()

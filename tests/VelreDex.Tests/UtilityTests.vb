@@ -501,7 +501,7 @@ Public Class UtilityTests
     End Sub
 
 
-    ' ---------- issue 29 ----------
+    ' ---------- rules and error paths ----------
 
     <SkippableFact>
     Public Sub DataEditor_ReopensAfterCloseAndARepeatedKeyKeepsOneRow()
