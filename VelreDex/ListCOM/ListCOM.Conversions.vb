@@ -781,9 +781,10 @@ Namespace ListCOM
             Return New DataFrameCOM.DataFrameCOM(finalArray, newColumnNames, newRowIndex, Nothing)
         End Function
 
-        Public Function ToArray1D(Optional baseIndex As Integer = 1) As Object()
+        Public Function ToArray1D(Optional baseIndex As Integer = 1) As Object
+            ' Returned as Object: a 1-D array whose lower bound is not 0 cannot be cast to Object().
             If _list Is Nothing OrElse _list.Count = 0 Then
-                Return CType(Array.CreateInstance(GetType(Object), New Integer() {0}, New Integer() {baseIndex}), Object())
+                Return Array.CreateInstance(GetType(Object), New Integer() {0}, New Integer() {baseIndex})
             End If
 
             Dim itemCount As Integer = _list.Count
@@ -798,7 +799,7 @@ Namespace ListCOM
                 result.SetValue(item, i + baseIndex)
             Next
 
-            Return CType(result, Object())
+            Return result
         End Function
 
         ''' <summary>

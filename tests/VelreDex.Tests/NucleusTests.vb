@@ -16,6 +16,11 @@ Public Class NucleusTests
         list.AddString(" pear, apple ,pear,, fig").Distinct().Sort()
         Assert.Equal("[""apple"",""fig"",""pear""]", list.ToJson())
         Assert.Equal(New String() {"apple", "pear"}, list.FilterByText("app,ear").ToArrayOfStrings())
+        ' The default base 1 gives a 1-based array, also for nested lists inside To2DArray.
+        Assert.Equal("apple", CType(list.ToArray1D(), Array).GetValue(1))
+        Dim nested As New LC.ListCOM()
+        nested.Add(New LC.ListCOM().Add("k").Add(New LC.ListCOM().Add("v")))
+        Assert.Equal("v", CType(nested.To2DArray()(1, 2), Array).GetValue(1))
     End Sub
 
     <Fact>
