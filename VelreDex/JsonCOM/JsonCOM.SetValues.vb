@@ -214,6 +214,8 @@ Partial Public Class JsonCOM
                 ' ✅ 单路径单值模式
                 isSinglePathMode = True
                 valueArray = New List(Of Object) From {values}  ' ✅ 不再强制转字符串
+                ' A ListCOM is taken item by item; its first item stands for it where one value is used.
+                If TypeOf values Is ListCOM.ListCOM Then valueArray = ConvertValuesToList(values).Cast(Of Object)().ToList()
             End If
 
             ' 解析JSON
@@ -259,8 +261,23 @@ Partial Public Class JsonCOM
                             successCount += 1
                         End If
                     Else
+                        ' A wildcard match takes "v1|v2|v3" or a ListCOM one value per node, in
+                        ' order; nodes past the last value are left unchanged.
+                        Dim nodeValues As List(Of Object) = Nothing
+                        If isSinglePathMode AndAlso Not isIncrementMode Then
+                            If TypeOf values Is ListCOM.ListCOM AndAlso valueArray.Count > 1 Then nodeValues = valueArray
+                            If nodeList.Count > 1 AndAlso TypeOf values Is String AndAlso CStr(values).Contains("|") Then
+                                nodeValues = CStr(values).Split("|"c).Select(Function(v) CObj(v.Trim())).ToList()
+                            End If
+                        End If
+                        Dim nodeIndex As Integer = 0
                         ' 设置所有匹配节点（通配符支持）
                         For Each node As JToken In nodeList
+                            If nodeValues IsNot Nothing Then
+                                If nodeIndex >= nodeValues.Count Then Exit For
+                                currentValueStr = If(nodeValues(nodeIndex) Is Nothing, "", nodeValues(nodeIndex).ToString())
+                                nodeIndex += 1
+                            End If
                             ' ✅ 创建新Token
                             Dim newToken As JToken
                             If isIncrementMode Then

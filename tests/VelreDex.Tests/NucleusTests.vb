@@ -95,6 +95,10 @@ Public Class NucleusTests
         ' A record without the path sorts first; the others follow by number.
         Dim sorted = j.SortJsonArray("[{""n"":2,""id"":""x""},{""id"":""y""},{""n"":1,""id"":""z""}]", "$.n")
         Assert.Equal("y,z,x", String.Join(",", Newtonsoft.Json.Linq.JArray.Parse(sorted).Select(Function(t) CStr(t("id")))))
+
+        ' A wildcard path takes "v1|v2" or a ListCOM one value per matched node.
+        Assert.Equal("{""u"":[{""s"":""90""},{""s"":""95""}]}", j.SetJsonValues("{""u"":[{""s"":0},{""s"":0}]}", "u[*].s", "90|95"))
+        Assert.Equal("{""u"":[{""s"":""a""},{""s"":""b""}]}", j.SetJsonValues("{""u"":[{""s"":0},{""s"":0}]}", "u[*].s", New LC.ListCOM().Add("a").Add("b")))
     End Sub
 
     <Fact>
