@@ -120,7 +120,7 @@ Namespace ArrayCOM
                         pickSpec = s.Substring(1).Trim()
                     ElseIf pl.StartsWith("c") Then
                         Dim rawCol = s.Substring(1).Trim()
-                        Dim lettered = CastConvertColNumToLetters(rawCol)
+                        Dim lettered = CastConvertColNumToLetters(rawCol, arr.GetLength(1))
                         ' 如果转换后没变化，说明本身就是字母，补上 "1:-1," 前缀
                         If lettered = rawCol Then
                             pickSpec = "1:-1," & rawCol
@@ -492,10 +492,11 @@ Namespace ArrayCOM
         End Function
 
         ' 将列号（数字）转为 Excel 式列字母，如 1->A, 2->B, 11->K
-        Private Function CastConvertColNumToLetters(colPart As String) As String
+        Private Function CastConvertColNumToLetters(colPart As String, colCount As Integer) As String
             ' Each comma part is converted on its own, and empty parts are dropped, so "1,,2"
             ' gives "A,B". A range is converted only when both ends parse as integers; "2:C" is
-            ' passed through as written.
+            ' passed through as written. A negative number counts from the last of colCount
+            ' columns, so -1 is the last column.
             Dim parts = colPart.Split(","c)
             Dim result As New List(Of String)
             For Each p In parts
@@ -505,7 +506,7 @@ Namespace ArrayCOM
                     Dim rangePts = p.Split(":"c)
                     Dim s1, s2 As Integer
                     If Integer.TryParse(rangePts(0).Trim(), s1) AndAlso Integer.TryParse(rangePts(1).Trim(), s2) Then
-                        result.Add(CastColNumToLetter(s1) & ":" & CastColNumToLetter(s2))
+                        result.Add(CastColNumToLetter(If(s1 < 0, colCount + 1 + s1, s1)) & ":" & CastColNumToLetter(If(s2 < 0, colCount + 1 + s2, s2)))
                     Else
                         result.Add(p)
                     End If
@@ -513,7 +514,7 @@ Namespace ArrayCOM
                     Dim tmp = p
                     Dim sVal As Integer = 0
                     If Integer.TryParse(tmp, sVal) Then
-                        result.Add(CastColNumToLetter(Integer.Parse(p)))
+                        result.Add(CastColNumToLetter(If(sVal < 0, colCount + 1 + sVal, sVal)))
                     Else
                         result.Add(p)
                     End If

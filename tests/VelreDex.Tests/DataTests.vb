@@ -68,6 +68,8 @@ Public Class DataTests
         Assert.Equal(2, CType(ac.GetColumn(data, 2, False), Array).Rank)
         Assert.ThrowsAny(Of Exception)(Function() ac.GetRows(data, 0, 2))
         Assert.ThrowsAny(Of Exception)(Function() ac.GetColumn(data, 9))
+        ' A negative column number in Cast counts from the last column.
+        Assert.Equal("数量,3,5,4,1", Flat(ac.Cast(data, "1d", "c-1")))
     End Sub
 
     <Fact>
