@@ -44,6 +44,8 @@ Partial Public Class RegexCOM
         _singleline = singleline
         _rightToLeft = rightToLeft
         _pattern = pattern
+        ' Compile sets every option afresh, so options kept from the constructor are dropped here.
+        _options = RegexOptions.None
         ' CompileRegex throws on an empty pattern, so Compile("") fails; the previous regex and
         ' its pattern, flags and filter are kept.
         Try
@@ -83,15 +85,17 @@ Partial Public Class RegexCOM
     End Sub
 
     ''' <summary>
-    ''' The options are rebuilt from the flag fields on every call, so those fields are the source
-    ''' of truth. _global has no bit and is only read by the callers.
+    ''' The flagged options are rebuilt from the flag fields on every call, so those fields are the
+    ''' source of truth for them. Options with no flag field (ExplicitCapture, Compiled,
+    ''' CultureInvariant, ECMAScript) are kept from _options. _global has no bit and is only read
+    ''' by the callers.
     ''' </summary>
     Private Sub CompileRegex()
         If String.IsNullOrEmpty(_pattern) Then
             Throw New ArgumentException("正则表达式模式不能为空。", NameOf(_pattern))
         End If
 
-        _options = RegexOptions.None
+        _options = _options And (RegexOptions.ExplicitCapture Or RegexOptions.Compiled Or RegexOptions.CultureInvariant Or RegexOptions.ECMAScript)
         If _ignoreCase Then _options = _options Or RegexOptions.IgnoreCase
         If _multiline Then _options = _options Or RegexOptions.Multiline
         If _ignorePatternWhitespace Then _options = _options Or RegexOptions.IgnorePatternWhitespace

@@ -154,6 +154,12 @@ Public Class NucleusTests
         Assert.True(r.IsValidPattern("(ab)"))
     End Sub
 
+    <Fact>
+    Public Sub RegexCOM_ConstructorKeepsOptionsThatHaveNoFlag()
+        ' ECMAScript limits \w to ASCII letters, digits and the underscore.
+        Assert.False(New RC.RegexCOM("^\w+$", System.Text.RegularExpressions.RegexOptions.ECMAScript).IsMatch("é"))
+    End Sub
+
     ' ---------- the library's own checks (TestMode) ----------
 
     <Fact>
