@@ -79,8 +79,7 @@ Partial Public Class JsonCOM
 
 #Region "缓存"
     Public Sub SetCache(CacheData As Object, Optional slot As String = "A", Optional tag As String = "") Implements IJsonCOM.SetCache
-        ' A Nothing payload is stored as an empty string, so the slot still reports True from
-        ' HasCache.
+        ' A Nothing payload is stored as an empty string, so HasCache reports the slot as empty.
         If CacheData Is Nothing Then CacheData = ""
         ' The slot name is trimmed and upper-cased, so " b" selects slot B. Any other name throws
         ' and leaves every slot unchanged.
@@ -146,9 +145,9 @@ Partial Public Class JsonCOM
     <ComVisible(True)>
     Public Function HasCache(slot As String) As Boolean Implements IJsonCOM.HasCache
         Dim cached As Object = GetCache(slot)
-        ' Only Nothing counts as absent. An empty string, as left by ClearCache or by storing
-        ' Nothing, counts as present.
-        Return cached IsNot Nothing
+        ' Nothing and an empty string, as left by ClearCache, by storing Nothing or by an unknown
+        ' slot name, count as absent.
+        Return cached IsNot Nothing AndAlso Not (TypeOf cached Is String AndAlso CStr(cached) = "")
     End Function
 #End Region
 

@@ -102,6 +102,16 @@ Public Class NucleusTests
     End Sub
 
     <Fact>
+    Public Sub JsonCOM_HasCacheIsFalseForAClearedOrUnknownSlot()
+        Dim j As New JC.JsonCOM()
+        j.SetCache("{}", "C", "t")
+        Assert.True(j.HasCache("C"))
+        j.ClearCache("C")
+        Assert.False(j.HasCache("C"))
+        Assert.False(j.HasCache("X"))
+    End Sub
+
+    <Fact>
     Public Sub JsonCOM_VbaDictionaryConversionsAndErrors()
         Dim j As New JC.JsonCOM()
         Dim vba As Object = j.JsonTo("{""k"":""v"",""n"":1}", "vbadict")
