@@ -32,7 +32,7 @@ Public Class DecMessage
     ''' unless the caller overwrites it before serializing.
     ''' </summary>
     <XmlAttribute("Version")>
-    Public Version As String = "4.9.7.7"
+    Public Version As String = "4.9.9.7"
 End Class
 ''' <summary>
 ''' Every value, including weights, rates and dates, is a String and is written exactly as given.

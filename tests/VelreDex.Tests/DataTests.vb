@@ -292,6 +292,7 @@ Public Class DataTests
         Assert.Equal("123456789012345678", doc.Root.Element(ns + "DecHead").Element(ns + "EntryId").Value)
         Assert.NotNull(doc.Root.Element(ns + "DecContainers"))
         Assert.Null(doc.Root.Element(ns + "DecLists"))
+        Assert.Equal("4.9.9.7", doc.Root.Attribute("Version").Value)
 
         Dim path = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "dec_" & Guid.NewGuid().ToString("N") & ".xml")
         Try
