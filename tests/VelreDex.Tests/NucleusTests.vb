@@ -16,6 +16,11 @@ Public Class NucleusTests
         list.AddString(" pear, apple ,pear,, fig").Distinct().Sort()
         Assert.Equal("[""apple"",""fig"",""pear""]", list.ToJson())
         Assert.Equal(New String() {"apple", "pear"}, list.FilterByText("app,ear").ToArrayOfStrings())
+        ' The default base 1 gives a 1-based array, also for nested lists inside To2DArray.
+        Assert.Equal("apple", CType(list.ToArray1D(), Array).GetValue(1))
+        Dim nested As New LC.ListCOM()
+        nested.Add(New LC.ListCOM().Add("k").Add(New LC.ListCOM().Add("v")))
+        Assert.Equal("v", CType(nested.To2DArray()(1, 2), Array).GetValue(1))
     End Sub
 
     <Fact>
@@ -90,6 +95,20 @@ Public Class NucleusTests
         ' A record without the path sorts first; the others follow by number.
         Dim sorted = j.SortJsonArray("[{""n"":2,""id"":""x""},{""id"":""y""},{""n"":1,""id"":""z""}]", "$.n")
         Assert.Equal("y,z,x", String.Join(",", Newtonsoft.Json.Linq.JArray.Parse(sorted).Select(Function(t) CStr(t("id")))))
+
+        ' A wildcard path takes "v1|v2" or a ListCOM one value per matched node.
+        Assert.Equal("{""u"":[{""s"":""90""},{""s"":""95""}]}", j.SetJsonValues("{""u"":[{""s"":0},{""s"":0}]}", "u[*].s", "90|95"))
+        Assert.Equal("{""u"":[{""s"":""a""},{""s"":""b""}]}", j.SetJsonValues("{""u"":[{""s"":0},{""s"":0}]}", "u[*].s", New LC.ListCOM().Add("a").Add("b")))
+    End Sub
+
+    <Fact>
+    Public Sub JsonCOM_HasCacheIsFalseForAClearedOrUnknownSlot()
+        Dim j As New JC.JsonCOM()
+        j.SetCache("{}", "C", "t")
+        Assert.True(j.HasCache("C"))
+        j.ClearCache("C")
+        Assert.False(j.HasCache("C"))
+        Assert.False(j.HasCache("X"))
     End Sub
 
     <Fact>
@@ -143,6 +162,12 @@ Public Class NucleusTests
         Assert.Throws(Of InvalidOperationException)(Function() r.IsMatch("abc"))
         Assert.False(r.IsValidPattern("(ab"))
         Assert.True(r.IsValidPattern("(ab)"))
+    End Sub
+
+    <Fact>
+    Public Sub RegexCOM_ConstructorKeepsOptionsThatHaveNoFlag()
+        ' ECMAScript limits \w to ASCII letters, digits and the underscore.
+        Assert.False(New RC.RegexCOM("^\w+$", System.Text.RegularExpressions.RegexOptions.ECMAScript).IsMatch("é"))
     End Sub
 
     ' ---------- the library's own checks (TestMode) ----------
