@@ -132,6 +132,7 @@ Public Class ProgramTests
     Public Sub StatusBox_ShowsTextAndWarnColour()
         UiCall("SetBizStatus", "测试警告", True)
         Assert.Equal("测试警告", Status())
+        Assert.Equal("状态（双击下框可弹窗查看）", CStr(F.Ui(Function() CType(F.Field("lblBizStatusTitle"), System.Windows.Forms.Label).Text)))
         Dim c = CType(F.Ui(Function() CType(F.Field("txtBizStatus"), System.Windows.Forms.TextBox).ForeColor), System.Drawing.Color)
         Assert.Equal(System.Drawing.Color.FromArgb(200, 60, 50).ToArgb(), c.ToArgb())
     End Sub
