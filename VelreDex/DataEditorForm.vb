@@ -33,6 +33,8 @@ Partial Public Class DataEditorForm
         _lstItems.Items.Clear()
         _lblKey.Text = "索引："
         _lblValue.Text = "内容："
+        ' The key box shows the row index here, so it takes no typing.
+        _txtKey.ReadOnly = True
 
         Dim oList As ListCOM.ListCOM = TryCast(data, ListCOM.ListCOM)
         If oList Is Nothing Then
@@ -59,6 +61,8 @@ Partial Public Class DataEditorForm
         _lstItems.Items.Clear()
         _lblKey.Text = "键："
         _lblValue.Text = "值："
+        ' The user types a new key here for 添加新项, or a new name for 修改当前项.
+        _txtKey.ReadOnly = False
 
         Dim oDict As DictionaryCOM.DictionaryCOM = TryCast(data, DictionaryCOM.DictionaryCOM)
         If oDict Is Nothing Then

@@ -217,6 +217,7 @@ Public Class ExcelTests
             Assert.Equal({"甲", "乙"}, Items(CType(f.GetResultListCOM(), Global.VelreDex.ListCOM.ListCOM)).ToArray())
             f.LoadDictionaryCOM(d)
             Assert.Equal("上海", CStr(CType(f.GetResultDictionaryCOM(), Global.VelreDex.DictionaryCOM.DictionaryCOM)("城市")))
+            Assert.False(f.Controls.OfType(Of Windows.Forms.TextBox)().First().ReadOnly)   ' the user can type a new key
             f.CloseForm()
             Assert.True(f.IsClosed)
         End Using
