@@ -440,6 +440,11 @@ Namespace FormControlCache
                         Dim ctrlTag As String = ""
                         Try : ctrlTag = CStrSafe(child.Tag) : Catch : End Try
                         Dim ctrlValue As String = GetControlValue(child, ctrlType2)
+                        ' Children are pushed before the filters, so with recursive on a Frame or
+                        ' page that fails them is still searched.
+                        If recursive Then
+                            PushChildControls(child, ctrlType2, queue)
+                        End If
                         If needMatch Then
                             ' The type is always matched with mode 0, whatever matchMode is.
                             If type_ <> "" AndAlso Not MatchMultiPattern(ctrlType2, type_, 0) Then Continue For
@@ -452,14 +457,7 @@ Namespace FormControlCache
                             If show_ <> "" AndAlso Not MatchMultiPattern(ctrlCaption, show_, matchMode) AndAlso Not MatchMultiPattern(ctrlValue, show_, matchMode) AndAlso Not MatchMultiPattern(ctrlTag, show_, matchMode) Then Continue For
                         End If
                         result.Add(child)
-                        ' Returns before the first match's children are pushed.
                         If returnFirst Then Return result
-                        ' Children are pushed only for controls that passed the filters. With
-                        ' recursive on, a Frame that fails the filter is not searched, so its
-                        ' children are not found.
-                        If recursive Then
-                            PushChildControls(child, ctrlType2, queue)
-                        End If
                     Next
                 Loop
             Catch ex As Exception

@@ -81,6 +81,12 @@ Public Class UtilityTests
         Return path
     End Function
 
+    ''' <summary>Stands for a UserForm Frame (its TypeName is "Frame"), holding the given controls.</summary>
+    Public Class Frame
+        Public Property Name As String
+        Public Property Controls As New List(Of Object)
+    End Class
+
     Private Shared Sub RunSta(body As Action)
         Dim err As Exception = Nothing
         Dim t As New Thread(Sub()
@@ -160,6 +166,16 @@ Public Class UtilityTests
                        Assert.Equal(2, cache.GetByType("CheckBox").Count)
                    End Using
                End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub FormsCache_FindExSearchesInsideFramesThatFailTheFilter()
+        Dim inner As New Frame() With {.Name = "fraInner"}
+        inner.Controls.Add(New Frame() With {.Name = "txtNo"})
+        Dim outer As New Frame() With {.Name = "fraOuter"}
+        outer.Controls.Add(inner)
+        Dim found = New FormControlCache.FormControlCache().FindEx(outer, "", True, name_:="txtNo")
+        Assert.Equal(1, found.Count)
     End Sub
 
     <SkippableFact>
