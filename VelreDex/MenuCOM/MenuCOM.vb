@@ -2528,14 +2528,15 @@ Namespace MenuCOM
                 Dim selSet As New HashSet(Of Integer)(idxs), selRows As New List(Of String())()
                 If dir_ < 0 Then ' 上移:从最上选中行起
                     ' The move stops when the topmost, or below the bottommost, selected row is
-                    ' already at the edge. Adjacency is tested against the selection indices from
-                    ' before any swap.
+                    ' already at the edge. selSet follows each swapped row to its new index, so a
+                    ' selected row moves on into the place its moved neighbour left.
                     If idxs(0) = 0 Then Return "选中块已在首行"
                     For Each i As Integer In idxs
                         If i > 0 AndAlso Not selSet.Contains(i - 1) Then
                             Dim t = _rows(i)
                             _rows(i) = _rows(i - 1)
                             _rows(i - 1) = t
+                            selSet.Remove(i) : selSet.Add(i - 1)
                             selRows.Add(t)
                         Else
                             selRows.Add(_rows(i))
@@ -2549,6 +2550,7 @@ Namespace MenuCOM
                             Dim t = _rows(i)
                             _rows(i) = _rows(i + 1)
                             _rows(i + 1) = t
+                            selSet.Remove(i) : selSet.Add(i + 1)
                             selRows.Add(t)
                         Else
                             selRows.Add(_rows(i))

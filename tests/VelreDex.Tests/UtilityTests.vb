@@ -216,6 +216,27 @@ Public Class UtilityTests
                End Sub)
     End Sub
 
+    <SkippableFact>
+    Public Sub Menus_OutputGridShiftMovesAdjacentSelectedRowsAsOneBlock()
+        Skip.If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")), "WinForms controls need a display: run under xvfb-run")
+        RunSta(Sub()
+                   Using f As New System.Windows.Forms.Form()
+                       Dim lv As New System.Windows.Forms.ListView() With {.View = System.Windows.Forms.View.Details, .VirtualMode = True}
+                       lv.Columns.Add("A")
+                       f.Controls.Add(lv)
+                       f.Show()
+                       Dim rows As New List(Of String()) From {New String() {"1"}, New String() {"2"}, New String() {"3"}, New String() {"4"}}
+                       Dim menu As New MenuCOM.MenuCOM()
+                       Assert.True(menu.LvBind(lv, rows))
+                       lv.SelectedIndices.Add(1) : lv.SelectedIndices.Add(2)
+                       menu.LvMenu(lv, "op", "选中项上移")
+                       Assert.Equal("2,3,1,4", String.Join(",", rows.Select(Function(r) r(0))))
+                       menu.LvMenu(lv, "op", "选中项下移")
+                       Assert.Equal("1,2,3,4", String.Join(",", rows.Select(Function(r) r(0))))
+                   End Using
+               End Sub)
+    End Sub
+
     ' ---------- PDF ----------
 
     <Fact>
