@@ -234,6 +234,16 @@ Public Class ExcelTests
             Dim rows = CType(f.ExportToArray(False), Array)
             Assert.Equal(1, rows.GetLength(0))
             Assert.Equal("李四,北京,5", Flat(rows))
+            f.SetFilterCriteria(2, "") : f.ApplyFilter()
+            f.ApplyStatistics("2", "3", "|", False, False)   ' one row per city
+            Dim lv = f.Controls.OfType(Of Windows.Forms.ListView)().Single()
+            lv.SelectedIndices.Add(1) : f.ToggleDetail()    ' 北京's rows, then back to the statistics
+            f.ToggleDetail()
+            Assert.Equal("上海,1,3,北京,1,5,广州,1,1", Flat(f.ExportToArray(False)))
+            lv.SelectedIndices.Add(1) : f.ToggleDetail()    ' a second drill-down still works
+            Assert.Equal("李四,北京,5", Flat(f.ExportToArray(False)))
+            f.ToggleDetail() : f.ApplyFilter()                 ' filtering again shows the loaded rows under their own headers
+            Assert.Equal("姓名,城市,数量,张三,上海,3,李四,北京,5,王五,广州,1", Flat(f.ExportToArray(True)))
             f.CloseForm()
             Assert.True(f.IsClosed)
         End Using

@@ -55,6 +55,13 @@ Partial Public Class CustomsFilterForm
     Private _preStatRows As List(Of String()) = Nothing
     Private _preStatMap As List(Of Integer) = Nothing
     Private _preStatHeaders As List(Of String) = Nothing
+    ''' <summary>
+    ''' These hold the statistics rows, mapping and headers while one group's details are shown, so
+    ''' the second press returns to them.
+    ''' </summary>
+    Private _statRows As List(Of String()) = Nothing
+    Private _statMap As List(Of Integer) = Nothing
+    Private _statHeaders As List(Of String) = Nothing
     Private _isDetailMode As Boolean = False
 
     ' ========== 关闭状态 ==========
@@ -416,6 +423,8 @@ Partial Public Class CustomsFilterForm
     Public Sub ApplyFilter() Implements ICustomsFilterForm.ApplyFilter
         ' With no data the previous display stays as it is.
         If _sourceRows.Count = 0 Then Return
+        ' Source rows are shown again, so the loaded headers replace the statistics headers.
+        If _isStatisticsView Then _sourceHeaders = New List(Of String)(_preStatHeaders)
 
         Dim dateFieldIdx As Integer = -1
         If _cmbDateField.SelectedIndex > 0 Then
@@ -635,7 +644,7 @@ Partial Public Class CustomsFilterForm
         Dim groupCols = groupFields.Split(","c).Select(Function(s) Integer.Parse(s.Trim()) - 1).ToArray()
         Dim sumCols = sumFields.Split(","c).Select(Function(s) Integer.Parse(s.Trim()) - 1).ToArray()
 
-        ' 保存统计前快照，用于查看明细返回
+        ' 保存统计前快照，其表头用于查看明细
         _preStatRows = New List(Of String())(_displayRows)
         _preStatMap = New List(Of Integer)(_displayToSource)
         _preStatHeaders = New List(Of String)(_sourceHeaders)
@@ -733,12 +742,12 @@ Partial Public Class CustomsFilterForm
     End Sub
 
     Private Sub HandleToggleDetail(sender As Object, e As EventArgs)
-        ' A second press restores the snapshot taken before statistics ran.
+        ' A second press returns to the statistics the details were opened from.
         If _isDetailMode Then
-            If _preStatRows IsNot Nothing Then
-                _displayRows = _preStatRows
-                _displayToSource = _preStatMap
-                _sourceHeaders = _preStatHeaders
+            If _statRows IsNot Nothing Then
+                _displayRows = _statRows
+                _displayToSource = _statMap
+                _sourceHeaders = _statHeaders
                 _isStatisticsView = True
                 _isDetailMode = False
                 _btnDetail.Text = "查看明细"
@@ -764,6 +773,9 @@ Partial Public Class CustomsFilterForm
             End If
         Next
 
+        _statRows = _displayRows
+        _statMap = _displayToSource
+        _statHeaders = _sourceHeaders
         _displayRows = detailRows
         _displayToSource = detailMap
         _sourceHeaders = New List(Of String)(_preStatHeaders)
