@@ -651,6 +651,25 @@ Public Class UtilityTests
                End Sub)
     End Sub
 
+    <SkippableFact>
+    Public Sub CustomsFilter_StatisticsShowEveryColumnAndANewLoadForgetsTheirHeaders()
+        Skip.If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")), "WinForms controls need a display: run under xvfb-run")
+        RunSta(Sub()
+                   Using f As New Global.VelreDex.Forms.Customs.CustomsFilterForm()
+                       f.LoadFromArray(New Object(,) {{"姓名", "城市", "数量"}, {"张三", "上海", "3"}})
+                       f.ShowModeless()
+                       f.SetDefaultColumns("1,3")                         ' the user shows 姓名 and 数量 only
+                       f.ApplyStatistics("2", "3", "|", False, False)
+                       Dim stats = Flat(f.ExportToArray(True)) : f.ResetColumns()
+                       Assert.Equal("分类Key,记录数,数量,上海,1,3", stats)
+                       f.LoadFromArray(New Object(,) {{"单号", "金额"}, {"A1", "9"}})
+                       f.Controls.OfType(Of System.Windows.Forms.ListView)().Single().SelectedIndices.Add(0)
+                       Assert.Equal("A1", CStr(CType(f.GetSelectedRawRow(), DictionaryCOM.DictionaryCOM)("单号")))
+                       f.CloseForm()
+                   End Using
+               End Sub)
+    End Sub
+
     <Fact>
     Public Sub Pdf_WatermarksLandCentredAndOnALandscapePage()
         Dim d = TempDir()

@@ -184,7 +184,8 @@ Partial Public Class CustomsFilterForm
     End Sub
 
     Private Function GetVisibleColumns() As List(Of Integer)
-        If _visibleColumnIndices.Count > 0 Then
+        ' A statistics view shows all of its own columns, as BindDisplay lists them.
+        If _visibleColumnIndices.Count > 0 AndAlso Not _isStatisticsView Then
             Return _visibleColumnIndices
         End If
         ' With no headers this still yields column 0, so there is always at least one column
@@ -350,11 +351,12 @@ Partial Public Class CustomsFilterForm
     End Sub
 
     ''' <summary>
-    ''' Column choices, widths and the statistics snapshot are not cleared here, so they carry over
-    ''' to the next load.
+    ''' Column choices and widths are not cleared here, so they carry over to the next load. The
+    ''' headers saved before statistics belong to the old data and are dropped.
     ''' </summary>
     Private Sub ClearAll()
         _sourceHeaders.Clear()
+        _preStatHeaders = Nothing
         _sourceRows.Clear()
         _displayRows.Clear()
         _displayToSource.Clear()
