@@ -81,6 +81,12 @@ Public Class UtilityTests
         Return path
     End Function
 
+    ''' <summary>Stands for a UserForm Frame (its TypeName is "Frame"), holding the given controls.</summary>
+    Public Class Frame
+        Public Property Name As String
+        Public Property Controls As New List(Of Object)
+    End Class
+
     Private Shared Sub RunSta(body As Action)
         Dim err As Exception = Nothing
         Dim t As New Thread(Sub()
@@ -162,6 +168,16 @@ Public Class UtilityTests
                End Sub)
     End Sub
 
+    <Fact>
+    Public Sub FormsCache_FindExSearchesInsideFramesThatFailTheFilter()
+        Dim inner As New Frame() With {.Name = "fraInner"}
+        inner.Controls.Add(New Frame() With {.Name = "txtNo"})
+        Dim outer As New Frame() With {.Name = "fraOuter"}
+        outer.Controls.Add(inner)
+        Dim found = New FormControlCache.FormControlCache().FindEx(outer, "", True, name_:="txtNo")
+        Assert.Equal(1, found.Count)
+    End Sub
+
     <SkippableFact>
     Public Sub Menus_OutputGridSelectAllOnAShownList()
         Skip.If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")), "WinForms controls need a display: run under xvfb-run")
@@ -196,6 +212,27 @@ Public Class UtilityTests
                        menu.LvMenu(lv, "op", "移动至首行")
                        Assert.Equal("3,1,2,4", String.Join(",", rows.Select(Function(r) r(0))))
                        Assert.Equal({0}, lv.SelectedIndices.Cast(Of Integer)().ToArray())
+                   End Using
+               End Sub)
+    End Sub
+
+    <SkippableFact>
+    Public Sub Menus_OutputGridShiftMovesAdjacentSelectedRowsAsOneBlock()
+        Skip.If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")), "WinForms controls need a display: run under xvfb-run")
+        RunSta(Sub()
+                   Using f As New System.Windows.Forms.Form()
+                       Dim lv As New System.Windows.Forms.ListView() With {.View = System.Windows.Forms.View.Details, .VirtualMode = True}
+                       lv.Columns.Add("A")
+                       f.Controls.Add(lv)
+                       f.Show()
+                       Dim rows As New List(Of String()) From {New String() {"1"}, New String() {"2"}, New String() {"3"}, New String() {"4"}}
+                       Dim menu As New MenuCOM.MenuCOM()
+                       Assert.True(menu.LvBind(lv, rows))
+                       lv.SelectedIndices.Add(1) : lv.SelectedIndices.Add(2)
+                       menu.LvMenu(lv, "op", "选中项上移")
+                       Assert.Equal("2,3,1,4", String.Join(",", rows.Select(Function(r) r(0))))
+                       menu.LvMenu(lv, "op", "选中项下移")
+                       Assert.Equal("1,2,3,4", String.Join(",", rows.Select(Function(r) r(0))))
                    End Using
                End Sub)
     End Sub
@@ -609,6 +646,25 @@ Public Class UtilityTests
                        f.ShowModeless()
                        Dim lv = f.Controls.OfType(Of System.Windows.Forms.ListView)().Single()
                        Assert.Equal(New System.Drawing.Point(320, 72), lv.Location)
+                       f.CloseForm()
+                   End Using
+               End Sub)
+    End Sub
+
+    <SkippableFact>
+    Public Sub CustomsFilter_StatisticsShowEveryColumnAndANewLoadForgetsTheirHeaders()
+        Skip.If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")), "WinForms controls need a display: run under xvfb-run")
+        RunSta(Sub()
+                   Using f As New Global.VelreDex.Forms.Customs.CustomsFilterForm()
+                       f.LoadFromArray(New Object(,) {{"姓名", "城市", "数量"}, {"张三", "上海", "3"}})
+                       f.ShowModeless()
+                       f.SetDefaultColumns("1,3")                         ' the user shows 姓名 and 数量 only
+                       f.ApplyStatistics("2", "3", "|", False, False)
+                       Dim stats = Flat(f.ExportToArray(True)) : f.ResetColumns()
+                       Assert.Equal("分类Key,记录数,数量,上海,1,3", stats)
+                       f.LoadFromArray(New Object(,) {{"单号", "金额"}, {"A1", "9"}})
+                       f.Controls.OfType(Of System.Windows.Forms.ListView)().Single().SelectedIndices.Add(0)
+                       Assert.Equal("A1", CStr(CType(f.GetSelectedRawRow(), DictionaryCOM.DictionaryCOM)("单号")))
                        f.CloseForm()
                    End Using
                End Sub)
