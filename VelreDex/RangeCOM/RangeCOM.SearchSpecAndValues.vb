@@ -18,9 +18,11 @@ Namespace RangeCOM
             Dim cellsColl As Object = Nothing
             Dim searchCell As Object = Nothing
             Dim firstValueCell As Object = Nothing
+            Dim firstRowValueCell As Object = Nothing
             Dim lastRowValueCell As Object = Nothing
             Dim lastColValueCell As Object = Nothing
             Dim firstFormulaCell As Object = Nothing
+            Dim firstRowFormulaCell As Object = Nothing
             Dim lastRowFormulaCell As Object = Nothing
             Dim lastColFormulaCell As Object = Nothing
             Try
@@ -36,6 +38,10 @@ Namespace RangeCOM
                 ' -4123 is xlFormulas. Cells whose formula returns an empty string can be found
                 ' here but not by the value search.
                 firstFormulaCell = cellsColl.Find("*", searchCell, -4123, 2, 2, 1, False, False, False)
+                ' The by-columns hit lies in the left-most used column but not always in the top
+                ' used row, so the first row comes from a by-rows search (SearchOrder 1).
+                firstRowValueCell = cellsColl.Find("*", searchCell, -4163, 2, 1, 1, False, False, False)
+                firstRowFormulaCell = cellsColl.Find("*", searchCell, -4123, 2, 1, 1, False, False, False)
 
                 ' ── 末行：从 A1 开始按行向前查找 ──
                 searchCell = sheet.Cells(1, 1)
@@ -68,17 +74,17 @@ Namespace RangeCOM
 
                 If valueFound AndAlso formulaFound Then
                     ' 两种查找都成功 → 取两者的合并范围
-                    firstRow = Math.Min(CInt(firstValueCell.Row), CInt(firstFormulaCell.Row))
+                    firstRow = Math.Min(CInt(firstRowValueCell.Row), CInt(firstRowFormulaCell.Row))
                     firstCol = Math.Min(CInt(firstValueCell.Column), CInt(firstFormulaCell.Column))
                     lastRow = Math.Max(CInt(lastRowValueCell.Row), CInt(lastRowFormulaCell.Row))
                     lastCol = Math.Max(CInt(lastColValueCell.Column), CInt(lastColFormulaCell.Column))
                 ElseIf valueFound Then
-                    firstRow = firstValueCell.Row
+                    firstRow = firstRowValueCell.Row
                     firstCol = firstValueCell.Column
                     lastRow = lastRowValueCell.Row
                     lastCol = lastColValueCell.Column
                 Else
-                    firstRow = firstFormulaCell.Row
+                    firstRow = firstRowFormulaCell.Row
                     firstCol = firstFormulaCell.Column
                     lastRow = lastRowFormulaCell.Row
                     lastCol = lastColFormulaCell.Column
@@ -143,6 +149,8 @@ Namespace RangeCOM
                 If lastRowValueCell IsNot Nothing Then ReleaseComObjectInternal(lastRowValueCell)
                 If lastColValueCell IsNot Nothing Then ReleaseComObjectInternal(lastColValueCell)
                 If firstFormulaCell IsNot Nothing Then ReleaseComObjectInternal(firstFormulaCell)
+                If firstRowValueCell IsNot Nothing Then ReleaseComObjectInternal(firstRowValueCell)
+                If firstRowFormulaCell IsNot Nothing Then ReleaseComObjectInternal(firstRowFormulaCell)
                 If lastRowFormulaCell IsNot Nothing Then ReleaseComObjectInternal(lastRowFormulaCell)
                 If lastColFormulaCell IsNot Nothing Then ReleaseComObjectInternal(lastColFormulaCell)
                 If searchCell IsNot Nothing Then ReleaseComObjectInternal(searchCell)

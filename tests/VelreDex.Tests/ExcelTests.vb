@@ -390,9 +390,11 @@ Public Class ExcelTests
 
     <Fact>
     Public Sub EndDataUpAndLeft_FromInsideData_ReachTopRowAndFirstColumn()
-        Book("边缘.xlsx", "数据", People)
+        Dim ws = Book("边缘.xlsx", "数据", People).Worksheets(1)
         Assert.Equal("$B$1", Rc("B3", "excel", "", "").EndDataUp().GetAddress())
         Assert.Equal("$A$3", Rc("C3", "excel", "", "").EndDataLeft().GetAddress())
+        ws.Range("A1:A2").ClearContents()
+        Assert.Equal("$B$1", Rc("B3", "excel", "", "").EndDataUp().GetAddress())
     End Sub
 
     <Fact>
