@@ -454,18 +454,16 @@ Namespace RangeCOM
                     If IsSingleCell(innerRange) Then
                         rc = FromDataRange(1, 1, innerRange, "", "", 0, 0)
                     Else
-                        ' This replaces this instance's own range. FindCell then searches Me, and
-                        ' any later call on the same instance also searches the anchor's range.
-                        _range = innerRange
-                        rc = Me
+                        ' A multi-cell anchor is searched as it is, through its own wrapper, so this
+                        ' instance keeps its range.
+                        rc = New RangeCOM(innerRange)
                     End If
                 End If
             Else
                 If IsSingleCell(anchor) Then
                     rc = FromDataRange(1, 1, anchor, "", "", 0, 0)
                 Else
-                    _range = anchor
-                    rc = Me
+                    rc = New RangeCOM(anchor)
                 End If
             End If
         End Sub

@@ -107,6 +107,9 @@ Public Class ExcelTests
         Dim eh As New Global.VelreDex.ExcelHelper.ExcelHelper()
         Assert.Equal(4, eh.GetLastRowCell("excel", "A", "", "", "").GetRow())
         Assert.True(Rc("A1:C4", "excel", "", "").Find("深圳").IsEmptyRange())
+        Dim block = Rc("A1:C4", "excel", "", "")
+        Assert.Equal(3, block.FindCell("北京", Rc("A2:B3", "excel", "", "")).GetRow())
+        Assert.Equal("$A$1:$C$4", block.GetAddress())
     End Sub
 
     <Fact>
