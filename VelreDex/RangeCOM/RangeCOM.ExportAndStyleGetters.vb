@@ -591,10 +591,16 @@ Namespace RangeCOM
                     End If
                 End If
 
+                ' Skipped arguments are passed as Missing so visibleDropDown stays in the fifth
+                ' (VisibleDropDown) slot.
+                Do While params.Count < 4
+                    params.Add(Type.Missing)
+                Loop
                 params.Add(visibleDropDown)
 
-                ' 呼叫 AutoFilter 方法 (不丟出錯誤)
-                _range.AutoFilter(params.ToArray())
+                ' 呼叫 AutoFilter 方法 (不丟出錯誤). CallByName spreads the list, one entry to each
+                ' AutoFilter argument.
+                CallByName(_range, "AutoFilter", CallType.Method, params.ToArray())
 
             Catch ex As Exception
                 ' Failures are logged and swallowed, so chained calls continue with this same

@@ -435,6 +435,13 @@ Public Class ExcelTests
         Dim cell = New Global.VelreDex.RangeCOM.RangeCOM().FromCell(2, 3, wb.Worksheets("乙"))
         Assert.Equal("螺丝", CStr(cell.GetValue2(Nothing, False)))
     End Sub
+
+    <Fact>
+    Public Sub AutoFilter_FieldAndCriteria_HidesOtherRows()
+        Dim ws = Book("筛选.xlsx", "数据", People).Worksheets(1)
+        Rc("A1:C4", "excel", "", "").AutoFilter(2, "北京")
+        Assert.Equal({True, False, True}, {CBool(ws.Rows(2).Hidden), CBool(ws.Rows(3).Hidden), CBool(ws.Rows(4).Hidden)})
+    End Sub
 End Class
 
 <CollectionDefinition("Excel host", DisableParallelization:=True)>
