@@ -66,11 +66,19 @@ Partial Public Class RangeCOM
                 For normalizedIndex As Integer = 0 To normalized.Count - 1
                     Dim current As Integer() = normalized(normalizedIndex)
                     ' Adjacent spans merge as well as overlapping ones, so 3:4 and 5:6 become 3:6.
-                    ' Each item joins only the first span it touches, and that span's array is
-                    ' widened in place.
+                    ' Each item joins the first span it touches, and that span's array is widened
+                    ' in place; later spans the widened span now touches are folded into it too.
                     If item(0) <= current(1) + 1 AndAlso item(1) >= current(0) - 1 Then
                         current(0) = Math.Min(current(0), item(0))
                         current(1) = Math.Max(current(1), item(1))
+                        For laterIndex As Integer = normalized.Count - 1 To normalizedIndex + 1 Step -1
+                            Dim later As Integer() = normalized(laterIndex)
+                            If later(0) <= current(1) + 1 AndAlso later(1) >= current(0) - 1 Then
+                                current(0) = Math.Min(current(0), later(0))
+                                current(1) = Math.Max(current(1), later(1))
+                                normalized.RemoveAt(laterIndex)
+                            End If
+                        Next
                         merged = True
                         Exit For
                     End If

@@ -437,6 +437,13 @@ Public Class ExcelTests
     End Sub
 
     <Fact>
+    Public Sub PickRange_SelectedColumnsBridgedOutOfOrder_EachColumnOnce()
+        Dim ws = Book("选列.xlsx", "数据", T2({New Object() {"a", "b", "c", "d", "e"}, New Object() {1, 2, 3, 4, 5}})).Worksheets(1)
+        App.Union(ws.Range("D1:E2"), ws.Range("A1:B2"), ws.Range("B1:D2")).Select()
+        Assert.Equal("$A$1:$E$2", Rc("A1:E2", "excel", "", "").PickRange("选择列").GetAddress())
+    End Sub
+
+    <Fact>
     Public Sub AutoFilter_FieldAndCriteria_HidesOtherRows()
         Dim ws = Book("筛选.xlsx", "数据", People).Worksheets(1)
         Rc("A1:C4", "excel", "", "").AutoFilter(2, "北京")
