@@ -444,6 +444,13 @@ Public Class ExcelTests
     End Sub
 
     <Fact>
+    Public Sub ToJson_NumberHeader_GivesStringKeys()
+        Book("年份.xlsx", "数据", T2({New Object() {"姓名", 2024}, New Object() {1, 3}}))
+        Assert.Equal("[{""姓名"":1,""2024"":3}]", Rc("A1:B2", "excel", "", "").ToJson(True))
+        Assert.Equal("[{""姓名"":2024,""1"":3}]", Rc("A1:B2", "excel", "", "").ToJson(True, "column"))
+    End Sub
+
+    <Fact>
     Public Sub AutoFilter_FieldAndCriteria_HidesOtherRows()
         Dim ws = Book("筛选.xlsx", "数据", People).Worksheets(1)
         Rc("A1:C4", "excel", "", "").AutoFilter(2, "北京")
