@@ -133,14 +133,16 @@ Partial Public Class RangeCOM
                 Dim areaEnd As Integer = areaStart + areaRowCount - 1
                 Dim intersectStart As Integer = Math.Max(areaStart, targetStart)
                 Dim intersectEnd As Integer = Math.Min(areaEnd, targetEnd)
-                ' No rows are added when the area misses the range. Overlapping areas add the same
-                ' row more than once, in area order.
+                ' No rows are added when the area misses the range.
                 For rowIndex As Integer = intersectStart To intersectEnd
                     rows.Add(rowIndex - targetStart + 1)
                 Next
             Next
             ReleaseComObjectInternal(areas)
             ReleaseComObjectInternal(sel)
+            ' Areas on the same rows give each row once, in sheet order, as ReadRowsByIndex reads
+            ' them.
+            rows = New List(Of Integer)(New SortedSet(Of Integer)(rows))
             ' An empty list means nothing selected falls inside the range; Nothing means failure.
             Return rows
         Catch ex As Exception

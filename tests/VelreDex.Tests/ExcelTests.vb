@@ -444,6 +444,13 @@ Public Class ExcelTests
     End Sub
 
     <Fact>
+    Public Sub Pick_SelectedRowsSharedByAreas_EachRowOnceWithItsNumber()
+        Dim ws = Book("选行.xlsx", "数据", People).Worksheets(1)
+        App.Union(ws.Range("A4"), ws.Range("A2:B2"), ws.Range("C2")).Select()
+        Assert.Equal("张三,上海,3,2,王五,广州,1,4", Flat(Rc("A1:C4", "excel", "", "").Pick("选择行", Nothing, "", "", False, True)))
+    End Sub
+
+    <Fact>
     Public Sub ToJson_NumberHeader_GivesStringKeys()
         Book("年份.xlsx", "数据", T2({New Object() {"姓名", 2024}, New Object() {1, 3}}))
         Assert.Equal("[{""姓名"":1,""2024"":3}]", Rc("A1:B2", "excel", "", "").ToJson(True))
