@@ -107,6 +107,9 @@ Public Class ExcelTests
         Dim eh As New Global.VelreDex.ExcelHelper.ExcelHelper()
         Assert.Equal(4, eh.GetLastRowCell("excel", "A", "", "", "").GetRow())
         Assert.True(Rc("A1:C4", "excel", "", "").Find("深圳").IsEmptyRange())
+        Dim block = Rc("A1:C4", "excel", "", "")
+        Assert.Equal(3, block.FindCell("北京", Rc("A2:B3", "excel", "", "")).GetRow())
+        Assert.Equal("$A$1:$C$4", block.GetAddress())
     End Sub
 
     <Fact>
@@ -401,9 +404,11 @@ Public Class ExcelTests
 
     <Fact>
     Public Sub EndDataUpAndLeft_FromInsideData_ReachTopRowAndFirstColumn()
-        Book("边缘.xlsx", "数据", People)
+        Dim ws = Book("边缘.xlsx", "数据", People).Worksheets(1)
         Assert.Equal("$B$1", Rc("B3", "excel", "", "").EndDataUp().GetAddress())
         Assert.Equal("$A$3", Rc("C3", "excel", "", "").EndDataLeft().GetAddress())
+        ws.Range("A1:A2").ClearContents()
+        Assert.Equal("$B$1", Rc("B3", "excel", "", "").EndDataUp().GetAddress())
     End Sub
 
     <Fact>
@@ -440,6 +445,34 @@ Public Class ExcelTests
         Dim wb = Book("锚表.xlsx", "甲", People, "乙", Goods)
         Dim cell = New Global.VelreDex.RangeCOM.RangeCOM().FromCell(2, 3, wb.Worksheets("乙"))
         Assert.Equal("螺丝", CStr(cell.GetValue2(Nothing, False)))
+    End Sub
+
+    <Fact>
+    Public Sub PickRange_SelectedColumnsBridgedOutOfOrder_EachColumnOnce()
+        Dim ws = Book("选列.xlsx", "数据", T2({New Object() {"a", "b", "c", "d", "e"}, New Object() {1, 2, 3, 4, 5}})).Worksheets(1)
+        App.Union(ws.Range("D1:E2"), ws.Range("A1:B2"), ws.Range("B1:D2")).Select()
+        Assert.Equal("$A$1:$E$2", Rc("A1:E2", "excel", "", "").PickRange("选择列").GetAddress())
+    End Sub
+
+    <Fact>
+    Public Sub Pick_SelectedRowsSharedByAreas_EachRowOnceWithItsNumber()
+        Dim ws = Book("选行.xlsx", "数据", People).Worksheets(1)
+        App.Union(ws.Range("A4"), ws.Range("A2:B2"), ws.Range("C2")).Select()
+        Assert.Equal("张三,上海,3,2,王五,广州,1,4", Flat(Rc("A1:C4", "excel", "", "").Pick("选择行", Nothing, "", "", False, True)))
+    End Sub
+
+    <Fact>
+    Public Sub ToJson_NumberHeader_GivesStringKeys()
+        Book("年份.xlsx", "数据", T2({New Object() {"姓名", 2024}, New Object() {1, 3}}))
+        Assert.Equal("[{""姓名"":1,""2024"":3}]", Rc("A1:B2", "excel", "", "").ToJson(True))
+        Assert.Equal("[{""姓名"":2024,""1"":3}]", Rc("A1:B2", "excel", "", "").ToJson(True, "column"))
+    End Sub
+
+    <Fact>
+    Public Sub AutoFilter_FieldAndCriteria_HidesOtherRows()
+        Dim ws = Book("筛选.xlsx", "数据", People).Worksheets(1)
+        Rc("A1:C4", "excel", "", "").AutoFilter(2, "北京")
+        Assert.Equal({True, False, True}, {CBool(ws.Rows(2).Hidden), CBool(ws.Rows(3).Hidden), CBool(ws.Rows(4).Hidden)})
     End Sub
 End Class
 
