@@ -154,8 +154,8 @@ Partial Public Class SWWebView2Core
                "[]")
 
         ' Fields are keyed by name, or by id if there is no name. A later element with the same
-        ' key overwrites an earlier one, so for a radio group the last button's checked state
-        ' wins.
+        ' key overwrites an earlier one, except in a radio group: it gives the checked button's
+        ' value, or false when none is checked.
         Dim js As String =
             "(function(){ " &
                 "var form=document.querySelector(" & selectorLiteral & "); " &
@@ -175,7 +175,9 @@ Partial Public Class SWWebView2Core
                     "var tag=el.tagName.toLowerCase(); " &
                     "if(tag==='input'){ " &
                         "var type=el.type.toLowerCase(); " &
-                        "if(type==='checkbox' || type==='radio'){ " &
+                        "if(type==='radio'){ " &
+                            "if(el.checked || !(name in result)) result[name]=el.checked?el.value:false; " &
+                        "} else if(type==='checkbox'){ " &
                             "result[name]=el.checked; " &
                         "} else { " &
                             "result[name]=el.value; " &

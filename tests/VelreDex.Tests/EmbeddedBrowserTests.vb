@@ -15,6 +15,7 @@ Public Class EmbeddedBrowserFixture
         "<input type=""checkbox"" name=""agree""></form>" &
         "<table id=""tb1"" style=""width:100%""><thead><tr><th>name</th><th>qty</th></tr></thead>" &
         "<tbody><tr><td>apple</td><td>5</td></tr><tr><td>pear</td><td>8</td></tr></tbody></table>" &
+        "<form id=""f2""><input type=""radio"" name=""lvl"" value=""A"" checked><input type=""radio"" name=""lvl"" value=""B""></form>" &
         "<iframe name=""inner"" src=""/f"" style=""width:400px;height:80px""></iframe></body></html>"
     Public Const FRAME As String = "<html><head><meta charset=""utf-8""><title>Frame F</title></head><body><input id=""fin"" value=""in-frame"">" &
         "<input id=""cusCiqNo"" value=""I20260000123""><input id=""entryId"" value=""530120260000045678"">" &
@@ -111,6 +112,7 @@ Public Class EmbeddedBrowserTests
         Dim json = C.SerializeForm("#f1")
         Assert.Contains("张三", json)
         Assert.Contains("CD", json)
+        Assert.Contains("""lvl"":""A""", C.SerializeForm("#f2"))
     End Sub
 
     <Fact>
