@@ -157,7 +157,7 @@ Namespace SWWebView2
                 ' ========== Frame 模式：脚本注入 ==========
                 ' 1. 注入 JS：定位 → 检查 → 点击 → 返回 'clicked'
                 Dim js As String = $"(function(){{
-var el=document.querySelector({EscapeJsString(selector)});
+var el=document.querySelector('{EscapeJsString(selector)}');
 if(!el) return 'not_found';
 el.click();
 el.focus();
@@ -220,7 +220,7 @@ return 'clicked';
                 Dim js As String
                 If IsSendkeys Then
                     js = $"(function(){{
-var el=document.querySelector({EscapeJsString(selector)});
+var el=document.querySelector('{EscapeJsString(selector)}');
 if(!el) return 'not_found';
 el.value={jsonVal};
 el.dispatchEvent(new Event('input',{{bubbles:true}}));
@@ -229,7 +229,7 @@ return 'set';
 }})()"
                 Else
                     js = $"(function(){{
-var el=document.querySelector({EscapeJsString(selector)});
+var el=document.querySelector('{EscapeJsString(selector)}');
 if(!el) return 'not_found';
 el.value={jsonVal};
 el.dispatchEvent(new Event('input',{{bubbles:true}}));
@@ -350,7 +350,7 @@ return 'set';
             If isFrame AndAlso swElem IsNot Nothing Then
                 Dim inputValue As String = JsonConvert.ToString(text)   ' 已有的正确转义
                 Dim js As String = $"(function(){{
-var el=document.querySelector({EscapeJsString(swElem._selector)});
+var el=document.querySelector('{EscapeJsString(swElem._selector)}');
 if(!el) return 'not_found';
 el.value={inputValue};
 el.dispatchEvent(new Event('input',{{bubbles:true}}));

@@ -101,6 +101,11 @@ Public Class EmbeddedBrowserTests
         Assert.Equal("", C.ExecuteJS("undefinedName.x"))
     End Sub
 
+    ''' <summary>Runs f on the window's browser core, for core methods the controller does not wrap.</summary>
+    Private Function OnCore(Of T)(f As Func(Of SWWebView2Core, T)) As T
+        Return CType(GetType(SWWebView2Controller).GetMethod("SafeInvoke", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).MakeGenericMethod(GetType(T)).Invoke(C, New Object() {f, Nothing, 180000}), T)
+    End Function
+
     <Fact>
     Public Sub ReadAndFillForm()
         C.SetElementValue("input[name=uname]", "张三")
@@ -146,6 +151,11 @@ Public Class EmbeddedBrowserTests
         Try
             Assert.True(C.IsInFrame())
             Assert.Equal("in-frame", C.GetElementValue("#fin"))
+            Assert.NotNull(C.ClickElement("#fin"))
+            OnCore(Function(k) k.SendKeys("当前", "typed-in-frame"))
+            Assert.Equal("typed-in-frame", C.GetElementValue("#fin"))
+            Assert.NotNull(C.SetElementValue("#fin", "set-in-frame"))
+            Assert.Equal("set-in-frame", C.GetElementValue("#fin"))
         Finally
             C.SwitchToDocument()
         End Try
