@@ -409,7 +409,9 @@ Namespace SWWebView2
         ''' <param name="layerIndex">指定弹窗索引, -1表示任意</param>
         ''' <returns>执行结果</returns>
         Public Function ExecInLayer(script As String, Optional returnByValue As Boolean = True, Optional context As String = "", Optional layerIndex As Integer = -1) As String
-            Dim js As String = String.Format("(function(){{ var layer=document.querySelector('div[id*=""layui-layer""]'); if(!layer) return null; var result=layer.querySelector({0}); return result; }})()", JsonConvert.ToString(script))
+            ' The script runs as the body of a function whose parameter layer is the dialog element,
+            ' so it gives its result with return.
+            Dim js As String = String.Format("(function(){{ var layer=document.querySelector('div[id*=""layui-layer""]'); if(!layer) return null; var result=(function(layer){{" & vbLf & "{0}" & vbLf & "}})(layer); return result; }})()", script)
             Return ExecuteJS(js)
         End Function
 

@@ -16,6 +16,7 @@ Public Class EmbeddedBrowserFixture
         "<table id=""tb1"" style=""width:100%""><thead><tr><th>name</th><th>qty</th></tr></thead>" &
         "<tbody><tr><td>apple</td><td>5</td></tr><tr><td>pear</td><td>8</td></tr></tbody></table>" &
         "<form id=""f2""><input type=""radio"" name=""lvl"" value=""A"" checked><input type=""radio"" name=""lvl"" value=""B""></form>" &
+        "<div id=""layui-layer1"" class=""layui-layer""><b class=""v"">lay</b></div>" &
         "<iframe name=""inner"" src=""/f"" style=""width:400px;height:80px""></iframe></body></html>"
     Public Const FRAME As String = "<html><head><meta charset=""utf-8""><title>Frame F</title></head><body><input id=""fin"" value=""in-frame"">" &
         "<input id=""cusCiqNo"" value=""I20260000123""><input id=""entryId"" value=""530120260000045678"">" &
@@ -99,6 +100,7 @@ Public Class EmbeddedBrowserTests
         Assert.Equal("3", C.ExecuteJS("1+2"))
         Assert.Equal("Hello", C.ExecuteJS("document.getElementById('t1').textContent"))
         Assert.Equal("", C.ExecuteJS("undefinedName.x"))
+        Assert.Equal("lay", OnCore(Function(k) k.ExecInLayer("return layer.querySelector('.v').textContent;")))
     End Sub
 
     ''' <summary>Runs f on the window's browser core, for core methods the controller does not wrap.</summary>
