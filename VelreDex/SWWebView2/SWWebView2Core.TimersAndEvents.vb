@@ -502,7 +502,7 @@ Partial Public Class SWWebView2Core
 
             ' 解析 contexts 数组，缓存 frameId → contextId 映射
             Dim jo As Newtonsoft.Json.Linq.JObject = Newtonsoft.Json.Linq.JObject.Parse(jsonStr)
-            Dim contexts As Newtonsoft.Json.Linq.JArray = TryCast(jo("result")("contexts"), Newtonsoft.Json.Linq.JArray)
+            Dim contexts As Newtonsoft.Json.Linq.JArray = TryCast(jo("contexts"), Newtonsoft.Json.Linq.JArray)
             If contexts Is Nothing Then Return
 
             For Each ctxToken As Newtonsoft.Json.Linq.JToken In contexts
@@ -578,7 +578,7 @@ Partial Public Class SWWebView2Core
 
             ' 解析 contexts 数组，更新全局 frameIdToContextId 映射，并尝试匹配 _currentFrameInternalId
             Dim jo As Newtonsoft.Json.Linq.JObject = Newtonsoft.Json.Linq.JObject.Parse(jsonStr)
-            Dim contexts As Newtonsoft.Json.Linq.JArray = TryCast(jo("result")("contexts"), Newtonsoft.Json.Linq.JArray)
+            Dim contexts As Newtonsoft.Json.Linq.JArray = TryCast(jo("contexts"), Newtonsoft.Json.Linq.JArray)
             If contexts Is Nothing Then
                 Log("[TryForceQueryExecutionContext] 无 contexts 数据")
                 Return
