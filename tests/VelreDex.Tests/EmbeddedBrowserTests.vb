@@ -15,6 +15,8 @@ Public Class EmbeddedBrowserFixture
         "<input type=""checkbox"" name=""agree""></form>" &
         "<table id=""tb1"" style=""width:100%""><thead><tr><th>name</th><th>qty</th></tr></thead>" &
         "<tbody><tr><td>apple</td><td>5</td></tr><tr><td>pear</td><td>8</td></tr></tbody></table>" &
+        "<form id=""f2""><input type=""radio"" name=""lvl"" value=""A"" checked><input type=""radio"" name=""lvl"" value=""B""></form>" &
+        "<div id=""layui-layer1"" class=""layui-layer""><b class=""v"">lay</b></div>" &
         "<iframe name=""inner"" src=""/f"" style=""width:400px;height:80px""></iframe></body></html>"
     Public Const FRAME As String = "<html><head><meta charset=""utf-8""><title>Frame F</title></head><body><input id=""fin"" value=""in-frame"">" &
         "<input id=""cusCiqNo"" value=""I20260000123""><input id=""entryId"" value=""530120260000045678"">" &
@@ -98,7 +100,13 @@ Public Class EmbeddedBrowserTests
         Assert.Equal("3", C.ExecuteJS("1+2"))
         Assert.Equal("Hello", C.ExecuteJS("document.getElementById('t1').textContent"))
         Assert.Equal("", C.ExecuteJS("undefinedName.x"))
+        Assert.Equal("lay", OnCore(Function(k) k.ExecInLayer("return layer.querySelector('.v').textContent;")))
     End Sub
+
+    ''' <summary>Runs f on the window's browser core, for core methods the controller does not wrap.</summary>
+    Private Function OnCore(Of T)(f As Func(Of SWWebView2Core, T)) As T
+        Return CType(GetType(SWWebView2Controller).GetMethod("SafeInvoke", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).MakeGenericMethod(GetType(T)).Invoke(C, New Object() {f, Nothing, 180000}), T)
+    End Function
 
     <Fact>
     Public Sub ReadAndFillForm()
@@ -111,6 +119,7 @@ Public Class EmbeddedBrowserTests
         Dim json = C.SerializeForm("#f1")
         Assert.Contains("张三", json)
         Assert.Contains("CD", json)
+        Assert.Contains("""lvl"":""A""", C.SerializeForm("#f2"))
     End Sub
 
     <Fact>
@@ -144,6 +153,11 @@ Public Class EmbeddedBrowserTests
         Try
             Assert.True(C.IsInFrame())
             Assert.Equal("in-frame", C.GetElementValue("#fin"))
+            Assert.NotNull(C.ClickElement("#fin"))
+            OnCore(Function(k) k.SendKeys("当前", "typed-in-frame"))
+            Assert.Equal("typed-in-frame", C.GetElementValue("#fin"))
+            Assert.NotNull(C.SetElementValue("#fin", "set-in-frame"))
+            Assert.Equal("set-in-frame", C.GetElementValue("#fin"))
         Finally
             C.SwitchToDocument()
         End Try
