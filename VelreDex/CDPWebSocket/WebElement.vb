@@ -2253,17 +2253,17 @@ Namespace CDPWebSocket
                                     var selector = tag;
                 
                                     // 如果有ID，使用ID并停止遍历（ID应该唯一）
-                                    if (curr.id && curr.id.length > 0 && !/^\\d/.test(curr.id)) {
+                                    if (curr.id && curr.id.length > 0 && !/^\d/.test(curr.id)) {
                                         path.unshift('#' + curr.id);
                                         break;
                                     }
                 
                                     // 添加有意义的 class（非动态生成）
                                     if (curr.className && typeof curr.className === 'string') {
-                                        var classes = curr.className.split(/\\s+/).filter(function(c) {
+                                        var classes = curr.className.split(/\s+/).filter(function(c) {
                                             // 过滤掉空字符串、纯数字、常见动态 class
                                             return c && c.length > 0 && 
-                                                   !/^\\d+$/.test(c) && 
+                                                   !/^\d+$/.test(c) && 
                                                    !/^(active|selected|hover|focus|disabled|checked)$/i.test(c);
                                         });
                                         if (classes.length > 0) {

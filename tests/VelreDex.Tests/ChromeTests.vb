@@ -271,6 +271,9 @@ Public Class ChromeTests
         Dim sel = c.FindSelectorBaseByText("a", "next page")
         Assert.Equal("next page", c.ExecuteScript("document.querySelector(" & Newtonsoft.Json.JsonConvert.ToString(sel) & ").textContent", Nothing, 5000, False))
         Assert.Equal("#fq", c.CurrentFormId("form[id='fq']"))
+        ' an element without an id: its first class that is neither a state nor a number, under the nearest ancestor with an id
+        c.ExecuteScript("document.body.insertAdjacentHTML('beforeend', '<div id=""gp""><i class=""active 12 x"">s</i></div>')", Nothing, 5000, False)
+        Assert.Equal("#gp > i.x:nth-child(1)", c.FE("#gp i").GetIdOrPath())
     End Sub
 
     <Fact>
