@@ -2061,7 +2061,7 @@ Namespace CDPWebSocket
 
 #Region "asTableToNext2D"
         Private Function ParseTableViaDOMJSON() As String
-            Dim str As String = ExecuteOnElement($"(function(t){{
+            Dim str As String = ExecuteOnElement($"return (function(t){{
                     var R=t.rows, C=R[0]?R[0].cells.length:0, arr=new Array(R.length+1);
                     arr[0]=R.length;
                     for(var i=0;i<R.length;i++){{
@@ -2072,7 +2072,7 @@ Namespace CDPWebSocket
                         }}
                     }}
                     return JSON.stringify(arr);
-                }})(arguments[0]);")
+                }})(this);")
             Return str
         End Function
 

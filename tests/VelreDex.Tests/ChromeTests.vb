@@ -374,6 +374,9 @@ Public Class ChromeTests
         Assert.Contains("8", table)
         c.ImportToTable2DArray(New Object(,) {{"name", "qty"}, {"kiwi", "3"}}, "#tb1")
         Assert.Equal("3", c.ExecuteScript("document.querySelectorAll('#tb1 tbody tr').length", Nothing, 5000, False))
+        ' a table without an id is read from its rows: the row count, then each row's cell count and cells
+        c.ExecuteScript("document.body.insertAdjacentHTML('beforeend', '<table class=""noid""><tr><td>a</td><td>b</td></tr></table>')", Nothing, 5000, False)
+        Assert.Equal("[1,[2,""a"",""b""]]", c.FE("table.noid").asTableToJSON())
     End Sub
 
     <Fact>
