@@ -17,12 +17,6 @@ Partial Public Class CDPWebSocket
             If xh Is Nothing OrElse String.IsNullOrEmpty(spec) Then Return
             Dim sn As String = spec.Split("!"c)(0).Trim()
             If sn = "" Then Return
-            SyncLock _swFillUnprotCache
-                ' The cache is keyed by sheet name only, across all workbooks. Once a name is
-                ' cached, a same-named sheet in another workbook is never checked again this
-                ' session.
-                If _swFillUnprotCache.Contains(sn) Then Return
-            End SyncLock
             Dim app As Object = Nothing
             Try : app = xh.GetApplication("excel") : Catch : End Try
             If app Is Nothing Then
@@ -49,11 +43,17 @@ Partial Public Class CDPWebSocket
             Next
             If target Is Nothing Then target = fuzzy
             If target Is Nothing Then Return
+            ' The cache is keyed by the found sheet's workbook (full name) and the sheet name, so a
+            ' same-named sheet in another workbook is still checked.
+            Dim key As String = CStr(target.Parent.FullName) & "!" & sn
+            SyncLock _swFillUnprotCache
+                If _swFillUnprotCache.Contains(key) Then Return
+            End SyncLock
             Dim prot As Boolean = False
             Try : prot = CBool(target.ProtectContents) : Catch : End Try
             If Not prot Then
                 SyncLock _swFillUnprotCache
-                    _swFillUnprotCache.Add(sn)     ' 已无保护，下次直接跳过
+                    _swFillUnprotCache.Add(key)     ' 已无保护，下次直接跳过
                 End SyncLock
                 Return
             End If
@@ -61,16 +61,16 @@ Partial Public Class CDPWebSocket
             Try
                 target.Unprotect(SW_FILL_UNPROTECT_PWD)
                 SyncLock _swFillUnprotCache
-                    _swFillUnprotCache.Add(sn)
+                    _swFillUnprotCache.Add(key)
                 End SyncLock
                 DebugLog($"[SwFillEnsureUnprotect] 已用口令解除工作表[{sn}]保护")
             Catch ue As Exception
                 DebugLog($"[SwFillEnsureUnprotect] 解除[{sn}]保护失败（口令不符或受限?）: {ue.Message}")
                 ' 记录解除失败的工作表
                 SyncLock _swFillUnprotCache
-                    ' The "::failed" key is never matched by the lookup at the top, so a sheet
-                    ' that failed to unprotect is tried again on the next call.
-                    If Not _swFillUnprotCache.Contains(sn) Then _swFillUnprotCache.Add(sn & "::failed")
+                    ' The "::failed" key is never matched by the lookup above, so a sheet that
+                    ' failed to unprotect is tried again on the next call.
+                    If Not _swFillUnprotCache.Contains(key) Then _swFillUnprotCache.Add(key & "::failed")
                 End SyncLock
             End Try
         Catch ex As Exception

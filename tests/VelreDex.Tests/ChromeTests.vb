@@ -600,6 +600,28 @@ Public Class ChromeTests
     End Sub
 
     <Fact>
+    Public Sub AProtectedSheetIsCheckedInEachWorkbookThatHasIt()
+        ' the fill's protection check of a sheet name already checked in a closed workbook, for a newer workbook with that sheet protected
+        Dim app As Object = HostStubs.Excel.Application.Running
+        Dim m = GetType(Cdp.CDPWebSocket).GetMethod("SwFillEnsureUnprotect", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim args As Object() = {New VelreDex.ExcelHelper.ExcelHelper(), "保护检查表!A1"}
+        Dim a As Object = app.Workbooks.Add()
+        a.Worksheets(1).Name = "保护检查表"
+        m.Invoke(New Cdp.CDPWebSocket(), args)
+        a.Close(False)
+        Dim b As Object = app.Workbooks.Add()
+        b.Worksheets(1).Name = "保护检查表" : b.Worksheets(1).ProtectContents = True
+        Try
+            m.Invoke(New Cdp.CDPWebSocket(), args)
+            ' the stand-in has no Unprotect, so the attempt on the new workbook's sheet is kept as its failed entry
+            Dim cache = CType(GetType(Cdp.CDPWebSocket).GetField("_swFillUnprotCache", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), HashSet(Of String))
+            Assert.Contains(CStr(b.FullName) & "!保护检查表::failed", cache)
+        Finally
+            b.Close(False)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub LauncherFindsChromiumAndWritesPreferencesAndShortcut()
         Dim dir = Path.Combine(Path.GetTempPath(), "cdp_pref_" & Guid.NewGuid().ToString("N"))
         Dim launcher As New VelreDex.ChromePreferences.ChromeLauncher(Path.Combine(dir, "profile"))
