@@ -2061,7 +2061,7 @@ Namespace CDPWebSocket
 
 #Region "asTableToNext2D"
         Private Function ParseTableViaDOMJSON() As String
-            Dim str As String = ExecuteOnElement($"(function(t){{
+            Dim str As String = ExecuteOnElement($"return (function(t){{
                     var R=t.rows, C=R[0]?R[0].cells.length:0, arr=new Array(R.length+1);
                     arr[0]=R.length;
                     for(var i=0;i<R.length;i++){{
@@ -2072,7 +2072,7 @@ Namespace CDPWebSocket
                         }}
                     }}
                     return JSON.stringify(arr);
-                }})(arguments[0]);")
+                }})(this);")
             Return str
         End Function
 
@@ -2253,17 +2253,17 @@ Namespace CDPWebSocket
                                     var selector = tag;
                 
                                     // 如果有ID，使用ID并停止遍历（ID应该唯一）
-                                    if (curr.id && curr.id.length > 0 && !/^\\d/.test(curr.id)) {
+                                    if (curr.id && curr.id.length > 0 && !/^\d/.test(curr.id)) {
                                         path.unshift('#' + curr.id);
                                         break;
                                     }
                 
                                     // 添加有意义的 class（非动态生成）
                                     if (curr.className && typeof curr.className === 'string') {
-                                        var classes = curr.className.split(/\\s+/).filter(function(c) {
+                                        var classes = curr.className.split(/\s+/).filter(function(c) {
                                             // 过滤掉空字符串、纯数字、常见动态 class
                                             return c && c.length > 0 && 
-                                                   !/^\\d+$/.test(c) && 
+                                                   !/^\d+$/.test(c) && 
                                                    !/^(active|selected|hover|focus|disabled|checked)$/i.test(c);
                                         });
                                         if (classes.length > 0) {

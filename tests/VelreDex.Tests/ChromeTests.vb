@@ -271,6 +271,9 @@ Public Class ChromeTests
         Dim sel = c.FindSelectorBaseByText("a", "next page")
         Assert.Equal("next page", c.ExecuteScript("document.querySelector(" & Newtonsoft.Json.JsonConvert.ToString(sel) & ").textContent", Nothing, 5000, False))
         Assert.Equal("#fq", c.CurrentFormId("form[id='fq']"))
+        ' an element without an id: its first class that is neither a state nor a number, under the nearest ancestor with an id
+        c.ExecuteScript("document.body.insertAdjacentHTML('beforeend', '<div id=""gp""><i class=""active 12 x"">s</i></div>')", Nothing, 5000, False)
+        Assert.Equal("#gp > i.x:nth-child(1)", c.FE("#gp i").GetIdOrPath())
     End Sub
 
     <Fact>
@@ -371,6 +374,9 @@ Public Class ChromeTests
         Assert.Contains("8", table)
         c.ImportToTable2DArray(New Object(,) {{"name", "qty"}, {"kiwi", "3"}}, "#tb1")
         Assert.Equal("3", c.ExecuteScript("document.querySelectorAll('#tb1 tbody tr').length", Nothing, 5000, False))
+        ' a table without an id is read from its rows: the row count, then each row's cell count and cells
+        c.ExecuteScript("document.body.insertAdjacentHTML('beforeend', '<table class=""noid""><tr><td>a</td><td>b</td></tr></table>')", Nothing, 5000, False)
+        Assert.Equal("[1,[2,""a"",""b""]]", c.FE("table.noid").asTableToJSON())
     End Sub
 
     <Fact>
@@ -590,6 +596,28 @@ Public Class ChromeTests
         Finally
             wb.Close(False)
             Directory.Delete(dir, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AProtectedSheetIsCheckedInEachWorkbookThatHasIt()
+        ' the fill's protection check of a sheet name already checked in a closed workbook, for a newer workbook with that sheet protected
+        Dim app As Object = HostStubs.Excel.Application.Running
+        Dim m = GetType(Cdp.CDPWebSocket).GetMethod("SwFillEnsureUnprotect", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim args As Object() = {New VelreDex.ExcelHelper.ExcelHelper(), "保护检查表!A1"}
+        Dim a As Object = app.Workbooks.Add()
+        a.Worksheets(1).Name = "保护检查表"
+        m.Invoke(New Cdp.CDPWebSocket(), args)
+        a.Close(False)
+        Dim b As Object = app.Workbooks.Add()
+        b.Worksheets(1).Name = "保护检查表" : b.Worksheets(1).ProtectContents = True
+        Try
+            m.Invoke(New Cdp.CDPWebSocket(), args)
+            ' the stand-in has no Unprotect, so the attempt on the new workbook's sheet is kept as its failed entry
+            Dim cache = CType(GetType(Cdp.CDPWebSocket).GetField("_swFillUnprotCache", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), HashSet(Of String))
+            Assert.Contains(CStr(b.FullName) & "!保护检查表::failed", cache)
+        Finally
+            b.Close(False)
         End Try
     End Sub
 
