@@ -499,6 +499,7 @@ Namespace ArrayCOM
             ' columns, so -1 is the last column.
             Dim parts = colPart.Split(","c)
             Dim result As New List(Of String)
+            Dim fromLast = Function(n As Integer) If(n < 0, colCount + 1 + n, n)
             For Each p In parts
                 p = p.Trim()
                 If String.IsNullOrEmpty(p) Then Continue For
@@ -506,7 +507,7 @@ Namespace ArrayCOM
                     Dim rangePts = p.Split(":"c)
                     Dim s1, s2 As Integer
                     If Integer.TryParse(rangePts(0).Trim(), s1) AndAlso Integer.TryParse(rangePts(1).Trim(), s2) Then
-                        result.Add(CastColNumToLetter(If(s1 < 0, colCount + 1 + s1, s1)) & ":" & CastColNumToLetter(If(s2 < 0, colCount + 1 + s2, s2)))
+                        result.Add(CastColNumToLetter(fromLast(s1)) & ":" & CastColNumToLetter(fromLast(s2)))
                     Else
                         result.Add(p)
                     End If
@@ -514,7 +515,7 @@ Namespace ArrayCOM
                     Dim tmp = p
                     Dim sVal As Integer = 0
                     If Integer.TryParse(tmp, sVal) Then
-                        result.Add(CastColNumToLetter(If(sVal < 0, colCount + 1 + sVal, sVal)))
+                        result.Add(CastColNumToLetter(fromLast(sVal)))
                     Else
                         result.Add(p)
                     End If
