@@ -49,11 +49,9 @@ Partial Public Class CustomsFilterForm
     ''' </summary>
     Private _statGroups As New Dictionary(Of String, List(Of Integer))
     ''' <summary>
-    ''' These hold the display rows, mapping and headers as they were when statistics were built.
-    ''' They are Nothing until then.
+    ''' This holds the loaded headers as they were when statistics were built. It is Nothing until
+    ''' then.
     ''' </summary>
-    Private _preStatRows As List(Of String()) = Nothing
-    Private _preStatMap As List(Of Integer) = Nothing
     Private _preStatHeaders As List(Of String) = Nothing
     ''' <summary>
     ''' These hold the statistics rows, mapping and headers while one group's details are shown, so
@@ -646,9 +644,7 @@ Partial Public Class CustomsFilterForm
         Dim groupCols = groupFields.Split(","c).Select(Function(s) Integer.Parse(s.Trim()) - 1).ToArray()
         Dim sumCols = sumFields.Split(","c).Select(Function(s) Integer.Parse(s.Trim()) - 1).ToArray()
 
-        ' 保存统计前快照，其表头用于查看明细
-        _preStatRows = New List(Of String())(_displayRows)
-        _preStatMap = New List(Of Integer)(_displayToSource)
+        ' 保存统计前表头，用于查看明细
         _preStatHeaders = New List(Of String)(_sourceHeaders)
 
         _statGroups.Clear()
