@@ -1227,10 +1227,10 @@ Namespace TestMode
 
             ' matchMode=2（包含）+ "!机场" 应取反排除含机场的行
             Console.WriteLine()
-            Dim t46 As Object = bgd.GetBgdData("报关单数据", "海关编号", "重庆,!机场", 2, 1, "1", False, 2, "tab", 0, False, False, 0)
+            Dim t46 As Object = bgd.GetBgdData("报关单数据", "申报地海关", "申报地海关", "重庆;!机场", 2, "1", False, 2, "tab", 0, False, False, 0)(0)
             If TypeOf t46 Is Array Then
                 Dim rows46 As Integer = DirectCast(t46, Array).GetLength(0)
-                Console.WriteLine($"  mode=2 '重庆,!机场' 匹配 {rows46} 行")
+                Console.WriteLine($"  mode=2 '重庆;!机场' 匹配 {rows46} 行")
                 Dim allOk As Boolean = True
                 If rows46 > 0 Then
                     Dim arr As Array = DirectCast(t46, Array)
@@ -1252,7 +1252,7 @@ Namespace TestMode
             End If
 
             ' matchMode=1（精确）+ "!重庆" 应排除值恰好为"重庆"的行
-            Dim t46b As Object = bgd.GetBgdData("报关单数据", "海关编号", "!重庆", 1, 1, "1", False, 2, "tab", 0, False, False, 0)
+            Dim t46b As Object = bgd.GetBgdData("报关单数据", "申报地海关", "申报地海关", "!重庆", 1, "1", False, 2, "tab", 0, False, False, 0)(0)
             If TypeOf t46b Is Array Then
                 Dim rows46b As Integer = DirectCast(t46b, Array).GetLength(0)
                 Console.WriteLine($"  mode=1 '!重庆' 匹配 {rows46b} 行（不等于重庆的）")
@@ -1276,7 +1276,7 @@ Namespace TestMode
 
             ' 验证转义 \\! 在编号列中的行为
             Dim hasBangInData As Boolean = False
-            Dim t46d As Object = bgd.GetBgdData("报关单数据", "", "", 0, 1, "1", False, 2, "tab", 0, False, False, 0)
+            Dim t46d As Object = bgd.GetBgdData("报关单数据", "海关编号", "", "", 0, "1", False, 2, "tab", 0, False, False, 0)(0)
             If TypeOf t46d Is Array Then
                 Dim arr4 As Array = DirectCast(t46d, Array)
                 For r As Integer = arr4.GetLowerBound(0) To arr4.GetUpperBound(0)
