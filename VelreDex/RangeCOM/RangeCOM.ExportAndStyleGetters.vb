@@ -583,10 +583,10 @@ Namespace RangeCOM
                 If criteria1 IsNot Nothing Then
                     ' 處理字符串條件：空字符串視為清除篩選
                     Dim norm1 As String = ""
-                    ' Only a String criteria1 passes through. An empty string, or any non-string
-                    ' value, is sent as Nothing.
+                    ' An empty string is sent as Nothing; any other value, such as a number or a
+                    ' date, passes through as given.
                     If TypeOf criteria1 Is String Then norm1 = CStr(criteria1)
-                    params.Add(If(norm1 = "", Nothing, norm1))
+                    params.Add(If(TypeOf criteria1 Is String AndAlso norm1 = "", Nothing, criteria1))
                     ' Operator and criteria2 are added only when criteria1 was given and operator2
                     ' is nonzero. criteria2 is also dropped when it is Nothing.
                     If operator2 <> 0 Then

@@ -473,6 +473,8 @@ Public Class ExcelTests
         Dim ws = Book("筛选.xlsx", "数据", People).Worksheets(1)
         Rc("A1:C4", "excel", "", "").AutoFilter(2, "北京")
         Assert.Equal({True, False, True}, {CBool(ws.Rows(2).Hidden), CBool(ws.Rows(3).Hidden), CBool(ws.Rows(4).Hidden)})
+        Rc("A1:C4", "excel", "", "").AutoFilter(3, 3)
+        Assert.Equal({False, True, True}, {CBool(ws.Rows(2).Hidden), CBool(ws.Rows(3).Hidden), CBool(ws.Rows(4).Hidden)})
     End Sub
 End Class
 
