@@ -95,9 +95,9 @@ Partial Public Class FormMain
 
     Private Sub Biz_ReadDataRange()
         Dim ls = txtBizIn.Lines
-        ' Needs a non-blank first line plus at least one more line. The sheet defaults to "" and
+        ' Needs a non-blank first line; only that line is read. The sheet defaults to "" and
         ' the column spec to Nothing when omitted.
-        If ls Is Nothing OrElse ls.Length < 2 OrElse ls(0).Trim() = "" Then
+        If ls Is Nothing OrElse ls.Length < 1 OrElse ls(0).Trim() = "" Then
             SetBizStatus("输入框第1行填：工作簿名|工作表名|列规格(可省)", True)
             Return
         End If

@@ -291,6 +291,18 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
+    Public Sub ReadDataRange_RunsOnTheFirstLineAlone()
+        Dim wb = OpenBook(New Object(,) {{"号", "名"}, {"I1", "a"}, {"I2", "b"}}, "A1")
+        Try
+            UiDo(Sub() CType(F.Field("txtBizIn"), System.Windows.Forms.TextBox).Text = CStr(wb.Name) & "|" & CStr(wb.Worksheets(1).Name) & "|名")
+            UiCall("Biz_ReadDataRange")
+            Assert.StartsWith("已读取", Status())
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub MaintenanceTab_TenItemsAndDownloadListFromTheBucket()
         Dim clb = CType(F.Field("clbMaint"), System.Windows.Forms.CheckedListBox)
         Assert.Equal(10, CInt(F.Ui(Function() clb.Items.Count)))   ' the test item stays behind IsDevTestMachine
