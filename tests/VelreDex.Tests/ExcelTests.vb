@@ -247,6 +247,9 @@ Public Class ExcelTests
             Assert.Equal("李四,北京,5", Flat(f.ExportToArray(False)))
             f.ToggleDetail() : f.ApplyFilter()                 ' filtering again shows the loaded rows under their own headers
             Assert.Equal("姓名,城市,数量,张三,上海,3,李四,北京,5,王五,广州,1", Flat(f.ExportToArray(True)))
+            f.SetDefaultColumns("1,4")                         ' saved columns wider than the loaded data
+            Dim wide = Flat(f.ExportToArray(True)) : f.ResetColumns()
+            Assert.Equal("姓名,张三,李四,王五", wide)
             f.CloseForm()
             Assert.True(f.IsClosed)
         End Using

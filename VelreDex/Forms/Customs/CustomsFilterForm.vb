@@ -184,7 +184,9 @@ Partial Public Class CustomsFilterForm
     Private Function GetVisibleColumns() As List(Of Integer)
         ' A statistics view shows all of its own columns, as BindDisplay lists them.
         If _visibleColumnIndices.Count > 0 AndAlso Not _isStatisticsView Then
-            Return _visibleColumnIndices
+            ' Chosen columns past the loaded headers are skipped, as BindDisplay gives them no
+            ' column.
+            Return _visibleColumnIndices.Where(Function(ci) ci < _sourceHeaders.Count).ToList()
         End If
         ' With no headers this still yields column 0, so there is always at least one column
         ' position.
