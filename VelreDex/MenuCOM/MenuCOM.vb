@@ -2073,7 +2073,7 @@ Namespace MenuCOM
                     If groupCols.Contains(c) Then Continue For
                     Dim hasVal As Boolean = False, allNum As Boolean = True
                     For Each rr In _rows
-                        Dim cs = (If(c <= rr.Length, rr(c - 1), "")).Trim()
+                        Dim cs = ColAt(rr, c - 1).Trim()
                         If cs = "" Then Continue For
                         hasVal = True
                         Dim d As Double
@@ -2135,7 +2135,7 @@ Namespace MenuCOM
                         Dim tot As Double = 0, mn As Double = 0, mx As Double = 0
                         Dim cnt As Integer = 0
                         For Each mi In members
-                            Dim cs = (If(c <= _rows(mi).Length, _rows(mi)(c - 1), "")).Trim()
+                            Dim cs = ColAt(_rows(mi), c - 1).Trim()
                             If cs = "" Then Continue For
                             Dim d As Double
                             If Double.TryParse(cs, d) Then
@@ -2180,7 +2180,7 @@ Namespace MenuCOM
                     Dim tot As Double = 0, mn As Double = 0, mx As Double = 0
                     Dim cnt As Integer = 0
                     For i As Integer = 0 To origTotal - 1
-                        Dim cs = (If(c <= _rows(i).Length, _rows(i)(c - 1), "")).Trim()
+                        Dim cs = ColAt(_rows(i), c - 1).Trim()
                         If cs = "" Then Continue For
                         Dim d As Double
                         If Double.TryParse(cs, d) Then

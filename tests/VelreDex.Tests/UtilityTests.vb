@@ -192,6 +192,9 @@ Public Class UtilityTests
                        Assert.True(menu.LvBind(lv, rows))
                        menu.LvMenu(lv, "op", "全选")
                        Assert.Equal(3, lv.SelectedIndices.Count)
+                       Dim gaps As New List(Of String()) From {New String() {"A", "1"}, New String() {"A", Nothing}, New String() {"B", "2"}}
+                       Assert.True(menu.LvBind(lv, gaps)) : menu.LvMenu(lv, "op", "分类汇总:1")   ' group summary over an empty cell
+                       Assert.Equal("A,1|A,|A 小计,1,2|B,2|B 小计,2,1|总计,3,3", String.Join("|", gaps.Select(Function(r) String.Join(",", r))))
                    End Using
                End Sub)
     End Sub
