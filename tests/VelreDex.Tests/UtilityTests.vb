@@ -665,6 +665,8 @@ Public Class UtilityTests
                        f.ApplyStatistics("2", "3", "|", False, False)
                        Dim stats = Flat(f.ExportToArray(True)) : f.ResetColumns()
                        Assert.Equal("分类Key,记录数,数量,上海,1,3", stats)
+                       f.ApplyStatistics("2", "3", "|", False, False) : f.ApplyStatistics("2", "3", "|", False, False) : f.ApplyFilter()   ' pressed twice, then back to the rows
+                       Assert.Equal("姓名,城市,数量,张三,上海,3", Flat(f.ExportToArray(True)))
                        f.LoadFromArray(New Object(,) {{"单号", "金额"}, {"A1", "9"}})
                        f.Controls.OfType(Of System.Windows.Forms.ListView)().Single().SelectedIndices.Add(0)
                        Assert.Equal("A1", CStr(CType(f.GetSelectedRawRow(), DictionaryCOM.DictionaryCOM)("单号")))

@@ -647,7 +647,7 @@ Partial Public Class CustomsFilterForm
         Dim sumCols = sumFields.Split(","c).Select(Function(s) Integer.Parse(s.Trim()) - 1).ToArray()
 
         ' 保存统计前表头，用于查看明细
-        _preStatHeaders = New List(Of String)(_sourceHeaders)
+        If Not _isStatisticsView Then _preStatHeaders = New List(Of String)(_sourceHeaders)
 
         _statGroups.Clear()
         Dim groups As New Dictionary(Of String, Decimal())
