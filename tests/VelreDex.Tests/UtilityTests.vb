@@ -192,6 +192,9 @@ Public Class UtilityTests
                        Assert.True(menu.LvBind(lv, rows))
                        menu.LvMenu(lv, "op", "全选")
                        Assert.Equal(3, lv.SelectedIndices.Count)
+                       Dim gaps As New List(Of String()) From {New String() {"A", "1"}, New String() {"A", Nothing}, New String() {"B", "2"}}
+                       Assert.True(menu.LvBind(lv, gaps)) : menu.LvMenu(lv, "op", "分类汇总:1")   ' group summary over an empty cell
+                       Assert.Equal("A,1|A,|A 小计,1,2|B,2|B 小计,2,1|总计,3,3", String.Join("|", gaps.Select(Function(r) String.Join(",", r))))
                    End Using
                End Sub)
     End Sub
@@ -662,6 +665,8 @@ Public Class UtilityTests
                        f.ApplyStatistics("2", "3", "|", False, False)
                        Dim stats = Flat(f.ExportToArray(True)) : f.ResetColumns()
                        Assert.Equal("分类Key,记录数,数量,上海,1,3", stats)
+                       f.ApplyStatistics("2", "3", "|", False, False) : f.ApplyStatistics("2", "3", "|", False, False) : f.ApplyFilter()   ' pressed twice, then back to the rows
+                       Assert.Equal("姓名,城市,数量,张三,上海,3", Flat(f.ExportToArray(True)))
                        f.LoadFromArray(New Object(,) {{"单号", "金额"}, {"A1", "9"}})
                        f.Controls.OfType(Of System.Windows.Forms.ListView)().Single().SelectedIndices.Add(0)
                        Assert.Equal("A1", CStr(CType(f.GetSelectedRawRow(), DictionaryCOM.DictionaryCOM)("单号")))

@@ -184,7 +184,9 @@ Partial Public Class CustomsFilterForm
     Private Function GetVisibleColumns() As List(Of Integer)
         ' A statistics view shows all of its own columns, as BindDisplay lists them.
         If _visibleColumnIndices.Count > 0 AndAlso Not _isStatisticsView Then
-            Return _visibleColumnIndices
+            ' Chosen columns past the loaded headers are skipped, as BindDisplay gives them no
+            ' column.
+            Return _visibleColumnIndices.Where(Function(ci) ci < _sourceHeaders.Count).ToList()
         End If
         ' With no headers this still yields column 0, so there is always at least one column
         ' position.
@@ -645,7 +647,7 @@ Partial Public Class CustomsFilterForm
         Dim sumCols = sumFields.Split(","c).Select(Function(s) Integer.Parse(s.Trim()) - 1).ToArray()
 
         ' 保存统计前表头，用于查看明细
-        _preStatHeaders = New List(Of String)(_sourceHeaders)
+        If Not _isStatisticsView Then _preStatHeaders = New List(Of String)(_sourceHeaders)
 
         _statGroups.Clear()
         Dim groups As New Dictionary(Of String, Decimal())
