@@ -35,16 +35,16 @@ Namespace SWWebView2
                 Dim mode As String = If(append, "append", "load")
                 ' Converts the 1-based insertIndex to the 0-based index insertRow expects. 1 gives
                 ' 0 (top) and 3 gives 2. 0 gives -1, and any negative value is sent as "-1", which
-                ' insertRow treats as append at the end. Every row of one call uses this same
-                ' index.
+                ' insertRow treats as append at the end. Row r of one call goes to this index plus
+                ' r, so the rows keep their order.
                 Dim insertIdx As String = If(insertIndex >= 0, (insertIndex - 1).ToString(), "-1")
                 ' jsonData and jsMap are spliced in as JavaScript literals, which works because
                 ' JSON text is a valid JS expression. Mapping renames keys and keeps unmapped
                 ' ones. With bootstrapTable, insertIndex is ignored and the whole array is loaded
-                ' or appended. On a plain table, cells follow the first header row's data-field
-                ' (or col_i), and missing values become empty cells. Script codes: -1 no table, -2
-                ' no tbody, -3 script error.
-                Dim js As String = "(function(){try{var tbl=document.querySelector(" & JsonConvert.ToString(tableSelector) & ");if(!tbl)return -1;var rows=" & jsonData & "; if(!Array.isArray(rows)) rows=[rows];var mapping=" & jsMap & ";if(mapping){ rows=rows.map(function(row){ var nr={}; for(var k in row){ nr[mapping[k]||k]=row[k]; } return nr; }); }if(window.jQuery&&jQuery(tbl).bootstrapTable){ if('" & mode & "'==='load'){ jQuery(tbl).bootstrapTable('load',rows); } else { jQuery(tbl).bootstrapTable('append',rows); } return rows.length;}var tbody=tbl.querySelector('tbody');if(!tbody)return -2;var ths=tbl.querySelectorAll('thead tr:first-child th, thead tr:first-child td');var fields=[];for(var i=0;i<ths.length;i++){fields.push(ths[i].getAttribute('data-field')||('col_'+i));}var n=0;for(var r=0;r<rows.length;r++){ var tr=tbody.insertRow(" & insertIdx & "); for(var c=0;c<fields.length;c++){var td=tr.insertCell();var v=rows[r][fields[c]];td.textContent=(v===undefined||v===null)?'':String(v);} n++;}return n;}catch(e){return -3;}})()"
+                ' or appended. On a plain table, load mode first empties the tbody, cells follow the
+                ' first header row's data-field (or col_i), and missing values become empty cells.
+                ' Script codes: -1 no table, -2 no tbody, -3 script error.
+                Dim js As String = "(function(){try{var tbl=document.querySelector(" & JsonConvert.ToString(tableSelector) & ");if(!tbl)return -1;var rows=" & jsonData & "; if(!Array.isArray(rows)) rows=[rows];var mapping=" & jsMap & ";if(mapping){ rows=rows.map(function(row){ var nr={}; for(var k in row){ nr[mapping[k]||k]=row[k]; } return nr; }); }if(window.jQuery&&jQuery(tbl).bootstrapTable){ if('" & mode & "'==='load'){ jQuery(tbl).bootstrapTable('load',rows); } else { jQuery(tbl).bootstrapTable('append',rows); } return rows.length;}var tbody=tbl.querySelector('tbody');if(!tbody)return -2;if('" & mode & "'==='load'){ tbody.innerHTML=''; }var ths=tbl.querySelectorAll('thead tr:first-child th, thead tr:first-child td');var fields=[];for(var i=0;i<ths.length;i++){fields.push(ths[i].getAttribute('data-field')||('col_'+i));}var n=0;for(var r=0;r<rows.length;r++){ var tr=tbody.insertRow(" & insertIdx & "<0?-1:" & insertIdx & "+r); for(var c=0;c<fields.length;c++){var td=tr.insertCell();var v=rows[r][fields[c]];td.textContent=(v===undefined||v===null)?'':String(v);} n++;}return n;}catch(e){return -3;}})()"
                 Dim result As String = ExecuteJS(js)
                 ' All negative script codes end here as 0 after logging.
                 If result.StartsWith("-") Then
@@ -183,11 +183,12 @@ Namespace SWWebView2
                 Dim jsSingle As String = singleRow.ToString().ToLower()
                 ' Index rules for both the bootstrapTable and plain-tbody paths: startIdx is
                 ' startIndex-1, and a negative result counts back from the end, so startIndex 0 is
-                ' the last row and -1 the second-to-last. endIdx is an exclusive bound. A positive
-                ' endIndex becomes endIndex-1, 0 or -1 means through the last row, and other
-                ' negatives mean totalRows+endIndex; with 10 rows, endIndex -3 gives 7. Every
-                ' failure, including a script error, returns 0, never a negative code.
-                Dim js As String = "(function(){try{var tbl=document.querySelector(" & JsonConvert.ToString(tableSelector) & ");if(!tbl)return 0;var startIdx=" & (startIndex - 1).ToString() & ";if(window.jQuery&&jQuery(tbl).bootstrapTable){ var allData=jQuery(tbl).bootstrapTable('getData')||[]; var totalRows=allData.length; if(totalRows===0)return 0; if(startIdx<0)startIdx=totalRows+startIdx; if(startIdx<0)startIdx=0; if(startIdx>=totalRows)return 0; var endIdx; if(" & jsSingle & "){ endIdx=startIdx+1; } else{ endIdx=" & CStr(endIndex) & ";  if(endIdx>0){ endIdx=endIdx-1; }  else{ endIdx=(endIdx===-1||endIdx===0)? totalRows : totalRows+endIdx; }  if(endIdx>totalRows)endIdx=totalRows; if(endIdx<=startIdx)return 0; } var removed=allData.splice(startIdx,endIdx-startIdx); if(removed.length>0){ jQuery(tbl).bootstrapTable('load',allData); return removed.length; } return 0;}var tbody=tbl.querySelector('tbody');if(!tbody)return 0;var total2=tbody.rows.length;if(total2===0)return 0;if(startIdx<0)startIdx=total2+startIdx; if(startIdx<0)startIdx=0; if(startIdx>=total2)return 0;var end2;if(" & jsSingle & "){ end2=startIdx+1; }else{ end2=" & CStr(endIndex) & "; if(end2>0){end2=end2-1;} else{ end2=(end2===-1||end2===0)? total2 : total2+end2; } if(end2>total2)end2=total2; if(end2<=startIdx)return 0; }var n=0; for(var i=end2-1;i>=startIdx;i--){ tbody.deleteRow(i); n++; } return n;}catch(e){return 0;}})()"
+                ' the last row and -1 the second-to-last. endIndex is inclusive and endIdx is the
+                ' exclusive bound after it. A positive endIndex is used as is, 0 or -1 means
+                ' through the last row, and other negatives mean totalRows+endIndex+1; with 10
+                ' rows, endIndex -3 gives 8, so rows 1 to 8 can go. Every failure, including a
+                ' script error, returns 0, never a negative code.
+                Dim js As String = "(function(){try{var tbl=document.querySelector(" & JsonConvert.ToString(tableSelector) & ");if(!tbl)return 0;var startIdx=" & (startIndex - 1).ToString() & ";if(window.jQuery&&jQuery(tbl).bootstrapTable){ var allData=jQuery(tbl).bootstrapTable('getData')||[]; var totalRows=allData.length; if(totalRows===0)return 0; if(startIdx<0)startIdx=totalRows+startIdx; if(startIdx<0)startIdx=0; if(startIdx>=totalRows)return 0; var endIdx; if(" & jsSingle & "){ endIdx=startIdx+1; } else{ endIdx=" & CStr(endIndex) & ";  if(endIdx<=0){ endIdx=(endIdx===-1||endIdx===0)? totalRows : totalRows+endIdx+1; }  if(endIdx>totalRows)endIdx=totalRows; if(endIdx<=startIdx)return 0; } var removed=allData.splice(startIdx,endIdx-startIdx); if(removed.length>0){ jQuery(tbl).bootstrapTable('load',allData); return removed.length; } return 0;}var tbody=tbl.querySelector('tbody');if(!tbody)return 0;var total2=tbody.rows.length;if(total2===0)return 0;if(startIdx<0)startIdx=total2+startIdx; if(startIdx<0)startIdx=0; if(startIdx>=total2)return 0;var end2;if(" & jsSingle & "){ end2=startIdx+1; }else{ end2=" & CStr(endIndex) & "; if(end2<=0){ end2=(end2===-1||end2===0)? total2 : total2+end2+1; } if(end2>total2)end2=total2; if(end2<=startIdx)return 0; }var n=0; for(var i=end2-1;i>=startIdx;i--){ tbody.deleteRow(i); n++; } return n;}catch(e){return 0;}})()"
                 Dim result As String = ExecuteJS(js)
                 Dim cnt As Integer = 0
                 Integer.TryParse(result, cnt)

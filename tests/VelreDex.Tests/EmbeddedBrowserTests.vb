@@ -135,6 +135,16 @@ Public Class EmbeddedBrowserTests
         Assert.Equal(2, C.GetTableRowCount("#tb1"))
         Assert.Equal("pear", C.GetTableCellText("#tb1", 1, 0))
         Assert.Contains("apple", C.SerializeTable("#tb1"))
+        Try
+            Assert.Equal(2, C.ImportToTable("[{""col_0"":""fig""},{""col_0"":""kiwi""}]", "#tb1", False))
+            Assert.Equal(2, C.ImportToTable("[{""col_0"":""a1""},{""col_0"":""a2""}]", "#tb1", True, Nothing, 1))
+            Assert.Equal("a1,a2,fig,kiwi", C.ExecuteJS("[].map.call(document.querySelectorAll('#tb1 tbody tr'),function(r){return r.cells[0].textContent}).join()"))
+            Assert.Equal(1, C.DeleteTableRow("#tb1", 1, 1))
+            Assert.Equal(2, C.DeleteTableRow("#tb1", 1, -2))
+            Assert.Equal("kiwi", C.GetTableCellText("#tb1", 0, 0))
+        Finally
+            C.Navigate(F.BaseUrl)
+        End Try
     End Sub
 
     <Fact>
