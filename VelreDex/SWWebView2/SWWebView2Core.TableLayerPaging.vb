@@ -327,13 +327,14 @@ Namespace SWWebView2
         ''' <param name="wait">True=若操作后页面发生跳转，执行等待页面加载完成，False=不等待</param>
         ''' <returns>成功返回True, 失败返回False</returns>
         Public Function ClickLayerButton(buttonText As String, Optional context As String = "", Optional layerIndex As Integer = -1, Optional wait As Boolean = False) As Boolean
-            ' Only the first matched element is compared with buttonText. If its text does not
-            ' contain buttonText, the method returns False without trying other buttons.
-            Dim el As ISWWebElement = FindElementInLayer("a, button, .layui-layer-btn a", "", layerIndex)
-            If el IsNot Nothing AndAlso el.Text().Contains(buttonText) Then
-                el.Click(wait)
-                Return True
-            End If
+            ' The first link or button inside a dialog whose text contains buttonText is clicked;
+            ' :is keeps the scope on both tags. False when none matches.
+            For Each el As ISWWebElement In FindElementsInLayer(":is(a, button)", "", layerIndex).ToArray()
+                If el.Text().Contains(buttonText) Then
+                    el.Click(wait)
+                    Return True
+                End If
+            Next
             Return False
         End Function
 

@@ -772,7 +772,9 @@ Partial Public Class SWWebView2Core
     ''' <summary>为元素脚本方法准备脚本：保留复杂脚本原样；对简单脚本自动解包 return 关键字并移除末尾分号</summary>
     Private Function PrepareScriptForElementExecution(script As String) As String
         Dim s As String = script.Trim()
-        If IsComplexScript(s) Then Return s
+        ' Trailing semicolons end the statement and do not make the script complex, so
+        ' "return a.b;" gives "a.b".
+        If IsComplexScript(s.TrimEnd(";"c)) Then Return s
         If s.ToLower().StartsWith("return ") Then
             ' "return " is 7 characters, so "return a.b" becomes "a.b".
             s = s.Substring(7).Trim()

@@ -101,6 +101,14 @@ Public Class EmbeddedBrowserTests
         Assert.Equal("Hello", C.ExecuteJS("document.getElementById('t1').textContent"))
         Assert.Equal("", C.ExecuteJS("undefinedName.x"))
         Assert.Equal("lay", OnCore(Function(k) k.ExecInLayer("return layer.querySelector('.v').textContent;")))
+        Assert.Equal("Hello", OnCore(Function(k) k.ExecuteScriptToElement("return document.getElementById('t1');")).Text())
+        Try
+            C.ExecuteJS("document.body.insertAdjacentHTML('afterbegin','<button>OK</button>');document.getElementById('layui-layer1').insertAdjacentHTML('beforeend','<a>No</a><a id=ok onclick=""this.title=1"">OK</a>')")
+            Assert.True(C.ClickLayerButton("OK"))
+            Assert.Equal("1", C.ExecuteJS("document.getElementById('ok').title"))
+        Finally
+            C.Navigate(F.BaseUrl)
+        End Try
     End Sub
 
     ''' <summary>Runs f on the window's browser core, for core methods the controller does not wrap.</summary>
