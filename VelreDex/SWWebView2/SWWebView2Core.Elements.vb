@@ -390,9 +390,9 @@ return 'sent';
                 ' A missing file returns False before any script runs.
                 If Not IO.File.Exists(filePath) Then Return False
                 Dim fullPath = IO.Path.GetFullPath(filePath)
-                ' The page receives a File object carrying only the file name, with empty content.
-                ' The path on disk is only checked for existence and used to take its name.
-                Dim js = $"(function(){{ var el=document.querySelector({JsonConvert.ToString(selector)}); if(!el) return 'not_found'; var dt=new DataTransfer(); dt.items.add(new File([''], {JsonConvert.ToString(IO.Path.GetFileName(fullPath))}, {{type: 'application/octet-stream'}})); el.files=dt.files; el.dispatchEvent(new Event('change',{{bubbles:true}})); return 'ok'; }})()"
+                ' The page receives a File object with the file's name and its bytes, which travel
+                ' as base64 and are decoded into a Uint8Array.
+                Dim js = $"(function(){{ var el=document.querySelector({JsonConvert.ToString(selector)}); if(!el) return 'not_found'; var b=atob({JsonConvert.ToString(Convert.ToBase64String(IO.File.ReadAllBytes(fullPath)))}), u=new Uint8Array(b.length); for(var i=0;i<b.length;i++) u[i]=b.charCodeAt(i); var dt=new DataTransfer(); dt.items.add(new File([u], {JsonConvert.ToString(IO.Path.GetFileName(fullPath))}, {{type: 'application/octet-stream'}})); el.files=dt.files; el.dispatchEvent(new Event('change',{{bubbles:true}})); return 'ok'; }})()"
                 Dim result As String = ExecuteJS(js)
                 ' 等待一下，让页面有时间响应
                 Thread.Sleep(postDelayMs)

@@ -128,6 +128,12 @@ Public Class EmbeddedBrowserTests
         Assert.Contains("张三", json)
         Assert.Contains("CD", json)
         Assert.Contains("""lvl"":""A""", C.SerializeForm("#f2"))
+        Dim up = Path.GetTempFileName()
+        File.WriteAllText(up, "abc")
+        C.ExecuteJS("document.body.appendChild(document.createElement('input')).type='file'")
+        Assert.True(C.SetFileInputFile("input[type=file]", up))
+        Assert.Equal("3", C.ExecuteJS("document.querySelector('input[type=file]').files[0].size"))
+        File.Delete(up)
     End Sub
 
     <Fact>
