@@ -101,6 +101,14 @@ Public Class EmbeddedBrowserTests
         Assert.Equal("Hello", C.ExecuteJS("document.getElementById('t1').textContent"))
         Assert.Equal("", C.ExecuteJS("undefinedName.x"))
         Assert.Equal("lay", OnCore(Function(k) k.ExecInLayer("return layer.querySelector('.v').textContent;")))
+        Assert.Equal("Hello", OnCore(Function(k) k.ExecuteScriptToElement("return document.getElementById('t1');")).Text())
+        Try
+            C.ExecuteJS("document.body.insertAdjacentHTML('afterbegin','<button>OK</button>');document.getElementById('layui-layer1').insertAdjacentHTML('beforeend','<a>No</a><a id=ok onclick=""this.title=1"">OK</a>')")
+            Assert.True(C.ClickLayerButton("OK"))
+            Assert.Equal("1", C.ExecuteJS("document.getElementById('ok').title"))
+        Finally
+            C.Navigate(F.BaseUrl)
+        End Try
     End Sub
 
     ''' <summary>Runs f on the window's browser core, for core methods the controller does not wrap.</summary>
@@ -120,6 +128,12 @@ Public Class EmbeddedBrowserTests
         Assert.Contains("张三", json)
         Assert.Contains("CD", json)
         Assert.Contains("""lvl"":""A""", C.SerializeForm("#f2"))
+        Dim up = Path.GetTempFileName()
+        File.WriteAllText(up, "abc")
+        C.ExecuteJS("document.body.appendChild(document.createElement('input')).type='file'")
+        Assert.True(C.SetFileInputFile("input[type=file]", up))
+        Assert.Equal("3", C.ExecuteJS("document.querySelector('input[type=file]').files[0].size"))
+        File.Delete(up)
     End Sub
 
     <Fact>
@@ -135,6 +149,16 @@ Public Class EmbeddedBrowserTests
         Assert.Equal(2, C.GetTableRowCount("#tb1"))
         Assert.Equal("pear", C.GetTableCellText("#tb1", 1, 0))
         Assert.Contains("apple", C.SerializeTable("#tb1"))
+        Try
+            Assert.Equal(2, C.ImportToTable("[{""col_0"":""fig""},{""col_0"":""kiwi""}]", "#tb1", False))
+            Assert.Equal(2, C.ImportToTable("[{""col_0"":""a1""},{""col_0"":""a2""}]", "#tb1", True, Nothing, 1))
+            Assert.Equal("a1,a2,fig,kiwi", C.ExecuteJS("[].map.call(document.querySelectorAll('#tb1 tbody tr'),function(r){return r.cells[0].textContent}).join()"))
+            Assert.Equal(1, C.DeleteTableRow("#tb1", 1, 1))
+            Assert.Equal(2, C.DeleteTableRow("#tb1", 1, -2))
+            Assert.Equal("kiwi", C.GetTableCellText("#tb1", 0, 0))
+        Finally
+            C.Navigate(F.BaseUrl)
+        End Try
     End Sub
 
     <Fact>
