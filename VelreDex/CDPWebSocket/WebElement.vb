@@ -865,15 +865,15 @@ Namespace CDPWebSocket
                 ' Only one prefix character is parsed, so "^+a" sets Control only and leaves "+a"
                 ' as the key name, which GetKeyCode maps to 0.
                 Dim modifiers As Integer = 0
-                ' 判断前缀（单前缀格式："^"/"+"/"!"/"#"）
+                ' 判断前缀（单前缀格式："^"/"+"/"%"/"#"）
                 If token.StartsWith("^") Then
                     modifiers = modifiers Or 2   ' Control
                     key = token.Substring(1)
                 ElseIf token.StartsWith("+") Then
                     modifiers = modifiers Or 8 ' Shift
                     key = token.Substring(1)
-                ElseIf token.StartsWith("!") Then
-                    modifiers = modifiers Or 1   ' Alt (用 ! 代表 Alt，因为 % 不是合法起始)
+                ElseIf token.StartsWith("%") Then
+                    modifiers = modifiers Or 1   ' Alt
                     key = token.Substring(1)
                 ElseIf token.StartsWith("#") Then
                     modifiers = modifiers Or 4   ' Meta

@@ -334,6 +334,10 @@ Public Class ChromeTests
         Dim c = Open()
         c.FE("#uname").SendKeys("abc", 5, False, True)
         Assert.Equal("abc", c.ExecuteScript("document.getElementById('uname').value", Nothing, 5000, False))
+        ' an Alt combination in KeysCOM's "%" prefix reaches the page as Alt with the key's code
+        c.ExecuteScript("document.getElementById('uname').onkeydown=function(e){document.getElementById('out').textContent=e.altKey+' '+e.keyCode};1", Nothing, 5000, False)
+        c.FE("#uname").SendKeys(New Cdp.KeysCOM().ALT_CHAR("a"), 5, False, False)
+        Assert.Equal("true 65", c.GetElementText("#out"))
     End Sub
 
     <Fact>
