@@ -296,18 +296,20 @@ Namespace FormControlCache
                 Return CollectListRows(items, rows)
             End If
 
-            If TypeOf data Is IEnumerable Then
-                For Each item As Object In DirectCast(data, IEnumerable)
-                    rows.Add(item)
-                Next
-                Return True
-            End If
-
             Dim tn As String = ""
             Try
                 tn = TypeName(data)
             Catch
             End Try
+
+            ' A worksheet Range or a Scripting.Dictionary enumerates its cells or keys, so both are
+            ' read below through Value and Items instead.
+            If TypeOf data Is IEnumerable AndAlso tn <> "Range" AndAlso tn <> "Dictionary" Then
+                For Each item As Object In DirectCast(data, IEnumerable)
+                    rows.Add(item)
+                Next
+                Return True
+            End If
 
             If tn = "Range" Then
                 Try

@@ -178,6 +178,27 @@ Public Class UtilityTests
         Assert.Equal(1, found.Count)
     End Sub
 
+    ''' <summary>Stands for a UserForm ListBox: SetListBoxList writes its List.</summary>
+    Public Class ListBox
+        Public Property List As Object
+        Public Sub Clear()
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub FormsCache_ListBoxListTakesTheValuesOfAWorksheetRange()
+        Dim wb As Object = CreateObject("Excel.Application").Workbooks.Add()
+        Try
+            Dim rg As Object = wb.Worksheets(1).Range("A1:A2")
+            rg.Value = New Object(,) {{"CQ"}, {"CD"}}
+            Dim lb As New ListBox()
+            Assert.Equal(2, New FormControlCache.FormControlCache().SetListBoxList(lb, rg))
+            Assert.Equal("CD", CStr(CType(lb.List, Object(,))(1, 0)))
+        Finally
+            wb.Close(False)
+        End Try
+    End Sub
+
     <SkippableFact>
     Public Sub Menus_OutputGridSelectAllOnAShownList()
         Skip.If(String.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")), "WinForms controls need a display: run under xvfb-run")
