@@ -277,8 +277,9 @@ Namespace MarionetteCOM
         End Function
 
         ''' <summary>
-        ''' Returns how many controls were reset, including hidden and disabled ones. Returns 0 when
-        ''' the form is missing or the reply is not a number.
+        ''' Returns how many controls were reset, including unrendered and disabled ones. Hidden and
+        ''' button inputs keep their values and are not counted. Returns 0 when the form is missing
+        ''' or the reply is not a number.
         ''' </summary>
         Public Function Clear() As Integer Implements IFirefoxFormQuery.Clear
             Dim js As String =
@@ -288,6 +289,7 @@ Namespace MarionetteCOM
                 "var cnt = 0;" & vbCrLf &
                 "for (var i = 0; i < els.length; i++) {" & vbCrLf &
                 "  var el = els[i];" & vbCrLf &
+                "  if (el.tagName === 'INPUT' && /^(hidden|submit|button|reset|image)$/.test(el.type)) { continue; }" & vbCrLf &
                 "  if (el.tagName === 'INPUT' && (el.type === 'checkbox' || el.type === 'radio')) { el.checked = false; }" & vbCrLf &
                 "  else { el.value = ''; }" & vbCrLf &
                 "  el.dispatchEvent(new Event('change', {bubbles: true}));" & vbCrLf &

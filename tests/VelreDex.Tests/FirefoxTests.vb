@@ -104,6 +104,11 @@ Public Class FirefoxTests
         Dim j = Newtonsoft.Json.Linq.JObject.Parse(f.ToJson())
         Assert.Equal("bob", CStr(j("uname")))
         Assert.True(CBool(j("agree")))
+        ' Clear empties the fields but keeps hidden tokens and button labels
+        ff.ExecuteScript("$('#f1').append('<input type=hidden name=tok value=T><input type=submit value=Send>'); return 1;")
+        Assert.Equal(3, f.Clear())
+        Assert.Equal("T", f.GetField("tok"))
+        Assert.True(f.ClickButton("Send"))
     End Sub
 
     <Fact>
