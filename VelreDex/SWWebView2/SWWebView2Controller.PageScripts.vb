@@ -273,15 +273,12 @@ Namespace SWWebView2
 #Region "基于sw的id和pass实现SW登陆，登陆到表单DOM"
         Function getLauchFormId(id As String, pass As String, msg As String, needLoginQuery As Boolean, Optional waitDialogIncludeXpath As String = "") As Boolean Implements ISWWebView2Controller.getLauchFormId
 
-            ' This goes through SafeInvokeOnForm because the login chain (SwLoginChainStartEmbed)
-            ' belongs to SWWebView2Form, not to the browser object. It logs in on the current page;
-            ' its 60 s limit is fixed in the chain rather than taken from the caller, and
-            ' needLoginQuery opens the query entry of the sidebar afterwards. True is returned once
-            ' the chain has started, without looking at its outcome.
-            Return SafeInvokeOnForm(Function(f As SWWebView2Form)
-                                        f.SwLoginChainStartEmbed("", pass, needLoginQuery, "报关数据查询")
-                                        Return True
-                                    End Function)
+            ' The login chain (SwLoginChainStartEmbed) belongs to SWWebView2Form, not to the browser
+            ' object; SwEmbedRunLoginChain starts it and waits for its outcome, as SwLogin does. It
+            ' logs in on the current page; its 60 s limit is fixed in the chain rather than taken
+            ' from the caller, and needLoginQuery opens the query entry of the sidebar afterwards.
+            ' True is returned only when the chain reports success.
+            Return SwEmbedRunLoginChain("", pass, needLoginQuery, "报关数据查询", 150)
         End Function
 #End Region
 #Region "基于CSS xpath获取css"

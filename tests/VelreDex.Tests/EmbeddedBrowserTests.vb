@@ -234,6 +234,8 @@ Public Class EmbeddedBrowserTests
     <Fact>
     Public Sub AutoLoginThatStaysOnTheLoginPageFails()
         Assert.False(C.AutoLogin(F.BaseUrl & "login", "88888888", 5))
+        C.ExecuteJS("document.body.innerHTML='<button onclick=""location.href=\'/b\'"">登录</button>'")
+        Assert.False(C.getLauchFormId("", "88888888", "", False))
         Assert.True(C.Navigate(F.BaseUrl), C.GetLastError())
     End Sub
 
