@@ -97,9 +97,9 @@ Namespace SWWebView2
          SyncLock _defaultLock
             ' 共享实例处于错误/已释放状态时，先清理再重建
             If _defaultForm IsNot Nothing Then
-               ' Only this instance's own status is read here, so cleanup runs only when this
-               ' instance recorded the error or the disposal.
-               Select Case _status
+               ' This instance's own status is read, and a shared form whose start has finished
+               ' without a browser counts as an error too, whichever instance started it.
+               Select Case If(_defaultInitCompleted IsNot Nothing AndAlso _defaultInitCompleted.IsSet AndAlso Not _defaultForm.IsBrowserReady, "error", _status)
                   Case "error", "disposed"
                      Try
                         Dim oldForm As SWWebView2Form = _defaultForm
@@ -154,7 +154,7 @@ Namespace SWWebView2
                      Application.DoEvents() : Threading.Thread.Sleep(10)
                   Loop
                   If _initCompleted.Wait(5000) Then
-                     If _status = "error" OrElse _status = "disposed" Then
+                     If _status = "error" OrElse _status = "disposed" OrElse Not _form.IsBrowserReady Then
                         _lastError = "共享实例初始化失败: " & _lastError
                         Return False
                      End If
