@@ -39,12 +39,12 @@ Namespace SWWebView2
         ''' <summary>通过链接文本查找第一个 a 元素</summary>
         Public Function FindByLinkText(text As String) As IJSWebElement
             Return SafeInvoke(Function(core As SWWebView2Core) As IJSWebElement
-                              ' This builds the same selector as FindByPartialLinkText. The page
-                              ' is not queried here, so a link that does not exist is not
-                              ' reported.
-                              Dim selector = $"a:contains('{EscapeJS(text)}'):first"
+                              ' The wrapper holds the links whose trimmed text equals text
+                              ' exactly, and takes the first. The page is not queried here, so a
+                              ' link that does not exist is not reported.
+                              Dim linksExpr = $"Array.prototype.filter.call(document.querySelectorAll('a'),function(a){{return (a.textContent||'').trim()==='{EscapeJS(text)}'}})"
                               ' Always returns a wrapper, never Nothing.
-                              Return New SWWebElementJSWrapper(Me, selector)
+                              Return New SWWebElementJSWrapper(Me, "a", 0, linksExpr)
                           End Function)
         End Function
 

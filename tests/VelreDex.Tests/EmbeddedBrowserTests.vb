@@ -145,6 +145,9 @@ Public Class EmbeddedBrowserTests
         Assert.True(C.SetChecked(box))
         Assert.True(C.IsChecked(box))
         Assert.Equal("true", C.ExecuteJS("document.querySelector('input[name=agree]').checked"))
+        C.ExecuteJS(File.ReadAllText("/usr/share/javascript/jquery/jquery.min.js"))
+        C.ExecuteJS("document.body.insertAdjacentHTML('beforeend','<a href=""#np"">Next page</a><a href=""#n"">Next</a>')")
+        Assert.Equal("#n", C.FindByLinkText("Next").GetAttribute("href"))
     End Sub
 
     <Fact>
