@@ -433,14 +433,16 @@ Namespace SWWebView2
 			If selector = "当前" OrElse String.IsNullOrEmpty(selector) Then
 				element = SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 																									 ' 获取当前获得焦点的元素
-																									 Dim js As String = "(function(){ var el=document.activeElement; if(!el||el===document.body) return ''; if(el.id) return '#'+el.id; var t=el.tagName.toLowerCase(); return t; })()"
+																									 Dim js As String = "(function(){ var el=document.activeElement; if(!el||el===document.body) return ''; if(el.id) return '#'+el.id; var t=el.tagName.toLowerCase(); return t+'|'+Array.prototype.indexOf.call(document.querySelectorAll(t),el); })()"
 																									 Dim identifier As String = coreWrapper.ExecuteJS(js)
 																									 ' With no usable focus, keys go to "body", so the
 																									 ' wrapper below is never built from an empty
 																									 ' selector.
 																									 If String.IsNullOrEmpty(identifier) Then identifier = "body"
+																									 ' An element without an id comes back as "tag|n", the n-th element of that tag.
+																									 Dim bar As Integer = If(identifier.StartsWith("#"), -1, identifier.LastIndexOf("|"c))
 																									 ' 返回虚拟元素包装器，selector设为获取到的标识符
-																									 Return New SWWebElementJSWrapper(Me, identifier)
+																									 Return New SWWebElementJSWrapper(Me, If(bar < 0, identifier, identifier.Substring(0, bar)), If(bar < 0, 0, CInt(identifier.Substring(bar + 1))))
 																								 End Function, Nothing, 180000)
 			Else
 				' 否则查找指定选择器的元素
@@ -470,11 +472,13 @@ Namespace SWWebView2
 			If String.IsNullOrEmpty(selector) Then
 				element = SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 																									 ' 获取当前获得焦点的元素
-																									 Dim js As String = "(function(){ var el=document.activeElement; if(!el||el===document.body) return ''; if(el.id) return '#'+el.id; return el.tagName.toLowerCase(); })()"
+																									 Dim js As String = "(function(){ var el=document.activeElement; if(!el||el===document.body) return ''; if(el.id) return '#'+el.id; var t=el.tagName.toLowerCase(); return t+'|'+Array.prototype.indexOf.call(document.querySelectorAll(t),el); })()"
 																									 Dim identifier As String = coreWrapper.ExecuteJS(js)
 																									 If String.IsNullOrEmpty(identifier) Then identifier = "body"
+																									 ' An element without an id comes back as "tag|n", the n-th element of that tag.
+																									 Dim bar As Integer = If(identifier.StartsWith("#"), -1, identifier.LastIndexOf("|"c))
 																									 ' 返回虚拟元素包装器，selector设为获取到的标识符
-																									 Return New SWWebElementJSWrapper(Me, identifier)
+																									 Return New SWWebElementJSWrapper(Me, If(bar < 0, identifier, identifier.Substring(0, bar)), If(bar < 0, 0, CInt(identifier.Substring(bar + 1))))
 																								 End Function, Nothing, 180000)
 			Else
 				' 否则查找指定选择器的元素

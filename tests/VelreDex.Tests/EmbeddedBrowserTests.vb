@@ -190,6 +190,11 @@ Public Class EmbeddedBrowserTests
     Public Sub TypedTextEndingInPunctuationKeepsItsOrder()
         C.SetElementValue("input[name=uname]", "50%", True)
         Assert.Equal("50%", C.GetElementValue("input[name=uname]"))
+        C.ExecuteJS("document.querySelector('input[name=agree]').focus()")
+        C.SendKeys("当前", "v2")
+        Assert.Equal("50%|v2", C.GetElementValue("input[name=uname]") & "|" & C.GetElementValue("input[name=agree]"))
+        C.SendKeysClear()
+        Assert.Equal("50%|", C.GetElementValue("input[name=uname]") & "|" & C.GetElementValue("input[name=agree]"))
     End Sub
 
     <Fact>
