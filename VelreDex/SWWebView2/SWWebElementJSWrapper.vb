@@ -313,7 +313,7 @@ Namespace SWWebView2
             "
             Dim result As String = _ctrl.ExecuteJS(js)
             If String.IsNullOrEmpty(result) Then Return Nothing
-            Return New SWWebElementJSWrapper(_ctrl, result)
+            Return New SWWebElementJSWrapper(_ctrl, result, 0, "[" & QueryExpr() & ".previousElementSibling]")
         End Function
 
         Public Function NextElement() As IJSWebElement Implements IJSWebElement.NextElement
@@ -325,22 +325,22 @@ Namespace SWWebView2
             "
             Dim result As String = _ctrl.ExecuteJS(js)
             If String.IsNullOrEmpty(result) Then Return Nothing
-            Return New SWWebElementJSWrapper(_ctrl, result)
+            Return New SWWebElementJSWrapper(_ctrl, result, 0, "[" & QueryExpr() & ".nextElementSibling]")
         End Function
 
         ''' <summary>
         ''' 生成用于子元素查找的 JS 表达式（this = 父元素）
         ''' </summary>
         Private Function BuildSubFindExpr(selector As String) As String
-            ' 基于当前元素的索引表达式构建：(jsExpr)[index]
-            Dim elExpr As String = "(" & _jsExpr & ")" & (If(_index >= 0, "[" & CStr(_index) & "]", "[0]"))
-            ' this = parent
-            Return "(function(){ var el=" & elExpr & "; if(!el||!el.querySelectorAll) return []; var out=[]; var list=el.querySelectorAll('" & EscapeJS(selector) & "'); for(var i=0;i<list.length;i++) out.push(list[i]); return out; })()"
+            ' 基于当前元素的查询表达式构建：(jsExpr)[index]，或选择器的第 index 个匹配
+            Dim elExpr As String = QueryExpr()
+            ' this = parent。表达式不含分号，ExecuteJS 才会把 "(expr)[i].x" 当作单个表达式返回其值
+            Return "(function(el){ return el&&el.querySelectorAll? Array.prototype.slice.call(el.querySelectorAll('" & EscapeJS(selector) & "')) : [] })(" & elExpr & ")"
         End Function
 
         Public Function Children() As IJSWebElementCollection Implements IJSWebElement.Children
             Dim cnt As Integer = 0
-            If _jsExpr <> "" Then
+            If _jsExpr <> "" OrElse _index > 0 Then
                 Dim jsExpr2 As String = BuildSubFindExpr(":scope > *")
                 Integer.TryParse(_ctrl.ExecuteJS("return (" & jsExpr2 & ").length.toString()"), cnt)
                 Return New SWWebElementJSWrapperCollection(_ctrl, _selector, cnt, jsExpr2)
@@ -355,7 +355,7 @@ Namespace SWWebView2
         End Function
 
         Public Function Find(selector As String) As IJSWebElement Implements IJSWebElement.Find
-            If _jsExpr <> "" Then
+            If _jsExpr <> "" OrElse _index > 0 Then
                 Dim countResult = _ctrl.ExecuteJS("(" & BuildSubFindExpr(selector) & ").length > 0")
                 If countResult.ToLower() <> "true" Then Return Nothing
                 ' The new wrapper keeps the parent's _selector as its Selector. Only the
@@ -381,7 +381,7 @@ Namespace SWWebView2
 
         Public Function FindAll(selector As String) As IJSWebElementCollection Implements IJSWebElement.FindAll
             Dim cnt As Integer = 0
-            If _jsExpr <> "" Then
+            If _jsExpr <> "" OrElse _index > 0 Then
                 ' The sub-expression is evaluated once for the count and stored again for later
                 ' evaluation.
                 Integer.TryParse(_ctrl.ExecuteJS("(" & BuildSubFindExpr(selector) & ").length.toString()"), cnt)
@@ -705,17 +705,17 @@ Namespace SWWebView2
 
         ''' <summary>
         ''' 构建从原始 DOM 元素出发的 jQuery 基础表达式（不含任何 .each / .hide 调用）
-        ''' jsExpr 非空时返回 "(function(){ var el=(expr); return el? $(el) : $(); })()"
-        ''' 否则返回 "$(\"selector\")"
+        ''' jsExpr 非空时返回 "(function(el){ return el? $(el) : $() })(expr)"
+        ''' 否则返回 "$(\"selector\").eq(index)"
         ''' </summary>
         Private Function BuildJqBase() As String
             ' The expression path wraps the single resolved element, or an empty $() when it is
-            ' missing. The selector path starts from every match of _selector, not only the one at
-            ' _index. Both paths need $ on the page.
+            ' missing. The selector path takes the match of _selector at _index (the first for a
+            ' negative index). Both paths need $ on the page.
             If _jsExpr <> "" Then
-                Return "(function(){ var el=" & QueryExpr() & "; return el? $(el) : $(); })()"
+                Return "(function(el){ return el? $(el) : $() })(" & QueryExpr() & ")"
             Else
-                Return "$(" & JsonConvert.SerializeObject(_selector) & ")"
+                Return "$(" & JsonConvert.SerializeObject(_selector) & ").eq(" & CStr(Math.Max(_index, 0)) & ")"
             End If
         End Function
 

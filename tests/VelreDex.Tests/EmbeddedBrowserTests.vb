@@ -206,6 +206,10 @@ Public Class EmbeddedBrowserTests
         Assert.False(C.IsCheckboxChecked("input[name=agree]"))
         Assert.Contains("pear", C.FE("#tb1 tbody td", "", 2).Parent().Text)
         Assert.Equal(3, C.FE("input[name=uname]").Parent().Children().Count)
+        C.ExecuteJS(File.ReadAllText("/usr/share/javascript/jquery/jquery.min.js"))
+        Dim pear = C.FE("#tb1 tbody td", "", 2), row2 = C.FE("#tb1 tbody tr", "", 1)
+        Assert.Equal("8|1|pear|8|1|pear|pear|2", pear.Siblings().First.Text & "|" & pear.Parents("tr").Count & "|" & C.FE("#tb1 tbody td", "", 3).PrevElement().Text & "|" & pear.NextElement().Text & "|" &
+                     pear.Parent().Siblings().Count & "|" & row2.Children().First.Text & "|" & row2.Find("td").Text & "|" & row2.FindAll("td").Count)
     End Sub
 
     <Fact>
