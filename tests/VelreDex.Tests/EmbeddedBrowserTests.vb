@@ -218,6 +218,10 @@ Public Class EmbeddedBrowserTests
         Assert.True(cells.WaitForCountGE(1, 5))
         Assert.Equal(1, cells.Count)
         Assert.Equal("apple", cells.Last.Text)
+        C.ExecuteJS("setTimeout(function(){ document.body.insertAdjacentHTML('beforeend','<p class=""late"">L</p>') }, 1500)")
+        Assert.Equal("L", C.FE("p.late", waitS:=10).Text)
+        C.ExecuteJS("setTimeout(function(){ document.body.insertAdjacentHTML('beforeend','<p class=""late2"">L</p>') }, 1500)")
+        Assert.Equal(1, C.FEs("p.late2", waitS:=10).Count)
     End Sub
 
     <Fact>
