@@ -26,11 +26,11 @@ Namespace SWWebView2
 		Public Function FindElementByCss(Optional ByVal baseSelector As String = "11", Optional ByVal searchText As String = "", Optional ByVal index As Integer = 0, Optional ByVal R As Integer = 1, Optional ByVal C As Integer = 2, Optional base2 As String = "", Optional ByVal waitS As Single = 0, Optional ByVal mode As Integer = 0, Optional ByVal multi As String = "and或or", Optional ByVal mode_当前列表1基础table10指定行列11指定行名称列110指定行列链接12列表抬头名称13报关查询列表14报关单表体列表15当前列表整表16税费单列表17_当前表单2基础form20文本input21报关查询表单元素24税费表单元素25报关详情表头文本框27商品信息文本框28_侧边栏31顶标签栏32顶标签栏关闭33当前顶标签34侧边栏主模块名35当前顶标签关闭36_layer41layer抬头42内容43按钮44_统一编号51海关编号52提运单号53商品名称54商品编码55规格型号56_公司名称61介质有效期62当前框架63 As String = "") As IJSWebElement Implements ISWWebView2Controller.FindElementByCss
 			' 始终返回同一个元素包装器，延迟查询
 			Return SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As SWWebElementJSWrapper
-													' Only a wrapper is built here and the page is not
-													' queried. Unlike the FindElementBy* helpers below,
+													' Only a wrapper is built here, after waiting up to
+													' waitS seconds for a match. Unlike the FindElementBy* helpers below,
 													' this never returns Nothing for a missing match, so
 													' callers must test Exists.
-													Return New SWWebElementJSWrapper(Me, baseSelector, searchText, index, R, C, base2, , mode, multi)
+													Return New SWWebElementJSWrapper(Me, baseSelector, searchText, index, R, C, base2, waitS, mode, multi)
 												End Function, Nothing, 180000)
 		End Function
 
@@ -48,7 +48,7 @@ Namespace SWWebView2
 		''' </summary>
 		Public Function FindElementsByCss(Optional ByVal baseSelector As String = "11", Optional ByVal searchText As String = "", Optional ByVal index As Integer = -1, Optional ByVal R As Integer = 1, Optional ByVal C As Integer = 2, Optional base2 As String = "", Optional ByVal waitS As Single = 0, Optional ByVal mode As Integer = 0, Optional ByVal multi As String = "and或or", Optional ByVal mode_当前列表1基础table10指定行列11指定行名称列110指定行列链接12列表抬头名称13报关查询列表14报关单表体列表15当前列表整表16税费单列表17_当前表单2基础form20文本input21报关查询表单元素24税费表单元素25报关详情表头文本框27商品信息文本框28_侧边栏31顶标签栏32顶标签栏关闭33当前顶标签34侧边栏主模块名35当前顶标签关闭36_layer41layer抬头42内容43按钮44_统一编号51海关编号52提运单号53商品名称54商品编码55规格型号56_公司名称61介质有效期62当前框架63 As String = "") As IJSWebElementCollection Implements ISWWebView2Controller.FindElementsByCss
 			Return SafeInvoke(Of IJSWebElementCollection)(Function(coreWrapper As SWWebView2Core) As SWWebElementJSWrapperCollection
-													Return New SWWebElementJSWrapperCollection(Me, baseSelector, searchText, index, R, C, base2, , mode, multi)
+													Return New SWWebElementJSWrapperCollection(Me, baseSelector, searchText, index, R, C, base2, waitS, mode, multi)
 												End Function, Nothing, 180000)
 		End Function
 
@@ -433,14 +433,16 @@ Namespace SWWebView2
 			If selector = "当前" OrElse String.IsNullOrEmpty(selector) Then
 				element = SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 																									 ' 获取当前获得焦点的元素
-																									 Dim js As String = "(function(){ var el=document.activeElement; if(!el||el===document.body) return ''; if(el.id) return '#'+el.id; var t=el.tagName.toLowerCase(); return t; })()"
+																									 Dim js As String = "(function(){ var el=document.activeElement; if(!el||el===document.body) return ''; if(el.id) return '#'+el.id; var t=el.tagName.toLowerCase(); return t+'|'+Array.prototype.indexOf.call(document.querySelectorAll(t),el); })()"
 																									 Dim identifier As String = coreWrapper.ExecuteJS(js)
 																									 ' With no usable focus, keys go to "body", so the
 																									 ' wrapper below is never built from an empty
 																									 ' selector.
 																									 If String.IsNullOrEmpty(identifier) Then identifier = "body"
+																									 ' An element without an id comes back as "tag|n", the n-th element of that tag.
+																									 Dim bar As Integer = If(identifier.StartsWith("#"), -1, identifier.LastIndexOf("|"c))
 																									 ' 返回虚拟元素包装器，selector设为获取到的标识符
-																									 Return New SWWebElementJSWrapper(Me, identifier)
+																									 Return New SWWebElementJSWrapper(Me, If(bar < 0, identifier, identifier.Substring(0, bar)), If(bar < 0, 0, CInt(identifier.Substring(bar + 1))))
 																								 End Function, Nothing, 180000)
 			Else
 				' 否则查找指定选择器的元素
@@ -470,11 +472,13 @@ Namespace SWWebView2
 			If String.IsNullOrEmpty(selector) Then
 				element = SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
 																									 ' 获取当前获得焦点的元素
-																									 Dim js As String = "(function(){ var el=document.activeElement; if(!el||el===document.body) return ''; if(el.id) return '#'+el.id; return el.tagName.toLowerCase(); })()"
+																									 Dim js As String = "(function(){ var el=document.activeElement; if(!el||el===document.body) return ''; if(el.id) return '#'+el.id; var t=el.tagName.toLowerCase(); return t+'|'+Array.prototype.indexOf.call(document.querySelectorAll(t),el); })()"
 																									 Dim identifier As String = coreWrapper.ExecuteJS(js)
 																									 If String.IsNullOrEmpty(identifier) Then identifier = "body"
+																									 ' An element without an id comes back as "tag|n", the n-th element of that tag.
+																									 Dim bar As Integer = If(identifier.StartsWith("#"), -1, identifier.LastIndexOf("|"c))
 																									 ' 返回虚拟元素包装器，selector设为获取到的标识符
-																									 Return New SWWebElementJSWrapper(Me, identifier)
+																									 Return New SWWebElementJSWrapper(Me, If(bar < 0, identifier, identifier.Substring(0, bar)), If(bar < 0, 0, CInt(identifier.Substring(bar + 1))))
 																								 End Function, Nothing, 180000)
 			Else
 				' 否则查找指定选择器的元素

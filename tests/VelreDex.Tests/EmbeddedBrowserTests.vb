@@ -169,6 +169,9 @@ Public Class EmbeddedBrowserTests
         Assert.True(C.SetChecked(box))
         Assert.True(C.IsChecked(box))
         Assert.Equal("true", C.ExecuteJS("document.querySelector('input[name=agree]').checked"))
+        C.ExecuteJS(File.ReadAllText("/usr/share/javascript/jquery/jquery.min.js"))
+        C.ExecuteJS("document.body.insertAdjacentHTML('beforeend','<a href=""#np"">Next page</a><a href=""#n"">Next</a>')")
+        Assert.Equal("#n", C.FindByLinkText("Next").GetAttribute("href"))
     End Sub
 
     <Fact>
@@ -211,6 +214,11 @@ Public Class EmbeddedBrowserTests
     Public Sub TypedTextEndingInPunctuationKeepsItsOrder()
         C.SetElementValue("input[name=uname]", "50%", True)
         Assert.Equal("50%", C.GetElementValue("input[name=uname]"))
+        C.ExecuteJS("document.querySelector('input[name=agree]').focus()")
+        C.SendKeys("当前", "v2")
+        Assert.Equal("50%|v2", C.GetElementValue("input[name=uname]") & "|" & C.GetElementValue("input[name=agree]"))
+        C.SendKeysClear()
+        Assert.Equal("50%|", C.GetElementValue("input[name=uname]") & "|" & C.GetElementValue("input[name=agree]"))
     End Sub
 
     <Fact>
@@ -222,6 +230,10 @@ Public Class EmbeddedBrowserTests
         Assert.False(C.IsCheckboxChecked("input[name=agree]"))
         Assert.Contains("pear", C.FE("#tb1 tbody td", "", 2).Parent().Text)
         Assert.Equal(3, C.FE("input[name=uname]").Parent().Children().Count)
+        C.ExecuteJS(File.ReadAllText("/usr/share/javascript/jquery/jquery.min.js"))
+        Dim pear = C.FE("#tb1 tbody td", "", 2), row2 = C.FE("#tb1 tbody tr", "", 1)
+        Assert.Equal("8|1|pear|8|1|pear|pear|2", pear.Siblings().First.Text & "|" & pear.Parents("tr").Count & "|" & C.FE("#tb1 tbody td", "", 3).PrevElement().Text & "|" & pear.NextElement().Text & "|" &
+                     pear.Parent().Siblings().Count & "|" & row2.Children().First.Text & "|" & row2.Find("td").Text & "|" & row2.FindAll("td").Count)
     End Sub
 
     <Fact>
@@ -230,6 +242,10 @@ Public Class EmbeddedBrowserTests
         Assert.True(cells.WaitForCountGE(1, 5))
         Assert.Equal(1, cells.Count)
         Assert.Equal("apple", cells.Last.Text)
+        C.ExecuteJS("setTimeout(function(){ document.body.insertAdjacentHTML('beforeend','<p class=""late"">L</p>') }, 1500)")
+        Assert.Equal("L", C.FE("p.late", waitS:=10).Text)
+        C.ExecuteJS("setTimeout(function(){ document.body.insertAdjacentHTML('beforeend','<p class=""late2"">L</p>') }, 1500)")
+        Assert.Equal(1, C.FEs("p.late2", waitS:=10).Count)
     End Sub
 
     <Fact>
@@ -258,6 +274,8 @@ Public Class EmbeddedBrowserTests
     <Fact>
     Public Sub AutoLoginThatStaysOnTheLoginPageFails()
         Assert.False(C.AutoLogin(F.BaseUrl & "login", "88888888", 5))
+        C.ExecuteJS("document.body.innerHTML='<button onclick=""location.href=\'/b\'"">登录</button>'")
+        Assert.False(C.getLauchFormId("", "88888888", "", False))
         Assert.True(C.Navigate(F.BaseUrl), C.GetLastError())
     End Sub
 
