@@ -149,6 +149,7 @@ Public Class EmbeddedBrowserTests
         Assert.Equal(2, C.GetTableRowCount("#tb1"))
         Assert.Equal("pear", C.GetTableCellText("#tb1", 1, 0))
         Assert.Contains("apple", C.SerializeTable("#tb1"))
+        Dim rowsHtml = C.ExecuteJS("document.querySelector('#tb1 tbody').innerHTML")
         Try
             Assert.Equal(2, C.ImportToTable("[{""col_0"":""fig""},{""col_0"":""kiwi""}]", "#tb1", False))
             Assert.Equal(2, C.ImportToTable("[{""col_0"":""a1""},{""col_0"":""a2""}]", "#tb1", True, Nothing, 1))
@@ -157,7 +158,7 @@ Public Class EmbeddedBrowserTests
             Assert.Equal(2, C.DeleteTableRow("#tb1", 1, -2))
             Assert.Equal("kiwi", C.GetTableCellText("#tb1", 0, 0))
         Finally
-            C.Navigate(F.BaseUrl)
+            C.ExecuteJS("document.querySelector('#tb1 tbody').innerHTML=" & Newtonsoft.Json.JsonConvert.ToString(rowsHtml))
         End Try
     End Sub
 
