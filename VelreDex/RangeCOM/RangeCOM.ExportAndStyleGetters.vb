@@ -251,11 +251,8 @@ Namespace RangeCOM
                             For r As Integer = rowLower To rowUpper
                                 If r > rowLower Then result.Append(",")
                                 ' The key always comes from the first column of the same row; each
-                                ' data column becomes one object. A key that is not text (a number,
-                                ' a date or an empty cell) is quoted, as JSON keys must be strings.
-                                Dim headerKey As String = ValueToJson(arr.GetValue(r, colLower))
-                                If Not headerKey.StartsWith("""") Then headerKey = """" & headerKey & """"
-                                result.Append(headerKey).Append(":").Append(ValueToJson(arr.GetValue(r, c)))
+                                ' data column becomes one object.
+                                result.Append(KeyToJson(arr.GetValue(r, colLower))).Append(":").Append(ValueToJson(arr.GetValue(r, c)))
                             Next
 
                             result.Append("}")
@@ -270,11 +267,8 @@ Namespace RangeCOM
 
                             For c As Integer = colLower To colUpper
                                 If c > colLower Then result.Append(",")
-                                ' The key always comes from the first row of the same column, quoted
-                                ' when it is not text.
-                                Dim headerKey As String = ValueToJson(arr.GetValue(rowLower, c))
-                                If Not headerKey.StartsWith("""") Then headerKey = """" & headerKey & """"
-                                result.Append(headerKey).Append(":").Append(ValueToJson(arr.GetValue(r, c)))
+                                ' The key always comes from the first row of the same column.
+                                result.Append(KeyToJson(arr.GetValue(rowLower, c))).Append(":").Append(ValueToJson(arr.GetValue(r, c)))
                             Next
 
                             result.Append("}")

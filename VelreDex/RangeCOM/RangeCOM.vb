@@ -464,6 +464,13 @@ Partial Public Class RangeCOM
         Return """" & EscapeJson(Convert.ToString(val)) & """"
     End Function
 
+    ' A JSON key must be a string, so a key that is not text (a number, a date or an empty cell)
+    ' is quoted.
+    Private Function KeyToJson(val As Object) As String
+        Dim json As String = ValueToJson(val)
+        Return If(json.StartsWith(""""), json, """" & json & """")
+    End Function
+
     Private Function ResolveAnchorToSheet(anchor As Object) As Object
         ' A RangeCOM is unwrapped to its COM range. An object with a Worksheet yields that sheet,
         ' and one exposing Worksheets yields Nothing.
