@@ -431,19 +431,7 @@ Namespace SWWebView2
 			' Both "当前" and an empty selector mean the focused element. Only the explicit-selector
 			' branch goes through NormalizeSelector.
 			If selector = "当前" OrElse String.IsNullOrEmpty(selector) Then
-				element = SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
-																									 ' 获取当前获得焦点的元素
-																									 Dim js As String = "(function(){ var el=document.activeElement; if(!el||el===document.body) return ''; if(el.id) return '#'+el.id; var t=el.tagName.toLowerCase(); return t+'|'+Array.prototype.indexOf.call(document.querySelectorAll(t),el); })()"
-																									 Dim identifier As String = coreWrapper.ExecuteJS(js)
-																									 ' With no usable focus, keys go to "body", so the
-																									 ' wrapper below is never built from an empty
-																									 ' selector.
-																									 If String.IsNullOrEmpty(identifier) Then identifier = "body"
-																									 ' An element without an id comes back as "tag|n", the n-th element of that tag.
-																									 Dim bar As Integer = If(identifier.StartsWith("#"), -1, identifier.LastIndexOf("|"c))
-																									 ' 返回虚拟元素包装器，selector设为获取到的标识符
-																									 Return New SWWebElementJSWrapper(Me, If(bar < 0, identifier, identifier.Substring(0, bar)), If(bar < 0, 0, CInt(identifier.Substring(bar + 1))))
-																								 End Function, Nothing, 180000)
+				element = SafeInvoke(Of IJSWebElement)(AddressOf FocusedElementWrapper, Nothing, 180000)
 			Else
 				' 否则查找指定选择器的元素
 				element = FindElementByCss(NormalizeSelector(selector))
@@ -470,22 +458,29 @@ Namespace SWWebView2
 			' Only an empty selector falls back to the focused element here. "当前" is treated as an
 			' ordinary selector, unlike in SendKeys.
 			If String.IsNullOrEmpty(selector) Then
-				element = SafeInvoke(Of IJSWebElement)(Function(coreWrapper As SWWebView2Core) As IJSWebElement
-																									 ' 获取当前获得焦点的元素
-																									 Dim js As String = "(function(){ var el=document.activeElement; if(!el||el===document.body) return ''; if(el.id) return '#'+el.id; var t=el.tagName.toLowerCase(); return t+'|'+Array.prototype.indexOf.call(document.querySelectorAll(t),el); })()"
-																									 Dim identifier As String = coreWrapper.ExecuteJS(js)
-																									 If String.IsNullOrEmpty(identifier) Then identifier = "body"
-																									 ' An element without an id comes back as "tag|n", the n-th element of that tag.
-																									 Dim bar As Integer = If(identifier.StartsWith("#"), -1, identifier.LastIndexOf("|"c))
-																									 ' 返回虚拟元素包装器，selector设为获取到的标识符
-																									 Return New SWWebElementJSWrapper(Me, If(bar < 0, identifier, identifier.Substring(0, bar)), If(bar < 0, 0, CInt(identifier.Substring(bar + 1))))
-																								 End Function, Nothing, 180000)
+				element = SafeInvoke(Of IJSWebElement)(AddressOf FocusedElementWrapper, Nothing, 180000)
 			Else
 				' 否则查找指定选择器的元素
 				element = FindElementByCss(NormalizeSelector(selector))
 			End If
 			If element Is Nothing Then Return Nothing
 			Return element.SendKeysClear(wait)
+		End Function
+
+		''' <summary>
+		''' SendKeys 与 SendKeysClear 共用：返回当前焦点元素的包装器
+		''' </summary>
+		Private Function FocusedElementWrapper(coreWrapper As SWWebView2Core) As IJSWebElement
+			' 获取当前获得焦点的元素
+			Dim js As String = "(function(){ var el=document.activeElement; if(!el||el===document.body) return ''; if(el.id) return '#'+el.id; var t=el.tagName.toLowerCase(); return t+'|'+Array.prototype.indexOf.call(document.querySelectorAll(t),el); })()"
+			Dim identifier As String = coreWrapper.ExecuteJS(js)
+			' With no usable focus, keys go to "body", so the wrapper below is never built from an
+			' empty selector.
+			If String.IsNullOrEmpty(identifier) Then identifier = "body"
+			' An element without an id comes back as "tag|n", the n-th element of that tag.
+			Dim bar As Integer = If(identifier.StartsWith("#"), -1, identifier.LastIndexOf("|"c))
+			' 返回虚拟元素包装器，selector设为获取到的标识符
+			Return New SWWebElementJSWrapper(Me, If(bar < 0, identifier, identifier.Substring(0, bar)), If(bar < 0, 0, CInt(identifier.Substring(bar + 1))))
 		End Function
 
 		Public Function GetSelectedText(Optional ByVal 基本只能获取焦点元素的选择文本 As String = "") As String Implements ISWWebView2Controller.GetSelectedText
