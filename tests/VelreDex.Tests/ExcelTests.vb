@@ -252,6 +252,9 @@ Public Class ExcelTests
             Assert.Equal("姓名,张三,李四,王五", wide)
             f.CloseForm()
             Assert.True(f.IsClosed)
+            f.ShowModeless()                                   ' shown again after closing, with its rows
+            Assert.True(f.Visible AndAlso Not f.IsClosed)
+            Assert.Equal("张三,上海,3,李四,北京,5,王五,广州,1", Flat(f.ExportToArray(False)))
         End Using
     End Sub
 
