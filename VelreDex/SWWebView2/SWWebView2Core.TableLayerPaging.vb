@@ -223,7 +223,8 @@ Namespace SWWebView2
         Public Function WaitLayerDialog(Optional timeoutSeconds As Single = 10, Optional expectedTitle As String = "", Optional preSleepMs As Integer = 100) As Boolean
             ' This fixed pause runs even when the dialog is already present.
             System.Threading.Thread.Sleep(preSleepMs)
-            Return WaitForElement("div[id*='layui-layer']", timeoutSeconds, "", 100, 0, "and或or")
+            ' A non-empty expectedTitle must be contained in a layer's title (jQuery :contains, mode 1).
+            Return WaitForElement(If(String.IsNullOrEmpty(expectedTitle), "div[id*='layui-layer']", "div[id*='layui-layer'] .layui-layer-title"), timeoutSeconds, expectedTitle, 100, 1, "and或or")
         End Function
 
         ''' <summary>

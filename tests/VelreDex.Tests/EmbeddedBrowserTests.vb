@@ -106,6 +106,9 @@ Public Class EmbeddedBrowserTests
             C.ExecuteJS("document.body.insertAdjacentHTML('afterbegin','<button>OK</button>');document.getElementById('layui-layer1').insertAdjacentHTML('beforeend','<a>No</a><a id=ok onclick=""this.title=1"">OK</a>')")
             Assert.True(C.ClickLayerButton("OK"))
             Assert.Equal("1", C.ExecuteJS("document.getElementById('ok').title"))
+            C.ExecuteJS(File.ReadAllText("/usr/share/javascript/jquery/jquery.min.js") & ";document.getElementById('layui-layer1').insertAdjacentHTML('afterbegin','<div class=""layui-layer-title"">A</div>')")
+            Assert.True(C.WaitLayerDialog(1, "A"))
+            Assert.False(C.WaitLayerDialog(1, "B"))
         Finally
             C.Navigate(F.BaseUrl)
         End Try
