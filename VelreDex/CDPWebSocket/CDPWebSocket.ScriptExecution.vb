@@ -459,10 +459,10 @@ Partial Public Class CDPWebSocket
     Friend Function ExecuteScriptOnElementWithRetry(elementObjId As String, script As String) As String
         Try
             Dim result = ExecuteScriptOnElement(elementObjId, script)
-            ' Any empty result triggers a second run after 100 ms, including a script that
-            ' legitimately returns '' or undefined. Side effects of the script can therefore
-            ' happen twice.
-            If Not String.IsNullOrEmpty(result) Then Return result
+            ' An empty result gets a second run after 100 ms only when the handle no longer
+            ' answers as an element in the document, so a script that legitimately returns '' or
+            ' undefined runs once.
+            If Not String.IsNullOrEmpty(result) OrElse ExecuteScriptOnElement(elementObjId, "return this.isConnected;") = "true" Then Return result
 
             ' 如果失败，等待100ms后重试一次
             Thread.Sleep(100)

@@ -532,7 +532,8 @@ Namespace CDPWebSocket
                     Return Nothing
                 End If
 
-                Dim webElement As New WebElement(Me, objectId, script)
+                ' The element's own GetIdOrPath, not the script, is its selector for refresh and waits.
+                Dim webElement As New WebElement(Me, objectId, New WebElement(Me, objectId).GetIdOrPath())
                 ' LastFoundElement changes only on success or on an exception. Early Nothing
                 ' returns leave the previous value.
                 LastFoundElement = webElement
@@ -656,14 +657,14 @@ Namespace CDPWebSocket
                         indexCallParams.Add("objectId", arrayObjectId)
                         indexCallParams.Add("functionDeclaration", $"function() {{ return this[{i}]; }}")
                         ' The item is fetched as a remote object so that it gets its own objectId.
-                        ' Items without one, such as primitives or null, are skipped, so the "[i]"
-                        ' in names can skip numbers.
+                        ' Items without one, such as primitives or null, are skipped. Each element's
+                        ' selector is its own GetIdOrPath.
                         indexCallParams.Add("returnByValue", False)
                         Dim elemResp = Me.SendCommandSync("Runtime.callFunctionOn", indexCallParams, CALLFUNCTION_TIMEOUT_MS)
                         If elemResp IsNot Nothing Then
                             Dim elemObjectId As String = ExtractObjectIdFromResult(elemResp)
                             If Not String.IsNullOrEmpty(elemObjectId) Then
-                                elements.Add(New WebElement(Me, elemObjectId, $"{script}[{i}]"))
+                                elements.Add(New WebElement(Me, elemObjectId, New WebElement(Me, elemObjectId).GetIdOrPath()))
                             End If
                         End If
                     Catch ex As Exception

@@ -125,9 +125,9 @@ Namespace CDPWebSocket
                 If wait Then
                     _cdp.WaitForNetworkIdle(30.0F, 300, 100)
                 End If
-                ' The script text becomes the new element's _selector, which is what
-                ' RefreshElement, GetIndex and asFormToQuery will use for it.
-                Return New WebElement(_cdp, newObjId, script)
+                ' The new element's _selector is its own GetIdOrPath ("#id" or an ancestor path),
+                ' a CSS selector that RefreshElement, GetIndex and asFormToQuery can look up.
+                Return New WebElement(_cdp, newObjId, New WebElement(_cdp, newObjId).GetIdOrPath())
 
             Catch ex As Exception
                 DebugLog($"Exec 异常: {ex.Message}")
@@ -255,9 +255,9 @@ Namespace CDPWebSocket
                         Dim elemObjId = _cdp.ExtractObjectIdFromResult(getResp)
 
                         If Not String.IsNullOrEmpty(elemObjId) Then
-                            ' The child's selector is the script plus its index, for example
-                            ' "$(this).children()[2]" for the third item.
-                            resultList.Add(New WebElement(_cdp, elemObjId, $"{script}[{i}]"))
+                            ' The child's selector is its own GetIdOrPath, for example
+                            ' "#main > ul > li:nth-child(3)" for the third item.
+                            resultList.Add(New WebElement(_cdp, elemObjId, New WebElement(_cdp, elemObjId).GetIdOrPath()))
                         End If
 
                     Catch ex As Exception
@@ -546,12 +546,11 @@ Namespace CDPWebSocket
 
                 ' 3. 如果返回空，可能元素已失效，尝试刷新并重试
                 If String.IsNullOrEmpty(result) Then
-                    ' An empty result is taken as a possibly stale handle. A script that
-                    ' legitimately returns "", such as an empty value or a missing attribute,
-                    ' therefore triggers a full RefreshElement and runs a second time. A
-                    ' side-effect script that returns nothing, such as "this.value = '';", runs
-                    ' twice whenever the refresh succeeds.
-                    If RefreshElement() Then
+                    ' An empty result refreshes and reruns the script only when the handle no
+                    ' longer answers or its element has left the document. A live element that
+                    ' legitimately gives "", or a side-effect script that returns nothing, such
+                    ' as "this.value = '';", runs once.
+                    If _cdp.ExecuteScriptOnElement(_remoteObjId, "return this.isConnected;") <> "true" AndAlso RefreshElement() Then
                         result = _cdp.ExecuteScriptOnElement(_remoteObjId, jsCode)
                     End If
                 End If
@@ -1524,8 +1523,7 @@ Namespace CDPWebSocket
                     Return ""
                 End If
                 ' The name is passed as a JSON literal, so quotes in it cannot end the string. A
-                ' missing attribute gives "", and being empty it also triggers ExecuteOnElement's
-                ' refresh retry.
+                ' missing attribute gives "".
                 Dim result As String = ExecuteOnElement($"try {{ return this.getAttribute({JsonConvert.ToString(name)}) || ''; }} catch(e) {{ return ''; }}")
                 Return If(result IsNot Nothing AndAlso result <> "null", result, "")
             Catch ex As Exception
@@ -1896,7 +1894,7 @@ Namespace CDPWebSocket
 
         Public Function GetValue() As String Implements IWebElement.GetValue
             ' "|| ''" turns undefined into "". Elements without a value property therefore give
-            ' "", which also makes ExecuteOnElement try a refresh.
+            ' "".
             Return ExecuteOnElement("return this.value || '';")
         End Function
 
