@@ -361,8 +361,8 @@ Partial Public Class CDPWebSocket
 
             DebugLog($"找到元素，objectId: {objIdStr}")
 
-            ' 创建 WebElement，传递 XPath 用于后续操作（文本筛选已内置）
-            Dim newElement As New WebElement(Me, objIdStr, xpath)
+            ' 创建 WebElement；其 GetIdOrPath（而非 XPath）作为刷新和等待所用的 CSS 选择器
+            Dim newElement As New WebElement(Me, objIdStr, New WebElement(Me, objIdStr).GetIdOrPath())
 
             ' 保存找到的元素
             LastFoundElement = newElement
@@ -478,8 +478,8 @@ Partial Public Class CDPWebSocket
                         Continue For
                     End If
 
-                    ' 创建单个元素
-                    Dim element As New WebElement(Me, objIdStr, xpath)
+                    ' 创建单个元素，以其 GetIdOrPath 为选择器
+                    Dim element As New WebElement(Me, objIdStr, New WebElement(Me, objIdStr).GetIdOrPath())
                     ep.Add(element)
 
                     DebugLog($"添加元素[{i}]，objectId: {objIdStr}")

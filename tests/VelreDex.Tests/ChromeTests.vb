@@ -301,6 +301,7 @@ Public Class ChromeTests
         ' elements reached through a script can be waited on and indexed, and SetBool fires one change event
         Assert.True(c.FE("#f1").Find("#uname")(0).WaitForVisible(2))
         Assert.True(c.ExecuteScriptToElement("document.getElementById('uname')").WaitForVisible(2))
+        Assert.True(c.FindElementByXpath("//input[@id='uname']").WaitForVisible(2))
         Assert.Equal(2, c.FE("#f1").Children()(1).GetIndex())
         c.ExecuteScript("window.changes=0;document.getElementById('agree').onchange=function(){changes++};1", Nothing, 5000, False)
         Assert.True(c.FE("#agree").SetBool())
