@@ -361,8 +361,8 @@ Partial Public Class CDPWebSocket
 
             DebugLog($"找到元素，objectId: {objIdStr}")
 
-            ' 创建 WebElement；其 GetIdOrPath（而非 XPath）作为刷新和等待所用的 CSS 选择器
-            Dim newElement As New WebElement(Me, objIdStr, New WebElement(Me, objIdStr).GetIdOrPath())
+            ' 创建 WebElement，以其 GetIdOrPath（而非 XPath）为选择器
+            Dim newElement As WebElement = WebElement.WithOwnPath(Me, objIdStr)
 
             ' 保存找到的元素
             LastFoundElement = newElement
@@ -479,7 +479,7 @@ Partial Public Class CDPWebSocket
                     End If
 
                     ' 创建单个元素，以其 GetIdOrPath 为选择器
-                    Dim element As New WebElement(Me, objIdStr, New WebElement(Me, objIdStr).GetIdOrPath())
+                    Dim element As WebElement = WebElement.WithOwnPath(Me, objIdStr)
                     ep.Add(element)
 
                     DebugLog($"添加元素[{i}]，objectId: {objIdStr}")

@@ -532,8 +532,7 @@ Namespace CDPWebSocket
                     Return Nothing
                 End If
 
-                ' The element's own GetIdOrPath, not the script, is its selector for refresh and waits.
-                Dim webElement As New WebElement(Me, objectId, New WebElement(Me, objectId).GetIdOrPath())
+                Dim webElement As WebElement = WebElement.WithOwnPath(Me, objectId)
                 ' LastFoundElement changes only on success or on an exception. Early Nothing
                 ' returns leave the previous value.
                 LastFoundElement = webElement
@@ -657,14 +656,13 @@ Namespace CDPWebSocket
                         indexCallParams.Add("objectId", arrayObjectId)
                         indexCallParams.Add("functionDeclaration", $"function() {{ return this[{i}]; }}")
                         ' The item is fetched as a remote object so that it gets its own objectId.
-                        ' Items without one, such as primitives or null, are skipped. Each element's
-                        ' selector is its own GetIdOrPath.
+                        ' Items without one, such as primitives or null, are skipped.
                         indexCallParams.Add("returnByValue", False)
                         Dim elemResp = Me.SendCommandSync("Runtime.callFunctionOn", indexCallParams, CALLFUNCTION_TIMEOUT_MS)
                         If elemResp IsNot Nothing Then
                             Dim elemObjectId As String = ExtractObjectIdFromResult(elemResp)
                             If Not String.IsNullOrEmpty(elemObjectId) Then
-                                elements.Add(New WebElement(Me, elemObjectId, New WebElement(Me, elemObjectId).GetIdOrPath()))
+                                elements.Add(WebElement.WithOwnPath(Me, elemObjectId))
                             End If
                         End If
                     Catch ex As Exception

@@ -60,6 +60,15 @@ Namespace CDPWebSocket
             _selector = selector   ' 保存创建时使用的选择器
         End Sub
 
+        ''' <summary>
+        ''' An element reached through a script or an XPath has no CSS lookup of its own, so its
+        ''' GetIdOrPath ("#id" or an ancestor path) becomes the selector that RefreshElement,
+        ''' GetIndex and asFormToQuery look up.
+        ''' </summary>
+        Friend Shared Function WithOwnPath(ByVal cdp As CDPWebSocket, ByVal remoteObjId As String) As WebElement
+            Return New WebElement(cdp, remoteObjId, New WebElement(cdp, remoteObjId).GetIdOrPath())
+        End Function
+
 
         ' ==================== 在当前元素上下文中执行脚本 ====================
 #Region "在当前元素上下文中执行脚本"
@@ -125,9 +134,7 @@ Namespace CDPWebSocket
                 If wait Then
                     _cdp.WaitForNetworkIdle(30.0F, 300, 100)
                 End If
-                ' The new element's _selector is its own GetIdOrPath ("#id" or an ancestor path),
-                ' a CSS selector that RefreshElement, GetIndex and asFormToQuery can look up.
-                Return New WebElement(_cdp, newObjId, New WebElement(_cdp, newObjId).GetIdOrPath())
+                Return WithOwnPath(_cdp, newObjId)
 
             Catch ex As Exception
                 DebugLog($"Exec 异常: {ex.Message}")
@@ -255,9 +262,7 @@ Namespace CDPWebSocket
                         Dim elemObjId = _cdp.ExtractObjectIdFromResult(getResp)
 
                         If Not String.IsNullOrEmpty(elemObjId) Then
-                            ' The child's selector is its own GetIdOrPath, for example
-                            ' "#main > ul > li:nth-child(3)" for the third item.
-                            resultList.Add(New WebElement(_cdp, elemObjId, New WebElement(_cdp, elemObjId).GetIdOrPath()))
+                            resultList.Add(WithOwnPath(_cdp, elemObjId))
                         End If
 
                     Catch ex As Exception
